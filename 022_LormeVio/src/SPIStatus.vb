@@ -1,0 +1,162 @@
+Imports DorleTra.SPICommon
+
+Imports AltaNix
+Imports ValriRiaLib.DBAgentConfig
+
+Imports SPIDBLib4
+Imports SPIDBLib4.DBCommon
+Imports SPIDBLib4.DBQuery
+
+Imports DorleTra
+
+Imports ZendaTec
+Imports System.ServiceModel
+Imports System.Security.Principal
+Imports System.Runtime.CompilerServices
+
+Partial Public Class SPIStatus
+    Inherits SPIServiceBase
+    Implements ISPIStatus
+
+#Region "Service Start Section - Deprecated Code"
+    'this is the remnant of the moved service code
+
+    Private m_ServiceLogTaskId As String
+
+#End Region
+
+#Region "Security Group Section"
+
+    ''' <summary>
+    ''' Use RequestersIdentityName to get a list of unique security groups that this user has been granted directly or indirectly to access the secured resource. 
+    ''' </summary>
+    ''' <param name="Groups">CSV list of windows security group names</param>
+    ''' <returns>Sets state of m_OverviewState.GroupsList</returns>
+    ''' <remarks></remarks>
+    Public Function GetCurrentUserSecurityGroups(ByRef Groups As String) As SPIExceptionData Implements ISPIStatus.GetCurrentUserSecurityGroups
+
+        Dim TimerStack As Integer
+
+        Dim RequestersIdentityName As String = ""
+        Dim exceptResult As SPIExceptionData = Nothing
+
+        ' Groups is cleared first, so every failure path returns an empty list.
+        Groups = ""
+
+        Try
+            cSPI.LogTaskId = m_ServiceLogTaskId
+            TimerStack = cSPI.SPI_RoutinePush(ModuleName & ".GetCurrentUserSecurityGroups", -2)
+
+            ' Exit Try still runs Finally, and the result is Nothing only on success.
+            If ServiceSecurityContext.Current Is Nothing Then
+                exceptResult = New SPIExceptionData(0, "Unable to obtain a list of security groups. ServiceSecurityContext is nothing. ", EventSeverity.Error, EventCategory.Validation)
+                Exit Try
+            End If
+
+            Dim WinIdentity As System.Security.Principal.WindowsIdentity = ServiceSecurityContext.Current.WindowsIdentity
+
+            If WinIdentity Is Nothing Then
+                exceptResult = New SPIExceptionData(0, "Unable to obtain a list of security groups. There is no current WindowsIdentity. ", EventSeverity.Error, EventCategory.Validation)
+                Exit Try
+            End If
+
+            RequestersIdentityName = WinIdentity.Name
+
+            Dim NetDomain As String = ""
+            Dim userId As System.Security.Principal.WindowsIdentity
+
+            userId = WinIdentity
+            If RequestersIdentityName.Contains("\") Then
+                Dim parts() As String = RequestersIdentityName.Split("\"c)
+                NetDomain = parts(0)
+                userId = New System.Security.Principal.WindowsIdentity(String.Format("{0}@{1}.com", parts(1), parts(0)))
+            End If
+            ' A name without a backslash keeps the caller's own identity and uses the local
+            ' computer name as the domain.
+            If Len(NetDomain) = 0 Then
+                NetDomain = MachineName.LocalMachine.ComputerName
+            End If
+
+            If userId.IsAnonymous OrElse userId.IsGuest OrElse userId.IsSystem OrElse Not userId.IsAuthenticated Then
+                exceptResult = New SPIExceptionData(0, "The Windows credential is not valid. ", EventSeverity.Error, EventCategory.Validation)
+                Exit Try
+            End If
+
+            Dim sb As New System.Text.StringBuilder(512)
+            Dim translated As String
+            Dim sid As SecurityIdentifier
+            Dim slash As Integer
+
+            For Each grp As IdentityReference In userId.Groups
+                Try
+                    If cSPI.cSPILog.LogIsActive Then
+                        cSPI.cSPILog.InsertMsg($"Attempting group lookup for {grp.Value}", True, True)
+                    End If
+
+                    translated = grp.Translate(GetType(System.Security.Principal.NTAccount)).Value
+                    sid = CType(grp.Translate(GetType(System.Security.Principal.SecurityIdentifier)), SecurityIdentifier)
+
+                    ' Every entry starts with a comma, so a non-empty Groups always begins with
+                    ' ",". Both translations run first, so a group that fails to resolve adds
+                    ' nothing.
+                    sb.Append(",")
+                    slash = translated.IndexOf("\")
+                    If slash = -1 Then slash = translated.IndexOf("/")
+
+                    If slash <> -1 Then
+                        ' The domain part of the translated name is replaced by the caller's
+                        ' domain, and "/" becomes the separator.
+                        sb.Append(NetDomain)
+                        sb.Append("/")
+                        ' Account SIDs are listed by name only. Other SIDs are listed as {SID} and
+                        ' DOMAIN/name, plus COMPUTER/{SID} when the domain is not this computer.
+                        ' For example: ",CORP/{S-1-5-32-545},CORP/Users,HOST/{S-1-5-32-545}".
+                        If sid.IsAccountSid() Then
+                            sb.Append(translated.Substring(slash + 1))
+                        Else
+                            sb.Append("{" & sid.Value & "}")
+                            sb.Append(",")
+                            sb.Append(NetDomain)
+                            sb.Append("/")
+                            sb.Append(translated.Substring(slash + 1))
+                            If (NetDomain.ToUpperInvariant <> MachineName.LocalMachine.ComputerNameUpper) Then
+                                sb.Append(",")
+                                sb.Append(MachineName.LocalMachine.ComputerNameUpper)
+                                sb.Append("/")
+                                sb.Append("{" & sid.Value & "}")
+                            End If
+                        End If
+                    Else
+                        ' A name with no separator is added unchanged.
+                        sb.Append(translated)
+                    End If
+                Catch ex As Exception
+
+                    If cSPI.cSPILog.LogIsActive Then
+                        cSPI.cSPILog.InsertMsg(SPIException.SPI_ExceptionMessage(ex), True, True)
+                    End If
+                End Try
+
+            Next
+
+            Groups = sb.ToString
+
+        Catch ex As Exception
+            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            exceptResult = New SPIExceptionData(ex)
+            Exit Try
+        Finally
+            If cSPI.cSPILog.LogIsActive Then
+                cSPI.cSPILog.InsertMsg($"RequestersIdentityName={RequestersIdentityName}, Groups={Groups}", True, True)
+            End If
+
+            cSPI.SPI_RoutinePop(TimerStack)
+        End Try
+
+        Return exceptResult
+
+    End Function
+
+#End Region
+
+End Class

@@ -1,0 +1,729 @@
+Imports ZendaTec.ActionPath
+Imports ZendaTec.FileTaskRequest
+Imports SyncCommonLib.SyncCommon
+Imports System.Security.AccessControl
+Imports DorleTra.SPICommon
+Imports SPIEnumLib
+Imports ZendaTec
+Imports SPIDBLib4
+
+Partial Friend Class NodeItem
+    Implements IDisposable
+
+
+#Region "IEnumerator"
+
+    ''' <summary>
+    ''' Advances to the next group of same-named entries across all roots and loads it into Hist,
+    ''' m_CacheByPath and the Globals action fields. Returns True when a group is ready, and False
+    ''' when the list is exhausted, a history copy fails or an exception occurs.
+    ''' </summary>
+    Public Function NextFile() As Boolean
+        Dim Proc As Integer = 0
+        Dim sFirst As String = ""
+
+        Dim ListToProcess As SortedList(Of String, CacheEntry) = Nothing
+        Dim iList As Integer
+        Dim bFoundOne As Boolean
+        Dim CE As CacheEntry
+        Dim LastCE As CacheEntry = Nothing
+        Dim iRoot As Integer
+
+        Try
+            Proc = cSPI.SPI_RoutinePush(ModuleName & ".NextFile", -2)
+
+            ' The folder pass reads m_FolderList and its consumed count; the file pass uses
+            ' m_FileList.
+            If Globals.ProcessDirsOnly = True Then
+                ListToProcess = m_FolderList
+                iList = m_IdxFolder
+            Else
+                ListToProcess = m_FileList
+                iList = m_IdxFile
+            End If
+
+' NewCache discards the previous group and clears the action state; NextCache rebuilds the current
+' group without discarding.
+NewCache:
+            Do
+                bFoundOne = False
+                Globals.ActnFileActionsRow = Nothing
+                Globals.DirFound = False
+                Globals.AllDirPaths = True
+                Globals.AllDestPaths = False
+                Globals.ActnFlags = 0
+                Globals.ActnFileName = ""
+                Dim dirAction As SyncActions
+                Dim sArchiveFileName As String = ""
+                Globals.HistoricalFileName = ""
+                Globals.ActnArchiveVersion = 0
+                Globals.ActnRuleNum = 0
+                Globals.ActnMethod = 0
+                LastCE = Nothing
+
+                If ListToProcess IsNot Nothing Then
+                    If ListToProcess.Count > 0 Then
+
+                        ' Discards the entries the previous call handed out. On entry iList is the
+                        ' stored group size. After a GoTo NewCache it is the loop index where the
+                        ' last group ended, so a skipped group is discarded the same way. A For
+                        ' loop that ran to the end leaves iList equal to Count, which empties the
+                        ' list.
+                        For ij = 0 To iList - 1
+                            ListToProcess.RemoveAt(0)
+                        Next
+
+                        ' TrimExcess frees the list's capacity once everything is consumed.
+                        If ListToProcess.Count = 0 Then
+                            ListToProcess.TrimExcess()
+                        Else
+
+                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0:n0} items remaining to process, {1:n0} FileActions rows in memory, {2:n0} Nodes rows in memory. ", ListToProcess.Count, cSyncDBAccess.Tables.FileActions.Rows.Count, cSyncDBAccess.Tables.Nodes.Rows.Count), True, True)
+
+NextCache:
+
+                            ' Roots are numbered from 1. Per-root state is reset for each group so
+                            ' nothing carries over from the previous name.
+                            For iRoot = 1 To Globals.CurJobItem.Roots.Count
+                                Hist(iRoot) = HistX
+                                m_CacheByPath(iRoot) = Nothing
+                            Next
+                            Dim Ce1 As CacheEntry
+
+                            ' Collects one group: the first entry and every following entry whose
+                            ' upper-cased FileName matches it. This relies on the sort key keeping
+                            ' same-named entries of all roots next to each other. The loop stops
+                            ' at the first different name and leaves iList at that index, which is
+                            ' also the group size.
+                            For iList = 0 To ListToProcess.Count - 1
+                                CE = ListToProcess.Values(iList)
+                                Ce1 = CE
+                                If iList = 0 Then
+                                    sFirst = Ce1.FileName.ToUpperInvariant
+                                    sArchiveFileName = Ce1.FileName
+                                Else
+                                    If Ce1.FileName.ToUpperInvariant <> sFirst Then
+                                        Exit For
+                                    End If
+                                End If
+
+                                ' Reading the fields of a deleted DataRow throws, so deleted and
+                                ' detached rows are dropped here before any field access below.
+                                If Ce1.FileActionsRow IsNot Nothing Then
+                                    With Ce1.FileActionsRow
+                                        If .RowState = DataRowState.Deleted OrElse .RowState = DataRowState.Detached Then
+                                            Ce1.FileActionsRow = Nothing
+                                        End If
+
+                                    End With
+                                End If
+
+                                If Ce1.FileHistoryRow IsNot Nothing Then
+                                    With Ce1.FileHistoryRow
+                                        If .RowState = DataRowState.Deleted OrElse .RowState = DataRowState.Detached Then
+                                            Ce1.FileHistoryRow = Nothing
+                                        End If
+
+                                    End With
+                                End If
+
+                                ' Only entries with a non-zero CreateDate count as found and can
+                                ' clear AllDirPaths. An absent directory entry still sets DirFound
+                                ' and supplies the name.
+                                If Ce1.CreateDate <> 0 Then
+                                    bFoundOne = True
+                                    If (Ce1.Attr And FileAttributes.Directory) <> 0 Then
+                                        Globals.DirFound = True
+                                    Else
+                                        Globals.AllDirPaths = False
+                                    End If
+                                Else
+                                    If CType(Ce1.Attr, FileAttributes) And FileAttributes.Directory Then
+                                        Globals.DirFound = True
+                                        If Len(Globals.ActnFileName) = 0 Then Globals.ActnFileName = Ce1.FileName
+                                    End If
+                                End If
+                                ' Only the first entry of a root in the group becomes its
+                                ' CacheEntry. Later entries for the same root, such as archive
+                                ' versions, are kept only in ArchiveVersions.
+                                If m_CacheByPath(Ce1.IdxRoot) Is Nothing Then
+                                    m_CacheByPath(Ce1.IdxRoot) = New CacheEntryForRoot
+                                    m_CacheByPath(Ce1.IdxRoot).CacheEntry = CE
+                                End If
+
+                                ''''''''''''''''''''' For Archive Roots Only: Logic to preserve values for the latest non-archive entry with non-deleted file action info
+                                If Globals.CurJobItem.Roots(Ce1.IdxRoot).IsArchiveRoot Then
+                                    ' On archive roots, the latest live entry with history and a
+                                    ' write date becomes LastCE, and every later entry in the
+                                    ' group takes over its action and history rows. In restore
+                                    ' mode no entry becomes LastCE.
+                                    If Ce1.ArchiveType = 0 AndAlso SyncRunMode <> SyncRunModes.RestoreFiles AndAlso Ce1.FileHistoryRow IsNot Nothing AndAlso Ce1.AlterDate <> 0 Then
+                                        LastCE = CE
+                                    Else
+                                        If LastCE IsNot Nothing Then
+                                            'Saves history for last non-archive version, as well as latest file action, etc.
+                                            Ce1.FileAction = LastCE.FileAction
+                                            Ce1.FileActionsRow = LastCE.FileActionsRow
+                                            Ce1.FileHistoryRow = LastCE.FileHistoryRow
+                                            Ce1.OrigAttr = LastCE.OrigAttr
+                                            Ce1.OrigDate = LastCE.OrigDate
+                                            Ce1.OrigDirAction = LastCE.OrigDirAction
+                                            Ce1.OrigFileAction = LastCE.OrigFileAction
+                                        End If
+                                        If m_CacheByPath(Ce1.IdxRoot).ArchiveVersions Is Nothing Then
+                                            ' Starts with 11 slots (0 to 10). When the count
+                                            ' reaches the upper bound the array grows to count +
+                                            ' 10; for example the 10th version resizes 0..10 to
+                                            ' 0..20. Versions sit at index count - 1, and only
+                                            ' entries with ArchVersion > 0 are stored.
+                                            ReDim m_CacheByPath(Ce1.IdxRoot).ArchiveVersions(10)
+                                        End If
+                                        If Ce1.ArchVersion > 0 Then
+                                            m_CacheByPath(Ce1.IdxRoot).NumArchiveVersions += 1
+                                            If m_CacheByPath(Ce1.IdxRoot).NumArchiveVersions >= UBound(m_CacheByPath(Ce1.IdxRoot).ArchiveVersions) Then
+                                                ReDim Preserve m_CacheByPath(Ce1.IdxRoot).ArchiveVersions(m_CacheByPath(Ce1.IdxRoot).NumArchiveVersions + 10)
+                                            End If
+                                            m_CacheByPath(Ce1.IdxRoot).ArchiveVersions(m_CacheByPath(Ce1.IdxRoot).NumArchiveVersions - 1) = CE
+                                        End If
+                                    End If
+                                End If
+
+                                'Running truth is stored in the Hist array, which eventually gets used to update the FileHistory table with values applicable to the end of the sync job.
+                                Hist(Ce1.IdxRoot).AccessDate = Ce1.AccessDate
+                                Hist(Ce1.IdxRoot).AlterDate = Ce1.AlterDate
+                                Hist(Ce1.IdxRoot).ArchiveType = Ce1.ArchiveType
+                                ' The Encrypted bit is sticky within a group: once any entry of
+                                ' this root sets it, later entries keep it even if their own Attr
+                                ' lacks it. Hist is reset to HistX for each group.
+                                If CType(Hist(Ce1.IdxRoot).Attr, FileAttributes) And FileAttributes.Encrypted Then
+                                    Hist(Ce1.IdxRoot).Attr = CType(Ce1.Attr, FileAttributes) Or FileAttributes.Encrypted
+                                Else
+                                    Hist(Ce1.IdxRoot).Attr = Ce1.Attr
+                                End If
+                                Hist(Ce1.IdxRoot).CreateDate = Ce1.CreateDate
+                                Hist(Ce1.IdxRoot).EntryCreateTime = Ce1.EntryCreateTime
+                                ' The first history row found for a root is kept; later entries of
+                                ' the group don't replace it.
+                                If Hist(Ce1.IdxRoot).FileHistoryRow Is Nothing Then
+                                    Hist(Ce1.IdxRoot).FileHistoryRow = Ce1.FileHistoryRow
+                                End If
+
+                                Hist(Ce1.IdxRoot).FileName = Ce1.FileName
+                                Hist(Ce1.IdxRoot).FileSize = Ce1.FileSize
+                                Hist(Ce1.IdxRoot).Flags = Ce1.HistFlags
+                                Hist(Ce1.IdxRoot).OrigAttr = Ce1.OrigAttr
+                                Hist(Ce1.IdxRoot).OrigDate = Ce1.OrigDate
+                                ' #1/1/1900# is the "no date" value used throughout. A release
+                                ' date is kept only for entries without a rule.
+                                If Ce1.RuleNumber = 0 AndAlso Ce1.NextRelDate <> #1/1/1900# Then
+                                    Hist(Ce1.IdxRoot).NextRelDate = Ce1.NextRelDate
+                                Else
+                                    Hist(Ce1.IdxRoot).NextRelDate = #1/1/1900#
+                                End If
+                                ' The first non-zero rule number in the group decides the rule and
+                                ' method. Flags from all entries are OR-ed together, and the first
+                                ' non-zero archive version is kept.
+                                If Globals.ActnRuleNum = 0 AndAlso Ce1.RuleNumber <> 0 Then
+                                    Globals.ActnRuleNum = Ce1.RuleNumber
+                                    Globals.ActnMethod = m_Relation.Rules(Globals.ActnRuleNum).Method
+                                End If
+
+                                Globals.ActnFlags = Globals.ActnFlags Or Ce1.ActnFlags
+                                If Globals.ActnArchiveVersion = 0 Then Globals.ActnArchiveVersion = Ce1.ArchVersion
+
+                                '' Change per Bug#03765 where Hist was not getting values from the File Actions table
+                                If Ce1.FileActionsRow IsNot Nothing Then
+                                    Globals.ActnFileActionsRow = Ce1.FileActionsRow
+                                    Hist(Ce1.IdxRoot).ArchiveSelVer = Globals.ActnFileActionsRow.ArchiveVersion
+                                    ' In restore mode each entry with an actions row overwrites
+                                    ' the action state, so the last such entry in the group wins.
+                                    If SyncRunMode = SyncRunModes.RestoreFiles Then
+                                        Globals.ActnFlags = CType(Globals.ActnFileActionsRow.Flags, FileActionsFlags)
+                                        Globals.ActnRuleNum = Globals.ActnFileActionsRow.RuleNumber
+                                        Globals.ActnMethod = CType(Globals.ActnFileActionsRow.Method, RuleMethods)
+                                        Globals.ActnSaveHistory = Globals.ActnFileActionsRow.SaveHistory
+                                        Globals.ActnArchiveVersion = Ce1.FileActionsRow.ArchiveVersion
+                                        If Ce1.ArchiveType = 0 Then Ce1.ArchVersion = Globals.ActnArchiveVersion
+                                    End If
+                                    ' In a single-line If the statement after the colon is also
+                                    ' conditional, so HistoricalFileName is only set together with
+                                    ' ActnFileName.
+                                    If Len(Globals.ActnFileName) = 0 Then Globals.ActnFileName = Ce1.FileActionsRow.FileName : Globals.HistoricalFileName = Globals.ActnFileName
+                                End If
+
+                                '' Added per Bug#03292 to meet rule method for restores and handle Version rules
+                                If Ce1.FileHistoryRow IsNot Nothing AndAlso SyncRunMode = SyncRunModes.RestoreFiles Then
+                                    Hist(Ce1.IdxRoot).DirAction = CType(Ce1.FileHistoryRow.DirAction, SyncActions)
+                                    Hist(Ce1.IdxRoot).FileAction = CType(Ce1.FileHistoryRow.FileAction, SyncActions)
+                                    Hist(Ce1.IdxRoot).OrigFileAction = CType(Ce1.FileHistoryRow.OrigFileAction, SyncActions)
+                                    Hist(Ce1.IdxRoot).OrigDirAction = CType(Ce1.FileHistoryRow.OrigDirAction, SyncActions)
+                                End If
+
+                                ' This runs after the restore block above, so in the folder pass
+                                ' the cache entry's actions override those read from the history
+                                ' row.
+                                If Globals.ProcessDirsOnly Then
+                                    Hist(Ce1.IdxRoot).DirAction = Ce1.DirAction
+                                    Hist(Ce1.IdxRoot).FileAction = Ce1.FileAction
+                                End If
+                                Hist(Ce1.IdxRoot).SecurityDescriptor = Ce1.SecurityDescriptor
+                                ' During the file pass, directories that have history are queued
+                                ' for the folder pass. TryGetValue guards SortedList.Add, which
+                                ' throws on a duplicate key.
+                                If Ce1.FileHistoryRow IsNot Nothing AndAlso (Ce1.Attr And FileAttributes.Directory) <> 0 AndAlso Not Globals.ProcessDirsOnly Then
+                                    Dim ce2 As CacheEntry = Nothing
+                                    Dim sKey As String = CacheSortKey(CE)
+                                    If m_FolderList Is Nothing Then m_FolderList = New SortedList(Of String, CacheEntry)(256)
+                                    If Not m_FolderList.TryGetValue(sKey, ce2) Then m_FolderList.Add(sKey, CE)
+                                End If
+                                Ce1 = Nothing
+                            Next
+
+                            ' In the folder pass, a group with no existing entry on any root is
+                            ' cleaned up and skipped. If any entry was a directory the folder is
+                            ' removed if missing; otherwise its database history is deleted.
+                            If Not bFoundOne AndAlso Globals.ProcessDirsOnly Then
+                                If Globals.DirFound Then
+                                    DeleteFolderIfMissing()
+                                    GoTo NewCache
+                                Else
+                                    Globals.DeleteDBHistory(False)
+                                    GoTo NewCache
+                                End If
+                            End If
+
+                            ' A group of exactly one entry that set LastCE is dropped without
+                            ' being returned.
+                            If LastCE IsNot Nothing AndAlso iList = 1 Then GoTo NewCache
+
+                            If Globals.ProcessDirsOnly Then
+                                ' Storing the group size makes the next call remove exactly this
+                                ' group. Entries appended below raise this count so they are
+                                ' removed along with it.
+                                m_IdxFolder = iList
+                            Else
+                                m_IdxFile = iList
+                            End If
+
+                            If Len(Globals.ActnFileName) = 0 Then Globals.ActnFileName = sArchiveFileName
+
+                            '' Fix for Bug#03292
+                            If Globals.AllDirPaths Then Globals.ActnFlags = Globals.ActnFlags Or FileActionsFlags.InheritDestSecInDir Or FileActionsFlags.AddDirPaths
+                            If Globals.DirFound AndAlso Not Globals.AllDirPaths Then Globals.ActnFlags = Globals.ActnFlags Or FileActionsFlags.RecursionHaltPath
+                            If Globals.ProcessDirsOnly Then
+                                ' The folder pass only returns groups that are directories on
+                                ' every root where they exist and carry no RecursionHaltPath. Any
+                                ' other group moves on to the next one.
+                                If Not (Globals.AllDirPaths AndAlso (Globals.ActnFlags And FileActionsFlags.RecursionHaltPath) = 0) Then GoTo NewCache
+                            End If
+
+                            ' For restores, the last actions row seen overrides rule, method and
+                            ' save-history; its flags apply only to files.
+                            If Globals.ActnFileActionsRow IsNot Nothing AndAlso SyncRunMode = SyncRunModes.RestoreFiles Then
+                                Globals.AllDestPaths = False
+                                Globals.ActnRuleNum = Globals.ActnFileActionsRow.RuleNumber
+                                Globals.ActnMethod = CType(Globals.ActnFileActionsRow.Method, RuleMethods)
+                                Globals.ActnSaveHistory = Globals.ActnFileActionsRow.SaveHistory
+                                If Not Globals.ProcessDirsOnly AndAlso Not Globals.DirFound Then Globals.ActnFlags = CType(Globals.ActnFileActionsRow.Flags, FileActionsFlags)
+                                ' CInt(...) is non-zero only when ArchActiveDescendant is set, and
+                                ' then rule 1 is assumed. Both statements after Then are
+                                ' conditional.
+                                If Globals.ActnRuleNum = 0 AndAlso CInt(Globals.ActnFlags And FileActionsFlags.ArchActiveDescendant) Then Globals.ActnRuleNum = 1 : Globals.ActnMethod = m_Relation.Rules(Globals.ActnRuleNum).Method
+                            End If
+
+                            ' Destinations is filled from index 1 and NumDestinations is its
+                            ' count. iSrc stays 0 when no root qualifies as source.
+                            Globals.NumDestinations = 0
+                            Globals.iSrc = 0
+
+                            ' Every root gets a CacheEntry, so code after this can index
+                            ' m_CacheByPath for any root without a Nothing check. Roots absent
+                            ' from the group get a placeholder built from the group's name, rule
+                            ' and actions row.
+                            For iRoot = 1 To Globals.CurJobItem.Roots.Count
+                                If m_CacheByPath(iRoot) Is Nothing Then
+                                    m_CacheByPath(iRoot) = New CacheEntryForRoot
+                                    m_CacheByPath(iRoot).CacheEntry = New CacheEntry
+                                    With m_CacheByPath(iRoot).CacheEntry
+                                        .FileName = Globals.ActnFileName
+                                        .HistoricalFileName = ""
+                                        .RuleNumber = Globals.ActnRuleNum
+                                        .NextRelDate = #1/1/1900#
+                                        .IdxRoot = iRoot
+                                        .FileActionsRow = Globals.ActnFileActionsRow
+
+                                        If .FileActionsRow IsNot Nothing AndAlso .FileHistoryRow Is Nothing Then
+                                            .FileHistoryRow = GetHistoryRow(m_Relation.Id, .FileActionsRow.FileId, Globals.CurJobItem.Roots(iRoot).PathNum)
+                                            If .FileHistoryRow IsNot Nothing AndAlso cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("FileHistoryRow referenced for long file name for RootNumber={0}", .FileHistoryRow.RootNumber), True, True)
+                                        End If
+
+                                        Hist(iRoot).FileHistoryRow = .FileHistoryRow
+                                    End With
+                                    ' In the folder pass m_FolderList is the list being processed.
+                                    ' An existing entry under the same key is reused. A new one is
+                                    ' added and m_IdxFolder raised so it is removed with this
+                                    ' group, which relies on its key sorting inside the group.
+                                    If Globals.ProcessDirsOnly Then
+                                        Dim ce2 As CacheEntry = Nothing
+                                        Dim sKey As String = CacheSortKey(m_CacheByPath(iRoot).CacheEntry)
+                                        If m_FolderList.TryGetValue(sKey, ce2) Then
+                                            m_CacheByPath(iRoot).CacheEntry = ce2
+                                            With ce2
+                                                .FileName = Globals.ActnFileName
+                                                .HistoricalFileName = ""
+                                                .RuleNumber = Globals.ActnRuleNum
+                                                .IdxRoot = iRoot
+                                                .FileActionsRow = Globals.ActnFileActionsRow
+                                                If .FileActionsRow IsNot Nothing Then
+                                                    .FileHistoryRow = cSyncDBAccess.Tables.FileHistory.FindByRelationIdFileIdRootNumber(m_Relation.Id, .FileActionsRow.FileId, m_Relation.Roots(.IdxRoot).PathNum)
+                                                End If
+                                            End With
+                                        Else
+                                            m_FolderList.Add(sKey, m_CacheByPath(iRoot).CacheEntry)
+                                            m_IdxFolder += 1
+                                        End If
+
+                                    Else
+                                        If Globals.AllDirPaths Then
+                                            m_CacheByPath(iRoot).CacheEntry.Attr = FileAttributes.Directory
+                                        End If
+                                        ' AddListItem may not add the entry, so the counters only
+                                        ' advance when the list actually grew.
+                                        Dim kdx As Integer = m_FileList.Count
+                                        AddListItem(m_CacheByPath(iRoot).CacheEntry, False)
+                                        If m_FileList.Count > kdx Then
+                                            m_IdxFile += 1
+                                            iList += 1
+                                        End If
+                                    End If
+                                End If
+
+                                With m_CacheByPath(iRoot).CacheEntry
+                                    If .RuleNumber = 0 Then .RuleNumber = Globals.ActnRuleNum
+                                    If Len(.FileName) = 0 Then .FileName = Globals.ActnFileName
+                                End With
+
+                                With Hist(iRoot)
+                                    If Globals.AllDirPaths Then
+                                        .Attr = .Attr Or FileAttributes.Directory
+                                        m_CacheByPath(iRoot).CacheEntry.Attr = .Attr
+                                    End If
+
+                                    If Len(.FileName) = 0 Then .FileName = Globals.ActnFileName
+                                    ' Zero means no action recorded; KeepInSynch is the default.
+                                    If .DirAction = 0 Then .DirAction = SyncActions.KeepInSynch
+                                    If .FileAction = 0 Then .FileAction = SyncActions.KeepInSynch
+
+                                    If m_Relation.Roots(iRoot).IsArchiveRoot Then
+                                        If LastCE IsNot Nothing Then .FileHistoryRow = LastCE.FileHistoryRow
+
+                                        ' Archive methods mark the root's Hist as an outersection
+                                        ' at the selected version. This happens only when a rule
+                                        ' applies and the entry exists on this root.
+                                        If Globals.ActnRuleNum <> 0 AndAlso .CreateDate <> 0 Then
+
+                                            Select Case Globals.ActnMethod
+                                                Case RuleMethods.ArchAction, RuleMethods.ArchDelete, RuleMethods.ArchToBin
+                                                    .ArchiveType = SPIEnumLib.SPIEnums.ArchInternalTypes.ArchiveOutersection
+                                                    .ArchiveSelVer = Globals.ActnArchiveVersion
+
+                                                    '' Changes made for Bug#03939:
+                                                    If .AlterDate = 0 Then
+                                                        .ArchiveType = SPIEnumLib.SPIEnums.ArchInternalTypes.KeepEntry
+                                                        .AlterDate = Date.UtcNow.ToFileTimeUtc
+
+                                                    End If
+                                            End Select
+
+                                        End If
+
+                                    End If
+
+                                End With
+
+                                ' Only restores and the folder pass pick source and destinations.
+                                ' Directories use DirAction and files use FileAction. Roots
+                                ' receiving a copy become destinations; with several source-type
+                                ' roots the last one wins.
+                                If SyncRunMode = SyncRunModes.RestoreFiles OrElse Globals.ProcessDirsOnly = True Then
+                                    If Globals.DirFound Then
+                                        dirAction = Hist(iRoot).DirAction
+                                    Else
+                                        dirAction = Hist(iRoot).FileAction
+                                    End If
+
+                                    Select Case dirAction
+                                        Case SyncActions.AddingDir, SyncActions.CopyFrom, SyncActions.CopyTo, SyncActions.ArchTo, SyncActions.OverWriteFrom
+                                            Globals.NumDestinations += 1
+                                            Globals.Destinations(Globals.NumDestinations) = iRoot
+                                        Case SyncActions.Archived, SyncActions.Deleted, SyncActions.NotInCriteria, SyncActions.Replaced
+                                            Globals.iSrc = iRoot
+
+                                    End Select
+                                End If
+
+                                Hist(iRoot).Flags = m_CacheByPath(iRoot).CacheEntry.HistFlags
+
+                                With m_Relation.Roots(iRoot)
+                                    If .IsArchiveRoot Then
+                                        .ArchiveNewFile()
+                                        .ArchiveBuildAVInfo()
+
+                                        If .ArchiveSelVerIdx < 0 Then
+                                            Select Case Globals.ActnMethod
+                                                Case RuleMethods.ArchToBin, RuleMethods.ArchAction, RuleMethods.ArchDelete
+                                                    ' A folder with no archive versions gets a history
+                                                    ' copy created on the archive root. Its name uses
+                                                    ' version 1 and type HistoryCopy, and SetSPIFileInfo
+                                                    ' applies the entry's original attributes and
+                                                    ' creation time.
+                                                    If .ArchiveVersionInfo.VersionCount = 0 AndAlso Globals.DirFound Then
+                                                        Dim sFile As String = m_Relation.Roots(iRoot).Path & m_Relation.SubDir & ArchiveBuildName(m_CacheByPath(iRoot).CacheEntry.FileName, 1, ArchInternalTypes.HistoryCopy)
+                                                        Dim SFR2 As New ZendaTec.SPIFileRequest2
+                                                        SFR2.NewAttributes = m_CacheByPath(iRoot).CacheEntry.OrigAttr
+                                                        SFR2.NewCreationTime = m_CacheByPath(iRoot).CacheEntry.CreateDate
+                                                        Dim FTR As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.SetSPIFileInfo,
+                                                                .ComServiceAccessName = m_Relation.Roots(iRoot).ComService.AccessName, .ComServerName = m_Relation.Roots(iRoot).ComService.ComServerName,
+                                                                .JobDisplayId = Globals.ServiceSet.JobDisplayId}
+
+                                                        With FTR.ActionPaths(0)
+                                                            .ActionResult = ActionResults.Pending
+                                                            .ComServiceAccessName = FTR.ComServiceAccessName
+                                                            .ComServerName = FTR.ComServerName
+                                                            .SuperOpenParams = SFR2
+                                                            .FileName = sFile
+                                                            If m_Relation.Roots(iRoot).UseChangeJournal Then .Flags = .Flags Or ActionPath.ActionPathFlags.FromChangeJournal
+                                                            If CInt(m_Relation.Roots(iRoot).Flags) And RootFlags.DirectoryHardLinks Then .Flags = .Flags Or ActionPath.ActionPathFlags.DirectoryHardLinks
+                                                            .IsFTP = m_Relation.Roots(iRoot).IsFtp
+                                                            .FtpProperties = m_Relation.Roots(iRoot).FTPInfo
+                                                            .RequiredPrivileges = m_Relation.Roots(iRoot).Server.PrivilegesNeeded
+                                                            .ServerName = m_Relation.Roots(iRoot).Server.ServerName
+                                                            .AgentReg1 = m_Relation.Roots(iRoot).AgentServer.AgentReg1S
+                                                            .AgentReg2 = m_Relation.Roots(iRoot).AgentServer.AgentReg2S
+                                                            .PathUserId = m_Relation.Roots(iRoot).PathUserId
+                                                            .PathPassword = m_Relation.Roots(iRoot).PathPassword
+                                                        End With
+
+                                                        FTR = m_Relation.Roots(iRoot).ComService.FileIOFileTaskRequest(FTR, True, Integer.MaxValue)
+                                                        ' Exceptions carried on the request are turned into
+                                                        ' an Exception result so the single check below
+                                                        ' covers them.
+                                                        If FTR.ex IsNot Nothing Then
+                                                            FTR.ActionPaths(0).ActionResult = ActionResults.Exception
+                                                            FTR.ActionPaths(0).ResultExData = New DorleTra.SPIExceptionData(FTR.ex)
+                                                        ElseIf FTR.exData IsNot Nothing Then
+                                                            FTR.ActionPaths(0).ActionResult = ActionResults.Exception
+                                                            FTR.ActionPaths(0).ResultExData = FTR.exData
+                                                        End If
+
+                                                        ' Any result other than Completed cancels the job,
+                                                        ' marks the relation aborted and returns False.
+                                                        If FTR.ActionPaths(0).ActionResult <> ActionResults.Completed Then
+                                                            cSPI.SPI_ErrAttach(0, , , , , , , , FTR.ActionPaths(0).ResultExData.CreateSPIException(cSPI), "")
+                                                            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.Archived, SPI_Msg(4451), #1/1/1900#, sFile, , , , , , m_Relation.Id, , , -1, .PathNum, Me(True, True), "[" & .ComService.DisplayName(False) & "]" & sFile)
+                                                            Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
+                                                            Globals.JobSet.RelationAborted = True
+                                                            Exit Function
+                                                        Else
+                                                            Dim WFD As ZendaTec.SPIFindDataMember = Nothing
+                                                            Dim iRtn As Integer = m_Relation.Roots(iRoot).GetFindData(sFile, WFD, False)
+                                                            ' A non-zero return from GetFindData is an error;
+                                                            ' the job is cancelled and the relation marked
+                                                            ' aborted.
+                                                            If iRtn Then
+                                                                cSPI.SPI_ErrAttach(0, , , , iRtn)
+                                                                Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.Archived, "Error in GetFindData for new Archive record. ", #1/1/1900#, sFile, , , , , , m_Relation.Id, , , -1, .PathNum, Me(True, True), "[" & .ComService.DisplayName(False) & "]" & sFile)
+                                                                Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
+                                                                Globals.JobSet.RelationAborted = True
+                                                            End If
+                                                            Dim NewCE As New CacheEntry
+                                                            With NewCE
+
+                                                                .AccessDate = WFD.ftLastAccessTime
+                                                                .ActnFlags = 0
+                                                                .AlterDate = WFD.ftLastWriteTime
+                                                                .ArchiveType = ArchInternalTypes.HistoryCopy
+                                                                .ArchVersion = 1    '' not actually stored for HistoryCopy records.
+                                                                .Attr = WFD.dwFileAttributes
+                                                                .CreateDate = WFD.ftCreationTime
+                                                                .FileName = m_CacheByPath(iRoot).CacheEntry.FileName
+                                                                .FileSize = 0&  '' Folder size is not stored here in historical copies.
+                                                                .HistFlags = 0&
+                                                                .HistoricalFileName = ""
+                                                                .IdxRoot = iRoot
+                                                                .OrigAttr = 0&  '' This field isn't used for historical copies since there is no chance to revert back to this record.
+                                                                .OrigDate = 0&  '' This field isn't used for historical copies
+                                                                .RuleNumber = Globals.ActnRuleNum
+                                                                .NextRelDate = #1/1/1900#
+                                                                .SecurityDescriptor = Nothing
+                                                                If WFD.Security IsNot Nothing Then
+                                                                    .SecurityDescriptor = New CommonSecurityDescriptor(CBool(WFD.dwFileAttributes And FileAttributes.Directory), CBool(WFD.dwFileAttributes And FileAttributes.Directory), WFD.Security, 0)
+                                                                End If
+
+                                                            End With
+                                                            ' The history copy joins the list, and NextCache
+                                                            ' rebuilds the current group from index 0 without
+                                                            ' discarding anything, so the new entry is gathered
+                                                            ' with its siblings. Only Hist and m_CacheByPath are
+                                                            ' reset there. LastCE and the Globals action fields
+                                                            ' cleared at the top of the Do loop keep their
+                                                            ' values.
+                                                            AddListItem(NewCE, False)
+                                                            GoTo NextCache
+                                                        End If
+
+                                                    End If
+                                            End Select
+
+                                            ' And binds tighter than OrElse, so this reads as
+                                            ' DirFound OrElse (ArchiveSelAttr And Directory) being
+                                            ' non-zero.
+                                            Globals.DirFound = Globals.DirFound OrElse .ArchiveSelAttr And FileAttributes.Directory
+                                            Hist(iRoot).ArchiveSelVer = .ArchiveSelVersionNum
+
+                                            ' For archive methods, a file with no newer version
+                                            ' index is skipped rather than restored.
+                                            If (Globals.ActnMethod = RuleMethods.ArchAction OrElse Globals.ActnMethod = RuleMethods.ArchDelete OrElse Globals.ActnMethod = RuleMethods.ArchToBin) AndAlso Not (Globals.DirFound OrElse .ArchiveFileVerIdx >= 0) Then
+                                                cSPI.cSPILog.InsertMsg("Skipping archive file restore since no restore index was set.", True, True)
+                                                GoTo NewCache
+                                            End If
+                                        Else
+                                            ' A selected archive version replaces the root's
+                                            ' dates, attributes, name, size and type in Hist. The
+                                            ' Encrypted bit stays sticky as above, and the rule
+                                            ' only changes to a higher number.
+                                            .CacheNext = .ArchiveSelVerIdx
+                                            Globals.ActnArchiveVersion = ArchiveVersionInfo(iRoot, .CacheNext).ArchVersion
+                                            Hist(iRoot).AlterDate = ArchiveVersionInfo(iRoot, .CacheNext).AlterDate
+                                            Hist(iRoot).CreateDate = ArchiveVersionInfo(iRoot, .CacheNext).CreateDate
+                                            Hist(iRoot).AccessDate = ArchiveVersionInfo(iRoot, .CacheNext).AccessDate
+                                            If CType(Hist(iRoot).Attr, FileAttributes) And FileAttributes.Encrypted Then
+                                                Hist(iRoot).Attr = CType(ArchiveVersionInfo(iRoot, .CacheNext).Attr, FileAttributes) Or FileAttributes.Encrypted
+                                            Else
+                                                Hist(iRoot).Attr = ArchiveVersionInfo(iRoot, .CacheNext).Attr
+                                            End If
+                                            Hist(iRoot).OrigAttr = ArchiveVersionInfo(iRoot, .CacheNext).OrigAttr
+                                            Hist(iRoot).OrigDate = ArchiveVersionInfo(iRoot, .CacheNext).OrigDate
+                                            Globals.ActnFlags = Globals.ActnFlags Or ArchiveVersionInfo(iRoot, .CacheNext).ActnFlags
+                                            Hist(iRoot).Flags = Hist(iRoot).Flags Or ArchiveVersionInfo(iRoot, .CacheNext).HistFlags
+                                            Hist(iRoot).ArchiveSelVer = ArchiveVersionInfo(iRoot, .CacheNext).ArchVersion
+                                            Hist(iRoot).ArchiveType = ArchiveVersionInfo(iRoot, .CacheNext).ArchiveType
+                                            Hist(iRoot).FileName = ArchiveVersionInfo(iRoot, .CacheNext).FileName
+                                            Hist(iRoot).FileSize = ArchiveVersionInfo(iRoot, .CacheNext).FileSize
+
+                                            If ArchiveVersionInfo(iRoot, .CacheNext).RuleNumber > Globals.ActnRuleNum Then
+                                                Globals.ActnRuleNum = ArchiveVersionInfo(iRoot, .CacheNext).RuleNumber
+                                                Globals.ActnMethod = m_Relation.Rules(Globals.ActnRuleNum).Method
+                                            End If
+                                            Globals.ActnFlags = Globals.ActnFlags Or ArchiveVersionInfo(iRoot, .CacheNext).ActnFlags
+
+                                            '' Get the file length from the newer version, if a newer version exists.
+                                            '' This is because the length is displayed now as that of the newer file.
+                                            If .ArchiveFileVerIdx >= 0 Then
+                                                Hist(iRoot).FileSize = ArchiveVersionInfo(iRoot, .ArchiveFileVerIdx).FileSize
+                                            End If
+                                        End If
+                                    End If
+                                End With
+
+                                With Hist(iRoot)
+                                    ' IgnoreFile and KeepEntry entries never carry an AlterDate
+                                    ' into Hist.
+                                    Select Case .ArchiveType
+                                        Case ArchInternalTypes.IgnoreFile, ArchInternalTypes.KeepEntry
+                                            .AlterDate = 0
+                                    End Select
+                                End With
+
+                            Next
+
+                            Exit Do
+
+                        End If
+                    End If
+                End If
+                ' Reached only when the list is Nothing or empty; returning False tells the caller
+                ' there is nothing left.
+                Exit Function
+            Loop
+
+            ' Outside restores, the method and save-history always come from the rule. History is
+            ' saved only when the relation saves history and the rule is multi-way; without a rule
+            ' nothing is saved.
+            If Globals.ActnRuleNum > 0 Then
+                If SyncRunMode <> SyncRunModes.RestoreFiles Then
+                    Globals.ActnMethod = m_Relation.Rules(Globals.ActnRuleNum).Method
+                    Globals.ActnSaveHistory = m_Relation.SavesHistory AndAlso m_Relation.Rules(Globals.ActnRuleNum).MultiWayRule
+                End If
+            Else
+                Globals.ActnMethod = RuleMethods.NoRule
+                Globals.ActnSaveHistory = False
+            End If
+
+            If cSPI.cSPILog.LogIsActive Then
+                cSPI.cSPILog.InsertMsg(String.Format("Returning next file={0}, DirFound={1}, AddDirPaths={2}, NodeId={3}, ActnFlags={4}, ListToProcess.Count={5}",
+                    Globals.ActnFileName, Globals.DirFound, Globals.AllDirPaths, m_NodeId, Globals.ActnFlags.ToString, ListToProcess.Count), True, True)
+                ' This logging block also fills a missing Hist history row from CacheEntryByRoot.
+                ' That fill-in therefore only happens when the log is active and a directory was
+                ' found.
+                If Globals.DirFound Then
+                    Dim F1, F2, F3, F4 As String
+                    For iRoot = 1 To Globals.CurJobItem.Roots.Count
+                        If CacheEntryByRoot(iRoot) Is Nothing Then
+                            F1 = "(Nothing)" : F2 = "(Nothing)" : F3 = "(Nothing)" : F4 = ""
+                        Else
+                            F1 = "Present"
+                            If CacheEntryByRoot(iRoot).FileActionsRow Is Nothing Then
+                                F2 = "(Nothing)"
+                                F4 = ""
+                            Else
+                                F2 = "Present"
+                                F4 = CacheEntryByRoot(iRoot).FileActionsRow.FileId
+                            End If
+                            If CacheEntryByRoot(iRoot).FileHistoryRow Is Nothing Then
+                                F3 = "(Nothing)"
+                            Else
+                                F3 = "Present" : F4 = F4 & "(" & CacheEntryByRoot(iRoot).FileHistoryRow.FileId & ")"
+                                If Hist(iRoot).FileHistoryRow Is Nothing Then
+                                    Hist(iRoot).FileHistoryRow = CacheEntryByRoot(iRoot).FileHistoryRow
+                                    F3 &= "-Forced into Hist array"
+                                End If
+                            End If
+
+                        End If
+                        cSPI.cSPILog.InsertMsg(String.Format("Root Idx={0}, CacheEntryByRoot={1}, FileActionsRow={2}, FileHistoryRow={3}, FileId={4}", iRoot, F1, F2, F3, F4), True, True)
+                    Next
+                End If
+            End If
+
+            Return True
+
+        Catch ex As Exception
+            ' Any exception cancels the job, marks the relation aborted and dumps the remaining
+            ' entries to the log; the function then returns False.
+            cSPI.DebugMode = True
+            AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
+            Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
+            Globals.JobSet.RelationAborted = True
+            cSPI.cSPILog.InsertMsg(String.Format("CurJobItem Is m_Relation={0}", Globals.CurJobItem Is m_Relation), True, True)
+            cSPI.cSPILog.InsertMsg(String.Format("CurJobItem.Roots Is Nothing={0}", Globals.CurJobItem.Roots Is Nothing), True, True)
+            If ListToProcess IsNot Nothing Then
+                cSPI.cSPILog.InsertMsg(String.Format("ListToProcess.count={0}", ListToProcess.Count), True, True)
+                For Each CE In ListToProcess.Values
+                    cSPI.cSPILog.InsertMsg(CE.ToString, True, True)
+                Next
+            End If
+        Finally
+            ' Runs on every exit, including the early returns, so the node count, last access time
+            ' and routine stack stay balanced.
+            UpdateNodeCount()
+            m_LastAccess = DateTime.UtcNow
+            cSPI.SPI_RoutinePop(Proc)
+        End Try
+
+    End Function
+#End Region
+
+
+
+End Class
