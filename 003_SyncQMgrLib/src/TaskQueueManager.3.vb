@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Threading
 Imports DorleTra
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports ZendaTec
 Imports SyncDBLib
 
@@ -95,7 +95,7 @@ Partial Public Class TaskQueueManager
 
         Try
             Const cRoutine As String = "TaskQueueManager.GetJrnlWork"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
 
             LockQueues()
             NextAvailTime = #1/1/1900#
@@ -105,8 +105,8 @@ Partial Public Class TaskQueueManager
                 If AllEntries OrElse
                         JrnlWorkItem.WhenToProcess <= Date.UtcNow Then
                     If Not m_JrnlWorkQueue.Remove(m_JrnlWorkQueue.Keys(0)) Then
-                        Throw New ApplicationException(SPI_Msg(5485) &
-                                                       SPI_Msg(5486) & m_JrnlWorkQueue.Keys(0) & vbNewLine &
+                        Throw New ApplicationException(MELRADEX_Msg(5485) &
+                                                       MELRADEX_Msg(5486) & m_JrnlWorkQueue.Keys(0) & vbNewLine &
                                                        JrnlWorkItem.ToString)
                     End If
                     JrnlWorkItem.JrnlStartTime = Date.UtcNow
@@ -138,9 +138,9 @@ Partial Public Class TaskQueueManager
                 ' here, not cleared.
                 If m_JrnlWorkQueueIndexes.Count <> 0 AndAlso
                         m_JrnlWorkQueue.Count = 0 Then
-                    cSPI.cSPILog.InsertMsg("JrnlWorkQueueIndexes exist when no Journal entries exist. ", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("JrnlWorkQueueIndexes exist when no Journal entries exist. ", True, True)
                     For Each JI As KeyValuePair(Of String, FileTaskRequest) In m_JrnlWorkQueueIndexes
-                        cSPI.cSPILog.InsertMsg(String.Format("Key={0}, JrnlItemNumber={1}", JI.Key, JI.Value.JrnlItemNumber), True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Key={0}, JrnlItemNumber={1}", JI.Key, JI.Value.JrnlItemNumber), True, True)
                     Next
                 End If
                 m_JrnlWorkQueued.Reset()
@@ -149,17 +149,17 @@ Partial Public Class TaskQueueManager
 
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 If JrnlWorkItem IsNot Nothing Then
-                    cSPI.cSPILog.InsertMsg("Returning JrnlItemNumber=" & JrnlWorkItem.JrnlItemNumber, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Returning JrnlItemNumber=" & JrnlWorkItem.JrnlItemNumber, True, True)
                 Else
-                    cSPI.cSPILog.InsertMsg("NextAvailTime.ToLocalTime=" & NextAvailTime.ToLocalTime(), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("NextAvailTime.ToLocalTime=" & NextAvailTime.ToLocalTime(), True, True)
                 End If
             End If
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
             UnlockQueues()
         End Try
 
@@ -204,10 +204,10 @@ Partial Public Class TaskQueueManager
         Dim ErrNumber As Integer
         Try
             Const cRoutine As String = "TaskQueueManager.ReleaseJrnlWorkItem"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
             LockQueues()
             If JrnlWorkItem.ActionPaths Is Nothing Then
-                cSPI.cSPILog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
                 Return True
             End If
 
@@ -222,7 +222,7 @@ Partial Public Class TaskQueueManager
                                                  JrnlWorkItem.PrimaryFileName, True)
                 If ftRequest IsNot Nothing Then
                     ftRequest.Flags = ftRequest.Flags Or FileTaskRequest.RequestFlags.FileLockHeld
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("FileLockHeld flag moved to RequestId={0}", ftRequest.RequestId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FileLockHeld flag moved to RequestId={0}", ftRequest.RequestId), True, True)
                 Else
                     Call ptrReleaseFileLock(JrnlWorkItem)
                     m_PendingLockCloses -= 1
@@ -232,10 +232,10 @@ Partial Public Class TaskQueueManager
             Return True
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
             UnlockQueues()
         End Try
     End Function
@@ -250,18 +250,18 @@ Partial Public Class TaskQueueManager
 
         Try
             Const cRoutine As String = "TaskQueueManager.ReleaseJrnlWorkItem"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
 
             If JrnlWorkItem.ActionPaths Is Nothing Then
-                cSPI.cSPILog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
                 Return True
             End If
 
             If Not m_TerminatingRelation AndAlso
                    Not m_Terminating AndAlso
                    QIDInUse(JrnlWorkItem) Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("JrnlItemNumber={0}, QID={1} not released. Placed in CompletedJrnlWork. ", JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JrnlItemNumber={0}, QID={1} not released. Placed in CompletedJrnlWork. ", JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString), True, True)
                 End If
                 ' Parked items are still searched by JrnlWorkHasOlderUSN, so their USNs still
                 ' count there.
@@ -283,10 +283,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
         End Try
 
     End Function
@@ -301,7 +301,7 @@ Partial Public Class TaskQueueManager
 
         Try
             Const cRoutine As String = "TaskQueueManager.JrnlWorkHasOlderUSN"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
 
             LockQueues()
             JrnlWorkHasOlderUSN = False
@@ -313,7 +313,7 @@ Partial Public Class TaskQueueManager
                 Dim JrnlWorkItem As FileTaskRequest = JI.Value
                 If JrnlWorkItem.IdxRel = RelationIdx Then
                     If JrnlWorkItem.ActionPaths Is Nothing Then
-                        cSPI.cSPILog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & JrnlWorkItem.ToString, True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & JrnlWorkItem.ToString, True, True)
                         Throw New ApplicationException("Disposed request found in JrnlWorkQueue. ")
                     End If
                     For Each ActionPath As ActionPath In JrnlWorkItem.ActionPaths
@@ -330,7 +330,7 @@ Partial Public Class TaskQueueManager
             For Each JrnlWorkItem As FileTaskRequest In m_CompletedJrnlWork
                 If JrnlWorkItem.IdxRel = RelationIdx Then
                     If JrnlWorkItem.ActionPaths Is Nothing Then
-                        cSPI.cSPILog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & JrnlWorkItem.ToString, True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & JrnlWorkItem.ToString, True, True)
                         Throw New ApplicationException("Disposed request found in JrnlWorkQueue. ")
                     End If
                     For Each ActionPath As ActionPath In JrnlWorkItem.ActionPaths
@@ -347,10 +347,10 @@ Partial Public Class TaskQueueManager
 
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
             UnlockQueues()
         End Try
 
@@ -365,15 +365,15 @@ Partial Public Class TaskQueueManager
         If JrnlWorkQueueCount > 0 Then
             LowJrnlDate = m_JrnlWorkQueue.Values(0).WhenToProcess
         End If
-        If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0}, BusyFolderDeletesAndRenames.Count={2:n0}, BusyRequests={3:n0} ",
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0}, BusyFolderDeletesAndRenames.Count={2:n0}, BusyRequests={3:n0} ",
                                                   m_JrnlWorkQueue.Count, m_CompletedJrnlWork.Count, m_BusyFolderDeletesAndRenames.Count, m_BusyRequests.Count) & vbNewLine &
                                    String.Format("PendingLockCloses={0:n0}, RequestQueue.Count={1:n0}, DelayedRequestQueue.Count={2:n0}, CompletedRequestQueue.Count={3:n0}",
                                                   m_PendingLockCloses, m_RequestQueue.Count, m_DelayedRequestQueue.Count, m_CompletedRequestQueue.Count) & vbNewLine &
                                    String.Format("LowJrnlDate.ToLocalTime={0}, m_QueuedFolderDeletes={1:n0}", LowJrnlDate.ToLocalTime, m_QueuedFolderDeletes.Count) _
                                    , True, True)
             For Each kvp As KeyValuePair(Of String, Guid) In m_BusyFolderDeletesAndRenames
-                cSPI.cSPILog.InsertMsg(String.Format("Busy folder delete/rename active for RequestId={0}, NodeItemId={1}", kvp.Value, kvp.Key), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Busy folder delete/rename active for RequestId={0}, NodeItemId={1}", kvp.Value, kvp.Key), True, True)
             Next
 
         End If
@@ -392,12 +392,12 @@ Partial Public Class TaskQueueManager
 
         Try
             Const cRoutine As String = "TaskQueueManager.JrnlPurgeForFolder"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
             LockQueues()
             JrnlPurgeForFolder = 0
             If ftRequest.PrimaryFileName.EndsWith("*") Then
                 ' Both sides are uppercased so the Like prefix match ignores case.
-                Dim LIKEFolder As String = cSPI.SPI_RemoveLikeCharacters(ftRequest.Subfolder).ToUpperInvariant & "*"
+                Dim LIKEFolder As String = cMELRADEX.MELRADEX_RemoveLikeCharacters(ftRequest.Subfolder).ToUpperInvariant & "*"
                 ' Walks backwards because RemoveAt shifts later entries down; walking forwards
                 ' would skip the entry after each removal.
                 For JrnlQCtr As Integer = m_JrnlWorkQueue.Count - 1 To 0 Step -1
@@ -433,10 +433,10 @@ Partial Public Class TaskQueueManager
 
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
             UnlockQueues()
         End Try
 
@@ -452,7 +452,7 @@ Partial Public Class TaskQueueManager
 
         Try
             Const cRoutine As String = "TaskQueueManager.JrnlPurgeSubfolders"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
 
             LockQueues()
             JrnlPurgeSubfolders = 0
@@ -460,7 +460,7 @@ Partial Public Class TaskQueueManager
             ' The pattern "<IdxRel>|<folder>*" is matched against NodeItemId, so only NodeItemIds
             ' that begin with the relation index and "|" can match. For IdxRel 3 the pattern
             ' begins "3|".
-            Dim LIKESubfolders As String = IdxRel.ToString & "|" & cSPI.SPI_RemoveLikeCharacters(cSPI.SPI_BackslashAtEnd(Subfolder, "\")).ToUpperInvariant & "*"
+            Dim LIKESubfolders As String = IdxRel.ToString & "|" & cMELRADEX.MELRADEX_RemoveLikeCharacters(cMELRADEX.MELRADEX_BackslashAtEnd(Subfolder, "\")).ToUpperInvariant & "*"
 
             For JrnlQCtr As Integer = m_JrnlWorkQueue.Count - 1 To 0 Step -1
                 Dim jrnlWork As FileTaskRequest = m_JrnlWorkQueue.Values(JrnlQCtr)
@@ -475,25 +475,25 @@ Partial Public Class TaskQueueManager
             Next
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
             UnlockQueues()
         End Try
 
     End Function
 
-    Sub New(ByVal clsSPI As DorleTra.SPICommon,
-            ByVal ComServiceSet As SPIComServiceSetLib.ComServiceSet,
+    Sub New(ByVal clsMELRADEX As DorleTra.MELRADEXCommon,
+            ByVal ComServiceSet As MELRADEXComServiceSetLib.ComServiceSet,
             Optional ByVal PrivateTracing As Boolean = True)
         ' Assigned first because SPI_RoutinePush below goes through cSPI.
-        cSPI = clsSPI
+        cMELRADEX = clsMELRADEX
 
         Dim ErrNumber As Integer
         Try
             Const cRoutine As String = "TaskQueueManager.New"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
             ' The shared reference always points at the most recently built instance.
             _cTaskQueueManager = Me
             MaxThreadPoolSize = 0
@@ -507,10 +507,10 @@ Partial Public Class TaskQueueManager
             m_PumpReqThread.Start()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
         End Try
     End Sub
 
@@ -520,7 +520,7 @@ Partial Public Class TaskQueueManager
     ''' </summary>
     Private Sub FileTaskRequestComplete(ByRef Request As FileTaskRequest)
 
-        If cSPI.SPI_TerminateProgram Then
+        If cMELRADEX.MELRADEX_TerminateProgram Then
             Exit Sub 'should no longer need to process anything
         End If
 
@@ -529,12 +529,12 @@ Partial Public Class TaskQueueManager
 
         Try
             Const cRoutine As String = "TaskQueueManager.FileTaskRequestComplete"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
 
             Dim ftRequest As FileTaskRequest = Request
             Request = Nothing
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Completed RequestId={0}", ftRequest.RequestId), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Completed RequestId={0}", ftRequest.RequestId), True, True)
 
             'Mark Lost paths so I don't try to use the same path for future paths that match it's root
             For Each ActionPath As ActionPath In ftRequest.ActionPaths
@@ -557,7 +557,7 @@ Partial Public Class TaskQueueManager
                     (ftRequest.FileAction = FileTaskRequest.ActionRequests.DeleteFolder OrElse
                     ftRequest.FileAction = FileTaskRequest.ActionRequests.RenameFolder) Then
                 Dim ftr As FileTaskRequest = ftRequest
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Completed folder delete/rename with RequestId={0}, NodeItemId={1}, PrimaryFileName={2}", ftr.RequestId, ftr.NodeItemId, ftr.PrimaryFileName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Completed folder delete/rename with RequestId={0}, NodeItemId={1}, PrimaryFileName={2}", ftr.RequestId, ftr.NodeItemId, ftr.PrimaryFileName), True, True)
                 Dim sBusyDeleteFolderKey As String
                 ' The temp folder's busy key is NodeItemId alone. Any other folder uses
                 ' NodeItemId, the uppercased name and a trailing "\". The key must match the one
@@ -580,10 +580,10 @@ Partial Public Class TaskQueueManager
             m_CompletedRequestQueued.Set()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
             If bUnlockQueue Then UnlockQueues()
         End Try
 
@@ -594,14 +594,14 @@ Partial Public Class TaskQueueManager
         Dim ErrNumber As Integer
 
         Try
-            cSPI.cSPILog.BufferedLinesMax = 20
+            cMELRADEX.cMELRADEXLog.BufferedLinesMax = 20
             Const cRoutine As String = "TaskQueueManager.PumpRequests"
-            ErrNumber = cSPI.SPI_RoutinePush(cRoutine, ContextConstants.SPI_ContextNone)
+            ErrNumber = cMELRADEX.MELRADEX_RoutinePush(cRoutine, ContextConstants.MELRADEX_ContextNone)
 
             Dim NextWait As DateTime = #1/1/1900#
             While True
                 ' Set back to 20 on every pass because it is dropped to 0 just before each send.
-                cSPI.cSPILog.BufferedLinesMax = 20
+                cMELRADEX.cMELRADEXLog.BufferedLinesMax = 20
                 ' A NextWait of 1/1/1900 means nothing is scheduled, so the thread waits with no
                 ' timeout until a request is queued.
                 If NextWait <> #1/1/1900# Then
@@ -642,8 +642,8 @@ Partial Public Class TaskQueueManager
                         ' Incremented with Interlocked; this is the count the MaxThreadPoolSize
                         ' check above limits.
                         System.Threading.Interlocked.Increment(m_SentToServiceCount)
-                        cSPI.cSPILog.InsertMsg(String.Format("Queuing to worker thread: FileAction={0}, RequestId={1}, m_RequestQueue.Count={2:n0}, m_DelayedRequestQueue.Count={3:n0}, m_BusyRequests.Count={4:n0}, m_SentToServiceCount={5:n0}", ftRequest.FileAction.ToString, ftRequest.RequestId.ToString, m_RequestQueue.Count, m_DelayedRequestQueue.Count, m_BusyRequests.Count, m_SentToServiceCount), True, True)
-                        cSPI.cSPILog.BufferedLinesMax = 0
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Queuing to worker thread: FileAction={0}, RequestId={1}, m_RequestQueue.Count={2:n0}, m_DelayedRequestQueue.Count={3:n0}, m_BusyRequests.Count={4:n0}, m_SentToServiceCount={5:n0}", ftRequest.FileAction.ToString, ftRequest.RequestId.ToString, m_RequestQueue.Count, m_DelayedRequestQueue.Count, m_BusyRequests.Count, m_SentToServiceCount), True, True)
+                        cMELRADEX.cMELRADEXLog.BufferedLinesMax = 0
                         ' This branch does not call UnlockQueues; the queue lock taken above is
                         ' still held when SendRequestToService is called.
                         SendRequestToService(ftRequest)
@@ -655,10 +655,10 @@ Partial Public Class TaskQueueManager
             End While
 
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(ErrNumber)
-            cSPI.ThreadRelease()
+            cMELRADEX.MELRADEX_RoutinePop(ErrNumber)
+            cMELRADEX.ThreadRelease()
 
         End Try
 

@@ -25,7 +25,7 @@ Partial Public Class TaskQueueManager
         Try
             ' The routine is pushed before the lock is taken, and in Finally it is popped before
             ' unlocking, which also runs on every early Return.
-            tPlace = cSPI.SPI_RoutinePush("TaskQueueManager.QIDInUse QID=" & ftRequest.QID.ToString(), -2)
+            tPlace = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.QIDInUse QID=" & ftRequest.QID.ToString(), -2)
 
             LockQueues()
 
@@ -36,7 +36,7 @@ Partial Public Class TaskQueueManager
 
             'Force answer of TRUE when System is terminating, so that no Items will be submitted to the queue.
             If m_Terminating Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Terminating, so QIDInUse forced True.", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Terminating, so QIDInUse forced True.", True, True)
                 Return True
             End If
 
@@ -49,7 +49,7 @@ Partial Public Class TaskQueueManager
                 ' in a queue does not collide with itself. Completed journal work is not scanned
                 ' by this overload, unlike the Guid overload.
                 If (tFTR.QID = ftRequest.QID) AndAlso (Not tFTR Is ftRequest) Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in JrnlWorkQueue. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in JrnlWorkQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -62,7 +62,7 @@ Partial Public Class TaskQueueManager
                             (tFTR.PrimaryFileName = SureSyncTempFolder) Then
                         'This condition does not apply, check next QID.
                     Else
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in RequestQueue. ", True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in RequestQueue. ", True, True)
                         Return True
                     End If
                 End If
@@ -76,7 +76,7 @@ Partial Public Class TaskQueueManager
                             (tFTR.PrimaryFileName = SureSyncTempFolder) Then
                         'This condition does not apply, check next QID.
                     Else
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in DelayedRequestQueue. ", True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in DelayedRequestQueue. ", True, True)
                         Return True
                     End If
                 End If
@@ -85,7 +85,7 @@ Partial Public Class TaskQueueManager
             'Check requests that are completed (history data) but may have not been saved yet.
             For Each tFTR In m_CompletedRequestQueue
                 If (tFTR.QID = ftRequest.QID) AndAlso (Not tFTR Is ftRequest) Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in CompletedRequestQueue. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in CompletedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -95,17 +95,17 @@ Partial Public Class TaskQueueManager
                 ' Busy requests have no identity exclusion, so a request that is itself busy
                 ' always reports its own QID as in use.
                 If tFTR.QID = ftRequest.QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in BusyRequest. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in BusyRequest. ", True, True)
                     Return True
                 End If
             Next
 
         Catch expErr As Exception
-            SPI_AssertErrAttach(expErr, "", "")
+            MELRADEX_AssertErrAttach(expErr, "", "")
             ' The error gets context attached, then the same exception is rethrown to the caller.
             Throw
         Finally
-            cSPI.SPI_RoutinePop(tPlace)
+            cMELRADEX.MELRADEX_RoutinePop(tPlace)
             UnlockQueues()
         End Try
     End Function
@@ -140,7 +140,7 @@ Partial Public Class TaskQueueManager
 
             'Force answer of TRUE when System is terminating, so that no Items will be submitted to the queue.
             If m_Terminating Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Terminating, so QIDInUseCounts forced True.", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Terminating, so QIDInUseCounts forced True.", True, True)
                 Return True
             End If
 
@@ -207,7 +207,7 @@ Partial Public Class TaskQueueManager
             Return bAns
 
         Catch expErr As Exception
-            SPI_AssertErrAttach(expErr, "", "")
+            MELRADEX_AssertErrAttach(expErr, "", "")
             Throw
         Finally
             UnlockQueues()
@@ -227,7 +227,7 @@ Partial Public Class TaskQueueManager
         Dim tPlace As Integer
 
         Try
-            tPlace = cSPI.SPI_RoutinePush("TaskQueueManager.QIDInUse QID=" & QID.ToString(), -2)
+            tPlace = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.QIDInUse QID=" & QID.ToString(), -2)
 
             LockQueues()
 
@@ -238,7 +238,7 @@ Partial Public Class TaskQueueManager
 
             'Force answer of TRUE when System is terminating, so that no Items will be submitted to the queue.
             If m_Terminating Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Terminating, so QIDInUse forced True.", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Terminating, so QIDInUse forced True.", True, True)
                 Return True
             End If
 
@@ -248,7 +248,7 @@ Partial Public Class TaskQueueManager
             'Must check JrnlWorkQueue to avoid concurrent insert into Db collision.
             For Each tFTR In m_JrnlWorkQueue.Values
                 If tFTR.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in JrnlWorkQueue. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in JrnlWorkQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -256,14 +256,14 @@ Partial Public Class TaskQueueManager
             'Check the pending requests that are not currently being processed.
             For Each tFTR In m_RequestQueue.Values
                 If tFTR.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in RequestQueue. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in RequestQueue. ", True, True)
                     Return True
                 End If
             Next
 
             For Each tFTR In m_DelayedRequestQueue
                 If tFTR.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in DelayedRequestQueue. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in DelayedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -271,7 +271,7 @@ Partial Public Class TaskQueueManager
             'Check Jrnl Work that is completed (history data) but may have not been saved yet.
             For Each tFTR In m_CompletedJrnlWork
                 If tFTR.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in CompletedJrnlWork. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in CompletedJrnlWork. ", True, True)
                     Return True
                 End If
             Next
@@ -279,7 +279,7 @@ Partial Public Class TaskQueueManager
             'Check requests that are completed (history data) but may have not been saved yet.
             For Each tFTR In m_CompletedRequestQueue
                 If tFTR.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in CompletedRequestQueue. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in CompletedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -287,16 +287,16 @@ Partial Public Class TaskQueueManager
             'Check requests currently being processed on TaskRequestListener methods.
             For Each tFTR In m_BusyRequests.Values
                 If tFTR.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("QID in use in BusyRequest. ", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in BusyRequest. ", True, True)
                     Return True
                 End If
             Next
 
         Catch expErr As Exception
-            SPI_AssertErrAttach(expErr, "", "")
+            MELRADEX_AssertErrAttach(expErr, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(tPlace)
+            cMELRADEX.MELRADEX_RoutinePop(tPlace)
             UnlockQueues()
         End Try
     End Function
@@ -310,7 +310,7 @@ Partial Public Class TaskQueueManager
         Dim tPlace As Integer
 
         Try
-            tPlace = cSPI.SPI_RoutinePush("TaskQueueManager.AllTaskRequestsComplete", -2)
+            tPlace = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AllTaskRequestsComplete", -2)
 
             LockQueues()
 
@@ -320,17 +320,17 @@ Partial Public Class TaskQueueManager
                 ' on this return instead of waiting for work that will not run.
                 Call ClearQueues(False)
                 AllTaskRequestsComplete = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Forcing AllTaskRequestsComplete=True because Terminating=True", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Forcing AllTaskRequestsComplete=True because Terminating=True", True, True)
                 Exit Try
             End If
 
             'Scan thru QueueIndex[name] fields used to queue into sub-queues, either to Server or Service.
             'QueueIndex[name] counts indicate how many File Task Requests are pending.
             If m_QueueIndexes.Count > 0 Then
-                If cSPI.cSPILog.LogIsActive Then
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     ' {0:n0} formats counts with group separators, e.g. 12345 becomes "12,345"
                     ' under an English culture.
-                    cSPI.cSPILog.InsertMsg(String.Format("QueueIndexes={0:n0}, JrnlWorkQueueIndexes={1:n0}, JrnlWorkQueue={2:n0}, CompletedJrnlWork={3:n0}, BusyRequests={4:n0}",
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("QueueIndexes={0:n0}, JrnlWorkQueueIndexes={1:n0}, JrnlWorkQueue={2:n0}, CompletedJrnlWork={3:n0}, BusyRequests={4:n0}",
                             m_QueueIndexes.Count, m_JrnlWorkQueueIndexes.Count, m_JrnlWorkQueue.Count, m_CompletedJrnlWork.Count, m_BusyRequests.Count) & vbCrLf &
                         String.Format("SentToService={0:n0}, DelayedRequestQueue={1:n0}, RequestQueue={2:n0}, CompletedRequestQueue={3:n0}",
                             m_SentToServiceCount, m_DelayedRequestQueue.Count, m_RequestQueue.Count, m_CompletedRequestQueue.Count),
@@ -348,7 +348,7 @@ Partial Public Class TaskQueueManager
                                 .Append(kvp.Value)
                                 .Append(vbCrLf)
                             Next
-                            If sbQueueIndexes.Length > 0 Then cSPI.cSPILog.InsertMsg(sbQueueIndexes.ToString(), True, True)
+                            If sbQueueIndexes.Length > 0 Then cMELRADEX.cMELRADEXLog.InsertMsg(sbQueueIndexes.ToString(), True, True)
                         End With
                         AllTaskRequestsComplete = True
                     End If
@@ -358,10 +358,10 @@ Partial Public Class TaskQueueManager
 
             AllTaskRequestsComplete = True
         Catch expErr As Exception
-            SPI_AssertErrAttach(expErr, "", "")
+            MELRADEX_AssertErrAttach(expErr, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(tPlace)
+            cMELRADEX.MELRADEX_RoutinePop(tPlace)
             UnlockQueues()
         End Try
     End Function
@@ -375,7 +375,7 @@ Partial Public Class TaskQueueManager
         Dim tPlace As Integer
 
         Try
-            tPlace = cSPI.SPI_RoutinePush("TaskQueueManager.AllJrnlRequestsComplete", -2)
+            tPlace = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AllJrnlRequestsComplete", -2)
 
             LockQueues()
 
@@ -385,24 +385,24 @@ Partial Public Class TaskQueueManager
                 ' on this return instead of waiting for work that will not run.
                 Call ClearQueues(False)
                 AllJrnlRequestsComplete = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Forcing AllJrnlRequestsComplete=True because Terminating=True", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Forcing AllJrnlRequestsComplete=True because Terminating=True", True, True)
                 Exit Try
             End If
 
             'Scan thru m_JrnlWorkQueue that has not yet been split into FTRs (contains journal work only)
             'Bottom until all File Task Requests have been added to the journal file.
             If m_JrnlWorkQueue.Count > 0 Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0} ",
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0} ",
                                                  m_JrnlWorkQueue.Count, m_CompletedJrnlWork.Count), True, True)
                 Exit Try
             End If
 
             AllJrnlRequestsComplete = True
         Catch expErr As Exception
-            SPI_AssertErrAttach(expErr, "", "")
+            MELRADEX_AssertErrAttach(expErr, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(tPlace)
+            cMELRADEX.MELRADEX_RoutinePop(tPlace)
             UnlockQueues()
         End Try
     End Function
@@ -419,7 +419,7 @@ Partial Public Class TaskQueueManager
         Dim tPlace As Integer
 
         Try
-            tPlace = cSPI.SPI_RoutinePush("TaskQueueManager.FindRequest", -2)
+            tPlace = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.FindRequest", -2)
 
             ' File names compare case-insensitively with the invariant culture, while NodeItemId
             ' is compared as given. A Nothing FileName throws here and is rethrown.
@@ -448,10 +448,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch expErr As Exception
-            SPI_AssertErrAttach(expErr, "", "")
+            MELRADEX_AssertErrAttach(expErr, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(tPlace)
+            cMELRADEX.MELRADEX_RoutinePop(tPlace)
         End Try
 
         Return Nothing

@@ -1,9 +1,9 @@
 Imports DorleTra
-Imports DorleTra.SPICommon
-Imports SPIMsgManager4
-Imports SPIEnumLib
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXMsgManager4
+Imports MELRADEXEnumLib
 Imports ZendaTec
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 
 Partial Public Class TaskQueueManager
     Implements IDisposable
@@ -67,14 +67,14 @@ Partial Public Class TaskQueueManager
                         End If
                         ' Logged only when the limit changes, so a steady load writes one line,
                         ' not one every 10 seconds.
-                        If cSPI.cSPILog.LogIsActive AndAlso _CalcMaxThreadPoolSize <> CPULimtedMaxThreadPoolSize Then
-                            cSPI.cSPILog.InsertMsg($"MaxThreadPoolSize limited to {CPULimtedMaxThreadPoolSize:n0} due to CPU utilization of {CPUUsage:n0}%", True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso _CalcMaxThreadPoolSize <> CPULimtedMaxThreadPoolSize Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"MaxThreadPoolSize limited to {CPULimtedMaxThreadPoolSize:n0} due to CPU utilization of {CPUUsage:n0}%", True, True)
                         End If
                         _CalcMaxThreadPoolSize = CPULimtedMaxThreadPoolSize
                     End If
                 Catch ex As Exception
                     ' On failure _CalcMaxThreadPoolSize keeps its last value.
-                    cSPI.SPI_ErrAttach(0, , True, False, -1, False, , , ex)
+                    cMELRADEX.MELRADEX_ErrAttach(0, , True, False, -1, False, , , ex)
                 End Try
             End If
 
@@ -105,7 +105,7 @@ Partial Public Class TaskQueueManager
         Try
             Const cFName As String = "TaskQueueManager.MergeRequestActions"
 
-            iRtnRtn = cSPI.SPI_RoutinePush(cFName, -2)
+            iRtnRtn = cMELRADEX.MELRADEX_RoutinePush(cFName, -2)
 
             ' Only when this finds nothing are the busy and completed requests searched.
             Dim ftMWaiting As FileTaskRequest = FindRequest(ftRequest.NodeItemId, ftRequest.PrimaryFileName, False)
@@ -129,8 +129,8 @@ Partial Public Class TaskQueueManager
                             If ftRequest.FileAction <> busyteAction OrElse ftRequest.SourcePathIdx <> .SourcePathIdx Then
                                 'The request is on the busy queue, but the request to add is a rename/delete and we should let it be queued
                                 'because that means the busy request might do some error cleanup rather than a simple move/copy
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg($"Matched busy request, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ",
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Matched busy request, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ",
                                         True, True)
                                 End If
                                 Exit Function
@@ -153,8 +153,8 @@ Partial Public Class TaskQueueManager
                                             .SuperOpenParams.NewAttributes = ftBusy.ActionPaths(.IdxPath).SuperOpenParams.NewAttributes)
 
                                         If Not bPathMatch Then
-                                            If cSPI.cSPILog.LogIsActive Then
-                                                cSPI.cSPILog.InsertMsg($"Busy request found, but path action is different. ActionResult={iPath.ActionResult}, IdxPath={iPath.IdxPath}. ",
+                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                                cMELRADEX.cMELRADEXLog.InsertMsg($"Busy request found, but path action is different. ActionResult={iPath.ActionResult}, IdxPath={iPath.IdxPath}. ",
                                                     True, True)
                                             End If
                                             Exit Function
@@ -163,7 +163,7 @@ Partial Public Class TaskQueueManager
                                 End With
                             Next
 
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Request merged into Busy request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Request merged into Busy request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
                                 True, True)
                             Return True
                         End If
@@ -179,8 +179,8 @@ Partial Public Class TaskQueueManager
                             ' Unlike the busy check, FileAction is compared as stored, without
                             ' mapping rqCopyMoveActionComplete.
                             If ftRequest.FileAction <> .FileAction OrElse ftRequest.SourcePathIdx <> .SourcePathIdx Then
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg($"Completed request found, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ",
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Completed request found, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ",
                                         True, True)
                                 End If
                                 Exit Function
@@ -199,8 +199,8 @@ Partial Public Class TaskQueueManager
                                             .SuperOpenParams.NewLastWriteTime = ftComplete.ActionPaths(.IdxPath).SuperOpenParams.NewLastWriteTime)))
 
                                         If Not bPathMatch Then
-                                            If cSPI.cSPILog.LogIsActive Then
-                                                cSPI.cSPILog.InsertMsg($"Completed request found, but path action is different. Completed ActionResult={ftComplete.ActionPaths(iPath.IdxPath).ActionResult}. ",
+                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                                cMELRADEX.cMELRADEXLog.InsertMsg($"Completed request found, but path action is different. Completed ActionResult={ftComplete.ActionPaths(iPath.IdxPath).ActionResult}. ",
                                                     True, True)
                                             End If
                                             Exit Function
@@ -209,7 +209,7 @@ Partial Public Class TaskQueueManager
                                 End With
                             Next
 
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Request merged into Completed request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Request merged into Completed request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
                                 True, True)
                             Return True
                         End If
@@ -239,8 +239,8 @@ Partial Public Class TaskQueueManager
                         End If
                     End If
                     If nonMatchFtp Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg($"Unable to merge Requests due to mix of Ftp and non-Ftp paths. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to mix of Ftp and non-Ftp paths. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
                             True, True)
                         End If
                         Exit Function
@@ -253,8 +253,8 @@ Partial Public Class TaskQueueManager
 
                     ' The path count must match because paths are merged by IdxPath into the
                     ' waiting request's array.
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg($"Unable to merge Requests due to different FileAction, source, or path count. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to different FileAction, source, or path count. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ",
                     True, True)
                     End If
                     Exit Function
@@ -278,8 +278,8 @@ Partial Public Class TaskQueueManager
                                     ftRequest.FileAction <> FileTaskRequest.ActionRequests.rqRenameItemAction AndAlso
                                     CBool(iPath.DestinationTypeFlag And .DestinationTypeFlag) Then
 
-                                        If cSPI.cSPILog.LogIsActive Then
-                                            cSPI.cSPILog.InsertMsg($"Unable to merge Requests due to differing destination types. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}, DestinationTypeFlags={ iPath.DestinationTypeFlag.ToString}. ",
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                            cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to differing destination types. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}, DestinationTypeFlags={ iPath.DestinationTypeFlag.ToString}. ",
                                                 True, True)
                                         End If
                                         Exit Function
@@ -292,16 +292,16 @@ Partial Public Class TaskQueueManager
                     End With
                 Next
 
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Request merged into queued request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Request merged into queued request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ",
                               True, True)
                 Return True
             End If 'ftMWaiting is Nothing
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(iRtnRtn)
+            cMELRADEX.MELRADEX_RoutinePop(iRtnRtn)
         End Try
     End Function
 
@@ -317,7 +317,7 @@ Partial Public Class TaskQueueManager
         Try
             Const cFName As String = "TaskQueueManager.GetActiveFileCopyStatus"
 
-            iRtnRtn = cSPI.SPI_RoutinePush(cFName, -2)
+            iRtnRtn = cMELRADEX.MELRADEX_RoutinePush(cFName, -2)
 
             ' Case-insensitive, so each server is queried once however its name is cased.
             Dim NotifiedServers As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -391,7 +391,7 @@ Partial Public Class TaskQueueManager
                 If iCOMItem Is Nothing Then
                     ' A server that cannot be found is logged and skipped, and the others are
                     ' still queried.
-                    cSPI.cSPILog.InsertMsg($"Failed to find ComServiceItem Id={svrName}", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg($"Failed to find ComServiceItem Id={svrName}", True, True)
                 Else
                     With iCOMItem
                         If .FileIOConnected Then
@@ -411,7 +411,7 @@ Partial Public Class TaskQueueManager
                                 End If
                             Catch ex As Exception
                                 ' A failing server is logged and skipped so the rest still report.
-                                cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+                                cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
                             End Try
                         End If
                     End With
@@ -420,7 +420,7 @@ Partial Public Class TaskQueueManager
             Next
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             ' This runs even on failure. After a call has returned entries, the next call that
@@ -433,7 +433,7 @@ Partial Public Class TaskQueueManager
                 End If
             End If
             If StatusList IsNot Nothing AndAlso StatusList.Count > 0 Then IsPausedPrivate = True
-            cSPI.SPI_RoutinePop(iRtnRtn)
+            cMELRADEX.MELRADEX_RoutinePop(iRtnRtn)
         End Try
     End Sub
 
@@ -448,7 +448,7 @@ Partial Public Class TaskQueueManager
         Try
             Const cFName As String = "TaskQueueManager.GetQueuedEventStatus"
 
-            iRtnRtn = cSPI.SPI_RoutinePush(cFName, -2)
+            iRtnRtn = cMELRADEX.MELRADEX_RoutinePush(cFName, -2)
 
             Dim queueCnt As Integer
             Dim QueueSize As Integer
@@ -468,7 +468,7 @@ Partial Public Class TaskQueueManager
             ' QueueSize includes those temp-folder items and is only logged.
             QueueSize = Me.m_RequestQueue.Count + m_DelayedRequestQueue.Count
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"TotalQueued={QueueSize:n0}, CountToReport={queueCnt:n0}, m_DelayedRequestQueue.Count={m_DelayedRequestQueue.Count:n0}",
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"TotalQueued={QueueSize:n0}, CountToReport={queueCnt:n0}, m_DelayedRequestQueue.Count={m_DelayedRequestQueue.Count:n0}",
                                     True, True)
 
             'If LastQueueCount is zero, that might mean the queue was zero or the status just has not been requested yet
@@ -574,10 +574,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(iRtnRtn)
+            cMELRADEX.MELRADEX_RoutinePop(iRtnRtn)
             ' Unlocking in Finally releases the queues on every exit, including failures.
             UnlockQueues()
         End Try

@@ -1,8 +1,8 @@
 Imports System.Collections.Generic
 Imports System.IO
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports ZendaTec.FileTaskRequest
-Imports DorleTra.SPIMsgManagerSupport
+Imports DorleTra.MELRADEXMsgManagerSupport
 Imports ZendaTec
 
 Partial Public Class TaskQueueManager
@@ -37,7 +37,7 @@ Partial Public Class TaskQueueManager
 
         Try
 
-            ProcedureId = cSPI.SPI_RoutinePush("TaskQueueManager.MarkLostPaths", -2)
+            ProcedureId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.MarkLostPaths", -2)
 
             ' The queue lock is taken before m_SelfGenChangeEventsLock. Code that holds both
             ' should take them in this same order so the two cannot deadlock.
@@ -86,8 +86,8 @@ Partial Public Class TaskQueueManager
                                 'Pretend Offline was set in all notifications for this request
                                 'Then we'll clear the queue of event objects related to it
                                 ap.ActionResult = ActionPath.ActionResults.Offline
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}", ftr.RequestId, ap.RootPath), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}", ftr.RequestId, ap.RootPath), True, True)
                                 End If
                             ElseIf Not ap.IsSourcePath Then
                                 'Wait for all Non-Source paths to either complete, fail, or be set to offline
@@ -132,8 +132,8 @@ Partial Public Class TaskQueueManager
                                 'Pretend Offline was set in all notifications for this request
                                 'Then we'll clear the queue of event objects related to it
                                 ap.ActionResult = ActionPath.ActionResults.Offline
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}", ftrdly.RequestId, ap.RootPath), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}", ftrdly.RequestId, ap.RootPath), True, True)
                                 End If
                             ElseIf Not ap.IsSourcePath Then
                                 'Wait for all Non-Source paths to either complete, fail, or be set to offline
@@ -153,10 +153,10 @@ Partial Public Class TaskQueueManager
             RequeueDelayedRequests()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ProcedureId)
+            cMELRADEX.MELRADEX_RoutinePop(ProcedureId)
             UnlockQueues()
         End Try
 
@@ -169,7 +169,7 @@ Partial Public Class TaskQueueManager
 
         Try
 
-            ProcedureId = cSPI.SPI_RoutinePush("TaskQueueManager.FindCompletedJrnlItem", -2)
+            ProcedureId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.FindCompletedJrnlItem", -2)
 
             LockQueues()
 
@@ -196,14 +196,14 @@ Partial Public Class TaskQueueManager
 
             ' Reached only when no item was returned, because Exit Try skips it. The counts are
             ' those left by the last QIDInUseCounts call.
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("QIDInUseCounts NumBusyRequest={0:n0}, NumCompletedRequestQueue={1:n0}" & vbCrLf &
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("QIDInUseCounts NumBusyRequest={0:n0}, NumCompletedRequestQueue={1:n0}" & vbCrLf &
 "NumDelayedRequestQueue={2:n0}, NumJrnlWorkQueue={3:n0}, NumRequestQueue={4:n0}", NumBusyRequest, NumCompletedRequestQueue, NumDelayedRequestQueue, NumJrnlWorkQueue, NumRequestQueue), True, True)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ProcedureId)
+            cMELRADEX.MELRADEX_RoutinePop(ProcedureId)
             UnlockQueues()
         End Try
 
@@ -226,7 +226,7 @@ Partial Public Class TaskQueueManager
         Dim ProcedureId As Integer
         Try
 
-            ProcedureId = cSPI.SPI_RoutinePush("TaskQueueManager.NumCompletedJrnlScans", -2)
+            ProcedureId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.NumCompletedJrnlScans", -2)
 
             LockQueues()
 
@@ -239,13 +239,13 @@ Partial Public Class TaskQueueManager
             Next
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("NumCompletedJrnlScans={0:n0} for IdxRel={1:n0}", NumCompletedScans, IdxRel), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumCompletedJrnlScans={0:n0} for IdxRel={1:n0}", NumCompletedScans, IdxRel), True, True)
             End If
-            cSPI.SPI_RoutinePop(ProcedureId)
+            cMELRADEX.MELRADEX_RoutinePop(ProcedureId)
             UnlockQueues()
         End Try
 
@@ -260,7 +260,7 @@ Partial Public Class TaskQueueManager
 
         Try
 
-            ProcedureId = cSPI.SPI_RoutinePush("TaskQueueManager.JrnlItemAlreadyQueued", -2)
+            ProcedureId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.JrnlItemAlreadyQueued", -2)
 
             LockQueues()
 
@@ -280,7 +280,7 @@ Partial Public Class TaskQueueManager
                     ' built from both, so the old entry could not be found afterwards.
                     Dim OldJrnlItemKey As String = JrnlItemKey(QueuedJrnlItem)
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Altering JrnlWorkQueue JrnlItemNumber={0} to JrnlItemNumber={1}, WhenToProcess from {2} to {3}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Altering JrnlWorkQueue JrnlItemNumber={0} to JrnlItemNumber={1}, WhenToProcess from {2} to {3}",
                                                                                           qjrLocal.JrnlItemNumber, m_JrnlItemNumber + 1, CDate(qjrLocal.WhenToProcess).ToLocalTime, NewProcessTime.ToLocalTime), True, True)
 
                     'Remove the jrnl item from the queue
@@ -307,7 +307,7 @@ Partial Public Class TaskQueueManager
 
                 Dim qjrJrnlWorkQueue = QueuedJrnlItem
 
-                cSPI.cSPILog.InsertMsg("Found queued Jrnl: " &
+                cMELRADEX.cMELRADEXLog.InsertMsg("Found queued Jrnl: " &
                         String.Format("QID={0}, JrnlItemNumber={1}, WhenToProcess.ToLocalTime={2}, Path={3}{4}",
                                       qjrJrnlWorkQueue.QID.ToString, qjrJrnlWorkQueue.JrnlItemNumber, CDate(qjrJrnlWorkQueue.WhenToProcess).ToLocalTime,
                                       qjrJrnlWorkQueue.Subfolder, qjrJrnlWorkQueue.PrimaryFileName), True, True)
@@ -332,7 +332,7 @@ Partial Public Class TaskQueueManager
                 End If
 
                 Dim qjrCompletedQueue = QueuedJrnlItem
-                cSPI.cSPILog.InsertMsg("Found completed Jrnl: " & String.Format("QID={0}, JrnlItemNumber={1}, Path={2}{3}", qjrCompletedQueue.QID.ToString, qjrCompletedQueue.JrnlItemNumber, qjrCompletedQueue.Subfolder, qjrCompletedQueue.PrimaryFileName), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Found completed Jrnl: " & String.Format("QID={0}, JrnlItemNumber={1}, Path={2}{3}", qjrCompletedQueue.QID.ToString, qjrCompletedQueue.JrnlItemNumber, qjrCompletedQueue.Subfolder, qjrCompletedQueue.PrimaryFileName), True, True)
 
                 AlreadyQueued = True
                 qjrCompletedQueue = Nothing
@@ -340,10 +340,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ProcedureId)
+            cMELRADEX.MELRADEX_RoutinePop(ProcedureId)
             UnlockQueues()
         End Try
 
@@ -358,22 +358,22 @@ Partial Public Class TaskQueueManager
 
         Try
 
-            ProcedureId = cSPI.SPI_RoutinePush("TaskQueueManager.RequestAlreadyExists", -2)
+            ProcedureId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.RequestAlreadyExists", -2)
             LockQueues()
 
             ' Builds the same NodeItemId plus upper-cased file name form used as the
             ' m_QueueIndexes key.
             Dim key As String = Request.NodeItemId & Request.PrimaryFileName.ToUpperInvariant
             AlreadyExists = m_QueueIndexes.ContainsKey(key)
-            If AlreadyExists AndAlso cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Request key={0} is already in QueueIndexes", key), True, True)
+            If AlreadyExists AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Request key={0} is already in QueueIndexes", key), True, True)
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ProcedureId)
+            cMELRADEX.MELRADEX_RoutinePop(ProcedureId)
             UnlockQueues()
         End Try
 
@@ -406,7 +406,7 @@ Partial Public Class TaskQueueManager
         If Not Me.disposedValue Then
             If disposing Then
                 Try
-                    iProcId = cSPI.SPI_RoutinePush("TaskQueueManager.Dispose", -2)
+                    iProcId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.Dispose", -2)
                     ' Stop thread
                     If m_PumpReqThread IsNot Nothing Then
                         ' Sets the event the pump thread waits on so it can wake up. The thread
@@ -442,9 +442,9 @@ Partial Public Class TaskQueueManager
                         m_CompletedRequestQueued = Nothing
                     End If
                 Catch ex As Exception
-                    SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                    MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                 Finally
-                    cSPI.SPI_RoutinePop(iProcId)
+                    cMELRADEX.MELRADEX_RoutinePop(iProcId)
                 End Try
             End If
 
@@ -461,7 +461,7 @@ Partial Public Class TaskQueueManager
     End Sub
 #End Region
 
-    Public Sub CancelActiveRequests(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem)
+    Public Sub CancelActiveRequests(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem)
 
     End Sub
 
@@ -484,7 +484,7 @@ Partial Public Class TaskQueueManager
                 ' Prefix match: any request whose NodeItemId starts with a busy folder's key is
                 ' delayed.
                 If .NodeItemId.StartsWith(bfdr.Key) Then
-                    If Trace AndAlso cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Delaying RequestId={0} because an active folder delete or rename was found for RequestId={1}, NodeItemId={2}", .RequestId, bfdr.Value.ToString, bfdr.Key), True, True)
+                    If Trace AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delaying RequestId={0} because an active folder delete or rename was found for RequestId={1}, NodeItemId={2}", .RequestId, bfdr.Value.ToString, bfdr.Key), True, True)
                     Return True
                 End If
             Next
@@ -513,7 +513,7 @@ Partial Public Class TaskQueueManager
                 For Each qfd As KeyValuePair(Of String, Guid) In m_QueuedFolderDeletes
                     If .NodeItemId.StartsWith(qfd.Key) Then
                         If Trace Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Delaying RequestId={0} because a folder delete is queued for RequestId={1}, NodeItemId={2}", .RequestId, qfd.Value.ToString, qfd.Key), True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delaying RequestId={0} because a folder delete is queued for RequestId={1}, NodeItemId={2}", .RequestId, qfd.Value.ToString, qfd.Key), True, True)
                         End If
                         rc = True
                         Exit Try
@@ -609,14 +609,14 @@ Partial Public Class TaskQueueManager
 
         Try
 
-            ProcedureId = cSPI.SPI_RoutinePush("TaskQueueManager.ActiveActions", -2)
+            ProcedureId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ActiveActions", -2)
 
             LockQueues()
 
             For Each rq As FileTaskRequest In m_RequestQueue.Values
 
                 If rq.NodeItemId.StartsWith(NodeItemId) AndAlso rq.PrimaryFileName <> SureSyncTempFolder Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("RequestQueue item in use: " & rq.NodeItemId & rq.PrimaryFileName, True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("RequestQueue item in use: " & rq.NodeItemId & rq.PrimaryFileName, True, True)
                     alFtr.Add(rq)
                 End If
 
@@ -625,7 +625,7 @@ Partial Public Class TaskQueueManager
             For Each rqDly As FileTaskRequest In m_DelayedRequestQueue
 
                 If rqDly.NodeItemId.StartsWith(NodeItemId) AndAlso rqDly.PrimaryFileName <> SureSyncTempFolder Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("DelayedRequestQueue item in use: " & rqDly.NodeItemId & rqDly.PrimaryFileName, True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("DelayedRequestQueue item in use: " & rqDly.NodeItemId & rqDly.PrimaryFileName, True, True)
                     alFtr.Add(rqDly)
                 End If
 
@@ -634,7 +634,7 @@ Partial Public Class TaskQueueManager
             For Each rqBusy As FileTaskRequest In m_BusyRequests.Values
                 With rqBusy
                     If .NodeItemId.StartsWith(NodeItemId) AndAlso .PrimaryFileName <> SureSyncTempFolder Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("BusyRequest item in use: " & .NodeItemId & .PrimaryFileName, True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("BusyRequest item in use: " & .NodeItemId & .PrimaryFileName, True, True)
                         alFtr.Add(rqBusy)
                     End If
                 End With
@@ -643,19 +643,19 @@ Partial Public Class TaskQueueManager
             For Each rqCompleted As FileTaskRequest In m_CompletedRequestQueue
 
                 If rqCompleted.NodeItemId.StartsWith(NodeItemId) AndAlso rqCompleted.PrimaryFileName <> SureSyncTempFolder Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("CompletedRequestQueue item in use: " & rqCompleted.NodeItemId & rqCompleted.PrimaryFileName, True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("CompletedRequestQueue item in use: " & rqCompleted.NodeItemId & rqCompleted.PrimaryFileName, True, True)
                     alFtr.Add(rqCompleted)
                 End If
 
             Next
 
-            If alFtr.Count > 0 AndAlso cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0:n0} ActiveActions found for NodeItemId={1}", alFtr.Count, NodeItemId), True, True)
+            If alFtr.Count > 0 AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} ActiveActions found for NodeItemId={1}", alFtr.Count, NodeItemId), True, True)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ProcedureId)
+            cMELRADEX.MELRADEX_RoutinePop(ProcedureId)
             UnlockQueues()
         End Try
 

@@ -5,17 +5,17 @@ Imports System.Data.SqlClient
 Imports System.DirectoryServices
 Imports System.Runtime.InteropServices
 Imports SyncCommonLib
-Imports SPICrypto = SPILicenseLib4.SPICrypto
-Imports SPIEnums = SPIEnumLib.SPIEnums
-Imports SPIException = DorleTra.SPIException
-Imports SPIDB = SyncDBLib
-Imports SPIDBTables = SyncDBLib.DBTables
-Imports SPIMsgManager = SPIMsgManager4
-Imports SPIWinAPIs = SPIEnumLib.WinAPIs
+Imports MELRADEXCrypto = MELRADEXLicenseLib4.MELRADEXCrypto
+Imports MELRADEXEnums = MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXException = DorleTra.MELRADEXException
+Imports MELRADEXDB = SyncDBLib
+Imports MELRADEXDBTables = SyncDBLib.DBTables
+Imports MELRADEXMsgManager = MELRADEXMsgManager4
+Imports MELRADEXWinAPIs = MELRADEXEnumLib.WinAPIs
 Imports System.Security.Principal
-Imports SPICommon = DorleTra.SPICommon
-Imports EXE_IDS = DorleTra.SPICommon.SPIProgramIds
-Imports SPIComputerInfo = DorleTra.MachineName
+Imports MELRADEXCommon = DorleTra.MELRADEXCommon
+Imports EXE_IDS = DorleTra.MELRADEXCommon.MELRADEXProgramIds
+Imports MELRADEXComputerInfo = DorleTra.MachineName
 
 #End Region
 
@@ -28,7 +28,7 @@ Public Class SyncObjSecurity
     ' Used to lock update access to shared static data
     Private m_LockShared As New System.Threading.Mutex(False)
     Private cSyncCommon As SyncCommon
-    Private cSyncDBAccess As SPIDB.SyncDBAccess
+    Private cSyncDBAccess As MELRADEXDB.SyncDBAccess
 
 #End Region
 
@@ -62,20 +62,20 @@ Public Class SyncObjSecurity
     ' (231798) Rewrote so we find best fit, best fit in scheduleId, relationId, FolderID, SPIUser, order
     ' (250898) Wrote own algorithm as SQL was too complicated with parameters
     Public Function EffectiveRights(ByVal FolderId As Integer, ByVal ScheduleId As Integer, ByVal RelationId As Integer, _
-                                    ByVal SecurityTbl As SPIDBTables.SecurityDataTable, ByVal Inherit As Boolean, Optional ByVal GroupString As String = Nothing) As SPIEnums.PermissionGrantedFlags
+                                    ByVal SecurityTbl As MELRADEXDBTables.SecurityDataTable, ByVal Inherit As Boolean, Optional ByVal GroupString As String = Nothing) As MELRADEXEnums.PermissionGrantedFlags
         Static m_LastEffectiveRightsGroupString As String = ""
         Static m_LastEffectiveRightsScheduleId As Integer
         Static m_LastEffectiveRightsRelationId As Integer
         Static m_LastEffectiveRightsFolderId As Integer
-        Static m_LastEffectiveRights As SPIEnums.PermissionGrantedFlags
-        Dim intSPIMsgId As Integer
+        Static m_LastEffectiveRights As MELRADEXEnums.PermissionGrantedFlags
+        Dim intMELRADEXMsgId As Integer
         Dim SecurityView As DataView = Nothing
         Dim drv As DataRowView
-        Dim KnockoutPermissions As SPIEnums.PermissionGrantedFlags
+        Dim KnockoutPermissions As MELRADEXEnums.PermissionGrantedFlags
         Dim PermString As New System.Text.StringBuilder(512)    ' 512 chars on stack pointer, b/c
         ' 256 SPI users for a profile x 2
         Dim GroupBuildStr As String
-        Dim sr As SPIDBTables.SecurityRow
+        Dim sr As MELRADEXDBTables.SecurityRow
         Dim groupName As String = ""
         Dim groupDomain As String = ""
 
@@ -89,7 +89,7 @@ Public Class SyncObjSecurity
 
         EffectiveRights = 0
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.EffectiveRights", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.EffectiveRights", -2)
 
             ' Get default values
             If GroupString Is Nothing Then
@@ -239,23 +239,23 @@ Public Class SyncObjSecurity
                 EffectiveRights = 63
             End If
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
             If Not (SecurityView Is Nothing) Then SecurityView.Dispose()
             SecurityView = Nothing
             m_LastEffectiveRights = EffectiveRights
-            If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("EffectiveRights={0}, FolderId={1}, ScheduleId={2}, RelationId={3}", _
+            If MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("EffectiveRights={0}, FolderId={1}, ScheduleId={2}, RelationId={3}", _
             EffectiveRights.ToString, FolderId, ScheduleId, RelationId), True, True)
             m_LockShared.ReleaseMutex()
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
     End Function
 
     Public Sub JobPermissions(ByVal FolderId As Integer, ByVal ScheduleId As Integer, ByVal RelationId As Integer, _
-                                ByRef PermissionGroups As String(), ByRef PermissionsGranted As SPIEnums.PermissionGrantedFlags(), _
-                                    ByVal SecurityTbl As SPIDBTables.SecurityDataTable)
-        Dim intSPIMsgId As Integer
+                                ByRef PermissionGroups As String(), ByRef PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags(), _
+                                    ByVal SecurityTbl As MELRADEXDBTables.SecurityDataTable)
+        Dim intMELRADEXMsgId As Integer
         Dim SecurityView As DataView = Nothing
         Dim drv As DataRowView
         Dim groupName As String = String.Empty
@@ -263,19 +263,19 @@ Public Class SyncObjSecurity
 
         ' get the group permission for the current selected folder
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.JobPermissions", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.JobPermissions", -2)
 
             m_LockShared.WaitOne()
 
             SecurityView = New DataView(SecurityTbl)
-            Dim groupPerms As New Dictionary(Of String, SPIEnums.PermissionGrantedFlags)()
+            Dim groupPerms As New Dictionary(Of String, MELRADEXEnums.PermissionGrantedFlags)()
             Dim PermString As New System.Text.StringBuilder(512)    ' 512 chars on stack pointer, b/c
             PermString.Append("ScheduleID = 0 AND RelationId = 0")
             PermString.Append(" AND DeskTopFolderId=" & CStr(FolderId))
             SecurityView.RowFilter = PermString.ToString
             PermString.Remove(0, PermString.Length)
             For Each drv In SecurityView
-                Dim sr As SPIDBTables.SecurityRow = drv.Row
+                Dim sr As MELRADEXDBTables.SecurityRow = drv.Row
 
                 ' get groupName and domain
                 Dim groupFull As String = sr.GroupName.ToUpperInvariant()
@@ -288,7 +288,7 @@ Public Class SyncObjSecurity
                 ' if we have a sid, use it
                 Dim groupSID As String = sr.SID.Split("|".ToCharArray)(0).ToUpperInvariant()
 
-                Dim permGroup As SPIEnums.PermissionGrantedFlags = sr.Permissions
+                Dim permGroup As MELRADEXEnums.PermissionGrantedFlags = sr.Permissions
                 If (permGroup And 1) <> 0 Then
                     permGroup = 63
                 End If
@@ -315,7 +315,7 @@ Public Class SyncObjSecurity
             SecurityView.RowFilter = PermString.ToString
 
             For Each drv In SecurityView
-                Dim sr As SPIDBTables.SecurityRow = drv.Row
+                Dim sr As MELRADEXDBTables.SecurityRow = drv.Row
 
                 ' get groupName and domain
                 Dim groupFull As String = sr.GroupName.ToUpperInvariant()
@@ -328,7 +328,7 @@ Public Class SyncObjSecurity
                 ' if we have a sid, use it
                 Dim groupSID As String = sr.SID.Split("|".ToCharArray)(0).ToUpperInvariant()
 
-                Dim permGroup As SPIEnums.PermissionGrantedFlags = sr.Permissions
+                Dim permGroup As MELRADEXEnums.PermissionGrantedFlags = sr.Permissions
                 If (permGroup And 1) <> 0 Then
                     permGroup = 63
                 End If
@@ -347,13 +347,13 @@ move_data:  ' move data to output variables
             PermissionsGranted = groupPerms.Values.ToArray()
 
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
             If Not (SecurityView Is Nothing) Then SecurityView.Dispose()
             SecurityView = Nothing
             m_LockShared.ReleaseMutex()
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
 
     End Sub
@@ -369,7 +369,7 @@ move_data:  ' move data to output variables
     '   NOTES:      cSync.cSyncDBAccess must be set with the database to access
     '
     Public Sub BuildDefaultSecurity()
-        Dim intSPIMsgId As Integer = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.BuildDefaultSecurity", -2)
+        Dim intMELRADEXMsgId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.BuildDefaultSecurity", -2)
 
         Try
             ' Load security table into memory
@@ -377,7 +377,7 @@ move_data:  ' move data to output variables
 
             ' Process Computers folder
             Dim ComputerFolderId As Integer = cSyncDBAccess.ControlValueGet("ComputerFolderId", -9)
-            Dim ComputerFolder As SPIDBTables.DesktopFoldersRow = cSyncDBAccess.Tables.DesktopFolders.NewDesktopFoldersRow
+            Dim ComputerFolder As MELRADEXDBTables.DesktopFoldersRow = cSyncDBAccess.Tables.DesktopFolders.NewDesktopFoldersRow
             ComputerFolder.DesktopFolderId = ComputerFolderId
             ComputerFolder.Flags = 0
             ComputerFolder.FolderDescription = "This node contains the list of Servers and Workstations that are available."
@@ -386,7 +386,7 @@ move_data:  ' move data to output variables
             ComputerFolder.AlterUser = System.Environment.UserDomainName & "\" & System.Environment.UserName
             ' Initialize next security ID 
             ComputerFolder.NextSecurityId = 1
-            Dim srMax As SPIDBTables.SecurityRow = (From tblSecurity In cSyncDBAccess.Tables.Security Where tblSecurity.DesktopFolderId = ComputerFolderId Order By tblSecurity.SecurityId).LastOrDefault
+            Dim srMax As MELRADEXDBTables.SecurityRow = (From tblSecurity In cSyncDBAccess.Tables.Security Where tblSecurity.DesktopFolderId = ComputerFolderId Order By tblSecurity.SecurityId).LastOrDefault
             If srMax IsNot Nothing Then
                 ComputerFolder.NextSecurityId = srMax.SecurityId + 1
             End If
@@ -404,7 +404,7 @@ move_data:  ' move data to output variables
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Exit Sub
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
     End Sub
 
@@ -413,12 +413,12 @@ move_data:  ' move data to output variables
     '   DETAILS:    Add security to a particular node - so either a single desktop entry, schedule entry, or relation entry
     '
     '   PARAMETERS: DeskTopFolderRow        The row to add defaults to
-    Public Sub AddDefaultSecurity(ByVal DeskTopFolderRow As SPIDBTables.DesktopFoldersRow)
-        Dim intSPIMsgId As Integer
+    Public Sub AddDefaultSecurity(ByVal DeskTopFolderRow As MELRADEXDBTables.DesktopFoldersRow)
+        Dim intMELRADEXMsgId As Integer
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
 
-            For Each NewSecurityRow As SPIDBTables.SecurityRow In CreateDefaultSecurityRows(DeskTopFolderRow)
+            For Each NewSecurityRow As MELRADEXDBTables.SecurityRow In CreateDefaultSecurityRows(DeskTopFolderRow)
                 cSyncDBAccess.Tables.Security.AddSecurityRow(NewSecurityRow)
             Next
 
@@ -428,21 +428,21 @@ move_data:  ' move data to output variables
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Exit Sub
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
 
     End Sub
 
-    Public Function CreateDefaultSecurityRows(ByVal DesktopFolderRow As SPIDBTables.DesktopFoldersRow) As List(Of SPIDBTables.SecurityRow)
-        Dim intSPIMsgId As Integer
-        Dim SecurityRows As New List(Of SPIDBTables.SecurityRow)
+    Public Function CreateDefaultSecurityRows(ByVal DesktopFolderRow As MELRADEXDBTables.DesktopFoldersRow) As List(Of MELRADEXDBTables.SecurityRow)
+        Dim intMELRADEXMsgId As Integer
+        Dim SecurityRows As New List(Of MELRADEXDBTables.SecurityRow)
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.CreateDefaultSecurityRows", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.CreateDefaultSecurityRows", -2)
 
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True, False, "")
 
             Dim domainName As String = System.Environment.UserDomainName
-            Dim computerName As String = SPIComputerInfo.LocalMachine.ComputerName
+            Dim computerName As String = MELRADEXComputerInfo.LocalMachine.ComputerName
             Dim onDomain As Boolean
             If domainName Is Nothing OrElse String.Compare(domainName, computerName, True) = 0 Then
                 domainName = computerName
@@ -450,15 +450,15 @@ move_data:  ' move data to output variables
             Else
                 onDomain = True
             End If
-            SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("DomainName = {0},ComputerName = {1}, OnDomain = {2}",
+            MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DomainName = {0},ComputerName = {1}, OnDomain = {2}",
                                                  domainName, computerName, onDomain), True, True)
-            Dim defaultComputerSPIAdmin As String = domainName & "/" & System.Environment.UserName
+            Dim defaultComputerMELRADEXAdmin As String = domainName & "/" & System.Environment.UserName
 
             ' get the local admin accounts (based on well known SID)
-            Dim localAdminsInfo As SPIEnumLib.WinAPIs.WellKnownSidInfo
+            Dim localAdminsInfo As MELRADEXEnumLib.WinAPIs.WellKnownSidInfo
             Dim defaultComputerLocalAdmin As String
             Try
-                localAdminsInfo = GetAccountBySIDType(SPIEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinBuiltinAdministratorsSid, "")
+                localAdminsInfo = GetAccountBySIDType(MELRADEXEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinBuiltinAdministratorsSid, "")
                 defaultComputerLocalAdmin = String.Format("{0}/{1}", computerName, localAdminsInfo.UserName)
             Catch ex As Exception
                 defaultComputerLocalAdmin = ""
@@ -467,7 +467,7 @@ move_data:  ' move data to output variables
             Dim defaultComputerDomainAdmin As String = ""
             If onDomain Then
                 Try
-                    localAdminsInfo = GetAccountBySIDType(SPIEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinAccountDomainAdminsSid, domainName)
+                    localAdminsInfo = GetAccountBySIDType(MELRADEXEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinAccountDomainAdminsSid, domainName)
                     defaultComputerDomainAdmin = domainName & "/" & localAdminsInfo.UserName
                 Catch ex As Exception
                     defaultComputerDomainAdmin = ""
@@ -475,12 +475,12 @@ move_data:  ' move data to output variables
 
             End If
 
-            Dim NewSecurityRow As SPIDBTables.SecurityRow
-            If Not SecurityRecordExists(defaultComputerSPIAdmin, 63, DesktopFolderRow.DesktopFolderId) Then
+            Dim NewSecurityRow As MELRADEXDBTables.SecurityRow
+            If Not SecurityRecordExists(defaultComputerMELRADEXAdmin, 63, DesktopFolderRow.DesktopFolderId) Then
                 ' find the appropriate SID
                 NewSecurityRow = cSyncDBAccess.Tables.Security.NewSecurityRow
                 InitNewSecurityRow(DesktopFolderRow, NewSecurityRow)
-                NewSecurityRow.GroupName = defaultComputerSPIAdmin
+                NewSecurityRow.GroupName = defaultComputerMELRADEXAdmin
                 NewSecurityRow.SID = EncryptSID(GetAccountSIDFromDE(NewSecurityRow.GroupName), NewSecurityRow)
                 SecurityRows.Add(NewSecurityRow)
             End If
@@ -502,7 +502,7 @@ move_data:  ' move data to output variables
             End If
 
             '  handle special case of unlicensed version for sjs2 everyone
-            If SPIMsgManager.cSPI.SPIProgramId = EXE_IDS.SJS2 Then
+            If MELRADEXMsgManager.cMELRADEX.MELRADEXProgramId = EXE_IDS.SJS2 Then
                 Dim defaultComputerTrialUser As String = "Everyone"
                 If defaultComputerTrialUser.Length AndAlso Not SecurityRecordExists(defaultComputerTrialUser, 63, DesktopFolderRow.DesktopFolderId) Then
                     ' 1 = everyone #well known sid (S-1-1-0)
@@ -518,7 +518,7 @@ move_data:  ' move data to output variables
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
 
         End Try
 
@@ -538,7 +538,7 @@ move_data:  ' move data to output variables
                                           Optional ByVal ScheduleId As Integer = 0, Optional ByVal RelationId As Integer = 0) As Boolean
 
         ' Quick check to see if it does exist first
-        Dim srs() As SPIDBTables.SecurityRow = cSyncDBAccess.Tables.Security.Select(String.Format("DesktopFolderId={0} and " & _
+        Dim srs() As MELRADEXDBTables.SecurityRow = cSyncDBAccess.Tables.Security.Select(String.Format("DesktopFolderId={0} and " & _
                                                                        "ScheduleId={1} and RelationId={2} and GroupName='{3}'", _
                                                                        FolderId, ScheduleId, RelationId, Replace(GroupName, "'", "''")))
         Dim blnSecurityrecordExists As Boolean = srs.Length > 0
@@ -553,11 +553,11 @@ move_data:  ' move data to output variables
     '   PARAMETERS: SID                 SID to mud up (base 8 string)
     '               SecurityRow         ROW to mud up with.
     '
-    Public Function EncryptSID(ByVal SID As String, ByVal SecurityRow As SPIDBTables.SecurityRow) As String
+    Public Function EncryptSID(ByVal SID As String, ByVal SecurityRow As MELRADEXDBTables.SecurityRow) As String
         Dim strEncryptedSid As String = ""
         Try
             If SID.IndexOf("|") > 0 Then SID = Split(SID, "|")(0) Else If SID.IndexOf("|") = 0 Then SID = ""
-            strEncryptedSid = SID & "|" & SPICrypto.Symmetric.TranslateTo((((SecurityRow.DesktopFolderId + SecurityRow.RelationId + SecurityRow.ScheduleId + SecurityRow.Flags + SecurityRow.SecurityId) * (SecurityRow.SecurityId Mod 7000)) + ((SecurityRow.AlterDate.Day * SecurityRow.AlterDate.Month) * SecurityRow.AlterDate.Year Mod 13) + (SecurityRow.AlterDate.Day * SecurityRow.AlterDate.Year \ 57)) & "|" & SecurityRow.GroupName & "|" & SecurityRow.Permissions, 3)
+            strEncryptedSid = SID & "|" & MELRADEXCrypto.Symmetric.TranslateTo((((SecurityRow.DesktopFolderId + SecurityRow.RelationId + SecurityRow.ScheduleId + SecurityRow.Flags + SecurityRow.SecurityId) * (SecurityRow.SecurityId Mod 7000)) + ((SecurityRow.AlterDate.Day * SecurityRow.AlterDate.Month) * SecurityRow.AlterDate.Year Mod 13) + (SecurityRow.AlterDate.Day * SecurityRow.AlterDate.Year \ 57)) & "|" & SecurityRow.GroupName & "|" & SecurityRow.Permissions, 3)
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         End Try
@@ -571,7 +571,7 @@ move_data:  ' move data to output variables
     '
     '   PARAMETERS: SID                 SID to mud up (base 8 string)
     '               SecurityRow         ROW to mud up with.
-    Private Function DecryptSID(ByRef SID As String, ByVal SecurityRow As SPIDBTables.SecurityRow) As Boolean
+    Private Function DecryptSID(ByRef SID As String, ByVal SecurityRow As MELRADEXDBTables.SecurityRow) As Boolean
         Dim strBuff() As String
         DecryptSID = False
         Try
@@ -581,7 +581,7 @@ move_data:  ' move data to output variables
             Else
                 strBuff = Split(SecurityRow.SID, "|")
                 SID = strBuff(0)
-                strBuff = Split(SPICrypto.Symmetric.TranslateFrom(strBuff(1), 3), "|")
+                strBuff = Split(MELRADEXCrypto.Symmetric.TranslateFrom(strBuff(1), 3), "|")
                 Dim MixedLong As Integer = (((SecurityRow.DesktopFolderId + SecurityRow.RelationId + SecurityRow.ScheduleId + SecurityRow.Flags + SecurityRow.SecurityId) * (SecurityRow.SecurityId Mod 7000)) + ((SecurityRow.AlterDate.Day * SecurityRow.AlterDate.Month) * SecurityRow.AlterDate.Year Mod 13) + (SecurityRow.AlterDate.Day * SecurityRow.AlterDate.Year \ 57))
                 With SecurityRow
                     If strBuff.Length <> 3 Then Exit Function
@@ -610,17 +610,17 @@ move_data:  ' move data to output variables
     '   NOTES:      cSync.cSyncDBAccess must be set with the database to access
     '               Security system for inherited directories and down folder levels.
     Public Sub AddDefaultSecurity()
-        Dim intSPIMsgId As Integer
+        Dim intMELRADEXMsgId As Integer
 
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
 
             ' initialize table for data access
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True, False, "")
 
             ' get the local admin accounts (based on well known SID)
             Dim domainName As String = System.Environment.UserDomainName
-            Dim computerName As String = SPIComputerInfo.LocalMachine.ComputerName
+            Dim computerName As String = MELRADEXComputerInfo.LocalMachine.ComputerName
             Dim onDomain As Boolean
             If domainName Is Nothing OrElse String.Compare(computerName, domainName, True) = 0 Then
                 onDomain = False
@@ -628,14 +628,14 @@ move_data:  ' move data to output variables
             Else
                 onDomain = True
             End If
-            SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("DomainName = {0},ComputerName = {1}, OnDomain = {2}", domainName, computerName, onDomain), True, True)
-            Dim defaultComputerSPIAdmin As String = domainName & "/" & System.Environment.UserName
+            MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DomainName = {0},ComputerName = {1}, OnDomain = {2}", domainName, computerName, onDomain), True, True)
+            Dim defaultComputerMELRADEXAdmin As String = domainName & "/" & System.Environment.UserName
 
             ' get the local admin accounts (based on well known SID)
             Dim defaultComputerLocalAdmin As String
-            Dim localAdminsInfo As SPIEnumLib.WinAPIs.WellKnownSidInfo
+            Dim localAdminsInfo As MELRADEXEnumLib.WinAPIs.WellKnownSidInfo
             Try
-                localAdminsInfo = GetAccountBySIDType(SPIEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinBuiltinAdministratorsSid, "")
+                localAdminsInfo = GetAccountBySIDType(MELRADEXEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinBuiltinAdministratorsSid, "")
                 defaultComputerLocalAdmin = String.Format("{0}/{1}", computerName, localAdminsInfo.UserName)
             Catch ex As Exception
                 defaultComputerLocalAdmin = ""
@@ -644,7 +644,7 @@ move_data:  ' move data to output variables
             Dim defaultComputerDomainAdmin As String = ""
             If onDomain Then
                 Try
-                    localAdminsInfo = GetAccountBySIDType(SPIEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinAccountDomainAdminsSid, domainName)
+                    localAdminsInfo = GetAccountBySIDType(MELRADEXEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE.WinAccountDomainAdminsSid, domainName)
                     defaultComputerDomainAdmin = domainName & "/" & localAdminsInfo.UserName
                 Catch ex As Exception
                     defaultComputerDomainAdmin = ""
@@ -671,19 +671,19 @@ move_data:  ' move data to output variables
             End If
 
             ' Insert default security on each schedule
-            Dim drSchedule As SPIDBTables.SchedulesRow
-            Dim InsertNewSecurityRow As SPIDBTables.SecurityRow
+            Dim drSchedule As MELRADEXDBTables.SchedulesRow
+            Dim InsertNewSecurityRow As MELRADEXDBTables.SecurityRow
             For Each drSchedule In cSyncDBAccess.Tables.Schedules.Rows
-                If (drSchedule.Flags And SPIEnums.ScheduleFlags.SH_MarkedForDelete) = 0 Then
-                    Dim ParentDesktopFolderRow As SPIDBTables.DesktopFoldersRow = cSyncDBAccess.Tables.DesktopFolders.FindByDesktopFolderId(drSchedule.DesktopFolderId)
+                If (drSchedule.Flags And MELRADEXEnums.ScheduleFlags.SH_MarkedForDelete) = 0 Then
+                    Dim ParentDesktopFolderRow As MELRADEXDBTables.DesktopFoldersRow = cSyncDBAccess.Tables.DesktopFolders.FindByDesktopFolderId(drSchedule.DesktopFolderId)
 
                     ' find the appropriate SID
-                    If Not SecurityRecordExists(defaultComputerSPIAdmin, 63, _
+                    If Not SecurityRecordExists(defaultComputerMELRADEXAdmin, 63, _
                         drSchedule.DesktopFolderId, drSchedule.ScheduleId) Then
                         InsertNewSecurityRow = cSyncDBAccess.Tables.Security.NewSecurityRow
                         InitNewSecurityRow(ParentDesktopFolderRow, InsertNewSecurityRow)
                         InsertNewSecurityRow.ScheduleId = drSchedule.ScheduleId
-                        InsertNewSecurityRow.GroupName = defaultComputerSPIAdmin
+                        InsertNewSecurityRow.GroupName = defaultComputerMELRADEXAdmin
                         InsertNewSecurityRow.SID = EncryptSID(GetAccountSIDFromDE(InsertNewSecurityRow.GroupName), InsertNewSecurityRow)
 
                         ' Add to table
@@ -730,17 +730,17 @@ move_data:  ' move data to output variables
             ' Reset constraints
             cSyncDBAccess.Tables.EnforceConstraints = blnEnforceConstraintsSave
             ' Insert default security on each RelationId root
-            For Each drRelationRoot As SPIDBTables.RelationRootsRow In cSyncDBAccess.Tables.RelationRoots.Rows
-                If (drRelationRoot.Flags And SPIEnums.RelationRootFlags.RR_MarkedForDeletion) = 0 Then
-                    Dim ParentDesktopFolderRow As SPIDBTables.DesktopFoldersRow = cSyncDBAccess.Tables.DesktopFolders.FindByDesktopFolderId(drRelationRoot.DesktopFolderId)
+            For Each drRelationRoot As MELRADEXDBTables.RelationRootsRow In cSyncDBAccess.Tables.RelationRoots.Rows
+                If (drRelationRoot.Flags And MELRADEXEnums.RelationRootFlags.RR_MarkedForDeletion) = 0 Then
+                    Dim ParentDesktopFolderRow As MELRADEXDBTables.DesktopFoldersRow = cSyncDBAccess.Tables.DesktopFolders.FindByDesktopFolderId(drRelationRoot.DesktopFolderId)
 
                     ' find the appropriate SID
-                    If Not SecurityRecordExists(defaultComputerSPIAdmin, 63, _
+                    If Not SecurityRecordExists(defaultComputerMELRADEXAdmin, 63, _
                         drRelationRoot.DesktopFolderId, 0, drRelationRoot.RelationId) Then
                         InsertNewSecurityRow = cSyncDBAccess.Tables.Security.NewSecurityRow
                         InitNewSecurityRow(ParentDesktopFolderRow, InsertNewSecurityRow)
                         InsertNewSecurityRow.RelationId = drRelationRoot.RelationId
-                        InsertNewSecurityRow.GroupName = defaultComputerSPIAdmin
+                        InsertNewSecurityRow.GroupName = defaultComputerMELRADEXAdmin
                         InsertNewSecurityRow.SID = EncryptSID(GetAccountSIDFromDE(InsertNewSecurityRow.GroupName), InsertNewSecurityRow)
 
                         ' Add to table
@@ -784,7 +784,7 @@ move_data:  ' move data to output variables
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Exit Sub
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
 
     End Sub
@@ -793,10 +793,10 @@ move_data:  ' move data to output variables
     '   PURPOSE: Fill in defaults for the passed security row.
     '   PARAMETERS: ParentDeskFolderRow         Used to initialize SecurityId
     '               rowSeciurit                 Row to set values into
-    Private Sub InitNewSecurityRow(ByVal DeskFolderRow As SPIDBTables.DesktopFoldersRow, _
-                                   ByVal rowSecurity As SPIDBTables.SecurityRow)
+    Private Sub InitNewSecurityRow(ByVal DeskFolderRow As MELRADEXDBTables.DesktopFoldersRow, _
+                                   ByVal rowSecurity As MELRADEXDBTables.SecurityRow)
 
-        Dim intSPIMsgId As Integer = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.InitNewSecurityRow", -2)
+        Dim intMELRADEXMsgId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.InitNewSecurityRow", -2)
 
         Try
             rowSecurity.DesktopFolderId = DeskFolderRow.DesktopFolderId
@@ -809,22 +809,22 @@ move_data:  ' move data to output variables
             rowSecurity.Permissions = 63
 
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
 
     End Sub
 
-    Private Function NextSecurityId(ByVal DeskFolderRow As SPIDBTables.DesktopFoldersRow) As Integer
-        Dim intSPIMsgId As Integer
+    Private Function NextSecurityId(ByVal DeskFolderRow As MELRADEXDBTables.DesktopFoldersRow) As Integer
+        Dim intMELRADEXMsgId As Integer
         Dim intMySecurityId As Integer
         Dim blnSuccess As Boolean
-        Dim DeskRow As SPIDBTables.DesktopFoldersRow = DeskFolderRow
+        Dim DeskRow As MELRADEXDBTables.DesktopFoldersRow = DeskFolderRow
 
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.NextSecurityId", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.NextSecurityId", -2)
 
             ' Make sure we have the Security table loaded
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True, False, "")
@@ -845,24 +845,24 @@ move_data:  ' move data to output variables
                         cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.DesktopFolders)
                         blnSuccess = True
                     Catch ex As DBConcurrencyException
-                        SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+                        MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
                         ' reread table to get next security id
                         cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.DesktopFolders, False, 0)
                         ' get the id of the folder being altered
                         DeskRow = cSyncDBAccess.Tables.DesktopFolders.FindByDesktopFolderId(DeskFolderRow.DesktopFolderId)
-                        If DeskRow Is Nothing Then Throw New Exception(SPIMsgManager.SPI_Msg(3099) & DeskFolderRow.DesktopFolderId)
+                        If DeskRow Is Nothing Then Throw New Exception(MELRADEXMsgManager.MELRADEX_Msg(3099) & DeskFolderRow.DesktopFolderId)
                     Catch Ex As Exception
                         Throw
                     End Try
                 End If
             Loop
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
 
             Throw
 
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
 
         Return intMySecurityId
@@ -878,56 +878,56 @@ move_data:  ' move data to output variables
     Public Function GetAccountSIDFromDE(ByRef AccountName As String) As String
         Dim objDE As DirectoryEntry = Nothing
 
-        Dim intSPIMsgId As Integer = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.GetAccountSIDFromDE", -2)
+        Dim intMELRADEXMsgId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetAccountSIDFromDE", -2)
         Try
             objDE = New DirectoryEntry("WinNT://" & AccountName)
             Return New SecurityIdentifier(CType(objDE.Properties("objectSid").Value, Byte()), 0).Value
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Return ""
         Finally
             If Not (objDE Is Nothing) Then objDE.Dispose()
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
     End Function
 
     ' Returns the name of the specified acct
-    Public Function GetAccountBySIDType(ByVal SidType As SPIEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE, ByVal DomainName As String) As SPIEnumLib.WinAPIs.WellKnownSidInfo
-        Dim intSPIMsgId As Integer
+    Public Function GetAccountBySIDType(ByVal SidType As MELRADEXEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE, ByVal DomainName As String) As MELRADEXEnumLib.WinAPIs.WellKnownSidInfo
+        Dim intMELRADEXMsgId As Integer
         Dim dcName As IntPtr
         Dim ptrModalInfo_2 As IntPtr
         Dim wniSid As IntPtr
         Dim cbSid As Int32 = 512
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.GetAccountBySIDType", -2)
-            Dim accountInfo As New SPIEnumLib.WinAPIs.WellKnownSidInfo
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetAccountBySIDType", -2)
+            Dim accountInfo As New MELRADEXEnumLib.WinAPIs.WellKnownSidInfo
             Dim iResult As Int32
             Dim strDCName As String
-            Dim objModalInfo_2 As SPIEnumLib.WinAPIs.USER_MODALS_INFO_2
+            Dim objModalInfo_2 As MELRADEXEnumLib.WinAPIs.USER_MODALS_INFO_2
 
             If DomainName.Length Then
-                iResult = SPIEnumLib.WinAPIs.NetGetDCName(Nothing, DomainName, dcName)
+                iResult = MELRADEXEnumLib.WinAPIs.NetGetDCName(Nothing, DomainName, dcName)
 
                 ' If netGetDcName works get the name of the DC
                 If (iResult = 0) Then
                     strDCName = Marshal.PtrToStringUni(dcName)
-                    SPIEnumLib.WinAPIs.NetApiBufferFree(dcName)
+                    MELRADEXEnumLib.WinAPIs.NetApiBufferFree(dcName)
                     dcName = IntPtr.Zero
                 Else
                     Throw New Exception(String.Format("NetGetDcname error:{0}, DomainName={1} ", iResult, DomainName))
                 End If
 
                 ' get domain sid
-                iResult = SPIEnumLib.WinAPIs.NetUserModalsGet(strDCName, 2, ptrModalInfo_2)
+                iResult = MELRADEXEnumLib.WinAPIs.NetUserModalsGet(strDCName, 2, ptrModalInfo_2)
                 ' copy structure into common space
                 If iResult = 0 Then
                     ' copy the buffer to the structure
-                    objModalInfo_2 = CType(Marshal.PtrToStructure(ptrModalInfo_2, GetType(SPIEnumLib.WinAPIs.USER_MODALS_INFO_2)), SPIEnumLib.WinAPIs.USER_MODALS_INFO_2)
+                    objModalInfo_2 = CType(Marshal.PtrToStructure(ptrModalInfo_2, GetType(MELRADEXEnumLib.WinAPIs.USER_MODALS_INFO_2)), MELRADEXEnumLib.WinAPIs.USER_MODALS_INFO_2)
                 Else
                     Throw New Exception(String.Format("NetUserModalsGet error:{0}, DCName={1}", iResult, strDCName))
                 End If
             Else
-                objModalInfo_2 = New SPIEnumLib.WinAPIs.USER_MODALS_INFO_2
+                objModalInfo_2 = New MELRADEXEnumLib.WinAPIs.USER_MODALS_INFO_2
                 objModalInfo_2.ptrDomainId = IntPtr.Zero
             End If
 
@@ -935,23 +935,23 @@ move_data:  ' move data to output variables
             Const MAX_Name As Integer = 255
             Dim strNamePrimary As New System.Text.StringBuilder(MAX_Name)
             Dim strNameDomain As New System.Text.StringBuilder(MAX_Name)
-            Dim snu As SPIEnumLib.WinAPIs.SID_NAME_USE = SPIEnumLib.WinAPIs.SID_NAME_USE.SidTypeInvalid
-            wniSid = SPIMsgManager.cSPI.SPI_MemoryAllocate(cbSid)
+            Dim snu As MELRADEXEnumLib.WinAPIs.SID_NAME_USE = MELRADEXEnumLib.WinAPIs.SID_NAME_USE.SidTypeInvalid
+            wniSid = MELRADEXMsgManager.cMELRADEX.MELRADEX_MemoryAllocate(cbSid)
 
             ' build the specified well-known sid
-            If SPIEnumLib.WinAPIs.CreateWellKnownSid(SidType, objModalInfo_2.ptrDomainId, wniSid, cbSid) Then
+            If MELRADEXEnumLib.WinAPIs.CreateWellKnownSid(SidType, objModalInfo_2.ptrDomainId, wniSid, cbSid) Then
                 ' convert to domain account
-                If SPIEnumLib.WinAPIs.LookupAccountSid(Nothing, wniSid, strNamePrimary, MAX_Name, strNameDomain, MAX_Name, snu) Then
+                If MELRADEXEnumLib.WinAPIs.LookupAccountSid(Nothing, wniSid, strNamePrimary, MAX_Name, strNameDomain, MAX_Name, snu) Then
                     ' convert the sid to something readable
                     Dim bstrSid As IntPtr = IntPtr.Zero ' PTR to the string SID
-                    SPIEnumLib.WinAPIs.ConvertSidToStringSid(wniSid, bstrSid)
+                    MELRADEXEnumLib.WinAPIs.ConvertSidToStringSid(wniSid, bstrSid)
                     ' get the string
                     accountInfo.SIDString = Marshal.PtrToStringUni(bstrSid).Trim()
                     ' clear up
-                    SPIEnumLib.WinAPIs.LocalFree(bstrSid)
+                    MELRADEXEnumLib.WinAPIs.LocalFree(bstrSid)
                     bstrSid = IntPtr.Zero
                 Else
-                    SPIMsgManager.cSPI.SPI_ErrAttach(0, "", True, False, Err.LastDllError, False, 0, 0, Nothing, "")
+                    MELRADEXMsgManager.cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, Err.LastDllError, False, 0, 0, Nothing, "")
                     accountInfo.SIDString = ""
                 End If
                 accountInfo.UserName = strNamePrimary.ToString
@@ -963,19 +963,19 @@ move_data:  ' move data to output variables
 
             Return accountInfo
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
             If Not ptrModalInfo_2.Equals(IntPtr.Zero) Then
-                SPIEnumLib.WinAPIs.NetApiBufferFree(ptrModalInfo_2)
+                MELRADEXEnumLib.WinAPIs.NetApiBufferFree(ptrModalInfo_2)
                 ptrModalInfo_2 = IntPtr.Zero
             End If
             ' clean up, and release the struct
             If Not wniSid.Equals(IntPtr.Zero) Then
-                SPIMsgManager.cSPI.SPI_MemoryFree(wniSid)
+                MELRADEXMsgManager.cMELRADEX.MELRADEX_MemoryFree(wniSid)
                 wniSid = IntPtr.Zero
             End If
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
     End Function
 
@@ -989,7 +989,7 @@ move_data:  ' move data to output variables
     '
     '   RETURN:     String          Comma separated user and group names
     Public Function GetUserGroups() As String
-        Dim intSPIMsgId As Integer
+        Dim intMELRADEXMsgId As Integer
         Dim StaticGroupString As New System.Text.StringBuilder(512)
         Dim intGroupIndex As Integer
 
@@ -1003,7 +1003,7 @@ move_data:  ' move data to output variables
         ' and there is a very low cost to checking against those we could enhance away anyway.
         GetUserGroups = ""
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.GetUserGroups", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetUserGroups", -2)
 
             ' Note we can optimize this even more, by picking up the new gp movements for clients
             ' commands using the following two commands.
@@ -1014,10 +1014,10 @@ move_data:  ' move data to output variables
             ' 3) net localgroup "<groupname>"             ' all user members of this group
             '    Groups that contain "<groupname>" will not be shown!!!
             Dim domainName As String = System.Environment.UserDomainName
-            Dim computerName As String = SPIComputerInfo.LocalMachine.ComputerName
+            Dim computerName As String = MELRADEXComputerInfo.LocalMachine.ComputerName
             If Len(domainName) = 0 Then domainName = computerName
             StaticGroupString.Append(domainName & "/" & System.Environment.UserName)
-            SPIMsgManager.cSPI.SPI_ErrClear()
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_ErrClear()
             ' Build group tree for current user
             Dim NtUser As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent
             ' I will try now getting a domain identity, if this user has a domain account
@@ -1032,11 +1032,11 @@ move_data:  ' move data to output variables
                     NtUser = domainNtUser
                 End If
             Catch ex As Exception
-                SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+                MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             End Try
             For Each gp As System.Security.Principal.IdentityReference In NtUser.Groups
                 Try
-                    If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("Attempting group lookup for {0}", gp.Value), True, True)
+                    If MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attempting group lookup for {0}", gp.Value), True, True)
                     Dim groupName As String = gp.Translate(GetType(System.Security.Principal.NTAccount)).Value
                     Dim groupSID As System.Security.Principal.SecurityIdentifier = gp.Translate(GetType(System.Security.Principal.SecurityIdentifier))
                     ' Add ui group
@@ -1075,20 +1075,20 @@ move_data:  ' move data to output variables
                         StaticGroupString.Append(groupName)
                         If Not groupSID.IsAccountSid Then
                             ' surprise! A group that has permission but has no group name
-                            SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("GroupName={0} is groupSecurityID={1}", groupName, groupSID.Value), True, True)
+                            MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GroupName={0} is groupSecurityID={1}", groupName, groupSID.Value), True, True)
                         End If
                     End If
                 Catch ex As Exception
-                    If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(SPIException.SPI_ExceptionMessage(ex), True, True)
+                    If MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXException.MELRADEX_ExceptionMessage(ex), True, True)
                 End Try
             Next
 
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
         Finally
             GetUserGroups = StaticGroupString.ToString
-            SPIMsgManager.cSPI.cSPILog.InsertMsg("UserId and Groups=" & StaticGroupString.ToString, True, True)
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg("UserId and Groups=" & StaticGroupString.ToString, True, True)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
 
     End Function
@@ -1101,12 +1101,12 @@ move_data:  ' move data to output variables
     '
     '   NOTES:      'cSyncCommon.cSyncDBAccess' must be set with the database to access
     Public Sub VerifySecurityRecords()
-        Dim intSPIMsgId As Integer
-        Dim sr As SPIDBTables.SecurityRow
+        Dim intMELRADEXMsgId As Integer
+        Dim sr As MELRADEXDBTables.SecurityRow
         Dim strMyUser As String
 
         Try
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.VerifySecurityRecords", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.VerifySecurityRecords", -2)
 
 
             strMyUser = ""
@@ -1114,7 +1114,7 @@ move_data:  ' move data to output variables
             For Each sr In cSyncDBAccess.Tables.Security.Rows
                 If Not DecryptSID(strMyUser, sr) Then
                     ' Problem encountered, skip it
-                    SPIMsgManager.cSPI.SPI_LogEvent(SPIMsgManager.SPI_Msg(3887) & "Group=" & sr.GroupName, EventLogEntryType.Warning, 0)
+                    MELRADEXMsgManager.cMELRADEX.MELRADEX_LogEvent(MELRADEXMsgManager.MELRADEX_Msg(3887) & "Group=" & sr.GroupName, EventLogEntryType.Warning, 0)
                     sr.Delete()
                     Continue For
                 End If
@@ -1134,14 +1134,14 @@ move_data:  ' move data to output variables
             Exit Sub
 
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
 
         End Try
 
     End Sub
 
     Public Shared Function GroupNameDisplayFromSID(ByVal GroupName As String) As String
-        Dim snu As SPIEnumLib.WinAPIs.SID_NAME_USE
+        Dim snu As MELRADEXEnumLib.WinAPIs.SID_NAME_USE
         Dim ptrSid As IntPtr = IntPtr.Zero
         Try
             If GroupName.StartsWith("<<") Then
@@ -1150,14 +1150,14 @@ move_data:  ' move data to output variables
                 Dim groupSid As String = GroupName.Substring(idxSidStart + 2)
                 If idxSidStart > 2 Then groupDomainName = GroupName.Substring(2, idxSidStart - 2)
 
-                If Not SPIEnumLib.WinAPIs.ConvertStringSidToSid(groupSid, ptrSid) Then
-                    SPIMsgManager.cSPI.SPI_ErrAttach(0, "", True, False, Err.LastDllError, False, 0, 0, Nothing, "")
+                If Not MELRADEXEnumLib.WinAPIs.ConvertStringSidToSid(groupSid, ptrSid) Then
+                    MELRADEXMsgManager.cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, Err.LastDllError, False, 0, 0, Nothing, "")
                     GroupNameDisplayFromSID = Replace(GroupName, "/", "\")
                 End If
                 Dim strNamePrimary As New System.Text.StringBuilder(256)
                 Dim strNameDomain As New System.Text.StringBuilder(256)
                 ' get the display name
-                If SPIEnumLib.WinAPIs.LookupAccountSid(Nothing, ptrSid, strNamePrimary, 255, strNameDomain, 255, snu) Then
+                If MELRADEXEnumLib.WinAPIs.LookupAccountSid(Nothing, ptrSid, strNamePrimary, 255, strNameDomain, 255, snu) Then
                     If Len(groupDomainName) > 0 Then
                         Return groupDomainName & "\" & strNamePrimary.ToString
                     ElseIf strNameDomain.Length > 0 Then
@@ -1166,18 +1166,18 @@ move_data:  ' move data to output variables
                         Return strNamePrimary.ToString
                     End If
                 Else
-                    SPIMsgManager.cSPI.SPI_ErrAttach(0, "", True, False, Err.LastDllError, False, 0, 0, Nothing, "")
+                    MELRADEXMsgManager.cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, Err.LastDllError, False, 0, 0, Nothing, "")
                     Return Replace(GroupName, "/", "\")
                 End If
             Else
                 Return Replace(GroupName, "/", "\")
             End If
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Return Replace(GroupName, "/", "\")
         Finally
             If Not ptrSid.Equals(IntPtr.Zero) Then
-                SPIEnumLib.WinAPIs.LocalFree(ptrSid)
+                MELRADEXEnumLib.WinAPIs.LocalFree(ptrSid)
                 ptrSid = IntPtr.Zero
             End If
         End Try
@@ -1195,22 +1195,22 @@ move_data:  ' move data to output variables
     '
     '   NOTES:      [None]
     '
-    Public Sub New(ByVal clsSPI As SPICommon, ByVal clsSyncCommon As SyncCommon)
-        Dim intSPIMsgId As Integer
+    Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal clsSyncCommon As SyncCommon)
+        Dim intMELRADEXMsgId As Integer
         Try
-            SPIMsgManager.cSPI = clsSPI
+            MELRADEXMsgManager.cMELRADEX = clsMELRADEX
 
-            intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.New", -2)
+            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.New", -2)
 
             ' Save passed classes for future access
             cSyncCommon = clsSyncCommon
             cSyncDBAccess = cSyncCommon.cSyncDBAccess
 
         Catch ex As Exception
-            SPIMsgManager.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
         End Try
     End Sub
 
@@ -1224,9 +1224,9 @@ move_data:  ' move data to output variables
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                Dim intSPIMsgId As Integer
+                Dim intMELRADEXMsgId As Integer
                 Try
-                    intSPIMsgId = SPIMsgManager.cSPI.SPI_RoutinePush("SyncObjSecurity.Dispose", -2)
+                    intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.Dispose", -2)
 
                     If Not (m_LockShared Is Nothing) Then
                         m_LockShared.Close()
@@ -1234,9 +1234,9 @@ move_data:  ' move data to output variables
                     End If
 
                 Catch ex As Exception
-                    SPIMsgManager.SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                    MELRADEXMsgManager.MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                 Finally
-                    SPIMsgManager.cSPI.SPI_RoutinePop(intSPIMsgId)
+                    MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
                 End Try
             End If
         End If

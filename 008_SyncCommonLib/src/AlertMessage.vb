@@ -1,5 +1,5 @@
 Imports System.Text
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports SyncDBLib
 Imports DorleTra
 Imports MELRADEXEnumLib

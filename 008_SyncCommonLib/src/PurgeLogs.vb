@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports SyncDBLib
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 ''' -----------------------------------------------------------------------------
 ''' <summary>
 ''' Creates a PurgeLogs object 

@@ -4,11 +4,11 @@ Option Explicit On
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media.Imaging
-Imports SPIEnumLib.SPIEnums
-Imports DorleTra.SPICommon
-Imports SPIWPFLib
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXWPFLib
 Imports SyncCommonLib.Globals
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports ValriRiaLib
 
 
@@ -26,7 +26,7 @@ Public Class CancelJobDialog
         Dim o As Integer
         Try
             Dim ret_val As SyncCancelChoices 'return value
-            o = cSPI.SPI_RoutinePush(ModuleName & ".GetUserResponse", -2)
+            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetUserResponse", -2)
             ' This runs after the Initialized handler, so it replaces any icon set there.
             Icon = frmStatus.Icon 'set cancel icon the same as the status window
             ' ShowDialog throws if the window is already visible, so the dialog is hidden first.
@@ -34,7 +34,7 @@ Public Class CancelJobDialog
             If IsMonitor Then
                 ' Hidden rather than Collapsed keeps the option's layout space.
                 Me.optSkipRelation.Visibility = Visibility.Hidden
-                Me.optCancelJob.Content = SPI_Msg(5340)
+                Me.optCancelJob.Content = MELRADEX_Msg(5340)
             End If
             If Not IsMonitor Then
                 If g_CurrentStatus.JobStatus.JobType = SyncObjectTypes.SyncJob Then
@@ -67,7 +67,7 @@ Public Class CancelJobDialog
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
             ' Pop in Finally keeps it paired with the Push even when an exception is thrown.
-            cSPI.SPI_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(o)
         End Try
     End Function
 
@@ -76,10 +76,10 @@ Public Class CancelJobDialog
 		Me.Close()
 	End Sub
 
-    Private Sub SPICancelJob_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub MELRADEXCancelJob_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         Dim o As Integer
         Try
-            o = cSPI.SPI_RoutinePush(ModuleName & ".SPICancelJob_Closing", -2)
+            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Closing", -2)
             ' While the window is disabled, closing is refused, so the dialog cannot be dismissed
             ' in that state.
             If Not Me.IsEnabled Then
@@ -88,42 +88,42 @@ Public Class CancelJobDialog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(o)
         End Try
     End Sub
 
-    Private Sub SPICancelJob_Initialized(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Initialized
+    Private Sub MELRADEXCancelJob_Initialized(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Initialized
         Dim o As Integer
         Try
-            o = cSPI.SPI_RoutinePush(ModuleName & ".SPICancelJob_Initialized", -2)
-            If cSPI.ProductCategory = ProductCategories.MProSyncStatusD Then
+            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Initialized", -2)
+            If cMELRADEX.ProductCategory = ProductCategories.MProSyncStatusD Then
                 Dim iconUri As New Uri("pack://application:,,,/SyncStatusD;component/Graphics/MProSyncStatusD.ico", UriKind.RelativeOrAbsolute)
                 Me.Icon = BitmapFrame.Create(iconUri)
             End If
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(o)
         End Try
     End Sub
 
-    Private Sub SPICancelJob_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub MELRADEXCancelJob_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Dim o As Integer
         Try
-            o = cSPI.SPI_RoutinePush(ModuleName & ".SPICancelJob_Loaded", -2)
+            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Loaded", -2)
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetPanelToTheme(Me.panelPage, Nothing, Nothing, Nothing, True, True, False)
             If g_UsesLocking Then
                 chkPreserveLocks.Visibility = Visibility.Visible
             End If
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(o)
         End Try
     End Sub
 
-    Private Sub SPICancelJob_SizeChanged(ByVal sender As Object, ByVal e As System.Windows.SizeChangedEventArgs) Handles Me.SizeChanged
+    Private Sub MELRADEXCancelJob_SizeChanged(ByVal sender As Object, ByVal e As System.Windows.SizeChangedEventArgs) Handles Me.SizeChanged
         WPFScreen.FitOntoScreen(Me, e)
     End Sub
 

@@ -580,13 +580,13 @@ Public Class MELRADEXSql
     ''' the underlying enumeration functions.</param>
     ''' <remarks>Returns one instance for every index against the bLocalOnly enumeration.</remarks>
     Public Function EnumerateSQLServers(ByVal Index As Integer, Optional ByVal bLocalOnly As Boolean = False, _
-                                        Optional ByVal bReset As Boolean = False) As SPISQLServer
+                                        Optional ByVal bReset As Boolean = False) As MELRADEXSQLServer
         ' Returns Nothing once Index passes the last row, which marks the end. Example: 3
         ' servers give results for Index 0, 1 and 2, and Nothing for 3. The table is built on
         ' first use and reused, so bLocalOnly only counts when the table is built, on the
         ' first call or with bReset.
         Dim ri As Integer
-        Dim rtn As SPISQLServer = Nothing
+        Dim rtn As MELRADEXSQLServer = Nothing
         Dim dr As DataRow
 
         Try
@@ -602,7 +602,7 @@ Public Class MELRADEXSql
             If Index < m_dtSQLServers.Rows.Count Then
                 dr = m_dtSQLServers.Rows(Index)
 
-                rtn = New SPISQLServer
+                rtn = New MELRADEXSQLServer
                 rtn.Name = dr.Item("Name").ToString
                 rtn.Server = dr.Item("Server").ToString
                 rtn.Instance = dr.Item("Instance").ToString
@@ -627,9 +627,9 @@ Public Class MELRADEXSql
     Public Sub EnumerateSQLServers(ByRef Request As BrowseRequest)
         Dim ri As Integer
         Dim RetCount As Integer = 0
-        Dim rtn As SPISQLServer
+        Dim rtn As MELRADEXSQLServer
         Dim dr As DataRow
-        Dim sqlSrvs As New List(Of SPISQLServer)
+        Dim sqlSrvs As New List(Of MELRADEXSQLServer)
 
         Try
             ri = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSql.EnumerateSQLServers", -2)
@@ -661,7 +661,7 @@ Public Class MELRADEXSql
                 dr = m_dtSQLServers.Rows(m_SQLdtIndex)
 
                 '--- Create the data structure to send back
-                rtn = New SPISQLServer
+                rtn = New MELRADEXSQLServer
                 rtn.Name = dr.Item("Name").ToString
                 rtn.Server = dr.Item("Server").ToString
                 rtn.Instance = dr.Item("Instance").ToString

@@ -3,18 +3,18 @@ using System.Data;
 using System.Linq;
 using SyncDBLib;
 using SyncCommonLib;
-using SPILicenseLib4;
+using MELRADEXLicenseLib4;
 using DorleTra;
 using System.IO;
-using SPIEnumLib;
-using SPILicenseLib4.Interfaces;
-using SPIDBLib4;
+using MELRADEXEnumLib;
+using MELRADEXLicenseLib4.Interfaces;
+using MELRADEXDBLib4;
 using System.Windows.Forms;
 using System.Windows;
 
 namespace SyncUtilLib
 {
-    partial class SPISyncUtil
+    partial class MELRADEXSyncUtil
     {
         bool AskToUpgrade(int UpgradeFrom, bool NewDatabase = true)
         {
@@ -22,7 +22,7 @@ namespace SyncUtilLib
             bool AskToUpgradeTr = false;
             try
             {
-                lExecID = SPIMsgManager4.cSPI.SPI_RoutinePush("SPISyncUtil.AskToUpgrade");
+                lExecID = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.AskToUpgrade");
 
                 m_CopyFromExistingDB = false;
 
@@ -31,21 +31,21 @@ namespace SyncUtilLib
                     m_CopyToExistingDB = false;
                     
                     //open a new DB first
-                    if (Globals.g_WPFThemes.DisplayConfirm(string.Format(SPIMsgManager4.SPI_Msg(3254), SPIMsgManager4.cSPI.ProductName) + SPIMsgManager4.SPI_Msg(5615) + SPIMsgManager4.SPI_Msg(6242) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(5617)) == false)
+                    if (Globals.g_WPFThemes.DisplayConfirm(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3254), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(5615) + MELRADEXMsgManager4.MELRADEX_Msg(6242) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5617)) == false)
                     {
                         return AskToUpgradeTr;
                     }
                     if(UpgradeFrom< m_CurrentDBVersion)
                     {
-                        m_CopyFromExistingDB = Globals.g_WPFThemes.DisplayConfirm(SPIMsgManager4.SPI_Msg(6243) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(6244) + SPIMsgManager4.SPI_Msg(6245));
+                        m_CopyFromExistingDB = Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(6243) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(6244) + MELRADEXMsgManager4.MELRADEX_Msg(6245));
                     }
-                    if (Globals.g_WPFThemes.DisplayConfirm(SPIMsgManager4.SPI_Msg(5618) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(6246) + SPIMsgManager4.SPI_Msg(6247) + SPIMsgManager4.SPI_Msg(6248)))
+                    if (Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(5618) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(6246) + MELRADEXMsgManager4.MELRADEX_Msg(6247) + MELRADEXMsgManager4.MELRADEX_Msg(6248)))
                     {
                         // OpenDatabase works on Globals.cAdoNet, so the current connection is set
                         // aside and a fresh object is put in its place for the form to fill. The
                         // next lines read the choice back from that object.
-                        SPIAdoNet mycAdoNet = Globals.cAdoNet;
-                        Globals.cAdoNet = new SPIAdoNet(SPIMsgManager4.cSPI);
+                        MELRADEXAdoNet mycAdoNet = Globals.cAdoNet;
+                        Globals.cAdoNet = new MELRADEXAdoNet(MELRADEXMsgManager4.cMELRADEX);
                         OpenDatabase frmOpenDatabase = new OpenDatabase();
                         SetWinOwner(frmOpenDatabase);
                         frmOpenDatabase.OpenExistingDB();
@@ -73,7 +73,7 @@ namespace SyncUtilLib
                         // The object filled by the form is kept for the probe, and the original
                         // connection is put back. Later code then still sees the database that was
                         // open before the prompt.
-                        SPIAdoNet myNewAdoNet = Globals.cAdoNet;
+                        MELRADEXAdoNet myNewAdoNet = Globals.cAdoNet;
                         Globals.cAdoNet = mycAdoNet;
                         // If both the Jet path and the SQL database name are empty, the form
                         // returned no target. The temporary object is disposed and the upgrade is
@@ -81,7 +81,7 @@ namespace SyncUtilLib
                         if (string.IsNullOrEmpty(m_NewDataSource) && string.IsNullOrEmpty(m_NewSQLDatabase))
                         {
                             myNewAdoNet.Dispose(); myNewAdoNet = null;
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg("No Connect String returned from form.", true, true);
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("No Connect String returned from form.", true, true);
                             return AskToUpgradeTr;
                         }
 
@@ -116,7 +116,7 @@ namespace SyncUtilLib
                                         // error text and stops the scan.
                                         if (!Microsoft.VisualBasic.Information.IsDBNull(MyRow["TABLE_SCHEMA"]))
                                         {
-                                            strError = SPIMsgManager4.SPI_Msg(5612);
+                                            strError = MELRADEXMsgManager4.MELRADEX_Msg(5612);
                                             break;
                                         }
                                     }
@@ -139,7 +139,7 @@ namespace SyncUtilLib
                                 }
                                 else
                                 {
-                                    strError = SPIMsgManager4.SPI_Msg(5612);
+                                    strError = MELRADEXMsgManager4.MELRADEX_Msg(5612);
                                 }
                             }
                             // Copying into an empty existing target always means copying from the
@@ -151,8 +151,8 @@ namespace SyncUtilLib
                         }
                         catch (Exception Ex)
                         {
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg("Unable to use existing database", true, true);
-                            strError = SPIMsgManager4.SPI_Msg(5613) + SPIException.SPI_ExceptionMessage(Ex);
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Unable to use existing database", true, true);
+                            strError = MELRADEXMsgManager4.MELRADEX_Msg(5613) + MELRADEXException.MELRADEX_ExceptionMessage(Ex);
                         }
                         finally
                         {
@@ -175,7 +175,7 @@ namespace SyncUtilLib
                     {
                         // The empty branch means "continue". Only a declined prompt leaves the
                         // method.
-                        if (Globals.g_WPFThemes.DisplayConfirm(SPIMsgManager4.SPI_Msg(6249) + SPIMsgManager4.SPI_Msg(6250) + SPIMsgManager4.SPI_Msg(6251) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(957) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(5617)))
+                        if (Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(6249) + MELRADEXMsgManager4.MELRADEX_Msg(6250) + MELRADEXMsgManager4.MELRADEX_Msg(6251) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(957) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5617)))
                         {
                         }
                         else
@@ -187,7 +187,7 @@ namespace SyncUtilLib
                     {
                         if (m_NewDBFormat == "Jet")
                         {
-                            if (Globals.g_WPFThemes.DisplayConfirm(SPIMsgManager4.SPI_Msg(5619) + SPIMsgManager4.SPI_Msg(956) + SPIMsgManager4.SPI_Msg(957) + string.Format(SPIMsgManager4.SPI_Msg(3255), SPIMsgManager4.cSPI.ProductName) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(5617)))
+                            if (Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(5619) + MELRADEXMsgManager4.MELRADEX_Msg(956) + MELRADEXMsgManager4.MELRADEX_Msg(957) + string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3255), MELRADEXMsgManager4.cMELRADEX.ProductName) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5617)))
                             {
                             }
                             else
@@ -195,7 +195,7 @@ namespace SyncUtilLib
                                 return AskToUpgradeTr;
                             }
                         }
-                        else if (Globals.g_WPFThemes.DisplayConfirm(SPIMsgManager4.SPI_Msg(5621) + SPIMsgManager4.SPI_Msg(5622) + SPIMsgManager4.SPI_Msg(957) + string.Format(SPIMsgManager4.SPI_Msg(3255), SPIMsgManager4.cSPI.ProductName) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(5617)))
+                        else if (Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(5621) + MELRADEXMsgManager4.MELRADEX_Msg(5622) + MELRADEXMsgManager4.MELRADEX_Msg(957) + string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3255), MELRADEXMsgManager4.cMELRADEX.ProductName) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5617)))
                         {
                         }
                         else
@@ -209,7 +209,7 @@ namespace SyncUtilLib
                     // When the database is not new, the current database itself is the target, so
                     // no new one is created below.
                     m_CopyToExistingDB = true;
-                    if (Globals.g_WPFThemes.DisplayConfirm(string.Format(SPIMsgManager4.SPI_Msg(3254), SPIMsgManager4.cSPI.ProductName) + SPIMsgManager4.SPI_Msg(960) + string.Format(SPIMsgManager4.SPI_Msg(5623), SPIMsgManager4.cSPI.ProductName) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(959)) == false)
+                    if (Globals.g_WPFThemes.DisplayConfirm(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3254), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(960) + string.Format(MELRADEXMsgManager4.MELRADEX_Msg(5623), MELRADEXMsgManager4.cMELRADEX.ProductName) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(959)) == false)
                     {
                         return AskToUpgradeTr;
                     }
@@ -220,10 +220,10 @@ namespace SyncUtilLib
                 if (m_CopyFromExistingDB && !m_CopyToExistingDB)
                 {
                     //Create the new database and header information.
-                    SPIAdoNet mycAdoNet = Globals.cAdoNet;
+                    MELRADEXAdoNet mycAdoNet = Globals.cAdoNet;
                     // The temporary connection starts from the current Register values and
                     // connection info. CreateNewDB then opens with those settings.
-                    Globals.cAdoNet = new SPIAdoNet(SPIMsgManager4.cSPI);
+                    Globals.cAdoNet = new MELRADEXAdoNet(MELRADEXMsgManager4.cMELRADEX);
                     Globals.cAdoNet.Register1 = mycAdoNet.Register1;
                     Globals.cAdoNet.Register2 = mycAdoNet.Register2;
                     Globals.cAdoNet.SaveConnectionInfo("", mycAdoNet.SQLFailoverPartner, mycAdoNet.JetPath, mycAdoNet.SQLServerName, mycAdoNet.SQLDBName);
@@ -235,12 +235,12 @@ namespace SyncUtilLib
 
                     // As with opening, the form leaves its result in Globals.cAdoNet. It is taken
                     // from there and the original connection is restored.
-                    SPIAdoNet myNewAdoNet = Globals.cAdoNet;
+                    MELRADEXAdoNet myNewAdoNet = Globals.cAdoNet;
                     Globals.cAdoNet = mycAdoNet;
                     // Empty Jet path and empty SQL name mean the create form was cancelled.
                     if (string.IsNullOrEmpty(myNewAdoNet.JetPath) && string.IsNullOrEmpty(myNewAdoNet.SQLDBName))
                     {
-                        SPIMsgManager4.cSPI.cSPILog.InsertMsg("No Connect String returned from form.", true, true);
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("No Connect String returned from form.", true, true);
                         myNewAdoNet.Dispose(); myNewAdoNet = null;
                         return AskToUpgradeTr;
                     }
@@ -280,14 +280,14 @@ namespace SyncUtilLib
             }
             catch (Exception Ex)
             {
-                SPIMsgManager4.SPI_AssertNotify(Ex, "", "", Microsoft.VisualBasic.MsgBoxStyle.Critical);
+                MELRADEXMsgManager4.MELRADEX_AssertNotify(Ex, "", "", Microsoft.VisualBasic.MsgBoxStyle.Critical);
             }
             finally
             {
                 // The welcome message is cleared on every exit, including early returns and
                 // exceptions.
                 m_WelcomeForm.SetMessage("");
-                SPIMsgManager4.cSPI.SPI_RoutinePop(lExecID);
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecID);
             }
             return AskToUpgradeTr;
         }
@@ -297,7 +297,7 @@ namespace SyncUtilLib
             get
             {
                 string LastErrorMessageRet = null;
-                LastErrorMessageRet = SPIMsgManager4.cSPI.SPIErr_Description;
+                LastErrorMessageRet = MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description;
                 return LastErrorMessageRet;
             }
         }
@@ -307,12 +307,12 @@ namespace SyncUtilLib
         /// then its column pairs, then CreateRelationshipFinish, in that order. The parameters are
         /// passed by ref, so the same locals are reassigned before each call.
         /// </summary>
-        private void SPI_CreateDBRelationships(SPIAdoXUtility clsADOX)
+        private void MELRADEX_CreateDBRelationships(MELRADEXAdoXUtility clsADOX)
         {
             int lExecId = 0;
                 try
                 {
-                lExecId = SPIMsgManager4.cSPI.SPI_RoutinePush("SPISyncUtil.SPI_CreateDBRelationships");
+                lExecId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.SPI_CreateDBRelationships");
                 string strTable = null;
                 string strKeyName = null;
                 int lKeyType = 0;
@@ -324,8 +324,8 @@ namespace SyncUtilLib
 
                 // The status line names the table being linked, so a failure can be tied to the
                 // relationship in progress.
-                string strStatus = SPIMsgManager4.SPI_Msg(2137) + "AgentConfigs";
-                SPI_CreateDBStatus(ref strStatus);
+                string strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "AgentConfigs";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "AgentConfigs";
                 strKeyName = "ServersAgentConfigs";
                 lKeyType = 2;
@@ -338,8 +338,8 @@ namespace SyncUtilLib
                 clsADOX.CreateRelationshipColumn(ref strColumn, ref strRelatedColumn);
                 clsADOX.CreateRelationshipFinish();
 
-                strStatus = SPIMsgManager4.SPI_Msg(2137) + "ArchiveRuleIntervals";
-                SPI_CreateDBStatus(ref strStatus);
+                strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "ArchiveRuleIntervals";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "ArchiveRuleIntervals";
                 strKeyName = "ArchiveRulesArchiveRuleIntervals";
                 lKeyType = 2;
@@ -352,8 +352,8 @@ namespace SyncUtilLib
                 clsADOX.CreateRelationshipColumn(ref strColumn, ref strRelatedColumn);
                 clsADOX.CreateRelationshipFinish();
 
-                strStatus = SPIMsgManager4.SPI_Msg(2137) + "JobDefinitions";
-                SPI_CreateDBStatus(ref strStatus);
+                strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "JobDefinitions";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "JobDefinitions";
                 strKeyName = "{58229F12-ACF9-11D3-9BE8-0050DA6BFA5E}";
                 lKeyType = 2;
@@ -381,8 +381,8 @@ namespace SyncUtilLib
                 clsADOX.CreateRelationshipColumn(ref strColumn, ref strRelatedColumn);
                 clsADOX.CreateRelationshipFinish();
 
-                strStatus = SPIMsgManager4.SPI_Msg(2137) + "MonitorIntervals";
-                SPI_CreateDBStatus(ref strStatus);
+                strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "MonitorIntervals";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "MonitorIntervals";
                 strKeyName = "{58229F17-ACF9-11D3-9BE8-0050DA6BFA5E}";
                 lKeyType = 2;
@@ -395,8 +395,8 @@ namespace SyncUtilLib
                 clsADOX.CreateRelationshipColumn(ref strColumn, ref strRelatedColumn);
                 clsADOX.CreateRelationshipFinish();
 
-                strStatus = SPIMsgManager4.SPI_Msg(2137) + "RelationRulePaths";
-                SPI_CreateDBStatus(ref strStatus);
+                strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "RelationRulePaths";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "RelationRulePaths";
                 strKeyName = "{58229F13-ACF9-11D3-9BE8-0050DA6BFA5E}";
                 lKeyType = 2;
@@ -409,8 +409,8 @@ namespace SyncUtilLib
                 clsADOX.CreateRelationshipColumn(ref strColumn, ref strRelatedColumn);
                 clsADOX.CreateRelationshipFinish();
 
-                strStatus = SPIMsgManager4.SPI_Msg(2137) + "RelationRules";
-                SPI_CreateDBStatus(ref strStatus);
+                strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "RelationRules";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "RelationRules";
                 strKeyName = "{58229F14-ACF9-11D3-9BE8-0050DA6BFA5E}";
                 lKeyType = 2;
@@ -423,8 +423,8 @@ namespace SyncUtilLib
                 clsADOX.CreateRelationshipColumn(ref strColumn, ref strRelatedColumn);
                 clsADOX.CreateRelationshipFinish();
 
-                strStatus = SPIMsgManager4.SPI_Msg(2137) + "RootPaths";
-                SPI_CreateDBStatus(ref strStatus);
+                strStatus = MELRADEXMsgManager4.MELRADEX_Msg(2137) + "RootPaths";
+                MELRADEX_CreateDBStatus(ref strStatus);
                 strTable = "RootPaths";
                 strKeyName = "{58229F15-ACF9-11D3-9BE8-0050DA6BFA5E}";
                 lKeyType = 2;
@@ -441,12 +441,12 @@ namespace SyncUtilLib
             {
                 // The error is attached for logging and then rethrown, so the caller sees the
                 // failure and can stop creating the database.
-                SPIMsgManager4.SPI_AssertErrAttach(Ex, "", "");
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(Ex, "", "");
                 throw;
             }
             finally
             {
-                SPIMsgManager4.cSPI.SPI_RoutinePop(lExecId);
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecId);
             }
         }
 
@@ -454,13 +454,13 @@ namespace SyncUtilLib
         /// Creates the stored queries in the ADOX catalog. For each, the parameter name and type
         /// arrays run in parallel, so they must have the same length and order.
         /// </summary>
-        private void SPI_CreateDBQueries(SPIAdoXUtility clsADOX)
+        private void MELRADEX_CreateDBQueries(MELRADEXAdoXUtility clsADOX)
         {
             int lExecId = 0;
             ADOX.Catalog DBCatalog;
             try
             {
-                lExecId = SPIMsgManager4.cSPI.SPI_RoutinePush("SPISyncUtil.SPI_CreateDBQueries");
+                lExecId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.SPI_CreateDBQueries");
                 DBCatalog = clsADOX.DBCatalog;
                 var ntextLength = "NText(" + Globals.cAdoNet.get_MaxTextLengthNum(false) + ")";
                 SyncCommon.SureSyncSQL sqlQuery;
@@ -490,19 +490,19 @@ namespace SyncUtilLib
             }
             catch (Exception Ex)
             {
-                SPIMsgManager4.SPI_AssertErrAttach(Ex, "", "");
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(Ex, "", "");
                 throw;
             }
             finally
             {
                 DBCatalog = null;
-                SPIMsgManager4.cSPI.SPI_RoutinePop(lExecId);
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecId);
             }
         }
         /// <summary>
         /// Status updates are dropped when no welcome form is set.
         /// </summary>
-        private void SPI_CreateDBStatus(ref string StatusMsg)
+        private void MELRADEX_CreateDBStatus(ref string StatusMsg)
         {
             if (m_WelcomeForm != null)
             {
@@ -532,7 +532,7 @@ namespace SyncUtilLib
             try
             {
 
-                lExecId = SPIMsgManager4.cSPI.SPI_RoutinePush("SPISyncUtil.CopyDatabasePrepare");
+                lExecId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.CopyDatabasePrepare");
                 // Cancel state, counters and the start time are reset, so a previous copy does not
                 // leak into this one.
                 Globals.CancelRequested = false;
@@ -552,7 +552,7 @@ namespace SyncUtilLib
                 Globals.cOldAdoNet = Globals.cAdoNet;
                 if (Globals.cOldAdoNet == null)
                 {
-                    Globals.cOldAdoNet = new SPIAdoNet(SPIMsgManager4.cSPI);
+                    Globals.cOldAdoNet = new MELRADEXAdoNet(MELRADEXMsgManager4.cMELRADEX);
                     Globals.cOldAdoNet.ConnectionPooling = false;
                     Globals.cOldAdoNet.SaveConnectionInfo("", "", "");
                     bool IsOpen = false;
@@ -575,7 +575,7 @@ namespace SyncUtilLib
                 // Globals.cAdoNet is replaced by a new, empty object. The CopyPrep methods fill it
                 // with the target settings and open it.
                 Globals.cAdoNet = null;
-                Globals.cAdoNet = new SPIAdoNet(SPIMsgManager4.cSPI);
+                Globals.cAdoNet = new MELRADEXAdoNet(MELRADEXMsgManager4.cMELRADEX);
 
                 // The source type and m_NewDBFormat choose one of four preparation paths.
                 if (Globals.cOldAdoNet.IsJet)
@@ -613,7 +613,7 @@ namespace SyncUtilLib
                 // A failed initialisation is recorded as error 1003.
                 if (!InitializeNewDB(ref IsUpgrade))
                 {
-                    SPIMsgManager4.cSPI.SPI_ErrAttach(1003, SPIMsgManager4.SPI_Msg(964));
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(1003, MELRADEXMsgManager4.MELRADEX_Msg(964));
                 }
 
                 // Constraint checks on the table set are turned off for the copy that follows.
@@ -621,12 +621,12 @@ namespace SyncUtilLib
             }
             catch (Exception Ex)
             {
-                SPIMsgManager4.SPI_AssertErrAttach(Ex, "", "");
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(Ex, "", "");
                 throw;
             }
             finally
             {
-                SPIMsgManager4.cSPI.SPI_RoutinePop(lExecId);
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecId);
             }
         }
         /// <summary>
@@ -639,7 +639,7 @@ namespace SyncUtilLib
             int lExecId = 0;
             try
             {
-                lExecId = SPIMsgManager4.cSPI.SPI_RoutinePush("SPISyncUtil.CopyPrepJetToJet");
+                lExecId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.CopyPrepJetToJet");
                 m_OldDataSource = Globals.cOldAdoNet.JetPath;
                 // The old path is expected to contain a dot. The text from the last dot on is
                 // replaced by the suffix. For example, C:\Data\Sync.mdb with the default suffix
@@ -665,11 +665,11 @@ namespace SyncUtilLib
                         if (System.IO.File.Exists(m_BackupDBPath))
                         {
                             //'Backup file exists... let's preserve it
-                            if (!(Globals.g_WPFThemes.DisplayConfirm(SPIMsgManager4.SPI_Msg(5625) + m_BackupDBPath + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(5626))))
+                            if (!(Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(5625) + m_BackupDBPath + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5626))))
                             {
                                 // A declined overwrite is recorded as error 1001. The existing
                                 // backup is then deleted.
-                                SPIMsgManager4.cSPI.SPI_ErrAttach(1001, SPIMsgManager4.SPI_Msg(963));
+                                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(1001, MELRADEXMsgManager4.MELRADEX_Msg(963));
                             }
                             Globals.DeleteFileWithRetry(m_BackupDBPath);
                         }
@@ -684,8 +684,8 @@ namespace SyncUtilLib
                         Globals.DeleteFileWithRetry(m_NewDataSource);
                     }
 
-                    string strStatus = SPIMsgManager4.SPI_Msg(3241);
-                    SPI_CreateDBStatus(ref strStatus);
+                    string strStatus = MELRADEXMsgManager4.MELRADEX_Msg(3241);
+                    MELRADEX_CreateDBStatus(ref strStatus);
 
                     Globals.cAdoNet.Register1 = "";
                     Globals.cAdoNet.Register2 = "";
@@ -718,12 +718,12 @@ namespace SyncUtilLib
             }
             catch (Exception Ex)
             {
-                SPIMsgManager4.SPI_AssertErrAttach(Ex, "", "");
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(Ex, "", "");
                 throw;
             }
             finally
             {
-                SPIMsgManager4.cSPI.SPI_RoutinePop(lExecId);
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecId);
             }
         }
     }

@@ -1,7 +1,7 @@
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using DorleTra;
-using SPIDBLib4;
+using MELRADEXDBLib4;
 using MELRADEXEnumLib;
 using MELRADEXLicenseLib4;
 using SyncDBLib;

@@ -13,11 +13,11 @@ using BackgroundWorker = System.ComponentModel.BackgroundWorker;
 using File = System.IO.File;
 using DorleTra;
 using System.Runtime.InteropServices;
-using static DorleTra.SPICommon;
+using static DorleTra.MELRADEXCommon;
 
 namespace SyncUtilLib
 {
-	public partial class SPISyncUtil : IDisposable
+	public partial class MELRADEXSyncUtil : IDisposable
 	{
 		/// <summary>
 		/// Returns true when the open database is at version 31 or later and is current or was
@@ -126,7 +126,7 @@ namespace SyncUtilLib
 						{
 							// Without a user interface the older database is accepted as valid and
 							// nothing is upgraded.
-							if (SPIMsgManager4.cSPI.NoUserInterface)
+							if (MELRADEXMsgManager4.cMELRADEX.NoUserInterface)
 							{
 								return result;
 							}
@@ -148,20 +148,20 @@ namespace SyncUtilLib
 									result = false;
 									// The outer catch handles this exception, so the caller sees
 									// false, not the exception.
-									throw new ApplicationException(SPIMsgManager4.SPI_Msg(5597), m_CopyError);
+									throw new ApplicationException(MELRADEXMsgManager4.MELRADEX_Msg(5597), m_CopyError);
 								}
 								return true;
 							}
 						}
 					}
 					result = false;
-					Globals.g_WPFThemes.DisplayAlert(string.Format(SPIMsgManager4.SPI_Msg(5598), SPIMsgManager4.cSPI.ProductName, SPIMsgManager4.cSPI.ProductName) + SPIMsgManager4.SPI_Msg(921));
+					Globals.g_WPFThemes.DisplayAlert(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(5598), MELRADEXMsgManager4.cMELRADEX.ProductName, MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(921));
 					return result;
 				}
 				catch (Exception ex)
 				{
 					ProjectData.SetProjectError(ex);
-					Globals.g_WPFThemes.DebugNotify(ex, null, SPIMsgManager4.SPI_Msg(1922));
+					Globals.g_WPFThemes.DebugNotify(ex, null, MELRADEXMsgManager4.MELRADEX_Msg(1922));
 					bool result = false;
 					ProjectData.ClearProjectError();
 					return result;
@@ -193,11 +193,11 @@ namespace SyncUtilLib
 				result = 6;
 				try
 				{
-					routineLevel = SPIMsgManager4.cSPI.SPI_RoutinePush("SPISyncUtil.ValidateDB", -2);
+					routineLevel = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.ValidateDB", -2);
 					m_CopyError = null;
-					savedNoUserInterface = SPIMsgManager4.cSPI.NoUserInterface;
+					savedNoUserInterface = MELRADEXMsgManager4.cMELRADEX.NoUserInterface;
 					// Restored in the finally block, so the override lasts only for this call.
-					SPIMsgManager4.cSPI.NoUserInterface = (Prompt == PromptOptions.PromptNever);
+					MELRADEXMsgManager4.cMELRADEX.NoUserInterface = (Prompt == PromptOptions.PromptNever);
 					result = 1010;
 					int options = Options;
 					if (Globals.cAdoNet != null)
@@ -206,11 +206,11 @@ namespace SyncUtilLib
 						Globals.cAdoNet.Dispose();
 						Globals.cAdoNet = null;
 					}
-					if (!Directory.Exists(SPIMsgManager4.cSPI.SharedDataFolderForProductVersion))
+					if (!Directory.Exists(MELRADEXMsgManager4.cMELRADEX.SharedDataFolderForProductVersion))
 					{
-						Directory.CreateDirectory(SPIMsgManager4.cSPI.SharedDataFolderForProductVersion);
+						Directory.CreateDirectory(MELRADEXMsgManager4.cMELRADEX.SharedDataFolderForProductVersion);
 					}
-					Globals.cAdoNet = new SPIDBLib4.SPIAdoNet(SPIMsgManager4.cSPI);
+					Globals.cAdoNet = new MELRADEXDBLib4.MELRADEXAdoNet(MELRADEXMsgManager4.cMELRADEX);
 					Globals.cAdoNet.DBInfoFileName = DBInfoFileName;
 					Globals.cAdoNet.Register1 = Register1;
 					Globals.cAdoNet.Register2 = Register2;
@@ -233,28 +233,28 @@ namespace SyncUtilLib
 						Globals.cSyncDBAccess.Dispose();
 						Globals.cSyncDBAccess = null;
 					}
-					Globals.cSyncDBAccess = new SyncDBLib.SyncDBAccess(SPIMsgManager4.cSPI, Globals.cAdoNet);
-					Globals.cSyncCommon = new SyncCommonLib.SyncCommon(SPIMsgManager4.cSPI, true, Globals.cSyncDBAccess);
+					Globals.cSyncDBAccess = new SyncDBLib.SyncDBAccess(MELRADEXMsgManager4.cMELRADEX, Globals.cAdoNet);
+					Globals.cSyncCommon = new SyncCommonLib.SyncCommon(MELRADEXMsgManager4.cMELRADEX, true, Globals.cSyncDBAccess);
 					// With no database configured, a default Jet file in the shared data folder is
 					// assumed: folder + ProductName + ".mdb". Bit 0x10 makes the create/open
 					// question appear.
 					if (Strings.Len(JetPath) == 0 && Strings.Len(SQLDBName) == 0 && Prompt != PromptOptions.PromptAlways)
 					{
 						options |= 0x10;
-						JetPath = SPIMsgManager4.cSPI.SharedDataFolderForProductVersion;
+						JetPath = MELRADEXMsgManager4.cMELRADEX.SharedDataFolderForProductVersion;
 						try
 						{
 							if (!Directory.Exists(JetPath))
 							{
 								Directory.CreateDirectory(JetPath);
 							}
-							JetPath = JetPath + SPIMsgManager4.cSPI.ProductName + ".mdb";
+							JetPath = JetPath + MELRADEXMsgManager4.cMELRADEX.ProductName + ".mdb";
 							Globals.cAdoNet.JetPath = JetPath;
 							// Only SureBackup creates the default file here. For other programs
 							// the path is only a suggestion.
-							if (SPIMsgManager4.cSPI.SPIProgramId == SPIProgramIds.SureBackup && !File.Exists(JetPath))
+							if (MELRADEXMsgManager4.cMELRADEX.MELRADEXProgramId == MELRADEXProgramIds.SureBackup && !File.Exists(JetPath))
 							{
-								SPIMsgManager4.cSPI.cSPILog.InsertMsg("About to create a database.");
+								MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("About to create a database.");
 								Globals.cAdoNet.ConnectionPooling = true;
 								catalog = new Catalog();
 								catalog.Create(Globals.cAdoNet.DBConnString);
@@ -268,7 +268,7 @@ namespace SyncUtilLib
 						catch (Exception ex)
 						{
 							ProjectData.SetProjectError(ex);
-							SPIMsgManager4.SPI_AssertErrAttach(ex);
+							MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
 							// An empty path sends the loop to the prompt, unless the prompt is
 							// disabled.
 							JetPath = "";
@@ -276,10 +276,10 @@ namespace SyncUtilLib
 						}
 						// All products except the add-in are forced to show the database form
 						// after this notice.
-						if (SPIMsgManager4.cSPI.SPI_ProductId != ProductIds.SureSyncAddIn)
+						if (MELRADEXMsgManager4.cMELRADEX.MELRADEX_ProductId != ProductIds.SureSyncAddIn)
 						{
 							Prompt = PromptOptions.PromptAlways;
-							Globals.g_WPFThemes.DisplayAlert(SPIMsgManager4.SPI_Msg(5599) + SPIMsgManager4.SPI_Msg(5600) + SPIMsgManager4.SPI_Msg(5601));
+							Globals.g_WPFThemes.DisplayAlert(MELRADEXMsgManager4.MELRADEX_Msg(5599) + MELRADEXMsgManager4.MELRADEX_Msg(5600) + MELRADEXMsgManager4.MELRADEX_Msg(5601));
 						}
 					}
 
@@ -294,7 +294,7 @@ namespace SyncUtilLib
 							{
 								// Yes clears bit 4, so a new database is created. No sets it, so
 								// an existing one is opened.
-								msgBoxResult = SPIMsgManager4.cSPI.SPIMsgBox(SPIMsgManager4.SPI_Msg(3233) + "\r\n\r\n" + SPIMsgManager4.SPI_Msg(3234), MsgBoxStyle.YesNoCancel, "", MsgBoxResult.Cancel);
+								msgBoxResult = MELRADEXMsgManager4.cMELRADEX.MELRADEXMsgBox(MELRADEXMsgManager4.MELRADEX_Msg(3233) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(3234), MsgBoxStyle.YesNoCancel, "", MsgBoxResult.Cancel);
 								if (msgBoxResult == MsgBoxResult.Cancel)
 								{
 									result = 1001;
@@ -309,7 +309,7 @@ namespace SyncUtilLib
 									options |= 4;
 								}
 							}
-							SPIMsgManager4.cSPI.cSPILog.InsertMsg("Getting reference to form to open/create a database.");
+							MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Getting reference to form to open/create a database.");
 							OpenDatabase openDatabase = new OpenDatabase();
 							SetWinOwner(openDatabase);
 							setLockFolder = true;
@@ -326,35 +326,35 @@ namespace SyncUtilLib
 							// closed it without choosing.
 							if (Strings.Len(Globals.cAdoNet.JetPath) == 0 && Strings.Len(Globals.cAdoNet.SQLDBName) == 0)
 							{
-								SPIMsgManager4.cSPI.cSPILog.InsertMsg("No Connect String returned from form.");
+								MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("No Connect String returned from form.");
 								result = 1001;
 								return result;
 							}
 						}
 						m_AbortSyncOpen = false;
-						SPIMsgManager4.cSPI.SPI_ErrClear();
+						MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear();
 						bool openFlag = false;
 						int openResult = Globals.cAdoNet.OpenDatabase("", ref openFlag, false);
-						ErrorMsg = SPIMsgManager4.cSPI.SPIErr_Description;
+						ErrorMsg = MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description;
 						if (openResult != 0)
 						{
 							// A second character of ':' means a drive-letter path such as
 							// "C:\data". That case adds an extra message to the event log.
 							if (Strings.Len(Globals.cAdoNet.JetPath) > 0 && Operators.CompareString(Globals.cAdoNet.JetPath.Substring(1, 1), ":", false) == 0)
 							{
-								SPIMsgManager4.cSPI.SPI_LogEvent(string.Format(SPIMsgManager4.SPI_Msg(2827), SPIMsgManager4.cSPI.ProductName) + SPIMsgManager4.SPI_Msg(6489) + ErrorMsg, EventLogEntryType.Warning);
+								MELRADEXMsgManager4.cMELRADEX.MELRADEX_LogEvent(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(6489) + ErrorMsg, EventLogEntryType.Warning);
 							}
 							else
 							{
-								SPIMsgManager4.cSPI.SPI_LogEvent(string.Format(SPIMsgManager4.SPI_Msg(2827), SPIMsgManager4.cSPI.ProductName) + ErrorMsg, EventLogEntryType.Warning);
+								MELRADEXMsgManager4.cMELRADEX.MELRADEX_LogEvent(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827), MELRADEXMsgManager4.cMELRADEX.ProductName) + ErrorMsg, EventLogEntryType.Warning);
 							}
-							if (SPIMsgManager4.cSPI.NoUserInterface)
+							if (MELRADEXMsgManager4.cMELRADEX.NoUserInterface)
 							{
 								// Without a user interface the call gives up with the current
 								// result, 1010.
 								return result;
 							}
-							Globals.g_WPFThemes.DisplayAlert(string.Format(SPIMsgManager4.SPI_Msg(2827), SPIMsgManager4.cSPI.ProductName) + "\r\n" + ErrorMsg);
+							Globals.g_WPFThemes.DisplayAlert(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827), MELRADEXMsgManager4.cMELRADEX.ProductName) + "\r\n" + ErrorMsg);
 							Prompt = PromptOptions.PromptAlways;
 							options |= 16;
 							// Retries with the form forced open, so the user can pick another
@@ -367,7 +367,7 @@ namespace SyncUtilLib
 						SQLDBName = Globals.cAdoNet.SQLDBName;
 						Register1 = Globals.cAdoNet.Register1;
 						Register2 = Globals.cAdoNet.Register2;
-						SPIMsgManager4.cSPI.cSPILog.InsertMsg("Testing if this is a SureSync database.");
+						MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Testing if this is a SureSync database.");
 						try
 						{
 							object cmdResult = null;
@@ -378,7 +378,7 @@ namespace SyncUtilLib
 						catch (Exception ex)
 						{
 							ProjectData.SetProjectError(ex);
-							SPIMsgManager4.cSPI.SPI_ErrAttach(0, "", true, false, -1, false, default(EventSeverity), default(EventCategory), ex);
+							MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(0, "", true, false, -1, false, default(EventSeverity), default(EventCategory), ex);
 							catalog = new Catalog();
 							Connection connection = new Connection();
 							DbConnectionStringBuilder connBuilder = new DbConnectionStringBuilder();
@@ -393,8 +393,8 @@ namespace SyncUtilLib
 								}
 								else
 								{
-									string userName = SPILicenseLib4.SPICrypto.Symmetric.TranslateFrom(Globals.cAdoNet.Register1, 1);
-									string password = SPILicenseLib4.SPICrypto.Symmetric.TranslateFrom(Globals.cAdoNet.Register2, 2);
+									string userName = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(Globals.cAdoNet.Register1, 1);
+									string password = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(Globals.cAdoNet.Register2, 2);
 									connBuilder["uid"] = userName;
 									connBuilder["pwd"] = password;
 								}
@@ -455,7 +455,7 @@ namespace SyncUtilLib
 							{
 								// User tables without the expected schema mean a foreign database,
 								// which is rejected and never modified.
-								Globals.g_WPFThemes.DisplayAlert(string.Format(SPIMsgManager4.SPI_Msg(3252), SPIMsgManager4.cSPI.ProductName) + SPIMsgManager4.SPI_Msg(931));
+								Globals.g_WPFThemes.DisplayAlert(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3252), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(931));
 								Prompt = PromptOptions.PromptAlways;
 								options |= 16;
 								ProjectData.ClearProjectError();
@@ -475,12 +475,12 @@ namespace SyncUtilLib
 							break;
 						}
 						result = 1010;
-						if (SPIMsgManager4.cSPI.NoUserInterface)
+						if (MELRADEXMsgManager4.cMELRADEX.NoUserInterface)
 						{
 							m_AbortSyncOpen = true;
 							return result;
 						}
-						SPIMsgManager4.cSPI.cSPILog.InsertMsg("Database was not the proper version.");
+						MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Database was not the proper version.");
 						Prompt = PromptOptions.PromptAlways;
 						options |= 16;
 						// Clears the connection so the form opens blank on the next pass.
@@ -524,7 +524,7 @@ namespace SyncUtilLib
 						else
 						{
 							string setError = "";
-							Globals.cSyncDBAccess.ControlValueSet("LockFolder", SPIMsgManager4.cSPI.SPI_GetDirFromPath(SPIMsgManager4.cSPI.SPI_UNCPath(Globals.cAdoNet.JetPath), true), ref setError, "");
+							Globals.cSyncDBAccess.ControlValueSet("LockFolder", MELRADEXMsgManager4.cMELRADEX.MELRADEX_GetDirFromPath(MELRADEXMsgManager4.cMELRADEX.MELRADEX_UNCPath(Globals.cAdoNet.JetPath), true), ref setError, "");
 						}
 					}
 					result = 0;
@@ -532,8 +532,8 @@ namespace SyncUtilLib
 				catch (Exception ex)
 				{
 					ProjectData.SetProjectError(ex);
-					SPIMsgManager4.SPI_AssertErrAttach(ex);
-					ErrorMsg = string.Format(SPIMsgManager4.SPI_Msg(2827), SPIMsgManager4.cSPI.ProductName) + SPIMsgManager4.SPI_Msg(1871) + Conversions.ToString(SPIMsgManager4.cSPI.SPIErr_Number) + ", " + SPIMsgManager4.cSPI.SPIErr_Description + "  Connection=" + Globals.cAdoNet.DBConnString;
+					MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
+					ErrorMsg = string.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(1871) + Conversions.ToString(MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Number) + ", " + MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description + "  Connection=" + Globals.cAdoNet.DBConnString;
 					ProjectData.ClearProjectError();
 				}
 				finally
@@ -545,11 +545,11 @@ namespace SyncUtilLib
 						{
 							if (result == 1001)
 							{
-								SPIMsgManager4.cSPI.cSPILog.InsertMsg("Error on the DatabaseOpen. ErrNum = " + Conversions.ToString(result) + ", JetPath='" + Globals.cAdoNet.JetPath + ", SQLServerName=" + Globals.cAdoNet.SQLServerName + ", SQLDBName=" + Globals.cAdoNet.SQLDBName);
+								MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Error on the DatabaseOpen. ErrNum = " + Conversions.ToString(result) + ", JetPath='" + Globals.cAdoNet.JetPath + ", SQLServerName=" + Globals.cAdoNet.SQLServerName + ", SQLDBName=" + Globals.cAdoNet.SQLDBName);
 							}
 							else
 							{
-								SPIMsgManager4.cSPI.cSPILog.InsertMsg("Error on the DatabaseOpen. ErrNum = " + Conversions.ToString(result) + ", Desc=" + SPIMsgManager4.cSPI.SPIErr_Description + ", JetPath='" + Globals.cAdoNet.JetPath + ", SQLServerName=" + Globals.cAdoNet.SQLServerName + ", SQLDBName=" + Globals.cAdoNet.SQLDBName);
+								MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Error on the DatabaseOpen. ErrNum = " + Conversions.ToString(result) + ", Desc=" + MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description + ", JetPath='" + Globals.cAdoNet.JetPath + ", SQLServerName=" + Globals.cAdoNet.SQLServerName + ", SQLDBName=" + Globals.cAdoNet.SQLDBName);
 							}
 							JetPath = "";
 							SQLServerName = "";
@@ -568,7 +568,7 @@ namespace SyncUtilLib
 							SQLDBName = Globals.cAdoNet.SQLDBName;
 							Register1 = Globals.cAdoNet.Register1;
 							Register2 = Globals.cAdoNet.Register2;
-							if (!SPIMsgManager4.cSPI.NoUserInterface)
+							if (!MELRADEXMsgManager4.cMELRADEX.NoUserInterface)
 							{
 								Globals.cAdoNet.WriteConnectionInfo();
 							}
@@ -589,16 +589,16 @@ namespace SyncUtilLib
 						}
 						m_WelcomeForm = null;
 						// Restores the caller's setting even when this call returned early.
-						SPIMsgManager4.cSPI.NoUserInterface = savedNoUserInterface;
+						MELRADEXMsgManager4.cMELRADEX.NoUserInterface = savedNoUserInterface;
 					}
 					catch (Exception ex)
 					{
 						ProjectData.SetProjectError(ex);
-						SPIMsgManager4.SPI_AssertErrAttach(ex);
+						MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
 						// Rethrowing here skips SPI_RoutinePop below.
 						throw;
 					}
-					SPIMsgManager4.cSPI.SPI_RoutinePop(routineLevel);
+					MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(routineLevel);
 				}
 				return result;
 			}

@@ -14,10 +14,10 @@ using ADODB;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using DorleTra;
-using SPIDBLib4;
+using MELRADEXDBLib4;
 using ZendaTec;
 using QuaroTo;
-using SPIWPFLib;
+using MELRADEXWPFLib;
 using SyncCommonLib;
 using SyncDBLib;
 using SyncObjSecurityLib;
@@ -28,9 +28,9 @@ using DataRow = System.Data.DataRow;
 
 namespace SyncUtilLib
 {
-    using static SPIMsgManager4;
+    using static MELRADEXMsgManager4;
 
-    public partial class SPISyncUtil : IDisposable
+    public partial class MELRADEXSyncUtil : IDisposable
     {
         private void CreateStoredProcedure(ref ADOX.Catalog DBCatalog, string ProcName, ref SyncCommon.SureSyncSQL SqlStatement, string[] ParamNames = null, string[] ParamTypes = null)
         {
@@ -38,15 +38,15 @@ namespace SyncUtilLib
 
             try
             {
-                ReturnErr = cSPI.SPI_RoutinePush("SPISyncUtil.CreateStoredProcedure", -2);
+                ReturnErr = cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.CreateStoredProcedure", -2);
                 string strSQL = "";
                 string strProcSQL;
                 string strDef;
                 string strParamName;
                 object objResult;
 
-                string progressMessage = SPI_Msg(1875, ProcName);
-                SPI_CreateDBStatus(ref progressMessage);
+                string progressMessage = MELRADEX_Msg(1875, ProcName);
+                MELRADEX_CreateDBStatus(ref progressMessage);
 
                 if (Globals.cAdoNet.IsSqlServer)
                 {
@@ -215,7 +215,7 @@ namespace SyncUtilLib
                                 default:
                                     // An unrecognised type is logged and passed through unchanged,
                                     // so the server decides whether it is valid.
-                                    cSPI.cSPILog.InsertMsg($"Unknown datatype of {ParamTypes[k]} when creating a stored procedure. ", true);
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Unknown datatype of {ParamTypes[k]} when creating a stored procedure. ", true);
                                     strAccessParamTypes[k] = ParamTypes[k];
                                     break;
                             }
@@ -342,12 +342,12 @@ namespace SyncUtilLib
             }
             catch (Exception exc)
             {
-                SPI_AssertErrAttach(exc, "", "");
+                MELRADEX_AssertErrAttach(exc, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPI_RoutinePop(ReturnErr);
+                cMELRADEX.MELRADEX_RoutinePop(ReturnErr);
             }
         }
         public bool CopyDatabase(ref string ErrorMsg, ref string CurJetPath, ref string CurSQLServerName, ref string CurSQLFailServer, ref string CurSQLDBName, ref string Register1, ref string Register2, [Optional][DefaultParameterValue(SyncUtilOptions.None)] ref SyncUtilOptions Options)
@@ -359,7 +359,7 @@ namespace SyncUtilLib
 
             try
             {
-                ReturnErr = cSPI.SPI_RoutinePush("SPISyncUtil.CopyDatabase", -2);
+                ReturnErr = cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.CopyDatabase", -2);
                 string strSQL;
                 string strDataSource;
                 string strSQLDataSource;
@@ -376,7 +376,7 @@ namespace SyncUtilLib
                 // message text is put in front of the details ValidateDB supplied.
                 if (ValidateDB(ref ErrorMsg, ref CurJetPath, ref CurSQLServerName, ref CurSQLFailServer, ref CurSQLDBName, ref Register1, ref Register2, "", ref validateValue, PromptOptions.PromptOnError) != 0)
                 {
-                    ErrorMsg = SPI_Msg(3621)  + ErrorMsg;
+                    ErrorMsg = MELRADEX_Msg(3621)  + ErrorMsg;
                     return retVal;
                 }
 
@@ -398,7 +398,7 @@ namespace SyncUtilLib
                     Globals.cAdoNet = null;
                 }
 
-                Globals.cAdoNet = new SPIAdoNet(cSPI) {ConnectionPooling = false};
+                Globals.cAdoNet = new MELRADEXAdoNet(cMELRADEX) {ConnectionPooling = false};
                 Globals.cAdoNet.Register1 = Register1;
                 Globals.cAdoNet.Register2 = Register2;
                 Globals.cAdoNet.SaveConnectionInfo("", CurSQLFailServer, CurJetPath, CurSQLServerName, CurSQLDBName);
@@ -415,13 +415,13 @@ namespace SyncUtilLib
                 Globals.cSyncDBAccess.SetAdoNet(Globals.cAdoNet);
                 // A "yes" here copies into a database the user picks. A "no" creates a new copy
                 // next to the current database.
-                if (Globals.g_WPFThemes.DisplayConfirm(SPI_Msg(5611)) == true)
+                if (Globals.g_WPFThemes.DisplayConfirm(MELRADEX_Msg(5611)) == true)
                 {
                     // While the picker form runs, Globals.cAdoNet holds a fresh object, because
                     // the form fills in whatever Globals.cAdoNet refers to. The source connection
                     // is restored right after.
-                    SPIAdoNet sourceDataBase = Globals.cAdoNet;
-                    Globals.cAdoNet = new SPIAdoNet(cSPI);
+                    MELRADEXAdoNet sourceDataBase = Globals.cAdoNet;
+                    Globals.cAdoNet = new MELRADEXAdoNet(cMELRADEX);
                     var newCopyFrom = new OpenDatabase();
                     SetWinOwner(newCopyFrom);
                     newCopyFrom.OpenExistingDB();
@@ -447,7 +447,7 @@ namespace SyncUtilLib
                         m_NewRegister2 = Globals.cAdoNet.Register2;
                     }
 
-                    SPIAdoNet destinationDataBase = Globals.cAdoNet;
+                    MELRADEXAdoNet destinationDataBase = Globals.cAdoNet;
                     Globals.cAdoNet = sourceDataBase;
                     // An empty path and an empty SQL database name mean the form was cancelled or
                     // returned nothing.
@@ -455,7 +455,7 @@ namespace SyncUtilLib
                     {
                         destinationDataBase.Dispose();
                         destinationDataBase = null;
-                        cSPI.cSPILog.InsertMsg("No Connect String returned from form.", true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("No Connect String returned from form.", true);
                         return retVal;
                     }
 
@@ -481,7 +481,7 @@ namespace SyncUtilLib
                                     if (!Information.IsDBNull(row["TABLE_SCHEMA"]))
                                     {
                                         m_CopyToExistingDB = false;
-                                        msg = SPI_Msg(5612);
+                                        msg = MELRADEX_Msg(5612);
                                         break;
                                     }
                                 }
@@ -506,7 +506,7 @@ namespace SyncUtilLib
                             // this path.
                             if (rs.Rows.Count > 0)
                             {
-                                msg = SPI_Msg(5612);
+                                msg = MELRADEX_Msg(5612);
                             }
                             else
                             {
@@ -516,8 +516,8 @@ namespace SyncUtilLib
                     }
                     catch (Exception exc)
                     {
-                        cSPI.cSPILog.InsertMsg("Unable to use existing database", true);
-                        msg = SPI_Msg(5613) + SPIException.SPI_ExceptionMessage(exc);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Unable to use existing database", true);
+                        msg = MELRADEX_Msg(5613) + MELRADEXException.MELRADEX_ExceptionMessage(exc);
                     }
                     finally
                     {
@@ -581,7 +581,7 @@ namespace SyncUtilLib
                         else
                         {
                             // 'No existing database, create a data path
-                            strDataSource = cSPI.SharedDataFolderForProductVersion + cSPI.ProductName + ".mdf";
+                            strDataSource = cMELRADEX.SharedDataFolderForProductVersion + cMELRADEX.ProductName + ".mdf";
                         }
 
                         rs.Dispose();
@@ -623,7 +623,7 @@ namespace SyncUtilLib
                 m_WelcomeForm.ShowDialog();
                 if (m_CopyError != null)
                 {
-                    throw new ApplicationException(SPI_Msg(5614), m_CopyError);
+                    throw new ApplicationException(MELRADEX_Msg(5614), m_CopyError);
                 }
 
                 // By this point Globals.cAdoNet is expected to point at the new database. Its
@@ -650,7 +650,7 @@ namespace SyncUtilLib
                     string strControlErr = "";
                     // An Access database uses its own folder, converted to a UNC path, as the lock
                     // folder. SQL Server asks the user for one.
-                    Globals.cSyncDBAccess.ControlValueSet("LockFolder", cSPI.SPI_GetDirFromPath(cSPI.SPI_UNCPath(Globals.cAdoNet.JetPath)), ref strControlErr, "");
+                    Globals.cSyncDBAccess.ControlValueSet("LockFolder", cMELRADEX.MELRADEX_GetDirFromPath(cMELRADEX.MELRADEX_UNCPath(Globals.cAdoNet.JetPath)), ref strControlErr, "");
                 }
 
                 retVal = true;
@@ -720,7 +720,7 @@ namespace SyncUtilLib
                 }
 
                 m_WelcomeForm = null;
-                cSPI.SPI_RoutinePop(ReturnErr);
+                cMELRADEX.MELRADEX_RoutinePop(ReturnErr);
             }
 
             return retVal;

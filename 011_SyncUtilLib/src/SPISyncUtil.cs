@@ -9,13 +9,13 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using Telerik.Windows.Controls;
 using DorleTra;
-using SPIDBLib4;
-using SPIEnumLib;
+using MELRADEXDBLib4;
+using MELRADEXEnumLib;
 using System.Windows;
-using SPIWPFLib;
+using MELRADEXWPFLib;
 namespace SyncUtilLib
 {
-    public partial class SPISyncUtil : IDisposable
+    public partial class MELRADEXSyncUtil : IDisposable
     {
         private const string ModuleName = "SPISyncUtil";
 
@@ -51,7 +51,7 @@ namespace SyncUtilLib
 
         private Exception m_CopyError;
 
-        private DorleTra.SPICommon.EventSeverity m_V7DefaultAlertThreshold;
+        private DorleTra.MELRADEXCommon.EventSeverity m_V7DefaultAlertThreshold;
 
         private string m_V7DefaultAlertName;
         private List<int> m_SchedulerServerIds;
@@ -126,7 +126,7 @@ namespace SyncUtilLib
         /// Only for runs with no user interface: with a UI present this throws before any theme is
         /// made, so UI callers must use the overload that takes a WPFTheme.
         /// </summary>
-        public SPISyncUtil(DorleTra.SPICommon clsSPI)
+        public MELRADEXSyncUtil(DorleTra.MELRADEXCommon clsMELRADEX)
         {
             m_NewDataSource = "";
             m_NewSQLServer = "";
@@ -139,7 +139,7 @@ namespace SyncUtilLib
             m_CopyError = null;
             // Default severity used for V7 alerts unless changed later; both constructors must
             // keep these defaults in step.
-            m_V7DefaultAlertThreshold = SPICommon.EventSeverity.Major;
+            m_V7DefaultAlertThreshold = MELRADEXCommon.EventSeverity.Major;
             m_V7DefaultAlertName = "";
             // Collections start empty rather than null so later code can add to them without
             // checks.
@@ -152,15 +152,15 @@ namespace SyncUtilLib
             // Set before the NoUserInterface check because the check reads through
             // SPIMsgManager4.cSPI; the shared message manager is repointed even when this
             // constructor then throws.
-            SPIMsgManager4.cSPI = clsSPI;
-            if (!SPIMsgManager4.cSPI.NoUserInterface)
+            MELRADEXMsgManager4.cMELRADEX = clsMELRADEX;
+            if (!MELRADEXMsgManager4.cMELRADEX.NoUserInterface)
             {
                 throw new ApplicationException("A reference to SPIWPFLib.WPFTheme must be passed to SPISyncUtil if there is a user interface. ");
             }
 
             // A theme built here with a null argument and an empty string stands in for the one a
             // UI caller would pass.
-            Globals.g_WPFThemes = new WPFTheme(SPIMsgManager4.cSPI, null, "");
+            Globals.g_WPFThemes = new WPFTheme(MELRADEXMsgManager4.cMELRADEX, null, "");
 
 
         }
@@ -170,7 +170,7 @@ namespace SyncUtilLib
         /// A null ThemesClass is accepted only when there is no user interface; otherwise this
         /// throws.
         /// </summary>
-        public SPISyncUtil(DorleTra.SPICommon clsSPI, SPIWPFLib.WPFTheme ThemesClass)
+        public MELRADEXSyncUtil(DorleTra.MELRADEXCommon clsMELRADEX, MELRADEXWPFLib.WPFTheme ThemesClass)
         {
             m_NewDataSource = "";
             m_NewSQLServer = "";
@@ -181,7 +181,7 @@ namespace SyncUtilLib
 
             m_TruncatedText = "";
             m_CopyError = null;
-            m_V7DefaultAlertThreshold = SPICommon.EventSeverity.Major;
+            m_V7DefaultAlertThreshold = MELRADEXCommon.EventSeverity.Major;
             m_V7DefaultAlertName = "";
             m_SchedulerServerIds = new List<int>();
 
@@ -189,13 +189,13 @@ namespace SyncUtilLib
 
             m_AlertFiltersToUpgrade = new List<AlertFilterUpgrade>();
 
-            SPIMsgManager4.cSPI = clsSPI;
+            MELRADEXMsgManager4.cMELRADEX = clsMELRADEX;
             // Globals.g_WPFThemes is assigned before validation, so a throwing call has already
             // replaced the shared theme with null.
             Globals.g_WPFThemes = ThemesClass;
             if (ThemesClass == null)
             {
-                if (!SPIMsgManager4.cSPI.NoUserInterface)
+                if (!MELRADEXMsgManager4.cMELRADEX.NoUserInterface)
                 {
                     throw new ApplicationException("A reference to SPIWPFLib.WPFTheme must be passed to SPISyncUtil if there is a user interface. ");
                 }
@@ -203,7 +203,7 @@ namespace SyncUtilLib
 
             // Runs only after the theme and message manager are set, on every path that does not
             // throw.
-            SPIMsgManager4.SPI_MsgToken(-858260444037979373L, true);
+            MELRADEXMsgManager4.MELRADEX_MsgToken(-858260444037979373L, true);
         }
     }
 }

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
-Imports SPIDBLib4
-Imports SPILicenseLib4
-Imports SPIWPFThemeLib
+Imports MELRADEXDBLib4
+Imports MELRADEXLicenseLib4
+Imports MELRADEXWPFThemeLib
 Imports SyncDBLib
 Imports SyncDBLib.DBTables
 
@@ -67,7 +67,7 @@ Public Class FtpOptions
             ElseIf cSyncDBAccess.Tables.HasChanges() Then
                 If m_SelectedFtpProf IsNot Nothing Then
                     ' The selected row is re-checked, but the result is True either way.
-                    Call SPIAdoNet.VerifyRowChanged(cSPI, cSyncDBAccess.Tables.FtpProfiles, m_SelectedFtpProf)
+                    Call MELRADEXAdoNet.VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.FtpProfiles, m_SelectedFtpProf)
                 End If
                 Return True
             Else
@@ -88,13 +88,13 @@ Public Class FtpOptions
         Dim lPop As Integer
 
         Try
-            lPop = cSPI.SPI_RoutinePush("FtpOptions.SaveChanges", -2)
+            lPop = cMELRADEX.MELRADEX_RoutinePush("FtpOptions.SaveChanges", -2)
             ChangedValues = ""
             lRet = True
         Catch ex As Exception
-            Call SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            Call MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            Call cSPI.SPI_RoutinePop(lPop)
+            Call cMELRADEX.MELRADEX_RoutinePop(lPop)
         End Try
 
         Return lRet
@@ -162,7 +162,7 @@ Public Class FtpOptions
                 ' The ID must be set first, because the profile name is built from it; with ID 7
                 ' the name is message 1684 followed by "7".
                 .FtpProfileID = cAdoNet.ControlNumIncrement("FTPProfileId", 1, False, 0, 0)
-                .ProfileName = SPI_Msg(1684) & FTPProfile.FtpProfileID.ToString
+                .ProfileName = MELRADEX_Msg(1684) & FTPProfile.FtpProfileID.ToString
                 .ConnectionType = 1
                 .HostName = "127.0.0.1"
                 .Port = 21
@@ -185,9 +185,9 @@ Public Class FtpOptions
                 ' Copies the port set above, so the proxy port defaults to 21; keep it after the
                 ' Port assignment.
                 .ProxyPort = .Port
-                .ProxyUserName = SPICrypto.Symmetric.TranslateTo("", 1)
-                .ProxyPassword = SPICrypto.Symmetric.TranslateTo("", 2)
-                .ProxyBypass = SPI_Msg(1705)
+                .ProxyUserName = MELRADEXCrypto.Symmetric.TranslateTo("", 1)
+                .ProxyPassword = MELRADEXCrypto.Symmetric.TranslateTo("", 2)
+                .ProxyBypass = MELRADEX_Msg(1705)
             End With
             m_FtpProfilesTable.Rows.Add(FTPProfile)
         Catch ex As Exception

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows
-Imports SPIWPFThemeLib
+Imports MELRADEXWPFThemeLib
 ''' <summary>
 ''' Edits are tracked against the values loaded at construction. HasChanges is true while any
 ''' property differs from its loaded value, and false again once every edit is undone.

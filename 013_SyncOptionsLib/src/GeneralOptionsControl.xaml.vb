@@ -1,6 +1,6 @@
 Imports System.Windows
-Imports SPIDBLib4
-Imports SPIWPFThemeLib
+Imports MELRADEXDBLib4
+Imports MELRADEXWPFThemeLib
 Imports Telerik.Windows.Controls
 
 Public Class GeneralOptionsControl

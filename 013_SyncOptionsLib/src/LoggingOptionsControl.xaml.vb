@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.ComponentModel
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports DorleTra
 Imports SyncDBLib
 Imports SyncCommonLib

@@ -110,7 +110,7 @@ Public Class PriorityOptions
             Else
                 If cSyncDBAccess.Tables.HasChanges Then
                     If Not Me.m_SelectedPriorityDef Is Nothing Then
-                        SPIDBLib4.MELRADEXAdoNet.VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.PriorityDefinitions, Me.m_SelectedPriorityDef)
+                        MELRADEXDBLib4.MELRADEXAdoNet.VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.PriorityDefinitions, Me.m_SelectedPriorityDef)
                     End If
 
                     retval = True
@@ -136,7 +136,7 @@ Public Class PriorityOptions
 
             ' Zero means no default priority is set, as after the default row is deleted.
             If Me.DefaultPriorityId = 0 Then
-                g_WPFThemes.DisplayAlert(MELRADEX_Msg(SPIMSG_E.IDS_SCHED_NO_DEFAULT_PRIORITY), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(MELRADEXMSG_E.IDS_SCHED_NO_DEFAULT_PRIORITY), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
             Else
                 retval = True
             End If
@@ -171,7 +171,7 @@ Public Class PriorityOptions
                             ' On a failed save the message makes SaveChanges return False. The
                             ' value reverts to its original, and PropertyChanged is raised
                             ' directly so the revert is not tracked as a new change.
-                            Me.ChangedValues &= MELRADEX_Msg(SPIMSG_E.IDS_SCHED_NUM_TASKS_CHECKED_FAILED)
+                            Me.ChangedValues &= MELRADEX_Msg(MELRADEXMSG_E.IDS_SCHED_NUM_TASKS_CHECKED_FAILED)
                             Me.m_DefaultPriorityID = CType(original, Integer)
                             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("DefaultPriorityId"))
                             Me.m_OriginalHash.Item(key) = DefaultPriorityId
@@ -291,7 +291,7 @@ Public Class PriorityOptions
                 Loop While Not findrow Is Nothing
 
                 ' For id 7 the name is the prefix text followed by "7".
-                .PriorityName = MELRADEX_Msg(SPIMSG_E.IDS_SCHED_NEW_PRIORITY_NAME_PREFIX) & .PriorityId.ToString
+                .PriorityName = MELRADEX_Msg(MELRADEXMSG_E.IDS_SCHED_NEW_PRIORITY_NAME_PREFIX) & .PriorityId.ToString
                 .EventDelay = 5D
                 .Flags = 0
                 .LastAlterDate = DateTime.UtcNow

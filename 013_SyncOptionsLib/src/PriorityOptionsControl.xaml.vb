@@ -5,7 +5,7 @@ Imports SyncDBLib.DBTables
 
 
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 
 
 Public Class PriorityOptionsControl

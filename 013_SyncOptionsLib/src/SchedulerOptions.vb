@@ -3,7 +3,7 @@ Option Strict On
 Option Infer Off
 
 Imports MELRADEXCommonLib
-Imports SPIDBLib
+Imports MELRADEXDBLib
 Imports SyncCommonLib
 Imports SyncDBLib
 Imports System.ComponentModel

@@ -1,9 +1,9 @@
 Imports Telerik.Windows.Controls
-Imports SPIWPFThemeLib
+Imports MELRADEXWPFThemeLib
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media.Imaging
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports System.ComponentModel
 
 '*************************************************************************************************

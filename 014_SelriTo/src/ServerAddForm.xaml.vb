@@ -155,7 +155,7 @@ Friend Class ServerAddForm
    Private Sub ServerAddForm_SizeChanged(sender As Object, e As Windows.SizeChangedEventArgs) Handles Me.SizeChanged
       ' SizeToContent can grow the window, so it is refitted onto the screen after each size
       ' change.
-      SPIWPFLib.WPFScreen.FitOntoScreen(Me, e)
+      MELRADEXWPFLib.WPFScreen.FitOntoScreen(Me, e)
    End Sub
 
 

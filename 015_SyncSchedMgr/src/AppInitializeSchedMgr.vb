@@ -1,6 +1,6 @@
 Imports SyncDBLib
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SyncUtilLib
 Imports System.Text
 Imports ValriRiaLib
@@ -28,16 +28,16 @@ Friend Class AppInitializeSchedMgr
 
         AppInit = False
         Try
-            StackLevel = cSPI.SPI_RoutinePush("AppInitializeSchedMgr.AppInit", -2)
+            StackLevel = cMELRADEX.MELRADEX_RoutinePush("AppInitializeSchedMgr.AppInit", -2)
 
             ' The order follows the constructor arguments: cAdoNet feeds SyncDBAccess, which in
             ' turn feeds SyncCommon.
-            ServiceConfig.InitServiceConfig1(cSPI)
+            ServiceConfig.InitServiceConfig1(cMELRADEX)
 
-            cAdoNet = New SPIDBLib4.SPIAdoNet(cSPI)
+            cAdoNet = New MELRADEXDBLib4.MELRADEXAdoNet(cMELRADEX)
 
-            cSyncDBAccess = New SyncDBLib.SyncDBAccess(cSPI, cAdoNet)
-            cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, True, cSyncDBAccess)
+            cSyncDBAccess = New SyncDBLib.SyncDBAccess(cMELRADEX, cAdoNet)
+            cSyncCommon = New SyncCommonLib.SyncCommon(cMELRADEX, True, cSyncDBAccess)
             ' Resources are looked up under "<assembly name>.SchedMgrResources", so renaming the
             ' assembly or the resource file breaks the lookup.
             ResourceMgr = New Resources.ResourceManager(Reflection.Assembly.GetExecutingAssembly.GetName.Name + ".SchedMgrResources", Reflection.Assembly.GetExecutingAssembly)
@@ -47,23 +47,23 @@ Friend Class AppInitializeSchedMgr
             ' ends initialization here with AppInit False.
             If Not ProcessCommandLine() Then
                 '   Report this message (always, even if tracing is turned off)
-                cSPI.cSPILog.InsertMsg("Command line not valid", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Command line not valid", True)
                 Exit Function
             End If
 
-            Dim General As New SPISyncUtil(cSPI, g_WPFThemes)
-            Dim PromptOption As SPISyncUtil.PromptOptions = CType(3, SPISyncUtil.PromptOptions)
+            Dim General As New MELRADEXSyncUtil(cMELRADEX, g_WPFThemes)
+            Dim PromptOption As MELRADEXSyncUtil.PromptOptions = CType(3, MELRADEXSyncUtil.PromptOptions)
             Dim ErrDescription As String = ""
 
             ' The literal arguments 3 and 4 are passed through as given. The return code lands in
             ' SPIErr_Number.
-            cSPI.SPIErr_Number = General.ValidateDB(ErrDescription, JetDBName, SQLDBServer, SQLFailServer, SQLDBName, Register1, Register2, "", 4, PromptOption)
-            If cSPI.SPIErr_Number <> 0 Then
-                cSPI.SPIErr_Description = ErrDescription
+            cMELRADEX.MELRADEXErr_Number = General.ValidateDB(ErrDescription, JetDBName, SQLDBServer, SQLFailServer, SQLDBName, Register1, Register2, "", 4, PromptOption)
+            If cMELRADEX.MELRADEXErr_Number <> 0 Then
+                cMELRADEX.MELRADEXErr_Description = ErrDescription
                 ' Codes 1001 and -2147217842 fail without an alert. Any other nonzero code shows
                 ' the code and its description.
-                If Not (cSPI.SPIErr_Number = 1001) And Not (cSPI.SPIErr_Number = -2147217842) Then
-                    g_WPFThemes.DisplayAlert(SPI_Msg(4692) & vbNewLine & SPI_Msg(1871) & cSPI.SPIErr_Number & vbNewLine & cSPI.SPIErr_Description)
+                If Not (cMELRADEX.MELRADEXErr_Number = 1001) And Not (cMELRADEX.MELRADEXErr_Number = -2147217842) Then
+                    g_WPFThemes.DisplayAlert(MELRADEX_Msg(4692) & vbNewLine & MELRADEX_Msg(1871) & cMELRADEX.MELRADEXErr_Number & vbNewLine & cMELRADEX.MELRADEXErr_Description)
                 End If
                 Failure = True
             End If
@@ -78,10 +78,10 @@ Friend Class AppInitializeSchedMgr
             '   Report it worked
             AppInit = True
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify(, MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(StackLevel)
+            cMELRADEX.MELRADEX_RoutinePop(StackLevel)
         End Try
 
 
@@ -114,13 +114,13 @@ Friend Class AppInitializeSchedMgr
 
         ProcessCommandLine = False
         Try
-            StackLevel = cSPI.SPI_RoutinePush("AppInitializeSchedMgr.ProcessCommandLine", -2)
+            StackLevel = cMELRADEX.MELRADEX_RoutinePush("AppInitializeSchedMgr.ProcessCommandLine", -2)
             CmdOperands = Command()
 
             Dim OriginalCmdOperands As String = CmdOperands
 
             ' Both log writes of the command line in this routine go through the mask.
-            cSPI.cSPILog.InsertMsg("CmdOperands = " + MaskRegisterValues(CmdOperands), True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands = " + MaskRegisterValues(CmdOperands), True)
             ' An empty or blank command line is valid and leaves the database globals untouched.
             If Len(Trim(CmdOperands)) = 0 Then
                 ProcessCommandLine = True
@@ -135,7 +135,7 @@ Friend Class AppInitializeSchedMgr
             '   the entire end of the command line as the last specifier
             '
             Do While Len(CmdOperands) <> 0
-                CurOperand = Trim(cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+                CurOperand = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(CmdOperands, " "))
                 ' Empty operands are skipped rather than reported as invalid.
                 If Len(CurOperand) = 0 Then
                     Continue Do
@@ -144,7 +144,7 @@ Friend Class AppInitializeSchedMgr
                 ' Example: "/jC:\Data\x.mdb" gives type "/J" and value "C:\Data\x.mdb".
                 OperandType = UCase(Left(CurOperand, 2))
                 If Len(CurOperand) > 2 Then
-                    OperandValue = Trim(cSPI.SPI_ParseDelimitedString(Mid(CurOperand, 3), " "))
+                    OperandValue = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Mid(CurOperand, 3), " "))
                 Else
                     OperandValue = ""
                 End If
@@ -155,42 +155,42 @@ Friend Class AppInitializeSchedMgr
                     Case "/?"
 
                         With ErrorMessage
-                            .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+                            .Append(String.Format(MELRADEX_Msg(2810), cMELRADEX.MELRADEX_ProgramName))
                             .Append(vbNewLine)
-                            .Append(SPI_Msg(2831))    'Usage:
-                            .Append(SPI_Msg(2811))    '   Operating with no options specified will use the JetDB located in ...
-                            .Append(SPI_Msg(2812))    '   To specify a Jet database:
-                            .Append(SPI_Msg(2813))    '   To specify a SQL Server database:
-                            .Append(SPI_Msg(2814))    '   Valid options are:
+                            .Append(MELRADEX_Msg(2831))    'Usage:
+                            .Append(MELRADEX_Msg(2811))    '   Operating with no options specified will use the JetDB located in ...
+                            .Append(MELRADEX_Msg(2812))    '   To specify a Jet database:
+                            .Append(MELRADEX_Msg(2813))    '   To specify a SQL Server database:
+                            .Append(MELRADEX_Msg(2814))    '   Valid options are:
                             .Append(vbNewLine)
                             .Append(vbNewLine)
 
                             .Append("/?")
                             .Append(vbTab)
-                            .Append(SPI_Msg(2815))    '   Describe this syntax
+                            .Append(MELRADEX_Msg(2815))    '   Describe this syntax
                             .Append(vbNewLine)
                             .Append(vbTab)
-                            .Append(SPI_Msg(2816))    '   When specified, other options are ignored
+                            .Append(MELRADEX_Msg(2816))    '   When specified, other options are ignored
                             .Append(vbNewLine)
 
                             '   DB selection
-                            .Append(SPI_Msg(2829))    '   Database selection
+                            .Append(MELRADEX_Msg(2829))    '   Database selection
                             .Append(vbNewLine)
                             .Append(vbTab)
-                            .Append(SPI_Msg(3430))    '   Path for database ....
+                            .Append(MELRADEX_Msg(3430))    '   Path for database ....
                             .Append(vbNewLine)
                             .Append(vbTab)
-                            .Append(SPI_Msg(3431))    '   Name of SQL database
+                            .Append(MELRADEX_Msg(3431))    '   Name of SQL database
                             .Append(vbNewLine)
-                            .Append(SPI_Msg(2830))    '   Database selection
-                            .Append(vbNewLine)
-                            .Append(vbTab)
-                            .Append(SPI_Msg(3431))    '   Name of SQL database
-                            .Append(vbNewLine)
-                            .Append(SPI_Msg(4445))    '   Database failover
+                            .Append(MELRADEX_Msg(2830))    '   Database selection
                             .Append(vbNewLine)
                             .Append(vbTab)
-                            .Append(SPI_Msg(2837))    '   SQL failover server
+                            .Append(MELRADEX_Msg(3431))    '   Name of SQL database
+                            .Append(vbNewLine)
+                            .Append(MELRADEX_Msg(4445))    '   Database failover
+                            .Append(vbNewLine)
+                            .Append(vbTab)
+                            .Append(MELRADEX_Msg(2837))    '   SQL failover server
                             .Append(vbNewLine)
                             .Append(vbNewLine)
                             '
@@ -206,12 +206,12 @@ Friend Class AppInitializeSchedMgr
                         ElseIf Len(OperandValue) = 0 Then
                             WrapTrace = True
                         Else
-                            ErrorMessage.Append(String.Format(SPI_Msg(2825), OperandType, OperandValue))    '   Command option /Txxx not valid
+                            ErrorMessage.Append(String.Format(MELRADEX_Msg(2825), OperandType, OperandValue))    '   Command option /Txxx not valid
                             ErrorMessage.Append(vbNewLine)
                         End If
                     Case "/P"
                         If Len(LogFolder) > 0 Then
-                            ErrorMessage.Append(String.Format(SPI_Msg(2838), OperandType))    '    Duplicate command line option
+                            ErrorMessage.Append(String.Format(MELRADEX_Msg(2838), OperandType))    '    Duplicate command line option
                             ErrorMessage.Append(vbNewLine)
                         Else
                             LogFolder = OperandValue
@@ -220,10 +220,10 @@ Friend Class AppInitializeSchedMgr
                         ' An empty /J value leaves JetDBName empty, so that /J counts neither as a
                         ' duplicate nor as a conflict with a later /D.
                         If Len(JetDBName) > 0 Then
-                            ErrorMessage.Append(String.Format(SPI_Msg(2838), OperandType))    '    Duplicate command line option
+                            ErrorMessage.Append(String.Format(MELRADEX_Msg(2838), OperandType))    '    Duplicate command line option
                             ErrorMessage.Append(vbNewLine)
                         ElseIf Len(SQLDBName) > 0 Then
-                            ErrorMessage.Append(SPI_Msg(2839))    '    Both Jet Database and SQL Database specified
+                            ErrorMessage.Append(MELRADEX_Msg(2839))    '    Both Jet Database and SQL Database specified
                             ErrorMessage.Append(vbNewLine)
                         Else
                             JetDBName = OperandValue
@@ -233,13 +233,13 @@ Friend Class AppInitializeSchedMgr
                         ' /J and /D exclude each other whichever comes first, and /D must also
                         ' have a value.
                         If Len(SQLDBName) > 0 Then
-                            ErrorMessage.Append(String.Format(SPI_Msg(2838), OperandType))    '    Duplicate command line option
+                            ErrorMessage.Append(String.Format(MELRADEX_Msg(2838), OperandType))    '    Duplicate command line option
                             ErrorMessage.Append(vbNewLine)
                         ElseIf Len(JetDBName) > 0 Then
-                            ErrorMessage.Append(SPI_Msg(2839))    '    Both Jet Database and SQL Database specified
+                            ErrorMessage.Append(MELRADEX_Msg(2839))    '    Both Jet Database and SQL Database specified
                             ErrorMessage.Append(vbNewLine)
                         ElseIf Len(OperandValue) = 0 Then
-                            ErrorMessage.Append(SPI_Msg(2840))    '    SQL database name may not be null
+                            ErrorMessage.Append(MELRADEX_Msg(2840))    '    SQL database name may not be null
                             ErrorMessage.Append(vbNewLine)
                         Else
                             SQLDBName = OperandValue
@@ -248,7 +248,7 @@ Friend Class AppInitializeSchedMgr
 
                     Case "/I"
                         If Len(SQLDBServer) > 0 Then
-                            ErrorMessage.Append(String.Format(SPI_Msg(2838), OperandType))    '    Duplicate command line option
+                            ErrorMessage.Append(String.Format(MELRADEX_Msg(2838), OperandType))    '    Duplicate command line option
                             ErrorMessage.Append(vbNewLine)
                         Else
                             SQLDBServer = OperandValue
@@ -256,7 +256,7 @@ Friend Class AppInitializeSchedMgr
                         End If
                     Case "/H"
                         If Len(SQLFailServer) > 0 Then
-                            ErrorMessage.Append(String.Format(SPI_Msg(2838), OperandType))    '    Duplicate command line option
+                            ErrorMessage.Append(String.Format(MELRADEX_Msg(2838), OperandType))    '    Duplicate command line option
                             ErrorMessage.Append(vbNewLine)
                         Else
                             SQLFailServer = OperandValue
@@ -268,19 +268,19 @@ Friend Class AppInitializeSchedMgr
                         If OperandValue.StartsWith("*") Then
                             SchedMgrGlobals.Register1 = OperandValue
                         Else
-                            SchedMgrGlobals.Register1 = SPILicenseLib4.SPICrypto.Symmetric.TranslateTo(OperandValue, 1)
+                            SchedMgrGlobals.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(OperandValue, 1)
                         End If
                     Case "/#"
                         '   Register 2
                         If OperandValue.StartsWith("*") Then
                             SchedMgrGlobals.Register2 = OperandValue
                         Else
-                            SchedMgrGlobals.Register2 = SPILicenseLib4.SPICrypto.Symmetric.TranslateTo(OperandValue, 2)
+                            SchedMgrGlobals.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(OperandValue, 2)
                         End If
                     Case Else
                         ' Errors are collected rather than stopping the parse, so one message
                         ' lists every bad option.
-                        ErrorMessage.Append(String.Format(SPI_Msg(2841), CurOperand))    'Command option %1 not valid
+                        ErrorMessage.Append(String.Format(MELRADEX_Msg(2841), CurOperand))    'Command option %1 not valid
                         ErrorMessage.Append(vbNewLine)
 
                 End Select
@@ -295,7 +295,7 @@ Friend Class AppInitializeSchedMgr
                 Call Err.Clear()
                 ' With any error, the log folder and tracing settings below are not applied.
                 ' Globals already assigned during the loop keep those values.
-                cSPI.SPI_DebugNotify(ErrorMessage.ToString, MsgBoxStyle.Exclamation, True)
+                cMELRADEX.MELRADEX_DebugNotify(ErrorMessage.ToString, MsgBoxStyle.Exclamation, True)
                 ProcessCommandLine = False
                 Exit Function
             End If
@@ -322,7 +322,7 @@ Friend Class AppInitializeSchedMgr
                 End If
             End If
             If Len(LogFolder) > 0 Then
-                cSPI.cSPILog.LogFolder = cSPI.SPI_BackslashAtEnd(LogFolder)
+                cMELRADEX.cMELRADEXLog.LogFolder = cMELRADEX.MELRADEX_BackslashAtEnd(LogFolder)
             End If
             '
             '   If the /T option was set on the command line, reset and enable logging.
@@ -333,12 +333,12 @@ Friend Class AppInitializeSchedMgr
             If WrapTrace Then
                 ' The log is cleared here, so the masked command line is written again to keep it
                 ' in the new log.
-                cSPI.cSPILog.LogStart(bClearLog:=True, bWrapTrace:=True)  'wrap tracing
-                cSPI.cSPILog.InsertMsg("CmdOperands = " + MaskRegisterValues(OriginalCmdOperands), True)
+                cMELRADEX.cMELRADEXLog.LogStart(bClearLog:=True, bWrapTrace:=True)  'wrap tracing
+                cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands = " + MaskRegisterValues(OriginalCmdOperands), True)
             ElseIf WrapTracingOn Then
                 ' /TW caps the wrap trace with lMaxTraceSize 1000, while the bare /T call uses the
                 ' LogStart default. If both are given, the bare /T branch runs.
-                cSPI.cSPILog.LogStart(bClearLog:=True, bWrapTrace:=True, lMaxTraceSize:=1000)  'wrap tracing
+                cMELRADEX.cMELRADEXLog.LogStart(bClearLog:=True, bWrapTrace:=True, lMaxTraceSize:=1000)  'wrap tracing
             End If
 
             '   The following logic will set the global database configuration variables.
@@ -355,12 +355,12 @@ Friend Class AppInitializeSchedMgr
         Catch ex As Exception
             ' Any exception leaves the result False, so AppInit stops just as it does for an
             ' invalid line.
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify(, MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
         Finally
             ' Finally also runs on the Exit Function paths above, which keeps the routine stack
             ' balanced.
-            cSPI.SPI_RoutinePop(StackLevel)
+            cMELRADEX.MELRADEX_RoutinePop(StackLevel)
         End Try
 
     End Function

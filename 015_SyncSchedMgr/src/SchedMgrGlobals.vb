@@ -1,10 +1,10 @@
 Imports DorleTra
-Imports SPIDBLib4
-Imports DorleTra.SPICommon
-Imports SPIWPFLib
+Imports MELRADEXDBLib4
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXWPFLib
 Imports ValriRiaLib
 Imports SyncDBLib
-Imports SPILicenseLib4.SPICrypto
+Imports MELRADEXLicenseLib4.MELRADEXCrypto
 Imports QuaroTo
 Imports System.ServiceProcess
 
@@ -22,10 +22,10 @@ Module SchedMgrGlobals
 
     Friend cSyncCommon As SyncCommonLib.SyncCommon
     Friend cSyncDBAccess As SyncDBLib.SyncDBAccess
-    Friend cAdoNet As Global.SPIDBLib4.SPIAdoNet
+    Friend cAdoNet As Global.MELRADEXDBLib4.MELRADEXAdoNet
     Public ResourceMgr As System.Resources.ResourceManager
 
-    Friend ServerSet As SPIServerSet
+    Friend ServerSet As MELRADEXServerSet
     '
     '   User interface variables
     '
@@ -61,7 +61,7 @@ Module SchedMgrGlobals
         '   SchedulerUpdates - Save updated scheduler information
         '
         Try
-            StackLevel = cSPI.SPI_RoutinePush("SchedMgrGlobals.SchedulersSaveUpdates", -2)
+            StackLevel = cMELRADEX.MELRADEX_RoutinePush("SchedMgrGlobals.SchedulersSaveUpdates", -2)
 
             ServerSet.UpdateDatabase()
 
@@ -70,7 +70,7 @@ Module SchedMgrGlobals
         Finally
             ' Pop in Finally so the routine stack unwinds on every exit path, including
             ' exceptions.
-            cSPI.SPI_RoutinePop(StackLevel)
+            cMELRADEX.MELRADEX_RoutinePop(StackLevel)
         End Try
 
     End Sub
@@ -88,7 +88,7 @@ Module SchedMgrGlobals
 
         SchedulerStart = False
         Try
-            StackLevel = cSPI.SPI_RoutinePush("SchedMgrGlobals.SchedulerStart", -2)
+            StackLevel = cMELRADEX.MELRADEX_RoutinePush("SchedMgrGlobals.SchedulerStart", -2)
 
             If SchedCtl Is Nothing Then
                 SchedCtl = New ServiceProcess.ServiceController
@@ -97,7 +97,7 @@ Module SchedMgrGlobals
             ' Machine and service name are reassigned on every call, so a controller reused for
             ' another server is retargeted before use.
             SchedCtl.MachineName = MachineName
-            SchedCtl.ServiceName = cSPI.ProductName + "Scheduler8"
+            SchedCtl.ServiceName = cMELRADEX.ProductName + "Scheduler8"
 
             '   Verify whether the service is ready for a start
             SchedCtl.Refresh()
@@ -113,14 +113,14 @@ Module SchedMgrGlobals
                 SchedCtl.Start()
                 SchedulerStart = True
             Else
-                g_WPFThemes.DisplayAlert(SPI_Msg(5097))
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5097))
             End If
 
             SchedulerStart = True
         Catch ex As Exception
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
-            cSPI.SPI_RoutinePop(StackLevel)
+            cMELRADEX.MELRADEX_RoutinePop(StackLevel)
         End Try
 
     End Function
@@ -138,14 +138,14 @@ Module SchedMgrGlobals
         SchedulerStop = False
 
         Try
-            StackLevel = cSPI.SPI_RoutinePush("SchedMgrGlobals.SchedulerStop", -2)
+            StackLevel = cMELRADEX.MELRADEX_RoutinePush("SchedMgrGlobals.SchedulerStop", -2)
 
             If SchedCtl Is Nothing Then
                 SchedCtl = New ServiceProcess.ServiceController
             End If
 
             SchedCtl.MachineName = MachineName
-            SchedCtl.ServiceName = cSPI.ProductName + "Scheduler8"
+            SchedCtl.ServiceName = cMELRADEX.ProductName + "Scheduler8"
 
             '   Verify whether the service is ready for a stop
             SchedCtl.Refresh()
@@ -157,7 +157,7 @@ Module SchedMgrGlobals
                     SchedCtl.Stop()
                     SchedulerStop = True
                 Else
-                    g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(2849), MachineName))
+                    g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(2849), MachineName))
                 End If
             Else
                 SchedulerStop = True
@@ -166,10 +166,10 @@ Module SchedMgrGlobals
         Catch ex As Exception
             ' Errors such as an unknown service or an unreachable machine end up here, with the
             ' machine name put first.
-            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(2850), MachineName) +
-                                 SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(2850), MachineName) +
+                                 MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
-            cSPI.SPI_RoutinePop(StackLevel)
+            cMELRADEX.MELRADEX_RoutinePop(StackLevel)
         End Try
 
     End Function
@@ -186,14 +186,14 @@ Module SchedMgrGlobals
         Dim StackLevel As Integer
 
         Try
-            StackLevel = cSPI.SPI_RoutinePush("SchedMgrGlobals.SchedulerStatus", -2)
+            StackLevel = cMELRADEX.MELRADEX_RoutinePush("SchedMgrGlobals.SchedulerStatus", -2)
 
             If SchedCtl Is Nothing Then
                 SchedCtl = New ServiceProcess.ServiceController
             End If
 
             SchedCtl.MachineName = MachineName
-            SchedCtl.ServiceName = cSPI.ProductName + "Scheduler8"
+            SchedCtl.ServiceName = cMELRADEX.ProductName + "Scheduler8"
 
             '   Refresh the current status of the service
             SchedCtl.Refresh()
@@ -201,36 +201,36 @@ Module SchedMgrGlobals
             SchedulerStatus = SchedCtl.Status
             Select Case SchedCtl.Status
                 Case ServiceProcess.ServiceControllerStatus.ContinuePending
-                    StatusDesc = SPI_Msg(2851)
+                    StatusDesc = MELRADEX_Msg(2851)
                 Case ServiceProcess.ServiceControllerStatus.Paused
-                    StatusDesc = SPI_Msg(2852)
+                    StatusDesc = MELRADEX_Msg(2852)
                 Case ServiceProcess.ServiceControllerStatus.PausePending
-                    StatusDesc = SPI_Msg(2853)
+                    StatusDesc = MELRADEX_Msg(2853)
                 Case ServiceProcess.ServiceControllerStatus.Running
-                    StatusDesc = SPI_Msg(2854)
+                    StatusDesc = MELRADEX_Msg(2854)
                 Case ServiceProcess.ServiceControllerStatus.StartPending
-                    StatusDesc = SPI_Msg(2855)
+                    StatusDesc = MELRADEX_Msg(2855)
                 Case ServiceProcess.ServiceControllerStatus.Stopped
-                    StatusDesc = SPI_Msg(2856)
+                    StatusDesc = MELRADEX_Msg(2856)
                 Case ServiceProcess.ServiceControllerStatus.StopPending
-                    StatusDesc = SPI_Msg(2857)
+                    StatusDesc = MELRADEX_Msg(2857)
             End Select
         Catch ex As InvalidOperationException
             ' ServiceController throws InvalidOperationException when the service or machine
             ' cannot be reached. This is recorded as an attached error, not sent through the
             ' assert path.
-            StatusDesc = SPI_Msg(1851)
+            StatusDesc = MELRADEX_Msg(1851)
             SchedulerStatus = -1
-            cSPI.SPI_ErrClear()
-            cSPI.SPI_ErrAttach(0, SPIException.SPI_ExceptionMessage(ex), True, False, -1,
+            cMELRADEX.MELRADEX_ErrClear()
+            cMELRADEX.MELRADEX_ErrAttach(0, MELRADEXException.MELRADEX_ExceptionMessage(ex), True, False, -1,
                                 False, 0, 0, Nothing, "")
 
         Catch ex As Exception
-            StatusDesc = SPI_Msg(1851)
+            StatusDesc = MELRADEX_Msg(1851)
             SchedulerStatus = -1
-            Call SPI_AssertErrAttach(ex, String.Format(SPI_Msg(2858), MachineName))
+            Call MELRADEX_AssertErrAttach(ex, String.Format(MELRADEX_Msg(2858), MachineName))
         Finally
-            cSPI.SPI_RoutinePop(StackLevel)
+            cMELRADEX.MELRADEX_RoutinePop(StackLevel)
         End Try
     End Function
 

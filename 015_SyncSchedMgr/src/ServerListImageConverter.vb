@@ -1,7 +1,7 @@
 Imports System.Windows.Data
 Imports System.ServiceProcess
 Imports System.Windows.Media.Imaging
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 Imports DorleTra
 
 

@@ -10,7 +10,7 @@ Imports MELRADEXComServiceSet = MELRADEXComServiceSetLib.ComServiceSet
 Imports MELRADEXComServiceItem = MELRADEXComServiceSetLib.ComServiceItem
 Imports MELRADEXServerItem = QuaroTo.MELRADEXServerItem
 Imports MELRADEXServerSet = QuaroTo.MELRADEXServerSet
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 
 
 ''' <summary>

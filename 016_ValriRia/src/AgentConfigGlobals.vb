@@ -8,7 +8,7 @@
 Module AgentConfigGlobals
 #Region "Public Global Fields"
 
-    Public g_WPFThemes As SPIWPFThemeLib.WPFTheme
+    Public g_WPFThemes As MELRADEXWPFThemeLib.WPFTheme
     Public g_MainWindow As MainWindow
 
 #End Region

@@ -3,7 +3,7 @@
 ''' </summary>
 Public Module Globals
 
-    Public g_WPFThemes As SPIWPFThemeLib.WPFTheme
+    Public g_WPFThemes As MELRADEXWPFThemeLib.WPFTheme
     Public g_MainWindow As MainWindow
     Public g_clsValriRia As ValriRiaLib.ValriRia
 

@@ -162,7 +162,7 @@ Partial Public Class ServerAddForm
     ''' <summary> Handle the window resizing </summary>
     Private Sub ServerAddForm_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Me.SizeChanged
         ' make sure the window buttons are visible
-        SPIWPFThemeLib.WPFScreen.FitOntoScreen(Me, e)
+        MELRADEXWPFThemeLib.WPFScreen.FitOntoScreen(Me, e)
     End Sub
 
 End Class

@@ -231,11 +231,11 @@ Public MustInherit Class MELRADEXServiceBase
                     End If
 
                     Select Case m_clsMELRADEX.MELRADEX_ProductId
-                        Case MELRADEXCommon.ProductIds.SPICK_Client, _
-                             MELRADEXCommon.ProductIds.SPICK_Server, _
-                             MELRADEXCommon.ProductIds.SPICK_DeskTool, _
-                             MELRADEXCommon.ProductIds.SPICK_WinService, _
-                             MELRADEXCommon.ProductIds.SPICK_ScheduleService
+                        Case MELRADEXCommon.ProductIds.MELRADEXCK_Client, _
+                             MELRADEXCommon.ProductIds.MELRADEXCK_Server, _
+                             MELRADEXCommon.ProductIds.MELRADEXCK_DeskTool, _
+                             MELRADEXCommon.ProductIds.MELRADEXCK_WinService, _
+                             MELRADEXCommon.ProductIds.MELRADEXCK_ScheduleService
 
                         Case Else
                             strTmpServiceName &= CInt(Encryption).ToString

@@ -20,7 +20,7 @@ Imports ZendaTec
 Imports MELRADEXLicenseLib4
 Imports FenraLia
 Imports System.Data.SqlTypes
-Imports ignore = FenraLia.cSPISQLServer
+Imports ignore = FenraLia.cMELRADEXSQLServer
 Imports MELRADEXVssLibInterface
 Imports ValriRiaLib
 Imports AltaNix
@@ -157,7 +157,7 @@ Partial Friend Class FileIOItem
 
 					If (EOF = False) AndAlso Not (m_UseBackupRead) AndAlso (CurrentStreamPosition > 0) Then
 						If IsEFS Then
-							EOF = CType(m_FileStream, SPIEFSStream).EOF
+							EOF = CType(m_FileStream, MELRADEXEFSStream).EOF
 						Else
 							EOF = CurrentFilePosition >= CurrentFileSize
 						End If

@@ -534,7 +534,7 @@ SkipFileExists:
             ' EFS files are opened through SPIEFSStream only. Its error code becomes the open
             ' result, and none of the CreateFile steps below apply.
             If m_IsEFSFileFormat Then
-                Dim EFSStream As New SPIEFSStream
+                Dim EFSStream As New MELRADEXEFSStream
                 m_LastError = EFSStream.OpenFile(m_FilePathInfo, m_OpenDesiredAccess)
 
                 m_FileStream = EFSStream

@@ -1,31 +1,31 @@
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports FenraLia
 Imports FTPCo = FTPClientActions
 Imports SftpCo = SFTPClientActions
 
 Imports ZendaTec
-Imports ZendaTec.cSPIEncryptor
-Imports ZendaTec.SPIFileIOEnums
+Imports ZendaTec.cMELRADEXEncryptor
+Imports ZendaTec.MELRADEXFileIOEnums
 Imports ZendaTec.FileIOCallback
 Imports ZendaTec.FileTaskRequest
 Imports ZendaTec.cFileIOComServiceSet
 
-Imports SPIBrowseLib
+Imports MELRADEXBrowseLib
 Imports DallaTix
 Imports System.ServiceModel
 Imports AltaNix
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports System.Text
 
 
-Imports MFTEnums = SPIEnumLib.MFTEnums
+Imports MFTEnums = MELRADEXEnumLib.MFTEnums
 Imports ZendaTec.SQLUtilities
 
 
 Partial Public Class FileIOService
-    Inherits SPIServiceBase
+    Inherits MELRADEXServiceBase
     Implements IFileIOService, IUdpFileIOService, IDisposable
 
 #Region "Data items"
@@ -44,27 +44,27 @@ Partial Public Class FileIOService
 
         Try
 
-            cSPI.LogTaskId = m_ServiceLogTaskId
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
             ThisMethod = ModuleName & ".SendConnectionStatus"
 
-            ActionId = cSPI.SPI_RoutinePush(ThisMethod)
+            ActionId = cMELRADEX.MELRADEX_RoutinePush(ThisMethod)
 
             SessionId = "" : SourceMachine = ""
             item = ExtractHeaderValues(SourceId, SessionId, SourceMachine)
 
-            If cSPI.cSPILog.LogIsActive Then _
-                cSPI.cSPILog.InsertMsg(String.Format("SourceMachine={0}, SourceId={1}, SessionId={2}", SourceMachine, SourceId, SessionId) & Environment.NewLine & ConnectionStatus.ToString, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SourceMachine={0}, SourceId={1}, SessionId={2}", SourceMachine, SourceId, SessionId) & Environment.NewLine & ConnectionStatus.ToString, True, True)
 
             If Not IsOneWay Then item.SaveOperationContext(OperationContext.Current, SourceId)
             Exit Sub
 
         Catch ex As Exception
-            SPI_AssertNotify(ex)
+            MELRADEX_AssertNotify(ex)
 
         Finally
             ' This runs on every exit, including the Exit Sub above. If the push was never
             ' reached, ActionId is still 0.
-            cSPI.SPI_RoutinePop(ActionId)
+            cMELRADEX.MELRADEX_RoutinePop(ActionId)
         End Try
     End Sub
 
@@ -79,23 +79,23 @@ Partial Public Class FileIOService
             If TaskId = Guid.Empty Then Return
             SyncLock m_CopyBlockTasksLock
                 If m_CopyBlockTasksForRemotes.TryGetValue(TaskId, BlockTask) Then
-                    cSPI.LogTaskId = BlockTask.JobState.JobDisplayId
+                    cMELRADEX.LogTaskId = BlockTask.JobState.JobDisplayId
 
                     BlockTask.LastActivityTime = DateTime.UtcNow
                     BlockTask.JobState.LastJobReference = BlockTask.LastActivityTime
 
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg(String.Format("m_ServiceSet_PingCopyBlockTask TaskId={0}, ComService={1}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_ServiceSet_PingCopyBlockTask TaskId={0}, ComService={1}",
                                                              TaskId.ToString, ServiceItem.DisplayName), True, True)
                 Else
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg(String.Format("m_ServiceSet_PingCopyBlockTask failed to find TaskId={0}, ComService={1}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_ServiceSet_PingCopyBlockTask failed to find TaskId={0}, ComService={1}",
                                                              TaskId.ToString, ServiceItem.DisplayName), True, True)
                 End If
             End SyncLock
 
         Catch ex As Exception
-            SPI_AssertNotify(ex)
+            MELRADEX_AssertNotify(ex)
         End Try
     End Sub
 
@@ -137,8 +137,8 @@ Partial Public Class FileIOService
             ' A request that still carries a SourceId is bound to that callback, so the result is
             ' returned even when it is not connected, and no other route is tried.
             If IsConnected OrElse Request.SourceId <> Guid.Empty Then
-                If cSPI.cSPILog.LogIsActive Then _
-                    cSPI.cSPILog.InsertMsg(String.Format("Explicit connection to {0}, SourceId={1}, IsServiceConnected={2}",
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Explicit connection to {0}, SourceId={1}, IsServiceConnected={2}",
                                                           ServiceForSending.ComServerName, Request.SourceId, IsConnected), True, True)
                 Return IsConnected
             End If
@@ -157,7 +157,7 @@ Partial Public Class FileIOService
                 ' Every request reaching this point must belong to a job that is still tracked. A
                 ' job already dropped by DropJobStateFromList throws here.
                 If Not m_JobStates.TryGetValue(Request.JobId, JobState) Then _
-                    Throw New SPIException(cSPI, message:=String.Format("JobState not found for JobId={0}.", Request.JobId), eventCategory:=EventCategory.Unexpected_Exceptions)
+                    Throw New MELRADEXException(cMELRADEX, message:=String.Format("JobState not found for JobId={0}.", Request.JobId), eventCategory:=EventCategory.Unexpected_Exceptions)
             End SyncLock
 
             ' The connection is made only when no service item matched the name. An item that was
@@ -184,10 +184,10 @@ Partial Public Class FileIOService
                         Request.ForwardedFileAction = Request.FileAction
                         Request.FileAction = FileTaskRequest.ActionRequests.ForwardRequest
 
-                        cSPI.cSPILog.InsertMsg("Changing request to forward via Computer=" & ServiceForSending.ComServerName, True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Changing request to forward via Computer=" & ServiceForSending.ComServerName, True, True)
 
                     Else
-                        cSPI.cSPILog.InsertMsg("Using callback to job for destination: " & DestServerName, True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Using callback to job for destination: " & DestServerName, True, True)
 
                     End If
                 End If
@@ -201,8 +201,8 @@ Partial Public Class FileIOService
         Else
             IsConnected = ServiceForSending.FileIOAnyCallbackConnections(Request.SourceId)
         End If
-        If cSPI.cSPILog.LogIsActive Then _
-            cSPI.cSPILog.InsertMsg(String.Format("Using connection to {0}, SourceId={1}, IsServiceConnected={2}",
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Using connection to {0}, SourceId={1}, IsServiceConnected={2}",
                                                  ServiceForSending.ComServerName, Request.SourceId, IsConnected), True, True)
         Return IsConnected
     End Function
@@ -214,7 +214,7 @@ Partial Public Class FileIOService
     Private Function CreateDroppedConnectionException(ex As Exception, ServerName As String, AccessName As String,
                                                       Optional TimeoutSeconds As Integer = 0, Optional ViaCallback As Boolean = True,
                                                       Optional ForwardedThru As ComServiceItem = Nothing,
-                                                      Optional SuffixMsg As String = "") As SPIException
+                                                      Optional SuffixMsg As String = "") As MELRADEXException
         Dim ConnectionDropped As Boolean
 
         Dim SendingMsg As String = ""
@@ -224,11 +224,11 @@ Partial Public Class FileIOService
         ' TimeoutSeconds is also set.
         If TypeOf ex Is EndpointNotFoundException OrElse
             TypeOf ex Is CommunicationObjectFaultedException Then
-            SendingMsg = SPI_Msg(MsgNbr.msg5777_ConnectionDropped)
+            SendingMsg = MELRADEX_Msg(MsgNbr.msg5777_ConnectionDropped)
             ConnectionDropped = True
 
         ElseIf TypeOf ex Is CommunicationObjectAbortedException Then
-            SendingMsg = SPI_Msg(MsgNbr.msg5793_SendAborted)
+            SendingMsg = MELRADEX_Msg(MsgNbr.msg5793_SendAborted)
             ConnectionDropped = True
 
         ElseIf (TypeOf ex Is TimeoutException OrElse TimeoutSeconds > 0) Then
@@ -238,11 +238,11 @@ Partial Public Class FileIOService
             ' 2. A timeout exception with no seconds gets the generic message, and 1 to 119 are
             ' reported in seconds.
             If TimeoutSeconds >= 120 Then
-                SendingMsg = String.Format(SPI_Msg(MsgNbr.msg5778_WaitAndRetryLater), TimeoutSeconds \ 60)
+                SendingMsg = String.Format(MELRADEX_Msg(MsgNbr.msg5778_WaitAndRetryLater), TimeoutSeconds \ 60)
             ElseIf TimeoutSeconds = 0 Then
-                SendingMsg = SPI_Msg(MsgNbr.msg5779_WaitLaterAgain)
+                SendingMsg = MELRADEX_Msg(MsgNbr.msg5779_WaitLaterAgain)
             Else
-                SendingMsg = String.Format(SPI_Msg(MsgNbr.msg5780_WaitAndTryAgain), TimeoutSeconds)
+                SendingMsg = String.Format(MELRADEX_Msg(MsgNbr.msg5780_WaitAndTryAgain), TimeoutSeconds)
             End If
         End If
 
@@ -250,12 +250,12 @@ Partial Public Class FileIOService
         If ViaCallback Then SendingMsg &= "Connection was via a callback. "
         If ForwardedThru IsNot Nothing Then SendingMsg &= String.Format("Messages are forwarded through '{0}'. ", ForwardedThru.DisplayName)
 
-        If cSPI.cSPILog.LogIsActive Then
-            Dim LogException As New SPIException(cSPI, EventSeverity.Alert, EventCategory.Transmissions, String.Format(SPI_Msg(MsgNbr.msg5794_SendFailedNoConnectedService), ServiceSet.LocalServiceItem.DisplayName, DestNode) & SendingMsg, 0, "", True, ex)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            Dim LogException As New MELRADEXException(cMELRADEX, EventSeverity.Alert, EventCategory.Transmissions, String.Format(MELRADEX_Msg(MsgNbr.msg5794_SendFailedNoConnectedService), ServiceSet.LocalServiceItem.DisplayName, DestNode) & SendingMsg, 0, "", True, ex)
         End If
 
-        If TypeOf ex Is SPIException Then
-            CreateDroppedConnectionException = DirectCast(ex, SPIException)
+        If TypeOf ex Is MELRADEXException Then
+            CreateDroppedConnectionException = DirectCast(ex, MELRADEXException)
             ' The same exception can pass through here more than once, so the text is added only
             ' if it is not already there.
             If Len(SendingMsg) > 0 AndAlso Not CreateDroppedConnectionException.Message.Contains(SendingMsg) Then _
@@ -268,8 +268,8 @@ Partial Public Class FileIOService
                 ex = Nothing
             End If
 
-            CreateDroppedConnectionException = New SPIException(cSPI, False, ex,
-                                            message:=String.Format(SPI_Msg(MsgNbr.msg5782_NotConnectedToLocalAgent), ServiceSet.LocalServiceItem.DisplayName, DestNode) & SendingMsg,
+            CreateDroppedConnectionException = New MELRADEXException(cMELRADEX, False, ex,
+                                            message:=String.Format(MELRADEX_Msg(MsgNbr.msg5782_NotConnectedToLocalAgent), ServiceSet.LocalServiceItem.DisplayName, DestNode) & SendingMsg,
                                             eventSeverity:=EventSeverity.Alert,
                                             eventCategory:=EventCategory.Transmissions)
         End If
@@ -285,14 +285,14 @@ Partial Public Class FileIOService
 
         SyncLock JobStatesLock
             If m_JobStates.TryGetValue(JobId, JobState) Then
-                If cSPI.cSPILog.LogIsActive Then
-                    LockTaskId = cSPI.LogTaskId
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    LockTaskId = cMELRADEX.LogTaskId
                     ' The message is written under the job's display id and again under the
                     ' thread's own id, so it shows in both logs.
-                    cSPI.LogTaskId = JobState.JobDisplayId
-                    cSPI.cSPILog.InsertMsg(String.Format("Dropping JobState for JobId={0}", JobId), True, True)
-                    cSPI.LogTaskId = LockTaskId
-                    cSPI.cSPILog.InsertMsg(String.Format("Dropping JobState for JobId={0}", JobId), True, True)
+                    cMELRADEX.LogTaskId = JobState.JobDisplayId
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Dropping JobState for JobId={0}", JobId), True, True)
+                    cMELRADEX.LogTaskId = LockTaskId
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Dropping JobState for JobId={0}", JobId), True, True)
                 End If
                 m_JobStates.Remove(JobId)
             End If
@@ -306,19 +306,19 @@ Partial Public Class FileIOService
             ' queues it twice.
             If m_UNCPathJobKeysToRelease.Add(JobId) Then
 
-                If cSPI.cSPILog.LogIsActive Then
-                    ThreadTaskId = cSPI.LogTaskId
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    ThreadTaskId = cMELRADEX.LogTaskId
                     JobIds = New StringBuilder(1024)
                     For Each LockJobId In m_UNCPathJobKeysToRelease
                         If JobIds.Length > 0 Then JobIds.Append(", ")
                         JobIds.Append(LockJobId.ToString)
                     Next
                     If JobState IsNot Nothing Then
-                        cSPI.LogTaskId = JobState.JobDisplayId
-                        cSPI.cSPILog.InsertMsg(String.Format("m_UNCPathJobKeysToRelease Added JobId={0}, JobIds: {1}", JobId, JobIds.ToString), True, True)
+                        cMELRADEX.LogTaskId = JobState.JobDisplayId
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_UNCPathJobKeysToRelease Added JobId={0}, JobIds: {1}", JobId, JobIds.ToString), True, True)
                     End If
-                    cSPI.LogTaskId = ThreadTaskId
-                    cSPI.cSPILog.InsertMsg(String.Format("m_UNCPathJobKeysToRelease Added JobId={0}, JobIds: {1}", JobId, JobIds.ToString), True, True)
+                    cMELRADEX.LogTaskId = ThreadTaskId
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_UNCPathJobKeysToRelease Added JobId={0}, JobIds: {1}", JobId, JobIds.ToString), True, True)
                 End If
             End If
         End SyncLock
@@ -352,19 +352,19 @@ Partial Public Class FileIOService
             BlockTask = Nothing
             SyncLock m_CopyBlockTasksLock
                 If m_CopyBlockTasksForRemotes.TryGetValue(TaskId, BlockTask) Then
-                    cSPI.LogTaskId = BlockTask.JobState.JobDisplayId
+                    cMELRADEX.LogTaskId = BlockTask.JobState.JobDisplayId
 
                     ' The task and its job are stamped with the same time so both count as active.
                     BlockTask.LastActivityTime = DateTime.UtcNow
                     BlockTask.JobState.LastJobReference = BlockTask.LastActivityTime
 
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg(String.Format("PingCopyBlockTask SourceMachine={0}, SourceId={1}, SessionId={2}, TaskId={3}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("PingCopyBlockTask SourceMachine={0}, SourceId={1}, SessionId={2}, TaskId={3}",
                                                              SourceMachine, SourceId, SessionId, TaskId), True, True)
                 Else
-                    cSPI.LogTaskId = m_ServiceLogTaskId
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg(String.Format("PingCopyBlockTask failed to find TaskId={0}", TaskId.ToString), True, True)
+                    cMELRADEX.LogTaskId = m_ServiceLogTaskId
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("PingCopyBlockTask failed to find TaskId={0}", TaskId.ToString), True, True)
                 End If
             End SyncLock
 
@@ -373,8 +373,8 @@ Partial Public Class FileIOService
         Catch ex As Exception
             ' LogTaskId may have been switched to the job's id before the failure, so it is
             ' restored to the service id for the report.
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            SPI_AssertNotify(ex)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            MELRADEX_AssertNotify(ex)
         End Try
     End Sub
 

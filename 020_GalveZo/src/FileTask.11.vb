@@ -247,7 +247,7 @@ Partial Class FileTask
     Private Function DeleteFile(ByVal ActnPath As ActionPath, Optional FileName As MELRADEXPathInfo = Nothing) As Boolean
         Dim RoutineId As Integer
         Dim Result As Boolean = False
-        Dim ftp As SPIFTP = Nothing
+        Dim ftp As MELRADEXFTP = Nothing
         Try
             RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DeleteFile", MELRADEXAppErrorLevels.Err)
 
@@ -256,7 +256,7 @@ Partial Class FileTask
             If ActnPath.CopyStats Is Nothing Then ActnPath.CopyStats = New CopyStats()
 
             If ActnPath.IsFTP Then
-				ftp = SPIFTP.GetFTPConnection(ActnPath.FtpProperties)
+				ftp = MELRADEXFTP.GetFTPConnection(ActnPath.FtpProperties)
 				' The FTP delete's outcome is not checked here; only an exception stops the method
 				' from reaching Result = True.
 				ftp.DeleteFile(FileName.FullPath, ActnPath.CopyStats, JobState)
@@ -318,7 +318,7 @@ Partial Class FileTask
             CreatePathEvent(ActnPath, MELRADEXCommon.EventSeverity.Severe, MELRADEXCommon.EventCategory.SourceErr, "", ex)
             Return Result
         Finally
-            If ftp IsNot Nothing Then SPIFTP.ReleaseFTPConnection(ftp)
+            If ftp IsNot Nothing Then MELRADEXFTP.ReleaseFTPConnection(ftp)
 
             MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
@@ -328,7 +328,7 @@ Partial Class FileTask
 		Dim RoutineId As Integer
 		Dim Result As Boolean = False
 		Dim FileIO As FileIOItem = Nothing
-		Dim ftp As SPIFTP = Nothing
+		Dim ftp As MELRADEXFTP = Nothing
 
 		Try
 			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RemoveDirectory", MELRADEXAppErrorLevels.Err)
@@ -339,7 +339,7 @@ Partial Class FileTask
 			If m_CurActionPath.CopyStats Is Nothing Then m_CurActionPath.CopyStats = New CopyStats()
 
 			If m_CurActionPath.IsFTP Then
-				ftp = SPIFTP.GetFTPConnection(m_CurActionPath.FtpProperties)
+				ftp = MELRADEXFTP.GetFTPConnection(m_CurActionPath.FtpProperties)
                 ' On FTP, Result is never set, so this method returns False even on success;
                 ' callers must read ActionResult, which is Successful or FailedWarn here.
                 If ftp.RemoveDirectory(FullPath(m_CurActionPath), (CType(m_CurActionPath.Flags, FileActionFlags) And FileActionFlags.ACT_FILTER_RECURSIVE) <> 0, m_CurActionPath.CopyStats, JobState) Then
@@ -389,7 +389,7 @@ Partial Class FileTask
             CreatePathEvent(m_CurActionPath, MELRADEXCommon.EventSeverity.Severe, MELRADEXCommon.EventCategory.SourceErr, "", ex)
 			Return Result
 		Finally
-			If ftp IsNot Nothing Then SPIFTP.ReleaseFTPConnection(ftp)
+			If ftp IsNot Nothing Then MELRADEXFTP.ReleaseFTPConnection(ftp)
 			FileIOItem.DisposeFileIOClass(FileIO)
 
 			MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
@@ -399,7 +399,7 @@ Partial Class FileTask
     Private Function FolderExists(ByVal FolderPath As MELRADEXPathInfo, ByVal ActnPath As ActionPath) As Boolean
         Dim routineId As Integer
         Dim result As Boolean = False
-        Dim ftp As SPIFTP = Nothing
+        Dim ftp As MELRADEXFTP = Nothing
 
         Try
             ' The log task id is set before the routine push, so any message from this check is
@@ -409,7 +409,7 @@ Partial Class FileTask
             routineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FolderExists", MELRADEXAppErrorLevels.Err)
 
             If ActnPath.IsFTP Then
-                ftp = SPIFTP.GetFTPConnection(ActnPath.FtpProperties)
+                ftp = MELRADEXFTP.GetFTPConnection(ActnPath.FtpProperties)
                 result = ftp.FolderExists(FolderPath.FullPath, JobState)
             Else
                 Dim fileIO As FileIOItem = Nothing
@@ -438,7 +438,7 @@ Partial Class FileTask
             ' FTP check had already succeeded.
             CreatePathEvent(ActnPath, MELRADEXCommon.EventSeverity.Severe, MELRADEXCommon.EventCategory.SourceErr, "", ex)
         Finally
-            If ftp IsNot Nothing Then SPIFTP.ReleaseFTPConnection(ftp)
+            If ftp IsNot Nothing Then MELRADEXFTP.ReleaseFTPConnection(ftp)
 
             MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(routineId)
         End Try

@@ -1,11 +1,11 @@
 Imports System.Threading
 Imports DorleTra
-Imports DorleTra.SPICommon
-Imports DorleTra.SPIMsgManager
-Imports SPIComServiceSetLib
-Imports SPIEnumLib
+Imports DorleTra.MELRADEXCommon
+Imports DorleTra.MELRADEXMsgManager
+Imports MELRADEXComServiceSetLib
+Imports MELRADEXEnumLib
 Imports ZendaTec
-Imports SPILicenseLib4.SPICrypto.Hash
+Imports MELRADEXLicenseLib4.MELRADEXCrypto.Hash
 Imports FenraLia
 
 Partial Friend Class FileTask
@@ -14,7 +14,7 @@ Partial Friend Class FileTask
 #Region "Private Declarations"
 
     ' a local fileIO item is created for each Local Copy as they can run on a different thread
-    Private m_SPISql As SPISql
+    Private m_MELRADEXSql As MELRADEXSql
     Private m_ThreadIdForRequest As Integer
     Private m_ProcessingArchive As Boolean
     Private disposedValue As Boolean
@@ -42,12 +42,12 @@ Partial Friend Class FileTask
         Dim FileCopyAsync As FileIOService.AsyncSendRequestToRemotes = Nothing
         Dim ListCopyAsync As New List(Of FileIOItem.AsyncFileUtility)
         Dim CompletedFileTaskRequest As FileTaskRequest = Nothing
-        Dim FileUtilities As New Dictionary(Of Guid, SPIFileUtility)
+        Dim FileUtilities As New Dictionary(Of Guid, MELRADEXFileUtility)
         Dim HasErrors As Boolean = False
 
         Try
-            cSPI.LogTaskId = m_TaskRequest.JobDisplayId
-            MethodTrace = cSPI.SPI_RoutinePush(ModuleName & ".CalculateFileHash")
+            cMELRADEX.LogTaskId = m_TaskRequest.JobDisplayId
+            MethodTrace = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CalculateFileHash")
 
             ' The status object is shared with progress readers, so it is built only once and
             ' under FileCopyProgressLock. Only pending non-source paths are listed as
@@ -81,11 +81,11 @@ Partial Friend Class FileTask
             ' This single utility object is shared by all remote requests. Each local path
             ' gets its own utility below, because its HashValue and ErrorCode are read back
             ' per path.
-            Dim FileUtility As New SPIFileUtility
+            Dim FileUtility As New MELRADEXFileUtility
             ' hash this item on the remote paths
-            FileUtility.Request = SPIFileUtility.SPI_File_Utility_Req.DigestProcess Or
-                                  SPIFileUtility.SPI_File_Utility_Req.ReadData
-            FileUtility.Flags = SPIFileUtility.SPI_File_Utility_Flags.WriteData
+            FileUtility.Request = MELRADEXFileUtility.MELRADEX_File_Utility_Req.DigestProcess Or
+                                  MELRADEXFileUtility.MELRADEX_File_Utility_Req.ReadData
+            FileUtility.Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.WriteData
             FileCopyAsync =
                     AddressOf FileIOService.cFileIOService.SendRequestToRemotes
             ' hash on remote destinations
@@ -122,8 +122,8 @@ Partial Friend Class FileTask
                     ' others continue.
                     SyncLock m_LocalFileIOItemsLock
                         If Not m_CopyLocalFileIOItems.TryGetValue(tgtPath.FileIOGuid, CopyFileIOItem) Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"FileIOItem {tgtPath.FileIOGuid} not found for path {FullPath(tgtPath)}")
-                            InvalidateFileCopy(tgtPath, "", New SPIException(cSPI, Nothing, 0, "FileIOItem not found.",
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FileIOItem {tgtPath.FileIOGuid} not found for path {FullPath(tgtPath)}")
+                            InvalidateFileCopy(tgtPath, "", New MELRADEXException(cMELRADEX, Nothing, 0, "FileIOItem not found.",
                                                                              EventSeverity.Critical, EventCategory.CorruptFile))
                             HasErrors = True
                             Continue For
@@ -133,8 +133,8 @@ Partial Friend Class FileTask
                     Dim CpyFileIOItemCopy As FileIOItem = CopyFileIOItem
                     Dim CopyAsyncDelegate As New FileIOItem.AsyncFileUtility(AddressOf CpyFileIOItemCopy.CalculateFileHash)
                     CopyFileIOItem.TraceLogId = m_CopyLocalDest.JobDisplayId
-                    Dim localFileUtil As New SPIFileUtility With {.Request = SPIFileUtility.SPI_File_Utility_Req.DigestProcess Or SPIFileUtility.SPI_File_Utility_Req.ReadData,
-                                                                  .Flags = SPIFileUtility.SPI_File_Utility_Flags.WriteData}
+                    Dim localFileUtil As New MELRADEXFileUtility With {.Request = MELRADEXFileUtility.MELRADEX_File_Utility_Req.DigestProcess Or MELRADEXFileUtility.MELRADEX_File_Utility_Req.ReadData,
+                                                                  .Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.WriteData}
                     FileUtilities.Add(CopyFileIOItem.FileIOGuid, localFileUtil)
                     ' The ActionPath is passed as AsyncState so the result can be mapped back
                     ' to its FileIOGuid. ListCopyAsync, LocalAsyncResults and LocalWaitHandles
@@ -146,8 +146,8 @@ Partial Friend Class FileTask
                 Next
             End If
 
-            If cSPI.cSPILog.LogIsActive Then _
-                cSPI.cSPILog.InsertMsg(String.Format("Remote handle count = {0:n0}, Local handle count = {1:n0}",
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Remote handle count = {0:n0}, Local handle count = {1:n0}",
                                                      RemoteWaitHandles.Count,
                                                      LocalWaitHandles.Count))
 
@@ -171,7 +171,7 @@ Partial Friend Class FileTask
                             For indx As Integer = 0 To ListCopyAsync.Count - 1
                                 Dim TgtPath As ActionPath = CType(LocalAsyncResults(indx).AsyncState, ActionPath)
                                 Dim AsyncFileIOItem As FileIOItem = m_CopyLocalFileIOItems.Item(TgtPath.FileIOGuid)
-                                Dim LclFileUtil As SPIFileUtility = FileUtilities(TgtPath.FileIOGuid)
+                                Dim LclFileUtil As MELRADEXFileUtility = FileUtilities(TgtPath.FileIOGuid)
                                 TaskBytesTotal(indx) = AsyncFileIOItem.CurrentFilePosition
                             Next
                             ' The total is reset before summing, so each pass reports the
@@ -195,13 +195,13 @@ Partial Friend Class FileTask
                     SyncLock m_LocalFileIOItemsLock
                         AsyncFileIOItem = m_CopyLocalFileIOItems.Item(TgtPath.FileIOGuid)
                     End SyncLock
-                    Dim LclFileUtil As SPIFileUtility = FileUtilities(TgtPath.FileIOGuid)
+                    Dim LclFileUtil As MELRADEXFileUtility = FileUtilities(TgtPath.FileIOGuid)
                     If Not LocalAsync.IsCompleted Then
                         ' thread court did not respond
                         InvalidateFileCopy(TgtPath, "",
-                                           New SPIException(cSPI, Nothing, 0,
+                                           New MELRADEXException(cMELRADEX, Nothing, 0,
                                                             String.Format(
-                                                                SPI_Msg(4964),
+                                                                MELRADEX_Msg(4964),
                                                                 TgtPath.ComServerName),
                                                             EventSeverity.Critical, EventCategory.CorruptFile))
                         m_TaskRequest.ActionPaths(TgtPath.IdxPath) = TgtPath
@@ -212,10 +212,10 @@ Partial Friend Class FileTask
                             ' Error codes 0 and 38 fail the path without writing a history
                             ' event.
                             If LclFileUtil.ErrorCode <> 0 AndAlso LclFileUtil.ErrorCode <> 38 Then
-                                cSPI.SPI_ErrAttach(, , , , LclFileUtil.ErrorCode)
+                                cMELRADEX.MELRADEX_ErrAttach(, , , , LclFileUtil.ErrorCode)
                                 ' record the error on the file history if error
                                 CreatePathEvent(TgtPath, EventSeverity.Critical, EventCategory.CorruptFile, "",
-                                                cSPI.SPIErr_LastException, Integer.MinValue)
+                                                cMELRADEX.MELRADEXErr_LastException, Integer.MinValue)
                             End If
                             TgtPath.ActionResult = ActionPath.ActionResults.Failed
                             m_TaskRequest.ActionPaths(TgtPath.IdxPath) = TgtPath
@@ -259,7 +259,7 @@ Partial Friend Class FileTask
                                         TskPath.ActionResult <> ActionPath.ActionResults.Pending Then _
                                         Continue For
                                 CreatePathEvent(TskPath, EventSeverity.Critical, EventCategory.DataTransmissionError,
-                                                String.Format(SPI_Msg(4998), TskPath.ComServerName), Nothing, Integer.MinValue)
+                                                String.Format(MELRADEX_Msg(4998), TskPath.ComServerName), Nothing, Integer.MinValue)
                                 TskPath.ActionResult = ActionPath.ActionResults.Timeout
 
                                 m_TaskRequest.ActionPaths(TskPath.IdxPath) = TskPath
@@ -287,7 +287,7 @@ Partial Friend Class FileTask
                 '     or continue waiting for the next period
             End While
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             HasErrors = True
             CreatePathEvent(m_CurActionPath, EventSeverity.Critical, EventCategory.CorruptFile, "", ex, Integer.MinValue)
         Finally
@@ -295,7 +295,7 @@ Partial Friend Class FileTask
             ReleaseWaitHandles(RemoteWaitHandles)
             ReleaseWaitHandles(LocalWaitHandles)
             RoutineReturnVal = Not HasErrors
-            cSPI.SPI_RoutinePop(MethodTrace)
+            cMELRADEX.MELRADEX_RoutinePop(MethodTrace)
         End Try
 
         Return RoutineReturnVal
@@ -318,7 +318,7 @@ Partial Friend Class FileTask
         ' default to an error condition
         RoutineRetVal = False
         Try
-            MethodTrace = cSPI.SPI_RoutinePush(ModuleName & ".ValidateFileAttributes")
+            MethodTrace = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ValidateFileAttributes")
             SavActionPath = m_CurActionPath
             ' m_CurActionPath is swapped to the argument only for this call. The Finally block
             ' restores it only when a previous path existed; otherwise the argument stays
@@ -330,7 +330,7 @@ Partial Friend Class FileTask
                 Exit Try
             End If
             ' get latest attributes of target file
-            Dim FileData As SPIFindDataMember = Nothing
+            Dim FileData As MELRADEXFindDataMember = Nothing
             If Not GetFileFindData(FileData) Then Exit Try
             ' check if the file modified date is equal
             '   to the file copy date
@@ -357,7 +357,7 @@ Partial Friend Class FileTask
             CreatePathEvent(m_CurActionPath, EventSeverity.Critical, EventCategory.CorruptFile, "", ex, Integer.MinValue)
         Finally
             If SavActionPath IsNot Nothing Then m_CurActionPath = SavActionPath
-            cSPI.SPI_RoutinePop(MethodTrace)
+            cMELRADEX.MELRADEX_RoutinePop(MethodTrace)
         End Try
         Return RoutineRetVal
     End Function
@@ -441,14 +441,14 @@ Partial Friend Class FileTask
     Private Sub MarkAllBusyPathsAction(withAction As ActionPath.ActionResults)
         ' Only Pending paths are changed, so results already recorded are kept. A Nothing
         ' ActionPaths array does nothing.
-        Dim MethodTrace As Integer = cSPI.SPI_RoutinePush(ModuleName & ".MarkAllBusyPathsAction " & withAction.ToString)
+        Dim MethodTrace As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".MarkAllBusyPathsAction " & withAction.ToString)
         If m_TaskRequest.ActionPaths IsNot Nothing Then
             For Each path As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
                 If path.ActionResult <> ActionPath.ActionResults.Pending Then Continue For
                 path.ActionResult = withAction
             Next
         End If
-        cSPI.SPI_RoutinePop(MethodTrace)
+        cMELRADEX.MELRADEX_RoutinePop(MethodTrace)
     End Sub
 
     ''' <summary>
@@ -462,16 +462,16 @@ Partial Friend Class FileTask
         Dim MethodTrace As Integer
         Dim CancelRequest As FileTaskRequest
         Try
-            cSPI.LogTaskId = JobState.JobDisplayId
-            MethodTrace = cSPI.SPI_RoutinePush(ModuleName & ".CancelActions")
+            cMELRADEX.LogTaskId = JobState.JobDisplayId
+            MethodTrace = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CancelActions")
 
             ' set cancel flag so that we get rid of this task
             '  when time calls
             CancelAction = True
             ' cancel any db commands on this task to the server
-            If m_SPISql IsNot Nothing Then
-                Dim LastEx As SPIException = Nothing
-                m_SPISql.CancelActiveTask(LastEx)
+            If m_MELRADEXSql IsNot Nothing Then
+                Dim LastEx As MELRADEXException = Nothing
+                m_MELRADEXSql.CancelActiveTask(LastEx)
             End If
             ' disposedValue is rechecked between steps so that a Dispose finishing in the
             ' meantime stops the sequence before disposed members are touched.
@@ -524,7 +524,7 @@ Partial Friend Class FileTask
                         CancelRequest.FileAction = FileTaskRequest.ActionRequests.CancelActions
                         ' convert credential to a blob to forward with the request
                         PrepDestinationRequest(CancelRequest)
-                        Dim ex As SPIException = Nothing
+                        Dim ex As MELRADEXException = Nothing
                         If Not FileIOService.cFileIOService.SendRequestToRemotes(CancelRequest,
                                                                                  ex, m_ParentSourceId,
                                                                                  m_ParentSourceAgent, False) Then
@@ -541,7 +541,7 @@ Partial Friend Class FileTask
                     Dim timeOut As Date = Date.UtcNow.AddSeconds(3)
                     Do While m_ThreadIdForRequest <> 0
                         If Date.Compare(Date.UtcNow, timeOut) >= 0 Then Exit Do
-                        cSPI.SPI_Sleep(250)
+                        cMELRADEX.MELRADEX_Sleep(250)
                     Loop
                 End If
             End If
@@ -560,9 +560,9 @@ Partial Friend Class FileTask
         Catch ex As Exception
             ' Errors are logged and not rethrown. CancelAction stays True, so the cancel is
             ' never repeated.
-            cSPI.SPI_ErrAttach(, , , , -1, , , , ex)
+            cMELRADEX.MELRADEX_ErrAttach(, , , , -1, , , , ex)
         Finally
-            cSPI.SPI_RoutinePop(MethodTrace)
+            cMELRADEX.MELRADEX_RoutinePop(MethodTrace)
         End Try
     End Sub
 
@@ -574,14 +574,14 @@ Partial Friend Class FileTask
     ''' Archive methods
     ''' </summary>
     Private Function ArchiveBuildUniqueName(ActnPath As ActionPath, SourcePath As String,
-                                            ArchiveType As SPIEnums.ArchInternalTypes, ByRef NewVersionNum As Int32) As String
+                                            ArchiveType As MELRADEXEnums.ArchInternalTypes, ByRef NewVersionNum As Int32) As String
         Dim RoutineRetVal As String = ""
         ' files are stored as return values of integers
         Dim maxArchiveNum As Int32 = 9999
         ' These product categories raise the version cap from 9999 to Int32.MaxValue.
-        If (cSPI.ProductCategory = ProductCategories.GlobalControl) _
-            OrElse cSPI.ProductCategory = ProductCategories.ControlCenter _
-            OrElse cSPI.ProductCategory = ProductCategories.SPIEnterprise Then _
+        If (cMELRADEX.ProductCategory = ProductCategories.GlobalControl) _
+            OrElse cMELRADEX.ProductCategory = ProductCategories.ControlCenter _
+            OrElse cMELRADEX.ProductCategory = ProductCategories.MELRADEXEnterprise Then _
             maxArchiveNum = Int32.MaxValue
         Do
             ' get new version of file
@@ -594,7 +594,7 @@ Partial Friend Class FileTask
                 ' all done would mean we have cycled through every version
                 ' create an event indicating what happened - something broke
                 CreatePathEvent(m_CurActionPath, EventSeverity.Critical, EventCategory.IntegrityViolation,
-                                SPI_Msg(2473, {CShort(9999).ToString()}), Nothing, Integer.MinValue)
+                                MELRADEX_Msg(2473, {CShort(9999).ToString()}), Nothing, Integer.MinValue)
                 Exit Do
             End If
             ' Create the file name with a value.
@@ -605,13 +605,13 @@ Partial Friend Class FileTask
             ' Exit Do nor Continue Do runs, so the loop moves on to the next version number.
             Try
                 tgtFileIOItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize, Nothing)
-                If tgtFileIOItem.FileExists(New SPIPathInfo(RoutineRetVal)) Then
+                If tgtFileIOItem.FileExists(New MELRADEXPathInfo(RoutineRetVal)) Then
                     ' path is valid so loop back and try the next version
                     Continue Do
                 End If
                 Exit Do
             Catch ex As Exception
-                SPI_AssertErrAttach(ex, "", "")
+                MELRADEX_AssertErrAttach(ex, "", "")
             Finally
                 FileIOItem.DisposeFileIOClass(tgtFileIOItem)
             End Try
@@ -620,24 +620,24 @@ Partial Friend Class FileTask
     End Function
 
     Private Function ArchiveBuildName(FileName As String, Version As Integer,
-                                      ArchiveCode As SPIEnums.ArchInternalTypes) As String
+                                      ArchiveCode As MELRADEXEnums.ArchInternalTypes) As String
         Dim RoutineRetVal As String
 
         Dim ArchiveChar As String = ""
         Select Case ArchiveCode
-            Case SPIEnums.ArchInternalTypes.Moved
+            Case MELRADEXEnums.ArchInternalTypes.Moved
                 ArchiveChar = "F"
-            Case SPIEnums.ArchInternalTypes.Deleted
+            Case MELRADEXEnums.ArchInternalTypes.Deleted
                 ArchiveChar = "A"
-            Case SPIEnums.ArchInternalTypes.Opened
+            Case MELRADEXEnums.ArchInternalTypes.Opened
                 ArchiveChar = "D"
-            Case SPIEnums.ArchInternalTypes.Closed
+            Case MELRADEXEnums.ArchInternalTypes.Closed
                 ArchiveChar = "C"
-            Case SPIEnums.ArchInternalTypes.RefreshPrior
+            Case MELRADEXEnums.ArchInternalTypes.RefreshPrior
                 ArchiveChar = "B"
-            Case SPIEnums.ArchInternalTypes.Renamed
+            Case MELRADEXEnums.ArchInternalTypes.Renamed
                 ArchiveChar = "R"
-            Case SPIEnums.ArchInternalTypes.Added
+            Case MELRADEXEnums.ArchInternalTypes.Added
                 ArchiveChar = "P"
         End Select
         ' Example: "C:\d\a.txt", version 12, Deleted gives "C:\d\a.txt~0012A.~~A". D4 pads to

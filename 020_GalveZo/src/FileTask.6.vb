@@ -2,24 +2,24 @@ Option Explicit On
 Option Strict On
 
 Imports ZendaTec
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports Microsoft.VisualBasic.FileIO
 
 Imports DorleTra
-Imports SPIMsgManager4
+Imports MELRADEXMsgManager4
 Imports ValriRiaLib
-Imports SPIEnumLib
-Imports SPIBrowseLib
+Imports MELRADEXEnumLib
+Imports MELRADEXBrowseLib
 Imports FenraLia
 Imports DallaTix
 Imports RalveTec
-Imports SPIThrottleLib
+Imports MELRADEXThrottleLib
 
-Imports SPIVssLibInterface
+Imports MELRADEXVssLibInterface
 Imports System.Security
 Imports System.IO
 Imports System.Threading
-Imports SPILicenseLib4
+Imports MELRADEXLicenseLib4
 
 Partial Class FileTask
     Implements IDisposable
@@ -46,7 +46,7 @@ Partial Class FileTask
         CopyWithDeltas = False
 
         Try
-            Id = cSPI.SPI_RoutinePush(ModuleName + ".CopyWithDeltas", -2)
+            Id = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".CopyWithDeltas", -2)
 
             If m_FileCopyStatus IsNot Nothing Then m_FileCopyStatus.Flags = m_FileCopyStatus.Flags Or FileActionStatus.FileActionFlags.DeltaTransfer
 
@@ -168,7 +168,7 @@ Partial Class FileTask
                         For Each apD As ActionPath In frRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
                             If Not apD.IsSourcePath Then
                                 If apD.ActionResult = ActionPath.ActionResults.Success Then
-                                    CreatePathEvent(apD, SPICommon.EventSeverity.Severe, SPICommon.EventCategory.Destination, String.Format(SPI_Msg(4962), apD.ComServerName))
+                                    CreatePathEvent(apD, MELRADEXCommon.EventSeverity.Severe, MELRADEXCommon.EventCategory.Destination, String.Format(MELRADEX_Msg(4962), apD.ComServerName))
                                     apD.ActionResult = ActionPath.ActionResults.Timeout
                                     'can not gather any deltaload info: this destination goes offline
                                     m_TaskRequest.ActionPaths(apD.IdxPath) = apD
@@ -179,7 +179,7 @@ Partial Class FileTask
                         Next
                         Continue For    'one copy path is locked
                     End If
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(frCompleted.ToString, True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(frCompleted.ToString, True, True)
                     MergeCompletitionIntoOriginalRequest(frCompleted)
                 Next
             End If
@@ -226,7 +226,7 @@ Partial Class FileTask
             CopyWithDeltas = Not AllDestinationsFailed
 
             ' This pop runs on every exit path and pairs with the push that returned Id.
-            cSPI.SPI_RoutinePop(Id)
+            cMELRADEX.MELRADEX_RoutinePop(Id)
 
         End Try
 

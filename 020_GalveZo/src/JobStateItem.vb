@@ -1,6 +1,6 @@
 Imports DorleTra
 Imports System.Security.Principal
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports System.Text
 
 ''' <summary>
@@ -19,7 +19,7 @@ Friend Class JobStateItem
 
     Private _JobDisplayId As String
 
-    Private _CancelException As DorleTra.SPIException
+    Private _CancelException As DorleTra.MELRADEXException
 
     Private _NumActiveFileIOClasses As Integer
 
@@ -34,7 +34,7 @@ Friend Class JobStateItem
     ''' <summary>
     ''' Privilege names match case-insensitively.
     ''' </summary>
-    Public DesiredPrivileges As New Dictionary(Of String, SPIEnumLib.SPIEnums.TokenPrivileges)(StringComparer.OrdinalIgnoreCase)
+    Public DesiredPrivileges As New Dictionary(Of String, MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges)(StringComparer.OrdinalIgnoreCase)
 
     Private _MaxNetLoad As Integer
     Private _PeakBandwidth As Integer      'max bytes/sec that this job should emit, zero means unlimited
@@ -66,11 +66,11 @@ Friend Class JobStateItem
         End Set
     End Property
 
-    Public Property CancelException() As DorleTra.SPIException
+    Public Property CancelException() As DorleTra.MELRADEXException
         Get
             Return _CancelException
         End Get
-        Set(ByVal value As DorleTra.SPIException)
+        Set(ByVal value As DorleTra.MELRADEXException)
             _CancelException = value
         End Set
     End Property
@@ -96,17 +96,17 @@ Friend Class JobStateItem
     Public Sub New(ByVal JobId As Guid)
         Dim savedRoutineNum As Integer
         Try
-            savedRoutineNum = cSPI.SPI_RoutinePush("JobStateItem.New JobId=" & JobId.ToString, SPILogClass.TracingDetailLevels.lvlCriticalErrorTracing)
+            savedRoutineNum = cMELRADEX.MELRADEX_RoutinePush("JobStateItem.New JobId=" & JobId.ToString, MELRADEXLogClass.TracingDetailLevels.lvlCriticalErrorTracing)
             Me._JobId = JobId
             ' Stamped in UTC at creation.
             Me.LastJobReference = Date.UtcNow
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("MaxActiveFileCopies={0:n0}", cFileIOService.MaxActiveFileCopies), True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MaxActiveFileCopies={0:n0}", cFileIOService.MaxActiveFileCopies), True)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(savedRoutineNum)
+            cMELRADEX.MELRADEX_RoutinePop(savedRoutineNum)
         End Try
     End Sub
 
@@ -210,13 +210,13 @@ Friend Class JobStateItem
             If disposing Then
                 ' LogTaskId is switched to this job for the teardown messages and restored in the
                 ' Finally block.
-                Dim saveLogTaskId As String = cSPI.LogTaskId
+                Dim saveLogTaskId As String = cMELRADEX.LogTaskId
                 Dim savedRoutineNum As Integer
                 Try
-                    cSPI.LogTaskId = Me.JobDisplayId
-                    savedRoutineNum = cSPI.SPI_RoutinePush(ModuleName & _
-                            String.Format(".Dispose JobId={0}, JobDisplayId={1}", Me.JobId.ToString, Me.JobDisplayId), SPILogClass.TracingDetailLevels.lvlCriticalErrorTracing)
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Dispose called from: " & StackTrace, True)
+                    cMELRADEX.LogTaskId = Me.JobDisplayId
+                    savedRoutineNum = cMELRADEX.MELRADEX_RoutinePush(ModuleName & _
+                            String.Format(".Dispose JobId={0}, JobDisplayId={1}", Me.JobId.ToString, Me.JobDisplayId), MELRADEXLogClass.TracingDetailLevels.lvlCriticalErrorTracing)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dispose called from: " & StackTrace, True)
 
                     ' The job leaves the service's list first. Its copy-block tasks, file tasks
                     ' and file IO are released after that.
@@ -227,8 +227,8 @@ Friend Class JobStateItem
 
                     ' Statistics are read before ReleaseJob, while the throttle still holds the
                     ' job.
-                    Dim JobStatistics = SPIThrottleLib.SPIThrottle.cSPIThrottle.StatisticsForJob(Me.JobId, cSPI)
-                    SPIThrottleLib.SPIThrottle.cSPIThrottle.ReleaseJob(Me.JobId, cSPI)
+                    Dim JobStatistics = MELRADEXThrottleLib.MELRADEXThrottle.cMELRADEXThrottle.StatisticsForJob(Me.JobId, cMELRADEX)
+                    MELRADEXThrottleLib.MELRADEXThrottle.cMELRADEXThrottle.ReleaseJob(Me.JobId, cMELRADEX)
 
                     ' Credentials are cleared only after every task of the job has been
                     ' terminated.
@@ -237,13 +237,13 @@ Friend Class JobStateItem
 
                 Catch ex As Exception
                     ' Teardown errors are reported and swallowed, so Dispose does not throw.
-                    SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                    MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
 
                 Finally
-                    cSPI.SPI_RoutinePop(savedRoutineNum)
+                    cMELRADEX.MELRADEX_RoutinePop(savedRoutineNum)
                     ' This job's log task is closed before the caller's task id is restored.
-                    cSPI.LogTaskIdClose(Me.JobDisplayId)
-                    cSPI.LogTaskId = saveLogTaskId
+                    cMELRADEX.LogTaskIdClose(Me.JobDisplayId)
+                    cMELRADEX.LogTaskId = saveLogTaskId
                 End Try
             End If
         End If
@@ -300,7 +300,7 @@ Friend Class NeedCopyState
     Private _BytesRemaining As Long     'Number of file bytes we have not read during processing of this file chunk
     Private _ReadBuffer As ZendaTec.FileBuffer
     Private _CompressedBuffer As ZendaTec.FileBuffer
-    Private _CompressClass As SPICompress
+    Private _CompressClass As MELRADEXCompress
 
     Public Property FileOffset As Long
         Get
@@ -338,11 +338,11 @@ Friend Class NeedCopyState
         End Set
     End Property
 
-    Public Property CompressClass As SPICompress
+    Public Property CompressClass As MELRADEXCompress
         Get
             Return _CompressClass
         End Get
-        Set(value As SPICompress)
+        Set(value As MELRADEXCompress)
             _CompressClass = value
         End Set
     End Property

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports DorleTra
-Imports SPILicenseLib4
+Imports MELRADEXLicenseLib4
 Imports System.IO
 Imports System.Security.Principal
 
@@ -190,15 +190,15 @@ Public Class LaunchProcess
         Try
             ' Set before the routine push so every message from this launch is tagged with the
             ' job.
-            cSPI.LogTaskId = JobDisplayId
-            savedRoutineNum = cSPI.SPI_RoutinePush(ModuleName & ".StartNewProcess", SPILogClass.TracingDetailLevels.lvlCriticalErrorTracing)
+            cMELRADEX.LogTaskId = JobDisplayId
+            savedRoutineNum = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartNewProcess", MELRADEXLogClass.TracingDetailLevels.lvlCriticalErrorTracing)
 
             If DelayMS > 0 Then
-                cSPI.SPI_Sleep(DelayMS)
+                cMELRADEX.MELRADEX_Sleep(DelayMS)
             End If
 
             strArguments = CommandLine
-            strFilename = cSPI.SPI_ParseDelimitedString(strArguments, " ")
+            strFilename = cMELRADEX.MELRADEX_ParseDelimitedString(strArguments, " ")
             ' Only the program path is expanded, so %VAR% references in the arguments reach the
             ' new process unchanged.
             strFilename = System.Environment.ExpandEnvironmentVariables(strFilename)
@@ -225,7 +225,7 @@ Public Class LaunchProcess
             ' arguments the command line ends in a single space.
             CommandLine = strFilename & " " & strArguments
 
-            Dim Login As String = SPICrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(Register1), 1)
+            Dim Login As String = MELRADEXCrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(Register1), 1)
             Dim Domain As String = ""
             Dim i As Integer = Login.IndexOf("\")
             If i = 0 Then
@@ -236,12 +236,12 @@ Public Class LaunchProcess
                 Login = Login.Substring(i + 1)
                 If Domain = "." Then Domain = MachineName.LocalMachine.ComputerName
             End If
-            Dim Password As String = SPICrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(Register2), 2)
+            Dim Password As String = MELRADEXCrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(Register2), 2)
 
             ' Logon leaves this thread impersonating the user. The Finally block undoes that and
             ' closes the token, but only when a token was returned.
             hUserTokenDup = Logon(Login, Domain, Password, winid, impersonationContext)
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Starting process for: " & CommandLine, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Starting process for: " & CommandLine, True)
 
             ' The environment is built from the target user's profile, and bInherit is False so
             ' none of this service's variables are passed on. The block is Unicode, which is why
@@ -267,18 +267,18 @@ Public Class LaunchProcess
                         ' The deadline is WaitTimeout added to the current timer value. The
                         ' process is polled every 250 ms, so an exit is seen up to about 250 ms
                         ' late.
-                        Dim TimeoutMs As Double = cSPI.SPI_TimerValue + WaitTimeout
+                        Dim TimeoutMs As Double = cMELRADEX.MELRADEX_TimerValue + WaitTimeout
                         Dim ExitCode As Integer
                         Do
                             GetExitCodeProcess(pi.hProcess, ExitCode)
                             If ExitCode <> 259 Then Exit Do     '259 = STILL_ACTIVE
 
-                            cSPI.SPI_Sleep(250)
-                        Loop While cSPI.SPI_TimerValue < TimeoutMs
+                            cMELRADEX.MELRADEX_Sleep(250)
+                        Loop While cMELRADEX.MELRADEX_TimerValue < TimeoutMs
                         ' Running past the deadline is only logged. The process is not stopped and
                         ' no exception is raised.
-                        If cSPI.SPI_TimerValue >= TimeoutMs Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("New process failed to finish within the timeout value of {0:n0}ms", WaitTimeout), True)
+                        If cMELRADEX.MELRADEX_TimerValue >= TimeoutMs Then
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("New process failed to finish within the timeout value of {0:n0}ms", WaitTimeout), True)
                         End If
                     End If
 
@@ -289,14 +289,14 @@ Public Class LaunchProcess
 
                 Else
                     ' The Win32 error is negated before it is passed as the error code.
-                    Throw New SPIException(cSPI, "CreateProcessAsUser failed. ", -Marshal.GetLastWin32Error)
+                    Throw New MELRADEXException(cMELRADEX, "CreateProcessAsUser failed. ", -Marshal.GetLastWin32Error)
                 End If
             Else
-                Throw New SPIException(cSPI, "CreateEnvironmentBlock failed. ", -Marshal.GetLastWin32Error)
+                Throw New MELRADEXException(cMELRADEX, "CreateEnvironmentBlock failed. ", -Marshal.GetLastWin32Error)
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             ' The order matters: impersonation is undone before the identity is disposed and the
@@ -314,11 +314,11 @@ Public Class LaunchProcess
                 WinAPIs.CloseHandle(hUserTokenDup)
                 hUserTokenDup = IntPtr.Zero
             End If
-            cSPI.SPI_RoutinePop(savedRoutineNum)
+            cMELRADEX.MELRADEX_RoutinePop(savedRoutineNum)
             ' Paired with the delay at the start. ThreadRelease runs only when a delay was
             ' requested.
             If DelayMS > 0 Then
-                cSPI.ThreadRelease()
+                cMELRADEX.ThreadRelease()
             End If
         End Try
     End Sub
@@ -338,13 +338,13 @@ Public Class LaunchProcess
             If Not WinAPIs.LogonUser(UserName, DomainName, DecryptPass, LogonType, WinAPIs.LogonProvider.StandardProvider, hUserToken) Then
                 hUserToken = IntPtr.Zero
                 Dim Err As Integer = Marshal.GetLastWin32Error
-                cSPI.SPI_ErrAttach(0, String.Format("Login of user {0}\{1} failed. ", DomainName, UserName), True, False, Err)
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Attempted LogonType={0}", LogonType), True)
+                cMELRADEX.MELRADEX_ErrAttach(0, String.Format("Login of user {0}\{1} failed. ", DomainName, UserName), True, False, Err)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attempted LogonType={0}", LogonType), True)
 
                 If Err = 1385 OrElse Err = 1787 Then    'ERROR_LOGON_TYPE_NOT_GRANTED, ERROR_NO_TRUST_SAM_ACCOUNT
                     If LogonType = WinAPIs.LogonType.Network Then
                         'the user or group is just not granted this logon right
-                        Throw New SPIException(cSPI, cSPI.SPIErr_LastException, 0, "", SPICommon.EventSeverity.sevCritical, SPICommon.EventCategory.catLogon, "")
+                        Throw New MELRADEXException(cMELRADEX, cMELRADEX.MELRADEXErr_LastException, 0, "", MELRADEXCommon.EventSeverity.sevCritical, MELRADEXCommon.EventCategory.catLogon, "")
                     ElseIf LogonType = WinAPIs.LogonType.Batch Then
                         LogonType = WinAPIs.LogonType.Service
                     ElseIf LogonType = WinAPIs.LogonType.Service Then
@@ -353,11 +353,11 @@ Public Class LaunchProcess
                         LogonType = WinAPIs.LogonType.Network
                     End If
                 Else
-                    Throw New SPIException(cSPI, cSPI.SPIErr_LastException, 0, "", SPICommon.EventSeverity.sevCritical, SPICommon.EventCategory.catLogon, "")
+                    Throw New MELRADEXException(cMELRADEX, cMELRADEX.MELRADEXErr_LastException, 0, "", MELRADEXCommon.EventSeverity.sevCritical, MELRADEXCommon.EventCategory.catLogon, "")
                 End If
             Else
                 LoggedOn = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Logon success for {0}\{1} using type {2}.", DomainName, UserName, LogonType), True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Logon success for {0}\{1} using type {2}.", DomainName, UserName, LogonType), True)
             End If
         Loop While Not LoggedOn
 
@@ -365,7 +365,7 @@ Public Class LaunchProcess
         ' to be closed separately.
         WinIdToUse = New WindowsIdentity(hUserToken)
         ImpersonationContext = WinIdToUse.Impersonate
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Now running UserDomainName={0}, UserName={1}, UserInteractive={2}, Is64BitProcess={3}", System.Environment.UserDomainName, System.Environment.UserName, System.Environment.UserInteractive, System.Environment.Is64BitProcess), True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Now running UserDomainName={0}, UserName={1}, UserInteractive={2}, Is64BitProcess={3}", System.Environment.UserDomainName, System.Environment.UserName, System.Environment.UserInteractive, System.Environment.Is64BitProcess), True)
         Return hUserToken
     End Function
 End Class

@@ -28,7 +28,7 @@ Friend Class RDCFileReader
     Public Sub Read(ByVal offsetFileStart As Long, ByVal bytesToRead As Integer, ByRef bytesRead As Integer, ByVal buffer As IntPtr, ByRef eof As Boolean) Implements IRdcFileReader.Read
         Dim savedRoutineNum As Integer
         Try
-            savedRoutineNum = cSPI.SPI_RoutinePush(ModuleName & ".Read", SPILogClass.TracingDetailLevels.lvlCriticalErrorTracing)
+            savedRoutineNum = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Read", MELRADEXLogClass.TracingDetailLevels.lvlCriticalErrorTracing)
             ' The position is changed only when the requested offset differs from it, so
             ' sequential reads skip the seek.
             If offsetFileStart <> m_SignatureFile.FilePosition Then
@@ -44,7 +44,7 @@ Friend Class RDCFileReader
         Catch ex As Exception
             Throw
         Finally
-            cSPI.SPI_RoutinePop(savedRoutineNum)
+            cMELRADEX.MELRADEX_RoutinePop(savedRoutineNum)
         End Try
     End Sub
 

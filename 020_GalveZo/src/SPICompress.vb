@@ -1,8 +1,8 @@
 Imports Ionic.Zlib
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports DorleTra
 
-Public Class SPICompress
+Public Class MELRADEXCompress
     Implements System.IDisposable
 
     Const ModuleName = "SPICompress"
@@ -30,7 +30,7 @@ Public Class SPICompress
     Public Sub Initialize(ByVal ZlibMode As CompressionMode)
         Dim RS As Int32
         Try
-            RS = cSPI.SPI_RoutinePush("SPICompress.Initialize", -2)
+            RS = cMELRADEX.MELRADEX_RoutinePush("SPICompress.Initialize", -2)
             If ZlibMode = CompressionMode.Compress Then
                 m_Codec.InitializeDeflate()
             Else
@@ -39,44 +39,44 @@ Public Class SPICompress
             m_TotalBytesIn = 0
             m_TotalBytesOut = 0
         Catch ex As System.Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             ' The pop sits in Finally so every push is matched, even when the routine throws.
-            cSPI.SPI_RoutinePop(RS)
+            cMELRADEX.MELRADEX_RoutinePop(RS)
         End Try
     End Sub
 
     Public Sub SetInputBuffer(ByVal InputBuffer As Byte(), ByVal InputBufferOffset As Int32, ByVal BytesInBuffer As Int32)
         Dim RS As Integer
         Try
-            RS = cSPI.SPI_RoutinePush("SPICompress.SetInputBuffer", -2)
+            RS = cMELRADEX.MELRADEX_RoutinePush("SPICompress.SetInputBuffer", -2)
             m_Codec.InputBuffer = InputBuffer
             m_Codec.NextIn = InputBufferOffset
             'SIZE & offset if buffer not empty
             m_Codec.AvailableBytesIn = BytesInBuffer
         Catch ex As System.Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RS)
+            cMELRADEX.MELRADEX_RoutinePop(RS)
         End Try
     End Sub
 
     Public Sub SetOutputBuffer(ByVal OutputBuffer As Byte(), ByVal OutputBufferOffset As Int32)
         Dim RS As Integer
         Try
-            RS = cSPI.SPI_RoutinePush("SPICompress.SetOutputBuffer", -2)
+            RS = cMELRADEX.MELRADEX_RoutinePush("SPICompress.SetOutputBuffer", -2)
             m_Codec.OutputBuffer = OutputBuffer
             'Start offset & size in output buffer
             m_Codec.NextOut = OutputBufferOffset
             'size of buffer
             m_Codec.AvailableBytesOut = OutputBuffer.Length - OutputBufferOffset
         Catch ex As System.Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RS)
+            cMELRADEX.MELRADEX_RoutinePop(RS)
         End Try
     End Sub
 
@@ -89,13 +89,13 @@ Public Class SPICompress
         Dim OutBytes As Integer = 0
 
         Try
-            RS = cSPI.SPI_RoutinePush("SPICompress.DeflateBuffer", -2)
+            RS = cMELRADEX.MELRADEX_RoutinePush("SPICompress.DeflateBuffer", -2)
 
             Dim FlushMode As FlushType = FlushType.None
             If FinishDeflate Then FlushMode = FlushType.Finish
             '***** DEBUG *****
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Entry NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishDeflate={4}", _
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Entry NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishDeflate={4}", _
                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                         m_Codec.AvailableBytesOut, FinishDeflate), True, True)
             End If
@@ -143,8 +143,8 @@ Public Class SPICompress
             End If
 
             '***** DEBUG *****
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}" & Environment.NewLine & _
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}" & Environment.NewLine & _
                                                      "FinishDeflate={4}, BytesInProcessed={5:n0}, BytesOutReturned={6:n0}, TotalInput={7:n0}, TotalOutput={8:n0}", _
                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                         m_Codec.AvailableBytesOut, FinishDeflate, InBytes, OutBytes, m_TotalBytesIn, m_TotalBytesOut), True, True)
@@ -152,27 +152,27 @@ Public Class SPICompress
 
         Catch ex As System.Exception
             '***** DEBUG *****
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}" & Environment.NewLine & _
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}" & Environment.NewLine & _
                                                      ", FinishDeflate={4}, BytesInProcessed={5}, BytesOutReturned={6}, TotalInput={7}, TotalOutput={8}", _
                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                         m_Codec.AvailableBytesOut, FinishDeflate, InBytes, OutBytes, m_TotalBytesIn, m_TotalBytesOut), _
                                         True, True)
             End If
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             ' Set in Finally so the count of consumed bytes is returned. If the loop threw,
             ' InBytes is still 0.
             DeflateBuffer = InBytes
-            cSPI.SPI_RoutinePop(RS)
+            cMELRADEX.MELRADEX_RoutinePop(RS)
         End Try
     End Function
 
 
     'Drains the input buffer until the output buffer is full.  
     Public Sub InflateBuffer(ByVal FinishInflate As Boolean, ByRef InputBufferComplete As Boolean, ByRef OutputDataLength As Integer, _
-                             ByRef OutputBufferFull As Boolean, ByRef SPIEx As SPIException)
+                             ByRef OutputBufferFull As Boolean, ByRef MELRADEXEx As MELRADEXException)
         Dim RS As Integer
         Dim InBytes As Integer = 0
         Dim OutBytes As Integer = 0
@@ -182,13 +182,13 @@ Public Class SPICompress
         Dim FlushMode As FlushType
 
         Try
-            RS = cSPI.SPI_RoutinePush("SPICompress.InflateBuffer", -2)
+            RS = cMELRADEX.MELRADEX_RoutinePush("SPICompress.InflateBuffer", -2)
 
             FlushMode = FlushType.None
             If FinishInflate Then FlushMode = FlushType.Finish
             '***** DEBUG *****
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Entry: NextIn={0:n0}, AvailableBytesIn={1:n0}, NextOut={2:n0}, AvailableBytesOut={3:n0}, FinishInflate={4}", _
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Entry: NextIn={0:n0}, AvailableBytesIn={1:n0}, NextOut={2:n0}, AvailableBytesOut={3:n0}, FinishInflate={4}", _
                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                         m_Codec.AvailableBytesOut, FinishInflate), True, True)
             End If
@@ -199,9 +199,9 @@ Public Class SPICompress
                 Try
                     Rc = m_Codec.Inflate(FlushMode)
                 Catch ex As System.Exception
-                    SPI_AssertErrAttach(ex)
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4}" & _
+                    MELRADEX_AssertErrAttach(ex)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4}" & _
                                                            Environment.NewLine & "BytesInProcessed={5:n0}, BytesOutReturned={6:n0}, TotalInput={7:n0}, TotalOutput={8:n0}, CodecTotalIn={9:n0}, CodecTotalOut={10:n0}", _
                                     m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                     m_Codec.AvailableBytesOut, FinishInflate, InBytes, OutBytes, _
@@ -210,11 +210,11 @@ Public Class SPICompress
                     ' Errors from Inflate are reported through SPIEx instead of being thrown. The
                     ' early Return leaves the ByRef flags and the running totals unchanged. The
                     ' Finally still pops the routine.
-                    SPIEx = New SPIException(cSPI, ex, 0, String.Format("Error compressing buffer.,  Rc={0}", Rc), EventSeverity.Err, EventCategory.Unrecover, "")
+                    MELRADEXEx = New MELRADEXException(cMELRADEX, ex, 0, String.Format("Error compressing buffer.,  Rc={0}", Rc), EventSeverity.Err, EventCategory.Unrecover, "")
                     Return
                 End Try
                 If Not Rc = Ionic.Zlib.ZlibConstants.Z_OK And Not Rc = Ionic.Zlib.ZlibConstants.Z_STREAM_END Then
-                    SPIEx = New SPIException(cSPI, Nothing, 0, String.Format("Error compressing buffer.,  Rc={0}", Rc), EventSeverity.Err, _
+                    MELRADEXEx = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Error compressing buffer.,  Rc={0}", Rc), EventSeverity.Err, _
                                                 EventCategory.Unrecover, "")
                     Return
                 End If
@@ -233,7 +233,7 @@ Public Class SPICompress
             m_TotalBytesOut += OutBytes
 
             If FinishInflate Then
-                cSPI.cSPILog.InsertMsg(String.Format("InputBufferComplete={0}, OutputBufferFull={1}", InputBufferComplete, OutputBufferFull), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("InputBufferComplete={0}, OutputBufferFull={1}", InputBufferComplete, OutputBufferFull), True, True)
                 If InputBufferComplete Then
                     If OutputBufferFull Then
                         ' This matches DeflateBuffer: when the output is full, a further call is
@@ -242,7 +242,7 @@ Public Class SPICompress
                     End If
                 End If
                 If InputBufferComplete AndAlso Not OutputBufferFull Then
-                    cSPI.cSPILog.InsertMsg("Terminating Inflate", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Terminating Inflate", True, True)
                     ' This is forced True even when space remains, so the caller treats this call
                     ' as the end of the stream. After EndInflate, Initialize is needed before
                     ' reuse.
@@ -251,8 +251,8 @@ Public Class SPICompress
                 End If
             End If
             '***** DEBUG *****
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4:n0}" & Environment.NewLine & _
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4:n0}" & Environment.NewLine & _
                                                      "BytesInProcessed={5:n0}, BytesOutReturned={6:n0}, TotalInput={7:n0}, TotalOutput={8:n0}", _
                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                         m_Codec.AvailableBytesOut, FinishInflate, InBytes, OutBytes, _
@@ -261,17 +261,17 @@ Public Class SPICompress
 
         Catch ex As System.Exception
             '***** DEBUG *****
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}, FinishInflate={4}" & _
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}, FinishInflate={4}" & _
                                                            Environment.NewLine & ", BytesInProcessed={5}, BytesOutReturned={6}, TotalInput={7}, TotalOutput={8}, CodecTotalIn={9}, CodecTotalOut={10}", _
                                     m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, _
                                     m_Codec.AvailableBytesOut, FinishInflate, InBytes, OutBytes, _
                                     m_TotalBytesIn, m_TotalBytesOut, m_Codec.TotalBytesIn, m_Codec.TotalBytesOut), True, True)
             End If
-            SPI_AssertErrAttach(ex)
-            SPIEx = New SPIException(cSPI, ex, 0, "Exception caught", EventSeverity.Err, EventCategory.Unrecover, "")
+            MELRADEX_AssertErrAttach(ex)
+            MELRADEXEx = New MELRADEXException(cMELRADEX, ex, 0, "Exception caught", EventSeverity.Err, EventCategory.Unrecover, "")
         Finally
-            cSPI.SPI_RoutinePop(RS)
+            cMELRADEX.MELRADEX_RoutinePop(RS)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
 #Region "Imports statements"
 Imports DorleTra
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports ZendaTec
 Imports System.Collections.Generic
 Imports System.Threading
@@ -32,27 +32,27 @@ Friend Class Job
     Private m_WaitJournalIO As JournalIO()
     Private m_TraceRequest As RequestTrace
     Private m_NumRecsReturned As Int32
-    Private m_EventCallback As ISPIFileJrnlCallback
+    Private m_EventCallback As IMELRADEXFileJrnlCallback
     Private m_Context As System.ServiceModel.OperationContext
     Private m_JobStartTime As DateTime = System.DateTime.UtcNow
     ''' <summary>
     ''' A past date, so progress counts as due; WorkerThread sets it to 3 s after it starts.
     ''' </summary>
     Private m_NextProgressResponseNeeded As DateTime = New System.DateTime(1900, 1, 1)
-    Private m_TraceRequestFlags As SPIEnums.LogDetailLevels
+    Private m_TraceRequestFlags As MELRADEXEnums.LogDetailLevels
     Private m_LockingDriverTraceRequested As Boolean
     Private m_LockingDriverTraceStarted As Boolean
     Private m_UNCLockingInitialized As Boolean
 
     Friend Property UsesLocking As Boolean
     Friend Property ReturnLocks As Boolean
-    Friend Property LockException As SPIException
+    Friend Property LockException As MELRADEXException
     Friend Property ClientVersion As Int32
 
     Private _ExpectedLockListBlockNumber As Int64
     Private _LockListQueue As SortedList(Of Int64, LockList)
 
-    Private _SupportsTwoWayCallsMinVersion As Int32 = SPIMsgManager4.cSPI.BytesToInt(New Byte() {7, 2, 10, 21})  'Version 7.2.2010.21
+    Private _SupportsTwoWayCallsMinVersion As Int32 = MELRADEXMsgManager4.cMELRADEX.BytesToInt(New Byte() {7, 2, 10, 21})  'Version 7.2.2010.21
 
     Friend ReadOnly Property ClientSupportsTwoWayCallbacks As Boolean
         Get
@@ -79,7 +79,7 @@ Friend Class Job
             ElseIf m_Context.Channel.State = ServiceModel.CommunicationState.Opened OrElse m_Context.Channel.State = ServiceModel.CommunicationState.Opening OrElse m_Context.Channel.State = ServiceModel.CommunicationState.Created Then
                 Return True
             Else
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("CommunicationState={0}", m_Context.Channel.State.ToString), True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CommunicationState={0}", m_Context.Channel.State.ToString), True, True)
                 Me.ConnectionLost()
                 Return False
             End If
@@ -93,9 +93,9 @@ Friend Class Job
     ''' <summary>
     ''' Reason masks used by ProcessUSN to decide which record types each root requested.
     ''' </summary>
-    Private m_MonReasonsBasic As SPIEnums.USN_ReasonCodes = CType(&H8000B300, SPIEnums.USN_ReasonCodes)
-    Private m_MonReasonsSecurity As SPIEnums.USN_ReasonCodes = CType(&H800, SPIEnums.USN_ReasonCodes)
-    Private m_MonReasonsOpenFiles As SPIEnums.USN_ReasonCodes = CType(&H200066, SPIEnums.USN_ReasonCodes)
+    Private m_MonReasonsBasic As MELRADEXEnums.USN_ReasonCodes = CType(&H8000B300, MELRADEXEnums.USN_ReasonCodes)
+    Private m_MonReasonsSecurity As MELRADEXEnums.USN_ReasonCodes = CType(&H800, MELRADEXEnums.USN_ReasonCodes)
+    Private m_MonReasonsOpenFiles As MELRADEXEnums.USN_ReasonCodes = CType(&H200066, MELRADEXEnums.USN_ReasonCodes)
 
 
     ''' <summary>
@@ -132,7 +132,7 @@ Friend Class Job
 
     Friend ReadOnly Property MaxBufferSize As Int32
 
-    Friend ReadOnly Property TraceRequestFlags As SPIEnums.LogDetailLevels
+    Friend ReadOnly Property TraceRequestFlags As MELRADEXEnums.LogDetailLevels
         Get
             Return m_TraceRequestFlags
         End Get
@@ -147,7 +147,7 @@ Friend Class Job
         End Get
         Set(ByVal value As Boolean)
             _m_PauseJob = value
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("m_PauseJob={0}", value))
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_PauseJob={0}", value))
         End Set
     End Property
 
@@ -160,7 +160,7 @@ Friend Class Job
             ' Acts only on a change, so repeated terminate requests neither log nor signal again.
             If Not value = _m_Terminate Then
                 _m_Terminate = value
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("m_Terminate={0}", value))
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_Terminate={0}", value))
                 If value Then
                     ' Setting RequestPending wakes the worker out of WaitAny, so it sees the flag
                     ' at once rather than after its timeout.
@@ -220,18 +220,18 @@ Friend Class Job
         If Not Me.disposedValue Then
             If disposing Then
                 Dim iReturn As Integer
-                Dim OldLogTaskId As String = SPIMsgManager4.cSPI.LogTaskId
+                Dim OldLogTaskId As String = MELRADEXMsgManager4.cMELRADEX.LogTaskId
                 Try
-                    SPIMsgManager4.cSPI.LogTaskId = m_JobDisplayId
-                    iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".Dispose")
+                    MELRADEXMsgManager4.cMELRADEX.LogTaskId = m_JobDisplayId
+                    iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose")
 
                     ' Setting m_Terminate also signals RequestPending, so Join normally returns
                     ' well within 10 s. If it does not, the wrap trace is dumped and the cleanup
                     ' below runs anyway.
                     m_Terminate = True
                     If Not (m_Thread.Join(TimeSpan.FromSeconds(10))) Then
-                        SPIMsgManager4.cSPI.cSPILog.InsertMsg("Worker thread failed to terminate. ", True)
-                        SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Worker thread failed to terminate. ", True)
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace()
                     End If
 
                     If UsesLocking Then LockManager.LockManagerInstance.StopDriverTraceForJob(Me.JobKey)
@@ -268,18 +268,18 @@ Friend Class Job
                     m_RequestQueue.Clear()
 
                 Catch ex As Exception
-                    SPIMsgManager4.SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                    MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                 Finally
-                    SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
-                    If Len(SPIMsgManager4.cSPI.LogTaskId) > 0 Then
-                        SPIMsgManager4.cSPI.LogTaskIdClose()
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
+                    If Len(MELRADEXMsgManager4.cMELRADEX.LogTaskId) > 0 Then
+                        MELRADEXMsgManager4.cMELRADEX.LogTaskIdClose()
                     End If
                     ' If the caller's log task was this job's own, that log has just been closed.
                     ' The service log task is restored in its place.
                     If OldLogTaskId = m_JobDisplayId Then
-                        SPIMsgManager4.cSPI.LogTaskId = SPIFileJrnl.ServiceLogTaskId
+                        MELRADEXMsgManager4.cMELRADEX.LogTaskId = MELRADEXFileJrnl.ServiceLogTaskId
                     Else
-                        SPIMsgManager4.cSPI.LogTaskId = OldLogTaskId
+                        MELRADEXMsgManager4.cMELRADEX.LogTaskId = OldLogTaskId
                     End If
                 End Try
             End If
@@ -298,22 +298,22 @@ Friend Class Job
         Dim iReturn As Integer
         Try
             m_JobDisplayId = JobDisplayId
-            SPIMsgManager4.cSPI.LogTaskId = m_JobDisplayId
-            SPIMsgManager4.cSPI.cSPILog.StartFileNameWithDate = False
+            MELRADEXMsgManager4.cMELRADEX.LogTaskId = m_JobDisplayId
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
             ' Log file prefix: "J123" becomes "123 Jrnl", an id starting with "MFT" is used as it
             ' is, and any other id gets " Jrnl" appended. TraceSetNewTracePath repeats this rule
             ' and must stay in step with it.
             If m_JobDisplayId.StartsWith("J") Then
-                SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = m_JobDisplayId.Substring(1) & " Jrnl"
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = m_JobDisplayId.Substring(1) & " Jrnl"
             ElseIf m_JobDisplayId.StartsWith("MFT") Then
-                SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = m_JobDisplayId
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = m_JobDisplayId
             Else
-                SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = m_JobDisplayId & " Jrnl"
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = m_JobDisplayId & " Jrnl"
             End If
-            SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 1000)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
             ModuleName &= "[" & JobDisplayId & "]"
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".New")
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("JobKey={0}, ComServiceId={1}, JobDisplayId={2}, JobId={3}", JobKey, ComServiceId.ToString, JobDisplayId, JobId))
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New")
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JobKey={0}, ComServiceId={1}, JobDisplayId={2}, JobId={3}", JobKey, ComServiceId.ToString, JobDisplayId, JobId))
 
             m_JobKey = JobKey
             m_JobId = JobId
@@ -321,7 +321,7 @@ Friend Class Job
 
             ' Events are packed until their size reaches this limit. Example: a MaxMessageSize of
             ' 65536 gives (65536 - 1024) >> 1 = 32256 bytes.
-            Me.MaxBufferSize = (SPIFileJrnl.clsSPIFileJrnl.MaxMessageSize - 1024) >> 1
+            Me.MaxBufferSize = (MELRADEXFileJrnl.clsMELRADEXFileJrnl.MaxMessageSize - 1024) >> 1
 
             ' The wait arrays run in parallel. Slot 0 is RequestPending and slot 1 is
             ' SendLockStatus. Each slot from 2 up holds one journal's overlap handle in
@@ -341,10 +341,10 @@ Friend Class Job
             m_Thread.Start()
 
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -362,7 +362,7 @@ Friend Class Job
         Dim iReturn As Integer
 
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".PassEventsToClients")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".PassEventsToClients")
 
             If Not Me.IsConnected Then Exit Try
             Dim Response As New ResponseMonitorEvents
@@ -386,12 +386,12 @@ Friend Class Job
                                 .RuleIndex = 0, _
                                 .Subfolder = "\", _
                                 .USN = Root.JobVolJournalIO.NextUSN, _
-                                .USN_ReasonCode = CType(0, SPIEnums.USN_ReasonCodes), _
+                                .USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes), _
                                 .VolumeId = Root.Request.VolumeId}
                             .JobVolJournalIO.LastUSNReported = NewEvent.NextUSN
                             Me.m_Events.Enqueue(NewEvent)
                             .JobVolJournalIO.JournalEndWasPassed = True
-                            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("--> " & NewEvent.ToString)
+                            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & NewEvent.ToString)
                         End If
                     ' Otherwise a checkpoint is queued when NextUSN has moved past the last
                     ' reported USN. With nothing queued and a nonzero NextUSN, the same USN is
@@ -411,10 +411,10 @@ Friend Class Job
                             .RuleIndex = 0, _
                             .Subfolder = "\", _
                             .USN = Root.JobVolJournalIO.NextUSN, _
-                            .USN_ReasonCode = CType(&H8000, SPIEnums.USN_ReasonCodes), _
+                            .USN_ReasonCode = CType(&H8000, MELRADEXEnums.USN_ReasonCodes), _
                             .VolumeId = Root.Request.VolumeId}
                         Me.m_Events.Enqueue(NewEvent)
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("--> " & NewEvent.ToString)
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & NewEvent.ToString)
                     End If
                 End With
             Next
@@ -453,14 +453,14 @@ Friend Class Job
                 m_NumRecsReturned += Response.Events.Count
             End If
 
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
                 Dim LastEvent As String = ""
                 Dim iLastEvent As Int32
                 If Response.Events IsNot Nothing Then
                     iLastEvent = Response.Events.Count
                     LastEvent = String.Format(", First USN=0x{0:x}, Last USN=0x{1:x}", Response.Events(0).USN, Response.Events(UBound(Response.Events)).USN)
                 End If
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("CallbackMonitorEvents JobId={0}, JobDisplayId={1}, BytesToSend={2:n0}, Events.Count={3:n0}", m_JobId.ToString, m_JobDisplayId, CurPathSize, iLastEvent) & LastEvent)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackMonitorEvents JobId={0}, JobDisplayId={1}, BytesToSend={2:n0}, Events.Count={3:n0}", m_JobId.ToString, m_JobDisplayId, CurPathSize, iLastEvent) & LastEvent)
             End If
 
             ' Rebuilt from the events still queued after this batch, so ProcessUSN merges only
@@ -470,7 +470,7 @@ Friend Class Job
             m_EventsByFRN.Clear()
             For Each Evt As MonitorEvent In Me.m_Events
                 With Evt
-                    If (.USN_ReasonCode And CType(&H1000, SPIEnums.USN_ReasonCodes)) = 0 AndAlso Not Me.m_EventsByFRN.ContainsKey(.FRN) Then
+                    If (.USN_ReasonCode And CType(&H1000, MELRADEXEnums.USN_ReasonCodes)) = 0 AndAlso Not Me.m_EventsByFRN.ContainsKey(.FRN) Then
                         Me.m_EventsByFRN.Add(.FRN, Evt)
                     End If
                 End With
@@ -489,43 +489,43 @@ Friend Class Job
                     Using New OperationContextScope(Me.m_Context)
                         ' The headers must be set inside the OperationContextScope to travel with
                         ' this callback.
-                        SPIMsgHeader(Of Guid).Current("JobId") = JobId
-                        SPIMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerName
-                        SPIMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(Me.m_Context.Channel.LocalAddress.Uri.AbsoluteUri)
+                        MELRADEXMsgHeader(Of Guid).Current("JobId") = JobId
+                        MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerName
+                        MELRADEXMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(Me.m_Context.Channel.LocalAddress.Uri.AbsoluteUri)
                         PassEventsToClients = Me.m_EventCallback.CallbackMonitorEvents(Response)
                     End Using
                 Catch ex As Exception
                     Throw
                 Finally
                     If m_CallbackSemaphore.Release >= 50 Then
-                        SPIMsgManager4.cSPI.SPI_SleepRandom(250, 1000, False)
+                        MELRADEXMsgManager4.cMELRADEX.MELRADEX_SleepRandom(250, 1000, False)
                     End If
                 End Try
             End If
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Need Read Journal={0}, m_Events.Count={1:n0}", PassEventsToClients, Me.m_Events.Count))
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Need Read Journal={0}, m_Events.Count={1:n0}", PassEventsToClients, Me.m_Events.Count))
         Catch ex As TimeoutException
-            SPIMsgManager4.cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
             Me.ConnectionLost()
         Catch ex As CommunicationException
-            SPIMsgManager4.cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
             Me.ConnectionLost()
         Catch ex As ObjectDisposedException
-            SPIMsgManager4.cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
             Me.ConnectionLost()
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             ' Runs even on failure, so the next progress report falls due 15 s after every
             ' attempt.
             m_NextProgressResponseNeeded = DateTime.UtcNow.AddSeconds(15)
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Function
 
     Friend Sub QueueRequest(ByVal Request As RequestMonitor)
-        SPIMsgManager4.cSPI.LogTaskId = m_JobDisplayId
-        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("QueueRequest RequestType={0}, JobId={1}, JobKey={2}, RequestId={3}", Request.RequestType.ToString, Request.JobId.ToString, m_JobKey, Request.RequestId))
+        MELRADEXMsgManager4.cMELRADEX.LogTaskId = m_JobDisplayId
+        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("QueueRequest RequestType={0}, JobId={1}, JobKey={2}, RequestId={3}", Request.RequestType.ToString, Request.JobId.ToString, m_JobKey, Request.RequestId))
         SyncLock Me.m_RequestQueueLock
             Dim QueueItem As New RequestQueueItem
             ' The context and callback are captured here, on the calling service thread, because
@@ -533,9 +533,9 @@ Friend Class Job
             ' context, the callback comes from the journal bus.
             QueueItem.OpContext = OperationContext.Current
             If QueueItem.OpContext Is Nothing Then
-                QueueItem.Callback = RalveTec.SPIJrnlBus.CallbackJrnl
+                QueueItem.Callback = RalveTec.MELRADEXJrnlBus.CallbackJrnl
             Else
-                QueueItem.Callback = QueueItem.OpContext.GetCallbackChannel(Of ISPIFileJrnlCallback)()
+                QueueItem.Callback = QueueItem.OpContext.GetCallbackChannel(Of IMELRADEXFileJrnlCallback)()
             End If
             QueueItem.Request = Request
             m_RequestQueue.Enqueue(QueueItem)
@@ -546,10 +546,10 @@ Friend Class Job
     Private Sub WorkerThread()
         Dim iReturn As Integer
         Try
-            SPIMsgManager4.cSPI.LogTaskId = m_JobDisplayId
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".WorkerThread")
+            MELRADEXMsgManager4.cMELRADEX.LogTaskId = m_JobDisplayId
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".WorkerThread")
 
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("JobId={0}, ComServiceId={1}, JobDisplayId={2}", m_JobId.ToString, m_ComServiceId.ToString, m_JobDisplayId))
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JobId={0}, ComServiceId={1}, JobDisplayId={2}", m_JobId.ToString, m_ComServiceId.ToString, m_JobDisplayId))
 
             System.Threading.Thread.CurrentThread.Priority = ThreadPriority.AboveNormal
             m_NextProgressResponseNeeded = DateTime.UtcNow.AddSeconds(3)
@@ -615,7 +615,7 @@ Friend Class Job
                             If Me.IsConnected Then
                                 For Each JobVolumeJrnl As JournalIO In Me.m_JournalIOs.Values
                                     If JobVolumeJrnl.IOBusy AndAlso Not (JobVolumeJrnl.MinBlockRead) Then
-                                        Dim iiLockException As SPIException = JobVolumeJrnl.Volume.ReadJournalBegin(JobVolumeJrnl, True)
+                                        Dim iiLockException As MELRADEXException = JobVolumeJrnl.Volume.ReadJournalBegin(JobVolumeJrnl, True)
                                         If iiLockException IsNot Nothing Then CreateExceptionEvent(iiLockException, JobVolumeJrnl.Roots)
                                     End If
                                 Next
@@ -629,7 +629,7 @@ Friend Class Job
                             JobVolJrnl.Volume.ReadJournalEnd(JobVolJrnl)
 
                             If Not Me.m_PauseJob AndAlso Not (Me.m_Terminate) Then
-                                Dim iiLockException As SPIException = JobVolJrnl.Volume.ReadJournalBegin(JobVolJrnl, False)
+                                Dim iiLockException As MELRADEXException = JobVolJrnl.Volume.ReadJournalBegin(JobVolJrnl, False)
                                 If iiLockException IsNot Nothing Then CreateExceptionEvent(iiLockException, JobVolJrnl.Roots)
                             End If
                     End Select
@@ -660,7 +660,7 @@ Friend Class Job
                                     For Each JobVolumeJrnl As JournalIO In Me.m_JournalIOs.Values
                                         If Not JobVolumeJrnl.IOBusy Then
                                             If Not JobVolumeJrnl.NextUSN = 0 Then
-                                                Dim iiLockException As SPIException = JobVolumeJrnl.Volume.ReadJournalBegin(JobVolumeJrnl, JobVolumeJrnl.MinBlockRead)
+                                                Dim iiLockException As MELRADEXException = JobVolumeJrnl.Volume.ReadJournalBegin(JobVolumeJrnl, JobVolumeJrnl.MinBlockRead)
                                                 If iiLockException IsNot Nothing Then CreateExceptionEvent(iiLockException, JobVolumeJrnl.Roots)
                                             End If
                                         End If
@@ -671,7 +671,7 @@ Friend Class Job
                     End If
                 Catch ex As Exception
                     ' Any failure during a pass is treated as a lost connection.
-                    SPIMsgManager4.SPI_AssertErrAttach(ex)
+                    MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
                     Me.ConnectionLost()
                 End Try
 
@@ -709,7 +709,7 @@ Friend Class Job
         Catch ex As Exception
             ' An error that escapes the loop is reported to the client for the request in
             ' progress, or with RequestType 0 when there was none.
-            SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
             Dim Response As New ResponseToRequest
             If Me.m_RequestQueueItem Is Nothing Then
                 Response.RequestType = CType(0, RequestMonitor.RequestTypes)  'ResponseToInvalidRequest
@@ -718,7 +718,7 @@ Friend Class Job
                 Response.RequestId = Me.m_RequestQueueItem.Request.RequestId
                 Response.ComServiceId = Me.m_RequestQueueItem.Request.ComServiceId
             End If
-            Response.ExData = New SPIExceptionData(ex)
+            Response.ExData = New MELRADEXExceptionData(ex)
             Me.SendResponseToRequest(Response)
         Finally
             ' Every root is stopped, the journals are disposed, and the job is handed to
@@ -736,12 +736,12 @@ Friend Class Job
             For Each JobVolumeJrnl As JournalIO In Me.m_JournalIOs.Values
                 JobVolumeJrnl.Dispose()
             Next
-            SPIFileJrnl.clsSPIFileJrnl.QueueJobDispose(Me)
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
-            If Len(SPIMsgManager4.cSPI.LogTaskId) > 0 Then
-                SPIMsgManager4.cSPI.LogTaskIdClose()
+            MELRADEXFileJrnl.clsMELRADEXFileJrnl.QueueJobDispose(Me)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
+            If Len(MELRADEXMsgManager4.cMELRADEX.LogTaskId) > 0 Then
+                MELRADEXMsgManager4.cMELRADEX.LogTaskIdClose()
             End If
-            SPIMsgManager4.cSPI.ThreadRelease()
+            MELRADEXMsgManager4.cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
@@ -751,9 +751,9 @@ Friend Class Job
     ''' overflow, and any other error gets the &amp;HF00000 flags. The error number travels in
     ''' RuleIndex.
     ''' </summary>
-    Private Sub CreateExceptionEvent(ByVal SPIEx As SPIException, ByVal Roots As List(Of RootPath))
+    Private Sub CreateExceptionEvent(ByVal MELRADEXEx As MELRADEXException, ByVal Roots As List(Of RootPath))
         Me.m_PauseJob = True
-        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("CreateExceptionEvent: " & SPIEx.ToString)
+        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("CreateExceptionEvent: " & MELRADEXEx.ToString)
         For Each LocalRoot As RootPath In Roots
             Dim ExceptionEvent As New MonitorEvent
             With ExceptionEvent
@@ -761,8 +761,8 @@ Friend Class Job
                 .EventTimestamp = New Date(1900, 1, 1).ToFileTime
                 .FileAttributes = WinAPIs.FileAttributes.Normal
                 .FileName = "$Exception$"
-                .SPIEx = New SPIExceptionData(SPIEx)
-                Select Case Math.Abs(SPIEx.ErrNumber)
+                .MELRADEXEx = New MELRADEXExceptionData(MELRADEXEx)
+                Select Case Math.Abs(MELRADEXEx.ErrNumber)
                     Case WinAPIs.APIErrors.ERROR_NOT_READY
                         'Do Nothing
                     Case WinAPIs.APIErrors.ERROR_JOURNAL_ENTRY_DELETED
@@ -777,14 +777,14 @@ Friend Class Job
                 .NextUSN = LocalRoot.JobVolJournalIO.NextUSN
                 .RelationId = LocalRoot.Request.RelationId
                 .RootIndex = LocalRoot.Request.RootIndex
-                .RuleIndex = SPIEx.ErrNumber
+                .RuleIndex = MELRADEXEx.ErrNumber
                 .Subfolder = "\"
                 .USN = LocalRoot.JobVolJournalIO.NextUSN
-                .USN_ReasonCode = CType(0, SPIEnums.USN_ReasonCodes)
+                .USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes)
                 .VolumeId = LocalRoot.Request.VolumeId
             End With
             Me.m_Events.Enqueue(ExceptionEvent)
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("--> " & ExceptionEvent.ToString)
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & ExceptionEvent.ToString)
         Next
     End Sub
 
@@ -792,8 +792,8 @@ Friend Class Job
         Dim iReturn As Integer
         Dim Response As New ResponseToRequest
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ProcessRequest")
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(m_RequestQueueItem.Request.ToString)
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessRequest")
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(m_RequestQueueItem.Request.ToString)
 
             With m_RequestQueueItem.Request
                 Me.JobId = .JobId
@@ -813,7 +813,7 @@ Friend Class Job
             ' full lock list is then both sent to and requested from the client, and
             ' SendLockStatus wakes the worker to do it.
             If Me.m_EventCallback Is Nothing Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("New connection established. ")
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("New connection established. ")
                 Me.SendFullLockList = True
                 Me.RequestFullLockListFromJob = True
                 Me.SendLockStatus.Set()
@@ -854,19 +854,19 @@ Friend Class Job
                     Throw New ApplicationException("Unrecognized Request=" & CInt(m_RequestQueueItem.Request.RequestType))
             End Select
 
-        Catch ex As SPIException
-            Response.ExData = New SPIExceptionData(ex)
+        Catch ex As MELRADEXException
+            Response.ExData = New MELRADEXExceptionData(ex)
             SendResponseToRequest(Response)
         Catch ex As ServiceModel.FaultException
             ' A FaultException ends the connection and no error reply is attempted.
-            SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
             Me.ConnectionLost()
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
-            Response.ExData = New SPIExceptionData(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            Response.ExData = New MELRADEXExceptionData(ex)
             SendResponseToRequest(Response)
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -878,11 +878,11 @@ Friend Class Job
     ''' </summary>
     Friend Sub SendResponseToRequest(ByVal Response As ResponseToRequest)
         If Not m_RequestQueueItem Is Nothing Then
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("CallbackResponse: " & Response.ToString)
-            If Not (Response.ExData Is Nothing) AndAlso Response.ExData.EventSeverity >= SPICommon.EventSeverity.SendLogToServer Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive _
-                        AndAlso Not SPIMsgManager4.cSPI.cSPILog.LogIsOpen Then
-                    SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace()
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("CallbackResponse: " & Response.ToString)
+            If Not (Response.ExData Is Nothing) AndAlso Response.ExData.EventSeverity >= MELRADEXCommon.EventSeverity.SendLogToServer Then
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive _
+                        AndAlso Not MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsOpen Then
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace()
                 End If
             End If
             Try
@@ -890,24 +890,24 @@ Friend Class Job
                     m_RequestQueueItem.Callback.CallbackResponse(Response)
                 Else
                     Using New OperationContextScope(m_RequestQueueItem.OpContext)
-                        SPIMsgHeader(Of Guid).Current("JobId") = JobId
-                        SPIMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
-                        SPIMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(m_RequestQueueItem.OpContext.Channel.LocalAddress.Uri.AbsoluteUri)
+                        MELRADEXMsgHeader(Of Guid).Current("JobId") = JobId
+                        MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
+                        MELRADEXMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(m_RequestQueueItem.OpContext.Channel.LocalAddress.Uri.AbsoluteUri)
                         ' Clients below the version in _SupportsTwoWayCallsMinVersion get only
                         ' one-way callbacks.
                         If Me.ClientSupportsTwoWayCallbacks Then
                             m_RequestQueueItem.Callback.CallbackResponseWithReply(Response)
                         Else
-                            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("Sending one-way CallbackLockList")
+                            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Sending one-way CallbackLockList")
                             m_RequestQueueItem.Callback.CallbackResponse(Response)
                         End If
                     End Using
                 End If
             Catch ex As ServiceModel.FaultException
-                SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+                MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
                 Me.ConnectionLost()
             Catch ex As Exception
-                SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+                MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
                 Me.AbortJob()
             End Try
         End If
@@ -924,7 +924,7 @@ Friend Class Job
     Friend Sub StartMonitor()
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".StartMonitor")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartMonitor")
 
             With Me.m_RequestQueueItem.Request
                 If 32 = (CInt(.Flags) And CInt(RequestMonitor.RequestFlags.MoveOtherRoots)) Then
@@ -935,24 +935,24 @@ Friend Class Job
                     Next
                 End If
 
-                Dim FullPath As New SPIPathInfo(SPIMsgManager4.cSPI.SPI_NoBackslashAtEnd(.RootPath), False, False, 0, False, 0, "")
+                Dim FullPath As New MELRADEXPathInfo(MELRADEXMsgManager4.cMELRADEX.MELRADEX_NoBackslashAtEnd(.RootPath), False, False, 0, False, 0, "")
 
                 'Verify we can access the File/Folder being monitored.
                 Dim NewMonitor As SafeFileHandle = Nothing
                 ' The handle only checks that the root can be opened and is closed at once.
                 ' BackupSemantics is what lets CreateFile open a folder.
                 NewMonitor = WinAPIs.CreateFile(FullPath.InternalPath,
-                    CType(SPIEnums.AccessFlags.GENERIC_READ, SPIEnums.AccessFlags),
-                    CType(3, SPIEnums.ShareFlags),
+                    CType(MELRADEXEnums.AccessFlags.GENERIC_READ, MELRADEXEnums.AccessFlags),
+                    CType(3, MELRADEXEnums.ShareFlags),
                     System.IntPtr.Zero,
-                    CType(SPIEnums.CreationFlags.OPEN_EXISTING, SPIEnums.CreationFlags),
+                    CType(MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags),
                     WinAPIs.FileAttributes.BackupSemantics,
                     Nothing)
                 If NewMonitor Is Nothing OrElse NewMonitor.IsInvalid Then
                     Dim ErrorNumber As Int32 = Marshal.GetLastWin32Error
                     ' Win32 error codes are stored as negative numbers; CreateExceptionEvent
                     ' undoes this with Math.Abs.
-                    Throw New SPIException(SPIMsgManager4.cSPI, , If((ErrorNumber < 0), ErrorNumber, 0 - ErrorNumber), SPIMsgManager4.SPI_Msg(4899) & SPIMsgManager4.SPI_Msg(4887) & .RootPath, SPICommon.EventSeverity.SendLogToServer)
+                    Throw New MELRADEXException(MELRADEXMsgManager4.cMELRADEX, , If((ErrorNumber < 0), ErrorNumber, 0 - ErrorNumber), MELRADEXMsgManager4.MELRADEX_Msg(4899) & MELRADEXMsgManager4.MELRADEX_Msg(4887) & .RootPath, MELRADEXCommon.EventSeverity.SendLogToServer)
                 End If
                 NewMonitor.Close()
                 NewMonitor.Dispose()
@@ -970,7 +970,7 @@ Friend Class Job
                 ' The volume is chosen by the first character of RootPath, so RootPath must start
                 ' with a drive letter.
                 Dim DriveLetter As String = m_RequestQueueItem.Request.RootPath.Substring(0, 1).ToUpperInvariant
-                NewRoot.RootVolume = SPIFileJrnl.clsSPIFileJrnl(DriveLetter)
+                NewRoot.RootVolume = MELRADEXFileJrnl.clsMELRADEXFileJrnl(DriveLetter)
                 If (.Flags And RequestMonitor.RequestFlags.MonitorFRNs) <> 0 Then
                     NewRoot.RootVolume.FRNScanMinutes = 20
                 End If
@@ -1025,18 +1025,18 @@ Friend Class Job
                 End If
             End With
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Me.AbortJob()
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
     Friend Sub StopMonitor()
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".StopMonitor")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StopMonitor")
 
             With Me.m_RequestQueueItem.Request
 
@@ -1044,18 +1044,18 @@ Friend Class Job
                 Dim OldRoot As RootPath = Nothing
                 ' Stopping a root that is not monitored is an error sent back to the client.
                 If Not Me.m_RootPaths.TryGetValue(.RootKey, OldRoot) Then
-                    Throw New SPIException(SPIMsgManager4.cSPI, , , "Root Path is not being monitored. " &
-                        String.Format("Relation Id={0}, Path={1}, VolumeId={2}", .RelationId, .RootPath, SPIEnums.DisplayKeyWithHubId(.VolumeId)),
-                        SPICommon.EventSeverity.SendLogToServer)
+                    Throw New MELRADEXException(MELRADEXMsgManager4.cMELRADEX, , , "Root Path is not being monitored. " &
+                        String.Format("Relation Id={0}, Path={1}, VolumeId={2}", .RelationId, .RootPath, MELRADEXEnums.DisplayKeyWithHubId(.VolumeId)),
+                        MELRADEXCommon.EventSeverity.SendLogToServer)
                 End If
 
                 Me.StopMonitorOfRoot(OldRoot)
             End With
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1067,7 +1067,7 @@ Friend Class Job
     Private Sub StopMonitorOfRoot(ByVal Root As RootPath)
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".StopMonitorOfRoot")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StopMonitorOfRoot")
             If Not Root.JobVolJournalIO Is Nothing Then
                 If UsesLocking Then LockManager.LockManagerInstance.LockingStopRoot(Root)
                 Root.JobVolJournalIO.Roots.Remove(Root)
@@ -1103,10 +1103,10 @@ Friend Class Job
 
             Root.Dispose()
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1142,11 +1142,11 @@ Friend Class Job
         Dim iReturn As Integer
         Dim Response As ResponseQueryJournal = Nothing
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".QueryJournal")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueryJournal")
 
             With Me.m_RequestQueueItem.Request
                 Dim DriveLetter As String = .RootPath.Substring(0, 1).ToUpperInvariant
-                Response = SPIFileJrnl.clsSPIFileJrnl(DriveLetter).QueryJournal(.Flags)
+                Response = MELRADEXFileJrnl.clsMELRADEXFileJrnl(DriveLetter).QueryJournal(.Flags)
                 Response.JobId = .JobId
                 Response.ComServiceId = .ComServiceId
                 Response.RelationId = .RelationId
@@ -1162,13 +1162,13 @@ Friend Class Job
                 Me.m_RequestQueueItem.Callback.CallbackQueryJournal(Response)
             Else
                 Using New OperationContextScope(m_RequestQueueItem.OpContext)
-                    SPIMsgHeader(Of Guid).Current("JobId") = JobId
-                    SPIMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
-                    SPIMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(m_RequestQueueItem.OpContext.Channel.LocalAddress.Uri.AbsoluteUri)
+                    MELRADEXMsgHeader(Of Guid).Current("JobId") = JobId
+                    MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
+                    MELRADEXMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(m_RequestQueueItem.OpContext.Channel.LocalAddress.Uri.AbsoluteUri)
                     If Me.ClientSupportsTwoWayCallbacks Then
                         m_RequestQueueItem.Callback.CallbackQueryJournalWithReply(Response)
                     Else
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("Sending one-way CallbackQueryJournal")
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Sending one-way CallbackQueryJournal")
                         m_RequestQueueItem.Callback.CallbackQueryJournal(Response)
                     End If
                 End Using
@@ -1187,34 +1187,34 @@ Friend Class Job
                     Response.VolumeId = .VolumeId
                 End With
             End If
-            Response.ExData = New SPIExceptionData(ex)
+            Response.ExData = New MELRADEXExceptionData(ex)
         Finally
             ' Errors at or above SendLogToServer are written to the log, and the wrap trace is
             ' dumped when no log file is open.
-            If Not Response.ExData Is Nothing AndAlso Response.ExData.EventSeverity >= SPICommon.EventSeverity.SendLogToServer Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg(Response.ToString)
-                    If Not SPIMsgManager4.cSPI.cSPILog.LogIsOpen Then
-                        SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace()
+            If Not Response.ExData Is Nothing AndAlso Response.ExData.EventSeverity >= MELRADEXCommon.EventSeverity.SendLogToServer Then
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(Response.ToString)
+                    If Not MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsOpen Then
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace()
                     End If
                 End If
             End If
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
-    Private Function ReadJournal() As SPIExceptionData
+    Private Function ReadJournal() As MELRADEXExceptionData
         Dim iReturn As Integer
-        Dim ExData As SPIExceptionData = Nothing
+        Dim ExData As MELRADEXExceptionData = Nothing
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ReadJournal")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReadJournal")
 
             Dim LocalRoot As RootPath = Nothing
             If Not Me.m_RootPaths.TryGetValue(Me.m_RequestQueueItem.Request.RootKey, LocalRoot) Then
-                Throw New SPIException(SPIMsgManager4.cSPI, , , SPIMsgManager4.SPI_Msg(4900) & SPIMsgManager4.SPI_Msg(3335) & Me.m_RequestQueueItem.Request.RootPath, SPICommon.EventSeverity.SendLogToServer)
+                Throw New MELRADEXException(MELRADEXMsgManager4.cMELRADEX, , , MELRADEXMsgManager4.MELRADEX_Msg(4900) & MELRADEXMsgManager4.MELRADEX_Msg(3335) & Me.m_RequestQueueItem.Request.RootPath, MELRADEXCommon.EventSeverity.SendLogToServer)
             End If
             If LocalRoot.RootVolume Is Nothing Then
-                Throw New SPIException(SPIMsgManager4.cSPI, , , "Failed to find volume class. Root Path=" & Me.m_RequestQueueItem.Request.RootPath, SPICommon.EventSeverity.SendLogToServer)
+                Throw New MELRADEXException(MELRADEXMsgManager4.cMELRADEX, , , "Failed to find volume class. Root Path=" & Me.m_RequestQueueItem.Request.RootPath, MELRADEXCommon.EventSeverity.SendLogToServer)
             End If
 
             With m_RequestQueueItem.Request
@@ -1233,15 +1233,15 @@ Friend Class Job
             ' is returned, not thrown.
             Me.m_PauseJob = False
 
-            Dim LockException As SPIException = LocalRoot.RootVolume.ReadJournalBegin(LocalRoot.JobVolJournalIO, False)
-            If Not LockException Is Nothing Then ExData = New SPIExceptionData(LockException)
-        Catch ex As SPIException
-            ExData = New SPIExceptionData(ex)
+            Dim LockException As MELRADEXException = LocalRoot.RootVolume.ReadJournalBegin(LocalRoot.JobVolJournalIO, False)
+            If Not LockException Is Nothing Then ExData = New MELRADEXExceptionData(LockException)
+        Catch ex As MELRADEXException
+            ExData = New MELRADEXExceptionData(ex)
         Catch ex As Exception
-            Dim SPIEx As New SPIException(SPIMsgManager4.cSPI, True, ex, , , SPICommon.EventSeverity.SendLogToServer)
-            ExData = New SPIExceptionData(ex)
+            Dim MELRADEXEx As New MELRADEXException(MELRADEXMsgManager4.cMELRADEX, True, ex, , , MELRADEXCommon.EventSeverity.SendLogToServer)
+            ExData = New MELRADEXExceptionData(ex)
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
         Return ExData
     End Function
@@ -1277,12 +1277,12 @@ Friend Class Job
                             NewEvent.FileName = "$StopJrnl$"
                             NewEvent.FileAttributes = WinAPIs.FileAttributes.Normal
                             NewEvent.FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
-                            NewEvent.USN_ReasonCode = CType(0, SPIEnums.USN_ReasonCodes)
+                            NewEvent.USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes)
                             .JobVolJournalIO.LastUSNReported = MonEvent.NextUSN
                             Me.m_Events.Enqueue(NewEvent)
                             EventSaved = True
                             .JobVolJournalIO.JournalEndWasPassed = True
-                            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("--> " & NewEvent.ToString)
+                            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & NewEvent.ToString)
                         End If
                     ElseIf MonEvent.USN < .Request.StartUSN Then
                         SkipReason = "Prior to StartUSN. "
@@ -1291,10 +1291,10 @@ Friend Class Job
                         ' remembered by FRN, so the matching arrival in a watched folder can be
                         ' recast below.
                         If uSubfolder.Contains("\~~SURESYNC.TMP\") OrElse MonEvent.FileName.ToUpperInvariant.StartsWith("~~SURESYNC") Then
-                            If (CInt(MonEvent.USN_ReasonCode) And CInt(SPIEnums.USN_ReasonCodes.RENAME_OLD_NAME)) <> 0 Then 'old name
+                            If (CInt(MonEvent.USN_ReasonCode) And CInt(MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME)) <> 0 Then 'old name
                                 m_RenameOldsFromSync.Add(New FRN With {.FRN1 = MonEvent.FRN.FRN1, .FRN2 = MonEvent.FRN.FRN2})
                                 m_TimeLastRenameOldsFromSync = DateTime.UtcNow
-                                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("MonEvent.{0:x}, Root={1}", MonEvent.FRN, .FullRootPath))
+                                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MonEvent.{0:x}, Root={1}", MonEvent.FRN, .FullRootPath))
                             End If
                             SkipReason = "SureSync temp file. "
                         Else
@@ -1302,20 +1302,20 @@ Friend Class Job
                             MonEvent.RootIndex = .Request.RootIndex
                             MonEvent.VolumeId = .Request.VolumeId
                             If UsesLocking Then MonEvent.AccessedBy = LockManager.LockManagerInstance.GetFileAlteredBy(Volume.DriveLetter & ":" & uSubfolder & MonEvent.FileName.ToUpperInvariant)
-                            If (CInt(MonEvent.USN_ReasonCode) And CInt(SPIEnums.USN_ReasonCodes.RENAME_OLD_NAME)) <> 0 Then 'old name
+                            If (CInt(MonEvent.USN_ReasonCode) And CInt(MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME)) <> 0 Then 'old name
                                 m_RenameOlds.Add(New FRN With {.FRN1 = MonEvent.FRN.FRN1, .FRN2 = MonEvent.FRN.FRN2})
                                 m_TimeLastRenameOldsFromSync = DateTime.UtcNow
                             End If
                             ' The arrival of a file renamed out of the temp area is reported as a
                             ' basic-info change plus close instead of a rename-new-name.
-                            If m_RenameOldsFromSync.Contains(MonEvent.FRN) AndAlso (MonEvent.USN_ReasonCode And CType(8192, SPIEnums.USN_ReasonCodes)) <> 0 Then 'name created without an old name
-                                MonEvent.USN_ReasonCode = (MonEvent.USN_ReasonCode And Not SPIEnums.USN_ReasonCodes.RENAME_NEW_NAME) Or SPIEnums.USN_ReasonCodes.BASIC_INFO_CHANGE Or SPIEnums.USN_ReasonCodes.CLOSE
+                            If m_RenameOldsFromSync.Contains(MonEvent.FRN) AndAlso (MonEvent.USN_ReasonCode And CType(8192, MELRADEXEnums.USN_ReasonCodes)) <> 0 Then 'name created without an old name
+                                MonEvent.USN_ReasonCode = (MonEvent.USN_ReasonCode And Not MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME) Or MELRADEXEnums.USN_ReasonCodes.BASIC_INFO_CHANGE Or MELRADEXEnums.USN_ReasonCodes.CLOSE
                             End If
 
                             ' A close for a file tracked by the lock manager is consumed here.
                             ' Renames are exempt, as are FRNs renamed inside a watched folder
                             ' since m_RenameOlds was last cleared.
-                            If UsesLocking AndAlso Not ((MonEvent.USN_ReasonCode And (SPIEnums.USN_ReasonCodes.CLOSE Or SPIEnums.USN_ReasonCodes.RENAME_OLD_NAME Or SPIEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0) AndAlso Not (Me.m_RenameOlds.Contains(MonEvent.FRN)) AndAlso LockManager.LockManagerInstance.LockingProcessCloseJrnlEntry(MonEvent, LocalRoot) AndAlso (MonEvent.USN_ReasonCode And (SPIEnums.USN_ReasonCodes.RENAME_OLD_NAME Or SPIEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0 Then
+                            If UsesLocking AndAlso Not ((MonEvent.USN_ReasonCode And (MELRADEXEnums.USN_ReasonCodes.CLOSE Or MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME Or MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0) AndAlso Not (Me.m_RenameOlds.Contains(MonEvent.FRN)) AndAlso LockManager.LockManagerInstance.LockingProcessCloseJrnlEntry(MonEvent, LocalRoot) AndAlso (MonEvent.USN_ReasonCode And (MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME Or MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0 Then
                                 'If there is a lock and the file is closing, then other processing needs to be skipped
                                 '   Made exception for renames.
                                 SkipReason = "Close event for locked file. "
@@ -1331,7 +1331,7 @@ Friend Class Job
                                             GoTo SkipCheck
                                         End If
                                     End If
-                                ElseIf (.Request.Flags And RequestMonitor.RequestFlags.MonitorSecurity) = 0 AndAlso MonEvent.USN_ReasonCode = (SPIEnums.USN_ReasonCodes.SECURITY Or SPIEnums.USN_ReasonCodes.CLOSE) Then
+                                ElseIf (.Request.Flags And RequestMonitor.RequestFlags.MonitorSecurity) = 0 AndAlso MonEvent.USN_ReasonCode = (MELRADEXEnums.USN_ReasonCodes.SECURITY Or MELRADEXEnums.USN_ReasonCodes.CLOSE) Then
                                     'See if a file was changed without affecting its ACLs. It is normally included as a security change.
                                     'If but this option is turned off, then look to see if it is a security change only.
                                     SkipReason = "Event type not requested. "
@@ -1421,7 +1421,7 @@ Friend Class Job
                                 If ((MonEvent.USN_ReasonCode And 512) <> 0) AndAlso UsesLocking Then
                                     If LockManager.LockManagerInstance.ReleaseLock(LocalRoot, MonEvent) Then
                                     End If
-                                ElseIf UsesLocking AndAlso (MonEvent.USN_ReasonCode And (SPIEnums.USN_ReasonCodes.RENAME_OLD_NAME Or SPIEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0 Then
+                                ElseIf UsesLocking AndAlso (MonEvent.USN_ReasonCode And (MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME Or MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0 Then
                                     If Not (MonEvent.FileAttributes And WinAPIs.FileAttributes.Directory) <> 0 OrElse Not UsesLocking Then
                                         ' IsLocked receives True unless the winning rule has
                                         ' IgnoreFileLocks set.
@@ -1442,15 +1442,15 @@ Friend Class Job
                                 ' replaced, and nothing new is queued. A rename-old record, or one
                                 ' whose name or folder differs, is queued separately, and the
                                 ' index keeps the first event.
-                                If Me.m_EventsByFRN.TryGetValue(MonEvent.FRN, DupSaveEvent) AndAlso Not ((CInt(MonEvent.USN_ReasonCode) And CInt(SPIEnums.USN_ReasonCodes.RENAME_OLD_NAME)) <> 0) Then
+                                If Me.m_EventsByFRN.TryGetValue(MonEvent.FRN, DupSaveEvent) AndAlso Not ((CInt(MonEvent.USN_ReasonCode) And CInt(MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME)) <> 0) Then
                                     'There is an event for this same FRN that hasn't been passed to the client yet.
                                     With DupSaveEvent
                                         If .FileName = MonEvent.FileName AndAlso .Subfolder = SubfolderForEvent Then
                                             .FileAttributes = MonEvent.FileAttributes
                                             .USN_ReasonCode = .USN_ReasonCode Or MonEvent.USN_ReasonCode
-                                            If (CInt(Me.m_TraceRequestFlags) And CInt(SPIEnums.LogDetailLevels.TraceJournal)) <> 0 _
-                                                    AndAlso SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                                                SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Merged status for {0:x}, FileAttributes={1}, USN_ReasonCode={2}", MonEvent.FRN, MonEvent.FileAttributes.ToString, MonEvent.USN_ReasonCode.ToString) & Environment.NewLine &
+                                            If (CInt(Me.m_TraceRequestFlags) And CInt(MELRADEXEnums.LogDetailLevels.TraceJournal)) <> 0 _
+                                                    AndAlso MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Merged status for {0:x}, FileAttributes={1}, USN_ReasonCode={2}", MonEvent.FRN, MonEvent.FileAttributes.ToString, MonEvent.USN_ReasonCode.ToString) & Environment.NewLine &
                                                     "Path=" & .Subfolder & .FileName)
                                             End If
                                             If UsesLocking AndAlso (CInt(.FileAttributes) And 16) <> 0 AndAlso CInt(.USN_ReasonCode) < 0 AndAlso (CInt(.USN_ReasonCode) And 256) <> 0 Then
@@ -1472,13 +1472,13 @@ Friend Class Job
                                 ' size are read at filing time unless reason bit 512 is set. If
                                 ' the read fails, the record keeps its own values. Size is filled
                                 ' in only for files.
-                                If SPIMsgManager4.cSPI.ProductCategory = SPICommon.ProductCategories.SureSync OrElse
-                                        SPIMsgManager4.cSPI.ProductCategory = SPICommon.ProductCategories.SureSyncOnline OrElse
-                                        SPIMsgManager4.cSPI.ProductCategory = SPICommon.ProductCategories.SureBackup Then
+                                If MELRADEXMsgManager4.cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSync OrElse
+                                        MELRADEXMsgManager4.cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSyncOnline OrElse
+                                        MELRADEXMsgManager4.cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureBackup Then
                                     'Get the file created date
                                     If (CInt(MonEvent.USN_ReasonCode) And 512) = 0 Then
                                         Dim wAttributes As New WinAPIs.WIN32_FILE_ATTRIBUTE_DATA
-                                        Dim suFullPath As New SPIPathInfo(.FullRootPath & SubfolderForEvent & MonEvent.FileName, False, False, 0, False, 0, "")
+                                        Dim suFullPath As New MELRADEXPathInfo(.FullRootPath & SubfolderForEvent & MonEvent.FileName, False, False, 0, False, 0, "")
                                         If Not WinAPIs.GetFileAttributesEx(suFullPath.InternalPath, WinAPIs.GET_FILEEX_INFO_LEVELS.Standard, wAttributes) Then
                                             Marshal.GetLastWin32Error()
                                         Else
@@ -1486,7 +1486,7 @@ Friend Class Job
                                             MonEvent.ModificationDate = DateTime.FromFileTime(wAttributes.ftLastWriteTime).ToUniversalTime
                                             MonEvent.FileAttributes = wAttributes.dwFileAttributes
                                             If (MonEvent.FileAttributes And WinAPIs.FileAttributes.Directory) = 0 Then
-                                                MonEvent.FileSize = SPICommon.SPI_IntegersToLong(wAttributes.nFileSizeHigh, wAttributes.nFileSizeLow)
+                                                MonEvent.FileSize = MELRADEXCommon.MELRADEX_IntegersToLong(wAttributes.nFileSizeHigh, wAttributes.nFileSizeLow)
                                             End If
                                         End If
                                         If (CInt(.Request.Flags) And CInt(RequestMonitor.RequestFlags.MonitorSecurity)) <> 0 Then
@@ -1509,11 +1509,11 @@ Friend Class Job
                                                     Marshal.Copy(pSecurityDesc, SecurityDescBytes, 0, SecDescLen)
                                                     MonEvent.Security = SecurityDescBytes
                                                 ElseIf ReturnCode = WinAPIs.APIErrors.ERROR_PRIVILEGE_NOT_HELD AndAlso RetryCount = 0 Then
-                                                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("GetNamedSecurity returned error=1314, will retry after setting privileges.", True)
+                                                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("GetNamedSecurity returned error=1314, will retry after setting privileges.", True)
                                                     RetryGetNamedSecurity = True
                                                     RetryCount += 1
                                                 Else
-                                                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("GetNamedSecurity returned error={0}.", ReturnCode), True)
+                                                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetNamedSecurity returned error={0}.", ReturnCode), True)
                                                 End If
                                                 If pSecurityDesc <> IntPtr.Zero Then
                                                     WinAPIs.LocalFree(pSecurityDesc)
@@ -1533,9 +1533,9 @@ Friend Class Job
                                 .JobVolJournalIO.LastUSNReported = MonEvent.NextUSN
                                 Me.m_Events.Enqueue(EventFilter)
                                 EventSaved = True
-                                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("--> " & EventFilter.ToString)
+                                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & EventFilter.ToString)
 
-                                If DupSaveEvent Is Nothing AndAlso Not ((EventFilter.USN_ReasonCode And CType(&H1000, SPIEnums.USN_ReasonCodes)) <> 0) Then
+                                If DupSaveEvent Is Nothing AndAlso Not ((EventFilter.USN_ReasonCode And CType(&H1000, MELRADEXEnums.USN_ReasonCodes)) <> 0) Then
                                     Me.m_EventsByFRN.Add(EventFilter.FRN, EventFilter)
                                 End If
                             End If
@@ -1546,16 +1546,16 @@ Friend Class Job
 
 SkipCheck:
             ' SkipReason is logged only once per record, even when several roots skip it.
-            If (CInt(Me.m_TraceRequestFlags) And CInt(SPIEnums.LogDetailLevels.TraceJournal)) <> 0 AndAlso Not EventSaved AndAlso Not (SkipEvent) AndAlso Len(SkipReason) > 0 Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Event skipped: {0}", SkipReason) & Environment.NewLine & MonEvent.ToString)
+            If (CInt(Me.m_TraceRequestFlags) And CInt(MELRADEXEnums.LogDetailLevels.TraceJournal)) <> 0 AndAlso Not EventSaved AndAlso Not (SkipEvent) AndAlso Len(SkipReason) > 0 Then
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Event skipped: {0}", SkipReason) & Environment.NewLine & MonEvent.ToString)
                 SkipEvent = True
             End If
         Next LocalRoot
 
         ' Nothing was queued and no root gave a reason, so the record lies outside every root.
-        If (CInt(Me.m_TraceRequestFlags) And CInt(SPIEnums.LogDetailLevels.TraceJournal)) <> 0 AndAlso Not EventSaved AndAlso Not (SkipEvent) AndAlso SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
+        If (CInt(Me.m_TraceRequestFlags) And CInt(MELRADEXEnums.LogDetailLevels.TraceJournal)) <> 0 AndAlso Not EventSaved AndAlso Not (SkipEvent) AndAlso MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
             SkipReason = "Not for a monitored root path. "
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Event skipped: {0}", SkipReason) & Environment.NewLine & MonEvent.ToString)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Event skipped: {0}", SkipReason) & Environment.NewLine & MonEvent.ToString)
         End If
 
     End Sub
@@ -1567,7 +1567,7 @@ SkipCheck:
     Private Sub GenerateScan(ByVal MonEvent As MonitorEvent, ByVal Volume As Volume)
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".GenerateScan")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GenerateScan")
 
             For Each LocalRoot As RootPath In Me.m_RootPaths.Values
                 With LocalRoot
@@ -1577,18 +1577,18 @@ SkipCheck:
                     Event1.FileName = "*"
                     Event1.FileAttributes = WinAPIs.FileAttributes.Normal
                     Event1.FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
-                    Event1.USN_ReasonCode = CType(0, SPIEnums.USN_ReasonCodes)
+                    Event1.USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes)
                     .JobVolJournalIO.LastUSNReported = MonEvent.NextUSN
                     Me.m_Events.Enqueue(Event1)
                     Me.NumRecsRead += 1
-                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("--> " & Event1.ToString)
+                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & Event1.ToString)
                 End With
             Next
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1734,8 +1734,8 @@ SkipCheck:
     ''' first.
     ''' </summary>
     Friend Sub QueueTraceRequest(ByVal Request As RequestTrace)
-        SPIMsgManager4.cSPI.LogTaskId = m_JobDisplayId
-        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("QueueTraceRequest: " & Request.ToString)
+        MELRADEXMsgManager4.cMELRADEX.LogTaskId = m_JobDisplayId
+        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("QueueTraceRequest: " & Request.ToString)
         SyncLock Me.m_RequestQueueLock
             Me.m_TraceRequest = Request
             Me.RequestPending.Set()
@@ -1745,77 +1745,77 @@ SkipCheck:
     Private Sub ProcessTraceRequest()
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ProcessTraceRequest")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessTraceRequest")
 
             With Me.m_TraceRequest
                 ' A request carrying different ids closes the current log and adopts the new JobId
                 ' and ComServiceId. JobDisplayId and the log prefix stay as they are.
                 If Not (Me.JobId = .JobId AndAlso Me.ComServiceId = .ComServiceId AndAlso Me.JobDisplayId = .JobDisplayId) Then
-                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Changed JobId from {0} to {1}, ComServiceId from {2} to {3}, JobDisplayId from {4} to {5}", Me.JobId, .JobId, Me.ComServiceId, .ComServiceId, Me.JobDisplayId, .JobDisplayId))
-                    SPIMsgManager4.cSPI.cSPILog.LogStop()
+                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Changed JobId from {0} to {1}, ComServiceId from {2} to {3}, JobDisplayId from {4} to {5}", Me.JobId, .JobId, Me.ComServiceId, .ComServiceId, Me.JobDisplayId, .JobDisplayId))
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
                     Me.JobId = .JobId
                     Me.ComServiceId = .ComServiceId
                 End If
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(.ToString)
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(.ToString)
 
                 Select Case .RequestType
                     Case RequestTrace.RequestTypes.TraceStart
                         'Trace Start
                         TraceSetNewTracePath(.TraceFolder)
-                        SPIMsgManager4.cSPI.cSPILog.DetailLevel = CInt(.LogDetailLevel)
-                        If (CInt(.LogDetailLevel) And CInt(SPIEnums.LogDetailLevels.LogMemory)) <> 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.MemoryStatsStart()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DetailLevel = CInt(.LogDetailLevel)
+                        If (CInt(.LogDetailLevel) And CInt(MELRADEXEnums.LogDetailLevels.LogMemory)) <> 0 Then
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                         End If
-                        SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 0)
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                         Me.m_TraceRequestFlags = .LogDetailLevel
                         Me.TraceWasExplicit = True
                         If Len(.RequestorUserId) > 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Trace Start received from '{0}' on {1}. ",
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Trace Start received from '{0}' on {1}. ",
                                 .RequestorUserId, .RequestorMachine))
                         End If
 
-                        If (CInt(.LogDetailLevel) And CInt(SPIEnums.LogDetailLevels.TraceDrivers)) <> 0 Then LockManager.LockManagerInstance.StartDriverTraceForJob(Me)
+                        If (CInt(.LogDetailLevel) And CInt(MELRADEXEnums.LogDetailLevels.TraceDrivers)) <> 0 Then LockManager.LockManagerInstance.StartDriverTraceForJob(Me)
 
                     Case RequestTrace.RequestTypes.TraceStartWrap
                         'Trace Start
-                        SPIMsgManager4.cSPI.cSPILog.DetailLevel = CInt(.LogDetailLevel)
-                        If (CInt(.LogDetailLevel) And CInt(SPIEnums.LogDetailLevels.LogMemory)) <> 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.MemoryStatsStart()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DetailLevel = CInt(.LogDetailLevel)
+                        If (CInt(.LogDetailLevel) And CInt(MELRADEXEnums.LogDetailLevels.LogMemory)) <> 0 Then
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                         End If
-                        SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 1000)
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
                         Me.m_TraceRequestFlags = .LogDetailLevel
                         Me.TraceWasExplicit = True
-                        If Len(.RequestorUserId) > 0 Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Trace Start Wrap received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
+                        If Len(.RequestorUserId) > 0 Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Trace Start Wrap received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
 
                     Case RequestTrace.RequestTypes.TraceStop
                         If Len(.RequestorUserId) > 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Trace Stop received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Trace Stop received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
                         End If
                         If UsesLocking Then LockManager.LockManagerInstance.StopDriverTraceForJob(Me.JobKey)
-                        SPIMsgManager4.cSPI.cSPILog.LogStop()
-                        SPIMsgManager4.cSPI.cSPILog.MemoryStatsStop()
-                        If Len(SPIMsgManager4.cSPI.LogTaskId) > 0 Then
-                            SPIMsgManager4.cSPI.LogTaskIdClose()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.MemoryStatsStop()
+                        If Len(MELRADEXMsgManager4.cMELRADEX.LogTaskId) > 0 Then
+                            MELRADEXMsgManager4.cMELRADEX.LogTaskIdClose()
                         End If
                     Case RequestTrace.RequestTypes.TraceSplit
                         If Len(.RequestorUserId) > 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Trace Split received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Trace Split received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
                         End If
-                        SPIMsgManager4.cSPI.cSPILog.LogStop()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
                         TraceSetNewTracePath(.TraceFolder)
-                        SPIMsgManager4.cSPI.cSPILog.DetailLevel = CInt(.LogDetailLevel)
-                        If (CInt(.LogDetailLevel) And CInt(SPIEnums.LogDetailLevels.LogMemory)) <> 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.MemoryStatsStart()
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DetailLevel = CInt(.LogDetailLevel)
+                        If (CInt(.LogDetailLevel) And CInt(MELRADEXEnums.LogDetailLevels.LogMemory)) <> 0 Then
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                         End If
                         Me.TraceWasExplicit = True
-                        SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 0)
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                         If Len(.RequestorUserId) > 0 Then
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Trace Split received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Trace Split received from '{0}' on {1}. ", .RequestorUserId, .RequestorMachine))
                         End If
                     Case RequestTrace.RequestTypes.WrapTraceNotify, _
                             RequestTrace.RequestTypes.WrapTrace
                         TraceSetNewTracePath(.TraceFolder)
-                        SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace(.RequestType = RequestTrace.RequestTypes.WrapTrace)
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace(.RequestType = RequestTrace.RequestTypes.WrapTrace)
                     Case Else
                         Throw New ApplicationException("Unrecognized Request Type=" & CInt(.RequestType))
                 End Select
@@ -1823,26 +1823,26 @@ SkipCheck:
         Catch ex As Exception
             ' Errors are reported but not passed on. The Finally always clears the request, so a
             ' failed request is not retried.
-            SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
         Finally
             Me.m_TraceRequest = Nothing
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
     Private Sub TraceSetNewTracePath(ByVal TraceFolder As String)
         ' The log folder is changed only while the log is closed, so a different folder stops the
         ' log first. An empty TraceFolder keeps the current folder.
-        If Len(TraceFolder) > 0 AndAlso SPIMsgManager4.cSPI.cSPILog.LogFolder <> TraceFolder Then SPIMsgManager4.cSPI.cSPILog.LogStop()
-        SPIMsgManager4.cSPI.cSPILog.StartFileNameWithDate = False
+        If Len(TraceFolder) > 0 AndAlso MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder <> TraceFolder Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
+        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
         If m_JobDisplayId.StartsWith("J") Then
-            SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = m_JobDisplayId.Substring(1) & " Jrnl"
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = m_JobDisplayId.Substring(1) & " Jrnl"
         ElseIf m_JobDisplayId.StartsWith("MFT") Then
-            SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = m_JobDisplayId
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = m_JobDisplayId
         Else
-            SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = m_JobDisplayId & " Jrnl"
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = m_JobDisplayId & " Jrnl"
         End If
-        If (Not SPIMsgManager4.cSPI.cSPILog.LogIsOpen) AndAlso Len(TraceFolder) > 0 Then SPIMsgManager4.cSPI.cSPILog.LogFolder = TraceFolder
+        If (Not MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsOpen) AndAlso Len(TraceFolder) > 0 Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder = TraceFolder
     End Sub
 
 #End Region 'Trace Requests
@@ -1852,23 +1852,23 @@ SkipCheck:
     Private Sub ResizeJournal()
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ResizeJournal")
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResizeJournal")
             With m_RequestQueueItem.Request
                 Dim DriveLetter As String = .RootPath.Substring(0, 1).ToUpperInvariant
-                SPIFileJrnl.clsSPIFileJrnl(DriveLetter).ResizeJournal(.MaxJournalSize, .StartUSN)
+                MELRADEXFileJrnl.clsMELRADEXFileJrnl(DriveLetter).ResizeJournal(.MaxJournalSize, .StartUSN)
             End With
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
     Private Sub JobEnd()
         Dim iReturn As Integer
         Try
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".JobEnd RelationId=" & m_RequestQueueItem.Request.RelationId)
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".JobEnd RelationId=" & m_RequestQueueItem.Request.RelationId)
             ' A job that uses locking keeps its roots here.
             If UsesLocking Then Exit Try
             Dim NotTerminated As Boolean
@@ -1885,10 +1885,10 @@ SkipCheck:
                 Next LocalRoot
             Loop While NotTerminated
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1947,7 +1947,7 @@ SkipCheck:
                 If MSecUntilTest < TimeoutPeriod OrElse TimeoutPeriod = -1 Then TimeoutPeriod = MSecUntilTest
             Else
 
-                Dim iReturn As Integer = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".LockingTestClose")
+                Dim iReturn As Integer = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LockingTestClose")
                 Dim WaitTilThisTime As DateTime = DateTime.UtcNow.AddSeconds(5)
                 ' Keeps starting tests for up to 5 s, while fewer than 200 are active, until no
                 ' lock is due. Each task gets its own LocalLock because the variable is declared
@@ -1983,9 +1983,9 @@ SkipCheck:
                     LocalNextTime = New DateTime(1900, 1, 1)
                 End If
 
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("m_NextLockTestTime={0}, TimeoutPeriod={1}, NumActiveLockTests={2:n0}, NumLocksToTest={3:n0}", LocalNextTime, TimeoutPeriod, ActiveTime, NumLocksToTest))
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_NextLockTestTime={0}, TimeoutPeriod={1}, NumActiveLockTests={2:n0}, NumLocksToTest={3:n0}", LocalNextTime, TimeoutPeriod, ActiveTime, NumLocksToTest))
 
-                SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
             End If
         End If
     End Sub
@@ -2001,8 +2001,8 @@ SkipCheck:
         Dim FileNoLongerExists As Boolean
         Dim hHandle As SafeFileHandle = Nothing
         Try
-            SPIMsgManager4.cSPI.LogTaskId = m_JobDisplayId
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".TestIfFileIsClosed")
+            MELRADEXMsgManager4.cMELRADEX.LogTaskId = m_JobDisplayId
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TestIfFileIsClosed")
             ' Set first, so the next test is at least 10 s away even if this one fails.
             LockItem.NextLockTestTime = DateTime.UtcNow.AddSeconds(10)
 
@@ -2012,17 +2012,17 @@ SkipCheck:
             If LockItem.VolumeId <> 0 Then RootKey = Me.JobKey.ToString & "|" & LockItem.VolumeId.ToString
             Dim LocalRoot As RootPath = Nothing
             If Not (Me.m_RootPaths.TryGetValue(RootKey, LocalRoot)) Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("m_RootPaths does not contain the key={0}", RootKey))
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_RootPaths does not contain the key={0}", RootKey))
                 Exit Try
             End If
 
-            Dim FullPath As New SPIPathInfo(LocalRoot.FullRootPath & LockItem.Folder & LockItem.FileName, False, False, 0, False, 0, "")
+            Dim FullPath As New MELRADEXPathInfo(LocalRoot.FullRootPath & LockItem.Folder & LockItem.FileName, False, False, 0, False, 0, "")
 
             hHandle = WinAPIs.CreateFile(FullPath.InternalPath,
-                    CType(SPIEnums.AccessFlags.GENERIC_READ, SPIEnums.AccessFlags),
-                    CType(SPIEnums.ShareFlags.FILE_SHARE_NONE, SPIEnums.ShareFlags),
+                    CType(MELRADEXEnums.AccessFlags.GENERIC_READ, MELRADEXEnums.AccessFlags),
+                    CType(MELRADEXEnums.ShareFlags.FILE_SHARE_NONE, MELRADEXEnums.ShareFlags),
                     Nothing,
-                    CType(SPIEnums.CreationFlags.OPEN_EXISTING, SPIEnums.CreationFlags),
+                    CType(MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags),
                     WinAPIs.FileAttributes.BackupSemantics,
                     IntPtr.Zero)
             Dim hError As WinAPIs.APIErrors = 0
@@ -2039,7 +2039,7 @@ SkipCheck:
                             WinAPIs.APIErrors.ERROR_NO_NET_OR_BAD_PATH, _
                             WinAPIs.APIErrors.ERROR_NETWORK_UNREACHABLE
 
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("File no longer exists. ErrorCode={0} {1}", hError, SPICommon.DecodeAPIError(hError)))
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File no longer exists. ErrorCode={0} {1}", hError, MELRADEXCommon.DecodeAPIError(hError)))
                         hError = 0
                         FileNoLongerExists = True
 
@@ -2074,25 +2074,25 @@ SkipCheck:
                 LockItem.Flags = LockItem.Flags Or LockStatus.LockStatus_Flags.NotifyAdded
             Else
                 Dim ActiveTime As Int32 = LockManager.LockManagerInstance.UpdateNextLockTestTime(Me.JobKey, LockItem)
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("File still locked: ErrorCode={0} {1}, RelationId={2}, RootIndex={3}, VolumeId={4}, NumLocksToTest={5:n0}" & Environment.NewLine &
-                    "File={6}", hError, SPICommon.DecodeAPIError(hError), LockItem.RelationId, LockItem.RootIndex, SPIEnums.DisplayKeyWithHubId(LockItem.VolumeId), ActiveTime, LockItem.Folder & LockItem.FileName) & Environment.NewLine &
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File still locked: ErrorCode={0} {1}, RelationId={2}, RootIndex={3}, VolumeId={4}, NumLocksToTest={5:n0}" & Environment.NewLine &
+                    "File={6}", hError, MELRADEXCommon.DecodeAPIError(hError), LockItem.RelationId, LockItem.RootIndex, MELRADEXEnums.DisplayKeyWithHubId(LockItem.VolumeId), ActiveTime, LockItem.Folder & LockItem.FileName) & Environment.NewLine &
                     FullPath.InternalPath)
             End If
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
         Finally
             If Not hHandle Is Nothing Then
                 hHandle.Dispose()
                 hHandle = Nothing
             End If
             LockManager.LockManagerInstance.DecrementActiveLockTests()
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
-            SPIMsgManager4.cSPI.ThreadRelease()
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
     Friend Sub AbortJob()
-        SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace()
+        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace()
         Me.m_Terminate = True
     End Sub
 
@@ -2106,7 +2106,7 @@ SkipCheck:
             If Not Me.SendLockStatus Is Nothing Then
                 Dim iReturn As Integer
                 Try
-                    iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ConnectionLost")
+                    iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectionLost")
                     Me.SendLockStatus.Reset()
 
                     ' Reset so the worker falls back to its 30 s wait.
@@ -2124,9 +2124,9 @@ SkipCheck:
                     If Not UsesLocking Then Me.m_Terminate = True
 
                 Catch ex As Exception
-                    SPIMsgManager4.SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+                    MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
                 Finally
-                    SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
                 End Try
             End If
         End If
@@ -2144,31 +2144,31 @@ SkipCheck:
                 Me.m_EventCallback.CallbackLockList(LockList)
             Else
                 Using New OperationContextScope(Me.m_Context)
-                    SPIMsgHeader(Of Guid).Current("JobId") = JobId
-                    SPIMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerName
-                    SPIMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(Me.m_Context.Channel.LocalAddress.Uri.AbsoluteUri)
+                    MELRADEXMsgHeader(Of Guid).Current("JobId") = JobId
+                    MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerName
+                    MELRADEXMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(Me.m_Context.Channel.LocalAddress.Uri.AbsoluteUri)
                     If Me.ClientSupportsTwoWayCallbacks Then
                         Me.m_EventCallback.CallbackLockListWithReply(LockList)
                     Else
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("Sending one-way CallbackLockList")
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Sending one-way CallbackLockList")
                         Me.m_EventCallback.CallbackLockList(LockList)
                     End If
                 End Using
             End If
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("SendLockListToJob: " & LockList.ToString)
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("SendLockListToJob: " & LockList.ToString)
             SentOK = True
         Catch ex As TimeoutException
-            SPIMsgManager4.cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
             Me.ConnectionLost()
         Catch ex As CommunicationException
-            SPIMsgManager4.cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
             Me.ConnectionLost()
         Catch ex As ObjectDisposedException
-            SPIMsgManager4.cSPI.SPI_ErrAttach(, , True, , , , , , ex)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , True, , , , , , ex)
             Me.ConnectionLost()
         Catch ex As Exception
             Me.SendLockStatus.Reset()
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             Throw
         End Try
         Return SentOK
@@ -2180,7 +2180,7 @@ SkipCheck:
 
     Private Function MachineNameFromURI(ByVal AbsoluteUri As String) As String
         Dim Idx As Int32
-        Dim MachineName As String = SPIMsgManager4.cSPI.SPI_NoBackslashAtEnd(AbsoluteUri).ToUpperInvariant
+        Dim MachineName As String = MELRADEXMsgManager4.cMELRADEX.MELRADEX_NoBackslashAtEnd(AbsoluteUri).ToUpperInvariant
         Idx = MachineName.IndexOf("://")
         If Idx >= 0 Then MachineName = MachineName.Substring(Idx + 3)
         Idx = MachineName.IndexOf(":")
@@ -2197,7 +2197,7 @@ SkipCheck:
     ''' </summary>
     Private Class RequestQueueItem
 
-        Friend Property Callback As ISPIFileJrnlCallback
+        Friend Property Callback As IMELRADEXFileJrnlCallback
         Friend Property OpContext As OperationContext
         Friend Property Request As RequestMonitor
 

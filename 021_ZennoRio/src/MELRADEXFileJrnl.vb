@@ -16,7 +16,7 @@ Imports MELRADEXEnumLib.WinAPIs
     UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple)>
 Public Class MELRADEXFileJrnl
     Inherits AltaNix.MELRADEXServiceBase
-    Implements ZendaTec.ISPIFileJrnl
+    Implements ZendaTec.IMELRADEXFileJrnl
     Implements IDisposable
 
 #Region " Data Section "
@@ -37,7 +37,7 @@ Public Class MELRADEXFileJrnl
 #End Region
 
 #Region "Public Interface Calls"
-    Public Function QueueRequest(ByVal Request As RequestMonitor) As MELRADEXExceptionData Implements ISPIFileJrnl.QueueRequest
+    Public Function QueueRequest(ByVal Request As RequestMonitor) As MELRADEXExceptionData Implements IMELRADEXFileJrnl.QueueRequest
         Dim MELRADEXException As MELRADEXExceptionData
         Dim iScopeLevel As Integer
 
@@ -220,7 +220,7 @@ Public Class MELRADEXFileJrnl
     End Sub
 
 
-    Public Function ExecuteRequest(ByVal Request As RequestTrace) As MELRADEXExceptionData Implements ISPIFileJrnl.ExecuteRequest
+    Public Function ExecuteRequest(ByVal Request As RequestTrace) As MELRADEXExceptionData Implements IMELRADEXFileJrnl.ExecuteRequest
         Dim MELRADEXException As MELRADEXExceptionData
         Dim iScopeLevel As Integer
 
@@ -426,11 +426,11 @@ Public Class MELRADEXFileJrnl
             cMELRADEX.MELRADEX_RoutinePop(iScopeLevel)
         End Try
     End Sub
-    Public Function ExchangeLockListsWithReply(ByVal LockList As LockList) As String Implements ISPIFileJrnl.ExchangeLockListsWithReply
+    Public Function ExchangeLockListsWithReply(ByVal LockList As LockList) As String Implements IMELRADEXFileJrnl.ExchangeLockListsWithReply
         ExchangeLockLists(LockList)
         Return Nothing
     End Function
-    Public Sub ExchangeLockLists(ByVal JobLockList As LockList) Implements ISPIFileJrnl.ExchangeLockLists
+    Public Sub ExchangeLockLists(ByVal JobLockList As LockList) Implements IMELRADEXFileJrnl.ExchangeLockLists
         Dim iScopeLevel As Integer
 
         Try
@@ -687,7 +687,7 @@ Public Class MELRADEXFileJrnl
                 cMELRADEX.cMELRADEXLog.InsertMsg("Failed to enable SeBackupPrivilege", True, True)
 
             'start service object via interface because its functions are needed by the Base class constructor
-            StartService(GetType(ZendaTec.ISPIFileJrnl), ServiceLogName, clsValriRia, Nothing, 0, Nothing)
+            StartService(GetType(ZendaTec.IMELRADEXFileJrnl), ServiceLogName, clsValriRia, Nothing, 0, Nothing)
 
             If MyBase.ServiceConfig.TraceDriver Then _
                 LockManager.LockManagerInstance.StartDriverTraceForJob(Nothing)
@@ -710,7 +710,7 @@ Public Class MELRADEXFileJrnl
                                      ByVal ProgramType As Integer,
                                      ByVal RequestorMachine As String,
                                      ByVal ClientVersionString As String,
-                                     ByVal ClientFlags As Integer) As JrnlServiceStatus Implements ISPIFileJrnl.GetServiceStatus
+                                     ByVal ClientFlags As Integer) As JrnlServiceStatus Implements IMELRADEXFileJrnl.GetServiceStatus
 
         Dim JrnlServiceStatus As New JrnlServiceStatus
         Dim iScopeLevel As Integer

@@ -4,7 +4,7 @@ Imports System.ServiceModel
 
 Imports ZendaTec
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports AltaNix.MELRADEXServiceBase
 Imports ValriRiaLib
 
@@ -12,7 +12,7 @@ Imports ValriRiaLib
 
 Partial Public Class MELRADEXStatus
 	Inherits AltaNix.MELRADEXServiceBase
-	Implements ISPIStatus, IDisposable
+	Implements IMELRADEXStatus, IDisposable
 
 
 #Region "Shared Interface"
@@ -24,7 +24,7 @@ Partial Public Class MELRADEXStatus
 
 #Region "Public Methods"
 
-	Public Function SendConfiguration(ByVal Config As String) As MELRADEXExceptionData Implements ISPIStatus.SendConfiguration
+	Public Function SendConfiguration(ByVal Config As String) As MELRADEXExceptionData Implements IMELRADEXStatus.SendConfiguration
 		Dim ex As Exception = Nothing
 
 		Dim iStack As Integer

@@ -18,7 +18,7 @@ Imports RalveTec
 
 Partial Public Class MELRADEXStatus
     Inherits AltaNix.MELRADEXServiceBase
-    Implements ZendaTec.ISPIStatus, IDisposable
+    Implements ZendaTec.IMELRADEXStatus, IDisposable
 
 #Region "Declarations"
 
@@ -31,7 +31,7 @@ Partial Public Class MELRADEXStatus
 
 #End Region 'Declarations
 
-    Public Sub RestartService(AuthKey As String) Implements ISPIStatus.RestartService
+    Public Sub RestartService(AuthKey As String) Implements IMELRADEXStatus.RestartService
         Dim TestKey As String
 
         TestKey = String.Format("{0}RESTART-KEY-PLACEHOLDER", DateTime.UtcNow.Day * DateTime.UtcNow.Year - DateTime.UtcNow.Month + 826)
@@ -224,7 +224,7 @@ Partial Public Class MELRADEXStatus
         End Try
     End Sub
 
-    Public Function MergeConfig(ByVal ConnectionDB As String, ByVal JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ZendaTec.ISPIStatus.MergeConfig
+    Public Function MergeConfig(ByVal ConnectionDB As String, ByVal JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.MergeConfig
         Static PartialConfigs As Dictionary(Of String, String) = New Dictionary(Of String, String)(256, StringComparer.OrdinalIgnoreCase)
         Dim Entered As Integer
         Dim Opts As StatusServiceStatus.MergeConfig_Options
@@ -390,7 +390,7 @@ Partial Public Class MELRADEXStatus
                         'Turn off trace
                         reqTrace.RequestType = RequestTrace.RequestTypes.RequestTypeDisable
                     End If
-                    SPIIOBus.ExecuteRequest(reqTrace)
+                    MELRADEXIOBus.ExecuteRequest(reqTrace)
 
                     If (servicecfgInfo.ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.TraceComServiceJournal) Then
                         If (servicecfgInfo.ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.TraceComServiceJournalFlow) Then

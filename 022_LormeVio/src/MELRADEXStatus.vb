@@ -7,20 +7,20 @@ Imports System.Threading
 Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXEnumLib
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports MELRADEXMsgManager4
 Imports System.Data.SqlClient
 Imports ZendaTec
 Imports MELRADEXLicenseLib4
 Imports MELRADEXLicenseLib4.MELRADEXLicense
-Imports SPICOMBaseLib = AltaNix.MELRADEXServiceBase
+Imports MELRADEXCOMBaseLib = AltaNix.MELRADEXServiceBase
 Imports System.Collections.ObjectModel
 Imports System.Collections.Generic
 
 <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, _
                 UseSynchronizationContext:=False, _
                 ConcurrencyMode:=ConcurrencyMode.Multiple)> _
-Partial Public Class MELRADEXStatus : Inherits SPICOMBaseLib : Implements ISPIStatus, System.IDisposable
+Partial Public Class MELRADEXStatus : Inherits MELRADEXCOMBaseLib : Implements IMELRADEXStatus, System.IDisposable
 
 
     Dim m_ServiceLogTaskId As String            ' Log task Id. If 0, then will be assigned from cMELRADEX.
@@ -44,7 +44,7 @@ Partial Public Class MELRADEXStatus : Inherits SPICOMBaseLib : Implements ISPISt
     ''' Key is the machine name.
     ''' </summary>
     ''' <remarks></remarks>
-    Dim m_ServiceStatusCallback As Dictionary(Of String, ISPIStatusCallback)
+    Dim m_ServiceStatusCallback As Dictionary(Of String, IMELRADEXStatusCallback)
     Private disposedValue As Boolean
 
     Public Function Subscribe(ByVal Request As SubscribeRequest) As MELRADEXExceptionData
@@ -82,7 +82,7 @@ Partial Public Class MELRADEXStatus : Inherits SPICOMBaseLib : Implements ISPISt
                             If .OpContext Is Nothing Then
                                 .CallbackContext = MELRADEXStatusBus.CallbackStatus
                             Else
-                                .CallbackContext = .OpContext.GetCallbackChannel(Of ISPIStatusCallback)() ' Reference the callback context for the current operation message coming from the subscriber so that we can use this same object for callbacks to this subscriber.
+                                .CallbackContext = .OpContext.GetCallbackChannel(Of IMELRADEXStatusCallback)() ' Reference the callback context for the current operation message coming from the subscriber so that we can use this same object for callbacks to this subscriber.
                             End If
                             .LastUpdateTime = Date.UtcNow
 
@@ -303,7 +303,7 @@ Partial Public Class MELRADEXStatus : Inherits SPICOMBaseLib : Implements ISPISt
 
     End Function
 
-    Public Function TraceRequest(ByVal Request As RequestTrace) As MELRADEXExceptionData Implements ISPIStatus.TraceRequest
+    Public Function TraceRequest(ByVal Request As RequestTrace) As MELRADEXExceptionData Implements IMELRADEXStatus.TraceRequest
         ' Client interface for trace requests.
 
         Dim lRoutineId As Integer
@@ -482,7 +482,7 @@ Partial Public Class MELRADEXStatus : Inherits SPICOMBaseLib : Implements ISPISt
                             If .OpContext Is Nothing Then
                                 .CallbackContext = MELRADEXStatusBus.CallbackStatus
                             Else
-                                .CallbackContext = .OpContext.GetCallbackChannel(Of ISPIStatusCallback)() ' Reference the callback context for the current operation message coming from the subscriber so that we can use this same object for callbacks to this subscriber.
+                                .CallbackContext = .OpContext.GetCallbackChannel(Of IMELRADEXStatusCallback)() ' Reference the callback context for the current operation message coming from the subscriber so that we can use this same object for callbacks to this subscriber.
                             End If
                             .LastUpdateTime = Date.UtcNow
                             .PublisherCurrentStatus = PublisherInfo.Clone(PublisherInfo.StatusChangeFlags.All And Not PublisherInfo.StatusChangeFlags.LockStatuses)

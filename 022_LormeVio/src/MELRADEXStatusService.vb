@@ -6,14 +6,14 @@ Imports System.ServiceModel
 
 Partial Public Class MELRADEXStatus
     Inherits AltaNix.MELRADEXServiceBase
-    Implements ZendaTec.ISPIStatus
+    Implements ZendaTec.IMELRADEXStatus
 
     ''' <summary>
     ''' Returns the configuration as XML without an inline schema. The result is Nothing when the
     ''' SureSync7 configuration file is missing or when the resulting dataset has no ServiceConfigs
     ''' rows. Every error reaches the caller as a FaultException.
     ''' </summary>
-    Public Function GetConfiguration(ByVal Options As Integer) As String Implements ZendaTec.ISPIStatus.GetConfiguration
+    Public Function GetConfiguration(ByVal Options As Integer) As String Implements ZendaTec.IMELRADEXStatus.GetConfiguration
         Dim TraceId As Integer
         ' Static, so every call uses the same GUID. Each row built for the reduced copy gets it as
         ' its DBGUID, tying it to the single SourceDatabases row added below.
@@ -101,7 +101,7 @@ Partial Public Class MELRADEXStatus
                             ' is True only when no row for this computer exists yet.
                             If Not targetDBAgentConfig.ServiceConfigs.Where(Function(s) s.ComputerName.ToUpperInvariant = compname).Select(Function(s) True).FirstOrDefault() Then
                                 Dim targetServiceConfig As DBAgentConfig.ServiceConfigsRow = targetDBAgentConfig.ServiceConfigs.NewServiceConfigsRow()
-                                SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, sourceServiceConfigsRow, targetServiceConfig)
+                                MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, sourceServiceConfigsRow, targetServiceConfig)
                                 targetServiceConfig.DBGUID = MySureSync6DBGuid
                                 targetServiceConfig.Flags = targetServiceConfig.Flags And Not DBAgentConfig.ServiceConfigsRow.Flags_Columns.CopiedForImportToNewDB
                                 ' A new key is given so the copy shares no ServiceConfigId with
@@ -114,7 +114,7 @@ Partial Public Class MELRADEXStatus
                                     ' otherwise only those flagged LocalServiceConfig.
                                     If cMELRADEX.IsSureSync7 OrElse targetAgentConfig.Flags And DBAgentConfig.AgentConfigsRow.Flags_Columns.LocalServiceConfig Then
                                         Dim sourceAgentConfig As Global.ValriRiaLib.DBAgentConfig.AgentConfigsRow = targetDBAgentConfig.AgentConfigs.NewAgentConfigsRow()
-                                        SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConfigs, targetAgentConfig, sourceAgentConfig)
+                                        MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConfigs, targetAgentConfig, sourceAgentConfig)
                                         sourceAgentConfig.AgentConfigId = System.Guid.NewGuid
                                         sourceAgentConfig.ServiceConfigId = targetServiceConfig.ServiceConfigId
                                         ' ConfigAutoCreated marks the copied agent configs as
@@ -146,7 +146,7 @@ Partial Public Class MELRADEXStatus
                         OrderBy(Function(s) s.DBGUID).
                         Select(Function(s) s).FirstOrDefault()
                         If copyFrom IsNot Nothing Then
-                            SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, copyFrom, destServiceConfig)
+                            MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, copyFrom, destServiceConfig)
                             destServiceConfig.DBGUID = MySureSync6DBGuid
                             destServiceConfig.Flags = destServiceConfig.Flags And Not DBAgentConfig.ServiceConfigsRow.Flags_Columns.CopiedForImportToNewDB
                             destServiceConfig.ServiceConfigId = Guid.NewGuid
@@ -186,7 +186,7 @@ Partial Public Class MELRADEXStatus
 
                         ' create a default route to the equivalent service config on the other machine
                         Dim newConnection As DBAgentConfig.AgentConnectionsRow = targetDBAgentConfig.AgentConnections.NewAgentConnectionsRow()
-                        SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConnections, sourceConnection, newConnection)
+                        MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConnections, sourceConnection, newConnection)
                         newConnection.ConnectionId = Guid.NewGuid
                         newConnection.SendIPAddress = ""
                         ' Each selected connection is re-sourced from the target machine's service
@@ -210,13 +210,13 @@ Partial Public Class MELRADEXStatus
                         ' reuse the service config and look for a matching agent config.
                         If routeServiceConfig Is Nothing Then
                             routeServiceConfig = targetDBAgentConfig.ServiceConfigs.NewServiceConfigsRow()
-                            SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, routeAgentConfig.s, routeServiceConfig)
+                            MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, routeAgentConfig.s, routeServiceConfig)
                             routeServiceConfig.DBGUID = MySureSync6DBGuid
                             routeServiceConfig.Flags = routeServiceConfig.Flags And Not DBAgentConfig.ServiceConfigsRow.Flags_Columns.CopiedForImportToNewDB
                             routeServiceConfig.ServiceConfigId = Guid.NewGuid
                             targetDBAgentConfig.ServiceConfigs.AddServiceConfigsRow(routeServiceConfig)
                             Dim newRouteAgentConfig As DBAgentConfig.AgentConfigsRow = targetDBAgentConfig.AgentConfigs.NewAgentConfigsRow()
-                            SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConfigs, routeAgentConfig.a, newRouteAgentConfig)
+                            MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConfigs, routeAgentConfig.a, newRouteAgentConfig)
                             With newRouteAgentConfig
                                 .AgentConfigId = Guid.NewGuid
                                 .ServiceConfigId = routeServiceConfig.ServiceConfigId
@@ -245,7 +245,7 @@ Partial Public Class MELRADEXStatus
                             ' type and binding type in the copy.
                             If targetRouteAgentConfig Is Nothing Then
                                 targetRouteAgentConfig = targetDBAgentConfig.AgentConfigs.NewAgentConfigsRow()
-                                SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConfigs, routeAgentConfig.a, targetRouteAgentConfig)
+                                MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.AgentConfigs, routeAgentConfig.a, targetRouteAgentConfig)
                                 targetRouteAgentConfig.AgentConfigId = Guid.NewGuid
                                 targetRouteAgentConfig.ServiceConfigId = routeServiceConfig.ServiceConfigId
                                 targetRouteAgentConfig.Flags = targetRouteAgentConfig.Flags Or DBAgentConfig.AgentConfigsRow.Flags_Columns.ConfigAutoCreated
@@ -271,7 +271,7 @@ Partial Public Class MELRADEXStatus
                             ' import flag cleared, like the other copied service configs.
                             If (copyDestServiceConfig Is Nothing) Then
                                 copyDestServiceConfig = targetDBAgentConfig.ServiceConfigs.NewServiceConfigsRow()
-                                SPIDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, destSourceServiceConfig, copyDestServiceConfig)
+                                MELRADEXDBLib4.MELRADEXAdoNet.CopyDataRow(sourceDBAgentConfig.ServiceConfigs, destSourceServiceConfig, copyDestServiceConfig)
                                 copyDestServiceConfig.DBGUID = MySureSync6DBGuid
                                 copyDestServiceConfig.Flags = copyDestServiceConfig.Flags And Not DBAgentConfig.ServiceConfigsRow.Flags_Columns.CopiedForImportToNewDB
                                 copyDestServiceConfig.ServiceConfigId = Guid.NewGuid
@@ -299,7 +299,7 @@ Partial Public Class MELRADEXStatus
             ' An empty ServiceConfigs table produces no XML, so the caller receives Nothing.
             If targetDBAgentConfig.ServiceConfigs.Rows.Count > 0 Then
                 ' Runs before WriteXml so the XML holds the adjusted times.
-                SPIDBLib4.MELRADEXAdoNet.ForceAllUTCTimes(targetDBAgentConfig)
+                MELRADEXDBLib4.MELRADEXAdoNet.ForceAllUTCTimes(targetDBAgentConfig)
                 Using sw As New System.IO.StringWriter()
                     ' IgnoreSchema writes data only, so the reader needs the DBAgentConfig schema
                     ' to load it.

@@ -1,11 +1,11 @@
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 
 Imports AltaNix
 Imports ValriRiaLib.DBAgentConfig
 
-Imports SPIDBLib4
-Imports SPIDBLib4.DBCommon
-Imports SPIDBLib4.DBQuery
+Imports MELRADEXDBLib4
+Imports MELRADEXDBLib4.DBCommon
+Imports MELRADEXDBLib4.DBQuery
 
 Imports DorleTra
 
@@ -14,9 +14,9 @@ Imports System.ServiceModel
 Imports System.Security.Principal
 Imports System.Runtime.CompilerServices
 
-Partial Public Class SPIStatus
-    Inherits SPIServiceBase
-    Implements ISPIStatus
+Partial Public Class MELRADEXStatus
+    Inherits MELRADEXServiceBase
+    Implements IMELRADEXStatus
 
 #Region "Service Start Section - Deprecated Code"
     'this is the remnant of the moved service code
@@ -33,30 +33,30 @@ Partial Public Class SPIStatus
     ''' <param name="Groups">CSV list of windows security group names</param>
     ''' <returns>Sets state of m_OverviewState.GroupsList</returns>
     ''' <remarks></remarks>
-    Public Function GetCurrentUserSecurityGroups(ByRef Groups As String) As SPIExceptionData Implements ISPIStatus.GetCurrentUserSecurityGroups
+    Public Function GetCurrentUserSecurityGroups(ByRef Groups As String) As MELRADEXExceptionData Implements IMELRADEXStatus.GetCurrentUserSecurityGroups
 
         Dim TimerStack As Integer
 
         Dim RequestersIdentityName As String = ""
-        Dim exceptResult As SPIExceptionData = Nothing
+        Dim exceptResult As MELRADEXExceptionData = Nothing
 
         ' Groups is cleared first, so every failure path returns an empty list.
         Groups = ""
 
         Try
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            TimerStack = cSPI.SPI_RoutinePush(ModuleName & ".GetCurrentUserSecurityGroups", -2)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            TimerStack = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetCurrentUserSecurityGroups", -2)
 
             ' Exit Try still runs Finally, and the result is Nothing only on success.
             If ServiceSecurityContext.Current Is Nothing Then
-                exceptResult = New SPIExceptionData(0, "Unable to obtain a list of security groups. ServiceSecurityContext is nothing. ", EventSeverity.Error, EventCategory.Validation)
+                exceptResult = New MELRADEXExceptionData(0, "Unable to obtain a list of security groups. ServiceSecurityContext is nothing. ", EventSeverity.Error, EventCategory.Validation)
                 Exit Try
             End If
 
             Dim WinIdentity As System.Security.Principal.WindowsIdentity = ServiceSecurityContext.Current.WindowsIdentity
 
             If WinIdentity Is Nothing Then
-                exceptResult = New SPIExceptionData(0, "Unable to obtain a list of security groups. There is no current WindowsIdentity. ", EventSeverity.Error, EventCategory.Validation)
+                exceptResult = New MELRADEXExceptionData(0, "Unable to obtain a list of security groups. There is no current WindowsIdentity. ", EventSeverity.Error, EventCategory.Validation)
                 Exit Try
             End If
 
@@ -78,7 +78,7 @@ Partial Public Class SPIStatus
             End If
 
             If userId.IsAnonymous OrElse userId.IsGuest OrElse userId.IsSystem OrElse Not userId.IsAuthenticated Then
-                exceptResult = New SPIExceptionData(0, "The Windows credential is not valid. ", EventSeverity.Error, EventCategory.Validation)
+                exceptResult = New MELRADEXExceptionData(0, "The Windows credential is not valid. ", EventSeverity.Error, EventCategory.Validation)
                 Exit Try
             End If
 
@@ -89,8 +89,8 @@ Partial Public Class SPIStatus
 
             For Each grp As IdentityReference In userId.Groups
                 Try
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg($"Attempting group lookup for {grp.Value}", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Attempting group lookup for {grp.Value}", True, True)
                     End If
 
                     translated = grp.Translate(GetType(System.Security.Principal.NTAccount)).Value
@@ -132,8 +132,8 @@ Partial Public Class SPIStatus
                     End If
                 Catch ex As Exception
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(SPIException.SPI_ExceptionMessage(ex), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXException.MELRADEX_ExceptionMessage(ex), True, True)
                     End If
                 End Try
 
@@ -142,15 +142,15 @@ Partial Public Class SPIStatus
             Groups = sb.ToString
 
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
-            exceptResult = New SPIExceptionData(ex)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            exceptResult = New MELRADEXExceptionData(ex)
             Exit Try
         Finally
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg($"RequestersIdentityName={RequestersIdentityName}, Groups={Groups}", True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg($"RequestersIdentityName={RequestersIdentityName}, Groups={Groups}", True, True)
             End If
 
-            cSPI.SPI_RoutinePop(TimerStack)
+            cMELRADEX.MELRADEX_RoutinePop(TimerStack)
         End Try
 
         Return exceptResult

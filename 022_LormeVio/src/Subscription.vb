@@ -50,7 +50,7 @@ Friend Class Subscription
 
     Friend Property OpContext As OperationContext
 
-    Friend Property CallbackContext As ISPIStatusCallback
+    Friend Property CallbackContext As IMELRADEXStatusCallback
 
     ''' <summary>
     ''' Commands and the other collections without an initializer start as Nothing; ToString checks

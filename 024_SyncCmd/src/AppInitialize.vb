@@ -1,12 +1,12 @@
 Imports ValriRiaLib
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports DorleTra
-Imports SPIDBLib4
-Imports SPIEnumLib
+Imports MELRADEXDBLib4
+Imports MELRADEXEnumLib
 Imports ZendaTec
-Imports SPILicenseLib4
+Imports MELRADEXLicenseLib4
 Imports QuaroTo
-Imports SPIWPFThemeLib
+Imports MELRADEXWPFThemeLib
 Imports System.Globalization
 Imports System.Text
 Imports System.Threading
@@ -28,41 +28,41 @@ Friend Class AppInitialize
     Dim Success As Boolean = False
 
     Try
-      Proc = cSPI.SPI_RoutinePush("AppInitialize.AppInit")
+      Proc = cMELRADEX.MELRADEX_RoutinePush("AppInitialize.AppInit")
 
-      Call ServiceConfig.InitServiceConfig1(cSPI)
+      Call ServiceConfig.InitServiceConfig1(cMELRADEX)
 
       ' cAdoNet must exist before ProcessCommandLine, which stores the connection settings on it
       ' and opens the database.
-      cAdoNet = New SPIDBLib4.SPIAdoNet(cSPI)
-      cSyncDBAccess = New SyncDBLib.SyncDBAccess(cSPI, cAdoNet)
-      cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, True, cSyncDBAccess)
+      cAdoNet = New MELRADEXDBLib4.MELRADEXAdoNet(cMELRADEX)
+      cSyncDBAccess = New SyncDBLib.SyncDBAccess(cMELRADEX, cAdoNet)
+      cSyncCommon = New SyncCommonLib.SyncCommon(cMELRADEX, True, cSyncDBAccess)
 
       ' A False return still runs the Finally block, which closes any connection and pops the
       ' routine.
       If Not ProcessCommandLine() Then Return False
 
-      ServiceSet = New SPIComServiceSetLib.ComServiceSet(cSPI)
+      ServiceSet = New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX)
       ServiceSet.TraceStatusServices = m_TraceStatusServices
-      If m_TraceMemory Then ServiceSet.LogDetailLevel = SPIEnums.LogDetailLevels.EveryMinute
+      If m_TraceMemory Then ServiceSet.LogDetailLevel = MELRADEXEnums.LogDetailLevels.EveryMinute
 
       ' ServiceSet must be built and given its trace settings first, because ServerSet is
       ' constructed with it.
-      ServerSet = New QuaroTo.SPIServerSet(cSPI, ServiceSet, cAdoNet)
+      ServerSet = New QuaroTo.MELRADEXServerSet(cMELRADEX, ServiceSet, cAdoNet)
       ServerSet.InitializeFromDatabase()
 
       Success = True
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
-      cSPI.SPI_DebugNotify()
+      MELRADEX_AssertErrAttach(ex)
+      cMELRADEX.MELRADEX_DebugNotify()
     Finally
       ' The database is closed only on failure. On success the open connection is left for the
       ' rest of the program.
       If Not Success Then
         If cAdoNet IsNot Nothing Then cAdoNet.CloseDB()
       End If
-      cSPI.SPI_RoutinePop(Proc)
+      cMELRADEX.MELRADEX_RoutinePop(Proc)
     End Try
 
     Return Success
@@ -91,13 +91,13 @@ Friend Class AppInitialize
     Dim sbError As New StringBuilder(capacity:=512)
 
     Try
-      Proc = cSPI.SPI_RoutinePush("AppInitialize.ProcessCommandLine")
+      Proc = cMELRADEX.MELRADEX_RoutinePush("AppInitialize.ProcessCommandLine")
 
       sWorkCommand = Command()
       ' The loop ends only when sWorkCommand is empty, so each parse must remove the token it
       ' returns.
       While Len(sWorkCommand)
-        sWorkParm = Trim(cSPI.SPI_ParseDelimitedString(sWorkCommand, " "))
+        sWorkParm = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(sWorkCommand, " "))
         ' Consecutive spaces yield empty tokens, which are skipped.
         If Len(sWorkParm) = 0 Then Continue While
 
@@ -106,7 +106,7 @@ Friend Class AppInitialize
         ' Values cannot contain spaces.
         sParmType = UCase(Left(sWorkParm, 2))
         If Len(sWorkParm) > 2 Then
-          sParmValue = Trim(cSPI.SPI_ParseDelimitedString(Mid(sWorkParm, 3), " "))
+          sParmValue = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Mid(sWorkParm, 3), " "))
         Else
           sParmValue = ""
         End If
@@ -115,65 +115,65 @@ Friend Class AppInitialize
         ' after the loop.
         Select Case sParmType
           Case "/?" 'Prompt user with list of commands
-            cSPI.NoUserInterface = False
+            cMELRADEX.NoUserInterface = False
 
             With sbError
-              .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName)) : .Append(vbCrLf)
-              .Append(SPI_Msg(2831))
-              .Append(SPI_Msg(2811)) 'Usage
-              .Append(SPI_Msg(2812))
-              .Append(SPI_Msg(2813))
-              .Append(SPI_Msg(2814))
+              .Append(String.Format(MELRADEX_Msg(2810), cMELRADEX.MELRADEX_ProgramName)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(2831))
+              .Append(MELRADEX_Msg(2811)) 'Usage
+              .Append(MELRADEX_Msg(2812))
+              .Append(MELRADEX_Msg(2813))
+              .Append(MELRADEX_Msg(2814))
               .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/?") : .Append(vbTab) : .Append(SPI_Msg(2815)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(2816)) : .Append(vbCrLf)
-              .Append("/T") : .Append(vbTab) : .Append(SPI_Msg(2817)) : .Append(vbCrLf)
-              .Append("/TW") : .Append(vbTab) : .Append(SPI_Msg(2820)) : .Append(vbCrLf)
-              .Append("/V") : .Append(vbTab) : .Append(SPI_Msg(3344) & SPI_Msg(3345)) : .Append(vbCrLf)
-              .Append("/Wn") : .Append(vbTab) : .Append(SPI_Msg(5017) & SPI_Msg(5018)) : .Append(vbCrLf)
+              .Append("/?") : .Append(vbTab) : .Append(MELRADEX_Msg(2815)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(2816)) : .Append(vbCrLf)
+              .Append("/T") : .Append(vbTab) : .Append(MELRADEX_Msg(2817)) : .Append(vbCrLf)
+              .Append("/TW") : .Append(vbTab) : .Append(MELRADEX_Msg(2820)) : .Append(vbCrLf)
+              .Append("/V") : .Append(vbTab) : .Append(MELRADEX_Msg(3344) & MELRADEX_Msg(3345)) : .Append(vbCrLf)
+              .Append("/Wn") : .Append(vbTab) : .Append(MELRADEX_Msg(5017) & MELRADEX_Msg(5018)) : .Append(vbCrLf)
               .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/XStart") : .Append(vbTab) : .Append(SPI_Msg(5019)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(5020)) : .Append(vbCrLf)
+              .Append("/XStart") : .Append(vbTab) : .Append(MELRADEX_Msg(5019)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(5020)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/XStop") : .Append(vbTab) : .Append(SPI_Msg(5021)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(5022)) : .Append(vbCrLf)
+              .Append("/XStop") : .Append(vbTab) : .Append(MELRADEX_Msg(5021)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(5022)) : .Append(vbCrLf)
               .Append(vbCrLf)
               .Append("/XStartAll") : .Append(vbTab) : .Append("To request that all monitors start on the specified database. ") : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/XStopAll") : .Append(vbTab) : .Append(SPI_Msg(5023)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(5024)) : .Append(vbCrLf)
+              .Append("/XStopAll") : .Append(vbTab) : .Append(MELRADEX_Msg(5023)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(5024)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/XRescan") : .Append(SPI_Msg(5880)) : .Append(vbCrLf)
+              .Append("/XRescan") : .Append(MELRADEX_Msg(5880)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/R") : .Append(SPI_Msg(3348)) : .Append(vbCrLf)
-              .Append("/S") : .Append(SPI_Msg(3349)) : .Append(vbCrLf)
-              .Append("/M") : .Append(SPI_Msg(5025)) : .Append(vbCrLf)
+              .Append("/R") : .Append(MELRADEX_Msg(3348)) : .Append(vbCrLf)
+              .Append("/S") : .Append(MELRADEX_Msg(3349)) : .Append(vbCrLf)
+              .Append("/M") : .Append(MELRADEX_Msg(5025)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append(SPI_Msg(3351)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(2822)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(3351)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(2822)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append(SPI_Msg(2829)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(2833)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(2834)) : .Append(vbCrLf)
-              .Append(SPI_Msg(2830)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(2835)) : .Append(vbCrLf)
-              .Append(SPI_Msg(4445)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(2837)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(2829)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(2833)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(2834)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(2830)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(2835)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(4445)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(2837)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append(SPI_Msg(5026)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(5027) & SPI_Msg(5028)) : .Append(vbCrLf)
-              .Append(SPI_Msg(5029)) : .Append(vbCrLf)
-              .Append(vbTab) : .Append(SPI_Msg(5027) & SPI_Msg(5028)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(5026)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(5027) & MELRADEX_Msg(5028)) : .Append(vbCrLf)
+              .Append(MELRADEX_Msg(5029)) : .Append(vbCrLf)
+              .Append(vbTab) : .Append(MELRADEX_Msg(5027) & MELRADEX_Msg(5028)) : .Append(vbCrLf)
               .Append(vbCrLf)
-              .Append("/Licenses") : .Append(vbTab) : .Append(SPI_Msg(3374)) : .Append(vbCrLf)
+              .Append("/Licenses") : .Append(vbTab) : .Append(MELRADEX_Msg(3374)) : .Append(vbCrLf)
               .Append(vbCrLf)
               .Append(vbCrLf)
             End With
 
             'Use the warning method to immediately display the dialog.
-            Call cSPI.SPIMsgBox(sbError.ToString, MsgBoxStyle.OkOnly, "", MsgBoxResult.Cancel)
+            Call cMELRADEX.MELRADEXMsgBox(sbError.ToString, MsgBoxStyle.OkOnly, "", MsgBoxResult.Cancel)
             ' Success is still False here, so asking for help always ends the run as a failure.
             Return Success
 
@@ -182,8 +182,8 @@ Friend Class AppInitialize
               ' An invalid culture name is reported and parsing continues.
               Thread.CurrentThread.CurrentUICulture = New CultureInfo(sParmValue)
             Catch ex As Exception
-              sbError.Append(String.Format(SPI_Msg(2865), sParmValue))
-              sbError.Append(SPIException.SPI_ExceptionMessage(ex))
+              sbError.Append(String.Format(MELRADEX_Msg(2865), sParmValue))
+              sbError.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
             End Try
 
           Case "/T" 'Set trace options
@@ -204,50 +204,50 @@ Friend Class AppInitialize
 
               Case "M"
                 m_TraceMemory = True
-                cSPI.cSPILog.MemoryStatsStart()
+                cMELRADEX.cMELRADEXLog.MemoryStatsStart()
 
               Case Else
                 'unknown option specified - just form a useful error message
-                sbError.Append(String.Format(SPI_Msg(2825), sParmType, sParmValue) & vbCrLf)
+                sbError.Append(String.Format(MELRADEX_Msg(2825), sParmType, sParmValue) & vbCrLf)
             End Select
 
           Case "/V" 'Enable User Interface
-            cSPI.NoUserInterface = False
+            cMELRADEX.NoUserInterface = False
 
-            If Len(sParmValue) > 0 Then sbError.Append(String.Format(SPI_Msg(2825), sParmType, sParmValue)) : sbError.Append(vbCrLf)
+            If Len(sParmValue) > 0 Then sbError.Append(String.Format(MELRADEX_Msg(2825), sParmType, sParmValue)) : sbError.Append(vbCrLf)
 
           Case "/W" 'Wait for seconds
             If Len(sParmValue) = 0 Then
-              sbError.Append(String.Format(SPI_Msg(5030), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(5030), sParmType)) : sbError.Append(vbCrLf)
             Else
               ' A failed parse leaves m_parmWaitSeconds at 0.
               If Int32.TryParse(sParmValue, m_parmWaitSeconds) Then
               Else
-                sbError.Append(String.Format(SPI_Msg(5030), sParmType)) : sbError.Append(vbCrLf)
+                sbError.Append(String.Format(MELRADEX_Msg(5030), sParmType)) : sbError.Append(vbCrLf)
               End If
             End If
 
           Case "/J" 'Job Server
             ' /J and /D exclude each other, and each may appear once.
             If Len(sParmSQLServer) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             ElseIf Len(sParmProgramPath) > 0 Then
-              sbError.Append(SPI_Msg(2839)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(2839)) : sbError.Append(vbCrLf)
 
             Else
-              sParmSQLServer = cSPI.SPI_UNCPath(sParmValue)
+              sParmSQLServer = cMELRADEX.MELRADEX_UNCPath(sParmValue)
             End If
 
           Case "/D" 'Directory name for programs
             If Len(sParmProgramPath) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             ElseIf Len(sParmSQLServer) > 0 Then
-              sbError.Append(SPI_Msg(2839)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(2839)) : sbError.Append(vbCrLf)
 
             ElseIf Len(sParmValue) = 0 Then
-              sbError.Append(SPI_Msg(2840)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(2840)) : sbError.Append(vbCrLf)
 
             Else
               sParmProgramPath = sParmValue
@@ -257,7 +257,7 @@ Friend Class AppInitialize
             ' Duplicates are detected by length, so a switch repeated with an empty value is not
             ' reported. The same applies to /J, /D, /P, /R, /S, /M, /G and /K.
             If Len(sParmDBUsername) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             Else
               sParmDBUsername = sParmValue
@@ -265,7 +265,7 @@ Friend Class AppInitialize
 
           Case "/H" 'Database password
             If Len(sParmDBPassword) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             Else
               sParmDBPassword = sParmValue
@@ -273,7 +273,7 @@ Friend Class AppInitialize
 
           Case "/P" 'Log folder
             If Len(sParmLogFolder) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             Else
               sParmLogFolder = sParmValue
@@ -282,10 +282,10 @@ Friend Class AppInitialize
           Case "/R" 'Relation Name
             ' /R, /S and /M exclude each other, so at most one target name is given.
             If Len(sParmRelationName) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             ElseIf Len(sParmScheduleName) > 0 Or Len(sParmMonitorName) > 0 Then
-              sbError.Append(SPI_Msg(3352)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(3352)) : sbError.Append(vbCrLf)
 
             Else
               sParmRelationName = sParmValue
@@ -293,10 +293,10 @@ Friend Class AppInitialize
 
           Case "/S" 'Schedule Name
             If Len(sParmScheduleName) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             ElseIf Len(sParmRelationName) > 0 Or Len(sParmMonitorName) > 0 Then
-              sbError.Append(SPI_Msg(3352)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(3352)) : sbError.Append(vbCrLf)
 
             Else
               sParmScheduleName = sParmValue
@@ -304,10 +304,10 @@ Friend Class AppInitialize
 
           Case "/M" 'Monitor Name
             If Len(sParmMonitorName) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             ElseIf Len(sParmRelationName) > 0 Or Len(sParmScheduleName) > 0 Then
-              sbError.Append(SPI_Msg(3352)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(3352)) : sbError.Append(vbCrLf)
 
             Else
               sParmMonitorName = sParmValue
@@ -315,10 +315,10 @@ Friend Class AppInitialize
 
           Case "/G" 'Clear Password Key
             ' Forces the interface on so the key prompt or result can be shown. /K does the same.
-            cSPI.NoUserInterface = False
+            cMELRADEX.NoUserInterface = False
 
             If Len(m_ClearKey) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             Else
               m_ClearKey = sParmValue
@@ -329,10 +329,10 @@ Friend Class AppInitialize
             m_QResetName = sParmValue
 
           Case "/K" 'Add security key
-            cSPI.NoUserInterface = False
+            cMELRADEX.NoUserInterface = False
 
             If Len(m_SecurityAddKey) > 0 Then
-              sbError.Append(String.Format(SPI_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
+              sbError.Append(String.Format(MELRADEX_Msg(2838), sParmType)) : sbError.Append(vbCrLf)
 
             Else
               ' An empty /K value falls back to "SPI".
@@ -350,7 +350,7 @@ Friend Class AppInitialize
               Case "START"
                 'Inconsistent to process a START if the STOP is ON the command-line.
                 If m_StopJob OrElse m_StopAll Then
-                  sbError.Append(SPI_Msg(3353)) : sbError.Append(vbCrLf)
+                  sbError.Append(MELRADEX_Msg(3353)) : sbError.Append(vbCrLf)
                 Else
                   m_StartJob = True
                 End If
@@ -358,7 +358,7 @@ Friend Class AppInitialize
               Case "STARTALL"
                 'Inconsistent to process a START if the STOP is ON the command-line.
                 If m_StopJob OrElse m_StopAll Then
-                  sbError.Append(SPI_Msg(3353)) : sbError.Append(vbCrLf)
+                  sbError.Append(MELRADEX_Msg(3353)) : sbError.Append(vbCrLf)
                 Else
                   m_StartAll = True
                 End If
@@ -366,7 +366,7 @@ Friend Class AppInitialize
               Case "STOPALL"
                 'Inconsistent to process a STOP if the START is ON the command-line.
                 If m_StartJob OrElse m_StartAll Then
-                  sbError.Append(SPI_Msg(3353)) : sbError.Append(vbCrLf)
+                  sbError.Append(MELRADEX_Msg(3353)) : sbError.Append(vbCrLf)
                 Else
                   m_StopAll = True
                 End If
@@ -374,7 +374,7 @@ Friend Class AppInitialize
               Case "STOP"
                 'Inconsistent to process a STOP if the START is ON the command-line.
                 If m_StartJob OrElse m_StartAll Then
-                  sbError.Append(SPI_Msg(3353)) : sbError.Append(vbCrLf)
+                  sbError.Append(MELRADEX_Msg(3353)) : sbError.Append(vbCrLf)
                 Else
                   m_StopJob = True
                 End If
@@ -383,14 +383,14 @@ Friend Class AppInitialize
                 m_Rescan = True
 
               Case Else
-                sbError.Append(String.Format(SPI_Msg(2825), sParmType, sParmValue)) : sbError.Append(vbCrLf)
+                sbError.Append(String.Format(MELRADEX_Msg(2825), sParmType, sParmValue)) : sbError.Append(vbCrLf)
             End Select
 
           Case "/A" 'Start Services
             ' /A and /B share one check, so repeating either, or giving both, is an error. A blank
             ' value targets the local computer.
             If m_ServicesStart OrElse m_ServicesStop Then
-              sbError.Append(SPI_Msg(5031)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(5031)) : sbError.Append(vbCrLf)
             Else
               m_ServicesStart = True
               If Len(sParmValue) = 0 Then
@@ -402,7 +402,7 @@ Friend Class AppInitialize
 
           Case "/B" 'Stop Services
             If m_ServicesStart OrElse m_ServicesStop Then
-              sbError.Append(SPI_Msg(5032)) : sbError.Append(vbCrLf)
+              sbError.Append(MELRADEX_Msg(5032)) : sbError.Append(vbCrLf)
             Else
               m_ServicesStop = True
               If Len(sParmValue) = 0 Then
@@ -418,18 +418,18 @@ Friend Class AppInitialize
             If sParmValue.StartsWith("*") Then
               sParmRegister1 = sParmValue
             Else
-              sParmRegister1 = SPICrypto.Symmetric.TranslateTo(sParmValue)
+              sParmRegister1 = MELRADEXCrypto.Symmetric.TranslateTo(sParmValue)
             End If
 
           Case "/#"
             If sParmValue.StartsWith("*") Then
               sParmRegister2 = sParmValue
             Else
-              sParmRegister2 = SPICrypto.Symmetric.TranslateTo(sParmValue, SPICrypto.Symmetric.MidKey.Custom)
+              sParmRegister2 = MELRADEXCrypto.Symmetric.TranslateTo(sParmValue, MELRADEXCrypto.Symmetric.MidKey.Custom)
             End If
 
           Case Else
-            sbError.Append(String.Format(SPI_Msg(2841), sWorkParm)) : sbError.Append(vbCrLf)
+            sbError.Append(String.Format(MELRADEX_Msg(2841), sWorkParm)) : sbError.Append(vbCrLf)
         End Select
       End While
 
@@ -444,7 +444,7 @@ Friend Class AppInitialize
       AndAlso Len(m_ClearKey) = 0 AndAlso Len(m_SecurityAddKey) = 0 AndAlso Len(m_QResetName) = 0 _
       AndAlso m_parmWaitSeconds = 0 _
       Then
-        sbError.Append(SPI_Msg(3354) & SPI_Msg(3355)) : sbError.Append(vbCrLf)
+        sbError.Append(MELRADEX_Msg(3354) & MELRADEX_Msg(3355)) : sbError.Append(vbCrLf)
       End If
 
       ' Module fields change only when a name was given, so earlier values survive otherwise.
@@ -453,28 +453,28 @@ Friend Class AppInitialize
       If Len(sParmMonitorName) > 0 Then m_MonitorName = sParmMonitorName
 
       ' The folder is set before LogStart so the new log uses it.
-      cSPI.cSPILog.LogFolder = sParmLogFolder
+      cMELRADEX.cMELRADEXLog.LogFolder = sParmLogFolder
 
       If m_TraceJob = RequestTrace.RequestTypes.TraceFull Then
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
       ElseIf m_TraceJob = RequestTrace.RequestTypes.TraceBasic Then
-        cSPI.cSPILog.LogStart(True, True, 0)
+        cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
       End If
 
-      cSPI.cSPILog.InsertMsg("Command Line: " & Command(), True, True)
+      cMELRADEX.cMELRADEXLog.InsertMsg("Command Line: " & Command(), True, True)
 
       'If there were errors ...
       If sbError.Length Then
         MsgBox(sbError.ToString, MsgBoxStyle.Exclamation, "SyncCmd")
         Err.Clear()
-        cSPI.SPI_DebugNotify(sbError.ToString, MsgBoxStyle.Exclamation, True)
+        cMELRADEX.MELRADEX_DebugNotify(sbError.ToString, MsgBoxStyle.Exclamation, True)
         Return Success
       End If
 
       ' The wait runs only after validation succeeds and before connecting, e.g. /W30 sleeps
       ' 30,000 ms. Values above 2147483 overflow the multiplication, which the Catch turns into a
       ' False return.
-      If m_parmWaitSeconds > 0 Then Call cSPI.SPI_Sleep(m_parmWaitSeconds * 1000)
+      If m_parmWaitSeconds > 0 Then Call cMELRADEX.MELRADEX_Sleep(m_parmWaitSeconds * 1000)
 
       ' With /D and no /I, the computer name becomes the user name.
       If Len(sParmProgramPath) > 0 AndAlso Len(sParmDBUsername) = 0 Then sParmDBUsername = MachineName.LocalMachine.ComputerName
@@ -484,18 +484,18 @@ Friend Class AppInitialize
       ' A True result from OpenDatabase takes this branch, which reports message 2827 and returns
       ' False. Only a False result reaches Success = True.
       If cAdoNet.OpenDatabase() Then
-        cSPI.SPI_ErrClear()
-        cSPI.SPI_DebugNotify(String.Format(SPI_Msg(2827), cSPI.ProductName), MsgBoxStyle.Exclamation, True)
+        cMELRADEX.MELRADEX_ErrClear()
+        cMELRADEX.MELRADEX_DebugNotify(String.Format(MELRADEX_Msg(2827), cMELRADEX.ProductName), MsgBoxStyle.Exclamation, True)
         Return Success
       End If
 
       Success = True
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
-      cSPI.SPI_DebugNotify()
+      MELRADEX_AssertErrAttach(ex)
+      cMELRADEX.MELRADEX_DebugNotify()
     Finally
-      cSPI.SPI_RoutinePop(Proc)
+      cMELRADEX.MELRADEX_RoutinePop(Proc)
     End Try
 
     Return Success

@@ -13,9 +13,9 @@ Module MSyncCmd
   '   other modules contained global/shared objects
   Friend cSyncCommon As SyncCommonLib.SyncCommon
   Friend cSyncDBAccess As SyncDBLib.SyncDBAccess
-  Friend cAdoNet As SPIDBLib4.SPIAdoNet
-  Friend WithEvents ServiceSet As SPIComServiceSetLib.ComServiceSet
-  Friend WithEvents ServerSet As QuaroTo.SPIServerSet
+  Friend cAdoNet As MELRADEXDBLib4.MELRADEXAdoNet
+  Friend WithEvents ServiceSet As MELRADEXComServiceSetLib.ComServiceSet
+  Friend WithEvents ServerSet As QuaroTo.MELRADEXServerSet
   Private Const ModuleName As String = "MSyncCmd"
 
   Friend m_RelationName As String
@@ -24,7 +24,7 @@ Module MSyncCmd
   Friend m_ServiceServer As String
   Friend m_parmWaitSeconds As Integer
   Friend m_UpdateAgent As Boolean
-  Private m_FindData As ZendaTec.SPIFindData
+  Private m_FindData As ZendaTec.MELRADEXFindData
   Private m_FindMemberCount As Integer
   Friend m_StartJob As Boolean = False
   Friend m_StartAll As Boolean = False
@@ -43,17 +43,17 @@ Module MSyncCmd
 
     Dim cAppInitialize As New AppInitialize
     Try
-      cSPI = New DorleTra.SPICommon("SureSync", DorleTra.SPICommon.ProductIds.SureSync, SPI_ProductVersion, SPI_AssemblyFileVersion, False, DorleTra.SPICommon.SPIProgramIds.SyncCmd)
+      cMELRADEX = New DorleTra.MELRADEXCommon("SureSync", DorleTra.MELRADEXCommon.ProductIds.SureSync, MELRADEX_ProductVersion, MELRADEX_AssemblyFileVersion, False, DorleTra.MELRADEXCommon.MELRADEXProgramIds.SyncCmd)
       ' The product identity is switched before the log prefix is built, so the log prefix is
       ' built after the switch.
       If System.IO.File.Exists(AppPath & "MigratePro.exe") Then
-        cSPI.ProductName = "MigratePro"
-        cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.MigratePro
+        cMELRADEX.ProductName = "MigratePro"
+        cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.MigratePro
       End If
-      cSPI.cSPILog.StartFileNameWithDate = False
-      cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncCmd"
+      cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
+      cMELRADEX.cMELRADEXLog.LogFileNamePrefix = cMELRADEX.ProductTracePrefix & "SyncCmd"
 
-      Dim Schedule As SPIComServiceSetLib.ComServiceItem
+      Dim Schedule As MELRADEXComServiceSetLib.ComServiceItem
       Dim ScheduleId As Integer
       Dim RelationId As Integer
       Dim FolderId As Integer
@@ -85,7 +85,7 @@ Module MSyncCmd
       ElseIf m_StartJob Then
         ' wait next if requested
         If m_parmWaitSeconds > 0 Then
-          cSPI.SPI_Sleep(m_parmWaitSeconds * 1000)
+          cMELRADEX.MELRADEX_Sleep(m_parmWaitSeconds * 1000)
         End If
 
         ' start the job
@@ -113,7 +113,7 @@ Module MSyncCmd
 
             ' wait next if requested
             If m_parmWaitSeconds > 0 Then
-              cSPI.SPI_Sleep(m_parmWaitSeconds * 1000)
+              cMELRADEX.MELRADEX_Sleep(m_parmWaitSeconds * 1000)
             End If
           End If
         End If
@@ -133,9 +133,9 @@ Module MSyncCmd
       End If
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_TerminateProgram = True
+      cMELRADEX.MELRADEX_TerminateProgram = True
 
       If ServerSet IsNot Nothing Then
         ServerSet.Dispose()
@@ -161,7 +161,7 @@ Module MSyncCmd
         cAppInitialize = Nothing
       End If
 
-      cSPI.Dispose()
+      cMELRADEX.Dispose()
     End Try
   End Sub
 
@@ -173,11 +173,11 @@ Module MSyncCmd
     Dim iRoutine As Integer
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".WaitForJobToStop", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".WaitForJobToStop", -2)
 
       Dim StopTime As Date = Date.UtcNow.AddSeconds(30)
       While Date.UtcNow < StopTime
-        cSPI.SPI_Sleep(1000)
+        cMELRADEX.MELRADEX_Sleep(1000)
         ' A nonzero RelationId selects the relation row. Otherwise the schedule row is checked.
         If RelationId Then
           cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.RelationRoots)
@@ -197,11 +197,11 @@ Module MSyncCmd
       End While
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       Throw
 
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -216,7 +216,7 @@ Module MSyncCmd
     Dim ListJobs As List(Of Integer)
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".StopAllJobs", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StopAllJobs", -2)
 
       ' don't open in transaction since will be executing a 
       '   long length command
@@ -233,7 +233,7 @@ Module MSyncCmd
             If Not Schedule.IsBusyAgentIdNull Then
               ' BusyAgentId holds "<server key>|<job GUID>". The first part indexes ServerSet.
               Dim aBusyAgentId As String() = Schedule.BusyAgentId.Split("|")
-              Dim Sched As QuaroTo.SPIServerItem = ServerSet.Item(CInt(aBusyAgentId(0)))
+              Dim Sched As QuaroTo.MELRADEXServerItem = ServerSet.Item(CInt(aBusyAgentId(0)))
               Dim JobId As Guid = New Guid(CStr(aBusyAgentId(1)))
 
               ' The module name fields are set only so that StopRunningJob's messages name this
@@ -264,7 +264,7 @@ Module MSyncCmd
       ' Each schedule id is dropped from the list once it no longer shows "B" or "M". The loop
       ' ends when the list is empty or 30 seconds have passed.
       While ListJobs.Count > 0 AndAlso Date.UtcNow < StopTime
-        cSPI.SPI_Sleep(1000)
+        cMELRADEX.MELRADEX_Sleep(1000)
         cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Schedules)
         For Each Schedule As SyncDBLib.DBTables.SchedulesRow In cSyncDBAccess.Tables.Schedules.Rows
           If ListJobs.Contains(Schedule.ScheduleId) AndAlso
@@ -275,11 +275,11 @@ Module MSyncCmd
       End While
 
       If nStopped > 0 AndAlso m_parmWaitSeconds > 0 Then
-        cSPI.SPI_Sleep(m_parmWaitSeconds * 1000)
+        cMELRADEX.MELRADEX_Sleep(m_parmWaitSeconds * 1000)
       End If
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "Unable to stop all jobs. ", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "Unable to stop all jobs. ", "", MsgBoxStyle.Critical)
     Finally
       ' This clears the shared cAdoNet, so later steps in the same run find it Nothing.
       If cAdoNet IsNot Nothing Then
@@ -287,8 +287,8 @@ Module MSyncCmd
         cAdoNet = Nothing
       End If
 
-      cSPI.cSPILog.InsertMsg(String.Format("{0} jobs stopped. ", nStopped), True)
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} jobs stopped. ", nStopped), True)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -302,11 +302,11 @@ Module MSyncCmd
     Dim nLaunched As Integer
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".StartAllMonitors", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartAllMonitors", -2)
 
       ' wait next if requested
       If m_parmWaitSeconds > 0 Then
-        cSPI.SPI_Sleep(m_parmWaitSeconds * 1000)
+        cMELRADEX.MELRADEX_Sleep(m_parmWaitSeconds * 1000)
       End If
 
       ' don't open in transaction since will be executing a 
@@ -336,10 +336,10 @@ Module MSyncCmd
             ' attempt to get the servers status server.  This server is used to 
             '  send status exchange commands to the many servers and agents. 
 
-            Dim Server As SPIServerItem = Nothing
+            Dim Server As MELRADEXServerItem = Nothing
             ' if schedule has a designated server defined, attempt to use that server.  Wait for it online. 
             If Len(Schedule.SchedServer) > 0 Then
-              For Each SvrItem As SPIServerItem In ServerSet.Servers
+              For Each SvrItem As MELRADEXServerItem In ServerSet.Servers
                 ' note: if more than one server has the same server name, then too bad. 
                 If SvrItem.ServerName.Equals(Schedule.SchedServer, StringComparison.InvariantCultureIgnoreCase) Then
                   Server = SvrItem
@@ -350,8 +350,8 @@ Module MSyncCmd
               ' The designated server is required but not in ServerSet, so this monitor is skipped
               ' with a warning and the rest are still processed.
               If bServerRequired AndAlso Server Is Nothing Then
-                cSPI.SPI_LogEvent(String.Format(SPI_Msg(3982), Schedule.ScheduleName) &
-                                  String.Format(SPI_Msg(3361), Schedule.SchedServer),
+                cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(3982), Schedule.ScheduleName) &
+                                  String.Format(MELRADEX_Msg(3361), Schedule.SchedServer),
                                   EventLogEntryType.Warning)
                 Continue For
 
@@ -361,7 +361,7 @@ Module MSyncCmd
             ' if schedule server is not defined, then launch the schedule on any available scheduler. 
             ' pick the first available scheduler. 
             If Server Is Nothing Then
-              For Each SvrItem As SPIServerItem In ServerSet.Servers
+              For Each SvrItem As MELRADEXServerItem In ServerSet.Servers
                 With SvrItem
                   ' scheduler is ready for launching when the schedule service
                   '   is not busy and it is not in the process of stopping
@@ -374,8 +374,8 @@ Module MSyncCmd
 
               If Server Is Nothing Then
                 ' scheduler not found. 
-                cSPI.SPI_LogEvent(String.Format(SPI_Msg(3982), Schedule.ScheduleName) &
-                                  SPI_Msg(3362),
+                cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(3982), Schedule.ScheduleName) &
+                                  MELRADEX_Msg(3362),
                                   EventLogEntryType.Warning)
                 Continue For
               End If
@@ -384,7 +384,7 @@ Module MSyncCmd
             ' let the scheduler know which monitor it needs to start
             ' found scheduler to start job.  
             '   get correct schedule service
-            Dim SchedService As SPIComServiceSetLib.ComServiceItem = ServiceSet.FindOrCreateServiceItem(Server.ServerName, "", SPIEnumLib.MFTEnums.AgentConfig_Flags.Scheduler)
+            Dim SchedService As MELRADEXComServiceSetLib.ComServiceItem = ServiceSet.FindOrCreateServiceItem(Server.ServerName, "", MELRADEXEnumLib.MFTEnums.AgentConfig_Flags.Scheduler)
 
             ' LaunchJobViaSched builds its command from these module fields, so they must be set
             ' before the call.
@@ -400,7 +400,7 @@ Module MSyncCmd
       Next
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "Unable to start all Real-Time Monitors. ", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "Unable to start all Real-Time Monitors. ", "", MsgBoxStyle.Critical)
     Finally
       ' This clears the shared cAdoNet, so later steps in the same run find it Nothing.
       If cAdoNet IsNot Nothing Then
@@ -408,8 +408,8 @@ Module MSyncCmd
         cAdoNet = Nothing
       End If
 
-      cSPI.cSPILog.InsertMsg(String.Format("{0} jobs started. ", nLaunched), True)
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} jobs started. ", nLaunched), True)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -418,20 +418,20 @@ Module MSyncCmd
   ''' Names are checked in the order schedule, monitor, relation. A relation never has a designated
   ''' server.
   ''' </summary>
-  Private Function DesignatedScheduler() As SPIComServiceSetLib.ComServiceItem
+  Private Function DesignatedScheduler() As MELRADEXComServiceSetLib.ComServiceItem
     Dim iRoutine As Integer
     Dim sMsg As String
     Dim Schedule As SyncDBLib.DBTables.SchedulesRow
     Dim sSchedServer As String
     Dim bServerRequired As Boolean
-    Dim ComServer As QuaroTo.SPIServerItem
+    Dim ComServer As QuaroTo.MELRADEXServerItem
 
     DesignatedScheduler = Nothing
     sMsg = ""                               ' warning message
     ComServer = Nothing
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".DesignatedScheduler", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DesignatedScheduler", -2)
 
       ' don't open in transaction since will be executing a 
       '   long length command
@@ -486,7 +486,7 @@ Module MSyncCmd
       ' if schedule has a designated server defined, attempt to use that server.  Wait for it online. 
       ComServer = Nothing
       If Len(sSchedServer) > 0 Then
-        For Each server As SPIServerItem In ServerSet.Servers
+        For Each server As MELRADEXServerItem In ServerSet.Servers
           ' note: if more than one server has the same server name, then too bad. 
           If server.ServerName.Equals(sSchedServer, StringComparison.InvariantCultureIgnoreCase) Then
             ComServer = server
@@ -495,7 +495,7 @@ Module MSyncCmd
         Next
 
         If bServerRequired AndAlso ComServer Is Nothing Then
-          cSPI.SPI_LogEvent(String.Format(SPI_Msg(3361), sSchedServer), EventLogEntryType.Warning)
+          cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(3361), sSchedServer), EventLogEntryType.Warning)
           Exit Try
         End If
       End If
@@ -513,7 +513,7 @@ Module MSyncCmd
           Dim bSchedFound As Boolean = False       ' at least one scheduler was found
 
           ' find an available scheduler
-          For Each server As SPIServerItem In ServerSet.Servers
+          For Each server As MELRADEXServerItem In ServerSet.Servers
             With server
               ' scheduler is ready for launching when the schedule service
               '   is not busy and it is not in the process of stopping
@@ -533,12 +533,12 @@ Module MSyncCmd
             Exit While
           End If
 
-          cSPI.SPI_Sleep(1000)
+          cMELRADEX.MELRADEX_Sleep(1000)
         End While
 
         If ComServer Is Nothing Then
           ' scheduler not found.
-          cSPI.SPI_LogEvent(SPI_Msg(3362), EventLogEntryType.Warning)
+          cMELRADEX.MELRADEX_LogEvent(MELRADEX_Msg(3362), EventLogEntryType.Warning)
           Exit Try
         End If
       End If
@@ -546,18 +546,18 @@ Module MSyncCmd
       ' found scheduler to start job.  
       '   get correct schedule service
       '   successfully found a scheduler - start the job
-      DesignatedScheduler = ServiceSet.FindOrCreateServiceItem(ComServer.ServerName, "", SPIEnumLib.MFTEnums.AgentConfig_Flags.Scheduler)
+      DesignatedScheduler = ServiceSet.FindOrCreateServiceItem(ComServer.ServerName, "", MELRADEXEnumLib.MFTEnums.AgentConfig_Flags.Scheduler)
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
       cAdoNet.CloseDB()
       ' display only a maximum of one message at a time
       If Len(sMsg) > 0 Then
-        cSPI.SPI_LogEvent(sMsg, EventLogEntryType.Warning)
+        cMELRADEX.MELRADEX_LogEvent(sMsg, EventLogEntryType.Warning)
       End If
 
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Function
 
@@ -567,7 +567,7 @@ Module MSyncCmd
   ''' BusyAgentId is malformed.
   ''' </summary>
   Private Function FindRunningJob(ByRef JobId As Guid, ByRef FolderId As Integer,
-                                  ByRef ScheduleId As Integer, ByRef RelationId As Integer) As SPIComServiceSetLib.ComServiceItem
+                                  ByRef ScheduleId As Integer, ByRef RelationId As Integer) As MELRADEXComServiceSetLib.ComServiceItem
     Dim iRoutine As Integer
     Dim sName As String = ""
     Dim Schedule As SyncDBLib.DBTables.SchedulesRow
@@ -580,7 +580,7 @@ Module MSyncCmd
     RelationId = 0
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".FindRunningJob", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FindRunningJob", -2)
 
       ' don't open in transaction since will be executing a 
       '   long length command
@@ -617,7 +617,7 @@ Module MSyncCmd
             Exit Try
           End If
 
-          Dim Sched As QuaroTo.SPIServerItem = ServerSet.Item(CInt(aBusyAgentId(0)))
+          Dim Sched As QuaroTo.MELRADEXServerItem = ServerSet.Item(CInt(aBusyAgentId(0)))
           FindRunningJob = Sched.ComService
           JobId = New Guid(CStr(aBusyAgentId(1)))
 
@@ -666,7 +666,7 @@ Module MSyncCmd
       End If
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, String.Format("Error while trying to locate running Job '{0}'. ", sName), "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, String.Format("Error while trying to locate running Job '{0}'. ", sName), "", MsgBoxStyle.Critical)
     Finally
       cAdoNet.CloseDB()
 
@@ -674,9 +674,9 @@ Module MSyncCmd
       ' itself.
       If JobId = Guid.Empty AndAlso Not m_Rescan Then
         'display only a maximum of one message at a time
-        cSPI.SPI_LogEvent(String.Format(SPI_Msg(5036), sName) & SPI_Msg(3364), EventLogEntryType.Warning)
+        cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5036), sName) & MELRADEX_Msg(3364), EventLogEntryType.Warning)
       End If
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Function
 
@@ -684,11 +684,11 @@ Module MSyncCmd
   ''' Sends a LaunchScheduler command naming the job. The ids are left at zero and Guid.Empty, so
   ''' the scheduler resolves the job from the text.
   ''' </summary>
-  Public Function LaunchJobViaSched(StatusServer As SPIComServiceSetLib.ComServiceItem) As Boolean
+  Public Function LaunchJobViaSched(StatusServer As MELRADEXComServiceSetLib.ComServiceItem) As Boolean
     Dim iRoutine As Integer
     Dim sName As String = ""
 
-    iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".LaunchJobViaSched", -2)
+    iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LaunchJobViaSched", -2)
 
     Try
       LaunchJobViaSched = False
@@ -727,7 +727,7 @@ Module MSyncCmd
       CmdRequest.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
       CmdRequest.FolderId = 0
       CmdRequest.JobId = Guid.Empty
-      CmdRequest.PermissionsGranted = SPIEnumLib.SPIEnums.PermissionGrantedFlags.None
+      CmdRequest.PermissionsGranted = MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.None
       CmdRequest.RelationId = 0
       CmdRequest.RequestorGroups = SecurityUserGroups
       CmdRequest.ScheduleId = 0
@@ -735,14 +735,14 @@ Module MSyncCmd
       StatusServer.StatusSendCommand(CmdRequest)
       ' Remote failures come back in ExData and are logged. They do not raise an exception here.
       If CmdRequest.ExData IsNot Nothing Then
-        Dim ex As DorleTra.SPIExceptionData = CmdRequest.ExData
-        cSPI.SPI_LogEvent(String.Format(SPI_Msg(5038), sName, StatusServer.DisplayName) & vbCrLf &
+        Dim ex As DorleTra.MELRADEXExceptionData = CmdRequest.ExData
+        cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5038), sName, StatusServer.DisplayName) & vbCrLf &
                           ex.Message, EventLogEntryType.Warning)
       End If
     Catch ex As Exception
-      SPI_AssertNotify(ex, String.Format("Unable to start Job '{0}' on '{1}'. ", sName, StatusServer.DisplayName), "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, String.Format("Unable to start Job '{0}' on '{1}'. ", sName, StatusServer.DisplayName), "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Function
 
@@ -750,13 +750,13 @@ Module MSyncCmd
   ''' Sends StopJobPackage only if the user holds the Stop right on the folder, schedule or
   ''' relation. It returns True only when the command came back without ExData.
   ''' </summary>
-  Public Function StopRunningJob(StatusServer As SPIComServiceSetLib.ComServiceItem,
+  Public Function StopRunningJob(StatusServer As MELRADEXComServiceSetLib.ComServiceItem,
                                  JobId As Guid, FolderId As Integer, ScheduleId As Integer,
                                  RelationId As Integer) As Boolean
     Dim iRoutine As Integer
     Dim sName As String
 
-    iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".StopRunningJob", -2)
+    iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StopRunningJob", -2)
 
     Try
       sName = ""
@@ -771,8 +771,8 @@ Module MSyncCmd
 
       ' Without the Stop right, a warning is logged and False is returned.
       If Not cObjSecurity.EffectiveRights(FolderId, ScheduleId, RelationId, cSyncDBAccess.Tables.Security,
-          True, SecurityUserGroups).HasFlag(SPIEnumLib.SPIEnums.PermissionGrantedFlags.Stop) Then
-        cSPI.SPI_LogEvent(String.Format(SPI_Msg(5040), sName, StatusServer.DisplayName), EventLogEntryType.Warning)
+          True, SecurityUserGroups).HasFlag(MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.Stop) Then
+        cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5040), sName, StatusServer.DisplayName), EventLogEntryType.Warning)
         Exit Try
       End If
 
@@ -782,27 +782,27 @@ Module MSyncCmd
       CmdRequest.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
       CmdRequest.FolderId = FolderId
       CmdRequest.JobId = JobId
-      CmdRequest.PermissionsGranted = SPIEnumLib.SPIEnums.PermissionGrantedFlags.None
-      CmdRequest.ProgramType = cSPI.SPIProgramId
+      CmdRequest.PermissionsGranted = MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.None
+      CmdRequest.ProgramType = cMELRADEX.MELRADEXProgramId
       CmdRequest.RelationId = RelationId
       CmdRequest.RequestorGroups = SecurityUserGroups
       CmdRequest.ScheduleId = ScheduleId
 
       StatusServer.StatusSendCommand(CmdRequest)
       If CmdRequest.ExData IsNot Nothing Then
-        Dim ex As DorleTra.SPIExceptionData = CmdRequest.ExData
-        cSPI.SPI_LogEvent(String.Format(SPI_Msg(5041), sName, StatusServer.DisplayName) & vbCrLf &
+        Dim ex As DorleTra.MELRADEXExceptionData = CmdRequest.ExData
+        cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5041), sName, StatusServer.DisplayName) & vbCrLf &
                           ex.Message, EventLogEntryType.Warning)
       Else
-        cSPI.SPI_LogEvent(String.Format(SPI_Msg(5042), sName, StatusServer.DisplayName),
+        cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5042), sName, StatusServer.DisplayName),
                           EventLogEntryType.Information)
         Return True
       End If
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, String.Format("Unable to stop Job Package '{0}' on '{1}'. ", sName, StatusServer.DisplayName), "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, String.Format("Unable to stop Job Package '{0}' on '{1}'. ", sName, StatusServer.DisplayName), "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Function
 
@@ -810,14 +810,14 @@ Module MSyncCmd
     Dim iRoutine As Integer
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".ClearSerialCounters", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ClearSerialCounters", -2)
 
       If Not IsNumeric(ClearKey) Then
-        cSPI.SPIMsgBox(String.Format(SPI_Msg(3981), ClearKey))
+        cMELRADEX.MELRADEXMsgBox(String.Format(MELRADEX_Msg(3981), ClearKey))
         Exit Try
       End If
 
-      Dim sOptions As String = cSPI.SharedDataFolderForProductVersion & "Options.xml"
+      Dim sOptions As String = cMELRADEX.SharedDataFolderForProductVersion & "Options.xml"
       If System.IO.File.Exists(sOptions) Then
         Dim dtOptions As New DataTable("Options")
         With dtOptions
@@ -845,7 +845,7 @@ Module MSyncCmd
           ' built-in default is compared instead. A numeric key too large for Integer throws here
           ' and is reported by the Catch.
           If CInt(ClearKey) <> iRegister7 Then
-            cSPI.SPIMsgBox(String.Format(SPI_Msg(3981), ClearKey))
+            cMELRADEX.MELRADEXMsgBox(String.Format(MELRADEX_Msg(3981), ClearKey))
             Exit Try
           End If
 
@@ -856,8 +856,8 @@ Module MSyncCmd
           drCurent("Register7") = iRegister7
 
           cAdoNet.CloseDB()
-          cSPI.NoUserInterface = True
-          Dim cUserInterface As New SyncLicenseLib.SyncLicense(cSPI, cSyncCommon, ServiceSet, ServerSet, Nothing)
+          cMELRADEX.NoUserInterface = True
+          Dim cUserInterface As New SyncLicenseLib.SyncLicense(cMELRADEX, cSyncCommon, ServiceSet, ServerSet, Nothing)
           cUserInterface.DisplayActive()
           cUserInterface.Dispose()
           .AcceptChanges()
@@ -866,7 +866,7 @@ Module MSyncCmd
           ' deleted and replaced by the temp file.
           Dim sTempFile As String = sOptions & ".tmp"
           If System.IO.File.Exists(sTempFile) Then System.IO.File.Delete(sTempFile)
-          SPIDBLib4.SPIAdoNet.ForceAllUTCTimes(dtOptions)
+          MELRADEXDBLib4.MELRADEXAdoNet.ForceAllUTCTimes(dtOptions)
           .WriteXml(sTempFile, XmlWriteMode.IgnoreSchema)
 
           If System.IO.File.Exists(sOptions) Then System.IO.File.Delete(sOptions)
@@ -878,22 +878,22 @@ Module MSyncCmd
 
       ' This message is also shown when Options.xml does not exist, in which case nothing was
       ' changed.
-      cSPI.SPIMsgBox(SPI_Msg(3868))
+      cMELRADEX.MELRADEXMsgBox(MELRADEX_Msg(3868))
     Catch ex As Exception
-      SPI_AssertNotify(ex, "Unable to clear serial counters. ", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "Unable to clear serial counters. ", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
   'class to create a string indexed collection of files
   Private Class FileDataCollection
-    Inherits System.Collections.ObjectModel.KeyedCollection(Of String, ZendaTec.SPIFindDataMember)
+    Inherits System.Collections.ObjectModel.KeyedCollection(Of String, ZendaTec.MELRADEXFindDataMember)
     ''' <summary>
     ''' Items are keyed by FileName with case-sensitive comparison. Adding a second item with the
     ''' same name throws ArgumentException.
     ''' </summary>
-    Protected Overrides Function GetKeyForItem(ByVal item As ZendaTec.SPIFindDataMember) As String
+    Protected Overrides Function GetKeyForItem(ByVal item As ZendaTec.MELRADEXFindDataMember) As String
       Return item.FileName
     End Function
   End Class
@@ -904,13 +904,13 @@ Module MSyncCmd
     Dim IDate As Date = Date.Today
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".AddDefaultSecurity", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".AddDefaultSecurity", -2)
 
       ' Both the "SPI" key and the "{guid}date" form require the user to belong to the required
       ' group.
       If String.Equals(Key, "SPI", StringComparison.OrdinalIgnoreCase) OrElse Key.StartsWith("{") Then
         If cObjSecurity.GetUserGroups.ToLower.IndexOf("spi-intranet/suresync tech") < 0 Then
-          cSPI.SPIMsgBox(SPI_Msg(3749))
+          cMELRADEX.MELRADEXMsgBox(MELRADEX_Msg(3749))
           Exit Try
         End If
       End If
@@ -920,8 +920,8 @@ Module MSyncCmd
       If Key = "?" Then
         sGuid = cSyncCommon.GetDatabaseGUID(False)
         System.Windows.Forms.Clipboard.SetText(sGuid)
-        cSPI.SPIMsgBox(String.Format(SPI_Msg(3750), sGuid) & _
-            SPI_Msg(3751) & SPI_Msg(3752))
+        cMELRADEX.MELRADEXMsgBox(String.Format(MELRADEX_Msg(3750), sGuid) & _
+            MELRADEX_Msg(3751) & MELRADEX_Msg(3752))
         Exit Try
 
       ElseIf Key.StartsWith("{") Then
@@ -932,7 +932,7 @@ Module MSyncCmd
         sGuid = ss(0) & "}"
         If ss.Length > 1 AndAlso Len(ss(1)) > 0 Then
           If Not IsDate(ss(1)) Then
-            cSPI.SPIMsgBox(ss(1) & SPI_Msg(3753))
+            cMELRADEX.MELRADEXMsgBox(ss(1) & MELRADEX_Msg(3753))
             Exit Try
           End If
           IDate = CDate(ss(1))
@@ -957,8 +957,8 @@ Module MSyncCmd
       ' The "{guid}date" form only computes and shows the key. No security records are changed.
       If Key.StartsWith("{") Then
         System.Windows.Forms.Clipboard.SetText(iD)
-        cSPI.SPIMsgBox(SPI_Msg(3754) & iD & ControlChars.NewLine _
-            & SPI_Msg(3752))
+        cMELRADEX.MELRADEXMsgBox(MELRADEX_Msg(3754) & iD & ControlChars.NewLine _
+            & MELRADEX_Msg(3752))
         Exit Try
       End If
 
@@ -976,7 +976,7 @@ Module MSyncCmd
       Loop While ctr <= 7
       ' ctr passes 7 only when none of the seven dates produced the key.
       If ctr > 7 Then
-        cSPI.SPIMsgBox(String.Format(SPI_Msg(3755), Key))
+        cMELRADEX.MELRADEXMsgBox(String.Format(MELRADEX_Msg(3755), Key))
         Exit Try
       End If
 
@@ -989,12 +989,12 @@ Module MSyncCmd
 
       cObjSecurity.AddDefaultSecurity()
       cObjSecurity.VerifySecurityRecords()
-      cSPI.SPIMsgBox(SPI_Msg(3756))
+      cMELRADEX.MELRADEXMsgBox(MELRADEX_Msg(3756))
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "Unable to add default security. ", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "Unable to add default security. ", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -1005,36 +1005,36 @@ Module MSyncCmd
     Dim iRoutine As Integer
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".UpdateAgentService", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".UpdateAgentService", -2)
 
-      cSPI.SPIMsgBox(SPI_Msg(6311))
+      cMELRADEX.MELRADEXMsgBox(MELRADEX_Msg(6311))
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
 
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
   ' event that should never happen
-  Private Sub ServerSet_ServerSet_LogEvent(EventSeverity As DorleTra.SPICommon.EventSeverity, EventCategory As DorleTra.SPICommon.EventCategory, EventDesc As String, FileName As String, ForceEntry As Boolean, AgentName As String, SPIException As DorleTra.SPIException) Handles ServerSet.ServerSet_LogEvent
+  Private Sub ServerSet_ServerSet_LogEvent(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, EventDesc As String, FileName As String, ForceEntry As Boolean, AgentName As String, MELRADEXException As DorleTra.MELRADEXException) Handles ServerSet.ServerSet_LogEvent
     ' probably no need to log this event, except at the highest level of debugging and if logging is turned on
-    If SPIException Is Nothing Then
+    If MELRADEXException Is Nothing Then
       ' When no exception arrives, a new one is built from the event fields.
-      SPIException = New DorleTra.SPIException(cSPI, SPIException, 0, EventDesc, EventSeverity, EventCategory, "")
+      MELRADEXException = New DorleTra.MELRADEXException(cMELRADEX, MELRADEXException, 0, EventDesc, EventSeverity, EventCategory, "")
     Else
-      If SPIException.EventSeverity < EventSeverity Then
-        SPIException.EventSeverity = EventSeverity
+      If MELRADEXException.EventSeverity < EventSeverity Then
+        MELRADEXException.EventSeverity = EventSeverity
       End If
-      If SPIException.EventCategory = DorleTra.SPICommon.EventCategory.Notset Then
-        SPIException.EventCategory = EventCategory
+      If MELRADEXException.EventCategory = DorleTra.MELRADEXCommon.EventCategory.Notset Then
+        MELRADEXException.EventCategory = EventCategory
       End If
       If Len(EventDesc) > 0 Then
-        SPIException.AddMessage(EventDesc)
+        MELRADEXException.AddMessage(EventDesc)
       End If
     End If
-    cSPI.SPI_LogEvent(SPIException.Message, EventLogEntryType.Warning)
+    cMELRADEX.MELRADEX_LogEvent(MELRADEXException.Message, EventLogEntryType.Warning)
   End Sub
 
   Private Sub ServicesStart()
@@ -1042,7 +1042,7 @@ Module MSyncCmd
     Dim ScheduledJobService As System.ServiceProcess.ServiceController = Nothing
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".ServicesStart", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServicesStart", -2)
 
       ' One controller is reused for both services by changing ServiceName.
       ScheduledJobService = New System.ServiceProcess.ServiceController
@@ -1053,13 +1053,13 @@ Module MSyncCmd
       ServiceStart("SureSyncScheduler8", ScheduledJobService)
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "Unable to start service. ", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "Unable to start service. ", "", MsgBoxStyle.Critical)
     Finally
       If ScheduledJobService IsNot Nothing Then
         ScheduledJobService.Dispose()
         ScheduledJobService = Nothing
       End If
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -1079,20 +1079,20 @@ Module MSyncCmd
           If SchedCtl.Status = ServiceProcess.ServiceControllerStatus.Paused Then
             SchedCtl.Continue()
           ElseIf SchedCtl.Status = ServiceProcess.ServiceControllerStatus.Running Then
-            cSPI.cSPILog.InsertMsg(SchedCtl.ServiceName & " service successfully started. ", True)
+            cMELRADEX.cMELRADEXLog.InsertMsg(SchedCtl.ServiceName & " service successfully started. ", True)
             Exit Do
           ElseIf SchedCtl.Status = ServiceProcess.ServiceControllerStatus.StartPending Then
             ' wait to start up
-            cSPI.SPI_Sleep(500)
+            cMELRADEX.MELRADEX_Sleep(500)
           ElseIf SchedCtl.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
             SchedCtl.Start()
             bStarted = True ' client has made a request to start service.  Enforce a pause between starting services
           Else
-            cSPI.SPI_LogEvent(String.Format(SPI_Msg(5045), SchedCtl.ServiceName), EventLogEntryType.Warning)
+            cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5045), SchedCtl.ServiceName), EventLogEntryType.Warning)
           End If
         Catch exx As Exception
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, exx.Message), True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, exx.Message), True)
           End If
           ' A failure while querying or controlling the service ends the call with False.
           Exit Function
@@ -1101,19 +1101,19 @@ Module MSyncCmd
       ' The 1.5-second pause happens only when this call issued the Start.
       If bStarted Then
         ' add a pause
-        cSPI.SPI_Sleep(1500)
+        cMELRADEX.MELRADEX_Sleep(1500)
       End If
       Return True
 
     Catch ex As InvalidOperationException
-      cSPI.SPI_ErrAttach(0, "", True, False, -1, False, DorleTra.SPICommon.EventSeverity.Notset, DorleTra.SPICommon.EventCategory.Notset, ex, "")
-      Dim sException = DorleTra.SPIException.SPI_ExceptionMessage(ex)
+      cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, DorleTra.MELRADEXCommon.EventSeverity.Notset, DorleTra.MELRADEXCommon.EventCategory.Notset, ex, "")
+      Dim sException = DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)
       ' A missing service is not reported to the user, only attached to the error trace.
       If Not sException.Contains("specified service does not exist") Then
-        cSPI.SPIMsgBox(String.Format(SPI_Msg(5047), SchedCtl.ServiceName, SchedCtl.MachineName) & vbCrLf & sException)
+        cMELRADEX.MELRADEXMsgBox(String.Format(MELRADEX_Msg(5047), SchedCtl.ServiceName, SchedCtl.MachineName) & vbCrLf & sException)
       End If
     Catch ex As Exception
-      SPI_AssertNotify(ex, String.Format("Error attempting to start service={0} on {1}", SchedCtl.ServiceName, SchedCtl.MachineName), "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, String.Format("Error attempting to start service={0} on {1}", SchedCtl.ServiceName, SchedCtl.MachineName), "", MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -1123,7 +1123,7 @@ Module MSyncCmd
     Dim ScheduledJobService As System.ServiceProcess.ServiceController = Nothing
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".ServicesStop", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServicesStop", -2)
 
       ScheduledJobService = New System.ServiceProcess.ServiceController
       ScheduledJobService.MachineName = m_ServiceServer
@@ -1137,17 +1137,17 @@ Module MSyncCmd
       ' stopped.
       If bCnt Then
         ' add a pause if at least one of the services was stopped. 
-        cSPI.SPI_Sleep(2500)
+        cMELRADEX.MELRADEX_Sleep(2500)
       End If
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "Unable to stop Service. ", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "Unable to stop Service. ", "", MsgBoxStyle.Critical)
     Finally
       If ScheduledJobService IsNot Nothing Then
         ScheduledJobService.Dispose()
         ScheduledJobService = Nothing
       End If
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -1165,18 +1165,18 @@ Module MSyncCmd
       Do
         SchedCtl.Refresh()
         If SchedCtl.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
-          cSPI.cSPILog.InsertMsg(SchedCtl.ServiceName & " service successfully stopped. ", True)
+          cMELRADEX.cMELRADEXLog.InsertMsg(SchedCtl.ServiceName & " service successfully stopped. ", True)
           Exit Do
         End If
         Try
           If SchedCtl.Status = ServiceProcess.ServiceControllerStatus.StopPending Then
             'wait to stop
-            cSPI.SPI_Sleep(500)
+            cMELRADEX.MELRADEX_Sleep(500)
             Continue Do
           End If
         Catch exx As Exception
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, exx.Message), True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, exx.Message), True)
           End If
           Continue Do
         End Try
@@ -1186,14 +1186,14 @@ Module MSyncCmd
       Return True
 
     Catch ex As InvalidOperationException
-      cSPI.SPI_ErrAttach(0, "", True, False, -1, False, DorleTra.SPICommon.EventSeverity.Notset, DorleTra.SPICommon.EventCategory.Notset, ex, "")
-      Dim sException = DorleTra.SPIException.SPI_ExceptionMessage(ex)
+      cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, DorleTra.MELRADEXCommon.EventSeverity.Notset, DorleTra.MELRADEXCommon.EventCategory.Notset, ex, "")
+      Dim sException = DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)
       ' A missing service is not reported to the user, only attached to the error trace.
       If Not sException.Contains("specified service does not exist") Then
-        cSPI.SPIMsgBox(String.Format(SPI_Msg(5049), SchedCtl.ServiceName, SchedCtl.MachineName) & vbCrLf & sException)
+        cMELRADEX.MELRADEXMsgBox(String.Format(MELRADEX_Msg(5049), SchedCtl.ServiceName, SchedCtl.MachineName) & vbCrLf & sException)
       End If
     Catch ex As Exception
-      SPI_AssertNotify(ex, String.Format("Error attempting to stop service={0} on {1}. ", SchedCtl.ServiceName, SchedCtl.MachineName), "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, String.Format("Error attempting to stop service={0} on {1}. ", SchedCtl.ServiceName, SchedCtl.MachineName), "", MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -1218,7 +1218,7 @@ Module MSyncCmd
   Private ReadOnly Property cObjSecurity As SyncObjSecurityLib.SyncObjSecurity
     Get
       If m_SecClass Is Nothing Then
-        m_SecClass = New SyncObjSecurityLib.SyncObjSecurity(cSPI, cSyncCommon)
+        m_SecClass = New SyncObjSecurityLib.SyncObjSecurity(cMELRADEX, cSyncCommon)
 
         ' be sure security records are obtained from the database
         cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security)
@@ -1230,19 +1230,19 @@ Module MSyncCmd
 
   Private Sub RescanFiles()
     Dim iRoutine As Integer
-    Dim Scheduler As SPIComServiceSetLib.ComServiceItem = Nothing
+    Dim Scheduler As MELRADEXComServiceSetLib.ComServiceItem = Nothing
     Dim iRelationId As Integer, iSchedId As Integer, iFolderId As Integer
     Dim JobId As Guid
 
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".RescanFiles", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RescanFiles", -2)
 
       ' validate parameters
       If String.IsNullOrEmpty(m_RelationName) AndAlso _
          String.IsNullOrEmpty(m_MonitorName) AndAlso _
          String.IsNullOrEmpty(m_ScheduleName) Then
-        cSPI.SPI_LogEvent(SPI_Msg(5881), EventLogEntryType.Warning)
+        cMELRADEX.MELRADEX_LogEvent(MELRADEX_Msg(5881), EventLogEntryType.Warning)
         Exit Try
       End If
 
@@ -1252,7 +1252,7 @@ Module MSyncCmd
       ' For a running job, the rescan is sent to its scheduler instead of resetting USN rows.
       If Scheduler IsNot Nothing Then
         ' rescan files while job is running
-        Dim iEffectiveRights As SPIEnumLib.SPIEnums.PermissionGrantedFlags
+        Dim iEffectiveRights As MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags
         iEffectiveRights = cObjSecurity.EffectiveRights(iFolderId, iSchedId, iRelationId, cSyncDBAccess.Tables.Security,
           True, SecurityUserGroups)
 
@@ -1262,8 +1262,8 @@ Module MSyncCmd
         cCmdRequest.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
         cCmdRequest.FolderId = iFolderId
         cCmdRequest.JobId = JobId
-        cCmdRequest.PermissionsGranted = SPIEnumLib.SPIEnums.PermissionGrantedFlags.None
-        cCmdRequest.ProgramType = cSPI.SPIProgramId
+        cCmdRequest.PermissionsGranted = MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.None
+        cCmdRequest.ProgramType = cMELRADEX.MELRADEXProgramId
         cCmdRequest.RelationId = iRelationId
         cCmdRequest.RequestorGroups = SecurityUserGroups
         cCmdRequest.ScheduleId = iSchedId
@@ -1271,12 +1271,12 @@ Module MSyncCmd
 
         If cCmdRequest.ExData IsNot Nothing Then
           ' ExData below Warning severity is treated as success.
-          If cCmdRequest.ExData.EventSeverity >= DorleTra.SPICommon.EventSeverity.Warning Then
-            cSPI.SPI_LogEvent(cCmdRequest.ExData.Message, EventLogEntryType.Warning)
+          If cCmdRequest.ExData.EventSeverity >= DorleTra.MELRADEXCommon.EventSeverity.Warning Then
+            cMELRADEX.MELRADEX_LogEvent(cCmdRequest.ExData.Message, EventLogEntryType.Warning)
             Exit Try
           End If
         End If
-        cSPI.SPI_LogEvent(String.Format(SPI_Msg(5882), Scheduler.AccessName), EventLogEntryType.Information)
+        cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5882), Scheduler.AccessName), EventLogEntryType.Information)
 
         Exit Try
       End If
@@ -1310,16 +1310,16 @@ Module MSyncCmd
         ' Provide the appropriate log message based on whether or not the 
         '   USN archive was previously "rescanned"
         If iRowsSet > 0 Then
-          cSPI.SPI_LogEvent(String.Format("{0} has been marked to be re-scanned on its next execution. ", sMsg), EventLogEntryType.Information)
+          cMELRADEX.MELRADEX_LogEvent(String.Format("{0} has been marked to be re-scanned on its next execution. ", sMsg), EventLogEntryType.Information)
         Else
-          cSPI.SPI_LogEvent(String.Format("{0} was already marked to be re-scanned on its next execution. ", sMsg), EventLogEntryType.Information)
+          cMELRADEX.MELRADEX_LogEvent(String.Format("{0} was already marked to be re-scanned on its next execution. ", sMsg), EventLogEntryType.Information)
         End If
       ElseIf iRelationId Then
         If cAdoNet.ExecuteCmd("Update SPI_Control Set IntegerValue=0, CurrencyValue=0 " & _
                               "Where ItemName like '" & String.Format("USN.{0}.", iRelationId) & "%' ") > 0 Then
-          cSPI.SPI_LogEvent(String.Format("Job {0} has been marked to be re-scanned on its next execution. ", m_RelationName), EventLogEntryType.Information)
+          cMELRADEX.MELRADEX_LogEvent(String.Format("Job {0} has been marked to be re-scanned on its next execution. ", m_RelationName), EventLogEntryType.Information)
         Else
-          cSPI.SPI_LogEvent(String.Format("Job {0} was already marked to be re-scanned on its next execution. ", m_RelationName), EventLogEntryType.Information)
+          cMELRADEX.MELRADEX_LogEvent(String.Format("Job {0} was already marked to be re-scanned on its next execution. ", m_RelationName), EventLogEntryType.Information)
         End If
       Else
         ' Neither a schedule nor a relation id was found, so the job does not exist.
@@ -1329,13 +1329,13 @@ Module MSyncCmd
         ElseIf Not String.IsNullOrEmpty(m_RelationName) Then
           sMsg = String.Format("Job {0} ", m_RelationName)
         End If
-        cSPI.SPI_LogEvent(String.Format("{0} was not found. ", sMsg), EventLogEntryType.Warning)
+        cMELRADEX.MELRADEX_LogEvent(String.Format("{0} was not found. ", sMsg), EventLogEntryType.Warning)
       End If
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
   End Sub
 
@@ -1355,7 +1355,7 @@ Module MSyncCmd
     Dim iServerUpdateCounter As Integer
 
     Try
-      iRoutine = cSPI.SPI_RoutinePush(ModuleName & ".ResetOSType", -2)
+      iRoutine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResetOSType", -2)
 
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Servers, True)
       cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Servers)
@@ -1368,20 +1368,20 @@ Module MSyncCmd
           SvrRow.SV_Type = 0
           ' Security2 is calculated from the row's fields, including SV_Type, so it must be
           ' recomputed after SV_Type is changed.
-          SvrRow.Security2 = QuaroTo.SPIServerSet.Servers_Security2_Calc(SvrRow.ServerId, SvrRow.NetType, SvrRow.NetSubType, SvrRow.DateChecked, SvrRow.Flags, SvrRow.VersionMajor, SvrRow.VersionMinor, SvrRow.SV_Type, SvrRow.SV_Flags, SvrRow.LicensedUse, SvrRow.ProductUse)
+          SvrRow.Security2 = QuaroTo.MELRADEXServerSet.Servers_Security2_Calc(SvrRow.ServerId, SvrRow.NetType, SvrRow.NetSubType, SvrRow.DateChecked, SvrRow.Flags, SvrRow.VersionMajor, SvrRow.VersionMinor, SvrRow.SV_Type, SvrRow.SV_Flags, SvrRow.LicensedUse, SvrRow.ProductUse)
         End If
       Next
       ' The update returns the number of rows written, and that number is what gets logged.
       iServerUpdateCounter = cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Servers)
-      If cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg(String.Format("{0:n0} server records reset to unknown operating system type", iServerUpdateCounter), True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then
+        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} server records reset to unknown operating system type", iServerUpdateCounter), True)
       End If
       cSyncDBAccess.DataAdapterFree(cSyncDBAccess.Tables.Servers)
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(iRoutine)
+      cMELRADEX.MELRADEX_RoutinePop(iRoutine)
     End Try
 
   End Sub

@@ -12,7 +12,7 @@ Partial Public Class DBTables
                 MyBase.Tables.Add(New AgentAdaptersDataTable(ds.Tables("AgentAdapters")))
             End If
             If (Not (ds.Tables("SPI_Control")) Is Nothing) Then
-                MyBase.Tables.Add(New SPI_ControlDataTable(ds.Tables("SPI_Control")))
+                MyBase.Tables.Add(New MELRADEX_ControlDataTable(ds.Tables("SPI_Control")))
             End If
             If (Not (ds.Tables("AgentConfigs")) Is Nothing) Then
                 MyBase.Tables.Add(New AgentConfigsDataTable(ds.Tables("AgentConfigs")))
@@ -136,10 +136,10 @@ Partial Public Class DBTables
                 Me.tableAgentAdapters.InitVars
             End If
         End If
-        Me.tableSPI_Control = CType(MyBase.Tables("SPI_Control"),SPI_ControlDataTable)
+        Me.tableMELRADEX_Control = CType(MyBase.Tables("SPI_Control"),MELRADEX_ControlDataTable)
         If (initTable = true) Then
-            If (Not (Me.tableSPI_Control) Is Nothing) Then
-                Me.tableSPI_Control.InitVars
+            If (Not (Me.tableMELRADEX_Control) Is Nothing) Then
+                Me.tableMELRADEX_Control.InitVars
             End If
         End If
         Me.tableAgentConfigs = CType(MyBase.Tables("AgentConfigs"),AgentConfigsDataTable)
@@ -328,8 +328,8 @@ Partial Public Class DBTables
         Me.SchemaSerializationMode = Global.System.Data.SchemaSerializationMode.IncludeSchema
         Me.tableAgentAdapters = New AgentAdaptersDataTable()
         MyBase.Tables.Add(Me.tableAgentAdapters)
-        Me.tableSPI_Control = New SPI_ControlDataTable()
-        MyBase.Tables.Add(Me.tableSPI_Control)
+        Me.tableMELRADEX_Control = New MELRADEX_ControlDataTable()
+        MyBase.Tables.Add(Me.tableMELRADEX_Control)
         Me.tableAgentConfigs = New AgentConfigsDataTable()
         MyBase.Tables.Add(Me.tableAgentConfigs)
         Me.tableAgentConnections = New AgentConnectionsDataTable()
@@ -408,7 +408,7 @@ Partial Public Class DBTables
     
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
      Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "4.0.0.0")>  _
-    Private Function ShouldSerializeSPI_Control() As Boolean
+    Private Function ShouldSerializeMELRADEX_Control() As Boolean
         Return false
     End Function
     

@@ -3,7 +3,7 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports System.Threading
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports DorleTra
 
 ''' <summary>
@@ -87,7 +87,7 @@ Public Class SyncDBAccess
     Property daOleFileHistory As OleDbDataAdapter
 
     'Data adapters for the MELRADEX_Control Table
-    Property daSQLSPI_Control As SqlDataAdapter
+    Property daSQLMELRADEX_Control As SqlDataAdapter
     Property daOleMELRADEX_Control As OleDbDataAdapter
 
     Dim m_LockAdapters As Mutex
@@ -195,7 +195,7 @@ Public Class SyncDBAccess
             Case "SmtpProfiles" : daSQL = daSQLSmtpProfiles : daOle = daOleSmtpProfiles
             ' The case label follows the table class name, not the property name, which is why it
             ' maps to daSQLSPI_Control.
-            Case "MELRADEX_Control" : daSQL = daSQLSPI_Control : daOle = daOleMELRADEX_Control
+            Case "MELRADEX_Control" : daSQL = daSQLMELRADEX_Control : daOle = daOleMELRADEX_Control
             Case Else : Throw New ApplicationException(MELRADEX_Msg(2843) & TableName)
         End Select
     End Sub
@@ -234,7 +234,7 @@ Public Class SyncDBAccess
             Case "Security" : daSQLSecurity = daSQL : daOleSecurity = daOle
             Case "Servers" : daSQLServers = daSQL : daOleServers = daOle
             Case "SmtpProfiles" : daSQLSmtpProfiles = daSQL : daOleSmtpProfiles = daOle
-            Case "MELRADEX_Control" : daSQLSPI_Control = daSQL : daOleMELRADEX_Control = daOle
+            Case "MELRADEX_Control" : daSQLMELRADEX_Control = daSQL : daOleMELRADEX_Control = daOle
             Case Else : Throw New ApplicationException(MELRADEX_Msg(2844) & TableName)
         End Select
     End Sub

@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports DorleTra
 
 Partial Public Class SyncDBAccess

@@ -1,9 +1,9 @@
-Imports SPIENUMLib
+Imports MELRADEXENUMLib
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 
-Imports SPIWPFThemeLib
-Imports SPIComServiceSetLib
+Imports MELRADEXWPFThemeLib
+Imports MELRADEXComServiceSetLib
 Imports SelriTo
 Imports SyncCommonLib
 Imports SyncDBLib
@@ -25,25 +25,25 @@ Public Class SyncEndpointAppInitialize
     Try
 
       'routine push
-      Rtn = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
 
       'process any valid command line arguments
       'since this package overrides many of the defaults passed back
       'to WPF, it should be called here at the beginning
-      If Not SelriTo.AppInitUtil.ProcessCommandLine(cSPI) Then
-        cSPI.cSPILog.InsertMsg("Command line not valid", True, True)
+      If Not SelriTo.AppInitUtil.ProcessCommandLine(cMELRADEX) Then
+        cMELRADEX.cMELRADEXLog.InsertMsg("Command line not valid", True, True)
         Exit Function
       End If
 
       'If this are not running on a client workstation, show an error and terminate
-      If cSPI.IsWorkstation = False Then
-        g_WPFThemes.DisplayAlert(SPI_Msg(6282) & String.Format(SPI_Msg(6283), Environment.MachineName, cSPI.OperatingSystemName),
+      If cMELRADEX.IsWorkstation = False Then
+        g_WPFThemes.DisplayAlert(MELRADEX_Msg(6282) & String.Format(MELRADEX_Msg(6283), Environment.MachineName, cMELRADEX.OperatingSystemName),
                                  Nothing, Nothing, Windows.WindowStartupLocation.CenterOwner)
         Exit Function
       End If
 
       'cache the local service set object now, it gets loaded on a background thread so it's ready when needed
-      ServiceSet = SelriTo.AppInitUtil.GetConfiguredComServiceSet(cSPI)
+      ServiceSet = SelriTo.AppInitUtil.GetConfiguredComServiceSet(cMELRADEX)
 
 
       'if this application must run as an administrator, shell execute to get ourselves a proper security context
@@ -56,8 +56,8 @@ Public Class SyncEndpointAppInitialize
         Dim IsAdmin As Boolean = Ident.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
 
 
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg(String.Format("IsAdmin={0}", IsAdmin), True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("IsAdmin={0}", IsAdmin), True)
         End If
 
         'we need to launch an elevated copy of ourselves
@@ -69,23 +69,23 @@ Public Class SyncEndpointAppInitialize
         Catch Ex As Exception
           ' If the launch throws, the error is logged and startup continues in this process
           ' without elevation.
-          cSPI.SPI_ErrAttach(0, "", True, , , , , , Ex)
+          cMELRADEX.MELRADEX_ErrAttach(0, "", True, , , , , , Ex)
         End Try
       End If
 
       'set the log folder if they specified a trace path
-      If Len(cSPI.cSPILog.LogFolder) = 0 Then cSPI.cSPILog.LogFolder = SelriTo.AppInitUtil.LocalServiceConfig.TracePath
+      If Len(cMELRADEX.cMELRADEXLog.LogFolder) = 0 Then cMELRADEX.cMELRADEXLog.LogFolder = SelriTo.AppInitUtil.LocalServiceConfig.TracePath
 
       ' start up the log
       If SelriTo.AppInitUtil.LocalServiceConfig.TraceTrayApp Then
-        cSPI.cSPILog.LogStart(True, True, 0)
+        cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
       Else
         'in case it was turned on by a user running the main application
-        If cSPI.cSPILog.LogIsOpen = False AndAlso cSPI.DebugMode = False Then cSPI.cSPILog.LogStop()
+        If cMELRADEX.cMELRADEXLog.LogIsOpen = False AndAlso cMELRADEX.DebugMode = False Then cMELRADEX.cMELRADEXLog.LogStop()
       End If
 
       'create the global SelriTo object
-      g_ClientConfig = New SPIClientConfig(cSPI, ServiceSet, g_WPFThemes, g_Servers, NotifyIcon, Dispatcher, ClientAppIcon)
+      g_ClientConfig = New MELRADEXClientConfig(cMELRADEX, ServiceSet, g_WPFThemes, g_Servers, NotifyIcon, Dispatcher, ClientAppIcon)
 
       'create the global database access object
       If Not InitializeDatabaseObjects() Then Exit Function
@@ -96,8 +96,8 @@ Public Class SyncEndpointAppInitialize
         ' load the list of servers that this client could talk to
         LoadServersList()
 
-      ElseIf (cSPI.cSPILog.LogIsActive) Then
-        cSPI.cSPILog.InsertMsg(String.Format("SureSync Endpoint functionality is currently disabled for user '{0}' on machine '{1}'. ", _
+      ElseIf (cMELRADEX.cMELRADEXLog.LogIsActive) Then
+        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SureSync Endpoint functionality is currently disabled for user '{0}' on machine '{1}'. ", _
                                             Environment.UserDomainName & "\" & Environment.UserName, Environment.MachineName), True)
       End If
 
@@ -107,14 +107,14 @@ Public Class SyncEndpointAppInitialize
       Exit Function
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       'notify, but allow the user to log out by clicking
-      cSPI.SPI_DebugNotify(, MsgBoxStyle.Critical)
+      cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
       Exit Function
 
     Finally
       'routine pop
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
 
   End Function
@@ -126,13 +126,13 @@ Public Class SyncEndpointAppInitialize
 
     Try
       'routine push
-      Rtn = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
 
       ' These are created in dependency order: SyncDBAccess needs cAdoNet, and SyncCommon needs
       ' SyncDBAccess.
-      cAdoNet = New SPIAdoNet(cSPI)
-      cSyncDBAccess = New SyncDBAccess(cSPI, cAdoNet)
-      cSyncCommon = New SyncCommon(cSPI, True, cSyncDBAccess)
+      cAdoNet = New MELRADEXAdoNet(cMELRADEX)
+      cSyncDBAccess = New SyncDBAccess(cMELRADEX, cAdoNet)
+      cSyncCommon = New SyncCommon(cMELRADEX, True, cSyncDBAccess)
 
       ' InitializeDatabase rethrows unexpected errors. They are caught below, and this function
       ' then returns False.
@@ -160,7 +160,7 @@ Public Class SyncEndpointAppInitialize
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True)
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Servers, True)
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.SmtpProfiles, True)
-      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.SPI_Control, True)
+      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.MELRADEX_Control, True)
 
       ' A stored value that is not a valid GUID makes the constructor throw, which fails
       ' initialization. The remote GUID starts out equal to the local one.
@@ -177,7 +177,7 @@ Public Class SyncEndpointAppInitialize
 
     Finally
       'routine pop
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
 
   End Function
@@ -210,24 +210,24 @@ Public Class SyncEndpointAppInitialize
     Const RoutineName As String = "InitializeDatabase"
     Dim Rtn As Integer
     InitializeDatabase = False
-    Dim cSPISyncUtil As SPISyncUtil = Nothing
+    Dim cMELRADEXSyncUtil As MELRADEXSyncUtil = Nothing
 
     Try
       'routine push
-      Rtn = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
 
-      cSPISyncUtil = New SPISyncUtil(cSPI, g_WPFThemes)
+      cMELRADEXSyncUtil = New MELRADEXSyncUtil(cMELRADEX, g_WPFThemes)
 
       'validate (prompt for database path if necessary)
       '  - true makes sure the user has access to the database through the client/server
-      Dim PromptOptions As SPISyncUtil.PromptOptions = SPISyncUtil.PromptOptions.SyncDB Or SPISyncUtil.PromptOptions.DefaultDB
+      Dim PromptOptions As MELRADEXSyncUtil.PromptOptions = MELRADEXSyncUtil.PromptOptions.SyncDB Or MELRADEXSyncUtil.PromptOptions.DefaultDB
       Dim ProfilePath As String = "", DSN As String = "", Password As String = "", UserName As String = ""
       Dim Template As String = "", Register1 As String = "", Register2 As String = ""
       ' A True result from ValidateDB is handled as the failure path here.
-      If cSPISyncUtil.ValidateDB(ProfilePath, UserName, Password, DSN, Template, Register1, Register2, cAdoNet.DBInfoFileName, GetOptions:=PromptOptions) Then
-        cSPI.SPI_ErrClear()
+      If cMELRADEXSyncUtil.ValidateDB(ProfilePath, UserName, Password, DSN, Template, Register1, Register2, cAdoNet.DBInfoFileName, GetOptions:=PromptOptions) Then
+        cMELRADEX.MELRADEX_ErrClear()
         'no caption provided here because we use our new routine
-        cSPI.SPI_DebugNotify(String.Format(SPI_Msg(2827), cSPI.ProductName), MsgBoxStyle.Exclamation, True)
+        cMELRADEX.MELRADEX_DebugNotify(String.Format(MELRADEX_Msg(2827), cMELRADEX.ProductName), MsgBoxStyle.Exclamation, True)
         Exit Function
       End If
 
@@ -242,8 +242,8 @@ Public Class SyncEndpointAppInitialize
       ' the same connection.
       cSyncDBAccess.SetAdoNet(cAdoNet)
       If OpenResult <> 0 Then
-        cSPI.SPI_ErrClear()
-        cSPI.SPI_DebugNotify(String.Format(SPI_Msg(2827), cSPI.ProductName), MsgBoxStyle.Critical, True)
+        cMELRADEX.MELRADEX_ErrClear()
+        cMELRADEX.MELRADEX_DebugNotify(String.Format(MELRADEX_Msg(2827), cMELRADEX.ProductName), MsgBoxStyle.Critical, True)
         Exit Function
       End If
       'save the DSN and connection string only after they connect to the database
@@ -277,11 +277,11 @@ Public Class SyncEndpointAppInitialize
             ' The database is closed before compacting so this process holds no connection to the
             ' file, and the one-second pause gives the connection time to release it.
             cAdoNet.CloseDB()
-            cSPI.SPI_Sleep(1000)
+            cMELRADEX.MELRADEX_Sleep(1000)
             Dim TempPath As String = cAdoNet.JetPath & ".tmp"
             ' CompactDatabase fails if the destination file already exists, so any leftover
             ' temporary copy is removed first.
-            SPICommon.DeleteFileIfExists(TempPath)
+            MELRADEXCommon.DeleteFileIfExists(TempPath)
             Dim JetEng As JRO.JetEngine = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid("DE88C160-FF2C-11D1-BB6F-00C04FAE22DA"))),  _
                        JRO.JetEngine)
             ' Retries for up to 30 seconds, because another user of the database can make a single
@@ -298,20 +298,20 @@ Public Class SyncEndpointAppInitialize
               Catch Exs As Exception
                 'since this is a multi user app, another process may try to access the database
                 'at this moment and the compaction may fail
-                cSPI.SPI_ErrAttach(0, "", True, , , , , , Exs)
+                cMELRADEX.MELRADEX_ErrAttach(0, "", True, , , , , , Exs)
                 If Date.UtcNow > EndTime Then Throw
               End Try
             Loop
             ' The original file is deleted before the rename because Rename fails when the target
             ' already exists.
-            SPICommon.DeleteFileIfExists(cAdoNet.JetPath)
+            MELRADEXCommon.DeleteFileIfExists(cAdoNet.JetPath)
             Rename(TempPath, cAdoNet.JetPath)
 
             ' The time is stored in UTC so the 30-day comparison above uses the same clock.
             cAdoNet.ControlValueSet("LastCompact", Date.UtcNow)
           Catch Ex As Exception
-            SPI_AssertErrAttach(Ex)
-            g_WPFThemes.DisplayAlert(SPI_Msg(3183) & vbCrLf & SPIException.SPI_ExceptionMessage(Ex),
+            MELRADEX_AssertErrAttach(Ex)
+            g_WPFThemes.DisplayAlert(MELRADEX_Msg(3183) & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(Ex),
                                      Nothing, Nothing, Windows.WindowStartupLocation.CenterOwner)
           End Try
         End If ' time to compact
@@ -321,18 +321,18 @@ Public Class SyncEndpointAppInitialize
       Exit Function
 
     Catch Ex As Exception
-      SPI_AssertErrAttach(Ex)
+      MELRADEX_AssertErrAttach(Ex)
       Throw
 
     Finally
       ' The utility is disposed on every exit path, including the rethrow.
-      If cSPISyncUtil IsNot Nothing Then
-        cSPISyncUtil.Dispose()
-        cSPISyncUtil = Nothing
+      If cMELRADEXSyncUtil IsNot Nothing Then
+        cMELRADEXSyncUtil.Dispose()
+        cMELRADEXSyncUtil = Nothing
       End If
 
       'routine pop
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
 
   End Function

@@ -4,12 +4,12 @@ Imports System.Collections.ObjectModel
 Imports SelriTo
 Imports System.Windows.Threading
 Imports ZendaTec
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports ValriRiaLib
 Imports DorleTra
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MFTEnums
 Imports System.ComponentModel
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 
 ''' <summary>
 ''' Module-wide state plus the logic that connects to scheduler services, merges master job
@@ -23,16 +23,16 @@ Module SyncEndpointGlobals
     Friend g_LockDBUpdates As New System.Threading.Mutex(False)
 
     Friend WithEvents ServiceSet As ComServiceSet
-    Friend g_ClientConfig As SPIClientConfig
+    Friend g_ClientConfig As MELRADEXClientConfig
     Friend g_SyncEndpointWindow As SyncEndpointWindow
-    Friend g_WPFThemes As SPIWPFThemeLib.WPFTheme
+    Friend g_WPFThemes As MELRADEXWPFThemeLib.WPFTheme
     Friend g_WarnConnectionChanges As Boolean
     Friend g_ConnectingToScheduler As Boolean
     Friend g_SchedConnectTask As System.Threading.Tasks.Task
 
     Friend cSyncCommon As SyncCommonLib.SyncCommon
     Friend cSyncDBAccess As SyncDBLib.SyncDBAccess
-    Friend cAdoNet As SPIDBLib4.SPIAdoNet
+    Friend cAdoNet As MELRADEXDBLib4.MELRADEXAdoNet
 
     Friend g_LocalDBGuid As Guid
     Friend g_RemoteDBGuid As Guid
@@ -73,9 +73,9 @@ Module SyncEndpointGlobals
                     ' The cache is updated before the database write, so the new value is returned
                     ' even if the write fails.
                     cSyncCommon.SyncControlValueSetObj("LPEnabled", value)
-                    cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.SPI_Control)
+                    cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.MELRADEX_Control)
                 Catch Exception As Exception
-                    SPI_AssertErrAttach(Exception)
+                    MELRADEX_AssertErrAttach(Exception)
                 Finally
                     g_LockDBUpdates.ReleaseMutex()
                 End Try
@@ -103,7 +103,7 @@ Module SyncEndpointGlobals
     Public Sub LoadServersList()
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".LoadServersList")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LoadServersList")
 
             ConnectToLocalStatusService(False)
 
@@ -127,7 +127,7 @@ Module SyncEndpointGlobals
                         Dim ComService As ComServiceItem = ServiceSet.FindOrCreateServiceItem(svcConfig.ComputerName, "", CType(32, AgentConfig_Flags))
                         Dim NewSchedItem As New SchedulerServiceItem(svcConfig, ComService)
                         tmpServers.Add(NewSchedItem)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding Scheduler: " & NewSchedItem.ToString, True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Adding Scheduler: " & NewSchedItem.ToString, True, True)
                         SyncLock g_Servers
                             g_Servers.Add(NewSchedItem)
                         End SyncLock
@@ -152,10 +152,10 @@ Module SyncEndpointGlobals
             If ServiceSet.clsValriRia.DBHasChanges Then ServiceSet.clsValriRia.WriteXMLDatabase()
 
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
@@ -166,10 +166,10 @@ Module SyncEndpointGlobals
     Private Sub SendSubscribeToScheduler(ByVal SchedItem As SchedulerServiceItem, ByVal ComService As ComServiceItem)
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".SendSubscribeToScheduler")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendSubscribeToScheduler")
 
             'Try to establish a connection
-            Dim ex As SPIException = Nothing
+            Dim ex As MELRADEXException = Nothing
             ' A failed connect throws the returned SPIException into the catch below, which
             ' records the failure on the item.
             If Not SchedItem.ComService.StatusConnectToService(ex) Then Throw ex
@@ -195,38 +195,38 @@ Module SyncEndpointGlobals
             ' on.
             If SchedItem.ReportedAsConnected = False Then
                 SchedItem.ReportedAsConnected = True 'Suppress repeat messages until after the next failure
-                If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(SPI_Msg(6192), ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5355), System.Windows.Forms.ToolTipIcon.Info)
+                If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(MELRADEX_Msg(6192), ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(5355), System.Windows.Forms.ToolTipIcon.Info)
             End If
-        Catch ex As SPIException
+        Catch ex As MELRADEXException
             SchedItem.ReportedAsConnected = False
-            SchedItem.ToolTipMessage = SPIException.SPI_ExceptionMessage(ex)
-            If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(SPI_Msg(6193), ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5714), System.Windows.Forms.ToolTipIcon.Warning)
+            SchedItem.ToolTipMessage = MELRADEXException.MELRADEX_ExceptionMessage(ex)
+            If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(MELRADEX_Msg(6193), ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(5714), System.Windows.Forms.ToolTipIcon.Warning)
         Catch Exception As Exception
 
-            cSPI.SPI_ErrAttach(Exception:=Exception)
+            cMELRADEX.MELRADEX_ErrAttach(Exception:=Exception)
             SchedItem.ReportedAsConnected = False
-            SchedItem.ToolTipMessage = String.Format(SPI_Msg(6193), ComService.DisplayName) & vbCrLf & SPIException.SPI_ExceptionMessage(Exception)
-            If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(SPI_Msg(6193), ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5357), System.Windows.Forms.ToolTipIcon.Warning)
+            SchedItem.ToolTipMessage = String.Format(MELRADEX_Msg(6193), ComService.DisplayName) & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(Exception)
+            If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(MELRADEX_Msg(6193), ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(5357), System.Windows.Forms.ToolTipIcon.Warning)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
-    Private Sub ServiceSet_AgentDiscovered(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem) Handles ServiceSet.AgentDiscovered
+    Private Sub ServiceSet_AgentDiscovered(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem) Handles ServiceSet.AgentDiscovered
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_AgentDiscovered")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_AgentDiscovered")
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
-    Private Sub ServiceSet_ConnectionEstablished(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem) Handles ServiceSet.ConnectionEstablished
+    Private Sub ServiceSet_ConnectionEstablished(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem) Handles ServiceSet.ConnectionEstablished
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionEstablished")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_ConnectionEstablished")
 
             If SyncEndpointWindow.ShutDown Then Exit Sub
 
@@ -236,18 +236,18 @@ Module SyncEndpointGlobals
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
-    Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As DorleTra.SPIException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
+    Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem, ByVal exMELRADEX As DorleTra.MELRADEXException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionLost")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_ConnectionLost")
 
             If SyncEndpointWindow.ShutDown Then Exit Sub
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Connection lost to {0}, StatusClientState={1}", ServiceItem.DisplayTraceName, ServiceItem.StatusClientState) & vbCrLf & SPIException.SPI_ExceptionMessage(exSPI), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection lost to {0}, StatusClientState={1}", ServiceItem.DisplayTraceName, ServiceItem.StatusClientState) & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(exMELRADEX), True, True)
 
             SyncLock g_UtilityLock
                 ' The lost service can no longer be the source of job definitions, so another
@@ -264,23 +264,23 @@ Module SyncEndpointGlobals
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
     Private Sub ProcessServiceSet_ConnectionLost(ByVal ServiceItem As ComServiceItem)
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ProcessServiceSet_ConnectionLost")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessServiceSet_ConnectionLost")
 
             For Each schedItem In g_Servers
                 'Locate the associated server
                 If schedItem.ComService Is ServiceItem Then
                     'Reset the connection status icon
                     If (schedItem.ComService.ServiceConfigsFlags And Server_ServiceConfigsFlags.Scheduler) <> 0 Then
-                        schedItem.ToolTipMessage = SPI_Msg(6194)
+                        schedItem.ToolTipMessage = MELRADEX_Msg(6194)
                     Else
-                        schedItem.ToolTipMessage = SPI_Msg(6185)
+                        schedItem.ToolTipMessage = MELRADEX_Msg(6185)
                     End If
                     schedItem.ConnectionStatusChanged()
                     g_SyncEndpointWindow.SetAppStatusIcon()
@@ -288,7 +288,7 @@ Module SyncEndpointGlobals
                     ' the flag, and the loop stops at that item.
                     If schedItem.ReportedAsConnected Then
                         schedItem.ReportedAsConnected = False
-                        If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(SPI_Msg(5715), ServiceItem.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5716), System.Windows.Forms.ToolTipIcon.Error)
+                        If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(MELRADEX_Msg(5715), ServiceItem.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(5716), System.Windows.Forms.ToolTipIcon.Error)
                         Exit For
                     End If
                 End If
@@ -296,15 +296,15 @@ Module SyncEndpointGlobals
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
-    Private Sub ServiceSet_ConnectionRecovered(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal ServiceName As String) Handles ServiceSet.ConnectionRecovered
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ServiceSet_ConnectionRecovered AccessName={0}, ServiceName={1}", ServiceItem.AccessName, ServiceName), True, True)
+    Private Sub ServiceSet_ConnectionRecovered(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem, ByVal ServiceName As String) Handles ServiceSet.ConnectionRecovered
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ServiceSet_ConnectionRecovered AccessName={0}, ServiceName={1}", ServiceItem.AccessName, ServiceName), True, True)
     End Sub
 
-    Public Sub ProcessServiceSet(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal OnlyIfNew As Boolean)
+    Public Sub ProcessServiceSet(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem, ByVal OnlyIfNew As Boolean)
         Dim RoutineEntryCnt As Integer
 
         'Used to prevent call nesting
@@ -317,23 +317,23 @@ Module SyncEndpointGlobals
             ActiveServiceItems.Add(ServiceItem)
         End SyncLock
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ProcessServiceSet")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessServiceSet")
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 With ServiceItem
-                    cSPI.cSPILog.InsertMsg(String.Format("{0} AutoDiscovered={1}, ServiceConfigsFlags={2}", .DisplayName, .AutoDiscovered, .ServiceConfigsFlags.ToString), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} AutoDiscovered={1}, ServiceConfigsFlags={2}", .DisplayName, .AutoDiscovered, .ServiceConfigsFlags.ToString), True, True)
                 End With
             End If
 
             With ServiceItem
                 'Try to establish a connection
-                Dim ex As SPIException = Nothing
+                Dim ex As MELRADEXException = Nothing
                 ' If the service cannot be reached, the item is dropped without a message; a later
                 ' connection event brings it back here.
                 If Not .StatusConnectToService(ex) Then Exit Sub
 
                 If (ServiceItem.ServiceConfigsFlags And Server_ServiceConfigsFlags.Scheduler) = 0 Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Ignoring service={0} because it is not a Scheduler. ", ServiceItem.DisplayName), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring service={0} because it is not a Scheduler. ", ServiceItem.DisplayName), True, True)
                     Exit Sub
                 End If
 
@@ -367,7 +367,7 @@ Module SyncEndpointGlobals
             SyncLock ActiveServiceItems
                 ActiveServiceItems.Remove(ServiceItem)
             End SyncLock
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
@@ -382,7 +382,7 @@ Module SyncEndpointGlobals
         ' Returns True only when a worker task was started.
         ConnectToScheduler = False
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ConnectToScheduler")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToScheduler")
 
             'Prevent processing to the database while we process this event
             'Wait for local database update to free up
@@ -396,7 +396,7 @@ Module SyncEndpointGlobals
                     ' With OnlyIfNew, a server whose scheduler already runs and is licensed is
                     ' left alone.
                     If OnlyIfNew AndAlso ServerItem.SchedulerRunning AndAlso currentSchedulerServiceItem.Licensed Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Ignoring event for {0} since OnlyIfNew=True and SchedulerRunning and Licensed.", currentSchedulerServiceItem.DisplayName), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring event for {0} since OnlyIfNew=True and SchedulerRunning and Licensed.", currentSchedulerServiceItem.DisplayName), True, True)
                         g_ConnectingToScheduler = False
                         Exit Function
                     End If
@@ -429,15 +429,15 @@ Module SyncEndpointGlobals
                 g_SchedConnectTask = Task.Factory.StartNew(Sub() ConnectToSchedulerWorker(ServerItem))
             Else
 
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Ignoring event. IsScheduler={0}, NextConnectionAttempt.ToLocalTime={1}", (ServiceItem.ServiceConfigsFlags And Server_ServiceConfigsFlags.Scheduler) <> 0, ServerItem.NextConnectionAttempt.ToLocalTime), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring event. IsScheduler={0}, NextConnectionAttempt.ToLocalTime={1}", (ServiceItem.ServiceConfigsFlags And Server_ServiceConfigsFlags.Scheduler) <> 0, ServerItem.NextConnectionAttempt.ToLocalTime), True, True)
                 g_ConnectingToScheduler = False
             End If
 
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception) 'If this happens we really don't have a useful way of handling the exception
+            MELRADEX_AssertErrAttach(Exception) 'If this happens we really don't have a useful way of handling the exception
             g_ConnectingToScheduler = False
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
         End Try
     End Function
@@ -450,7 +450,7 @@ Module SyncEndpointGlobals
     Private Sub ConnectToSchedulerWorker(ByVal SchedItem As SchedulerServiceItem)
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ConnectToSchedulerWorker")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToSchedulerWorker")
 
             'Wait for local database update to free up
             LockDBUpdates()
@@ -488,14 +488,14 @@ Module SyncEndpointGlobals
 
                     If SchedItem.ReportedAsConnected = False Then
                         SchedItem.ReportedAsConnected = True 'Suppress repeat messages until after the next failure
-                        If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(SPI_Msg(6192), SchedItem.ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5355), System.Windows.Forms.ToolTipIcon.Info)
+                        If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(String.Format(MELRADEX_Msg(6192), SchedItem.ComService.DisplayName), g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(5355), System.Windows.Forms.ToolTipIcon.Info)
                     End If
 
                 Catch Exception As Exception
-                    cSPI.SPI_ErrAttach(Exception:=Exception)
+                    cMELRADEX.MELRADEX_ErrAttach(Exception:=Exception)
                     SchedItem.ReportedAsConnected = False
-                    SchedItem.ToolTipMessage = String.Format(SPI_Msg(5717), SchedItem.ComService.DisplayName) & SPIException.SPI_ExceptionMessage(Exception)
-                    If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage, g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5357), System.Windows.Forms.ToolTipIcon.Warning)
+                    SchedItem.ToolTipMessage = String.Format(MELRADEX_Msg(5717), SchedItem.ComService.DisplayName) & MELRADEXException.MELRADEX_ExceptionMessage(Exception)
+                    If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage, g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(5357), System.Windows.Forms.ToolTipIcon.Warning)
                 End Try
 
                 If SyncEndpointWindow.ShutDown Then Exit Sub
@@ -513,12 +513,12 @@ Module SyncEndpointGlobals
             g_SyncEndpointWindow.Dispatcher.BeginInvoke(New Action(Sub() g_SyncEndpointWindow.SetAppStatusIcon()))
 
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
             g_ConnectingToScheduler = False
-            cSPI.ThreadRelease()
+            cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
@@ -530,7 +530,7 @@ Module SyncEndpointGlobals
         ' that call fails.
         Static FirstRequest As Boolean = True
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".GetJobDefinitionsAndExecute")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetJobDefinitionsAndExecute")
 
             'Create the Job Definitions
             SyncLock g_UtilityLock
@@ -538,7 +538,7 @@ Module SyncEndpointGlobals
                 ' definitions. Requests from other schedulers are ignored until
                 ' ServiceSet_ConnectionLost clears m_ActiveSchedulerAgent for the lost service.
                 If m_ActiveSchedulerAgent IsNot Nothing AndAlso ComServiceItem IsNot m_ActiveSchedulerAgent Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Ignoring attempt to get jobs from {0} since we are already reciving jobs from {1}. ", ComServiceItem.DisplayName, m_ActiveSchedulerAgent.DisplayName), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring attempt to get jobs from {0} since we are already reciving jobs from {1}. ", ComServiceItem.DisplayName, m_ActiveSchedulerAgent.DisplayName), True, True)
                     Exit Sub
                 End If
                 m_ActiveSchedulerAgent = ComServiceItem
@@ -547,7 +547,7 @@ Module SyncEndpointGlobals
                 If ScheduleId Then
                     For Each jobDef In g_MonitorJobs
                         If jobDef.ScheduleId = ScheduleId AndAlso jobDef.IsRunning Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Ignoring event because the job is already running. ", True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring event because the job is already running. ", True, True)
                             Exit Sub
                         End If
                     Next
@@ -586,7 +586,7 @@ Module SyncEndpointGlobals
                 Dim CountObj As Object = Nothing
                 cAdoNet.ExecuteCmd("Select count(*) from Schedules where (Status <> 'H' and Status <> 'R') ", CommandType.Text, 600, Nothing, Nothing, CountObj)
                 If CountObj Is Nothing OrElse CInt(CountObj) = 0 Then Exit Do
-                cSPI.SPI_Sleep(2000)
+                cMELRADEX.MELRADEX_Sleep(2000)
             Loop
 
             SyncLock g_UtilityLock
@@ -611,8 +611,8 @@ Module SyncEndpointGlobals
             ' Sleeps one second at a time, so program termination is noticed within about a
             ' second.
             For i = 1 To ServiceStatusVals.JobRequestDelay
-                If cSPI.SPI_TerminateProgram Then Exit Sub
-                cSPI.SPI_Sleep(1000)
+                If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                cMELRADEX.MELRADEX_Sleep(1000)
             Next
 
             'Send the command to the service to request the master to send us jobs and wait for a response. This is done to prevent sending jobs to
@@ -628,7 +628,7 @@ Module SyncEndpointGlobals
 
             If cComRequest.ExData IsNot Nothing Then
                 'An error was returned so we know that the scheduler is not configured
-                Dim Exception As SPIException = cComRequest.ExData.CreateSPIException(cSPI)
+                Dim Exception As MELRADEXException = cComRequest.ExData.CreateMELRADEXException(cMELRADEX)
 
                 SchedItem.ConfiguredOnServer = False
                 ' An error text containing "Scheduler" marks the scheduler as not running and
@@ -641,10 +641,10 @@ Module SyncEndpointGlobals
                     SchedItem.SchedulerRunning = True
                     SchedItem.Licensed = True
                 End If
-                SchedItem.ToolTipMessage = SPIException.SPI_ExceptionMessage(Exception)
+                SchedItem.ToolTipMessage = MELRADEXException.MELRADEX_ExceptionMessage(Exception)
                 ' Unlike the connection balloons, this one is shown even when
                 ' g_WarnConnectionChanges is off.
-                g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage, g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(6284), System.Windows.Forms.ToolTipIcon.Error)
+                g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage, g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(6284), System.Windows.Forms.ToolTipIcon.Error)
 
             Else
                 SchedItem.ToolTipMessage = ""
@@ -661,8 +661,8 @@ Module SyncEndpointGlobals
                     SchedItem.SchedulerRunning = False
                     SchedItem.Licensed = False
                     SchedItem.ConfiguredOnServer = False
-                    SchedItem.ToolTipMessage = String.Format(SPI_Msg(6285), ComServiceItem.DisplayName)
-                    g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage, g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(6286), System.Windows.Forms.ToolTipIcon.Info)
+                    SchedItem.ToolTipMessage = String.Format(MELRADEX_Msg(6285), ComServiceItem.DisplayName)
+                    g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage, g_SyncEndpointWindow.PopUpDisplayTime, MELRADEX_Msg(6286), System.Windows.Forms.ToolTipIcon.Info)
                 End If
             End If
 
@@ -671,11 +671,11 @@ Module SyncEndpointGlobals
             g_SyncEndpointWindow.Dispatcher.BeginInvoke(New Action(Sub() g_SyncEndpointWindow.SetAppStatusIcon()))
 
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
         Finally
             SchedItem.JobStartsArePending = False
             FirstRequest = False
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
@@ -683,16 +683,16 @@ Module SyncEndpointGlobals
     Public Function GetClientSecurityGroups() As String
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".GetClientSecurityGroups")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetClientSecurityGroups")
 
             ' Returns an empty string. Both the job-definition request and the local subscription
             ' send this value as RequestorGroups.
             Return ""
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Function
 
@@ -700,7 +700,7 @@ Module SyncEndpointGlobals
     Private Sub PerformLocalUpdates(ByVal ImportDB As SyncDBLib.DBTables)
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".PerformLocalUpdates")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".PerformLocalUpdates")
 
             'Update the main SPI database
             LockDBUpdates()
@@ -730,7 +730,7 @@ Module SyncEndpointGlobals
                 .DataAdapterFill(.Tables.Security)
                 .DataAdapterFill(.Tables.Servers)
                 .DataAdapterFill(.Tables.SmtpProfiles)
-                .DataAdapterFill(.Tables.SPI_Control)
+                .DataAdapterFill(.Tables.MELRADEX_Control)
                 .Tables.EnforceConstraints = True
             End With
 
@@ -749,7 +749,7 @@ Module SyncEndpointGlobals
             cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Licenses)
             ' The local license deletes are written first. The master's rows are then copied in
             ' and written by a second update.
-            SPIDBLib4.SPIAdoNet.CopyDataTable(ImportDB.Licenses, cSyncDBAccess.Tables.Licenses)
+            MELRADEXDBLib4.MELRADEXAdoNet.CopyDataTable(ImportDB.Licenses, cSyncDBAccess.Tables.Licenses)
             cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Licenses)
 
             'Desktop folders - updates
@@ -774,10 +774,10 @@ Module SyncEndpointGlobals
 
             'Update matching control records
             With cSyncDBAccess
-                For Each ImportRow In ImportDB.SPI_Control
-                    Dim CurrentRow = .Tables.SPI_Control.FindByItemName(ImportRow.ItemName)
+                For Each ImportRow In ImportDB.MELRADEX_Control
+                    Dim CurrentRow = .Tables.MELRADEX_Control.FindByItemName(ImportRow.ItemName)
                     If CurrentRow Is Nothing Then
-                        CurrentRow = .Tables.SPI_Control.NewSPI_ControlRow
+                        CurrentRow = .Tables.MELRADEX_Control.NewMELRADEX_ControlRow
                         CurrentRow.ItemName = ImportRow.ItemName
                     Else
                         'Don't overwrite these necessary values
@@ -802,10 +802,10 @@ Module SyncEndpointGlobals
                     CurrentRow.LastAltered = ImportRow.LastAltered
                     CurrentRow.LastUser = ImportRow.LastUser
                     CurrentRow.StringValue = ImportRow.StringValue
-                    If CurrentRow.RowState = DataRowState.Detached Then cSyncDBAccess.Tables.SPI_Control.AddSPI_ControlRow(CurrentRow)
+                    If CurrentRow.RowState = DataRowState.Detached Then cSyncDBAccess.Tables.MELRADEX_Control.AddMELRADEX_ControlRow(CurrentRow)
                 Next
             End With
-            cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.SPI_Control)
+            cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.MELRADEX_Control)
 
             ' From here on g_LocalDBGuid and g_RemoteDBGuid are equal, while FromDBGuid still
             ' holds the GUID read before the SPI_Control import. The FromDBGuid tests below
@@ -826,7 +826,7 @@ Module SyncEndpointGlobals
             'We don't get deletes from the master
             If OldSmtpProfilesDropList.Count > 0 Then
                 For Each OldSmtpProfile In OldSmtpProfilesDropList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped SmtpProfile for ProfileId={0}", OldSmtpProfile.ProfileId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped SmtpProfile for ProfileId={0}", OldSmtpProfile.ProfileId), True, True)
                     OldSmtpProfile.Delete()
                 Next
                 cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.SmtpProfiles)
@@ -863,7 +863,7 @@ Module SyncEndpointGlobals
 
             If OldAlertDataDropList.Count > 0 Then
                 For Each OldAlertDatum In OldAlertDataDropList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped AlertData for AlertName={0}", OldAlertDatum.AlertName), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped AlertData for AlertName={0}", OldAlertDatum.AlertName), True, True)
                     OldAlertDatum.Delete()
                 Next
                 cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.AlertData)
@@ -895,7 +895,7 @@ Module SyncEndpointGlobals
             'Schedules - drops
             If OldSchedulesList.Count > 0 Then
                 For Each OldSchedule In OldSchedulesList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped Schedule for ScheduleId={0}", OldSchedule.ScheduleId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped Schedule for ScheduleId={0}", OldSchedule.ScheduleId), True, True)
                     OldSchedule.Delete()
                 Next
                 SaveDB()
@@ -973,7 +973,7 @@ Module SyncEndpointGlobals
             'Relationship - drops
             If OldRelationRootsList.Count > 0 Then
                 For Each OldRelationRoot In OldRelationRootsList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped RelationRoot for RelationId={0}", OldRelationRoot.RelationId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RelationRoot for RelationId={0}", OldRelationRoot.RelationId), True, True)
                     OldRelationRoot.Delete()
                 Next
                 SaveDB()
@@ -1049,7 +1049,7 @@ Module SyncEndpointGlobals
             'Servers - drops
             If OldServerList.Count > 0 Then
                 For Each OldServersRow In OldServerList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped ServerName={0}", OldServersRow.ServerName), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped ServerName={0}", OldServersRow.ServerName), True, True)
                     OldServersRow.Delete()
                 Next
                 SaveDB()
@@ -1127,7 +1127,7 @@ Module SyncEndpointGlobals
                 Dim ImportRow = ImportDB.RootPaths.FindByRelationIdRootNumberRootSetId(CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootSetId)
                 If ImportRow Is Nothing Then
                     '1=>Missing action rules cause record to be dropped
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped RootPath for RelationId={0}, RootNumber={1}, RootPath={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootPath), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RootPath for RelationId={0}, RootNumber={1}, RootPath={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootPath), True, True)
                     CurrentRow.Delete()
                     ' bSavedDB only records that a SaveDB is needed after the loop; nothing is
                     ' saved per row.
@@ -1135,7 +1135,7 @@ Module SyncEndpointGlobals
                 ElseIf ImportDB.Servers.FindByServerId(CurrentRow.AgentId) Is Nothing Then
                     '2=>Jobs remaining that are linked to missing agents
                     'Note: we do this check so that Desktop can connect if the master was just removed. we are still part of a job, but the sub-job will be run on the backup so dropping the misisng job allows the GUI client to display.
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped RootPath for RelationId={0}, RootNumber={1}, RootPath={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootPath), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RootPath for RelationId={0}, RootNumber={1}, RootPath={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootPath), True, True)
                     CurrentRow.Delete()
                     bSavedDB = True
                 Else
@@ -1222,7 +1222,7 @@ Module SyncEndpointGlobals
                     Dim CurrentRow As SyncDBLib.DBTables.JobDefinitionsRow = .Tables.JobDefinitions.Item(dbRowNumber)
                     Dim ImportRow As SyncDBLib.DBTables.JobDefinitionsRow = ImportDB.JobDefinitions.FindByScheduleIdJobStep(CurrentRow.ScheduleId, CurrentRow.JobStep)
                     If ImportRow Is Nothing Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped JobDefinition for ScheduleId={0}, JobStep={1}, RelationId={2}", CurrentRow.ScheduleId, CurrentRow.JobStep, CurrentRow.RelationId), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped JobDefinition for ScheduleId={0}, JobStep={1}, RelationId={2}", CurrentRow.ScheduleId, CurrentRow.JobStep, CurrentRow.RelationId), True, True)
                         CurrentRow.Delete()
                         bSavedJobDefs = True
                     End If
@@ -1274,7 +1274,7 @@ Module SyncEndpointGlobals
                     Dim CurrentRow = .Tables.RelationAgents.Item(dbRowNumber)
                     Dim ImportRow As SyncDBLib.DBTables.RelationAgentsRow = ImportDB.RelationAgents.FindByRelationIdAgentId(CurrentRow.RelationId, CurrentRow.AgentId)
                     If ImportRow Is Nothing Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped RelationAgent for RelationId={0}, AgentId={1}", CurrentRow.RelationId, CurrentRow.AgentId), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RelationAgent for RelationId={0}, AgentId={1}", CurrentRow.RelationId, CurrentRow.AgentId), True, True)
                         CurrentRow.Delete()
                         bSavedRelationAgents = True
                     End If
@@ -1312,7 +1312,7 @@ Module SyncEndpointGlobals
                     Dim CurrentRow = .Tables.MonitorIntervals.Item(dbRowNumber)
                     Dim ImportRow As SyncDBLib.DBTables.MonitorIntervalsRow = ImportDB.MonitorIntervals.FindByScheduleIdWeekdaysStartTime(CurrentRow.ScheduleId, CurrentRow.Weekdays, CurrentRow.StartTime)
                     If ImportRow Is Nothing Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped MonitorInterval for ScheduleId={0}, IntervalId={1}, Weekdays={2}, StartTime={3}", CurrentRow.ScheduleId, CurrentRow.IntervalId, CurrentRow.Weekdays, CurrentRow.StartTime), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped MonitorInterval for ScheduleId={0}, IntervalId={1}, Weekdays={2}, StartTime={3}", CurrentRow.ScheduleId, CurrentRow.IntervalId, CurrentRow.Weekdays, CurrentRow.StartTime), True, True)
                         CurrentRow.Delete()
                         bSavedMonitorIntervals = True
                     End If
@@ -1363,7 +1363,7 @@ Module SyncEndpointGlobals
                         ' RelationId is read for the rescan queue and the log before Delete, since
                         ' a deleted row's values cannot be read afterwards.
                         RelationTestHash.Add(CurrentRow.RelationId)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped RelationRule for RelationId={0}, RuleNumber={1}", CurrentRow.RelationId, CurrentRow.RuleNumber), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RelationRule for RelationId={0}, RuleNumber={1}", CurrentRow.RelationId, CurrentRow.RuleNumber), True, True)
                         CurrentRow.Delete()
                         bSavedRelationRules = True
                     End If
@@ -1438,7 +1438,7 @@ Module SyncEndpointGlobals
                     Dim ImportRow As SyncDBLib.DBTables.RelationRulePathsRow = ImportDB.RelationRulePaths.FindByRelationIdRuleNumberRootNumber(CurrentRow.RelationId, CurrentRow.RuleNumber, CurrentRow.RootNumber)
                     If ImportRow Is Nothing Then
                         RelationTestHash.Add(CurrentRow.RelationId)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped RelationRulePath for RelationId={0}, RootNumber={1}, RuleNumber={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RuleNumber), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RelationRulePath for RelationId={0}, RootNumber={1}, RuleNumber={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RuleNumber), True, True)
                         CurrentRow.Delete()
                         bSavedRulePaths = True
                     End If
@@ -1487,7 +1487,7 @@ Module SyncEndpointGlobals
             'AgentConfig - drops
             If OldAgentConfigList.Count > 0 Then
                 For Each OldAgentConfig In OldAgentConfigList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped AgentConfig for AgentConfigId={0}", OldAgentConfig.AgentConfigId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped AgentConfig for AgentConfigId={0}", OldAgentConfig.AgentConfigId), True, True)
                     OldAgentConfig.Delete()
                 Next
                 SaveDB()
@@ -1524,7 +1524,7 @@ Module SyncEndpointGlobals
             'ArchiveRules - drops
             If OldArchiveRulesList.Count > 0 Then
                 For Each OldArchiveRule In OldArchiveRulesList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped ArchiveRule for ArchiveRuleId={0}", OldArchiveRule.ArchiveRuleId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped ArchiveRule for ArchiveRuleId={0}", OldArchiveRule.ArchiveRuleId), True, True)
                     OldArchiveRule.Delete()
                 Next
                 SaveDB()
@@ -1556,7 +1556,7 @@ Module SyncEndpointGlobals
             'ArchiveRuleIntervals - drops
             If OldArchiveRuleIntervalsList.Count > 0 Then
                 For Each OldArchiveRuleInterval In OldArchiveRuleIntervalsList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped ArchiveRuleInterval for ArchiveRuleIntervalId={0}", OldArchiveRuleInterval.ArchiveRuleIntervalId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped ArchiveRuleInterval for ArchiveRuleIntervalId={0}", OldArchiveRuleInterval.ArchiveRuleIntervalId), True, True)
                     OldArchiveRuleInterval.Delete()
                 Next
                 SaveDB()
@@ -1589,7 +1589,7 @@ Module SyncEndpointGlobals
             'PriorityDefinitions - drop
             If OldPriorityDefinitionsList.Count > 0 Then
                 For Each OldPriority In OldPriorityDefinitionsList
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing dropped PriorityDefinition for PriorityId={0}", OldPriority.PriorityId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped PriorityDefinition for PriorityId={0}", OldPriority.PriorityId), True, True)
                     OldPriority.Delete()
                 Next
                 SaveDB()
@@ -1638,7 +1638,7 @@ Module SyncEndpointGlobals
             SaveDB()
 
             'Create default security records for objects that are missing it
-            Using Security As New SyncObjSecurityLib.SyncObjSecurity(cSPI, cSyncCommon)
+            Using Security As New SyncObjSecurityLib.SyncObjSecurity(cMELRADEX, cSyncCommon)
                 Security.AddDefaultSecurity()
                 Security.VerifySecurityRecords()
             End Using
@@ -1649,7 +1649,7 @@ Module SyncEndpointGlobals
             For Each RelationId As Integer In RelationTestHash
                 Dim RelRow As SyncDBLib.DBTables.RelationRootsRow = cSyncDBAccess.Tables.RelationRoots.FindByRelationId(RelationId)
                 If RelRow IsNot Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Forcing re-scan for RelationId={0}", RelationId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Forcing re-scan for RelationId={0}", RelationId), True, True)
                     RelRow.Flags = RelRow.Flags Or RelationFlags.ForceForRescan
                 End If
             Next
@@ -1663,10 +1663,10 @@ Module SyncEndpointGlobals
             MergeInLocalConnections()
 
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
         End Try
     End Sub
@@ -1676,7 +1676,7 @@ Module SyncEndpointGlobals
         Dim RoutineEntryCnt As Integer
 
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".MergeInLocalConnections")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".MergeInLocalConnections")
 
             'Update the main SPI database
             LockDBUpdates()
@@ -1746,10 +1746,10 @@ Module SyncEndpointGlobals
             cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.AgentConfigs)
 
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
         End Try
     End Sub
@@ -1762,7 +1762,7 @@ Module SyncEndpointGlobals
     Private Sub UpdateJobDefinitionsAndLaunch(ByVal Command As CommandRequest)
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".UpdateJobDefinitionsAndLaunch")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".UpdateJobDefinitionsAndLaunch")
 
             'Wait for local database update to free up
             LockDBUpdates()
@@ -1780,21 +1780,21 @@ Module SyncEndpointGlobals
             End Using
             Dim TimeAdjustment As TimeSpan = TimeSpan.Zero
 
-            Dim tAdjTimezone = (From c In ObjectChangedDB.SPI_Control Where c.ItemName = "1HrDifferential" Select New With {c.DateValue, c.IntegerValue}).FirstOrDefault
+            Dim tAdjTimezone = (From c In ObjectChangedDB.MELRADEX_Control Where c.ItemName = "1HrDifferential" Select New With {c.DateValue, c.IntegerValue}).FirstOrDefault
             If Not tAdjTimezone Is Nothing Then
                 ' The offset is the row's DateValue minus a fixed reference instant. A row holding
                 ' exactly that instant yields zero, and no times are shifted.
                 TimeAdjustment = tAdjTimezone.DateValue - New DateTime(599266080000000000)
             Else
                 'Compute the time adjustment from the dataset if zones were not exchanged
-                TimeAdjustment = SPIDBLib4.SPIAdoNet.FindAdjustTime(ObjectChangedDB)
+                TimeAdjustment = MELRADEXDBLib4.MELRADEXAdoNet.FindAdjustTime(ObjectChangedDB)
                 ' A TimeSpan compared with Nothing is compared with zero, so only a non-zero
                 ' adjustment found by scanning is logged.
-                If Not TimeAdjustment = Nothing Then cSPI.cSPILog.InsertMsg(String.Format("TimeAdjustment={0} set from scanning dataset. ", TimeAdjustment), True, True)
+                If Not TimeAdjustment = Nothing Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("TimeAdjustment={0} set from scanning dataset. ", TimeAdjustment), True, True)
             End If
 
             'Convert the server date format to our local date
-            If TimeAdjustment <> TimeSpan.Zero Then SPIDBLib4.SPIAdoNet.AdjustTimeValues(TimeAdjustment, ObjectChangedDB)
+            If TimeAdjustment <> TimeSpan.Zero Then MELRADEXDBLib4.MELRADEXAdoNet.AdjustTimeValues(TimeAdjustment, ObjectChangedDB)
 
             'Remove any object versions to make changes tracking easier
             ObjectChangedDB.AcceptChanges()
@@ -1816,7 +1816,7 @@ Module SyncEndpointGlobals
                 For Each jobDef In g_MonitorJobs
                     If jobDef.IsEnabled Then
                         Dim JobDefClosure As MonitorJob = jobDef 'Create a new closure reference for this level
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Starting StartMonitorJob thread for job {0}", jobDef.JobName), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Starting StartMonitorJob thread for job {0}", jobDef.JobName), True, True)
                         ' StartMonitorJob takes g_UtilityLock, so these tasks wait until this loop
                         ' releases it. Because each task captures its own JobDefClosure, it still
                         ' gets its own job when it finally runs.
@@ -1828,7 +1828,7 @@ Module SyncEndpointGlobals
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
         End Try
     End Sub
@@ -1837,7 +1837,7 @@ Module SyncEndpointGlobals
         Dim RoutineEntryCnt As Integer
         'Wait for local database update to free up
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".SaveDB")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SaveDB")
             LockDBUpdates()
 
             With cSyncDBAccess
@@ -1846,7 +1846,7 @@ Module SyncEndpointGlobals
                 ' it takes the database lock again on the same thread.
                 .DataAdapterUpdate(.Tables.AlertData)
                 .DataAdapterUpdate(.Tables.SmtpProfiles)
-                .DataAdapterUpdate(.Tables.SPI_Control)
+                .DataAdapterUpdate(.Tables.MELRADEX_Control)
                 .DataAdapterUpdate(.Tables.ArchiveRuleIntervals)
                 .DataAdapterUpdate(.Tables.ArchiveRules)
                 .DataAdapterUpdate(.Tables.Security)
@@ -1867,10 +1867,10 @@ Module SyncEndpointGlobals
                 .DataAdapterUpdate(.Tables.DesktopFolders)
             End With
         Catch Exception As Exception
-            SPI_AssertErrAttach(Exception)
+            MELRADEX_AssertErrAttach(Exception)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
         End Try
     End Sub
@@ -1882,14 +1882,14 @@ Module SyncEndpointGlobals
 
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".StartMonitorJob")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartMonitorJob")
 
             SyncLock g_UtilityLock
                 ' A job started in the last three minutes is not started again unless the client
                 ' stopped it. Example: started at minute 10, a request at minute 12 is ignored,
                 ' and one at minute 13 or later starts it.
                 If Not JobDef.StoppedByClient AndAlso JobDef.LastStarted > Date.UtcNow.AddMinutes(-3) Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Ignoring request to start recently started job {0}", JobDef.JobName), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring request to start recently started job {0}", JobDef.JobName), True, True)
                     Exit Sub
                 End If
                 ' CreateMonitorJobs also reads LastStarted and keeps the in-memory status for a
@@ -1911,7 +1911,7 @@ Module SyncEndpointGlobals
                 argument += String.Format(" /I""{0}"" /H""{1}"" /D""{2}"" ", cAdoNet.SQLServerName, cAdoNet.SQLFailoverPartner, cAdoNet.SQLDBName)
             End If
 
-            If Len(g_SyncEndpointWindow.TracePath) > 0 Then argument += " /P""" & cSPI.cSPILog.LogFolder & """"
+            If Len(g_SyncEndpointWindow.TracePath) > 0 Then argument += " /P""" & cMELRADEX.cMELRADEXLog.LogFolder & """"
 
             If g_SyncEndpointWindow.TraceClientJob Then
                 If g_SyncEndpointWindow.TraceClientWrap Then
@@ -1942,7 +1942,7 @@ Module SyncEndpointGlobals
             Procinfo.FileName = processName
             Procinfo.CreateNoWindow = True
             Procinfo.WorkingDirectory = AppPath()
-            cSPI.cSPILog.InsertMsg("Starting Process: " & processName & " " & argument, True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("Starting Process: " & processName & " " & argument, True, True)
             ' The process is started and not waited on.
             System.Diagnostics.Process.Start(Procinfo)
 
@@ -1952,8 +1952,8 @@ Module SyncEndpointGlobals
             JobDef.Status = JobObjectStatus.Failed
             g_SyncEndpointWindow.Dispatcher.BeginInvoke(New Action(Sub() g_SyncEndpointWindow.SetAppStatusIcon()))
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
-            cSPI.ThreadRelease()
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
@@ -1965,7 +1965,7 @@ Module SyncEndpointGlobals
         Dim RoutineEntryCnt As Integer
         'Go through the master database and set the busy execID and status for each of the schedules
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".CreateMonitorJobs")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CreateMonitorJobs")
             LockDBUpdates()
             'Read current status from the service
             ConnectToLocalStatusService(False)
@@ -2007,9 +2007,9 @@ Module SyncEndpointGlobals
                             If JobDef.ExecID = Sched.ExecId AndAlso JobDef.Status = CurrentJobStatus Then Exit For
                             'If ExecID and status have not been updated in the last minute then they have not changed
                             If JobDef.LastStarted > Date.UtcNow.AddMinutes(-1) Then
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("New job status not yet received. Schedule={0}, ExecId={1}, CurrentStatus={2}, JobId={3}", Sched.ScheduleName, Sched.ExecId, CurrentJobStatus, JobID), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("New job status not yet received. Schedule={0}, ExecId={1}, CurrentStatus={2}, JobId={3}", Sched.ScheduleName, Sched.ExecId, CurrentJobStatus, JobID), True, True)
                             Else
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Updating Schedule={0} to ExecId={1}, CurrentStatus={2}, JobId={3}", Sched.ScheduleName, Sched.ExecId, CurrentJobStatus, JobID), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Updating Schedule={0} to ExecId={1}, CurrentStatus={2}, JobId={3}", Sched.ScheduleName, Sched.ExecId, CurrentJobStatus, JobID), True, True)
                                 If JobID <> Guid.Empty Then JobDef.JobID = JobID
                                 JobDef.ExecID = Sched.ExecId
                                 JobDef.Status = CurrentJobStatus
@@ -2021,7 +2021,7 @@ Module SyncEndpointGlobals
                         End If
                     Next
                     If JobDef Is Nothing Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Adding Schedule={0} to ExecId={1}, CurrentStatus={2}, JobId={3}", Sched.ScheduleName, Sched.ExecId, CurrentJobStatus, JobID), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Adding Schedule={0} to ExecId={1}, CurrentStatus={2}, JobId={3}", Sched.ScheduleName, Sched.ExecId, CurrentJobStatus, JobID), True, True)
                         Dim newJobDef As New MonitorJob(Sched.ScheduleName) With {.JobID = JobID, .Status = CurrentJobStatus, .ExecID = Sched.ExecId, .ScheduleId = Sched.ScheduleId}
                         newJobDef.IsEnabled = Not (CurrentJobStatus = JobObjectStatus.Failed)
                         g_MonitorJobs.Add(newJobDef)
@@ -2031,7 +2031,7 @@ Module SyncEndpointGlobals
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
         End Try
     End Sub
@@ -2052,18 +2052,18 @@ Module SyncEndpointGlobals
         Dim RoutineEntryCnt As Integer
 
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ConnectToLocalStatusService")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToLocalStatusService")
             'Do a Subscribe To Scheduler on the service and select all job updates
-            Dim ex As SPIException = Nothing
+            Dim ex As MELRADEXException = Nothing
             If Not ServiceSet.LocalServiceItem.StatusConnectToService(ex) Then
                 g_LocalConnected = False
-                ex.AddMessagePrefix(SPI_Msg(5500))
+                ex.AddMessagePrefix(MELRADEX_Msg(5500))
                 cSyncCommon.LogEvent(ex)
             Else
                 If g_LocalConnected = False Then
                     'Log connection recover message
-                    cSPI.SPI_ErrClear()
-                    cSyncCommon.LogEvent(50, 107, SPI_Msg(5501), "", False, ServiceSet.LocalServiceItem.DisplayName)
+                    cMELRADEX.MELRADEX_ErrClear()
+                    cSyncCommon.LogEvent(50, 107, MELRADEX_Msg(5501), "", False, ServiceSet.LocalServiceItem.DisplayName)
                 End If
                 g_LocalConnected = True
             End If
@@ -2081,16 +2081,16 @@ Module SyncEndpointGlobals
                 Try
                     ServiceSet.LocalServiceItem.StatusSubscribe(cSubscribe)
                 Catch Exception As Exception
-                    SPI_AssertErrAttach(Exception)
+                    MELRADEX_AssertErrAttach(Exception)
                     g_LocalConnected = False
-                    cSyncCommon.LogEvent(50, 122, SPI_Msg(5502), "", False, ServiceSet.LocalServiceItem.DisplayName)
+                    cSyncCommon.LogEvent(50, 122, MELRADEX_Msg(5502), "", False, ServiceSet.LocalServiceItem.DisplayName)
                 End Try
             End If
 
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Function
 
@@ -2102,22 +2102,22 @@ Module SyncEndpointGlobals
         Dim RoutineEntryCnt As Integer
         Dim LocalSID As String = ""
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".GetLocalMachineSID")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetLocalMachineSID")
             Dim ErrorNumber As Integer = 0
-            LocalSID = cSPI.SPI_GetLocalComputerSID(ErrorNumber)
+            LocalSID = cMELRADEX.MELRADEX_GetLocalComputerSID(ErrorNumber)
 
             'Now we log if we got something useful
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 If ErrorNumber <> 0 Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Error obtaining local machine SID - {0}", ErrorNumber), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error obtaining local machine SID - {0}", ErrorNumber), True, True)
                 Else
-                    cSPI.cSPILog.InsertMsg(String.Format("Local machine SID is: {0}", LocalSID), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Local machine SID is: {0}", LocalSID), True, True)
                 End If
             End If
         Catch Exception As Exception
             g_WPFThemes.DebugNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
         Return LocalSID
     End Function
@@ -2128,11 +2128,11 @@ Module SyncEndpointGlobals
     Private Sub ServiceSet_StatusCommand(ByVal CommandRequest As ZendaTec.CommandRequest, ByVal ComServiceId As System.Guid) Handles ServiceSet.StatusCommand
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_StatusCommand")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_StatusCommand")
         Catch Exception As Exception
-            SPI_AssertNotify(Exception)
+            MELRADEX_AssertNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
@@ -2140,17 +2140,17 @@ Module SyncEndpointGlobals
     Private Sub ServiceSet_StatusObjectChange(ByVal ObjectChange As ZendaTec.ObjectChange, ByVal ComServiceId As System.Guid) Handles ServiceSet.StatusObjectChange
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_StatusObjectChange")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_StatusObjectChange")
 
             If SyncEndpointWindow.ShutDown Then Exit Sub
 
             Dim ComServiceItem As ComServiceItem = ServiceSet.Item(ComServiceId)
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ComServiceId={0}, ReportingAgent={1}", ComServiceId.ToString, ComServiceItem.DisplayName) & vbCrLf & ObjectChange.ToString, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ComServiceId={0}, ReportingAgent={1}", ComServiceId.ToString, ComServiceItem.DisplayName) & vbCrLf & ObjectChange.ToString, True, True)
 
             ' Changes from any database other than the local one or the current master are
             ' ignored.
             If ObjectChange.DBGuid <> g_LocalDBGuid AndAlso ObjectChange.DBGuid <> g_RemoteDBGuid Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Ignoring object change from unknown DBGuid={0}", ObjectChange.DBGuid.ToString), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring object change from unknown DBGuid={0}", ObjectChange.DBGuid.ToString), True, True)
                 Exit Sub
             End If
 
@@ -2177,7 +2177,7 @@ Module SyncEndpointGlobals
             ' during a merge, the event is dropped rather than queued. On a thread that already
             ' owns the mutex the wait succeeds at once.
             If Not g_LockDBUpdates.WaitOne(15) Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Ignoring event because we are already busy initializing the database. ", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring event because we are already busy initializing the database. ", True, True)
                 Exit Sub
             End If
             'Release the mutex to prevent a deadlock that occurs when performing a daylight update
@@ -2188,9 +2188,9 @@ Module SyncEndpointGlobals
             Task.Factory.StartNew(Sub() ProcessRemoteObjectChange(ObjectChange, ComServiceId))
 
         Catch Exception As Exception
-            SPI_AssertNotify(Exception)
+            MELRADEX_AssertNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
@@ -2201,7 +2201,7 @@ Module SyncEndpointGlobals
     Private Sub ProcessRemoteObjectChange(ByVal ObjectChange As ZendaTec.ObjectChange, ByVal ComServiceId As Guid)
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ProcessRemoteObjectChange")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessRemoteObjectChange")
 
             'Prevent processing to the database while we process this event
             LockDBUpdates()
@@ -2220,7 +2220,7 @@ Module SyncEndpointGlobals
 
             'If the scheduler connection is not yet busy and a new object change comes in do the GetJobDefinitions
             If SchedItem Is Nothing Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Failed to find SchedulerServiceItem for {0}", ComServiceItem.DisplayName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find SchedulerServiceItem for {0}", ComServiceItem.DisplayName), True, True)
                 Exit Sub
             End If
 
@@ -2283,18 +2283,18 @@ Module SyncEndpointGlobals
             End With
 
         Catch Exception As Exception
-            SPI_AssertNotify(Exception)
+            MELRADEX_AssertNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
             g_LockDBUpdates.ReleaseMutex()
-            cSPI.ThreadRelease()
+            cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
     Private Sub ServiceSet_StatusPackages(ByVal StatusPackages() As ZendaTec.StatusPackage, ByVal ComServiceId As System.Guid) Handles ServiceSet.StatusPackages
         Dim RoutineEntryCnt As Integer
         Try
-            RoutineEntryCnt = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_StatusPackages")
+            RoutineEntryCnt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_StatusPackages")
 
             If SyncEndpointWindow.ShutDown Then Exit Sub
 
@@ -2302,10 +2302,10 @@ Module SyncEndpointGlobals
             ' Packages from any service other than the local one are ignored.
             If ComService IsNot ServiceSet.LocalServiceItem Then Exit Sub 'We are only interested in local jobs
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("StatusPackages received from {0}, Pkgs={1:n0}", ComService.ComServerName, StatusPackages.Length), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StatusPackages received from {0}, Pkgs={1:n0}", ComService.ComServerName, StatusPackages.Length), True, True)
                 For Each Pkg In StatusPackages
-                    cSPI.cSPILog.InsertMsg(Pkg.ToString, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(Pkg.ToString, True, True)
                 Next
             End If
 
@@ -2331,9 +2331,9 @@ Module SyncEndpointGlobals
             End SyncLock
 
         Catch Exception As Exception
-            SPI_AssertNotify(Exception)
+            MELRADEX_AssertNotify(Exception)
         Finally
-            cSPI.SPI_RoutinePop(RoutineEntryCnt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineEntryCnt)
         End Try
     End Sub
 
@@ -2354,7 +2354,7 @@ Module SyncEndpointGlobals
             ' Waits in half-second slices with a short sleep between them and never gives up, so
             ' the caller blocks for as long as another thread holds the lock.
             If g_LockDBUpdates.WaitOne(500) Then Exit Do
-            cSPI.SPI_Sleep(15)
+            cMELRADEX.MELRADEX_Sleep(15)
         Loop
     End Sub
 End Module

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports SPIDBLib4.SPIAdoNet
+Imports MELRADEXDBLib4.MELRADEXAdoNet
 Imports SyncDBLib.DBTables
 Imports System.IO
 
@@ -60,15 +60,15 @@ Class AppInitializeSyncFiles
         Dim ErrMessage As String = ""
 
         ' cSPI must exist first, because every later step logs or reports through it.
-        SPIMsgManager4.cSPI = New DorleTra.SPICommon("SureSync", DorleTra.SPICommon.ProductIds.SureSync,
-            SPIMsgManager4.SPI_ProductVersion(), SPIMsgManager4.SPI_AssemblyFileVersion, False, DorleTra.SPICommon.SPIProgramIds.SyncFiles)
+        MELRADEXMsgManager4.cMELRADEX = New DorleTra.MELRADEXCommon("SureSync", DorleTra.MELRADEXCommon.ProductIds.SureSync,
+            MELRADEXMsgManager4.MELRADEX_ProductVersion(), MELRADEXMsgManager4.MELRADEX_AssemblyFileVersion, False, DorleTra.MELRADEXCommon.MELRADEXProgramIds.SyncFiles)
         'MigratePro.exe can run SyncFiles64.exe.  If we detect that the SureSync64 service is not installed and MigratePro
         'is installed, then this is being run in MigratePro's sandbox.  It uses the same core tech as SureSync and expects
         'the same object model. It has a different logo and different service and product names.
-        If IO.File.Exists(SPIMsgManager4.AppPath & "MigratePro.exe") Then
+        If IO.File.Exists(MELRADEXMsgManager4.AppPath & "MigratePro.exe") Then
             ' Must change product to display MigratePro names and use MigratePro's logo in message boxes.
-            SPIMsgManager4.cSPI.ProductName = "MigratePro"
-            SPIMsgManager4.cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.MigratePro
+            MELRADEXMsgManager4.cMELRADEX.ProductName = "MigratePro"
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.MigratePro
         End If
 
         Dim abort As Boolean
@@ -77,31 +77,31 @@ Class AppInitializeSyncFiles
 
         Try
             ' bracket dumps of SPI_Trace messages and SPI_Assert stack dumps
-            SPIMsgManager4.cSPI.cSPILog.StartFileNameWithDate = False
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
             ' ExecId is not known yet, so tracing starts under the placeholder id 00000; the
             ' prefix is renamed once ExecId is read from the database.
-            SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = SPIMsgManager4.cSPI.ProductTracePrefix & " 00000 SyncFiles"
-            SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 2000)
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg("Wrap trace started. ", True, True)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = MELRADEXMsgManager4.cMELRADEX.ProductTracePrefix & " 00000 SyncFiles"
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 2000)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Wrap trace started. ", True, True)
 
             AppInit = False
-            nErrProc = SPIMsgManager4.cSPI.SPI_RoutinePush("AppInitializeSyncFiles.AppInit", DorleTra.SPICommon.SPITraceControl.Normal)
+            nErrProc = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("AppInitializeSyncFiles.AppInit", DorleTra.MELRADEXCommon.MELRADEXTraceControl.Normal)
             ' On False the rest is skipped and the failure block below runs with an empty
             ' ErrMessage, since ProcessCommandLine has already shown its errors.
             If ProcessCommandLine() = False Then Exit Try
 
             'SPI_Trace sets flag to disable direct execution of SPI_Trace commands within modules
-            SPIMsgManager4.SPI_MsgToken(-387161690195978674L, True)
+            MELRADEXMsgManager4.MELRADEX_MsgToken(-387161690195978674L, True)
 
             ' Now make the connection to the database (existing ODBC system DSN)
-            Globals.cAdoNet = New SPIDBLib4.SPIAdoNet(SPIMsgManager4.cSPI)
+            Globals.cAdoNet = New MELRADEXDBLib4.MELRADEXAdoNet(MELRADEXMsgManager4.cMELRADEX)
 
             Globals.cAdoNet.Register1 = m_paramReg1
             Globals.cAdoNet.Register2 = m_paramReg2
             Globals.cAdoNet.SaveConnectionInfo("", m_paramSQLFailServer, m_paramJetPath, m_paramSQLServer, m_paramSQLDB)
 
-            Globals.cSyncDBAccess = New SyncDBLib.SyncDBAccess(SPIMsgManager4.cSPI, Globals.cAdoNet)
-            Globals.cSyncCommon = New SyncCommonLib.SyncCommon(SPIMsgManager4.cSPI, False, Globals.cSyncDBAccess)
+            Globals.cSyncDBAccess = New SyncDBLib.SyncDBAccess(MELRADEXMsgManager4.cMELRADEX, Globals.cAdoNet)
+            Globals.cSyncCommon = New SyncCommonLib.SyncCommon(MELRADEXMsgManager4.cMELRADEX, False, Globals.cSyncDBAccess)
 
             ' Starts at -1; success at the end only requires SyncStatus to differ from ssError1.
             Globals.cSyncCommon.SyncStatus = -1
@@ -120,27 +120,27 @@ Class AppInitializeSyncFiles
 
             'Open the Communication Services Set object which is a collection
             'of the application level service objects implementing Listen services.
-            Globals.ServiceSet = New SPIComServiceSetLib.ComServiceSet(SPIMsgManager4.cSPI)
+            Globals.ServiceSet = New MELRADEXComServiceSetLib.ComServiceSet(MELRADEXMsgManager4.cMELRADEX)
 
             ' override the new job id with the original/generated One
             If m_paramJobId <> System.Guid.Empty Then Globals.ServiceSet.JobId = m_paramJobId
 
             ' Detail bits are built by OR starting from zero; each trace switch adds its bits.
-            Globals.ServiceSet.LogDetailLevel = SPIEnumLib.SPIEnums.LogDetailLevels.TraceNull
+            Globals.ServiceSet.LogDetailLevel = MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceNull
 
             If m_TraceJrnlSkipped Then
-                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceServicesJournal
+                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceServicesJournal
             End If
             If m_TraceMemory = True Then
-                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceMemory
+                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceMemory
             End If
             If m_TraceDetails Then
-                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceSvcRequestTypes _
-                    Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceSvcTransReqRep Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceSvcProgressMessages _
-                    Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceServicesJournal
+                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceSvcRequestTypes _
+                    Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceSvcTransReqRep Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceSvcProgressMessages _
+                    Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceServicesJournal
             End If
             ' Set the detail level in case we are executed as a process
-            SPIMsgManager4.cSPI.cSPILog.DetailLevel = CInt(Globals.ServiceSet.LogDetailLevel)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DetailLevel = CInt(Globals.ServiceSet.LogDetailLevel)
             ''18.1.0.4233, user feedback asked for way to force trace of io for one (maybe more) file
             ' ok to request Io for only one service ... also allow immed trace request Io for all services
             If m_TraceImmed Then
@@ -162,11 +162,11 @@ Class AppInitializeSyncFiles
             ' until the job config info has been read from the database.
 
             If Len(m_paramMonitor) > 0 Then
-                Globals.cProgress.InitializeJob(m_paramMonitor, SPIEnumLib.SPIEnums.SyncObjectTypes.stMonitor)
+                Globals.cProgress.InitializeJob(m_paramMonitor, MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor)
             ElseIf System.String.IsNullOrEmpty(m_paramSchedule) = False Then
-                Globals.cProgress.InitializeJob(m_paramSchedule, SPIEnumLib.SPIEnums.SyncObjectTypes.stSchedule)
+                Globals.cProgress.InitializeJob(m_paramSchedule, MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stSchedule)
             Else
-                Globals.cProgress.InitializeJob(m_paramRelation, SPIEnumLib.SPIEnums.SyncObjectTypes.stRelation)
+                Globals.cProgress.InitializeJob(m_paramRelation, MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stRelation)
             End If
             ' Only a dry run (/XP) sets this; preview-invokes-run does not.
             If Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smDryRun Then
@@ -174,16 +174,16 @@ Class AppInitializeSyncFiles
             End If
 
             Dim paramRetPath As String = ""
-            Dim SyncUtil As New SyncUtilLib.SPISyncUtil(SPIMsgManager4.cSPI)
+            Dim SyncUtil As New SyncUtilLib.MELRADEXSyncUtil(MELRADEXMsgManager4.cMELRADEX)
             Dim nStatus As Integer = SyncUtil.ValidateDB(paramRetPath, m_paramJetPath, m_paramSQLServer, m_paramSQLFailServer, m_paramSQLDB,
-                m_paramReg1, m_paramReg2, "", 0, SyncUtilLib.SPISyncUtil.PromptOptions.poInvalidDBNoPrompt)
+                m_paramReg1, m_paramReg2, "", 0, SyncUtilLib.MELRADEXSyncUtil.PromptOptions.poInvalidDBNoPrompt)
             ' Disposed before the status test so it is released on both paths.
             SyncUtil.Dispose()
             ' Any nonzero status fails the start. For example, status 3 appends "Error=3, " and
             ' paramRetPath after message 2827.
             If nStatus Then
-                SPIMsgManager4.cSPI.SPI_ErrClear()
-                ErrMessage = String.Format(SPIMsgManager4.SPI_Msg(2827) & "Error={1}, {2}", SPIMsgManager4.cSPI.ProductName, nStatus, paramRetPath)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
+                ErrMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827) & "Error={1}, {2}", MELRADEXMsgManager4.cMELRADEX.ProductName, nStatus, paramRetPath)
                 Exit Try
             End If
 
@@ -202,23 +202,23 @@ Class AppInitializeSyncFiles
             Globals.PerfLimitBytesSec = Globals.cSyncDBAccess.ControlValueGet("PerfLimitBytesSec", Globals.PerfLimitBytesSec)
             Globals.g_MinTimeToReportPathLoss = Globals.cSyncDBAccess.ControlValueGet("MinTimeToReportPathLoss", Globals.g_MinTimeToReportPathLoss)
             Dim TraceFolder As String
-            TraceFolder = Globals.cSyncDBAccess.ControlValueGet("TraceFolder", SPIMsgManager4.cSPI.SharedDataFolderForProductVersion & "Traces\")
+            TraceFolder = Globals.cSyncDBAccess.ControlValueGet("TraceFolder", MELRADEXMsgManager4.cMELRADEX.SharedDataFolderForProductVersion & "Traces\")
             ' The trace folder moves to TraceFolder when none is set, when it is the bare root
             ' "\", or when /P was not given and it differs. A valid /P folder is kept; an invalid
             ' /P left the folder empty, so it is replaced here too.
-            If Len(SPIMsgManager4.cSPI.cSPILog.LogFolder) = 0 OrElse
-              (m_LogFolderParam = False AndAlso SPIMsgManager4.cSPI.cSPILog.LogFolder <> TraceFolder) OrElse
-              SPIMsgManager4.cSPI.cSPILog.LogFolder = "\" Then
+            If Len(MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder) = 0 OrElse
+              (m_LogFolderParam = False AndAlso MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder <> TraceFolder) OrElse
+              MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder = "\" Then
                 ' An open log is stopped and restarted so later output goes to the new folder; the
                 ' inserted message records the folder it left.
-                If SPIMsgManager4.cSPI.cSPILog.LogIsOpen Then
-                    Dim priorLogFolder As String = SPIMsgManager4.cSPI.cSPILog.LogFolder
-                    SPIMsgManager4.cSPI.cSPILog.LogStop()
-                    SPIMsgManager4.cSPI.cSPILog.LogFolder = TraceFolder
-                    SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 0)
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg("Trace restarted because location changed from path=" & priorLogFolder, True, True)
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsOpen Then
+                    Dim priorLogFolder As String = MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder = TraceFolder
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Trace restarted because location changed from path=" & priorLogFolder, True, True)
                 Else
-                    SPIMsgManager4.cSPI.cSPILog.LogFolder = TraceFolder
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder = TraceFolder
                 End If
             End If
 
@@ -227,11 +227,11 @@ Class AppInitializeSyncFiles
             'This is a copy of the InitializeRun stuff
             If m_TraceImmed Then
                 If m_TraceJob = ZendaTec.RequestTrace.RequestTypes.RtypeWrap Then
-                    SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 1000)
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
                 ElseIf m_TraceJob = ZendaTec.RequestTrace.RequestTypes.RtypeImmed Then
-                    SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 0)
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                 End If
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("Immediate trace start requested. ", True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Immediate trace start requested. ", True, True)
             End If
             ' Only when no /T switch chose a job trace do the FileSyncTrace and TraceWrap control
             ' values pick one. This runs after the immediate-start block above, so a trace chosen
@@ -250,11 +250,11 @@ Class AppInitializeSyncFiles
                 End If
             End If
 
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg("Command line: " & Command(), True, True)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Command line: " & Command(), True, True)
             If Globals.cAdoNet.IsJet Then
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("Jet Database with JetPath=" & Globals.cAdoNet.JetPath, True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Jet Database with JetPath=" & Globals.cAdoNet.JetPath, True, True)
             Else
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("SQL Database with SQLDBName=" & Globals.cAdoNet.SQLDBName _
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("SQL Database with SQLDBName=" & Globals.cAdoNet.SQLDBName _
                     & ", SQLServerName=" & Globals.cAdoNet.SQLServerName _
                     & ", IsSqlServer2005=" & Globals.cAdoNet.IsSqlServer2005, True, True)
             End If
@@ -264,7 +264,7 @@ Class AppInitializeSyncFiles
             'and Volume objects representing the volumes for each server
             ' Use the database mode to set the xxxServiceSet.LocalServerId read from the control table
             ' prior to calling ServerSet.InitializeFromDatabase()
-            Globals.ServerSet = New QuaroTo.SPIServerSet(SPIMsgManager4.cSPI, Globals.ServiceSet, Globals.cAdoNet)
+            Globals.ServerSet = New QuaroTo.MELRADEXServerSet(MELRADEXMsgManager4.cMELRADEX, Globals.ServiceSet, Globals.cAdoNet)
 
             ' Must run before SetLocalStatusService and the LocalServer test, which need the local
             ' server read from the database.
@@ -279,22 +279,22 @@ Class AppInitializeSyncFiles
             ' MakeJobBusy uses LocalServer.ServerId, so a machine missing from the server set
             ' fails here, showing its display name.
             If Globals.ServerSet.LocalServer Is Nothing Then
-                Throw New ApplicationException(String.Format(SPIMsgManager4.SPI_Msg(6663), DorleTra.MachineName.LocalMachine.DisplayName))
+                Throw New ApplicationException(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(6663), DorleTra.MachineName.LocalMachine.DisplayName))
             End If
 
             'Runs a whole license audit on all installed SPI product licenses. Get # of SPI servers and seats for SyncFiles
             ' The cSPILic keeps the results as internal properties for later use.
-            Globals.cSyncLicense = New SyncLicenseLib.SyncLicense(SPIMsgManager4.cSPI, Globals.cSyncCommon, Globals.ServiceSet, Globals.ServerSet, Nothing)
+            Globals.cSyncLicense = New SyncLicenseLib.SyncLicense(MELRADEXMsgManager4.cMELRADEX, Globals.cSyncCommon, Globals.ServiceSet, Globals.ServerSet, Nothing)
             Globals.cSyncLicense.LoadLicenses(Globals.cAdoNet.JetPath, Globals.cAdoNet.SQLServerName, Globals.cAdoNet.SQLFailoverPartner, Globals.cAdoNet.SQLDBName, Globals.cAdoNet.Register1, Globals.cAdoNet.Register2)
 
             ' Update th JOB xref and start a JOB INIT task
 
-            Globals.cProgress.StartInitTask(SPIMsgManager4.SPI_Msg(658), True, True)
+            Globals.cProgress.StartInitTask(MELRADEXMsgManager4.MELRADEX_Msg(658), True, True)
 
             'interface to the COM+ queue service
             ' Enable computer-level Queuing Features
             GC.AddMemoryPressure(40 * 1024 * 1024)   ' tell garbage collector that we are using a lot of memory
-            Globals.cQueueMgr = New SyncQMgrLib.TaskQueueManager(SPIMsgManager4.cSPI, Globals.ServiceSet, True)
+            Globals.cQueueMgr = New SyncQMgrLib.TaskQueueManager(MELRADEXMsgManager4.cMELRADEX, Globals.ServiceSet, True)
 
             ' should we do delta processing or not? if installation/machine specific option is not turned off
             'defined by DB control value DeltaOption
@@ -306,21 +306,21 @@ Class AppInitializeSyncFiles
             ' read in all previous history for the job
             Globals.cSyncCommon.ExecId = Globals.GetNewControlNum("ExecId", 1)
             ' We want this name to be the same as the Service Set's JobDisplayId
-            Globals.ServiceSet.JobDisplayId = String.Format(SPIMsgManager4.cSPI.ProductTracePrefix & " {0:00000}", Globals.cSyncCommon.ExecId)
+            Globals.ServiceSet.JobDisplayId = String.Format(MELRADEXMsgManager4.cMELRADEX.ProductTracePrefix & " {0:00000}", Globals.cSyncCommon.ExecId)
             ' ExecId is only known now, so the trace prefix changes from the placeholder to the
             ' real id. Example: ExecId 42 gives JobDisplayId "<trace prefix> 00042" and the prefix
             ' "<trace prefix> 00042 SyncFiles".
-            SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = Globals.ServiceSet.JobDisplayId & " SyncFiles"
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = Globals.ServiceSet.JobDisplayId & " SyncFiles"
             ' dump the tracewrap entries collected after the Init routine, 
             ' because of the limit in the size of the cSPILog.LogBuffer
-            If m_TraceJob = ZendaTec.RequestTrace.RequestTypes.RtypeImmed Then SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace(True)
+            If m_TraceJob = ZendaTec.RequestTrace.RequestTypes.RtypeImmed Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace(True)
 
             ' Initialize the Trace flags for service start fro scheduled jobs
-            Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or SPIMsgManager4.cSPI.cSPILog.DetailLevel
+            Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DetailLevel
             If m_TraceMemory = True Then
-                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or SPIEnumLib.SPIEnums.LogDetailLevels.TraceMemory
+                Globals.ServiceSet.LogDetailLevel = Globals.ServiceSet.LogDetailLevel Or MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TraceMemory
             End If
-            SPIMsgManager4.cSPI.cSPILog.DetailLevel = CInt(Globals.ServiceSet.LogDetailLevel)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DetailLevel = CInt(Globals.ServiceSet.LogDetailLevel)
 
             ' Copied whether or not /TN was given; this is the only place TraceStatusServices is
             ' set.
@@ -331,7 +331,7 @@ Class AppInitializeSyncFiles
             Globals.ServiceSet.TraceStatusServices = m_TraceStatusServices
 
             ' Connect to self to transfer trace settings
-            Dim connectException As DorleTra.SPIException = Nothing
+            Dim connectException As DorleTra.MELRADEXException = Nothing
             ' Connecting to this process's own service carries the trace settings above, so they
             ' must be set first.
             If Globals.ServiceSet.LocalServiceItem.FileIOConnectToService(connectException) = False Then _
@@ -369,7 +369,7 @@ Class AppInitializeSyncFiles
 
             ' Update the JOB xref and complete the JOB INIT task
             ' Check to see if total relation initialization took too long and issue alert if necessary
-            Globals.cProgress.StartInitTask(SPIMsgManager4.SPI_Msg(658), True, True)
+            Globals.cProgress.StartInitTask(MELRADEXMsgManager4.MELRADEX_Msg(658), True, True)
 
             ' Initialize an object of class SyncDirObj for each directory defined in the relation
             ' which is linked to the directory tree created by the service GetFlatNode() object methods.
@@ -381,31 +381,31 @@ Class AppInitializeSyncFiles
             Dim bSaveExecId As Boolean
             ' Only relations pass the lock stream from MakeJobBusy; schedules and watch jobs pass
             ' Nothing.
-            If Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stRelation Then
+            If Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stRelation Then
                 ' For standalone relations (stRelations), the relation's lock stream is passed in
                 If Globals.JobSet.InitializeRelSet(Globals.StandAloneRelId, True, bSaveExecId, m_LockStream) = False Then
-                    ErrMessage = String.Format(SPIMsgManager4.SPI_Msg(4693), Globals.SyncObjTypeName)
+                    ErrMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4693), Globals.SyncObjTypeName)
                     Exit Try
                 End If
             ElseIf Globals.JobSet.InitializeRelSet(Globals.cSyncCommon.ScheduleId, _
-                    Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stMonitor, _
+                    Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor, _
                     bSaveExecId, Nothing) = False Then
                 ' A FileStream object is not passed in for schedules and monitors
-                ErrMessage = String.Format(SPIMsgManager4.SPI_Msg(4693), Globals.SyncObjTypeName)
+                ErrMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4693), Globals.SyncObjTypeName)
                 Exit Try
             End If
             Globals.SaveHistoryTables(False, True, 0)
 
             ' Now make sure we have the license needed to run a monitor job.
-            If Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stMonitor AndAlso _
-                SPIMsgManager4.cSPI.ProductCategory <> DorleTra.SPICommon.ProductCategories.Services Then
+            If Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor AndAlso _
+                MELRADEXMsgManager4.cMELRADEX.ProductCategory <> DorleTra.MELRADEXCommon.ProductCategories.Services Then
                 ' watch job requires a FSW public or premium license
-                Dim licSummary As SPILicenseLib4.SPILicense.SPI_LicenseSummary
-                licSummary = Globals.cSyncLicense.cSPILicense.LicenseSummary( _
-                  DorleTra.SPICommon.ProductIds.FileSystemWatcher)
+                Dim licSummary As MELRADEXLicenseLib4.MELRADEXLicense.MELRADEX_LicenseSummary
+                licSummary = Globals.cSyncLicense.cMELRADEXLicense.LicenseSummary( _
+                  DorleTra.MELRADEXCommon.ProductIds.FileSystemWatcher)
                 If licSummary.Servers + licSummary.Workstations = 0 Then
-                    ErrMessage = String.Format(SPIMsgManager4.SPI_Msg(4694), Globals.SyncObjTypeName) _
-                        & SPIMsgManager4.SPI_Msg(4695)
+                    ErrMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4694), Globals.SyncObjTypeName) _
+                        & MELRADEXMsgManager4.MELRADEX_Msg(4695)
                     Exit Try
                 End If
                 licSummary = Nothing
@@ -414,16 +414,16 @@ Class AppInitializeSyncFiles
             ' Set the JobXref's appropriate flag to start immediate traces...the task is already executing
             ' Start the Immediate request tracing trace if requested and not canceling job
             ' This will start tracing for processing the config file
-            If bSaveExecId = False AndAlso SPIMsgManager4.cSPI.cSPILog.LogIsOpen = False _
+            If bSaveExecId = False AndAlso MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsOpen = False _
                 AndAlso m_TraceJob <> ZendaTec.RequestTrace.RequestTypes.RtypeWrap Then
-                SPIMsgManager4.cSPI.cSPILog.LogStop()
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
             End If
 
             ' determine if status update timer is needed 
             Globals.cProgress.CheckIfStatusTimerIsNeeded()
             ' SyncWatch should have been cancelled by JobSet object if connection could not be made.
             If Globals.IsJobCanceling(SyncCommonLib.SyncCommon.SyncStsTypes.ssCancel) Then
-                ErrMessage = String.Format(SPIMsgManager4.SPI_Msg(5662), Globals.SyncObjTypeName)
+                ErrMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(5662), Globals.SyncObjTypeName)
                 Exit Try
             End If
             ' ReDim takes the upper bound, so MaxPaths = 3 gives four entries, indexes 0 to 3.
@@ -439,12 +439,12 @@ Class AppInitializeSyncFiles
         Catch ex As Exception
             ' The exception flag is set in the error trap of the SPI_RoutinePop function
             ' No assert dump file is created.
-            SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
             ' Pending wrap messages are written only when logging is active but no log file is
             ' open.
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive = True AndAlso SPIMsgManager4.cSPI.cSPILog.LogIsOpen = False Then
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive = True AndAlso MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsOpen = False Then
                 ' dump pending wrap msgs
-                SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace(True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace(True)
             End If
         End Try
 
@@ -468,7 +468,7 @@ Class AppInitializeSyncFiles
                     If Globals.cProgress IsNot Nothing Then
                         Globals.cProgress.SetLocalStatusService()
                     End If
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg("SyncFiles failed to initialize. ", True, True)
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("SyncFiles failed to initialize. ", True, True)
 
                     ' Without a JobSet there is no job to cancel, so only the warning event is
                     ' written; dry runs use their own message.
@@ -477,32 +477,32 @@ Class AppInitializeSyncFiles
                         If Globals.cProgress IsNot Nothing Then
                             ' Log NT event for starting Relation/Schedule/Monitor
                             If Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smDryRun Then
-                                Globals.cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.Warning,
-                                    DorleTra.SPICommon.EventCategory.JobStart,
-                                    String.Format(SPIMsgManager4.SPI_Msg(4696) _
-                                    & SPIMsgManager4.SPI_Msg(4697),
+                                Globals.cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Warning,
+                                    DorleTra.MELRADEXCommon.EventCategory.JobStart,
+                                    String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4696) _
+                                    & MELRADEXMsgManager4.MELRADEX_Msg(4697),
                                     Globals.cProgress.JobName,
                                     Environment.UserDomainName & "\" & Environment.UserName,
                                     DorleTra.MachineName.LocalMachine.ComputerName,
-                                    CStr(SPIEnumLib.WinAPIs.GetCurrentProcessId()),
-                                    SPIMsgManager4.SPI_ProductVersion() & "." & FileVersionInfo.GetVersionInfo( _
+                                    CStr(MELRADEXEnumLib.WinAPIs.GetCurrentProcessId()),
+                                    MELRADEXMsgManager4.MELRADEX_ProductVersion() & "." & FileVersionInfo.GetVersionInfo( _
                                     Reflection.Assembly.GetExecutingAssembly.Location).FileBuildPart),
                                     #12/30/1899#, "", True, "", False, 0L, 0.0, -1, False, True, -1, -1, 0, "",
-                                    SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.None)
+                                    MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.None)
                             Else
-                                Globals.cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.Warning,
-                                    DorleTra.SPICommon.EventCategory.JobStart,
-                                    String.Format(SPIMsgManager4.SPI_Msg(4698) _
-                                    & SPIMsgManager4.SPI_Msg(4699),
+                                Globals.cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Warning,
+                                    DorleTra.MELRADEXCommon.EventCategory.JobStart,
+                                    String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4698) _
+                                    & MELRADEXMsgManager4.MELRADEX_Msg(4699),
                                     Globals.SyncObjTypeName,
                                     Globals.cProgress.JobName,
                                     Environment.UserDomainName & "\" & Environment.UserName,
                                     DorleTra.MachineName.LocalMachine.ComputerName,
-                                    CStr(SPIEnumLib.WinAPIs.GetCurrentProcessId()),
-                                    SPIMsgManager4.SPI_ProductVersion() & "." & FileVersionInfo.GetVersionInfo( _
+                                    CStr(MELRADEXEnumLib.WinAPIs.GetCurrentProcessId()),
+                                    MELRADEXMsgManager4.MELRADEX_ProductVersion() & "." & FileVersionInfo.GetVersionInfo( _
                                     Reflection.Assembly.GetExecutingAssembly.Location).FileBuildPart),
                                     #12/30/1899#, "", True, "", False, 0L, 0.0, -1, False, True, -1, -1, 0, "",
-                                    SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.None)
+                                    MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.None)
                             End If
                         End If
 
@@ -520,16 +520,16 @@ Class AppInitializeSyncFiles
                         ' then only the completion is recorded.
                         If Len(ErrMessage) > 0 Then
                             ' failed status in history entry
-                            SPIMsgManager4.cSPI.SPI_ErrClear()
+                            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
                             ' Log NT event for EndOfJob
-                            Globals.cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.Error,
-                                DorleTra.SPICommon.EventCategory.JobRun, ErrMessage,
+                            Globals.cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Error,
+                                DorleTra.MELRADEXCommon.EventCategory.JobRun, ErrMessage,
                                 #12/30/1899#, "", False, "", False, 0L, 0.0, -1, False, False, -1, -1, 0, "",
-                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.JobErrors)
+                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.JobErrors)
                             Globals.cProgress.JobCompleted(#12/30/1899#, ErrMessage)
                             ' The message box appears only when /Q was not given.
-                            If SPIMsgManager4.cSPI.NoUserInterface = False Then
-                                SPIMsgManager4.cSPI.SPIMsgBox(ErrMessage, MsgBoxStyle.Exclamation, "", MsgBoxResult.Cancel)
+                            If MELRADEXMsgManager4.cMELRADEX.NoUserInterface = False Then
+                                MELRADEXMsgManager4.cMELRADEX.MELRADEXMsgBox(ErrMessage, MsgBoxStyle.Exclamation, "", MsgBoxResult.Cancel)
                             End If
                         Else
                             Globals.cProgress.JobCompleted(#12/30/1899#, "")
@@ -542,11 +542,11 @@ Class AppInitializeSyncFiles
                                 ' it needed to be done before any json msgs get sent by task destructors.
                                 SyncFiles.SyncCloseJob()
                             Catch ex As Exception
-                                SPIMsgManager4.cSPI.SPI_DebugNotify(ex, "", MsgBoxStyle.Critical)
+                                MELRADEXMsgManager4.cMELRADEX.MELRADEX_DebugNotify(ex, "", MsgBoxStyle.Critical)
                             End Try
                         Else
                             ' set the terminate flag
-                            SPIMsgManager4.cSPI.SPI_TerminateProgram = True
+                            MELRADEXMsgManager4.cMELRADEX.MELRADEX_TerminateProgram = True
 
                             ' If we failed to laod more than xref values 
                             If Globals.cQueueMgr Is Nothing = False Then
@@ -560,13 +560,13 @@ Class AppInitializeSyncFiles
 
                             If IsNothing(Globals.ServerSet) = False Then
                                 'clean up the network connects
-                                For Each SPIServerItem As QuaroTo.SPIServerItem In Globals.ServerSet.Servers
-                                    If IsNothing(SPIServerItem.Volumes) = False Then
+                                For Each MELRADEXServerItem As QuaroTo.MELRADEXServerItem In Globals.ServerSet.Servers
+                                    If IsNothing(MELRADEXServerItem.Volumes) = False Then
                                         ' Each server's volume set is disposed before the
                                         ' ServerSet itself.
-                                        CType(SPIServerItem.Volumes, VolumeSet).Dispose()
+                                        CType(MELRADEXServerItem.Volumes, VolumeSet).Dispose()
                                     End If
-                                    SPIServerItem = Nothing
+                                    MELRADEXServerItem = Nothing
                                 Next
 
                                 Globals.ServerSet.Dispose()
@@ -577,7 +577,7 @@ Class AppInitializeSyncFiles
                                 Globals.cAdoNet.CloseDB(False)
                                 Globals.cAdoNet = Nothing
                             End If
-                            SPIMsgManager4.cSPI.cSPILog.LogStop()
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
 
                         End If
                     End If
@@ -591,12 +591,12 @@ Class AppInitializeSyncFiles
                 End If
 
             Catch ex As Exception
-                SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
-                SPIMsgManager4.cSPI.cSPILog.DumpWrapTrace(False)
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
             Finally
                 ' Pairs with the push near the start of the first Try so the routine stack stays
                 ' balanced.
-                SPIMsgManager4.cSPI.SPI_RoutinePop(nErrProc)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(nErrProc)
 
             End Try
 
@@ -620,7 +620,7 @@ Class AppInitializeSyncFiles
         Try
             'Automatically inserted entry tracking code
 
-            nErrProc = SPIMsgManager4.cSPI.SPI_RoutinePush("AppInitializeSyncFiles.ProcessCommandLine", DorleTra.SPICommon.SPITraceControl.Normal)
+            nErrProc = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("AppInitializeSyncFiles.ProcessCommandLine", DorleTra.MELRADEXCommon.MELRADEXTraceControl.Normal)
 
             sCommand = Command()
 
@@ -631,7 +631,7 @@ Class AppInitializeSyncFiles
                 ' Tokens are split at spaces. The first two characters, upper-cased, are the
                 ' switch, and the rest of the token is its parameter. Example: "/tw" gives switch
                 ' "/T" and parameter "w"; "/RDaily" gives "/R" and "Daily".
-                TempSSwitch = SPIMsgManager4.cSPI.SPI_ParseDelimitedString(sCommand, " ")
+                TempSSwitch = MELRADEXMsgManager4.cMELRADEX.MELRADEX_ParseDelimitedString(sCommand, " ")
                 sSwitch = Trim(TempSSwitch)
 
                 ' Consecutive spaces give empty tokens, which are skipped.
@@ -643,49 +643,49 @@ Class AppInitializeSyncFiles
 
                 If Len(sSwitch) > 2 Then
                     TempSParam = Mid$(sSwitch, 3)
-                    sParam = Trim(SPIMsgManager4.cSPI.SPI_ParseDelimitedString(TempSParam, " "))
+                    sParam = Trim(MELRADEXMsgManager4.cMELRADEX.MELRADEX_ParseDelimitedString(TempSParam, " "))
                 Else
                     sParam = ""
                 End If
 
                 Select Case TempSSwitch
                     Case "/?"
-                        SPIMsgManager4.cSPI.NoUserInterface = False
+                        MELRADEXMsgManager4.cMELRADEX.NoUserInterface = False
 
                         ' IsMsg need this block for online help msgs
-                        objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2810), SPIMsgManager4.cSPI.SPI_ProgramName)
+                        objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2810), MELRADEXMsgManager4.cMELRADEX.MELRADEX_ProgramName)
                         objErrMsg.Append(vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2831))
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2811))
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2812))
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2813))
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2814))
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2831))
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2811))
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2812))
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2813))
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2814))
                         objErrMsg.Append(vbCrLf)
                         objErrMsg.Append(vbCrLf)
-                        objErrMsg.Append("/?" & vbTab & SPIMsgManager4.SPI_Msg(2815) & vbCrLf)
-                        objErrMsg.Append(vbTab & SPIMsgManager4.SPI_Msg(3425) & vbCrLf)
-                        objErrMsg.Append("/Q" & vbTab & SPIMsgManager4.SPI_Msg(3491) & vbCrLf)
-                        objErrMsg.Append("/T" & vbTab & SPIMsgManager4.SPI_Msg(3426) & vbCrLf)
+                        objErrMsg.Append("/?" & vbTab & MELRADEXMsgManager4.MELRADEX_Msg(2815) & vbCrLf)
+                        objErrMsg.Append(vbTab & MELRADEXMsgManager4.MELRADEX_Msg(3425) & vbCrLf)
+                        objErrMsg.Append("/Q" & vbTab & MELRADEXMsgManager4.MELRADEX_Msg(3491) & vbCrLf)
+                        objErrMsg.Append("/T" & vbTab & MELRADEXMsgManager4.MELRADEX_Msg(3426) & vbCrLf)
                         objErrMsg.Append("/TA" & vbTab & "Trace all communication services for Job Package. " & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(5663))
-                        objErrMsg.Append(vbTab & SPIMsgManager4.SPI_Msg(2822))
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(5663))
+                        objErrMsg.Append(vbTab & MELRADEXMsgManager4.MELRADEX_Msg(2822))
                         objErrMsg.Append(vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2829) & vbCrLf)
-                        objErrMsg.Append(vbTab & SPIMsgManager4.SPI_Msg(3430) & vbCrLf)
-                        objErrMsg.Append(vbTab & SPIMsgManager4.SPI_Msg(3431) & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(2830) & vbCrLf)
-                        objErrMsg.Append(vbTab & SPIMsgManager4.SPI_Msg(3431) & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(4445) & vbCrLf)
-                        objErrMsg.Append(vbTab & SPIMsgManager4.SPI_Msg(2837) & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(6318) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2829) & vbCrLf)
+                        objErrMsg.Append(vbTab & MELRADEXMsgManager4.MELRADEX_Msg(3430) & vbCrLf)
+                        objErrMsg.Append(vbTab & MELRADEXMsgManager4.MELRADEX_Msg(3431) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2830) & vbCrLf)
+                        objErrMsg.Append(vbTab & MELRADEXMsgManager4.MELRADEX_Msg(3431) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(4445) & vbCrLf)
+                        objErrMsg.Append(vbTab & MELRADEXMsgManager4.MELRADEX_Msg(2837) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(6318) & vbCrLf)
                         objErrMsg.Append(vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(4700) & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(3558) & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(4701) & vbCrLf)
-                        objErrMsg.Append(SPIMsgManager4.SPI_Msg(6130) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(4700) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(3558) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(4701) & vbCrLf)
+                        objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(6130) & vbCrLf)
                         objErrMsg.Append(vbCrLf)
 
-                        SPIMsgManager4.cSPI.SPIMsgBox(objErrMsg.ToString, MsgBoxStyle.OkOnly, "", MsgBoxResult.Cancel)
+                        MELRADEXMsgManager4.cMELRADEX.MELRADEXMsgBox(objErrMsg.ToString, MsgBoxStyle.OkOnly, "", MsgBoxResult.Cancel)
                         ' Leaves with the default False, so the job is not started after the help
                         ' is shown.
                         Exit Try
@@ -693,9 +693,9 @@ Class AppInitializeSyncFiles
                         ' /Q and /F take no parameter; anything after them is reported as an
                         ' error.
                         If Len(sParam) = 0 Then
-                            SPIMsgManager4.cSPI.NoUserInterface = True
+                            MELRADEXMsgManager4.cMELRADEX.NoUserInterface = True
                         Else
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2825), TempSSwitch, sParam)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2825), TempSSwitch, sParam)
                             objErrMsg.Append(vbCrLf)
                         End If
 
@@ -704,7 +704,7 @@ Class AppInitializeSyncFiles
                         If Len(sParam) = 0 Then
                             Globals.optForceFullScan = True
                         ElseIf Len(sParam) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2825), TempSSwitch, sParam)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2825), TempSSwitch, sParam)
                             objErrMsg.Append(vbCrLf)
                         End If
 
@@ -756,52 +756,52 @@ Class AppInitializeSyncFiles
                             Case "M"
                                 'For this to work, SPITrace must be set by Launch Service to trace all services
                                 m_TraceMemory = True
-                                SPIMsgManager4.cSPI.cSPILog.MemoryStatsStart()
+                                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                             Case "N"
                                 ' /TN makes AppInit push the I/O and journal trace settings to
                                 ' ServiceSet early and restart the log in the /T mode at once.
                                 m_TraceImmed = True
                             Case Else
-                                objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2825), TempSSwitch, sParam)
+                                objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2825), TempSSwitch, sParam)
                                 objErrMsg.Append(vbCrLf)
                         End Select
 
                     Case "/P"
                         ' override the suresync.ini definition of log folder
                         m_LogFolderParam = True
-                        SPIMsgManager4.cSPI.cSPILog.LogFolder = sParam
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder = sParam
                         ' A missing folder is reported and the log folder emptied; AppInit then
                         ' replaces the empty folder with TraceFolder.
-                        If Directory.Exists(SPIMsgManager4.cSPI.cSPILog.LogFolder) = False Then
-                            SPIMsgManager4.cSPI.SPI_ErrClear()
-                            SPIMsgManager4.cSPI.SPI_DebugNotify(
-                                String.Format(SPIMsgManager4.SPI_Msg(3706), sParam) & vbCrLf _
+                        If Directory.Exists(MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder) = False Then
+                            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
+                            MELRADEXMsgManager4.cMELRADEX.MELRADEX_DebugNotify(
+                                String.Format(MELRADEXMsgManager4.MELRADEX_Msg(3706), sParam) & vbCrLf _
                                 , MsgBoxStyle.Information, True)
                             ' empty string log folder signals wrap msg file to use My Documents intead
-                            SPIMsgManager4.cSPI.cSPILog.LogFolder = ""
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFolder = ""
                         End If
 
                     Case "/J"
                         ' /J and /D exclude each other; a repeat of either, or one after the
                         ' other, is an error. /D also needs a name.
                         If Len(m_paramJetPath) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         ElseIf Len(m_paramSQLDB) > 0 Then
-                            objErrMsg.Append(SPIMsgManager4.SPI_Msg(2839) & vbCrLf)
+                            objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2839) & vbCrLf)
                         Else
                             m_paramJetPath = sParam
                         End If
 
                     Case "/D"
                         If Len(m_paramSQLDB) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         ElseIf Len(m_paramJetPath) > 0 Then
-                            objErrMsg.Append(SPIMsgManager4.SPI_Msg(2839) & vbCrLf)
+                            objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2839) & vbCrLf)
                         Else
                             If Len(sParam) = 0 Then
-                                objErrMsg.Append(SPIMsgManager4.SPI_Msg(2840) & vbCrLf)
+                                objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(2840) & vbCrLf)
                             Else
                                 m_paramSQLDB = sParam
                             End If
@@ -809,7 +809,7 @@ Class AppInitializeSyncFiles
 
                     Case "/I"
                         If Len(m_paramSQLServer) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         Else
                             m_paramSQLServer = sParam
@@ -817,7 +817,7 @@ Class AppInitializeSyncFiles
 
                     Case "/H" 'Always SQLServer Option
                         If Len(m_paramSQLFailServer) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         Else
                             m_paramSQLFailServer = sParam
@@ -826,37 +826,37 @@ Class AppInitializeSyncFiles
                     Case "/R"
                         ' Only one of /R, /S and /M may be given, and each only once.
                         If Len(m_paramRelation) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         ElseIf (Len(m_paramSchedule) > 0) Or (Len(m_paramMonitor) > 0) Then
-                            objErrMsg.Append(SPIMsgManager4.SPI_Msg(3352) & vbCrLf)
+                            objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(3352) & vbCrLf)
                         Else
                             m_paramRelation = sParam
                         End If
 
                     Case "/S"
                         If Len(m_paramSchedule) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         ElseIf (Len(m_paramRelation) > 0) Or (Len(m_paramMonitor) > 0) Then
-                            objErrMsg.Append(SPIMsgManager4.SPI_Msg(3352) & vbCrLf)
+                            objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(3352) & vbCrLf)
                         Else
                             m_paramSchedule = sParam
                         End If
 
                     Case "/M"
                         If Len(m_paramMonitor) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         ElseIf (Len(m_paramRelation) > 0) Or (Len(m_paramSchedule) > 0) Then
-                            objErrMsg.Append(SPIMsgManager4.SPI_Msg(3352) & vbCrLf)
+                            objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(3352) & vbCrLf)
                         Else
                             m_paramMonitor = sParam
                         End If
 
                     Case "/C"
                         If Len(Globals.ClientComputer) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         Else
                             Globals.ClientComputer = sParam
@@ -864,7 +864,7 @@ Class AppInitializeSyncFiles
 
                     Case "/U"
                         If Len(Globals.UserId) > 0 Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         Else
                             Globals.UserId = sParam
@@ -877,13 +877,13 @@ Class AppInitializeSyncFiles
                                 Globals.g_PreviewJobId = New Guid(sParam.Substring(1))
                                 Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smDryRun
                             Catch ex As Exception
-                                objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(4702), sParam)
+                                objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(4702), sParam)
                                 objErrMsg.Append(vbCrLf)
                             End Try
                         ElseIf sParam.ToUpperInvariant() = "T" Then
                             Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smPreviewInvokesRun
                         Else
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2841), sSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2841), sSwitch)
                             objErrMsg.Append(vbCrLf)
                         End If
 
@@ -895,13 +895,13 @@ Class AppInitializeSyncFiles
                         ' The job id may be given once; a value Guid cannot parse is reported
                         ' rather than thrown.
                         If m_paramJobId <> System.Guid.Empty Then
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2838), TempSSwitch)
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2838), TempSSwitch)
                             objErrMsg.Append(vbCrLf)
                         Else
                             Try
                                 m_paramJobId = New Guid(sParam)
                             Catch ex As Exception
-                                objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(4703), sParam)
+                                objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(4703), sParam)
                                 objErrMsg.Append(vbCrLf)
                             End Try
                         End If
@@ -913,8 +913,8 @@ Class AppInitializeSyncFiles
                             Dim nCulture As New Globalization.CultureInfo(sParam)
                             Threading.Thread.CurrentThread.CurrentUICulture = nCulture
                         Catch ex As Exception
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2865), sParam)
-                            objErrMsg.Append(DorleTra.SPIException.SPI_ExceptionMessage(ex))
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2865), sParam)
+                            objErrMsg.Append(DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex))
                         End Try
 
                     Case "/B"
@@ -923,17 +923,17 @@ Class AppInitializeSyncFiles
                             ' Only the three listed backup types are accepted; a non-integer
                             ' parameter is reported by the Catch.
                             Select Case nBackupId
-                                Case DorleTra.SPICommon.BackupTypes.Original,
-                                     DorleTra.SPICommon.BackupTypes.Recommended,
-                                     DorleTra.SPICommon.BackupTypes.Stronger
+                                Case DorleTra.MELRADEXCommon.BackupTypes.Original,
+                                     DorleTra.MELRADEXCommon.BackupTypes.Recommended,
+                                     DorleTra.MELRADEXCommon.BackupTypes.Stronger
                                     ' overriding restore's begin transaction's 'with RestrictionPath' option
                                     Globals.OverrideSQLBkupType = nBackupId
                                 Case Else
-                                    objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(6131), sParam)
+                                    objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(6131), sParam)
                             End Select
                         Catch ex As Exception
-                            objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(6132), sParam)
-                            objErrMsg.Append(DorleTra.SPIException.SPI_ExceptionMessage(ex))
+                            objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(6132), sParam)
+                            objErrMsg.Append(DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex))
                         End Try
 
                     Case "/$"
@@ -942,18 +942,18 @@ Class AppInitializeSyncFiles
                         If sParam.StartsWith("*") Then
                             m_paramReg1 = sParam
                         Else
-                            m_paramReg1 = SPILicenseLib4.SPICrypto.Symmetric.TranslateTo(sParam, 1)
+                            m_paramReg1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(sParam, 1)
                         End If
 
                     Case "/#"
                         If sParam.StartsWith("*") Then
                             m_paramReg2 = sParam
                         Else
-                            m_paramReg2 = SPILicenseLib4.SPICrypto.Symmetric.TranslateTo(sParam, 2)
+                            m_paramReg2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(sParam, 2)
                         End If
 
                     Case Else
-                        objErrMsg.AppendFormat(SPIMsgManager4.SPI_Msg(2841), sSwitch)
+                        objErrMsg.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(2841), sSwitch)
                         objErrMsg.Append(vbCrLf)
 
                 End Select
@@ -964,8 +964,8 @@ NextSwitch:
             'Check and compare set of MUST SPECIFY switches
             If Len(m_paramRelation) = 0 AndAlso Len(m_paramSchedule) = 0 _
              AndAlso Len(m_paramMonitor) = 0 Then
-                objErrMsg.Append(SPIMsgManager4.SPI_Msg(3354) _
-                 & SPIMsgManager4.SPI_Msg(3355) & vbCrLf)
+                objErrMsg.Append(MELRADEXMsgManager4.MELRADEX_Msg(3354) _
+                 & MELRADEXMsgManager4.MELRADEX_Msg(3355) & vbCrLf)
             End If
 
             ' Any collected error ends parsing with False, and AppInit then stops before
@@ -973,7 +973,7 @@ NextSwitch:
             If objErrMsg.Length > 0 Then
                 ' Set globals for shutdown
                 Err.Clear()
-                SPIMsgManager4.cSPI.SPI_DebugNotify(objErrMsg.ToString, MsgBoxStyle.Critical, True)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_DebugNotify(objErrMsg.ToString, MsgBoxStyle.Critical, True)
                 ' Allow the initialization process to get to End Function
                 Exit Try
             Else
@@ -991,10 +991,10 @@ NextSwitch:
             End If
 
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(nErrProc)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(nErrProc)
         End Try
 
     End Function
@@ -1010,12 +1010,12 @@ NextSwitch:
         Dim bRetry As Boolean
 
         Dim groups As String = ""
-        Dim cSS As New SyncObjSecurityLib.SyncObjSecurity(SPIMsgManager4.cSPI, Globals.cSyncCommon)
+        Dim cSS As New SyncObjSecurityLib.SyncObjSecurity(MELRADEXMsgManager4.cMELRADEX, Globals.cSyncCommon)
 
         Dim enforceConstraints As Boolean
         Try
             'Automatically inserted entry tracking code
-            nErrProc = SPIMsgManager4.cSPI.SPI_RoutinePush("AppInitializeSyncFiles.MakeJobBusy", DorleTra.SPICommon.SPITraceControl.Normal)
+            nErrProc = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("AppInitializeSyncFiles.MakeJobBusy", DorleTra.MELRADEXCommon.MELRADEXTraceControl.Normal)
 
             ' Tests whether monitor and schedule jobs can become busy not the relation
 
@@ -1039,7 +1039,7 @@ NextSwitch:
                 'check security
                 'Set JOB globals: ScheduleId=-1  JOB type=stStandAlone
                 Globals.cSyncCommon.ScheduleId = -1
-                Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stRelation
+                Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stRelation
                 ' Single quotes are doubled so a name such as O'Neil still forms a valid filter.
                 ' When several rows match, only the first is used.
                 Dim RelationRootsRows() As RelationRootsRow = Globals.cSyncDBAccess.Tables.RelationRoots _
@@ -1047,9 +1047,9 @@ NextSwitch:
 
                 If RelationRootsRows.Length = 0 Then
                     ' Returned instead: Can't locate standAlone relation in RelationRoots table.
-                    SPIMsgManager4.cSPI.SPI_ErrClear()
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(4704), m_paramRelation) _
-                        & String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4704), m_paramRelation) _
+                        & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
 
                     GoTo CatchHandler
                 Else
@@ -1061,9 +1061,9 @@ NextSwitch:
                     System.Threading.Interlocked.Add(Globals.g_EffectiveRightsReady, 1)
                     If (cSS.EffectiveRights(RelationRootsRow.DesktopFolderId, 0, RelationRootsRow.RelationId,
                                             Globals.cSyncDBAccess.Tables.Security, Globals.SecurityInherited, groups) _
-                            And DorleTra.SPICommon.SyncAccessRight.exec) = 0 Then
-                        ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(4706), Environment.UserDomainName & "\" & Environment.UserName,
-                            m_paramRelation) & String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                            And DorleTra.MELRADEXCommon.SyncAccessRight.exec) = 0 Then
+                        ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4706), Environment.UserDomainName & "\" & Environment.UserName,
+                            m_paramRelation) & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                         GoTo CatchHandler
                     End If
 
@@ -1086,12 +1086,12 @@ NextSwitch:
                     ' determine whether we need one or not.
                     Globals.ServiceSet.JobKey = Guid.NewGuid()
 
-                    Dim cSyncBusy As New SyncCommonLib.SPISyncBusy(Globals.cSyncCommon)
+                    Dim cSyncBusy As New SyncCommonLib.MELRADEXSyncBusy(Globals.cSyncCommon)
                     ' The stream passed here is the one later given to JobSet.InitializeRelSet for
                     ' this relation.
                     If cSyncBusy.JobMakeBusy(RelationRootsRow,
                         -1, Globals.ServerSet.LocalServer.ServerId, Globals.ServiceSet.JobId, m_LockStream) = False Then
-                        ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(4707), m_paramRelation)
+                        ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4707), m_paramRelation)
                         GoTo CatchHandler
                     Else
                         ' Relations skip the whole Schedules lookup and schedule lock; only the
@@ -1102,7 +1102,7 @@ NextSwitch:
                 End If
             ElseIf Len(m_paramMonitor) > 0 Then
                 'set Global variable for monitor run
-                Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stMonitor
+                Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor
                 ' A watch job is stored as a Schedules row, so the monitor name is copied into
                 ' m_paramSchedule for the lookup below. From here on both fields are filled, which
                 ' is why later branches test m_paramMonitor before m_paramSchedule.
@@ -1111,12 +1111,12 @@ NextSwitch:
                 ' below and becomes ErrorMessage.
                 If Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smDryRun Then
                     'Cannot do dry runs on a watch job
-                    Throw New ApplicationException(SPIMsgManager4.SPI_Msg(4708))
+                    Throw New ApplicationException(MELRADEXMsgManager4.MELRADEX_Msg(4708))
                 ElseIf Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smPreviewInvokesRun Then
-                    Throw New ApplicationException(SPIMsgManager4.SPI_Msg(4709))
+                    Throw New ApplicationException(MELRADEXMsgManager4.MELRADEX_Msg(4709))
                 End If
             Else
-                Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stSchedule
+                Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stSchedule
             End If ' m_paramRelation > 0
 
             'Select Schedule object from SchedulesDataTable of SyncDBLib.DBTables
@@ -1129,13 +1129,13 @@ NextSwitch:
 
             If dtv.Count = 0 Then
                 ' Returned instead: Can't locate schedulename in Schedules table
-                SPIMsgManager4.cSPI.SPI_ErrClear()
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
                 If Len(m_paramMonitor) > 0 Then
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(4710), m_paramMonitor) _
-                        & String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4710), m_paramMonitor) _
+                        & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                 Else
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(3497), m_paramSchedule) _
-                        & String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(3497), m_paramSchedule) _
+                        & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                 End If
                 GoTo CatchHandler
             End If
@@ -1161,24 +1161,24 @@ NextSwitch:
             ' the first bit, the stored JobKey becomes RemoteLPStatusJobId and this run gets a
             ' fresh JobKey.
             If (ScheduleRow.Flags And 16777216) <> 0 Then
-                SPIMsgManager4.cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.SureSync70
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.SureSync70
                 Globals.ServiceSet.RemoteLPStatusJobId = Globals.ServiceSet.JobKey
                 Globals.ServiceSet.JobKey = Guid.NewGuid()
             ElseIf (ScheduleRow.Flags And 262144) <> 0 Then
-                SPIMsgManager4.cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.DirSync
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.DirSync
             End If
 
             ' Verify that requested object type matches the object type in the database
             If Not String.IsNullOrEmpty(m_paramMonitor) Then
                 If ScheduleRow.ScheduleType <> 1 Then ' monitor
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(4711), m_paramMonitor) & String.Format(
-                        SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4711), m_paramMonitor) & String.Format(
+                        MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                     GoTo CatchHandler
                 End If
             ElseIf Not String.IsNullOrEmpty(m_paramSchedule) Then
                 If ScheduleRow.ScheduleType <> 0 Then ' schedule
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(4712), m_paramSchedule) _
-                        & String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4712), m_paramSchedule) _
+                        & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                     GoTo CatchHandler
                 End If
             End If
@@ -1195,17 +1195,17 @@ NextSwitch:
             nSP = cSS.EffectiveRights(ScheduleRow.DesktopFolderId, ScheduleRow.ScheduleId, 0,
                 Globals.cSyncDBAccess.Tables.Security, Globals.SecurityInherited, groups)
 
-            If (nSP And DorleTra.SPICommon.SyncAccessRight.exec) = 0 Then
+            If (nSP And DorleTra.MELRADEXCommon.SyncAccessRight.exec) = 0 Then
                 ' return this specific error code to SyncFrame if executed as a process
-                SPIMsgManager4.cSPI.SPI_ErrClear()
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
                 If Len(m_paramMonitor) > 0 Then
                     ' & no Exec Rights on Watch %??; %??
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(5664), Environment.UserDomainName & "\" & Environment.UserName, m_paramMonitor) &
-                        String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(5664), Environment.UserDomainName & "\" & Environment.UserName, m_paramMonitor) &
+                        String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                 Else
                     ' & no Exec Rights on Schedule %??; %??
-                    ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(3499), Environment.UserDomainName & "\" & Environment.UserName, m_paramSchedule) &
-                        String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(3499), Environment.UserDomainName & "\" & Environment.UserName, m_paramSchedule) &
+                        String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                 End If
                 GoTo CatchHandler
             End If
@@ -1214,11 +1214,11 @@ NextSwitch:
 
             ' Now check if the Schedules JOB is defined as a monitor applicable for watching activity
             ' We need to define the JobDefinition table and test for ScheduleID=
-            If Globals.SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.stMonitor Then
+            If Globals.SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor Then
                 ' we need to ensure there is at least one record in table JobDefinitions table with this ScheduleID
                 ' otherwise this schedules must have been tagged as a monitor job carelessly.
                 If Globals.cSyncDBAccess.Tables.JobDefinitions.Where(Function(j) j.ScheduleId = Globals.cSyncCommon.ScheduleId).Select(Function(j) True).FirstOrDefault = False Then
-                    ErrorMessage = SPIMsgManager4.SPI_Msg(576) & String.Format(SPIMsgManager4.SPI_Msg(4705), Globals.SyncObjTypeName)
+                    ErrorMessage = MELRADEXMsgManager4.MELRADEX_Msg(576) & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4705), Globals.SyncObjTypeName)
                     GoTo CatchHandler
                 End If
             End If
@@ -1244,27 +1244,27 @@ NextSwitch:
             ' resumption, update history with correct result and do not relaunch the job process.
             ' provisional booleans here are meant to distinguish from a proper JOB checkpoint
             ' which would occur after the SureSync framework had concurred with the result.
-            If New SyncCommonLib.SPISyncBusy(Globals.cSyncCommon).ScheduleMakeBusy(ScheduleRow,
+            If New SyncCommonLib.MELRADEXSyncBusy(Globals.cSyncCommon).ScheduleMakeBusy(ScheduleRow,
                     Globals.ServerSet.LocalServer.ServerId, Globals.ServiceSet.JobId,
                     Globals.SchedLockStream, bRetry) = False Then
                 ' When bRetry is set, the pending error is left in place and the retry messages
                 ' are used. Otherwise the error is cleared and the busy messages are used.
                 If bRetry Then
                     If Len(m_paramMonitor) > 0 Then
-                        ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(5665), m_paramMonitor) _
-                            & String.Format(SPIMsgManager4.SPI_Msg(4713), Globals.SyncObjTypeName)
+                        ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(5665), m_paramMonitor) _
+                            & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4713), Globals.SyncObjTypeName)
                     Else
-                        ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(3503), m_paramSchedule) _
-                            & String.Format(SPIMsgManager4.SPI_Msg(4713), Globals.SyncObjTypeName)
+                        ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(3503), m_paramSchedule) _
+                            & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4713), Globals.SyncObjTypeName)
                     End If
                 Else
-                    SPIMsgManager4.cSPI.SPI_ErrClear()
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
                     If Len(m_paramMonitor) > 0 Then
-                        ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(5666), ScheduleRow.ScheduleName) _
-                            & String.Format(SPIMsgManager4.SPI_Msg(4714), Globals.SyncObjTypeName)
+                        ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(5666), ScheduleRow.ScheduleName) _
+                            & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4714), Globals.SyncObjTypeName)
                     Else
-                        ErrorMessage = String.Format(SPIMsgManager4.SPI_Msg(3694), ScheduleRow.ScheduleName) _
-                            & String.Format(SPIMsgManager4.SPI_Msg(4714), Globals.SyncObjTypeName)
+                        ErrorMessage = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(3694), ScheduleRow.ScheduleName) _
+                            & String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4714), Globals.SyncObjTypeName)
                     End If
                 End If
                 GoTo CatchHandler
@@ -1278,14 +1278,14 @@ NextJobPart:    ' for all job types at this point(S,M,R)
 ' GoTo CatchHandler lands here, still inside the Try, so neither Catch block runs. The function
 ' returns its default False with ErrorMessage already set, and the Finally still pops the routine.
 CatchHandler:
-        Catch ex As DorleTra.SPIException
-            SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
-            ErrorMessage = SPIMsgManager4.SPI_Msg(4450) & DorleTra.SPIException.SPI_ExceptionMessage(ex)
+        Catch ex As DorleTra.MELRADEXException
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
+            ErrorMessage = MELRADEXMsgManager4.MELRADEX_Msg(4450) & DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
-            ErrorMessage = SPIMsgManager4.SPI_Msg(4450) & DorleTra.SPIException.SPI_ExceptionMessage(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
+            ErrorMessage = MELRADEXMsgManager4.MELRADEX_Msg(4450) & DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(nErrProc)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(nErrProc)
         End Try
 
     End Function

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Text
-Imports SPIDBLib4.MELRADEXAdoNet
+Imports MELRADEXDBLib4.MELRADEXAdoNet
 Imports DorleTra.MELRADEXMsgManager4
 Imports SyncCommonLib.SyncCommon
 Imports SyncDBLib

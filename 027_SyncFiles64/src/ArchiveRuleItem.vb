@@ -1,5 +1,5 @@
 Imports System.Text
-Imports SPIDBLib4.SPIAdoNet
+Imports MELRADEXDBLib4.MELRADEXAdoNet
 
 Imports SyncDBLib.DBTables
 Imports SyncDBLib.DBTables.ArchiveRulesRow
@@ -30,7 +30,7 @@ Public Class ArchiveRuleItem
                 ClassChanged = False
             Else
                 If m_ArchiveRuleRow.RowState <> DataRowState.Unchanged Then
-                    Call VerifyRowChanged(cSPI, cSyncDBAccess.Tables.ArchiveRules, m_ArchiveRuleRow)
+                    Call VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.ArchiveRules, m_ArchiveRuleRow)
                 End If
                 ClassChanged = m_ArchiveRuleRow.RowState <> DataRowState.Unchanged
             End If
@@ -42,7 +42,7 @@ Public Class ArchiveRuleItem
     Friend Sub New(ByVal RuleRow As ArchiveRulesRow)
         Dim PushCount As Integer
         Try
-            PushCount = cSPI.SPI_RoutinePush("ArchiveRuleItem.LoadRule", -2)
+            PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.LoadRule", -2)
 
             m_ArchiveRuleRow = RuleRow
 
@@ -57,9 +57,9 @@ Public Class ArchiveRuleItem
                 m_Intervals.Add(ruleInterval)
             Next
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 ' This is logged after the intervals are loaded, so the entry includes them.
-                cSPI.cSPILog.InsertMsg(ToString(), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(ToString(), True, True)
             End If
 
         Catch ex As Exception
@@ -67,7 +67,7 @@ Public Class ArchiveRuleItem
             ' intervals loaded before the failure.
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(PushCount)
+            cMELRADEX.MELRADEX_RoutinePop(PushCount)
         End Try
     End Sub
 
@@ -166,7 +166,7 @@ Public Class ArchiveRuleItem
     Friend Sub CancelChanges()
         Dim PushCount As Integer
         Try
-            PushCount = cSPI.SPI_RoutinePush("ArchiveRuleItem.CancelChanges", -2)
+            PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.CancelChanges", -2)
 
             ' Only the rule row is reverted; the intervals are left as they are. RejectChanges
             ' detaches an Added row, and a detached row has no current values to announce.
@@ -179,17 +179,17 @@ Public Class ArchiveRuleItem
                 OnPropertyChanged("ClassChanged")
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(PushCount)
+            cMELRADEX.MELRADEX_RoutinePop(PushCount)
         End Try
     End Sub
 
     Friend Sub DeleteRule()
         Dim PushCount As Integer
         Try
-            PushCount = cSPI.SPI_RoutinePush("ArchiveRuleItem.DeleteRule", -2)
+            PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.DeleteRule", -2)
             cSyncCommon.LockTables.WaitOne()
 
             ' The loop runs backwards so that RemoveAt does not shift the indices still to be
@@ -218,10 +218,10 @@ Public Class ArchiveRuleItem
                 m_ArchiveRuleRow = Nothing
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(PushCount)
+            cMELRADEX.MELRADEX_RoutinePop(PushCount)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub
@@ -235,7 +235,7 @@ Public Class ArchiveRuleItem
         Dim PushCount As Integer
         Dim ruleInterval As ArchiveRuleInterval
         Try
-            PushCount = cSPI.SPI_RoutinePush("ArchiveRuleItem.DeleteInterval", -2)
+            PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.DeleteInterval", -2)
             ruleInterval = GetIntervalByKey(Key)
             ' An unknown key does nothing. Unlike DeleteRule, errors here are reported and not
             ' rethrown.
@@ -247,9 +247,9 @@ Public Class ArchiveRuleItem
                 OnPropertyChanged("Intervals")
             End If
         Catch ex As Exception
-            Call SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            Call MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            Call cSPI.SPI_RoutinePop(PushCount)
+            Call cMELRADEX.MELRADEX_RoutinePop(PushCount)
         End Try
     End Sub
 
@@ -271,7 +271,7 @@ Public Class ArchiveRuleItem
         Dim PushCount As Integer
         Dim I As Integer
         Try
-            PushCount = cSPI.SPI_RoutinePush("ArchiveRuleItem.WriteArchiveRule", -2)
+            PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.WriteArchiveRule", -2)
 
             cSyncCommon.LockTables.WaitOne()
 
@@ -280,7 +280,7 @@ Public Class ArchiveRuleItem
                 WriteArchiveRule = m_Intervals(I).WriteArchiveRulesInterval()
             Next
 
-            Call VerifyRowChanged(cSPI, cSyncDBAccess.Tables.ArchiveRules, m_ArchiveRuleRow)
+            Call VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.ArchiveRules, m_ArchiveRuleRow)
             If m_ArchiveRuleRow.RowState <> DataRowState.Unchanged Then
                 ' Values of a Deleted row cannot be set, so only rows that still exist are
                 ' stamped.
@@ -300,10 +300,10 @@ Public Class ArchiveRuleItem
             OnPropertyChanged("ClassChanged")
 
         Catch ex As Exception
-            cSyncCommon.DebugNotify(ex, SPI_Msg(2315, ArchiveRuleName, I.ToString), MsgBoxStyle.Exclamation)
+            cSyncCommon.DebugNotify(ex, MELRADEX_Msg(2315, ArchiveRuleName, I.ToString), MsgBoxStyle.Exclamation)
         Finally
             WriteArchiveRule = True
-            cSPI.SPI_RoutinePop(PushCount)
+            cMELRADEX.MELRADEX_RoutinePop(PushCount)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Function
@@ -332,7 +332,7 @@ Public Class ArchiveRuleItem
         Dim EndLimit As Double
         Dim IntervalFlags As SyncCommonLib.SyncCommon.ArchiveRuleIntervalsFlags
 
-        PushCount = cSPI.SPI_RoutinePush("ArchiveRuleItem.NewRuleInterval", -2)
+        PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.NewRuleInterval", -2)
         EndLimit = 0
         IntervalFlags = SyncCommonLib.SyncCommon.ArchiveRuleIntervalsFlags.PER_MONTH
         ' The new interval follows the interval with the largest IntervalEnd and takes that
@@ -383,7 +383,7 @@ Public Class ArchiveRuleItem
         m_Intervals.Add(NewRuleInterval)
         OnPropertyChanged("Intervals")
 
-        cSPI.SPI_RoutinePop(PushCount)
+        cMELRADEX.MELRADEX_RoutinePop(PushCount)
         Return NewRuleInterval
     End Function
 #End Region
@@ -398,8 +398,8 @@ Public Class ArchiveRuleItem
 
     Protected Overridable Overloads Sub Dispose(ByVal FromFinalize As Boolean)
         If FromFinalize Then
-            If IsSPICommonInitialized Then
-                cSPI.cSPILog.InsertMsg("ArchiveRuleItem.Finalize called", True, True)
+            If IsMELRADEXCommonInitialized Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("ArchiveRuleItem.Finalize called", True, True)
             End If
         Else
             Try

@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports SPIMsgManager4
+Imports MELRADEXMsgManager4
 Imports SyncDBLib
 
 ''' <summary>
@@ -29,7 +29,7 @@ Public Class ArchiveRuleSet
     Private Sub LoadRules()
         Dim FuncName As Integer
         Try
-            FuncName = cSPI.SPI_RoutinePush($"{ModuleName}.LoadRules", -2)
+            FuncName = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.LoadRules", -2)
             cSyncCommon.LockTables.WaitOne()
             ' Unhooks and disposes any rules already held, so a reload leaves no duplicate
             ' items or handlers.
@@ -68,7 +68,7 @@ Public Class ArchiveRuleSet
             ' whatever rules were loaded before the failure.
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(FuncName)
+            cMELRADEX.MELRADEX_RoutinePop(FuncName)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub
@@ -80,7 +80,7 @@ Public Class ArchiveRuleSet
     Friend Sub DeleteArchiveRule(ArchiveRule As ArchiveRuleItem)
         Dim FuncName As Integer
         Try
-            FuncName = cSPI.SPI_RoutinePush($"{ModuleName}.DeleteArchiveRule", -2)
+            FuncName = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.DeleteArchiveRule", -2)
             ArchiveRule.DeleteRule()
             RemoveHandler ArchiveRule.PropertyChanged, AddressOf RuleItem_PropertyChanged
             RemoveHandler ArchiveRule.ArchiveRuleIntervalChanged, AddressOf RuleIntervalItem_PropertyChanged
@@ -88,9 +88,9 @@ Public Class ArchiveRuleSet
             ArchiveRule.Dispose()
 
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(FuncName)
+            cMELRADEX.MELRADEX_RoutinePop(FuncName)
         End Try
     End Sub
 
@@ -120,7 +120,7 @@ Public Class ArchiveRuleSet
     Public Function NewRule() As ArchiveRuleItem
         Dim FuncName As Integer
         Try
-            FuncName = cSPI.SPI_RoutinePush($"{ModuleName}.NewRule", -2)
+            FuncName = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.NewRule", -2)
             cSyncCommon.LockTables.WaitOne()
             Dim RuleId As Integer = cSyncDBAccess.ControlNumIncrement("ArchiveRuleId", 1, False, 0, 0)
             Dim RuleName As String
@@ -144,7 +144,7 @@ Public Class ArchiveRuleSet
         Catch ex As Exception
             Throw
         Finally
-            cSPI.SPI_RoutinePop(FuncName)
+            cMELRADEX.MELRADEX_RoutinePop(FuncName)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Function
@@ -156,7 +156,7 @@ Public Class ArchiveRuleSet
     Friend Function UpdateDatabase() As Boolean
         Dim FuncName As Integer
         Try
-            FuncName = cSPI.SPI_RoutinePush($"{ModuleName}.UpdateDatabase", -2)
+            FuncName = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.UpdateDatabase", -2)
             cSyncCommon.LockTables.WaitOne()
             UpdateDatabase = True
             For Each RuleItem As ArchiveRuleItem In m_Rules
@@ -169,7 +169,7 @@ Public Class ArchiveRuleSet
             UpdateDatabase = False
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(FuncName)
+            cMELRADEX.MELRADEX_RoutinePop(FuncName)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -191,11 +191,11 @@ Public Class ArchiveRuleSet
     Protected Overridable Sub Dispose(ByVal FromFinalize As Boolean)
         Dim FuncName As Integer
         If FromFinalize Then
-            If (Not IsSPICommonInitialized) Then Exit Sub
-            cSPI.cSPILog.InsertMsg($"ArchiveRuleSet.Finalize called", True, True)
+            If (Not IsMELRADEXCommonInitialized) Then Exit Sub
+            cMELRADEX.cMELRADEXLog.InsertMsg($"ArchiveRuleSet.Finalize called", True, True)
         Else
             Try
-                FuncName = cSPI.SPI_RoutinePush($"{ModuleName}.Destructor", -2)
+                FuncName = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.Destructor", -2)
                 'Perform destruct code here
                 For Each Rule As ArchiveRuleItem In m_Rules
                     RemoveHandler Rule.PropertyChanged, AddressOf RuleItem_PropertyChanged
@@ -207,7 +207,7 @@ Public Class ArchiveRuleSet
             Catch ex As Exception
                 cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Finally
-                cSPI.SPI_RoutinePop(FuncName)
+                cMELRADEX.MELRADEX_RoutinePop(FuncName)
             End Try
         End If
     End Sub

@@ -1,4 +1,4 @@
-Imports SPIMsgManager4
+Imports MELRADEXMsgManager4
 Imports SyncDBLib
 
 ''' <summary>
@@ -11,7 +11,7 @@ Public Class FtpSettings
     Public ProfileName As String
     Public ProxyName As String = "127.0.0.1"
     Public Passive As Boolean = False
-    Public ProxyBypass As String = SPI_Msg(1705)
+    Public ProxyBypass As String = MELRADEX_Msg(1705)
     Public Flags As Integer = 0
     Private pProfileID As Integer
 
@@ -22,7 +22,7 @@ Public Class FtpSettings
     Public Sub LoadProfile(ProfileID As Integer)
         Dim FuncName As Integer
         Try
-            FuncName = cSPI.SPI_RoutinePush($"{ModuleName}.LoadProfile", -2)
+            FuncName = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.LoadProfile", -2)
             cSyncCommon.LockTables.WaitOne()
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.FtpProfiles, False, False, "")
             cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.FtpProfiles, False, 0)
@@ -30,11 +30,11 @@ Public Class FtpSettings
             If ProfileID <> 0 Then
                 ProfileRow = cSyncDBAccess.Tables.FtpProfiles.FindByFtpProfileID(ProfileID)
                 If ProfileRow Is Nothing Then
-                    Throw New Exception(SPI_Msg(3464))
+                    Throw New Exception(MELRADEX_Msg(3464))
                 End If
             Else
                 If cSyncDBAccess.Tables.FtpProfiles.Rows.Count = 0 Then
-                    cSPI.cSPILog.InsertMsg("Default FTP Profile not found. Using default. ", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Default FTP Profile not found. Using default. ", True, True)
                     ' Exit Sub inside Try still runs Finally, so the routine is popped and the
                     ' mutex released.
                     Exit Sub
@@ -42,7 +42,7 @@ Public Class FtpSettings
                 ' If several rows are named Default, the first row returned by Select is used.
                 Dim ProfileRows As DBTables.FtpProfilesRow() = CType(cSyncDBAccess.Tables.FtpProfiles.Select("ProfileName='Default'"), DBTables.FtpProfilesRow())
                 If ProfileRows.Length = 0 Then
-                    cSPI.cSPILog.InsertMsg("Default FTP Profile not found. Using default. ", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Default FTP Profile not found. Using default. ", True, True)
                     Exit Sub
                 End If
                 ProfileRow = ProfileRows(0)
@@ -58,12 +58,12 @@ Public Class FtpSettings
                 End With
             End If
             ' The message is only built when logging is active.
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"FTP ProfileId={pProfileID.ToString},ProfileName={ProfileName}, ProxyName={ProxyName}, Passive={Passive.ToString}, ProxyBypass={ProxyBypass}, Flags={Flags.ToString}", True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FTP ProfileId={pProfileID.ToString},ProfileName={ProfileName}, ProxyName={ProxyName}, Passive={Passive.ToString}, ProxyBypass={ProxyBypass}, Flags={Flags.ToString}", True, True)
 
         Catch ex As Exception
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(FuncName)
+            cMELRADEX.MELRADEX_RoutinePop(FuncName)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub

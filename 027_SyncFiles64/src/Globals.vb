@@ -4,22 +4,22 @@ Imports System.Data.OleDb
 Imports System.IO
 Imports System.Text
 Imports System.Security.AccessControl
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports DorleTra
 Imports SyncDBLib.DBTables
 Imports SyncDBLib
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
-Imports SPIComServiceSetLib
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXComServiceSetLib
 Imports SyncCommonLib
 Imports SyncCommonLib.SyncCommon
 Imports SyncObjSecurityLib
 Imports QuaroTo
 Imports ZendaTec
 Imports ZendaTec.FileTaskRequest
-Imports DorleTra.SPICommon
-Imports DorleTra.SPICommon.EventCategory
-Imports DorleTra.SPICommon.EventSeverity
+Imports DorleTra.MELRADEXCommon
+Imports DorleTra.MELRADEXCommon.EventCategory
+Imports DorleTra.MELRADEXCommon.EventSeverity
 Imports SyncQMgrLib.TaskQueueManager.QueueNames
 Imports ValriRiaLib
 Imports SyncLicenseLib
@@ -29,12 +29,12 @@ Friend Module Globals
   Friend MainThreadId As Integer = Thread.CurrentThread.ManagedThreadId
 
   Friend DifferMask As FileDifferences
-  Friend cAdoNet As SPIAdoNet
+  Friend cAdoNet As MELRADEXAdoNet
   Friend cSyncDBAccess As SyncDBAccess
   Friend WithEvents cSyncCommon As SyncCommon
   Friend WithEvents ServiceSet As ComServiceSet
   Friend WithEvents cSyncLicense As SyncLicense
-  Friend WithEvents ServerSet As SPIServerSet
+  Friend WithEvents ServerSet As MELRADEXServerSet
   Friend cQueueMgr As SyncQMgrLib.TaskQueueManager
   Friend cTrialRun As TrialRun
   Friend Structure ArchiveNativeVersion
@@ -194,16 +194,16 @@ Friend Module Globals
   Friend Hidden As HiddenForm
   Friend InternalSyncCall As Boolean
 
-  Friend SyncObjType As SPIEnumLib.SPIEnums.SyncObjectTypes
+  Friend SyncObjType As MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes
   Friend ReadOnly Property SyncObjTypeName As String
     Get
       Select Case SyncObjType
-        Case SPIEnumLib.SPIEnums.SyncObjectTypes.Job
-          Return SPIMsgManager4.SPI_Msg(752)
-        Case SPIEnumLib.SPIEnums.SyncObjectTypes.JobPackage
-          Return SPIMsgManager4.SPI_Msg(4715)
+        Case MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Job
+          Return MELRADEXMsgManager4.MELRADEX_Msg(752)
+        Case MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.JobPackage
+          Return MELRADEXMsgManager4.MELRADEX_Msg(4715)
         Case Else
-          Return SPIMsgManager4.SPI_Msg(4716)
+          Return MELRADEXMsgManager4.MELRADEX_Msg(4716)
       End Select
     End Get
   End Property
@@ -219,11 +219,11 @@ Friend Module Globals
       ' The log records only actual changes of the current job.
       If value IsNot _CurJobItem Then
         _CurJobItem = value
-        If cSPI.cSPILog.LogIsActive Then
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
           If _CurJobItem Is Nothing Then
-            cSPI.cSPILog.InsertMsg("CurJobItem=(Nothing)", True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("CurJobItem=(Nothing)", True)
           Else
-            cSPI.cSPILog.InsertMsg(String.Format("CurJobItem Id={0}, RelIndex={1}, Name={2}", _CurJobItem.Id, _CurJobItem.RelIndex, _CurJobItem.Name), True)
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CurJobItem Id={0}, RelIndex={1}, Name={2}", _CurJobItem.Id, _CurJobItem.RelIndex, _CurJobItem.Name), True)
           End If
         End If
       End If
@@ -260,7 +260,7 @@ Friend Module Globals
     End Get
     Set(value As SyncRunModes)
       m_SyncRunMode = value
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("SyncRunMode=" + m_SyncRunMode.ToString, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SyncRunMode=" + m_SyncRunMode.ToString, True)
     End Set
   End Property
   Friend DeltaOption As String
@@ -319,8 +319,8 @@ Friend Module Globals
         cSyncWatch = Nothing
       End If
     Catch ex As Exception
-      cSPI.SPI_ErrAttach(0, ,,,,,,, ex)
-      cSPI.cSPILog.DumpWrapTrace(False)
+      cMELRADEX.MELRADEX_ErrAttach(0, ,,,,,,, ex)
+      cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
       AssertDebugNotify(ex)
     End Try
   End Sub
@@ -355,12 +355,12 @@ Friend Module Globals
   End Function
   Friend Sub ValidateHandle(ByVal Handle As IntPtr, ByVal ErrSource As String, Optional ByVal ErrDesc As String = "")
     ' Zero and -1 (INVALID_HANDLE_VALUE) are both treated as failed handles.
-    If Handle = IntPtr.Zero OrElse Handle.ToInt64 = -1 Then cSPI.SPI_ApiRaise(-cSPI.SPIErr_Number, ErrSource, ErrDesc)
+    If Handle = IntPtr.Zero OrElse Handle.ToInt64 = -1 Then cMELRADEX.MELRADEX_ApiRaise(-cMELRADEX.MELRADEXErr_Number, ErrSource, ErrDesc)
   End Sub
   Friend Sub ValidateSuccess(ByVal ReturnCode As Boolean, ByVal ErrSource As String, Optional ByVal ErrDesc As String = "")
     ' Err.LastDllError must be read right after the API call, so this must be called before any
     ' other API call.
-    If Not ReturnCode Then cSPI.SPI_ApiRaise(Err.LastDllError, ErrSource, ErrDesc)
+    If Not ReturnCode Then cMELRADEX.MELRADEX_ApiRaise(Err.LastDllError, ErrSource, ErrDesc)
   End Sub
   ''' <summary>
   ''' In count mode, counts the elements equal to Value. In set mode, sets the elements that differ
@@ -419,7 +419,7 @@ Friend Module Globals
   End Function
   Friend Function ArchiveBuildName(ByVal FileName As String, ByVal Version As Integer, ByVal ArchiveCode As ArchInternalTypes) As String
     Dim ArchName As String, CodeLetter As String = ""
-    If Len(FileName) = 0 Then Throw New ApplicationException(SPIMsgManager4.SPI_Msg(6664))
+    If Len(FileName) = 0 Then Throw New ApplicationException(MELRADEXMsgManager4.MELRADEX_Msg(6664))
     Select Case ArchiveCode
       Case ArchInternalTypes.eFailure
         CodeLetter = "F"
@@ -452,7 +452,7 @@ Friend Module Globals
   Friend Function IsJobCanceling(Optional ByVal StatusToTest As SyncStsTypes = SyncStsTypes.StatusCanceling) As Boolean
     Dim JoiningCanceling As Boolean = False
     Dim IsMainThread As Boolean = (MainThreadId = Thread.CurrentThread.ManagedThreadId)
-    If cSPI.SPI_TerminateProgram Then
+    If cMELRADEX.MELRADEX_TerminateProgram Then
       If cSyncCommon.SyncStatus <> SyncStsTypes.StatusAborted Then
         cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
       End If
@@ -465,14 +465,14 @@ Friend Module Globals
           g_LastLocalAgentConnectionLoss = #1/1/1900#
         ElseIf (DateTime.UtcNow - g_LastLocalAgentConnectionLoss).TotalMinutes > 10 Then
           cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
-          cSPI.SPI_ErrClear()
-          cSyncCommon.LogEvent(EventSeverity.ErrorWithoutWarning, EventCategory.SPIServices,
-            SPIMsgManager4.SPI_Msg(6665),,,,,,,,, False)
+          cMELRADEX.MELRADEX_ErrClear()
+          cSyncCommon.LogEvent(EventSeverity.ErrorWithoutWarning, EventCategory.MELRADEXServices,
+            MELRADEXMsgManager4.MELRADEX_Msg(6665),,,,,,,,, False)
         End If
       End With
     End If
     ' A job package has no graceful cancel, so any cancel state becomes an abort.
-    If (Not cSyncCommon.SyncStatus < SyncStsTypes.StatusCanceling) AndAlso (SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.JobPackage) Then
+    If (Not cSyncCommon.SyncStatus < SyncStsTypes.StatusCanceling) AndAlso (SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.JobPackage) Then
       cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
     End If
     ' Queued commands are not run once the job is aborted, and never off the main thread.
@@ -496,10 +496,10 @@ Friend Module Globals
         .ExData = Nothing
         ' In a web app, requests from this machine or from the server log agent get all
         ' permissions. All other requests get permissions from their groups.
-        If cSPI.ProductCategory = ProductCategories.WebApp Then
+        If cMELRADEX.ProductCategory = ProductCategories.WebApp Then
           If String.Equals(.RequestorMachine, MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) _
               OrElse (cSyncCommon.ServerLogAgent IsNot Nothing AndAlso String.Equals(.RequestorMachine, cSyncCommon.ServerLogAgent.ComServerNameUpper, StringComparison.InvariantCultureIgnoreCase)) Then
-            .PermissionsGranted = SPIEnums.PermissionGrantedFlags.AllPermissions
+            .PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.AllPermissions
           Else
             .PermissionsGranted = cProgress.PermissionsGranted(.RequestorGroups)
           End If
@@ -507,17 +507,17 @@ Friend Module Globals
           .PermissionsGranted = cProgress.PermissionsGranted(.RequestorGroups)
         End If
         Try
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("ExecuteCommands: " + .ToString, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("ExecuteCommands: " + .ToString, True)
           Select Case .CommandType
             Case CommandRequest.CommandTypes.CancelJob
-              If (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.AbortJob) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to cancel Job Package. ", True)
-                .ExData = New SPIExceptionData(1010, String.Format(SPIMsgManager4.SPI_Msg(4717), SyncObjTypeName) & SPIMsgManager4.SPI_Msg(4718), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.AbortJob) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to cancel Job Package. ", True)
+                .ExData = New MELRADEXExceptionData(1010, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4717), SyncObjTypeName) & MELRADEXMsgManager4.MELRADEX_Msg(4718), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               If cProgress.WaitingForPreview Then cProgress.WaitingForPreview = False
               cSyncWatch.CheckpointChangeJournals(cSyncCommon.SyncStatus = SyncStsTypes.StatusError)
-              CanceledBy = String.Format(SPIMsgManager4.SPI_Msg(2046), .RequestorUserId, .RequestorMachine)
+              CanceledBy = String.Format(MELRADEXMsgManager4.MELRADEX_Msg(2046), .RequestorUserId, .RequestorMachine)
               CanceledFrom = ""
               CancelFlags = .Flags
               ' RelationId 0 aborts everything. A specific relation is canceled only when it is
@@ -526,32 +526,32 @@ Friend Module Globals
                 cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
               Else
                 If CurJobItem Is Nothing OrElse CurJobItem.Id <> .RelationId Then
-                  cSPI.cSPILog.InsertMsg(String.Format("Ignoring request to cancel RelationId={0} because that Job is not busy. ", .RelationId), True)
-                  .ExData = New SPIExceptionData(1010, SPIMsgManager4.SPI_Msg(4719) & SPIMsgManager4.SPI_Msg(4718), EventSeverity.InfoLowImportance, EventCategory.ProgramIds)
+                  cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring request to cancel RelationId={0} because that Job is not busy. ", .RelationId), True)
+                  .ExData = New MELRADEXExceptionData(1010, MELRADEXMsgManager4.MELRADEX_Msg(4719) & MELRADEXMsgManager4.MELRADEX_Msg(4718), EventSeverity.InfoLowImportance, EventCategory.ProgramIds)
                   Exit Select
                 End If
                 cSyncCommon.SyncStatus = SyncStsTypes.StatusCanceling
               End If
             Case CommandRequest.CommandTypes.EffectiveRightsReady
-              Dim SyncObjSecurity As New SyncObjSecurity(cSPI, cSyncCommon)
+              Dim SyncObjSecurity As New SyncObjSecurity(cMELRADEX, cSyncCommon)
               Dim UserGroups As String = SyncObjSecurity.GetUserGroups
               ' Waits up to 30 s, polling every 250 ms, for the rights-ready counter.
               ' Interlocked.Add with 0 is an atomic read. After an abort only ViewJobs is granted.
               Dim WaitUntil As Date = DateTime.UtcNow.AddSeconds(30)
               Do Until DateTime.UtcNow >= WaitUntil OrElse cSyncCommon.SyncStatus >= SyncStsTypes.StatusAborted _
                   OrElse System.Threading.Interlocked.Add(g_EffectiveRightsReady, 0) > 0
-                cSPI.SPI_Sleep(250)
+                cMELRADEX.MELRADEX_Sleep(250)
               Loop
               If cSyncCommon.SyncStatus >= SyncStsTypes.StatusAborted Then
-                .PermissionsGranted = SPIEnums.PermissionGrantedFlags.ViewJobs
+                .PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.ViewJobs
               Else
                 .PermissionsGranted = SyncObjSecurity.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId,, cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups)
               End If
               SyncObjSecurity = Nothing
             Case CommandRequest.CommandTypes.CheckScanOnJob
-              If (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to rescan files. ", True)
-                .ExData = New SPIExceptionData(1010, String.Format(SPIMsgManager4.SPI_Msg(4720), SyncObjTypeName) & SPIMsgManager4.SPI_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to rescan files. ", True)
+                .ExData = New MELRADEXExceptionData(1010, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4720), SyncObjTypeName) & MELRADEXMsgManager4.MELRADEX_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               ' RelationId 0 means every job. JobSet is indexed from 1.
@@ -567,8 +567,8 @@ Friend Module Globals
                     If Subfolder.EndsWith("\") Then
                       FileName = "*"
                     Else
-                      FileName = cSPI.SPI_GetFileFromPath(Subfolder)
-                      Subfolder = cSPI.SPI_GetDirFromPath(Subfolder, True)
+                      FileName = cMELRADEX.MELRADEX_GetFileFromPath(Subfolder)
+                      Subfolder = cMELRADEX.MELRADEX_GetDirFromPath(Subfolder, True)
                     End If
                     Subfolder = ValidateSubfolder(Subfolder)
                     Dim NewRequest As FileTaskRequest = cSyncWatch.CreateJrnlWorkItem(JobSet.Item(JobIdx, False), 1, Subfolder, FileName, False, QueueTime, DateTime.UtcNow,, EventCategory.ProgramIds, New FRN() With {.FRN1 = 0, .FRN2 = 0}, 0, Guid.NewGuid, False,, FileTaskRequest.RequestFlags.FocusIsSubfolder Or FileTaskRequest.RequestFlags.UserRequestedAction)
@@ -579,9 +579,9 @@ Friend Module Globals
               ' The queue table is written once, after all jobs have queued their items.
               cSyncWatch.WriteQueueTableItems()
             Case CommandRequest.CommandTypes.CheckTimeThinning
-              If (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to rescan files. ", True)
-                .ExData = New SPIExceptionData(1010, String.Format(SPIMsgManager4.SPI_Msg(4720), SyncObjTypeName) & SPIMsgManager4.SPI_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to rescan files. ", True)
+                .ExData = New MELRADEXExceptionData(1010, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4720), SyncObjTypeName) & MELRADEXMsgManager4.MELRADEX_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               For JobIdx = 1 To JobSet.Count
@@ -609,34 +609,34 @@ Friend Module Globals
                 End If
               Next JobIdx
             Case CommandRequest.CommandTypes.SetTrace
-              If (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to alter tracing. ", True)
-                .ExData = New SPIExceptionData(1010, String.Format(SPIMsgManager4.SPI_Msg(4722), SyncObjTypeName) & SPIMsgManager4.SPI_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to alter tracing. ", True)
+                .ExData = New MELRADEXExceptionData(1010, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4722), SyncObjTypeName) & MELRADEXMsgManager4.MELRADEX_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               ProcessTraceRequest(Item.Command)
             Case CommandRequest.CommandTypes.AlertsQuery
               cSyncCommon.cAlertMessage.GetAlertStatistics(cSyncCommon.ScheduleId, cSyncCommon.SchedLastStarted)
             Case CommandRequest.CommandTypes.BrowseFolderContent
-              If .ProgramType <> 6 OrElse (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to browse folders. ", True)
-                .ExData = New SPIExceptionData(1010, String.Format(SPIMsgManager4.SPI_Msg(4723), SyncObjTypeName) & SPIMsgManager4.SPI_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If .ProgramType <> 6 OrElse (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to browse folders. ", True)
+                .ExData = New MELRADEXExceptionData(1010, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4723), SyncObjTypeName) & MELRADEXMsgManager4.MELRADEX_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               ProcessBrowseRequest(Item.Command)
             Case CommandRequest.CommandTypes.QueryJrnlActnVersions
-              If .ProgramType <> 6 OrElse (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to query archive versions. ", True)
-                .ExData = New SPIExceptionData(1010, String.Format(SPIMsgManager4.SPI_Msg(4724), SyncObjTypeName) & SPIMsgManager4.SPI_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If .ProgramType <> 6 OrElse (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to query archive versions. ", True)
+                .ExData = New MELRADEXExceptionData(1010, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4724), SyncObjTypeName) & MELRADEXMsgManager4.MELRADEX_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               ProcessVersionsRequest(Item.Command)
             Case CommandRequest.CommandTypes.ReleaseLocks
               ' Without a locking controller the command completes with no ExData.
               If g_LockingController Is Nothing Then Exit Select
-              If (.PermissionsGranted And SPIEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
-                cSPI.cSPILog.InsertMsg("User lacks permissions to release locks. ", True)
-                .ExData = New SPIExceptionData(1010, SPIMsgManager4.SPI_Msg(6133) & SPIMsgManager4.SPI_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
+              If (.PermissionsGranted And MELRADEXEnums.PermissionGrantedFlags.RescanFiles) = 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to release locks. ", True)
+                .ExData = New MELRADEXExceptionData(1010, MELRADEXMsgManager4.MELRADEX_Msg(6133) & MELRADEXMsgManager4.MELRADEX_Msg(4721), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
                 Exit Select
               End If
               g_LockingController.ReleaseLockById(.LockId)
@@ -647,7 +647,7 @@ Friend Module Globals
               Throw New ApplicationException("Unexpected command received. ")
           End Select
         Catch ex As Exception
-          .ExData = New SPIExceptionData(ex)
+          .ExData = New MELRADEXExceptionData(ex)
         End Try
       End With
       ' A failure to send the completion is asserted but does not stop the loop draining the
@@ -655,7 +655,7 @@ Friend Module Globals
       Try
         Item.ComServiceItem.StatusSendCommandCompletion(Item.Command)
       Catch ex As Exception
-        SPIMsgManager4.SPI_AssertErrAttach(ex)
+        MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       End Try
     Loop
   End Sub
@@ -666,7 +666,7 @@ Friend Module Globals
   Private Sub ProcessTraceRequest(ByVal Command As CommandRequest)
     Dim ProcEnter As Integer
     Try
-      ProcEnter = cSPI.SPI_RoutinePush("Globals.ProcessTraceRequest")
+      ProcEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.ProcessTraceRequest")
       With Command.RequestTrace
         If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnFileIO) <> 0 Then
           ' A Stop request does not remove detail bits. It only sets the trace mode to Stop.
@@ -685,33 +685,33 @@ Friend Module Globals
           End If
           ServiceSet.TraceJrnlJob = .RequestType
         End If
-        cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
+        cMELRADEX.cMELRADEXLog.DetailLevel = ServiceSet.LogDetailLevel
         ' The log starts or stops only when DeferStartStop is set. Otherwise only the detail level
         ' changes.
         If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.DeferStartStop) <> 0 Then
           If .RequestType = RequestTrace.RequestTypes.StartDefault Then
-            cSPI.cSPILog.LogStart(True, True)
-            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cSPI.cSPILog.MemoryStatsStart()
+            cMELRADEX.cMELRADEXLog.LogStart(True, True)
+            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
           ElseIf .RequestType = RequestTrace.RequestTypes.StartProgOnly Then
-            cSPI.cSPILog.LogStart(True, True, 1000)
-            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cSPI.cSPILog.MemoryStatsStart()
+            cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
+            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
           ElseIf .RequestType = RequestTrace.RequestTypes.Stop Then
-            cSPI.cSPILog.LogStop()
-            cSPI.cSPILog.MemoryStatsStop()
+            cMELRADEX.cMELRADEXLog.LogStop()
+            cMELRADEX.cMELRADEXLog.MemoryStatsStop()
           ' Cycling reopens the log file only if it is already open.
           ElseIf .RequestType = RequestTrace.RequestTypes.CycleLogFile Then
-            If cSPI.cSPILog.LogIsOpen Then
-              cSPI.cSPILog.LogStop()
-              cSPI.cSPILog.LogStart(True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsOpen Then
+              cMELRADEX.cMELRADEXLog.LogStop()
+              cMELRADEX.cMELRADEXLog.LogStart(True, True)
             End If
           End If
         End If
       End With
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(ProcEnter)
+      cMELRADEX.MELRADEX_RoutinePop(ProcEnter)
     End Try
   End Sub
 
@@ -721,46 +721,46 @@ Friend Module Globals
   Private Sub ProcessBrowseRequest(ByVal Command As CommandRequest)
     Dim ProcEnter As Integer
     Try
-      ProcEnter = cSPI.SPI_RoutinePush("Globals.ProcessBrowseRequest")
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Command.ToString, True)
+      ProcEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.ProcessBrowseRequest")
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Command.ToString, True)
       CurJobItem = JobSet.Item(JobSet.FindRelIndexFromId(Command.RelationId), False)
       CurJobItem.StartNewSubfolder(Command.FileName)
-      cProgress.StartInitTask(String.Format(SPIMsgManager4.SPI_Msg(4725), CurJobItem.SubDir))
+      cProgress.StartInitTask(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4725), CurJobItem.SubDir))
       Command.FileVerisons = CurJobItem.CurrentNodeItem.BrowseFolderContents(Command).ToArray
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
       ' KeepStatusNotReady leaves the init-task status in place so that the caller can chain
       ' further requests.
       If (Command.Flags And CommandRequest.CommandFlags.KeepStatusNotReady) = 0 Then
-        cProgress.StartInitTask(SPIMsgManager4.SPI_Msg(4726), True)
+        cProgress.StartInitTask(MELRADEXMsgManager4.MELRADEX_Msg(4726), True)
       End If
-      cSPI.SPI_RoutinePop(ProcEnter)
+      cMELRADEX.MELRADEX_RoutinePop(ProcEnter)
     End Try
   End Sub
   Private Sub ProcessVersionsRequest(ByVal Command As CommandRequest)
     Dim ProcEnter As Integer
     Try
-      ProcEnter = cSPI.SPI_RoutinePush("Globals.ProcessVersionsRequest")
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Command.ToString, True)
+      ProcEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.ProcessVersionsRequest")
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Command.ToString, True)
       CurJobItem = JobSet.Item(JobSet.FindRelIndexFromId(Command.RelationId), False)
       ' A name without a backslash is looked up in the root folder.
       If Command.FileName.Contains("\") Then
-        CurJobItem.StartNewSubfolder(cSPI.SPI_GetDirFromPath(Command.FileName, True))
+        CurJobItem.StartNewSubfolder(cMELRADEX.MELRADEX_GetDirFromPath(Command.FileName, True))
       Else
         CurJobItem.StartNewSubfolder("\")
       End If
       cProgress.StartInitTask(String.Format("Loading archive versions for Job={0}, Path={1}", CurJobItem.Name, Command.FileName))
       Command.FileVerisons = CurJobItem.CurrentNodeItem.BrowseFolderContents(Command).ToArray
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
       If (Command.Flags And CommandRequest.CommandFlags.KeepStatusNotReady) = 0 Then
-        cProgress.StartInitTask(SPIMsgManager4.SPI_Msg(4726), True)
+        cProgress.StartInitTask(MELRADEXMsgManager4.MELRADEX_Msg(4726), True)
       End If
-      cSPI.SPI_RoutinePop(ProcEnter)
+      cMELRADEX.MELRADEX_RoutinePop(ProcEnter)
     End Try
   End Sub
   ''' <summary>
@@ -772,7 +772,7 @@ Friend Module Globals
     Dim i As Integer
     Dim iEnter As Integer
     Try
-      iEnter = cSPI.SPI_RoutinePush("Globals.LoadDBTables")
+      iEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.LoadDBTables")
       cSyncCommon.LockTables.WaitOne()
       If Not cSyncDBAccess.AllowDBUse Then
         cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
@@ -793,7 +793,7 @@ Friend Module Globals
       cSyncDBAccess.daSQLNodes = Hidden.FdaSQLNodes
       cSyncDBAccess.daSQLFileActions = Hidden.FdaSQLFileActions
       cSyncDBAccess.daSQLFileHistory = Hidden.FdaSQLFileHistory
-      cSyncDBAccess.daSQLSPI_Control = Hidden.FdaSQLSPI_Control
+      cSyncDBAccess.daSQLMELRADEX_Control = Hidden.FdaSQLMELRADEX_Control
 
       If cAdoNet.IsSqlServer Then
         ' This is the same column width as the 400-character limit of a SQL Server column.
@@ -833,10 +833,10 @@ Friend Module Globals
             .InsertCommand.Connection = cAdoNet.SQLDBConnection
             .DeleteCommand.Connection = cAdoNet.SQLDBConnection
           End With
-          cSyncDBAccess.daSQLSPI_Control.SelectCommand.Connection = cAdoNet.SQLDBConnection
-          cSyncDBAccess.daSQLSPI_Control.UpdateCommand.Connection = cAdoNet.SQLDBConnection
-          cSyncDBAccess.daSQLSPI_Control.InsertCommand.Connection = cAdoNet.SQLDBConnection
-          cSyncDBAccess.daSQLSPI_Control.DeleteCommand.Connection = cAdoNet.SQLDBConnection
+          cSyncDBAccess.daSQLMELRADEX_Control.SelectCommand.Connection = cAdoNet.SQLDBConnection
+          cSyncDBAccess.daSQLMELRADEX_Control.UpdateCommand.Connection = cAdoNet.SQLDBConnection
+          cSyncDBAccess.daSQLMELRADEX_Control.InsertCommand.Connection = cAdoNet.SQLDBConnection
+          cSyncDBAccess.daSQLMELRADEX_Control.DeleteCommand.Connection = cAdoNet.SQLDBConnection
         End If
       Else
         ' The OleDb adapters are built once, from the SQL Server commands.
@@ -885,11 +885,11 @@ Friend Module Globals
             cAdoNet.OleCmdFromSQLCmd(.daOleFileHistory.InsertCommand, .daSQLFileHistory.InsertCommand)
             cAdoNet.OleCmdFromSQLCmd(.daOleFileHistory.DeleteCommand, .daSQLFileHistory.DeleteCommand)
 
-            .daOleSPI_Control = New OleDbDataAdapter()
-            cAdoNet.OleCmdFromSQLCmd(.daOleSPI_Control.SelectCommand, .daSQLSPI_Control.SelectCommand)
-            cAdoNet.OleCmdFromSQLCmd(.daOleSPI_Control.UpdateCommand, .daSQLSPI_Control.UpdateCommand)
-            cAdoNet.OleCmdFromSQLCmd(.daOleSPI_Control.InsertCommand, .daSQLSPI_Control.InsertCommand)
-            cAdoNet.OleCmdFromSQLCmd(.daOleSPI_Control.DeleteCommand, .daSQLSPI_Control.DeleteCommand)
+            .daOleMELRADEX_Control = New OleDbDataAdapter()
+            cAdoNet.OleCmdFromSQLCmd(.daOleMELRADEX_Control.SelectCommand, .daSQLMELRADEX_Control.SelectCommand)
+            cAdoNet.OleCmdFromSQLCmd(.daOleMELRADEX_Control.UpdateCommand, .daSQLMELRADEX_Control.UpdateCommand)
+            cAdoNet.OleCmdFromSQLCmd(.daOleMELRADEX_Control.InsertCommand, .daSQLMELRADEX_Control.InsertCommand)
+            cAdoNet.OleCmdFromSQLCmd(.daOleMELRADEX_Control.DeleteCommand, .daSQLMELRADEX_Control.DeleteCommand)
           End With
         End If
 
@@ -926,10 +926,10 @@ Friend Module Globals
             .InsertCommand.Connection = cAdoNet.OleDBConnection
             .DeleteCommand.Connection = cAdoNet.OleDBConnection
           End With
-          cSyncDBAccess.daOleSPI_Control.SelectCommand.Connection = cAdoNet.OleDBConnection
-          cSyncDBAccess.daOleSPI_Control.UpdateCommand.Connection = cAdoNet.OleDBConnection
-          cSyncDBAccess.daOleSPI_Control.InsertCommand.Connection = cAdoNet.OleDBConnection
-          cSyncDBAccess.daOleSPI_Control.DeleteCommand.Connection = cAdoNet.OleDBConnection
+          cSyncDBAccess.daOleMELRADEX_Control.SelectCommand.Connection = cAdoNet.OleDBConnection
+          cSyncDBAccess.daOleMELRADEX_Control.UpdateCommand.Connection = cAdoNet.OleDBConnection
+          cSyncDBAccess.daOleMELRADEX_Control.InsertCommand.Connection = cAdoNet.OleDBConnection
+          cSyncDBAccess.daOleMELRADEX_Control.DeleteCommand.Connection = cAdoNet.OleDBConnection
         End If
       End If
 
@@ -952,7 +952,7 @@ Friend Module Globals
       End If
       ' Constraints are off so that tables can be filled in any order without relation errors.
       cSyncDBAccess.Tables.EnforceConstraints = False
-      cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.SPI_Control)
+      cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.MELRADEX_Control)
       cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.DesktopFolders)
       cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Schedules)
       cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.RelationRoots)
@@ -987,7 +987,7 @@ Friend Module Globals
       End If
       AssertDebugNotify(ex, s.ToString)
     Finally
-      cSPI.SPI_RoutinePop(iEnter)
+      cMELRADEX.MELRADEX_RoutinePop(iEnter)
       cSyncCommon.LockTables.ReleaseMutex()
     End Try
   End Sub
@@ -1021,7 +1021,7 @@ Friend Module Globals
     End If
     Dim iEnter As Integer
     Try
-      iEnter = cSPI.SPI_RoutinePush("Globals.SaveHistoryTables")
+      iEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.SaveHistoryTables")
       cSyncCommon.LockTables.WaitOne()
       If Not cSyncDBAccess.AllowDBUse Then
         cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
@@ -1050,10 +1050,10 @@ Friend Module Globals
         ' database collation, because names that the collation treats as equal collide on this
         ' key.
         If ex.Message.Contains("PRIMARY KEY constraint 'PK_FileActions_Rel_NodeId_FileName'") Then
-          Dim SPIEx As New SPIException(cSPI, ex, 0,, EventSeverity.FailCommand, EventCategory.FrameworkDatabase)
+          Dim MELRADEXEx As New MELRADEXException(cMELRADEX, ex, 0,, EventSeverity.FailCommand, EventCategory.FrameworkDatabase)
           Dim Msg As New StringBuilder(512)
           For Each action As FileActionsRow In CType(CType(cSyncDBAccess.Tables.FileActions, DataTable).GetErrors, FileActionsRow())
-            Msg.Append(SPIMsgManager4.SPI_Msg(6666))
+            Msg.Append(MELRADEXMsgManager4.MELRADEX_Msg(6666))
             Msg.AppendFormat("Problem file={0}. ", action.FileName)
             If action.FileName.Contains("ß") OrElse action.FileName.Contains("ss") Then
               Msg.Append("You may have file names that differ only by the German ß character and 'ss', ")
@@ -1068,8 +1068,8 @@ Friend Module Globals
             Msg.Append("We recommend Latin1_General_CI_AS_KS_WS or Latin1_General_100_CI_AS_KS_SC to avoid these errors. ")
             Msg.Append(ControlChars.CrLf)
           End If
-          SPIEx.AddMessagePrefix(Msg.ToString)
-          Throw SPIEx
+          MELRADEXEx.AddMessagePrefix(Msg.ToString)
+          Throw MELRADEXEx
         Else
           Throw
         End If
@@ -1081,7 +1081,7 @@ Friend Module Globals
       If ForceHistPurge OrElse Date.UtcNow >= NextPurgeFiles Then
         NextPurgeFiles = Date.UtcNow.AddSeconds(15)
         Dim BusyFileIds As HashSet(Of Integer) = cQueueMgr.BusyFileIds
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Examining {0:n0} FileActions rows", cSyncDBAccess.Tables.FileActions.Rows.Count), True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Examining {0:n0} FileActions rows", cSyncDBAccess.Tables.FileActions.Rows.Count), True)
         Dim rowsRemoved As Integer
         ' Iterating backward keeps the indexes of rows not yet visited valid as rows are removed.
         For rowidx = cSyncDBAccess.Tables.FileActions.Rows.Count - 1 To 0 Step -1
@@ -1105,7 +1105,7 @@ Friend Module Globals
             End If
           End If
         Next
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(rowsRemoved & " FileActions rows removed from memory", True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(rowsRemoved & " FileActions rows removed from memory", True)
       End If
 
       cSyncDBAccess.Tables.EnforceConstraints = lastEnforce
@@ -1122,10 +1122,10 @@ Friend Module Globals
         End If
       End If
     Catch ex As DBConcurrencyException
-      cSPI.cSPILog.InsertMsg(ex.ToString, True)
+      cMELRADEX.cMELRADEXLog.InsertMsg(ex.ToString, True)
       cAdoNet.CommitTransaction()
       cSyncCommon.LogEvent(EventSeverity.InformationAlert, EventCategory.GeneralIO,
-                           SPIMsgManager4.SPI_Msg(2924) & ControlChars.CrLf & SPIException.SPI_ExceptionMessage(ex))
+                           MELRADEXMsgManager4.MELRADEX_Msg(2924) & ControlChars.CrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex))
       cSyncWatch.CancelJob(SyncStsTypes.StatusAborted)
     Catch ex As Exception
       Dim Msg As New StringBuilder
@@ -1158,8 +1158,8 @@ Friend Module Globals
       ' updates reset and the 30 s deferral window restarts.
       g_NumPendingUpdates = 0
       MaxDeferTime = DateTime.UtcNow.AddSeconds(30)
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("NumNodes={0:n0}, NumActiveFiles={1:n0}", NodeItem.NumNodes, NodeItem.NumActiveFiles), True)
-      cSPI.SPI_RoutinePop(iEnter)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumNodes={0:n0}, NumActiveFiles={1:n0}", NodeItem.NumNodes, NodeItem.NumActiveFiles), True)
+      cMELRADEX.MELRADEX_RoutinePop(iEnter)
       cSyncCommon.LockTables.ReleaseMutex()
     End Try
   End Sub
@@ -1169,7 +1169,7 @@ Friend Module Globals
     Try
       cSyncCommon.LockTables.WaitOne()
       NewId = cSyncDBAccess.ControlNumIncrement(ItemName, Increment)
-      cSPI.cSPILog.InsertMsg("ItemName =" & ItemName & ", GetNewControlNum=" & NewId, True)
+      cMELRADEX.cMELRADEXLog.InsertMsg("ItemName =" & ItemName & ", GetNewControlNum=" & NewId, True)
     Catch ex As Exception
       Throw
     Finally
@@ -1202,22 +1202,22 @@ Friend Module Globals
   Friend Function DeleteDBHistory(Optional ByVal Force As Boolean = False) As Boolean
     Dim iEnter As Integer
     Try
-      iEnter = cSPI.SPI_RoutinePush("Globals.DeleteDBHistory")
+      iEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.DeleteDBHistory")
       cSyncCommon.LockTables.WaitOne()
       If ActnFileActionsRow Is Nothing Then Return True
 
       If CurJobItem.Roots.NumValidPaths <> CurJobItem.Roots.Count AndAlso Not Force Then
-        cSPI.cSPILog.InsertMsg("Cannot delete history for file because not all root paths are active. ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("Cannot delete history for file because not all root paths are active. ", True)
         Exit Function
       End If
 
       ' A file still in use by the queue keeps its history.
       If cQueueMgr.FileInUse(CurJobItem.CurrentNodeItem.NodeItemId, ActnFileActionsRow.FileName) Then
-        cSPI.cSPILog.InsertMsg("A VSS copy must be active and source has been deleted. History will not be deleted. ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("A VSS copy must be active and source has been deleted. History will not be deleted. ", True)
         Exit Function
       End If
 
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Deleting FileActions and FileHistory for FileId={0}, {1}", ActnFileActionsRow.FileId, CurJobItem.SubDir & ActnFileActionsRow.FileName), True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting FileActions and FileHistory for FileId={0}, {1}", ActnFileActionsRow.FileId, CurJobItem.SubDir & ActnFileActionsRow.FileName), True)
       ' Loads the Hist rows first so they are deleted along with the action row.
       VerifyHistory()
       ActnFileActionsRow.Delete()
@@ -1235,7 +1235,7 @@ Friend Module Globals
     Catch ex As Exception
       AssertDebugNotify(ex)
     Finally
-      cSPI.SPI_RoutinePop(iEnter)
+      cMELRADEX.MELRADEX_RoutinePop(iEnter)
       cSyncCommon.LockTables.ReleaseMutex()
     End Try
   End Function
@@ -1250,7 +1250,7 @@ Friend Module Globals
     ' nonzero record number.
     If Not g_NeedHistoryVerify OrElse Len(ActnFileName) = 0 OrElse g_ActiveNode Is Nothing OrElse g_ActiveNode(RecNoZeroOK:=True) = 0 Then Return
     Try
-      PEnter = cSPI.SPI_RoutinePush("Globals.VerifyHistory")
+      PEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.VerifyHistory")
 
       cSyncCommon.LockTables.WaitOne()
       ' Cached rows are cleared first, so if no row is found all of them end up Nothing.
@@ -1303,10 +1303,10 @@ Friend Module Globals
         Hist(CurJobItem.Roots.RootIndexFromRootNumber(HistRow.RootNumber)).FileHistoryRow = HistRow
       Next
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(PEnter)
+      cMELRADEX.MELRADEX_RoutinePop(PEnter)
       cSyncCommon.LockTables.ReleaseMutex()
     End Try
   End Sub
@@ -1319,38 +1319,38 @@ Friend Module Globals
     End With
   End Sub
 
-  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As EventSeverity, ByVal EventCategory As EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal SPIException As SPIException) Handles ServerSet.ServerSet_LogEvent
-    If SPIException Is Nothing Then
-      SPIException = New SPIException(cSPI, SPIException,, EventDesc, EventSeverity, EventCategory)
+  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As EventSeverity, ByVal EventCategory As EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal MELRADEXException As MELRADEXException) Handles ServerSet.ServerSet_LogEvent
+    If MELRADEXException Is Nothing Then
+      MELRADEXException = New MELRADEXException(cMELRADEX, MELRADEXException,, EventDesc, EventSeverity, EventCategory)
     Else
-      If SPIException.EventSeverity < EventSeverity Then SPIException.EventSeverity = EventSeverity
-      If SPIException.EventCategory = 0 Then SPIException.EventCategory = EventCategory
-      If Len(EventDesc) > 0 Then SPIException.AddMessage(EventDesc)
+      If MELRADEXException.EventSeverity < EventSeverity Then MELRADEXException.EventSeverity = EventSeverity
+      If MELRADEXException.EventCategory = 0 Then MELRADEXException.EventCategory = EventCategory
+      If Len(EventDesc) > 0 Then MELRADEXException.AddMessage(EventDesc)
     End If
-    cSyncCommon.LogEvent(SPIException, AgentName, FileName, ForceEntry,,, g_CurRelationId,,,, FileName)
+    cSyncCommon.LogEvent(MELRADEXException, AgentName, FileName, ForceEntry,,, g_CurRelationId,,,, FileName)
   End Sub
 
   Friend Sub AssertDebugNotify(Optional ByVal Exception As Exception = Nothing, Optional ByVal OptMsg As String = "", _
       Optional ByVal AgentName As String = "", Optional ByVal FileName As String = "", Optional ByVal CallErrAttach As Boolean = True, Optional OptIcon As MsgBoxStyle = MsgBoxStyle.OkOnly)
     ' Before cSyncCommon exists, errors go straight to the message manager.
-    If cSyncCommon Is Nothing Then SPIMsgManager4.SPI_AssertNotify(Exception, ,, OptIcon) Else cSyncCommon.DebugNotify(OptMsg, OptIcon, CallErrAttach, AgentName, FileName, Exception)
+    If cSyncCommon Is Nothing Then MELRADEXMsgManager4.MELRADEX_AssertNotify(Exception, ,, OptIcon) Else cSyncCommon.DebugNotify(OptMsg, OptIcon, CallErrAttach, AgentName, FileName, Exception)
   End Sub
 
   Private Sub cSyncCommon_EventLogged(ByVal EventSeverity As EventSeverity, ByVal EventCategory As EventCategory, ByVal CallingProgram As String) Handles cSyncCommon.EventLogged
     Dim aEnter As Integer
     Try
-      aEnter = cSPI.SPI_RoutinePush("Globals.cSyncCommon_EventLogged")
+      aEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.cSyncCommon_EventLogged")
       If cProgress IsNot Nothing Then cProgress.IncrementErrors(EventSeverity)
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertNotify(ex,,, MsgBoxStyle.Critical)
+      MELRADEXMsgManager4.MELRADEX_AssertNotify(ex,,, MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(aEnter)
+      cMELRADEX.MELRADEX_RoutinePop(aEnter)
     End Try
   End Sub
   Private Sub cSyncCommon_JobFailed(ByVal Sender As SyncCommon, ByVal Severity As EventSeverity) Handles cSyncCommon.JobFailed
     Dim Enter As Integer
     Try
-      Enter = cSPI.SPI_RoutinePush("Globals.cSyncCommon_JobFailed")
+      Enter = cMELRADEX.MELRADEX_RoutinePush("Globals.cSyncCommon_JobFailed")
       ' Nothing more is done when a cancel is already under way. Without cSyncWatch the status
       ' alone is set to aborted.
       If cSyncCommon.SyncStatus >= SyncStsTypes.StatusCanceling Then
@@ -1361,21 +1361,21 @@ Friend Module Globals
         cSyncWatch.CancelJob(SyncStsTypes.StatusAborted)
       End If
     Catch ex As Exception
-      cSPI.SPI_ErrAttach(0,,,,,,,, ex)
+      cMELRADEX.MELRADEX_ErrAttach(0,,,,,,,, ex)
     Finally
-      cSPI.SPI_RoutinePop(Enter)
+      cMELRADEX.MELRADEX_RoutinePop(Enter)
     End Try
   End Sub
   ''' <summary>
   ''' When an agent connects, roots it serves that are invalid are retried at once. If any were
   ''' found, the full lock list is requested again.
   ''' </summary>
-  Private Sub ServiceSet_ConnectionEstablished(ServiceItem As SPIComServiceSetLib.ComServiceItem) Handles ServiceSet.ConnectionEstablished
+  Private Sub ServiceSet_ConnectionEstablished(ServiceItem As MELRADEXComServiceSetLib.ComServiceItem) Handles ServiceSet.ConnectionEstablished
     If JobSet Is Nothing OrElse cSyncWatch Is Nothing Then Exit Sub
     Dim Enter As Integer
     Try
-      Enter = cSPI.SPI_RoutinePush("Globals.ServiceSet_ConnectionEstablished")
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("The connection established to {0}. ", ServiceItem.DisplayTraceName), True)
+      Enter = cMELRADEX.MELRADEX_RoutinePush("Globals.ServiceSet_ConnectionEstablished")
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("The connection established to {0}. ", ServiceItem.DisplayTraceName), True)
       Dim anyJobPath As Boolean
       For JobNum = 1 To JobSet.Count
         If JobSet.Item(JobNum, False) IsNot Nothing AndAlso JobSet.Item(JobNum, False).Roots IsNot Nothing Then
@@ -1402,24 +1402,24 @@ Friend Module Globals
         End SyncLock
       End If
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertNotify(ex,,, MsgBoxStyle.Critical)
+      MELRADEXMsgManager4.MELRADEX_AssertNotify(ex,,, MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Enter)
+      cMELRADEX.MELRADEX_RoutinePop(Enter)
     End Try
   End Sub
-  Private Sub ServiceSet_ConnectionLost(ServiceItem As SPIComServiceSetLib.ComServiceItem, exSPI As SPIException, ServiceName As String) Handles ServiceSet.ConnectionLost
+  Private Sub ServiceSet_ConnectionLost(ServiceItem As MELRADEXComServiceSetLib.ComServiceItem, exMELRADEX As MELRADEXException, ServiceName As String) Handles ServiceSet.ConnectionLost
     ' During termination the job aborts anyway, so nothing is invalidated.
-    If TerminateProg OrElse cSPI.SPI_TerminateProgram Then Exit Sub 'we abort job anyway so skip this step
+    If TerminateProg OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub 'we abort job anyway so skip this step
     If JobSet Is Nothing Then Exit Sub
     Dim Enter As Integer
     Try
-      Enter = cSPI.SPI_RoutinePush("Globals.ServiceSet_ConnectionLost")
+      Enter = cMELRADEX.MELRADEX_RoutinePush("Globals.ServiceSet_ConnectionLost")
       JobSet.LockJobList.WaitOne()
-      If cSPI.cSPILog.LogIsActive Then
-        If exSPI IsNot Nothing Then
-          cSPI.cSPILog.InsertMsg(String.Format("Connection loss detected by {0} on {1}. ", ServiceName, ServiceItem.DisplayTraceName) + ControlChars.CrLf + exSPI.ToString, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then
+        If exMELRADEX IsNot Nothing Then
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection loss detected by {0} on {1}. ", ServiceName, ServiceItem.DisplayTraceName) + ControlChars.CrLf + exMELRADEX.ToString, True)
         Else
-          cSPI.cSPILog.InsertMsg(String.Format("Connection loss detected by {0} on {1}. ", ServiceName, ServiceItem.DisplayTraceName), True)
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection loss detected by {0} on {1}. ", ServiceName, ServiceItem.DisplayTraceName), True)
         End If
       End If
       g_PathLostOnCurrentJournalItem = True
@@ -1452,9 +1452,9 @@ Friend Module Globals
         cQueueMgr.JrnlWorkQueued.Set()
       End If
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertNotify(ex,,, MsgBoxStyle.Critical)
+      MELRADEXMsgManager4.MELRADEX_AssertNotify(ex,,, MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Enter)
+      cMELRADEX.MELRADEX_RoutinePop(Enter)
       JobSet.LockJobList.ReleaseMutex()
     End Try
   End Sub
@@ -1462,12 +1462,12 @@ Friend Module Globals
   ''' On recovery, every root served by that agent is marked invalid, even a valid one, so that path
   ''' retry checks it again.
   ''' </summary>
-  Private Sub ServiceSet_ConnectionRecovered(ServiceItem As SPIComServiceSetLib.ComServiceItem, ServiceName As String) Handles ServiceSet.ConnectionRecovered
+  Private Sub ServiceSet_ConnectionRecovered(ServiceItem As MELRADEXComServiceSetLib.ComServiceItem, ServiceName As String) Handles ServiceSet.ConnectionRecovered
     If JobSet Is Nothing OrElse cSyncWatch Is Nothing Then Exit Sub
     Dim Enter As Integer
     Try
-      Enter = cSPI.SPI_RoutinePush("Globals.ServiceSet_ConnectionRecovered")
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("The connection to {0} for the service {1} was signaled as recovered. ", ServiceItem.DisplayTraceName, ServiceName), True)
+      Enter = cMELRADEX.MELRADEX_RoutinePush("Globals.ServiceSet_ConnectionRecovered")
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("The connection to {0} for the service {1} was signaled as recovered. ", ServiceItem.DisplayTraceName, ServiceName), True)
       For JobIdx = 1 To JobSet.Count
         If JobSet.Item(JobIdx, False) IsNot Nothing AndAlso JobSet.Item(JobIdx, False).Roots IsNot Nothing Then
           For RootNum = 1 To JobSet.Item(JobIdx, False).Roots.Count
@@ -1491,12 +1491,12 @@ Friend Module Globals
         End If
       End SyncLock
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertNotify(ex,,, MsgBoxStyle.Critical)
+      MELRADEXMsgManager4.MELRADEX_AssertNotify(ex,,, MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Enter)
+      cMELRADEX.MELRADEX_RoutinePop(Enter)
     End Try
   End Sub
-  Private Sub ServiceSet_DelayFileCopiesChanged(ComService As SPIComServiceSetLib.ComServiceItem) Handles ServiceSet.DelayFileCopiesChanged
+  Private Sub ServiceSet_DelayFileCopiesChanged(ComService As MELRADEXComServiceSetLib.ComServiceItem) Handles ServiceSet.DelayFileCopiesChanged
     ' The global flag is set if any agent delays copies. It is cleared only when none does.
     If ComService.DelayFileCopies = g_DelayFileCopies Then Exit Sub
     Dim AnyServerStatus As Boolean
@@ -1515,57 +1515,57 @@ Friend Module Globals
     cQueueMgr.CompletedRequestReady.Set()
   End Sub
   Private Sub ServiceSet_LockListFromService(LockList As LockList) Handles ServiceSet.LockListFromService
-    If TerminateProg OrElse cSPI.SPI_TerminateProgram Then Exit Sub 'we abort job anyway so skip this step
+    If TerminateProg OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub 'we abort job anyway so skip this step
     If g_LockingController Is Nothing Then Exit Sub 'not yet valid
     ' During an abort, locks from the agent are not turned into new requests.
     If cSyncCommon.SyncStatus >= SyncStsTypes.StatusAborted Then Exit Sub 'queue no requests while canceling by user
     g_LockingController.LockListFromService(LockList)
   End Sub
   Private Sub ServiceSet_MonitorEvents(ByVal ResponseMon As ResponseMonitorEvents, ByRef SendMoreEvents As Boolean) Handles ServiceSet.MonitorEvents
-    If TerminateProg OrElse cSPI.SPI_TerminateProgram Then Exit Sub 'we abort job anyway so skip this step
+    If TerminateProg OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub 'we abort job anyway so skip this step
     Dim PEnter As Integer
     Dim ServiceName As String = ""
     ' False by default, so an exception stops the flow of events.
     SendMoreEvents = False
     Try
       ' Log lines are buffered while the handler runs. Finally sets the buffer back to 0.
-      cSPI.cSPILog.BufferedLinesMax = 30
-      PEnter = cSPI.SPI_RoutinePush("Globals.ServiceSet_MonitorEvents")
+      cMELRADEX.cMELRADEXLog.BufferedLinesMax = 30
+      PEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.ServiceSet_MonitorEvents")
       JobSet.LockJobList.WaitOne()
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ResponseMon.ToString(False), True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ResponseMon.ToString(False), True)
       ' Events for another job id are rejected. The Catch logs the error and more events are not
       ' requested.
       If ResponseMon.JobId <> ServiceSet.JobId Then
-        If cSPI.cSPILog.LogIsActive Then
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
           Dim str As New StringBuilder(4096)
-          str.AppendFormat(SPIMsgManager4.SPI_Msg(6668), ResponseMon.JobId)
+          str.AppendFormat(MELRADEXMsgManager4.MELRADEX_Msg(6668), ResponseMon.JobId)
           str.Append(ControlChars.CrLf)
           For Each mon As ZendaTec.MonitorEvent In ResponseMon.Events
             str.AppendLine(mon.ToString)
           Next mon
-          cSPI.cSPILog.InsertMsg(str.ToString, True)
+          cMELRADEX.cMELRADEXLog.InsertMsg(str.ToString, True)
         End If
-        Throw New SPIException(cSPI, String.Format("Events received for incorrect JobId={0}", ResponseMon.JobId))
+        Throw New MELRADEXException(cMELRADEX, String.Format("Events received for incorrect JobId={0}", ResponseMon.JobId))
       End If
 
       Dim SendEventQueueArrived As Boolean = True 'only goes to False for gated DB queue
 
-      Dim ComService As SPIComServiceSetLib.ComServiceItem
+      Dim ComService As MELRADEXComServiceSetLib.ComServiceItem
       With ResponseMon
         If Not ServiceSet.ContainsKey(.ComServiceId) Then
-          If cSPI.cSPILog.LogIsActive Then
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
             Dim str As New StringBuilder(4096)
             str.AppendFormat("Failed to find ComServiceId={0}", .ComServiceId.ToString)
             str.Append(ControlChars.CrLf)
             For Each mon As ZendaTec.MonitorEvent In ResponseMon.Events
               str.AppendLine(mon.ToString)
             Next mon
-            cSPI.cSPILog.InsertMsg(str.ToString, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg(str.ToString, True)
           End If
-          If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.JobPackage Then
-            Throw New SPIException(cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString))
+          If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.JobPackage Then
+            Throw New MELRADEXException(cMELRADEX, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString))
           Else
-            Throw New SPIException(cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString))
+            Throw New MELRADEXException(cMELRADEX, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString))
           End If
         Else
           ComService = ServiceSet.Item(.ComServiceId)
@@ -1582,7 +1582,7 @@ Friend Module Globals
         End If
       End With
 
-      If SyncObjType <> SPIEnumLib.SPIEnums.SyncObjectTypes.JobPackage Then
+      If SyncObjType <> MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.JobPackage Then
         ' This stays True only when every root of the current job on this agent has reached its
         ' stop USN and been flushed, which ends the journal flow.
         Dim JournalStatusChanged As Boolean = True 'will stop auto-requeue
@@ -1634,13 +1634,13 @@ Friend Module Globals
         Next JobIdx
       End If
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       cSyncCommon.LogEvent(70, 23, "Unexpected error in MonitorEvents. ")
     Finally
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ServiceName={0}, SendMoreEvents={1}", ServiceName, SendMoreEvents), True)
-      cSPI.SPI_RoutinePop(PEnter)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ServiceName={0}, SendMoreEvents={1}", ServiceName, SendMoreEvents), True)
+      cMELRADEX.MELRADEX_RoutinePop(PEnter)
       JobSet.LockJobList.ReleaseMutex()
-      cSPI.cSPILog.BufferedLinesMax = 0
+      cMELRADEX.cMELRADEXLog.BufferedLinesMax = 0
     End Try
   End Sub
   Private Sub ServiceSet_QueryJournal(ResponseQuery As ResponseQueryJournal) Handles ServiceSet.QueryJournal
@@ -1652,8 +1652,8 @@ Friend Module Globals
         Item.ResponseQuery = ResponseQuery
         Item.CompletionEvent.Set()
       Else
-        cSPI.cSPILog.InsertMsg("*** Matching RequestId was not found. ", True)
-        cSPI.cSPILog.InsertMsg(ResponseQuery.ToString, True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("*** Matching RequestId was not found. ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(ResponseQuery.ToString, True)
       End If
     End SyncLock
   End Sub
@@ -1664,8 +1664,8 @@ Friend Module Globals
         Item.ResponseReq = ResponseReq
         Item.CompletionEvent.Set()
       Else
-        cSPI.cSPILog.InsertMsg("*** Matching RequestId was not found. ", True)
-        cSPI.cSPILog.InsertMsg(ResponseReq.ToString, True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("*** Matching RequestId was not found. ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(ResponseReq.ToString, True)
       End If
     End SyncLock
   End Sub
@@ -1673,7 +1673,7 @@ Friend Module Globals
     Static m_ReceiptTCommand As Date = #1/1/1900#
     Dim Enter As Integer
     Try
-      Enter = cSPI.SPI_RoutinePush("Globals.ServiceSet_StatusCommand")
+      Enter = cMELRADEX.MELRADEX_RoutinePush("Globals.ServiceSet_StatusCommand")
       SyncLock g_LockCommandQueue
         ' In ReportAlerts mode an interval check resets the status to NotSet unless a cancel is
         ' already under way, and it ends any wait for preview.
@@ -1693,15 +1693,15 @@ Friend Module Globals
                 AndAlso CommandRequest.RelationId = 0 Then
           If m_ReceiptTCommand > #1/1/1900# Then
             If DateTime.UtcNow > m_ReceiptTCommand.AddSeconds(15) Then
-              If cSPI.SPI_TerminateProgram Then
-                cSPI.cSPILog.InsertMsg("Forcing termination. ", True)
-                cSPI.cSPILog.FlushBufferedLinesAllThreads()
+              If cMELRADEX.MELRADEX_TerminateProgram Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("Forcing termination. ", True)
+                cMELRADEX.cMELRADEXLog.FlushBufferedLinesAllThreads()
                 Environment.Exit(0)
               Else
-                cSPI.cSPILog.InsertMsg("Prior cancel was unresponsive. Forcing termination. ", True)
-                cSPI.cSPILog.DumpWrapTrace(False)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Prior cancel was unresponsive. Forcing termination. ", True)
+                cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
                 cSyncCommon.SyncStatus = SyncStsTypes.StatusAborted
-                cSPI.SPI_TerminateProgram = True
+                cMELRADEX.MELRADEX_TerminateProgram = True
               End If
             End If
           End If
@@ -1714,20 +1714,20 @@ Friend Module Globals
       ' them up.
       cSyncWatch.SignalWorkIsReady()
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertNotify(ex,,, MsgBoxStyle.Critical)
+      MELRADEXMsgManager4.MELRADEX_AssertNotify(ex,,, MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Enter)
+      cMELRADEX.MELRADEX_RoutinePop(Enter)
     End Try
   End Sub
   Private Sub ServiceSet_StatusObjectChange(ObjectChange As ObjectChange, ComServiceId As Guid) Handles ServiceSet.StatusObjectChange
     Dim Enter As Integer
     Try
-      Enter = cSPI.SPI_RoutinePush("Globals.ServiceSet_StatusObjectChange")
+      Enter = cMELRADEX.MELRADEX_RoutinePush("Globals.ServiceSet_StatusObjectChange")
       'handled in the separate service
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertNotify(ex,,, MsgBoxStyle.Critical)
+      MELRADEXMsgManager4.MELRADEX_AssertNotify(ex,,, MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Enter)
+      cMELRADEX.MELRADEX_RoutinePop(Enter)
     End Try
   End Sub
 
@@ -1751,12 +1751,12 @@ Friend Module Globals
       With MonEvent
         JobItem = JobSet.Item(JobSet.FindRelIndexFromId(.RelationId), False)
         If JobItem Is Nothing Then
-          Ignored = SPIMsgManager4.SPI_Msg(6669)
-          If cSPI.cSPILog.LogIsActive Then ManualLog = .ToString
+          Ignored = MELRADEXMsgManager4.MELRADEX_Msg(6669)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then ManualLog = .ToString
           Exit Sub
         ElseIf JobItem.Roots Is Nothing OrElse JobItem.Roots.Item(.RootIndex) Is Nothing OrElse JobItem.Roots.Item(.RootIndex).Volume Is Nothing Then
           Ignored = "Job is partially disposed. "
-          If cSPI.cSPILog.LogIsActive Then ManualLog = .ToString
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then ManualLog = .ToString
           Exit Sub
         End If
 
@@ -1767,7 +1767,7 @@ Friend Module Globals
         ' itself is never queued; it only starts a scan.
         If (.Flags And &HFF0000) <> 0 Then
           Ignored = "Scan triggered. "
-          If cSPI.cSPILog.LogIsActive Then ManualLog = .ToString
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then ManualLog = .ToString
           Dim ScanFlags As FileTaskRequest.RequestFlags
           Select Case (.Flags And &HFF0000)
             Case CommandRequest.CommandFlags.RescanTestSuspect : ScanFlags = FileTaskRequest.RequestFlags.RescanFileSuspect Or FileTaskRequest.RequestFlags.UserRequestedAction Or FileTaskRequest.RequestFlags.EventScan
@@ -1787,15 +1787,15 @@ Friend Module Globals
           Exit Sub
         End If
 
-        If .SPIEx IsNot Nothing Then
+        If .MELRADEXEx IsNot Nothing Then
 
           Ignored = "Exception Returned. "
           JobItem.Roots.Item(.RootIndex).InvalidateRequested = True
           Try
-            .SPIEx.CreateSPIException(cSPI)
-            cSyncCommon.LogEvent(.SPIEx.CreateSPIException(cSPI), JobItem.Roots.Item(.RootIndex).ComServiceName, JobItem.Roots.Item(.RootIndex).Path,,,, JobItem.Id,, JobItem.Roots.Item(.RootIndex).PathNum,, JobItem.Roots.Item(.RootIndex)(False), MFTEnums.AlertFilter_FilterTypes.MustHandlePathOff)
+            .MELRADEXEx.CreateMELRADEXException(cMELRADEX)
+            cSyncCommon.LogEvent(.MELRADEXEx.CreateMELRADEXException(cMELRADEX), JobItem.Roots.Item(.RootIndex).ComServiceName, JobItem.Roots.Item(.RootIndex).Path,,,, JobItem.Id,, JobItem.Roots.Item(.RootIndex).PathNum,, JobItem.Roots.Item(.RootIndex)(False), MFTEnums.AlertFilter_FilterTypes.MustHandlePathOff)
           Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
           End Try
           Exit Sub
         End If
@@ -1806,7 +1806,7 @@ Friend Module Globals
         End If
 
         'adjust the event time for the clock difference of the reporting server
-        Dim EventTime As Date = Date.FromFileTimeUtc(cSPI.ValidFileTime(.EventTimestamp))
+        Dim EventTime As Date = Date.FromFileTimeUtc(cMELRADEX.ValidFileTime(.EventTimestamp))
         ' The agent's clock offset is subtracted so queue times use this machine's clock. For
         ' example, an agent 5 s fast reporting 12:00:05 gives 12:00:00. The adjusted stamp is
         ' written back to the event, so the USN completion in Finally uses it too. Dates at or
@@ -1826,11 +1826,11 @@ Friend Module Globals
           ' The delay is at least 1 s. A close of a file that is not new waits at least 30 s, so
           ' that further writes to it fold into one copy.
           If QueueDelay < 1 Then QueueDelay = 1
-          If (.USN_ReasonCode And SPIEnums.USN_ReasonCodes.NewFileMask) = 0 AndAlso (.USN_ReasonCode And SPIEnums.USN_ReasonCodes.FileClosed) _
+          If (.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.NewFileMask) = 0 AndAlso (.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.FileClosed) _
             AndAlso QueueDelay < 30.0 Then QueueDelay = 30.0
           ' A directory event with a folder-modify reason must wait for the folder to go quiet
           ' (FullQuiesence).
-          If (.FileAttributes And WinAPIs.FileAttributes.Directory) <> 0 AndAlso (.USN_ReasonCode And SPIEnums.USN_ReasonCodes.FolderModify) Then FullQuiesence = True
+          If (.FileAttributes And WinAPIs.FileAttributes.Directory) <> 0 AndAlso (.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.FolderModify) Then FullQuiesence = True
 
           If EventTime < m_AdjTime Then
             QueueTime = EventTime
@@ -1856,7 +1856,7 @@ Friend Module Globals
             End If
           End If
         End If
-        If cSPI.cSPILog.LogIsActive Then ManualLog = String.Format("Root={0}{1}, QueueTime.ToLocalTime={2}, JobName={3}", ServiceItem.DisplayName(True), JobItem.Roots.Item(.RootIndex).Path, QueueTime.ToLocalTime, JobItem.Name) + ControlChars.CrLf + .ToString
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then ManualLog = String.Format("Root={0}{1}, QueueTime.ToLocalTime={2}, JobName={3}", ServiceItem.DisplayName(True), JobItem.Roots.Item(.RootIndex).Path, QueueTime.ToLocalTime, JobItem.Name) + ControlChars.CrLf + .ToString
         ' In idle or error status the event time is pulled back 1 s. That earlier value is what
         ' the filter purge time and the filter search below use.
         If cSyncCommon.SyncStatus = SyncStsTypes.StatusIdle OrElse cSyncCommon.SyncStatus = SyncStsTypes.StatusError _
@@ -1978,15 +1978,15 @@ Friend Module Globals
         End If
       End With
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       ' After an exception no more events are requested, and the USN is not advanced because
       ' AllowMoreEvents is False.
       AllowMoreEvents = False
-      cSPI.SPI_LogEvent(SPIMsgManager4.SPI_Msg(6670) & ControlChars.CrLf & SPIException.SPI_ExceptionMessage(ex))
+      cMELRADEX.MELRADEX_LogEvent(MELRADEXMsgManager4.MELRADEX_Msg(6670) & ControlChars.CrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex))
       Ignored += "Exception thrown. "
     Finally
       If Len(Ignored) Then
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("-->Ignoring Event. " & Ignored + ControlChars.CrLf + ManualLog, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("-->Ignoring Event. " & Ignored + ControlChars.CrLf + ManualLog, True)
         ' Dropped events still advance the volume's processed USN so they are not read again, but
         ' only when more events are allowed, the program is not scanning and the event has a
         ' NextUSN. Checkpoint events complete with relation index 0.
@@ -2003,7 +2003,7 @@ Friend Module Globals
           End With
         End If
       Else
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("--->Queuing " & ManualLog, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("--->Queuing " & ManualLog, True)
       End If
     End Try
   End Sub
@@ -2021,16 +2021,16 @@ Friend Module Globals
       ComService.JrnlQueueMonRequest(MonRequest)
       ' Waits up to 5 minutes (300000 ms), checking every 500 ms. On timeout the connection is
       ' dropped and an exception is thrown.
-      If Not DorleTra.SPICommon.EnabledEventWait(Req.CompletionEvent, 5 * 60 * 1000, 500) Then
+      If Not DorleTra.MELRADEXCommon.EnabledEventWait(Req.CompletionEvent, 5 * 60 * 1000, 500) Then
         ComService.JrnlDropConnection()
-        Throw New SPIException(cSPI, Nothing, , _
+        Throw New MELRADEXException(cMELRADEX, Nothing, , _
                "No response received from the BravaDor Communication Service. " & _
               String.Format("{0} RequestType={1}, Root Path={2}", ComService.DisplayName, MonRequest.RequestType, MonRequest.RootPath))
       End If
       BaseResp = Req.ResponseReq
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(BaseResp.ToString, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(BaseResp.ToString, True)
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
       ' The request is always unregistered, so a later response is only logged.
@@ -2070,16 +2070,16 @@ Friend Module Globals
         m_StartedRequests.Add(MonRequest.RequestId, Req)
       End SyncLock
       ComService.JrnlQueueQueryJournal(MonRequest)
-      If Not DorleTra.SPICommon.EnabledEventWait(Req.CompletionEvent, 5 * 60 * 1000, 500) Then
+      If Not DorleTra.MELRADEXCommon.EnabledEventWait(Req.CompletionEvent, 5 * 60 * 1000, 500) Then
         ComService.JrnlDropConnection()
-        Throw New SPIException(cSPI, Nothing, ,
+        Throw New MELRADEXException(cMELRADEX, Nothing, ,
                                "No response was received from the BravaDor Communication Service for a Change Journal request. ")
       End If
       BaseResp = Req.ResponseQuery
     Catch ex As Exception
       ' Errors are returned in ExData instead of thrown.
       If BaseResp Is Nothing Then BaseResp = New ResponseQueryJournal
-      BaseResp.ExData = New SPIExceptionData(ex)
+      BaseResp.ExData = New MELRADEXExceptionData(ex)
     Finally
       If Req IsNot Nothing Then
         SyncLock m_LockStartRequests
@@ -2088,14 +2088,14 @@ Friend Module Globals
         Req.Dispose()
         Req = Nothing
       End If
-      If cSPI.cSPILog.LogIsActive AndAlso BaseResp IsNot Nothing Then cSPI.cSPILog.InsertMsg(BaseResp.ToString, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso BaseResp IsNot Nothing Then cMELRADEX.cMELRADEXLog.InsertMsg(BaseResp.ToString, True)
     End Try
     Return BaseResp
   End Function
 
   Private Sub cSyncLicense_GettingServerInfo(ServerName As String) Handles cSyncLicense.GettingServerInfo
     'notification that the license object is connecting to the named remote server for load balancing info.
-    cProgress.StartInitTask(String.Format(SPIMsgManager4.SPI_Msg(4727), ServerName))
+    cProgress.StartInitTask(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4727), ServerName))
   End Sub
 #Region "Main Line Processing"
   Friend Function GarbageCollect() As Boolean
@@ -2113,8 +2113,8 @@ Friend Module Globals
         bResult = True
         Dim NewManagedMem As Long = GC.GetTotalMemory(True)
         GarbCollLimit = NewManagedMem + 20 * 1024 * 1024
-        If cSPI.cSPILog.LogIsActive Then _
-            cSPI.cSPILog.InsertMsg(String.Format("---- Garbage collected {0:n0}K, Total Managed Memory= {1:n0}K", _
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("---- Garbage collected {0:n0}K, Total Managed Memory= {1:n0}K", _
                                                  (ManagedMemory - NewManagedMem) \ 1024, NewManagedMem \ 1024),
                                    True)
       End If
@@ -2150,7 +2150,7 @@ Friend Module Globals
       ' The key is the relation id and the upper-cased path from the four sub-path parts, for
       ' example "12|\DOCS\A.TXT". RetryQueuedLocks must build the same string.
       Dim Key As String = .RelationId & "|" & (.QItemSubPath & .QItemSubPath2 & .QItemSubPath3 & .QItemSubPath4).ToUpperInvariant
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("SaveLockRetryRecord Key={0}", Key), True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SaveLockRetryRecord Key={0}", Key), True)
       If Not m_LockRetryRecords.ContainsKey(Key) Then
         Dim QidList As New List(Of String)
         QidList.Add(.QID)
@@ -2164,7 +2164,7 @@ Friend Module Globals
     If m_LockRetryRecords.Count = 0 Then Exit Sub
     Dim Key As String = RelationId & "|" & Path.ToUpperInvariant
     Dim QidList As List(Of String) = Nothing
-    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("RetryQueuedLocks Key={0}, m_LockRetryRecords.Count={1:n0}", Key, m_LockRetryRecords.Count), True)
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RetryQueuedLocks Key={0}, m_LockRetryRecords.Count={1:n0}", Key, m_LockRetryRecords.Count), True)
     If m_LockRetryRecords.TryGetValue(Key, QidList) Then
       ' The key is removed before the retry, so each saved list is retried only once.
       m_LockRetryRecords.Remove(Key)
@@ -2192,7 +2192,7 @@ Friend Module Globals
           End If
           If Updates > 0 Then
             cProgress.RetryCountChanged()
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("RetryQueuedLocks updated queue entry for immediate retry for QID={0}", qid), True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RetryQueuedLocks updated queue entry for immediate retry for QID={0}", qid), True)
             ' Lowering the queue date and signalling makes the worker read the retried rows at
             ' once.
             cSyncWatch.DBQueueLowDate = DateTime.UtcNow
@@ -2235,16 +2235,16 @@ Friend Module Globals
       Return "\"
     Else
       ' Normalizes to a leading and trailing backslash, so "docs" becomes "\docs\".
-      Dim NewFocus As String = cSPI.SPI_BackslashAtEnd(Trim(Subfolder), "\")
+      Dim NewFocus As String = cMELRADEX.MELRADEX_BackslashAtEnd(Trim(Subfolder), "\")
       If Not NewFocus.StartsWith("\") Then NewFocus = "\" & NewFocus
       Dim InvalidChars() As Char = Path.GetInvalidFileNameChars
       ' Backslashes are replaced before the check because Path.GetInvalidFileNameChars includes
       ' them.
-      If Replace(NewFocus, "\", "-").IndexOfAny(InvalidChars) >= 0 Then Throw New SPIException(cSPI, Nothing, , SPIMsgManager4.SPI_Msg(6671) & "Subfolder=" & NewFocus, , EventCategory.ProgramIds)
+      If Replace(NewFocus, "\", "-").IndexOfAny(InvalidChars) >= 0 Then Throw New MELRADEXException(cMELRADEX, Nothing, , MELRADEXMsgManager4.MELRADEX_Msg(6671) & "Subfolder=" & NewFocus, , EventCategory.ProgramIds)
       Return NewFocus
     End If
   End Function
-  Friend Sub SendConfigToAgent(ServiceItem As ComServiceItem, ServerItem As SPIServerItem)
+  Friend Sub SendConfigToAgent(ServiceItem As ComServiceItem, ServerItem As MELRADEXServerItem)
     ' Config is sent to the agent only when server names are known.
     If g_ServerNameList.Count > 0 Then
       Dim ClonedConfig As String = ServiceConfig.CloneDBtoXML(ServerItem.AgentReg1S, ServerItem.AgentReg2S, g_ServerNameList)

@@ -1,8 +1,8 @@
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports DorleTra
 Imports SyncCommonLib.SyncCommon
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.MFTEnums
 Imports ZendaTec
 Imports System.IO
 Imports SyncDBLib.DBTables
@@ -185,8 +185,8 @@ Friend Class JobItem : Implements IDisposable
                 m_FullScanNumFiles = 0
                 m_FullScanPaused = False
             Else
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("FullScanStartTime={0}", m_FullScanStartTime))
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FullScanStartTime={0}", m_FullScanStartTime))
                 End If
             End If
         End Set
@@ -205,11 +205,11 @@ Friend Class JobItem : Implements IDisposable
                 m_FullScanDuration += CurSegmentDuration
                 m_FullScanStartTime = Date.UtcNow
                 m_FullScanPaused = True
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("ScanPause So far m_FullScanDuration={0}", m_FullScanDuration))
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ScanPause So far m_FullScanDuration={0}", m_FullScanDuration))
                 End If
             Catch ex As Exception
-                SPIMsgManager4.SPI_AssertErrAttach(ex, "FullScanStartTime.ToLocalTime=" & FullScanStartTime.ToLocalTime)
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "FullScanStartTime.ToLocalTime=" & FullScanStartTime.ToLocalTime)
                 FullScanStartTime = New Date(1900, 1, 2)
             End Try
         End If
@@ -223,8 +223,8 @@ Friend Class JobItem : Implements IDisposable
         If m_FullScanStartTime <> New Date(1900, 1, 2) Then
             m_FullScanStartTime = Date.UtcNow
             m_FullScanPaused = False
-            If cSPI.cSPILog.LogIsActive = True Then
-                cSPI.cSPILog.InsertMsg("ScanResume")
+            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("ScanResume")
             End If
         End If
     End Sub
@@ -270,7 +270,7 @@ Friend Class JobItem : Implements IDisposable
             ' The journal can only be turned off through this property. A request to turn it on is
             ' logged and ignored, so once off it stays off for this job item.
             If value = True Then
-                cSPI.cSPILog.InsertMsg(String.Format("Attempt to set UseChangeJournal=True for Job '{0}' ignored. ", m_RelationName))
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attempt to set UseChangeJournal=True for Job '{0}' ignored. ", m_RelationName))
                 Exit Property
             End If
             m_UseChangeJournal = value
@@ -419,7 +419,7 @@ Friend Class JobItem : Implements IDisposable
             m_RelIndex = Index
             m_RelationId = RelationId
             ModuleName = "JobItem[" & Index & "]"
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".InitializeRelation")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".InitializeRelation")
             m_OneHourIsEqual = AdjustTime
 
             'Initialize the run time data
@@ -436,7 +436,7 @@ Friend Class JobItem : Implements IDisposable
             If m_Initialized = False Then
 
                 If Globals.cSyncDBAccess.Tables Is Nothing OrElse Globals.cSyncDBAccess.Tables.RelationRoots Is Nothing Then
-                    cSPI.cSPILog.InsertMsg("RelationRoots table does not exist")
+                    cMELRADEX.cMELRADEXLog.InsertMsg("RelationRoots table does not exist")
                     Exit Function
                 End If
 
@@ -448,7 +448,7 @@ Friend Class JobItem : Implements IDisposable
                 With ActiveJobRow
                     m_RelationName = .RelationName
 
-                    cSPI.cSPILog.InsertMsg(String.Format("Initializing Job: {0}, Id={1}", m_RelationName, m_RelationId))
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Initializing Job: {0}, Id={1}", m_RelationName, m_RelationId))
 
                     'Initialize progress variables for this Relation
                     Globals.cProgress.StartStep(m_RelationName, m_RelationId, (Globals.SyncObjType <> SyncObjectTypes.OtherFiles), (Globals.SyncObjType <> SyncObjectTypes.OtherFiles))
@@ -506,12 +506,12 @@ Friend Class JobItem : Implements IDisposable
                 End If
 
                 If Globals.SyncRunMode <> SyncRunModes.RepairToday AndAlso Globals.StandAloneRelId = 0 Then
-                    Dim SyncBusy As New SyncCommonLib.SPISyncBusy(Globals.cSyncCommon)
+                    Dim SyncBusy As New SyncCommonLib.MELRADEXSyncBusy(Globals.cSyncCommon)
                     ' Failing to mark the job busy means another process already holds it, so
                     ' initialization stops with an error.
                     If SyncBusy.JobMakeBusy(ActiveJobRow, Globals.cSyncCommon.ScheduleId, Globals.ServerSet.LocalServer.ServerId, Globals.ServiceSet.JobId, Me.LockStream) = False Then
                         ' Already processing this Relation
-                        Throw New SPIException(cSPI, Nothing, 0, String.Format(SPI_Msg(4728), Name), EventSeverity.ErrorWarning, EventCategory.System)
+                        Throw New MELRADEXException(cMELRADEX, Nothing, 0, String.Format(MELRADEX_Msg(4728), Name), EventSeverity.ErrorWarning, EventCategory.System)
                     End If
 
                     Globals.cProgress.SendRecRelationChanged(ActiveJobRow)
@@ -537,8 +537,8 @@ Friend Class JobItem : Implements IDisposable
                     Else
                         Globals.cSyncWatch.CancelJob(SyncStsTypes.Cancel)
                     End If
-                    cSPI.SPI_ErrClear()
-                    Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Configuration, String.Format(SPI_Msg(4729), Name), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Abort)
+                    cMELRADEX.MELRADEX_ErrClear()
+                    Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Configuration, String.Format(MELRADEX_Msg(4729), Name), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Abort)
                     Exit Function
                 End If
 
@@ -563,8 +563,8 @@ Friend Class JobItem : Implements IDisposable
                 ' Compression is forced on when any root's server has ForceCompression set.
                 If CompressLevel = 0 Then
                     For h As Integer = 1 To m_Roots.Count
-                        If (m_Roots(h).Server.Flags And SPIServerFlags.ForceCompression) <> 0 Then
-                            If cSPI.cSPILog.LogIsActive = True Then cSPI.cSPILog.InsertMsg(String.Format("Compression is being forced because {0} specified compression. ", m_Roots(h).Server.ServerName))
+                        If (m_Roots(h).Server.Flags And MELRADEXServerFlags.ForceCompression) <> 0 Then
+                            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Compression is being forced because {0} specified compression. ", m_Roots(h).Server.ServerName))
                             CompressLevel = 6
                             Exit For
                         End If
@@ -589,7 +589,7 @@ Friend Class JobItem : Implements IDisposable
                     Next
                     If moreThanOneMachine = False Then
                         CompressLevel = 0
-                        cSPI.cSPILog.InsertMsg("Compression suppressed because only one agent is used. ")
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Compression suppressed because only one agent is used. ")
                     End If
                 End If
 
@@ -645,8 +645,8 @@ Friend Class JobItem : Implements IDisposable
                     UseChangeJournal = False
                 End If
 
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Job Id={0}, Name={1}, CompressLevel={2}, SQLFileBkupSetsToKeep={3}", Id, Name, CompressLevel, SQLFileBkupSetsToKeep) & vbCrLf &
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Job Id={0}, Name={1}, CompressLevel={2}, SQLFileBkupSetsToKeep={3}", Id, Name, CompressLevel, SQLFileBkupSetsToKeep) & vbCrLf &
                         String.Format("Flags={0}", Flags.ToString) & vbCrLf &
                         String.Format("FTPPathPresent={0}, HasArchiveRoots={1}, HasMultiWayRule={2}, HasRestoreRule={3}, MaxDelCancel={4}, MaxDelWarning={5}", FTPPathPresent, HasArchiveRoots, HasMultiWayRule, HasRestoreRule, MaxDelCancel, MaxDelWarning))
                 End If
@@ -659,15 +659,15 @@ Friend Class JobItem : Implements IDisposable
                     Else
                         Globals.cSyncWatch.CancelJob(SyncStsTypes.Cancel)
                     End If
-                    cSPI.SPI_ErrClear()
-                    Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Configuration, String.Format(SPI_Msg(4729), Name), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Abort)
+                    cMELRADEX.MELRADEX_ErrClear()
+                    Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Configuration, String.Format(MELRADEX_Msg(4729), Name), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Abort)
                     Exit Function
                 End If
 
                 CleanupBadHistory(ActiveJobRow)
 
                 NodeItem.DeleteObsoleteNodes(Me)
-                Globals.cProgress.StartInitTask(SPI_Msg(658))
+                Globals.cProgress.StartInitTask(MELRADEX_Msg(658))
 
                 'Initialize the Volume root pathanmes table
                 If Globals.cArchiveRuleSet IsNot Nothing Then
@@ -679,7 +679,7 @@ Friend Class JobItem : Implements IDisposable
                 Return m_Initialized
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
 
             If Globals.SyncObjType = SyncObjectTypes.OtherFiles Then
                 Globals.cSyncWatch.CancelJob(SyncStsTypes.PartialSync)
@@ -689,7 +689,7 @@ Friend Class JobItem : Implements IDisposable
             If m_Initialized = False Then
                 Destructor()
             End If
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
 
     End Function
@@ -704,13 +704,13 @@ Friend Class JobItem : Implements IDisposable
 
         Dim iSave As Integer
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".CleanupBadHistory")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CleanupBadHistory")
 
             If Globals.cSyncDBAccess.ControlValueGet("NeedNodeFix2R" & RelationRootsRow.RelationId, False) = True Then
                 If m_SavesHistory = True OrElse RelationRootsRow.LastCompleted < Date.UtcNow.AddDays(-1) Then
 
                     ' There is not really an older period.
-                    Globals.cProgress.StartInitTask(SPI_Msg(4353))
+                    Globals.cProgress.StartInitTask(MELRADEX_Msg(4353))
                     Try
                         ' All deletes run while holding LockTables, which is released in the
                         ' Finally. Other users of the node tables wait for the whole cleanup.
@@ -733,7 +733,7 @@ Friend Class JobItem : Implements IDisposable
                                         "WHERE N.RelationId = " & m_RelationId & " and N2.NodeId <> N.NodeId group by N.RelationId, N.ParentNodeId, N.NodeName) "
                                     rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
                                     If rows > 0 Then
-                                        Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4731), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                        Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4731), rows, Name), AlwaysLog:=True, JobId:=Id)
                                     End If
                                 Loop While rows > 0
                                 ' Deleting a node orphans its children, so orphan removal repeats
@@ -744,7 +744,7 @@ Friend Class JobItem : Implements IDisposable
                                     SQLStr = "Delete top (5000) N from Nodes as N Left Join Nodes as NP on NP.NodeId = N.ParentNodeId and N.RelationId = NP.RelationId " &
                                         "WHERE N.RelationId = " & m_RelationId & " and NP.NodeId is null and N.ParentNodeId <> 0"
                                     rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4732), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4732), rows, Name), AlwaysLog:=True, JobId:=Id)
                                 Loop While rows > 0
 
                                 ' FileHistory and FileActions rows are cleaned only after the node
@@ -754,14 +754,14 @@ Friend Class JobItem : Implements IDisposable
                                     SQLStr = "Delete top (5000) FileHistory from FileHistory as H Left Join Nodes as N on N.NodeId = H.NodeId and N.RelationId = H.RelationId " &
                                         "WHERE H.RelationId = " & m_RelationId & " and N.NodeId is null"
                                     rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4733), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4733), rows, Name), AlwaysLog:=True, JobId:=Id)
                                 Loop While rows > 0
 
                                 Do
                                     SQLStr = "Delete top (5000) FileActions from FileActions as F Left Join Nodes as N on N.NodeId = F.NodeId and N.RelationId = F.RelationId " &
                                         "WHERE F.RelationId = " & m_RelationId & " and N.NodeId is null"
                                     rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4734), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4734), rows, Name), AlwaysLog:=True, JobId:=Id)
                                 Loop While rows > 0
 
                             Else
@@ -775,24 +775,24 @@ Friend Class JobItem : Implements IDisposable
                                     "and N.NodeId not in (Select LowNodeId = Min(N.NodeId) from Nodes as N inner join Nodes as N2 on N2.ParentNodeId = N.ParentNodeId and N2.RelationId = N.RelationId and N2.NodeName = N.NodeName " &
                                     "WHERE N.RelationId = " & m_RelationId & " and N2.NodeId <> N.NodeId group by N.RelationId, N.ParentNodeId, N.NodeName) "
                                 rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4731), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4731), rows, Name), AlwaysLog:=True, JobId:=Id)
 
                                 Do
                                     SQLStr = "Delete N from Nodes as N Left Join Nodes as NP on NP.NodeId = N.ParentNodeId and N.RelationId = NP.RelationId " &
                                         "WHERE N.RelationId = " & m_RelationId & " and NP.NodeId is null and N.ParentNodeId <> 0"
                                     rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4732), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                    If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4732), rows, Name), AlwaysLog:=True, JobId:=Id)
                                 Loop While rows > 0
 
                                 SQLStr = "Delete FileHistory from FileHistory as H Left Join Nodes as N on N.NodeId = H.NodeId and N.RelationId = H.RelationId " &
                                         "WHERE H.RelationId = " & m_RelationId & " and N.NodeId is null"
                                 rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4733), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4733), rows, Name), AlwaysLog:=True, JobId:=Id)
 
                                 SQLStr = "Delete FileActions from FileActions as F Left Join Nodes as N on N.NodeId = F.NodeId and N.RelationId = F.RelationId " &
                                         "WHERE F.RelationId = " & m_RelationId & " and N.NodeId is null"
                                 rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4734), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4734), rows, Name), AlwaysLog:=True, JobId:=Id)
                             End If
                         Else
                             ' Providers other than SQL Server get the same four deletes written
@@ -804,24 +804,24 @@ Friend Class JobItem : Implements IDisposable
                                 "and N.NodeId not in (Select Min(N.NodeId) from Nodes as N inner join Nodes as N2 on N2.ParentNodeId = N.ParentNodeId and N2.RelationId = N.RelationId and N2.NodeName = N.NodeName " &
                                 "WHERE N.RelationId = " & m_RelationId & " and N2.NodeId <> N.NodeId group by N.RelationId, N.ParentNodeId, N.NodeName) "
                             rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                            If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4731), rows, Name), AlwaysLog:=True, JobId:=Id)
+                            If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4731), rows, Name), AlwaysLog:=True, JobId:=Id)
 
                             Do
                                 SQLStr = "Delete N.* from Nodes as N Left Join Nodes as NP on NP.NodeId = N.ParentNodeId and N.RelationId = NP.RelationId " &
                                     "WHERE N.RelationId = " & m_RelationId & " and NP.NodeId is null and N.ParentNodeId <> 0"
                                 rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4732), rows, Name), AlwaysLog:=True, JobId:=Id)
+                                If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4732), rows, Name), AlwaysLog:=True, JobId:=Id)
                             Loop While rows > 0
 
                             SQLStr = "Delete FileHistory.* from FileHistory Left Join Nodes as N on N.NodeId = FileHistory.NodeId and N.RelationId = FileHistory.RelationId " &
                                     "WHERE FileHistory.RelationId = " & m_RelationId & " and N.NodeId is null"
                             rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                            If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4733), rows, Name), AlwaysLog:=True, JobId:=Id)
+                            If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4733), rows, Name), AlwaysLog:=True, JobId:=Id)
 
                             SQLStr = "Delete FileActions.* from FileActions Left Join Nodes as N on N.NodeId = FileActions.NodeId and N.RelationId = FileActions.RelationId " &
                                     "WHERE FileActions.RelationId = " & m_RelationId & " and N.NodeId is null"
                             rows = Globals.cAdoNet.ExecuteCmd(SQLStr, Timeout:=1200)
-                            If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(SPI_Msg(4734), rows, Name), AlwaysLog:=True, JobId:=Id)
+                            If rows > 0 Then Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans, String.Format(MELRADEX_Msg(4734), rows, Name), AlwaysLog:=True, JobId:=Id)
                         End If
                         Globals.cSyncDBAccess.ControlValueSet("NeedNodeFix2R" & m_RelationId, False)
                     Finally
@@ -831,10 +831,10 @@ Friend Class JobItem : Implements IDisposable
             End If
             Exit Sub
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Sub
 
@@ -850,17 +850,17 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
         Try
             If FromFinalize = True Then
-                cSPI.cSPILog.InsertMsg(ModuleName & ".Finalize called")
+                cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & ".Finalize called")
             Else
-                iSave = cSPI.SPI_RoutinePush(ModuleName & ".Dispose")
+                iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose")
 
                 Destructor()
 
-                cSPI.SPI_RoutinePop(iSave)
+                cMELRADEX.MELRADEX_RoutinePop(iSave)
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -895,9 +895,9 @@ Friend Class JobItem : Implements IDisposable
                 Globals.cAdoNet.ExecuteCmd("Select max(FileId) from FileActions Where RelationId=" & Me.m_RelationId, , , , , objMaxFile, True)
                 If objMaxFile IsNot Nothing AndAlso IsDBNull(objMaxFile) = False AndAlso CInt(objMaxFile) > control Then
                     Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans,
-                           String.Format(SPI_Msg(4358), control) &
-                          String.Format(SPI_Msg(4359), CInt(objMaxFile)) &
-                           SPI_Msg(4360), , , False, , , , , Id)
+                           String.Format(MELRADEX_Msg(4358), control) &
+                          String.Format(MELRADEX_Msg(4359), CInt(objMaxFile)) &
+                           MELRADEX_Msg(4360), , , False, , , , , Id)
                     Globals.cSyncDBAccess.ControlValueSet("FileId" & m_RelationId, CInt(objMaxFile), control)
                 End If
 
@@ -905,9 +905,9 @@ Friend Class JobItem : Implements IDisposable
                 Globals.cAdoNet.ExecuteCmd("Select max(FileId) from FileHistory Where RelationId=" & Me.m_RelationId, , , , , objMaxFile, True)
                 If objMaxFile IsNot Nothing AndAlso IsDBNull(objMaxFile) = False AndAlso CInt(objMaxFile) > control Then
                     Globals.cSyncCommon.LogEvent(EventSeverity.Diagnostic, EventCategory.FolderScans,
-                           String.Format(SPI_Msg(4358), control) &
-                          String.Format(SPI_Msg(4359), CInt(objMaxFile)) &
-                           SPI_Msg(4360), , , False, , , , , Id)
+                           String.Format(MELRADEX_Msg(4358), control) &
+                          String.Format(MELRADEX_Msg(4359), CInt(objMaxFile)) &
+                           MELRADEX_Msg(4360), , , False, , , , , Id)
                     Globals.cSyncDBAccess.ControlValueSet("FileId" & m_RelationId, CInt(objMaxFile), control)
                 End If
 
@@ -942,7 +942,7 @@ Friend Class JobItem : Implements IDisposable
         Dim JobListLocked As Boolean
 
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".Destructor")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Destructor")
 
             Globals.CurJobItem = Nothing
             Dim dummy1 As Integer
@@ -961,11 +961,11 @@ Friend Class JobItem : Implements IDisposable
             If LockStream IsNot Nothing Then
                 ' Initialized
 
-                If Globals.cSyncDBAccess.daSQLSPI_Control Is Nothing AndAlso Globals.cSyncDBAccess.daSQLSPI_Control Is Nothing Then
-                    Globals.cSyncDBAccess.DataAdapterInit(Globals.cSyncDBAccess.Tables.SPI_Control)
+                If Globals.cSyncDBAccess.daSQLMELRADEX_Control Is Nothing AndAlso Globals.cSyncDBAccess.daSQLMELRADEX_Control Is Nothing Then
+                    Globals.cSyncDBAccess.DataAdapterInit(Globals.cSyncDBAccess.Tables.MELRADEX_Control)
                 End If
 
-                Globals.cSyncDBAccess.DataAdapterFill(Globals.cSyncDBAccess.Tables.SPI_Control, False)
+                Globals.cSyncDBAccess.DataAdapterFill(Globals.cSyncDBAccess.Tables.MELRADEX_Control, False)
                 ' Writes back the last issued ids and zeroes the high marks, so any later
                 ' GetNewNodeId or GetNewFileId call reserves a fresh block.
                 If m_NodeIdLast > 0 Then
@@ -1003,7 +1003,7 @@ Friend Class JobItem : Implements IDisposable
                             Globals.SyncRunMode <> SyncRunModes.Preview AndAlso
                             Globals.SyncRunMode <> SyncRunModes.StorageFee Then
 
-                        If FirstUse OrElse (Flags And SPIEnumLib.MFTEnums.RelationFlags.UntrimmedFile) <> 0 Then DoReset = True
+                        If FirstUse OrElse (Flags And MELRADEXEnumLib.MFTEnums.RelationFlags.UntrimmedFile) <> 0 Then DoReset = True
                         For i As Integer = 1 To m_Roots.Count
                             If m_Roots(i).PathFirstUse = True Then DoReset = True
                         Next
@@ -1050,9 +1050,9 @@ Friend Class JobItem : Implements IDisposable
                     LockStream.Close()
                     LockStream.Dispose()
                     LockStream = Nothing
-                    cSPI.cSPILog.InsertMsg("Lock file released=" & Globals.cSyncCommon.LockPathBasePath(False) & "_R" & Me.Id & ".tmp")
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Lock file released=" & Globals.cSyncCommon.LockPathBasePath(False) & "_R" & Me.Id & ".tmp")
                 Catch ex As Exception
-                    cSPI.SPI_ErrAttach(0, "", True, False, -1, False, Nothing, Nothing, ex)
+                    cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, Nothing, Nothing, ex)
                 End Try
 
                 If Globals.SyncObjType <> SyncObjectTypes.OtherFiles Then
@@ -1078,7 +1078,7 @@ Friend Class JobItem : Implements IDisposable
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
             If JobListLocked = True Then
                 Globals.cSyncCommon.LockTables.ReleaseMutex()
                 Globals.JobSet.LockJobList.ReleaseMutex()
@@ -1108,7 +1108,7 @@ Friend Class JobItem : Implements IDisposable
         Dim RootPathRow As RootPathsRow
         Dim iSave As Integer
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".ClearFirstUse")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ClearFirstUse")
 
             Globals.cSyncCommon.LockTables.WaitOne()
             Me.FirstUse = False
@@ -1142,7 +1142,7 @@ Friend Class JobItem : Implements IDisposable
         Catch ex As Exception
             Globals.cSyncCommon.DebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
             Globals.cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -1163,7 +1163,7 @@ Friend Class JobItem : Implements IDisposable
             NodeItem.NumPendingScans <= 0 Then
 
             Try
-                iSave = cSPI.SPI_RoutinePush(ModuleName & ".SaveFullScanStats")
+                iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SaveFullScanStats")
 
                 Globals.cSyncCommon.LockTables.WaitOne()
 
@@ -1185,7 +1185,7 @@ Friend Class JobItem : Implements IDisposable
                 ' duration includes the time up to now.
                 ScanPause()
 
-                cSPI.cSPILog.InsertMsg(String.Format("ScanDuration={0}, NumFilesScanned={1}", m_FullScanDuration.ToString, FullScanNumFiles))
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ScanDuration={0}, NumFilesScanned={1}", m_FullScanDuration.ToString, FullScanNumFiles))
 
                 Try
                     ' LockTables is already held by this thread. A Mutex can be re-acquired by its
@@ -1198,7 +1198,7 @@ Friend Class JobItem : Implements IDisposable
                     ' A total of 24 hours or more is stored as 0 seconds instead of the measured
                     ' value.
                     If m_FullScanDuration.TotalHours >= 24 Then
-                        cSPI.cSPILog.InsertMsg(String.Format("m_FullScanDuration={0} and is considered too long to be useful and is being discarded. ", m_FullScanDuration))
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_FullScanDuration={0} and is considered too long to be useful and is being discarded. ", m_FullScanDuration))
                         m_FullScanDuration = New TimeSpan
                     End If
 
@@ -1225,7 +1225,7 @@ Friend Class JobItem : Implements IDisposable
                 Globals.cSyncCommon.DebugNotify(ex)
                 FullScanStartTime = New Date(1900, 1, 2)
             Finally
-                cSPI.SPI_RoutinePop(iSave)
+                cMELRADEX.MELRADEX_RoutinePop(iSave)
                 Globals.cSyncCommon.LockTables.ReleaseMutex()
             End Try
         End If
@@ -1235,15 +1235,15 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
         Dim msg As String
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".LogRelationStats")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogRelationStats")
 
             ' A cancel is reported only when the canceller is named, is not "SYSTEM", and the job
             ' is not OtherFiles.
             If Globals.cSyncCommon.SyncStatus = SyncStsTypes.Cancel OrElse Globals.cSyncCommon.SyncStatus = SyncStsTypes.PartialSync Then
                 If Len(Globals.CanceledBy) > 0 AndAlso
                     Globals.SyncObjType <> SyncObjectTypes.OtherFiles AndAlso Globals.CanceledBy.ToUpperInvariant <> "SYSTEM" Then
-                    cSPI.SPI_ErrClear()
-                    Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.ManualTriggers, String.Format(SPI_Msg(4735), m_RelationName, Globals.CanceledBy, Globals.CanceledFrom), JobId:=Id)
+                    cMELRADEX.MELRADEX_ErrClear()
+                    Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.ManualTriggers, String.Format(MELRADEX_Msg(4735), m_RelationName, Globals.CanceledBy, Globals.CanceledFrom), JobId:=Id)
                 End If
             End If
 
@@ -1255,18 +1255,18 @@ Friend Class JobItem : Implements IDisposable
             ' step. Preview results go to the log only and never into the end-of-job alert
             ' message.
             If Globals.cProgress.StepCount > 1 AndAlso Globals.SyncObjType = SyncObjectTypes.Syncfiles Then
-                Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.Summary, String.Format(SPI_Msg(4736), m_RelationName), JobId:=m_RelationId)
+                Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.Summary, String.Format(MELRADEX_Msg(4736), m_RelationName), JobId:=m_RelationId)
 
                 Dim totalstats As JobStatistics
 
                 totalstats = Globals.cProgress.CurrentRelationStatistics
 
                 If Globals.SyncRunMode = SyncRunModes.Preview Then
-                    msg = String.Format(SPI_Msg(4737) & SPI_Msg(4738), totalstats.FoldersAdded, totalstats.FoldersAltered, totalstats.FoldersDeleted, totalstats.FoldersScanned)
+                    msg = String.Format(MELRADEX_Msg(4737) & MELRADEX_Msg(4738), totalstats.FoldersAdded, totalstats.FoldersAltered, totalstats.FoldersDeleted, totalstats.FoldersScanned)
                     Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.Jobs, msg, JobId:=m_RelationId)
-                    msg = String.Format(SPI_Msg(4739),
-                        cSPI.SPI_FormatByteCount(totalstats.BytesCopied, False, , , ),
-                        cSPI.SPI_FormatByteCount(BytesDeleted, False, , , ),
+                    msg = String.Format(MELRADEX_Msg(4739),
+                        cMELRADEX.MELRADEX_FormatByteCount(totalstats.BytesCopied, False, , , ),
+                        cMELRADEX.MELRADEX_FormatByteCount(BytesDeleted, False, , , ),
                         totalstats.FilesAdded,
                         totalstats.FilesReplaced,
                         totalstats.FilesAltered,
@@ -1279,12 +1279,12 @@ Friend Class JobItem : Implements IDisposable
                     If Len(Globals.JobSet.EOJAlertRecord.Message) > 0 Then Globals.JobSet.EOJAlertRecord.Message &= ControlChars.CrLf & ControlChars.CrLf
                     Globals.JobSet.EOJAlertRecord.Message &= String.Format("Statistics for Job: {0}", m_RelationName)
 
-                    msg = String.Format(SPI_Msg(4740), totalstats.FoldersAdded, totalstats.FoldersAltered, totalstats.FoldersDeleted, totalstats.FoldersScanned)
+                    msg = String.Format(MELRADEX_Msg(4740), totalstats.FoldersAdded, totalstats.FoldersAltered, totalstats.FoldersDeleted, totalstats.FoldersScanned)
                     Globals.JobSet.EOJAlertRecord.Message = Globals.JobSet.EOJAlertRecord.Message & ControlChars.CrLf & msg
                     Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.Summary, msg, JobId:=m_RelationId)
-                    msg = String.Format(SPI_Msg(4741),
-                        cSPI.SPI_FormatByteCount(totalstats.BytesCopied, False, , , ),
-                        cSPI.SPI_FormatByteCount(BytesDeleted, False, , , ),
+                    msg = String.Format(MELRADEX_Msg(4741),
+                        cMELRADEX.MELRADEX_FormatByteCount(totalstats.BytesCopied, False, , , ),
+                        cMELRADEX.MELRADEX_FormatByteCount(BytesDeleted, False, , , ),
                         totalstats.FilesAdded,
                         totalstats.FilesReplaced,
                         totalstats.FilesAltered,
@@ -1294,7 +1294,7 @@ Friend Class JobItem : Implements IDisposable
                     Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.Summary, msg, JobId:=m_RelationId)
                 End If
 
-                msg = String.Format(SPI_Msg(6672), totalstats.NumWarnings, totalstats.NumExceptions, cSPI.SPI_FormatByteCount(BytesTransmitted, False, , , ))
+                msg = String.Format(MELRADEX_Msg(6672), totalstats.NumWarnings, totalstats.NumExceptions, cMELRADEX.MELRADEX_FormatByteCount(BytesTransmitted, False, , , ))
 
                 If Globals.SyncRunMode <> SyncRunModes.Preview Then
                     Globals.JobSet.EOJAlertRecord.Message = Globals.JobSet.EOJAlertRecord.Message & ControlChars.CrLf & msg
@@ -1304,14 +1304,14 @@ Friend Class JobItem : Implements IDisposable
                 Dim AdjustedSeconds As Double = Globals.cProgress.StepDuration.TotalSeconds
 
                 If Globals.cSyncCommon.SyncStatus = SyncStsTypes.Cancel OrElse Globals.cSyncCommon.SyncStatus = SyncStsTypes.PartialSync Then
-                    msg = String.Format("Job ""{0}"" Canceled. Duration {1}. ", m_RelationName, cSPI.SPI_FormatDuration(AdjustedSeconds))
+                    msg = String.Format("Job ""{0}"" Canceled. Duration {1}. ", m_RelationName, cMELRADEX.MELRADEX_FormatDuration(AdjustedSeconds))
                     If Globals.SyncRunMode <> SyncRunModes.Preview Then
                         Globals.JobSet.EOJAlertRecord.Message = Globals.JobSet.EOJAlertRecord.Message & ControlChars.CrLf & msg
                     End If
 
                     Globals.cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.JobCompleted, msg, Bytes:=totalstats.BytesCopied, Seconds:=AdjustedSeconds, JobId:=m_RelationId)
                 Else
-                    msg = String.Format(SPI_Msg(4745) & SPI_Msg(4744), m_RelationName, cSPI.SPI_FormatDuration(AdjustedSeconds))
+                    msg = String.Format(MELRADEX_Msg(4745) & MELRADEX_Msg(4744), m_RelationName, cMELRADEX.MELRADEX_FormatDuration(AdjustedSeconds))
                     If Globals.SyncRunMode <> SyncRunModes.Preview Then
                         Globals.JobSet.EOJAlertRecord.Message = Globals.JobSet.EOJAlertRecord.Message & ControlChars.CrLf & msg
                     End If
@@ -1324,7 +1324,7 @@ Friend Class JobItem : Implements IDisposable
         Catch ex As Exception
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Sub
 
@@ -1339,14 +1339,14 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
 
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".InvalidatePath")
-            cSPI.SPI_ErrClear()
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".InvalidatePath")
+            cMELRADEX.MELRADEX_ErrClear()
             ' Read before it is cleared below. A root flagged during journal setup also has its
             ' agent connections dropped.
             Dim AutoExit As Boolean = m_Roots(Index).InvalidateForConnectionLoss
             If Index > 0 Then
                 ' Always invalidate on connection refusal
-                cSPI.cSPILog.InsertMsg("Request to invalidate Path=" & m_Roots(Index)(False))
+                cMELRADEX.cMELRADEXLog.InsertMsg("Request to invalidate Path=" & m_Roots(Index)(False))
                 m_Roots(Index).InvalidateForConnectionLoss = False
 
                 Globals.g_PathLostOnCurrentJournalItem = True
@@ -1358,8 +1358,8 @@ Friend Class JobItem : Implements IDisposable
 
                 Globals.cQueueMgr.MarkLostPaths(Me.RelIndex, Index)
                 If LogError Then
-                    cSPI.SPI_ErrClear()
-                    Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.ConnectionLost, SPI_Msg(570),
+                    cMELRADEX.MELRADEX_ErrClear()
+                    Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.ConnectionLost, MELRADEX_Msg(570),
                           NameSpace:=m_Roots(Index).Path, AlwaysLog:=False, ComService:=m_Roots(Index).ComServiceName, JobId:=m_RelationId, PathNum:=m_Roots(Index).PathNum, PathName:=m_Roots(Index)(False), AlertFilterId:=AlertFilter_FilterTypes.ConnectionLost)
                     m_Roots(Index).ReportedAsOffline = True
                 End If
@@ -1401,13 +1401,13 @@ Friend Class JobItem : Implements IDisposable
 
             Globals.cProgress.SendStatus()
 
-            cSPI.SPI_ErrClear()
-            Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.System, String.Format(SPI_Msg(4729), Name),
+            cMELRADEX.MELRADEX_ErrClear()
+            Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.System, String.Format(MELRADEX_Msg(4729), Name),
                  AlwaysLog:=True, JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Abort)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.ShutdownSuspend, SPI_Msg(6673),
+            MELRADEX_AssertErrAttach(ex)
+            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.ShutdownSuspend, MELRADEX_Msg(6673),
                 NameSpace:=m_Roots(Index).Path, AlwaysLog:=False, ComService:=m_Roots(Index).ComServiceName, JobId:=m_RelationId, PathNum:=m_Roots(Index).PathNum, PathName:=m_Roots(Index)(False), AlertFilterId:=AlertFilter_FilterTypes.Abort)
         Finally
             ' Any root left invalid tells the queue manager that its agent has dropped, including
@@ -1415,7 +1415,7 @@ Friend Class JobItem : Implements IDisposable
             If m_Roots(Index).IsValid = False Then
                 Globals.cQueueMgr.AgentDropped(m_Roots(Index).ComService.ComServerGuid)
             End If
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Function
 
@@ -1430,32 +1430,32 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
         Dim iRetryFiles As Integer
         Dim TimeOut As Date
-        Dim SaveThreadEx As SPIException = cSPI.SPI_ThreadException.Clone
+        Dim SaveThreadEx As MELRADEXException = cMELRADEX.MELRADEX_ThreadException.Clone
 
         Try
             ' Retry the path if possible
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".RetryPath")
-            Select Case -cSPI.SPIErr_Number
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RetryPath")
+            Select Case -cMELRADEX.MELRADEXErr_Number
                 Case 15, 51, 53, 54, 55, 59, 64, 67, 70, 71, 72, 240,
                     12003, 12012, 12017, 12030, 12031, 12111, -1023
 
                     ' For error 64 with a failed reconnect, the counter is preset to
                     ' RetryFileCount. The first increment then exceeds it, so no wait or attempt
                     ' is made.
-                    If cSPI.SPIErr_Number = -64 AndAlso m_Roots(Index).ConnectToPath() = False Then
+                    If cMELRADEX.MELRADEXErr_Number = -64 AndAlso m_Roots(Index).ConnectToPath() = False Then
                         iRetryFiles = RetryFileCount
                     End If
 
                     m_Roots(Index).PathRetries += 1
-                    cSPI.SPI_ErrClear()
+                    cMELRADEX.MELRADEX_ErrClear()
                     Do
                         iRetryFiles += 1
                         If iRetryFiles <= RetryFileCount Then
                             TimeOut = Date.UtcNow.AddSeconds(CInt(RetryFileWait))
-                            Globals.cProgress.StartInitTask(SPI_Msg(571))
+                            Globals.cProgress.StartInitTask(MELRADEX_Msg(571))
 
                             Do While Date.UtcNow < TimeOut
-                                cSPI.SPI_Sleep(500)
+                                cMELRADEX.MELRADEX_Sleep(500)
                                 If Globals.IsJobCanceling(SyncStsTypes.Cancel) = True Then
                                     Exit Try
                                 End If
@@ -1478,14 +1478,14 @@ Friend Class JobItem : Implements IDisposable
                 Case Else
             End Select
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.ServiceError, SPI_Msg(6674),
+            MELRADEX_AssertErrAttach(ex)
+            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.ServiceError, MELRADEX_Msg(6674),
                 NameSpace:=m_Roots(Index).Path, AlwaysLog:=False, ComService:=m_Roots(Index).ComServiceName, JobId:=m_RelationId, PathNum:=m_Roots(Index).PathNum, PathName:=m_Roots(Index)(False), AlertFilterId:=AlertFilter_FilterTypes.Abort)
         Finally
             If RetryPath = False Then
-                cSPI.SPI_ThreadException = SaveThreadEx
+                cMELRADEX.MELRADEX_ThreadException = SaveThreadEx
             End If
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Function
 
@@ -1500,14 +1500,14 @@ Friend Class JobItem : Implements IDisposable
 
         NotEnoughPaths = False
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".NotEnoughPaths")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".NotEnoughPaths")
             NotEnoughPaths = False
             If Rules Is Nothing Then Exit Try
 
-            If cSPI.ProductCategory = DorleTra.SPICommon.ProductCategories.OEMServer AndAlso Globals.cSyncCommon.ServerLogAgent IsNot Nothing Then
+            If cMELRADEX.ProductCategory = DorleTra.MELRADEXCommon.ProductCategories.OEMServer AndAlso Globals.cSyncCommon.ServerLogAgent IsNot Nothing Then
                 ' Verify primary scheduler is connected.
                 If Not Globals.cSyncCommon.ServerLogAgent.FileIOConnected Then
-                    cSPI.cSPILog.InsertMsg("Connection lost to primary Scheduler. ")
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Connection lost to primary Scheduler. ")
                     NotEnoughPaths = True
                     Exit Try
                 End If
@@ -1525,7 +1525,7 @@ Friend Class JobItem : Implements IDisposable
                 ' Test for special case where all paths in Rules are valid before testing destination paths
                 If Rules(RuleIdx).iSourceRoot > 0 AndAlso Rules(RuleIdx).MultiWayRule = False Then
                     If m_Roots(Rules(RuleIdx).iSourceRoot).IsValid = False Then
-                        cSPI.cSPILog.InsertMsg("Source path required by Rule is not valid. Rule #" & RuleIdx)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Source path required by Rule is not valid. Rule #" & RuleIdx)
                         Exit Try
                     End If
                 End If
@@ -1542,8 +1542,8 @@ Friend Class JobItem : Implements IDisposable
                             If ((Globals.JobSet.SchedFlags And (SchedFlags.ForceDifferentialBackup Or SchedFlags.ForceLogBackup)) <> 0) Then
                                 Globals.JobSet.ForceFullSQLBackup = True
                             End If
-                            If cSPI.cSPILog.LogIsActive = True Then
-                                cSPI.cSPILog.InsertMsg("Source path is not valid for SQL backup.")
+                            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Source path is not valid for SQL backup.")
                             End If
                             Exit Try
                         Else
@@ -1562,7 +1562,7 @@ Friend Class JobItem : Implements IDisposable
                             iDestCt += 1
                         End If
                     Catch ex As Exception
-                        SPI_AssertErrAttach(ex)
+                        MELRADEX_AssertErrAttach(ex)
                         ' An exception here returns True, and the Finally still runs.
                         Exit Function
                     End Try
@@ -1571,8 +1571,8 @@ Friend Class JobItem : Implements IDisposable
                 If (m_RelationFlags And RelationFlags.SQLDBProtectionJob) <> 0 Then
                     If SQLNextJobStepToProcess = SQLJobStep.Restore Then
                         NotEnoughPaths = (iDestCt = 0)
-                        If NotEnoughPaths AndAlso cSPI.cSPILog.LogIsActive = True Then
-                            cSPI.cSPILog.InsertMsg("Destination path is not valid for SQL restore.")
+                        If NotEnoughPaths AndAlso cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Destination path is not valid for SQL restore.")
                         End If
                         Exit Try
                     End If
@@ -1582,20 +1582,20 @@ Friend Class JobItem : Implements IDisposable
                 Select Case Globals.RuleDefs(CShort(Rules(RuleIdx).Method)).Direction
                     Case RuleDefinition.SyncDirections.eDestOnly
                         If iDestCt = 0 Then
-                            cSPI.cSPILog.InsertMsg("Destination only Rule has no destination paths. Rule #" & RuleIdx)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Destination only Rule has no destination paths. Rule #" & RuleIdx)
                             Exit Try
                         End If
 
                     Case RuleDefinition.SyncDirections.eSrcToDest
                         If iDestCt = 0 Then
-                            cSPI.cSPILog.InsertMsg("Copy Rule has no destination paths. Rule #" & RuleIdx)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Copy Rule has no destination paths. Rule #" & RuleIdx)
                             Exit Try
                         End If
 
                     Case RuleDefinition.SyncDirections.eMulti
                         ' A multi-way rule needs at least two valid destination roots.
                         If iDestCt < 2 Then
-                            cSPI.cSPILog.InsertMsg("Multi-way Rule has less than 2 destination paths. Rule #" & RuleIdx)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Multi-way Rule has less than 2 destination paths. Rule #" & RuleIdx)
                             Exit Try
                         End If
 
@@ -1605,11 +1605,11 @@ Friend Class JobItem : Implements IDisposable
             NotEnoughPaths = False
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Globals.AnyRelationAborted = True
         Finally
             If NotEnoughPaths AndAlso ForceTest = False Then Globals.AnyRelationAborted = True
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Function
 
@@ -1622,9 +1622,9 @@ Friend Class JobItem : Implements IDisposable
     Public Function RestorePath(ByVal Index As Integer) As Boolean
         Dim iSave As Integer
         Dim rootpath As RootPathItem
-        Dim nServer As QuaroTo.SPIServerItem
+        Dim nServer As QuaroTo.MELRADEXServerItem
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".RestorePath")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RestorePath")
             rootpath = m_Roots(Index)
             If rootpath.AgentServer Is Nothing Then Exit Function
             If rootpath.IsValid = True Then
@@ -1633,14 +1633,14 @@ Friend Class JobItem : Implements IDisposable
             End If
 
             With rootpath.ComService
-                Dim credentials As ZendaTec.SPICredentials
+                Dim credentials As ZendaTec.MELRADEXCredentials
                 If .FileIOConnectToService() Then
 
                     ' Safe again to use the service
                     Globals.SendConfigToAgent(rootpath.ComService, rootpath.AgentServer)
-                    credentials = New ZendaTec.SPICredentials
-                    If cSPI.ProductCategory = DorleTra.SPICommon.ProductCategories.OEMServer AndAlso rootpath.ComService Is Globals.ServiceSet.LocalServiceItem Then
-                        credentials.Flags = credentials.Flags Or ZendaTec.SPICredentials.CredentialsFlags.RestoreUserProfile
+                    credentials = New ZendaTec.MELRADEXCredentials
+                    If cMELRADEX.ProductCategory = DorleTra.MELRADEXCommon.ProductCategories.OEMServer AndAlso rootpath.ComService Is Globals.ServiceSet.LocalServiceItem Then
+                        credentials.Flags = credentials.Flags Or ZendaTec.MELRADEXCredentials.CredentialsFlags.RestoreUserProfile
                     End If
 
                     rootpath.ComService.FileIOSetCredentials(credentials)
@@ -1671,7 +1671,7 @@ Friend Class JobItem : Implements IDisposable
                     If rootpath.Volume Is Nothing Then
                         If rootpath.Server.Volumes Is Nothing Then
                             rootpath.Server.Volumes = New VolumeSet
-                            rootpath.DirExists(cSPI.SPI_BackslashAtEnd(rootpath.Path))
+                            rootpath.DirExists(cMELRADEX.MELRADEX_BackslashAtEnd(rootpath.Path))
                         End If
 
                         rootpath.Volume = CType(rootpath.Server.Volumes, VolumeSet).Add(m_Roots(Index))
@@ -1681,7 +1681,7 @@ Friend Class JobItem : Implements IDisposable
                         rootpath.Volume.HasVolumeInfo = False
                     End If
 
-                    If rootpath.DirExists(cSPI.SPI_BackslashAtEnd(rootpath.Path)) = False Then
+                    If rootpath.DirExists(cMELRADEX.MELRADEX_BackslashAtEnd(rootpath.Path)) = False Then
                         Exit Function
                     End If
 
@@ -1704,9 +1704,9 @@ Friend Class JobItem : Implements IDisposable
             End With
 
         Catch EX As Exception
-            SPI_AssertErrAttach(EX)
+            MELRADEX_AssertErrAttach(EX)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
 
     End Function
@@ -1721,7 +1721,7 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
 
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".StartNewSubfolder = " & FolderName)
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartNewSubfolder = " & FolderName)
 
             If FolderName.EndsWith("\") = False Then FolderName = FolderName & "\"
 
@@ -1744,7 +1744,7 @@ Friend Class JobItem : Implements IDisposable
             Globals.cSyncWatch.CancelJob(SyncStsTypes.Cancel)
         Finally
             m_CurrentNode.LastAccess = Date.UtcNow
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Sub
 
@@ -1752,7 +1752,7 @@ Friend Class JobItem : Implements IDisposable
 
         Dim iSave As Integer
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".StartParentSubfolder")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartParentSubfolder")
 
             m_CurrentNode = m_CurrentNode.ParentNodeItem
             m_CurrentNode.LastAccess = Date.UtcNow
@@ -1765,7 +1765,7 @@ Friend Class JobItem : Implements IDisposable
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
             Globals.cSyncWatch.CancelJob(SyncStsTypes.Cancel)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
     End Sub
 
@@ -1780,7 +1780,7 @@ Friend Class JobItem : Implements IDisposable
         Dim i As Integer
         Dim iSave As Integer
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".InitSubfolder " & SubFolder)
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".InitSubfolder " & SubFolder)
 
             If SubFolder = "\" OrElse Len(SubFolder) = 0 Then
                 StartNewSubfolder("\")
@@ -1806,7 +1806,7 @@ Friend Class JobItem : Implements IDisposable
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
             Globals.cSyncWatch.CancelJob(SyncStsTypes.Cancel)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
 
     End Sub
@@ -1846,7 +1846,7 @@ Friend Class JobItem : Implements IDisposable
                     CurrentNodeItem.FolderInfoByPath(IdxRoot).FolderTested = True
                     CurrentNodeItem.FolderInfoByPath(IdxRoot).FolderExists = m_Roots(IdxRoot).DirExists(m_Roots(IdxRoot).Path & CurrentNodeItem.FullSubFolder)
                 Catch ex As Exception
-                    SPI_AssertErrAttach(ex)
+                    MELRADEX_AssertErrAttach(ex)
                     Throw
                 End Try
             End If
@@ -1866,20 +1866,20 @@ Friend Class JobItem : Implements IDisposable
         Dim VolumeFound As Boolean
 
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".SetChangeJournalUse")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetChangeJournalUse")
 
             If Rules.MustScanRelation OrElse FTPPathPresent Then
                 ' Determine if a change journal should be used for this Relation
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Cannot use Change Journal. Rules.MustScanRelation={0}, FTPPathPresent={1}", Rules.MustScanRelation, FTPPathPresent))
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cannot use Change Journal. Rules.MustScanRelation={0}, FTPPathPresent={1}", Rules.MustScanRelation, FTPPathPresent))
                 End If
                 Me.UseChangeJournal = False
             End If
 
             If UseChangeJournal = True AndAlso Globals.SyncRunMode = SyncRunModes.RepairToday Then
                 'Don't use change journal on repair close jobs
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Cannot use Change Journal. SyncRunMode={0}", Globals.SyncRunMode.ToString))
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cannot use Change Journal. SyncRunMode={0}", Globals.SyncRunMode.ToString))
                 End If
                 Me.UseChangeJournal = False
             End If
@@ -1888,8 +1888,8 @@ Friend Class JobItem : Implements IDisposable
                 ' ComputeRsyncDeltas is the job-level journal option, reported here as
                 ' UseChangeJournals.
                 If (m_RelationFlags And RelationFlags.ComputeRsyncDeltas) = 0 AndAlso Globals.SyncObjType <> SyncObjectTypes.OtherFiles Then
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Cannot use Change Journal. UseChangeJournals={0}, SyncObjType={1}", CBool(Flags And RelationFlags.ComputeRsyncDeltas), Globals.SyncObjType.ToString))
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cannot use Change Journal. UseChangeJournals={0}, SyncObjType={1}", CBool(Flags And RelationFlags.ComputeRsyncDeltas), Globals.SyncObjType.ToString))
                     End If
                     Me.UseChangeJournal = False
                 End If
@@ -1912,8 +1912,8 @@ Friend Class JobItem : Implements IDisposable
                                     If RootPathItem.OriginalMonitorDir OrElse (RootPathItem.IsArchiveRoot = False AndAlso RootPathItem.RootPathInfo.IsUNC = True) Then
                                         Me.UseChangeJournal = False
                                     End If
-                                    cSPI.SPI_ErrClear()
-                                    Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.VolumeProp, String.Format(SPI_Msg(6135) & SPI_Msg(4747), RootPathItem.Volume.FileSystemType, RootPathItem(False)) & SPI_Msg(4748),
+                                    cMELRADEX.MELRADEX_ErrClear()
+                                    Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.VolumeProp, String.Format(MELRADEX_Msg(6135) & MELRADEX_Msg(4747), RootPathItem.Volume.FileSystemType, RootPathItem(False)) & MELRADEX_Msg(4748),
                                          NameSpace:=RootPathItem.Path, AlwaysLog:=False, ComService:=RootPathItem.ComService.DisplayName, JobId:=m_RelationId, PathNum:=RootPathItem.PathNum, PathName:=RootPathItem(False), AlertFilterId:=AlertFilter_FilterTypes.Jrnl)
                                     With Globals.cSyncDBAccess
                                         ' The stored journal position for this job and volume is
@@ -1940,8 +1940,8 @@ Friend Class JobItem : Implements IDisposable
                                     End If
                                 End If
 
-                                cSPI.SPI_ErrClear()
-                                Globals.cSyncCommon.LogEvent(severity, EventCategory.VolumeProp, String.Format(SPI_Msg(4749), RootPathItem(False)) & SPI_Msg(4750) & SPI_Msg(4751),
+                                cMELRADEX.MELRADEX_ErrClear()
+                                Globals.cSyncCommon.LogEvent(severity, EventCategory.VolumeProp, String.Format(MELRADEX_Msg(4749), RootPathItem(False)) & MELRADEX_Msg(4750) & MELRADEX_Msg(4751),
                                      NameSpace:=RootPathItem.Path, AlwaysLog:=False, ComService:=RootPathItem.ComServiceName, JobId:=m_RelationId, PathNum:=RootPathItem.PathNum, PathName:=RootPathItem(False), AlertFilterId:=filter)
 
                                 ' For OtherFiles jobs a root that cannot be monitored ends the run
@@ -1965,8 +1965,8 @@ Friend Class JobItem : Implements IDisposable
 
                 If VolumeFound = False Then
                     ' None of the roots are for an NTFS volume.
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg("Cannot use Change Journal because no paths specified journal use. ")
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Cannot use Change Journal because no paths specified journal use. ")
                     End If
                     Me.UseChangeJournal = False
                 End If
@@ -1985,10 +1985,10 @@ Friend Class JobItem : Implements IDisposable
                     If .MonitorDir AndAlso UseChangeJournal Then
                         .UseChangeJournal = True
 
-                        cSPI.cSPILog.InsertMsg(Roots(iRoot)(False) & " marked to use change journal.")
+                        cMELRADEX.cMELRADEXLog.InsertMsg(Roots(iRoot)(False) & " marked to use change journal.")
 
                         If .IsValid Then
-                            Dim serviceerror As SPIException = Nothing
+                            Dim serviceerror As MELRADEXException = Nothing
                             If Not .ComService.JrnlConnectToService(serviceerror) Then
                                 ' A failed journal connection flags the root, so that
                                 ' InvalidatePath also drops its agent connections.
@@ -2002,15 +2002,15 @@ Friend Class JobItem : Implements IDisposable
                                     ElseIf serviceerror.EventSeverity < EventSeverity.Warning Then
                                         filter = AlertFilter_FilterTypes.AlertFilterNone
                                     End If
-                                    cSPI.SPI_ErrClear()
-                                    Globals.cSyncCommon.LogEvent(serviceerror.EventSeverity, serviceerror.EventCategory, SPIException.SPI_ExceptionMessage(serviceerror),
+                                    cMELRADEX.MELRADEX_ErrClear()
+                                    Globals.cSyncCommon.LogEvent(serviceerror.EventSeverity, serviceerror.EventCategory, MELRADEXException.MELRADEX_ExceptionMessage(serviceerror),
                                          NameSpace:=.Path, AlwaysLog:=False, ComService:=.ComService.DisplayName, JobId:=m_RelationId, PathNum:=.PathNum, PathName:=Roots(iRoot)(False), AlertFilterId:=filter)
                                 End If
                             End If
                         End If
                     Else
                         If UseChangeJournal AndAlso .MonitorDir = False Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Cannot use Change Journal on path={0}, MonitorDir={1}", Roots(iRoot)(False), .MonitorDir))
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cannot use Change Journal on path={0}, MonitorDir={1}", Roots(iRoot)(False), .MonitorDir))
                         End If
                         .UseChangeJournal = False
                     End If
@@ -2020,7 +2020,7 @@ Friend Class JobItem : Implements IDisposable
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
 
     End Sub
@@ -2034,7 +2034,7 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
         Dim SQLToProcess As FileTaskRequest = Nothing
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".GetNextSQLEvent")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetNextSQLEvent")
             SyncLock m_SQLStepLock
 
                 If SQLJobStepInProgress <> SQLJobStep.None Then
@@ -2042,14 +2042,14 @@ Friend Class JobItem : Implements IDisposable
                 ElseIf SQLNextJobStepToProcess = SQLJobStep.None Then
                     Exit Try
                 ElseIf SQLNextJobStepToProcess = SQLJobStep.Backup Then
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg("Returning event for SQLBackupDb")
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Returning event for SQLBackupDb")
                     End If
                     SQLToProcess = BuildSQLFileTaskRequest(True, Nothing)
                     SQLJobStepInProgress = SQLJobStep.Backup
                 ElseIf SQLNextJobStepToProcess = SQLJobStep.CopyFiles Then
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg("Returning scan to copy files for SQL staging path")
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Returning scan to copy files for SQL staging path")
                     End If
 
                     SQLToProcess = NodeItem.GetFolderToScan()
@@ -2060,21 +2060,21 @@ Friend Class JobItem : Implements IDisposable
                         SQLToProcess = Nothing
                         SQLNextJobStepToProcess = SQLJobStep.None
                         SQLJobStepInProgress = SQLJobStep.None
-                        Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.Other, SPI_Msg(6675), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Jrnl)
+                        Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.Other, MELRADEX_Msg(6675), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Jrnl)
                     Else
                         SQLJobStepInProgress = SQLJobStep.CopyFiles
                     End If
 
 
                 ElseIf SQLNextJobStepToProcess = SQLJobStep.Restore Then
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg("Returning event for SqlRestoreDb")
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Returning event for SqlRestoreDb")
                     End If
 
                     ' Restore was requested but no copied file qualified. The sequence ends with a
                     ' warning instead of sending an empty restore.
                     If m_SQLDbFilesToRestore.Count = 0 Then
-                        Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.Other, SPI_Msg(6676) & SPI_Msg(6677), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Jrnl)
+                        Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.Other, MELRADEX_Msg(6676) & MELRADEX_Msg(6677), JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Jrnl)
                         SQLJobStepInProgress = SQLJobStep.None
                         SQLNextJobStepToProcess = SQLJobStep.None
                     Else
@@ -2111,7 +2111,7 @@ Friend Class JobItem : Implements IDisposable
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
         End Try
         Return SQLToProcess
     End Function
@@ -2256,7 +2256,7 @@ Friend Class JobItem : Implements IDisposable
 
                     .FRN = New FRN() With {.FRN1 = 0, .FRN2 = 0}
                     .Flags = 0
-                    .OpenFlags = SPIFileRequest.SPI_File_Request_Flags.NotSet
+                    .OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.NotSet
                     .RequiredPrivileges = Roots(l).Server.PrivilegesNeeded
                     .AgentReg1 = Roots(l).AgentServer.AgentReg1S
                     .AgentReg2 = Roots(l).AgentServer.AgentReg2S
@@ -2295,25 +2295,25 @@ Friend Class JobItem : Implements IDisposable
                             If ForBackup Then
                                 'we have to generate a name for the backup file
                                 Dim BackupType As String = "FULL"
-                                .SQLBackupFileType = SPISqlBackupFileTaskTypes.Full
+                                .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Full
                                 ' A set OverrideSQLBkupType (anything but -1) wins over the
                                 ' schedule flags. Among the schedule flags,
                                 ' ForceDifferentialBackup is checked before ForceLogBackup, so a
                                 ' differential wins when both are set.
                                 If OverrideSQLBkupType <> -1 Then
-                                    If OverrideSQLBkupType = SPISqlBackupFileTaskTypes.Differential Then
-                                        .SQLBackupFileType = SPISqlBackupFileTaskTypes.Differential
+                                    If OverrideSQLBkupType = MELRADEXSqlBackupFileTaskTypes.Differential Then
+                                        .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Differential
                                         BackupType = "DIFF"
-                                    ElseIf OverrideSQLBkupType = SPISqlBackupFileTaskTypes.Log Then
-                                        .SQLBackupFileType = SPISqlBackupFileTaskTypes.Log
+                                    ElseIf OverrideSQLBkupType = MELRADEXSqlBackupFileTaskTypes.Log Then
+                                        .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Log
                                         BackupType = "LOG"
                                     End If
                                 Else
                                     If Globals.JobSet.SchedFlags And SchedFlags.ForceDifferentialBackup Then
-                                        .SQLBackupFileType = SPISqlBackupFileTaskTypes.Differential
+                                        .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Differential
                                         BackupType = "DIFF"
                                     ElseIf Globals.JobSet.SchedFlags And SchedFlags.ForceLogBackup Then
-                                        .SQLBackupFileType = SPISqlBackupFileTaskTypes.Log
+                                        .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Log
                                         BackupType = "LOG"
                                     End If
                                 End If
@@ -2331,22 +2331,22 @@ Friend Class JobItem : Implements IDisposable
 
 
                         If .IsSourcePath = False Then
-                            If (Roots(l).Flags And SPIEnumLib.MFTEnums.RootPathFlags.SQLVerifyBackup) <> 0 Then
+                            If (Roots(l).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.SQLVerifyBackup) <> 0 Then
                                 .Flags = .Flags Or ActionPath.ActionPathFlags.VerifyBackups
                             End If
-                            If (Roots(l).Flags And SPIEnumLib.MFTEnums.RootPathFlags.SQLReopenExisting) <> 0 Then
+                            If (Roots(l).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.SQLReopenExisting) <> 0 Then
                                 .Flags = .Flags Or ActionPath.ActionPathFlags.SQLReopenExisting
                             End If
-                            If (Roots(l).Flags And SPIEnumLib.MFTEnums.RootPathFlags.SQLSmartRestoreType) <> 0 Then
+                            If (Roots(l).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.SQLSmartRestoreType) <> 0 Then
                                 .Flags = .Flags Or ActionPath.ActionPathFlags.SQLSmartRestoreType
                             End If
-                            If (Roots(l).Flags And SPIEnumLib.MFTEnums.RootPathFlags.Encrypt) <> 0 Then
+                            If (Roots(l).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.Encrypt) <> 0 Then
                                 .Flags = .Flags Or ActionPath.ActionPathFlags.Encrypt
                             End If
-                            If (Roots(l).Flags And SPIEnumLib.MFTEnums.RootPathFlags.SQLRestoreAllFiles) <> 0 Then
+                            If (Roots(l).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.SQLRestoreAllFiles) <> 0 Then
                                 .Flags = .Flags Or ActionPath.ActionPathFlags.SQLRestoreAllFiles
                             End If
-                            If (Roots(l).Flags And SPIEnumLib.MFTEnums.RootPathFlags.SQLPreserveLiveFiles) <> 0 Then
+                            If (Roots(l).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.SQLPreserveLiveFiles) <> 0 Then
                                 .Flags = .Flags Or ActionPath.ActionPathFlags.SQLPreserveLiveFiles
                             End If
                             .SQLRelocationFiles = Roots(l).GetSqlDbFiles
@@ -2395,7 +2395,7 @@ Friend Class JobItem : Implements IDisposable
         Dim iSave As Integer
 
         Try
-            iSave = cSPI.SPI_RoutinePush(ModuleName & ".SQLTaskCompleted")
+            iSave = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SQLTaskCompleted")
             SyncLock m_SQLStepLock
                 ' set the next job step
 
@@ -2404,7 +2404,7 @@ Friend Class JobItem : Implements IDisposable
                 Select Case Request.FileAction
 
                     Case FileTaskRequest.ActionRequests.SQLBackupDb
-                        cSPI.cSPILog.InsertMsg(String.Format("SQLBackupDb request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SQLBackupDb request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
                             Globals.cQueueMgr.AllTaskRequestsComplete, m_SQLScanJrnlEntryComplete), True, True)
                         ' ActionPaths(1) is the backup file entry, so its result decides whether
                         ' the backup produced anything to copy. On failure the whole sequence
@@ -2421,7 +2421,7 @@ Friend Class JobItem : Implements IDisposable
 
 
                     Case FileTaskRequest.ActionRequests.SQLRestoreDb
-                        cSPI.cSPILog.InsertMsg(String.Format("SQLRestoreDb request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SQLRestoreDb request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
                             Globals.cQueueMgr.AllTaskRequestsComplete, m_SQLScanJrnlEntryComplete), True, True)
                         If Request.ActionPaths(1).ActionResult <> ActionPath.ActionResults.Success Then
                             m_SQLRestoreInError = True
@@ -2447,7 +2447,7 @@ Friend Class JobItem : Implements IDisposable
 
 
                                     Dim FileName As String = Request.ActionPaths(FileAction.IdxPath).FileName
-                                    Dim DbInfo As SPISqlDatabase = Roots(FileAction.RootIndex).SqlDatabase
+                                    Dim DbInfo As MELRADEXSqlDatabase = Roots(FileAction.RootIndex).SqlDatabase
                                     If FileAction.ActionResult = ActionPath.ActionResults.Success Then
                                         Dim Skip As Boolean = False
                                         If Roots(FileAction.RootIndex).MostRecentFullSQLBackup IsNot Nothing Then
@@ -2464,8 +2464,8 @@ Friend Class JobItem : Implements IDisposable
                                                             ' check that this backup file has not been already restored
                                                             For Each bkupFile In DbInfo.BackupFileList
                                                                 If String.Compare(bkupFile.BkupFileName, FileName, StringComparison.InvariantCultureIgnoreCase) = 0 Then
-                                                                    If cSPI.cSPILog.LogIsActive = True Then
-                                                                        cSPI.cSPILog.InsertMsg(String.Format("Backup file {0} will not be processed as it appears it has already been restored.",
+                                                                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Backup file {0} will not be processed as it appears it has already been restored.",
                                                                             FileName, DbInfo.BackupFileList.Last.BkupFileName))
                                                                     End If
 
@@ -2474,8 +2474,8 @@ Friend Class JobItem : Implements IDisposable
                                                             Next
 
                                                         Else
-                                                            If cSPI.cSPILog.LogIsActive = True Then
-                                                                cSPI.cSPILog.InsertMsg(String.Format("Backup file {0} will not be restored as it was created before the latest restored backup file {0}",
+                                                            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Backup file {0} will not be restored as it was created before the latest restored backup file {0}",
                                                                 FileName, DbInfo.BackupFileList.Last.BkupFileName))
                                                             End If
                                                             Skip = True
@@ -2491,8 +2491,8 @@ Friend Class JobItem : Implements IDisposable
                                         End If
 
                                     Else
-                                        If cSPI.cSPILog.LogIsActive = True Then
-                                            cSPI.cSPILog.InsertMsg(String.Format("Error during file copy for {0}.  Restore will not be processed", FileAction.FileName))
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error during file copy for {0}.  Restore will not be processed", FileAction.FileName))
                                         End If
                                         ' an error has occurred.  prevent restore from proceeding.  Only begin restore if all copies are successfull.
                                         m_SQLCopyInError = True
@@ -2505,7 +2505,7 @@ Friend Class JobItem : Implements IDisposable
 
                         End If
 
-                        cSPI.cSPILog.InsertMsg(String.Format("Copy request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Copy request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
                             Globals.cQueueMgr.AllTaskRequestsComplete, m_SQLScanJrnlEntryComplete), True, True)
                         ' The next step is chosen only once the scan or journal entry that started
                         ' the copy has completed and the queue reports no outstanding tasks. Until
@@ -2514,14 +2514,14 @@ Friend Class JobItem : Implements IDisposable
                         If m_SQLScanJrnlEntryComplete AndAlso Globals.cQueueMgr.AllTaskRequestsComplete Then
                             ' there are no other tasks to process.  Choose the next step.
                             If m_SQLRestoreRequested AndAlso Not m_SQLCopyInError Then
-                                If cSPI.cSPILog.LogIsActive = True Then
-                                    cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to Restore", True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to Restore", True, True)
                                 End If
 
                                 SQLNextJobStepToProcess = SQLJobStep.Restore
                             Else
-                                If cSPI.cSPILog.LogIsActive = True Then
-                                    cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to None", True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to None", True, True)
                                 End If
                                 SQLNextJobStepToProcess = SQLJobStep.None
                             End If
@@ -2530,7 +2530,7 @@ Friend Class JobItem : Implements IDisposable
                     Case FileTaskRequest.ActionRequests.JournalEvent, FileTaskRequest.ActionRequests.ScanFolder
                         ' register a journal entry as completed.
                         m_SQLScanJrnlEntryComplete = True
-                        cSPI.cSPILog.InsertMsg(String.Format("JournalEvent request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JournalEvent request. AllFileTasksComplete={0}, SQLScanJrnlEntryComplete={1}",
                             Globals.cQueueMgr.AllTaskRequestsComplete, m_SQLScanJrnlEntryComplete), True, True)
                         If Request.ex IsNot Nothing Then
                             Globals.cSyncCommon.LogEvent(EventSeverity.ErrorWarning, EventCategory.Other, Request.ex.Message, JobId:=Id, AlertFilterId:=AlertFilter_FilterTypes.Jrnl)
@@ -2545,20 +2545,20 @@ Friend Class JobItem : Implements IDisposable
                                 If m_SQLRestoreRequested AndAlso Not m_SQLCopyInError Then
                                     ' check that there is something to restore
                                     If m_SQLDbFilesToRestore.Count <> 0 Then
-                                        If cSPI.cSPILog.LogIsActive = True Then
-                                            cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to Restore")
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                            cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to Restore")
                                         End If
                                         SQLNextJobStepToProcess = SQLJobStep.Restore
                                     Else
 
-                                        If cSPI.cSPILog.LogIsActive = True Then
-                                            cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to None")
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                            cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to None")
                                         End If
                                         SQLNextJobStepToProcess = SQLJobStep.None
                                     End If
                                 Else
-                                    If cSPI.cSPILog.LogIsActive = True Then
-                                        cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to None")
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                        cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to None")
                                     End If
                                     SQLNextJobStepToProcess = SQLJobStep.None
                                 End If
@@ -2574,13 +2574,13 @@ Friend Class JobItem : Implements IDisposable
                             If m_SQLScanJrnlEntryComplete AndAlso Globals.cQueueMgr.AllTaskRequestsComplete Then
                                 ' there are no other tasks to process.  Choose the next step.
                                 If m_SQLRestoreRequested AndAlso Not m_SQLCopyInError Then
-                                    If cSPI.cSPILog.LogIsActive = True Then
-                                        cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to Restore")
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                        cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to Restore")
                                     End If
                                     SQLNextJobStepToProcess = SQLJobStep.Restore
                                 Else
-                                    If cSPI.cSPILog.LogIsActive = True Then
-                                        cSPI.cSPILog.InsertMsg("Setting SQLNextJobStepToProcess to None")
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                        cMELRADEX.cMELRADEXLog.InsertMsg("Setting SQLNextJobStepToProcess to None")
                                     End If
                                     SQLNextJobStepToProcess = SQLJobStep.None
                                 End If
@@ -2612,8 +2612,8 @@ Friend Class JobItem : Implements IDisposable
         Catch EX As Exception
             AssertDebugNotify(EX)
         Finally
-            cSPI.cSPILog.InsertMsg(String.Format("SQLJobStepInProgress={0}, SQLNextJobStepToProcess={1}", SQLJobStepInProgress, SQLNextJobStepToProcess), True, True)
-            cSPI.SPI_RoutinePop(iSave)
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SQLJobStepInProgress={0}, SQLNextJobStepToProcess={1}", SQLJobStepInProgress, SQLNextJobStepToProcess), True, True)
+            cMELRADEX.MELRADEX_RoutinePop(iSave)
 
         End Try
 

@@ -1,11 +1,11 @@
 Imports System.IO
 Imports SyncCommonLib.SyncCommon
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports DorleTra
 Imports System.Threading
-Imports SPIDBLib4
-Imports SPIWPFLib
+Imports MELRADEXDBLib4
+Imports MELRADEXWPFLib
 Imports System.Text
 Imports SyncQMgrLib
 Imports SyncCommonLib
@@ -76,9 +76,9 @@ Class JobItemsSet
         Set(ByVal value As SchedulesFlags)
             _SchedFlags = value
             If (_SchedFlags And SchedulesFlags.IsVersioningJob) <> 0 Then
-                cSPI.SPI_ProductId = SPIEnumLib.MFTEnums.ProductIds.SPIProduct_AFP
+                cMELRADEX.MELRADEX_ProductId = MELRADEXEnumLib.MFTEnums.ProductIds.MELRADEXProduct_AFP
             ElseIf (_SchedFlags And SchedulesFlags.IsCloudSync) <> 0 Then
-                cSPI.SPI_ProductId = SPIEnumLib.MFTEnums.ProductIds.CloudSync
+                cMELRADEX.MELRADEX_ProductId = MELRADEXEnumLib.MFTEnums.ProductIds.CloudSync
             End If
         End Set
     End Property
@@ -150,7 +150,7 @@ Class JobItemsSet
         Dim WasInitialized As Boolean
 
         Try
-            rl_InitializeRelSet = cSPI.SPI_RoutinePush("JobItemsSet.InitializeRelSet", -2)
+            rl_InitializeRelSet = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.InitializeRelSet", -2)
 
             ' Captured before Destructor below resets m_Initialized, so the rest of the routine
             ' still knows whether this is a re-initialization.
@@ -180,14 +180,14 @@ Class JobItemsSet
                     GoTo PostLogging
                 End If
 
-                cProgress.StartInitTask(SPI_Msg(658), True, True)
+                cProgress.StartInitTask(MELRADEX_Msg(658), True, True)
 
                 ' Monitors load their flags here so that the exclusive FTP lock controller exists
                 ' before the queue is set up.
-                If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RealtimeMonitor Then
+                If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RealtimeMonitor Then
                     DbSchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
                     If DbSchedRecord Is Nothing Then
-                        Throw New ApplicationException(String.Format(SPI_Msg(574),
+                        Throw New ApplicationException(String.Format(MELRADEX_Msg(574),
                                                 cSyncCommon.ScheduleId))
                     End If
 
@@ -215,16 +215,16 @@ PostLogging:
             Else
                 Call LoadDBTables()
                 If SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.Interrupt AndAlso
-                    SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RelationProcess Then
+                    SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RelationProcess Then
                     LogJobStart(Id)
                 End If
             End If
 
-            If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RelationProcess Then
+            If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RelationProcess Then
                 RelRootsRecord = cSyncDBAccess.Tables.RelationRoots.FindByRelationId(Id)
                 If RelRootsRecord Is Nothing Then
-                    cSPI.SPI_ErrAttach(1009, SPI_Msg(572, CStr(Id)), True, False, -1, False, 0, 0, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cMELRADEX.MELRADEX_ErrAttach(1009, MELRADEX_Msg(572, CStr(Id)), True, False, -1, False, 0, 0, Nothing, "")
+                    cMELRADEX.MELRADEX_ErrRaise()
                 End If
 
                 Name = RelRootsRecord.RelationName
@@ -234,71 +234,71 @@ PostLogging:
                 SchedFlags = CType(0, SchedulesFlags)
                 DefFilterFileSize = 0
 
-                cSPI.cSPILog.InsertMsg("Initializing stand-alone Job=" & Name, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Initializing stand-alone Job=" & Name, True, True)
 
                 'Until we complete writing to history
                 ' this is start time actually
-                Call cSPI.cSPILog.InsertMsg("Starting Job: " & Name, True, True)
+                Call cMELRADEX.cMELRADEXLog.InsertMsg("Starting Job: " & Name, True, True)
 
             Else
                 DbSchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
                 If DbSchedRecord Is Nothing Then
-                    cSPI.SPI_ErrAttach(1009, SPI_Msg(574, CStr(cSyncCommon.ScheduleId)), True, False, -1, False, 0, 0, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cMELRADEX.MELRADEX_ErrAttach(1009, MELRADEX_Msg(574, CStr(cSyncCommon.ScheduleId)), True, False, -1, False, 0, 0, Nothing, "")
+                    cMELRADEX.MELRADEX_ErrRaise()
                 End If
 
                 ' These blocks only OR bits into ServiceSet.LogDetailLevel and never clear any, so
                 ' levels requested by an earlier schedule in the same process stay on.
                 If (DbSchedRecord.Flags And SchedulesFlags.LogDetailReqJobInitialization) <> 0 Then
                     'Starting on a new schedule/monitor.
-                    ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or SPIEnums.LogDetailLevels.DEBUG_FLAG_JOBDEBUG
+                    ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or MELRADEXEnums.LogDetailLevels.DEBUG_FLAG_JOBDEBUG
                 End If
 
                 If (DbSchedRecord.Flags And SchedulesFlags.LogDETimers) <> 0 Then
                     ServiceSet.LogDetailLevel =
                               ServiceSet.LogDetailLevel Or
-                              SPIEnums.LogDetailLevels.DEBUG_FLAG_EXPLORER_TIMERS Or
-                              SPIEnums.LogDetailLevels.DEBUG_FLAG_ENUMERATION Or
-                              SPIEnums.LogDetailLevels.DEBUG_FLAG_UPDATE_QUEUE
+                              MELRADEXEnums.LogDetailLevels.DEBUG_FLAG_EXPLORER_TIMERS Or
+                              MELRADEXEnums.LogDetailLevels.DEBUG_FLAG_ENUMERATION Or
+                              MELRADEXEnums.LogDetailLevels.DEBUG_FLAG_UPDATE_QUEUE
                 End If
 
                 If (DbSchedRecord.Flags And SchedulesFlags.LogDESql) <> 0 Then
                     ServiceSet.LogDetailLevel =
                               ServiceSet.LogDetailLevel Or
-                              SPIEnums.LogDetailLevels.DEBUG_FLAG_DB_TIMERS
+                              MELRADEXEnums.LogDetailLevels.DEBUG_FLAG_DB_TIMERS
                 End If
 
                 If (DbSchedRecord.Flags And SchedulesFlags.LogRTStarts) <> 0 Then
                     ServiceSet.LogDetailLevel =
                               ServiceSet.LogDetailLevel Or
-                              SPIEnums.LogDetailLevels.DEBUG_FLAG_INITINFO
-                    cSPI.cSPILog.MemoryStatsStart()
+                              MELRADEXEnums.LogDetailLevels.DEBUG_FLAG_INITINFO
+                    cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                 End If
 
                 ' This is copied after all the flag bits above have been merged in.
-                cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
+                cMELRADEX.cMELRADEXLog.DetailLevel = ServiceSet.LogDetailLevel
 
                 ' The log folder is left alone for the LetUsers category, for an empty path, for
                 ' the current folder (ignoring case) and for a bare "\".
-                If Not (cSPI.ProductCategory = ProductCategories.LetUsers) AndAlso
+                If Not (cMELRADEX.ProductCategory = ProductCategories.LetUsers) AndAlso
                    Len(DbSchedRecord.LogPath) > 0 AndAlso
-                    DbSchedRecord.LogPath.ToUpperInvariant <> cSPI.cSPILog.LogFolder.ToUpperInvariant AndAlso
+                    DbSchedRecord.LogPath.ToUpperInvariant <> cMELRADEX.cMELRADEXLog.LogFolder.ToUpperInvariant AndAlso
                     DbSchedRecord.LogPath <> "\" Then
                     'See if we need to restart logging.
-                    If cSPI.cSPILog.LogIsOpen AndAlso
-                        Not cSPI.SPI_BackslashAtEnd(cSPI.cSPILog.LogFolder, "\").Equals(
-                                cSPI.SPI_BackslashAtEnd(DbSchedRecord.LogPath, "\"), StringComparison.InvariantCultureIgnoreCase) Then
+                    If cMELRADEX.cMELRADEXLog.LogIsOpen AndAlso
+                        Not cMELRADEX.MELRADEX_BackslashAtEnd(cMELRADEX.cMELRADEXLog.LogFolder, "\").Equals(
+                                cMELRADEX.MELRADEX_BackslashAtEnd(DbSchedRecord.LogPath, "\"), StringComparison.InvariantCultureIgnoreCase) Then
                         'Yes, log path has changed. Close non-temp log stream and start new one.
-                        Dim oldPath As String = cSPI.cSPILog.LogFolder & ""
+                        Dim oldPath As String = cMELRADEX.cMELRADEXLog.LogFolder & ""
 
-                        cSPI.cSPILog.LogStop()
-                        cSPI.cSPILog.LogFolder = DbSchedRecord.LogPath
-                        cSPI.cSPILog.LogStart(True, True, 0)
-                        cSPI.cSPILog.InsertMsg("Trace restarted because location changed from path=" &
+                        cMELRADEX.cMELRADEXLog.LogStop()
+                        cMELRADEX.cMELRADEXLog.LogFolder = DbSchedRecord.LogPath
+                        cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Trace restarted because location changed from path=" &
                                                oldPath, True, True)
                     Else
                         'No, just a format change.
-                        cSPI.cSPILog.LogFolder = DbSchedRecord.LogPath
+                        cMELRADEX.cMELRADEXLog.LogFolder = DbSchedRecord.LogPath
                     End If
                 End If
 
@@ -311,9 +311,9 @@ PostLogging:
                     JobRequestedTracing = True
 
                     If (DbSchedRecord.Flags And SchedulesFlags.TraceRotate) <> 0 Then
-                        cSPI.cSPILog.LogStart(True, True, 1000)
+                        cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
                     Else
-                        cSPI.cSPILog.LogStart(True, True, 0)
+                        cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                     End If
 
                 End If
@@ -341,12 +341,12 @@ PostLogging:
                     End If
                 End If
 
-                cSPI.cSPILog.InsertMsg("Command line: " & Command(), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Command line: " & Command(), True, True)
 
                 If cAdoNet.IsJet Then
-                    cSPI.cSPILog.InsertMsg("Jet Database with JetPath=" & cAdoNet.JetPath, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Jet Database with JetPath=" & cAdoNet.JetPath, True, True)
                 Else
-                    cSPI.cSPILog.InsertMsg("SQL Database with SQLDBName=" & cAdoNet.SQLDBName &
+                    cMELRADEX.cMELRADEXLog.InsertMsg("SQL Database with SQLDBName=" & cAdoNet.SQLDBName &
                                ", SQLServerName=" & cAdoNet.SQLServerName &
                                ", IsSqlServer2005=" & cAdoNet.IsSqlServer2005, True, True)
                 End If
@@ -362,25 +362,25 @@ PostLogging:
                 PathRetryWait = DbSchedRecord.RetryWait
                 If PathRetryWait = 0 Then PathRetryWait = 300
 
-                If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RealtimeMonitor Then
-                    cSPI.cSPILog.InsertMsg("Initializing Real-Time Monitor=" & Name, True, True)
+                If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RealtimeMonitor Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Initializing Real-Time Monitor=" & Name, True, True)
                 Else
-                    cSPI.cSPILog.InsertMsg("Initializing Schedule=" & Name, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Initializing Schedule=" & Name, True, True)
                 End If
 
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("PriorityId={0}, SchedFlags={1}", SchedPriorityIdx, SchedFlags), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("PriorityId={0}, SchedFlags={1}", SchedPriorityIdx, SchedFlags), True, True)
                 End If
 
                 ' On re-initialization, a monitor re-reads its schedule row to pick up a Hold or
                 ' an edit made while it ran. Hold returns the job to the queue and cancels it;
                 ' Modified is acknowledged by moving the row to Initializing.
                 If WasInitialized Then
-                    If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RealtimeMonitor Then
+                    If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RealtimeMonitor Then
                         Call cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Schedules, False, 0)
                         DbSchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
                         If DbSchedRecord Is Nothing Then
-                            Throw New ApplicationException(String.Format(SPI_Msg(574), cSyncCommon.ScheduleId))
+                            Throw New ApplicationException(String.Format(MELRADEX_Msg(574), cSyncCommon.ScheduleId))
                         End If
 
                         'Make sure somebody hasn't canceled this thing.
@@ -388,7 +388,7 @@ PostLogging:
                             Case MonitorStatuses.Hold
                                 ReturnToQueue = True
                                 ReturnToQueueRetryReason = EventCategory.Request_47
-                                ReturnToQueueReason = String.Format(SPI_Msg(4752),
+                                ReturnToQueueReason = String.Format(MELRADEX_Msg(4752),
                                                             SyncObjTypeName)
 
                                 cSyncWatch.CancelJob(SyncStsTypes.REQUIREMENT_FAILED)
@@ -396,7 +396,7 @@ PostLogging:
                             Case MonitorStatuses.Modified
                                 DbSchedRecord.Status = MonitorStatuses.Initializing
 
-                                cSPI.cSPILog.InsertMsg("Schedule/Real-Time Monitor Status=" & DbSchedRecord.Status, True, True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Schedule/Real-Time Monitor Status=" & DbSchedRecord.Status, True, True)
 
                                 Call cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Schedules)
                                 Call cProgress.SendRecScheduleChanged(DbSchedRecord)
@@ -417,7 +417,7 @@ PostLogging:
                         End If
                     End If
 
-                    If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RealtimeMonitor Then
+                    If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RealtimeMonitor Then
                         LogJobStart(-1)
                     End If
                 End If
@@ -425,10 +425,10 @@ PostLogging:
 
             If cSyncCommon.ExecId = 0 Then
                 'Make sure a timer cannot pop and do a No Schedule Record message
-                cSPI.SPI_ErrAttach(1009,
-                              SPI_Msg(574, CStr(Id)),
+                cMELRADEX.MELRADEX_ErrAttach(1009,
+                              MELRADEX_Msg(574, CStr(Id)),
                               True, False, -1, False, 0, 0, Nothing, "")
-                cSPI.SPI_ErrRaise()
+                cMELRADEX.MELRADEX_ErrRaise()
             End If
 
             cProgress.StartJob()
@@ -439,9 +439,9 @@ PostLogging:
                 CurJobItem = m_RelItems(1)
                 m_ActiveRelIdx = 1
 
-                cSPI.cSPILog.InsertMsg("Starting Job: " & Name, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Starting Job: " & Name, True, True)
 
-                If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RelationProcess Then
+                If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RelationProcess Then
                     LogJobStart(CurJobItem.Id)
                 Else
                     LogJobStart(-1)
@@ -457,7 +457,7 @@ PostLogging:
 
                 Call LoadScripts()
 
-                cProgress.StartInitTask(SPI_Msg(3762), True, True)
+                cProgress.StartInitTask(MELRADEX_Msg(3762), True, True)
 
                 'Close cnxn because query retrieving jobs from schedules can take a long time.
                 'Connection will automatically reopen next call to cAdoNet.Connection.
@@ -465,7 +465,7 @@ PostLogging:
 
                 Dim searchJobDefinitions() As SyncDBLib.DBTables.JobDefinitionsRow = Nothing
 
-                If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RelationProcess Then
+                If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RelationProcess Then
                     ' -1 marks "no schedule", so the ScheduleId > 0 checks in MaxPaths and
                     ' Destructor skip the schedule row.
                     cSyncCommon.ScheduleId = -1
@@ -530,7 +530,7 @@ PostLogging:
                                                              MFTEnums.EncryptionTypes.Unspecified, 0, 0)
                 End If
 
-                If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RelationProcess Then
+                If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RelationProcess Then
                     LogJobStart(Id)
 
                     If LoadRelation Then
@@ -567,7 +567,7 @@ PostLogging:
                         ' A backup logs its start once, at the first relation. It passes that
                         ' relation's id only when the schedule has exactly one relation, and -1
                         ' otherwise.
-                        If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.Backup AndAlso
+                        If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Backup AndAlso
                           RelCount = 1 Then
                             Dim nxtScheduleId As Integer = -1
 
@@ -594,13 +594,13 @@ PostLogging:
 
                             ' A monitor relation with no monitored paths has no work. The routine
                             ' raises a critical alert, cancels and returns False.
-                            If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RealtimeMonitor AndAlso
+                            If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RealtimeMonitor AndAlso
                                 cSyncCommon.NumPathsMonitoredByRelation(RelRootsRecord.RelationId) = 0 Then
 
-                                cSPI.SPI_ErrClear()
+                                cMELRADEX.MELRADEX_ErrClear()
                                 cSyncCommon.LogEvent(EventSeverity.Critical,
                                                      EventCategory.Alerts_13,
-                                                     String.Format(SPI_Msg(4753),
+                                                     String.Format(MELRADEX_Msg(4753),
                                                                    m_RelItems(RelCount).Name),
                                                      #1/1/1900#, "", True, "", False, 0, 0,
                                                      m_RelItems(RelCount).Id, False, True, -1, -1, 0, "", 1)
@@ -620,7 +620,7 @@ PostLogging:
             End If
 
             cProgress.StepCount = m_NumRelItems
-            cProgress.StartInitTask(SPI_Msg(658), False, True)
+            cProgress.StartInitTask(MELRADEX_Msg(658), False, True)
 
             cSyncCommon.cAlertMessage.LoadAlertFilters(m_RelationIds)
 
@@ -658,13 +658,13 @@ PostLogging:
 
         Catch ex As Exception
             ' Failures are reported here and not rethrown; the caller sees False.
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             cSyncCommon.LogEvent(EventSeverity.Failure,
-                        EventCategory.Queue_11, String.Format(SPI_Msg(4754),
+                        EventCategory.Queue_11, String.Format(MELRADEX_Msg(4754),
                                                 SyncObjTypeName),
                         #1/1/1900#, "", False, "", False, 0, 0, -1, False, False, -1, -1, 0, "", 1)
         Finally
-            cSPI.SPI_RoutinePop(rl_InitializeRelSet)
+            cMELRADEX.MELRADEX_RoutinePop(rl_InitializeRelSet)
         End Try
 
     End Function
@@ -682,7 +682,7 @@ PostLogging:
         End If
 
         Try
-            rl_ChangeMonitorStatus = cSPI.SPI_RoutinePush("JobItemsSet.ChangeMonitorStatus", -2)
+            rl_ChangeMonitorStatus = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.ChangeMonitorStatus", -2)
 
             cSyncCommon.LockTables.WaitOne()
             'OK, read the schedule record.
@@ -692,7 +692,7 @@ PostLogging:
 
             DbSchedRecord.Status = NewStatus
 
-            cSPI.cSPILog.InsertMsg("Schedule/Real-Time Monitor Status=" & DbSchedRecord.Status, True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("Schedule/Real-Time Monitor Status=" & DbSchedRecord.Status, True, True)
 
             Call cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Schedules)
             Call cProgress.SendRecScheduleChanged(DbSchedRecord)
@@ -700,7 +700,7 @@ PostLogging:
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(rl_ChangeMonitorStatus)
+            cMELRADEX.MELRADEX_RoutinePop(rl_ChangeMonitorStatus)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -718,10 +718,10 @@ PostLogging:
         If SyncRunMode = SyncRunModes.NormalJob Then
             cSyncCommon.LogEvent(EventSeverity.Information,
                         EventCategory.Queue_1,
-                        String.Format(SPI_Msg(4696) & SPI_Msg(4697), Name,
+                        String.Format(MELRADEX_Msg(4696) & MELRADEX_Msg(4697), Name,
                                       Environment.UserDomainName & "\" & Environment.UserName,
                                       MachineName.LocalMachine.ComputerName,
-                                      CStr(WinAPIs.GetCurrentProcessId()), SPI_ProductVersion() & "." &
+                                      CStr(WinAPIs.GetCurrentProcessId()), MELRADEX_ProductVersion() & "." &
                                      FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart),
                         #1/1/1900#, "", True, MachineName.LocalMachine.ComputerName, False, 0, 0,
                         RelId, False, True, -1, -1, 0, "", 0)
@@ -734,7 +734,7 @@ PostLogging:
                                       Environment.UserDomainName & "\" & Environment.UserName,
                                       MachineName.LocalMachine.ComputerName,
                                       CStr(WinAPIs.GetCurrentProcessId()), Environment.Version.Major, Environment.Version.Minor,
-                                      SPI_ProductVersion() & "." &
+                                      MELRADEX_ProductVersion() & "." &
                                      FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart),
                         #1/1/1900#, "", True, MachineName.LocalMachine.ComputerName, False, 0, 0,
                         RelId, False, True, -1, -1, 0, "", 0)
@@ -751,7 +751,7 @@ PostLogging:
         Dim rl_Completed As Integer
 
         Try
-            rl_Completed = cSPI.SPI_RoutinePush("JobItemsSet.Completed", -2)
+            rl_Completed = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.Completed", -2)
 
             ' The Mutex is re-entrant on its owning thread, so the nested WaitOne calls in
             ' DeleteOldPreviewRecords and UpdateStatusAndReschedule do not block. Each one pairs
@@ -764,7 +764,7 @@ PostLogging:
 
             ' The last monitor interval is written with ClearStats False so that its counters are
             ' still available to the closing statistics.
-            If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.RealtimeMonitor AndAlso
+            If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.RealtimeMonitor AndAlso
                 m_RelItems(1) IsNot Nothing Then
 
                 LogBetweenIntervals(False)
@@ -835,7 +835,7 @@ PostLogging:
             Catch ex As Exception
                 AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
             Finally
-                cSPI.SPI_RoutinePop(rl_Completed)
+                cMELRADEX.MELRADEX_RoutinePop(rl_Completed)
                 cSyncCommon.LockTables.ReleaseMutex()
             End Try
         End Try
@@ -897,7 +897,7 @@ PostLogging:
             .DestRootId = 0
             .DisplayPath = ""
             .EventCategory = SyncCommonLib.SyncCommon.EventCategory.Job_136
-            .EventSeverity = SPIEnumLib.SPIEnums.EventSeverity.Information
+            .EventSeverity = MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Information
             .EventTime = Date.UtcNow
             .FileName = ""
             .Flags = 0
@@ -926,7 +926,7 @@ PostLogging:
         Dim rl_NextRelationToProcess As Integer
 
         Try
-            rl_NextRelationToProcess = cSPI.SPI_RoutinePush("JobItemsSet.NextRelationToProcess", -2)
+            rl_NextRelationToProcess = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.NextRelationToProcess", -2)
 
             If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
                 Throw New ApplicationException("Routine invalid for a Real-Time Monitor.")
@@ -980,7 +980,7 @@ PostLogging:
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
             Return Nothing
         Finally
-            cSPI.SPI_RoutinePop(rl_NextRelationToProcess)
+            cMELRADEX.MELRADEX_RoutinePop(rl_NextRelationToProcess)
         End Try
 
     End Function
@@ -996,7 +996,7 @@ PostLogging:
         Dim MutexIsLocked As Boolean
 
         Try
-            rl_CloseRelation = cSPI.SPI_RoutinePush("JobItemsSet.CloseRelation", -2)
+            rl_CloseRelation = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.CloseRelation", -2)
 
             CurJobItem = Nothing
 
@@ -1009,7 +1009,7 @@ PostLogging:
 
             If ServerSet IsNot Nothing AndAlso SyncRunMode <> SyncRunModes.Interrupt Then
                 ' Release storage for each server's volume set
-                For Each server As QuaroTo.SPIServerItem In ServerSet.Servers
+                For Each server As QuaroTo.MELRADEXServerItem In ServerSet.Servers
                     If server.Volumes IsNot Nothing Then DirectCast(server.Volumes, VolumeSet).Dispose()
                     server = Nothing
                 Next
@@ -1018,7 +1018,7 @@ PostLogging:
         Catch ex As Exception
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(rl_CloseRelation)
+            cMELRADEX.MELRADEX_RoutinePop(rl_CloseRelation)
             If MutexIsLocked Then LockJobList.ReleaseMutex()
         End Try
 
@@ -1036,7 +1036,7 @@ PostLogging:
         Dim MutexIsLocked As Boolean
 
         Try
-            rl_Destructor = cSPI.SPI_RoutinePush("JobItemsSet.Destructor", -2)
+            rl_Destructor = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.Destructor", -2)
 
             CurJobItem = Nothing
 
@@ -1071,11 +1071,11 @@ PostLogging:
                 Call cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Schedules, False, 0)
 
                 Dim DbSchedRecord As SyncDBLib.DBTables.SchedulesRow
-                Dim SBusy As SyncCommonLib.SPISyncBusy
+                Dim SBusy As SyncCommonLib.MELRADEXSyncBusy
 
                 DbSchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
 
-                SBusy = New SyncCommonLib.SPISyncBusy(cSyncCommon)
+                SBusy = New SyncCommonLib.MELRADEXSyncBusy(cSyncCommon)
                 If Not DbSchedRecord Is Nothing Then
                     If SBusy.ScheduleResetBusy(DbSchedRecord, True, False) Then
                         Call cProgress.SendRecScheduleChanged(DbSchedRecord)
@@ -1088,7 +1088,7 @@ PostLogging:
                 SchedLockStream.Dispose()
                 SchedLockStream = Nothing
 
-                cSPI.cSPILog.InsertMsg("Lock file released=" & cSyncCommon.LockPathBasePath(False) & "_S" &
+                cMELRADEX.cMELRADEXLog.InsertMsg("Lock file released=" & cSyncCommon.LockPathBasePath(False) & "_S" &
                                 cSyncCommon.ScheduleId & ".tmp", True, True)
             End If
 
@@ -1103,7 +1103,7 @@ PostLogging:
         Catch ex As Exception
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(rl_Destructor)
+            cMELRADEX.MELRADEX_RoutinePop(rl_Destructor)
             If MutexIsLocked Then LockJobList.ReleaseMutex()
         End Try
 
@@ -1121,7 +1121,7 @@ PostLogging:
         Dim relIdx As Integer
 
         Try
-            rl_MaxPaths = cSPI.SPI_RoutinePush("JobItemsSet.MaxPaths", -2)
+            rl_MaxPaths = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.MaxPaths", -2)
             cSyncCommon.LockTables.WaitOne()
 
             If CachedMaxCount > 0 Then
@@ -1168,7 +1168,7 @@ PostLogging:
         Catch ex As Exception
             Throw
         Finally
-            cSPI.SPI_RoutinePop(rl_MaxPaths)
+            cMELRADEX.MELRADEX_RoutinePop(rl_MaxPaths)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -1214,19 +1214,19 @@ PostLogging:
         Dim ProgPath As String
         Dim CmdLine As String
         Dim FTReq As ZendaTec.FileTaskRequest
-        Dim SIOItem As SPIComServiceSetLib.ComServiceItem
+        Dim SIOItem As MELRADEXComServiceSetLib.ComServiceItem
         Dim rdr As DataTable = Nothing
         Dim rec As DataRow
-        Dim agents As List(Of SPIComServiceSetLib.ComServiceItem)
-        Dim server As QuaroTo.SPIServerItem
+        Dim agents As List(Of MELRADEXComServiceSetLib.ComServiceItem)
+        Dim server As QuaroTo.MELRADEXServerItem
 
         Try
-            rl_RunScript = cSPI.SPI_RoutinePush("JobItemsSet.RunScript", -2)
+            rl_RunScript = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.RunScript", -2)
 
             agents = ServiceSet.CloneAgentList
 
             If Len(Trim(Script.Path)) = 0 Then
-                cSPI.cSPILog.InsertMsg("No script defined: " & Script.Name, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("No script defined: " & Script.Name, True, True)
                 Exit Sub
             End If
 
@@ -1242,7 +1242,7 @@ PostLogging:
             ' schedule with a RelationRulePaths row whose Flags is 1. A failure on one server is
             ' logged and the rest still run.
             If Script.IsRemote Then
-                cProgress.StartInitTask(String.Format(SPI_Msg(6678), Script.Name), False, True)
+                cProgress.StartInitTask(String.Format(MELRADEX_Msg(6678), Script.Name), False, True)
 
                 rdr = Nothing
 
@@ -1281,8 +1281,8 @@ PostLogging:
 
                     If SIOItem Is Nothing Then
                         'Should never happen.
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Failed to find ServerName={0}", CStr(rec("ServerName"))), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find ServerName={0}", CStr(rec("ServerName"))), True, True)
                         End If
                     Else
                         Try
@@ -1311,13 +1311,13 @@ PostLogging:
                             If FTReq.ex IsNot Nothing Then
                                 cSyncCommon.DebugNotify(
                                       FTReq.ex,
-                                      String.Format(SPI_Msg(6679),
+                                      String.Format(MELRADEX_Msg(6679),
                                           Script.Name, SIOItem.DisplayName(False)), MsgBoxStyle.Critical)
                             End If
 
                         Catch ex As Exception
                             cSyncCommon.DebugNotify(ex,
-                                      String.Format(SPI_Msg(6680),
+                                      String.Format(MELRADEX_Msg(6680),
                                           Script.Name, SIOItem.DisplayName(False)), MsgBoxStyle.Critical)
                         End Try
                     End If
@@ -1328,7 +1328,7 @@ PostLogging:
 
             ProgPath = Script.Path
 
-            CmdLine = cSPI.SPI_ParseDelimitedString(ProgPath, " ")
+            CmdLine = cMELRADEX.MELRADEX_ParseDelimitedString(ProgPath, " ")
 
             ' Environment variables are expanded after the split, so a %VAR% that expands to text
             ' with spaces does not move the split point.
@@ -1340,7 +1340,7 @@ PostLogging:
             ' leave the directory unchanged.
             If Mid$(CmdLine, 2, 1) = ":" Then
                 ChDrive(Left(CmdLine, 1))
-                ChDir(cSPI.SPI_GetDirFromPath(CmdLine, False))
+                ChDir(cMELRADEX.MELRADEX_GetDirFromPath(CmdLine, False))
             End If
 
             ' A .vbs file is run through WScript.exe unless the text already names it; everything
@@ -1353,7 +1353,7 @@ PostLogging:
                 CmdLine = """" & CmdLine & """"
             End If
 
-            cProgress.StartInitTask(String.Format(SPI_Msg(4458), Script.Name, CmdLine), True, True)
+            cProgress.StartInitTask(String.Format(MELRADEX_Msg(4458), Script.Name, CmdLine), True, True)
 
             Dim WaitForReturn As Boolean = True
             Dim TimeOut As Integer = -1
@@ -1365,26 +1365,26 @@ PostLogging:
             If Script.IsStartScript AndAlso Script.Wait > 0 Then TimeOut = Script.Wait * 1000
 
             Try
-                cSPI.cSPILog.InsertMsg("Executing script: " & Trim$(CmdLine & " " & ProgPath), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Executing script: " & Trim$(CmdLine & " " & ProgPath), True, True)
 
                 Shell(CmdLine & " " & ProgPath, AppWinStyle.NormalNoFocus, WaitForReturn, TimeOut)
 
             Catch ex As Exception
                 ' A script that fails to launch or times out is logged as a script error and does
                 ' not stop the job.
-                SPI_AssertErrAttach(ex, "", "")
+                MELRADEX_AssertErrAttach(ex, "", "")
 
                 cSyncCommon.LogEvent(EventSeverity.Error,
                                      EventCategory.Script_23,
-                                     SPI_Msg(587, Script.Name),
+                                     MELRADEX_Msg(587, Script.Name),
                                      #1/1/1900#, Script.Path, False, "", False, 0, 0, -1, False, True, -1, -1, 0,
                                      Script.Path, 1)
             End Try
 
         Catch ex As Exception
-            AssertDebugNotify(ex, SPI_Msg(3506), "", "", True, MsgBoxStyle.OkOnly)
+            AssertDebugNotify(ex, MELRADEX_Msg(3506), "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(rl_RunScript)
+            cMELRADEX.MELRADEX_RoutinePop(rl_RunScript)
         End Try
 
     End Sub
@@ -1398,7 +1398,7 @@ PostLogging:
 
         Dim rl_LoadScripts As Integer
 
-        rl_LoadScripts = cSPI.SPI_RoutinePush("JobItemsSet.LoadScripts", -2)
+        rl_LoadScripts = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.LoadScripts", -2)
 
         If SyncRunMode <> SyncRunModes.NormalJob AndAlso
            SyncRunMode <> SyncRunModes.PreviewRun AndAlso
@@ -1408,8 +1408,8 @@ PostLogging:
 
             DbSchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
             If DbSchedRecord Is Nothing Then
-                cSPI.SPI_ErrAttach(1009, SPI_Msg(574, cSyncCommon.ScheduleId.ToString), True, False, -1, False, 0, 0, Nothing, "")
-                cSPI.SPI_ErrRaise()
+                cMELRADEX.MELRADEX_ErrAttach(1009, MELRADEX_Msg(574, cSyncCommon.ScheduleId.ToString), True, False, -1, False, 0, 0, Nothing, "")
+                cMELRADEX.MELRADEX_ErrRaise()
             End If
 
             'Retrieve the schedule's onstart script.
@@ -1425,7 +1425,7 @@ PostLogging:
                 End If
 
                 If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
-                    m_ScriptStart.Name = SPI_Msg(588)
+                    m_ScriptStart.Name = MELRADEX_Msg(588)
                 Else    'job file/schedule
                     m_ScriptStart.Name = String.Format("Start of {0}", SyncObjTypeName)
                 End If
@@ -1445,14 +1445,14 @@ PostLogging:
                 End If
 
                 If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
-                    m_ScriptEnd.Name = SPI_Msg(590)
+                    m_ScriptEnd.Name = MELRADEX_Msg(590)
                 Else
                     m_ScriptEnd.Name = String.Format("End of {0}", SyncObjTypeName)
                 End If
             End If
         End If
 
-        cSPI.SPI_RoutinePop(rl_LoadScripts)
+        cMELRADEX.MELRADEX_RoutinePop(rl_LoadScripts)
 
     End Sub
 
@@ -1467,33 +1467,33 @@ PostLogging:
         Dim CloseTraceFmtArg As String
 
         Try
-            rl_ProcessClosingLogEntries = cSPI.SPI_RoutinePush("JobItemsSet.ProcessClosingLogEntries", -2)
+            rl_ProcessClosingLogEntries = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.ProcessClosingLogEntries", -2)
 
-            Dim ClosingMessageSeverity As DorleTra.SPICommon.EventSeverity =
-                SPIEnumLib.SPIEnums.EventSeverity.Information
+            Dim ClosingMessageSeverity As DorleTra.MELRADEXCommon.EventSeverity =
+                MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Information
 
             ' A non-monitor job with an aborted relation closes at Warning severity instead of
             ' Information.
             If SyncObjType <> SyncObjectTypes.RealtimeMonitor AndAlso
               JobSet.RelationAborted Then
-                ClosingMessageSeverity = SPIEnumLib.SPIEnums.EventSeverity.Warning
+                ClosingMessageSeverity = MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Warning
             End If
 
             Dim jobStats As ZendaTec.JobStatistics = cProgress.CurrentJobStatistics
             Dim DurationInSeconds As Double
             DurationInSeconds = cProgress.JobDuration.TotalSeconds
             If SyncRunMode = SyncRunModes.PreviewRun Then
-                CloseTraceFmtArg = String.Format(SPI_Msg(4459) &
-                                                 SPI_Msg(4453), jobStats.FoldersAdded.ToString("#,##0"),
+                CloseTraceFmtArg = String.Format(MELRADEX_Msg(4459) &
+                                                 MELRADEX_Msg(4453), jobStats.FoldersAdded.ToString("#,##0"),
                                                 jobStats.FoldersAltered.ToString("#,##0"), jobStats.FoldersDeleted.ToString("#,##0"),
                                                 jobStats.FoldersScanned.ToString("#,##0"))
                 cSyncCommon.LogEvent(EventSeverity.Information,
                                     EventCategory.System_67, CloseTraceFmtArg,
                                     #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
-                CloseTraceFmtArg = String.Format(SPI_Msg(4460),
-                                                 cSPI.SPI_FormatByteCount(jobStats.BytesCopied, False, False, False),
-                                                 cSPI.SPI_FormatByteCount(BytesDeleted, False, False, False), jobStats.FilesAdded.ToString("#,##0"),
+                CloseTraceFmtArg = String.Format(MELRADEX_Msg(4460),
+                                                 cMELRADEX.MELRADEX_FormatByteCount(jobStats.BytesCopied, False, False, False),
+                                                 cMELRADEX.MELRADEX_FormatByteCount(BytesDeleted, False, False, False), jobStats.FilesAdded.ToString("#,##0"),
                                                  jobStats.FilesReplaced.ToString("#,##0"), jobStats.FilesAltered.ToString("#,##0"),
                                                  jobStats.FilesDeleted.ToString("#,##0"), jobStats.FilesScanned.ToString("#,##0"))
 
@@ -1501,7 +1501,7 @@ PostLogging:
                                     EventCategory.System_67, CloseTraceFmtArg,
                                     #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
-                CloseTraceFmtArg = String.Format(SPI_Msg(4755),
+                CloseTraceFmtArg = String.Format(MELRADEX_Msg(4755),
                                     SyncObjTypeName, jobStats.NumWarnings, jobStats.NumExceptions)
 
                 cSyncCommon.LogEvent(EventSeverity.Information,
@@ -1509,15 +1509,15 @@ PostLogging:
                                     #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
                 If cSyncCommon.SyncStatus = SyncStsTypes.REQUIREMENT_FAILED Then
-                    If cProgress IsNot Nothing Then cProgress.StartInitTask(String.Format(SPI_Msg(4765), SyncObjTypeName), True, True)
+                    If cProgress IsNot Nothing Then cProgress.StartInitTask(String.Format(MELRADEX_Msg(4765), SyncObjTypeName), True, True)
 
                     If JobSet.RelationAborted Then
                         'Job cancelation.
-                        CloseTraceFmtArg = String.Format(SPI_Msg(5667) &
-                                        SPI_Msg(4759), SyncObjTypeName, JobSet.Name,
-                                        cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False))
+                        CloseTraceFmtArg = String.Format(MELRADEX_Msg(5667) &
+                                        MELRADEX_Msg(4759), SyncObjTypeName, JobSet.Name,
+                                        cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False))
 
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.Information,
                                         EventCategory.Job_12,
                                         CloseTraceFmtArg,
@@ -1537,11 +1537,11 @@ PostLogging:
                         If Len(CanceledFrom) = 0 Then
                             CanceledFrom = MachineName.LocalMachine.ComputerName
                         End If
-                        CloseTraceFmtArg = String.Format(SPI_Msg(4756) & SPI_Msg(4757),
+                        CloseTraceFmtArg = String.Format(MELRADEX_Msg(4756) & MELRADEX_Msg(4757),
                                         SyncObjTypeName, JobSet.Name, CanceledBy, CanceledFrom,
-                                        cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False))
+                                        cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False))
 
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(ClosingMessageSeverity,
                                         EventCategory.Cancel_47,
                                         CloseTraceFmtArg,
@@ -1550,11 +1550,11 @@ PostLogging:
                     End If
 
                 Else
-                    If cProgress IsNot Nothing Then cProgress.StartInitTask(String.Format(SPI_Msg(4766), SyncObjTypeName), True, True)
+                    If cProgress IsNot Nothing Then cProgress.StartInitTask(String.Format(MELRADEX_Msg(4766), SyncObjTypeName), True, True)
 
-                    CloseTraceFmtArg = String.Format(SPI_Msg(4758) &
-                                        SPI_Msg(4759), SyncObjTypeName, JobSet.Name,
-                                        cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False))
+                    CloseTraceFmtArg = String.Format(MELRADEX_Msg(4758) &
+                                        MELRADEX_Msg(4759), SyncObjTypeName, JobSet.Name,
+                                        cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False))
 
                     cSyncCommon.LogEvent(EventSeverity.Information,
                                         EventCategory.System_64, CloseTraceFmtArg,
@@ -1576,7 +1576,7 @@ PostLogging:
                     EOJAlertRecord.Message = EOJAlertRecord.Message & String.Format("Statistics for Job: {0}", Name)
                 End If
 
-                CloseTraceFmtArg = String.Format(SPI_Msg(4760),
+                CloseTraceFmtArg = String.Format(MELRADEX_Msg(4760),
                                     SyncObjTypeName, jobStats.FoldersAdded, jobStats.FoldersAltered,
                                     jobStats.FoldersDeleted, jobStats.FoldersScanned)
 
@@ -1586,9 +1586,9 @@ PostLogging:
                                     EventCategory.System_67, CloseTraceFmtArg,
                                     #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
-                CloseTraceFmtArg = String.Format(SPI_Msg(4761),
-                                   SyncObjTypeName, cSPI.SPI_FormatByteCount(jobStats.BytesCopied, False, False, False),
-                                   cSPI.SPI_FormatByteCount(BytesDeleted, False, False, False), jobStats.FilesAdded, jobStats.FilesReplaced,
+                CloseTraceFmtArg = String.Format(MELRADEX_Msg(4761),
+                                   SyncObjTypeName, cMELRADEX.MELRADEX_FormatByteCount(jobStats.BytesCopied, False, False, False),
+                                   cMELRADEX.MELRADEX_FormatByteCount(BytesDeleted, False, False, False), jobStats.FilesAdded, jobStats.FilesReplaced,
                                     jobStats.FilesAltered, jobStats.FilesDeleted, jobStats.FilesScanned)
 
                 EOJAlertRecord.Message = EOJAlertRecord.Message & vbCrLf & CloseTraceFmtArg
@@ -1599,7 +1599,7 @@ PostLogging:
 
                 If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
                     ' The scan count adds full and subfolder scans; folder scans are not included.
-                    CloseTraceFmtArg = String.Format(SPI_Msg(5668), SyncObjTypeName, NumFullScans + NumSubfolderScans)
+                    CloseTraceFmtArg = String.Format(MELRADEX_Msg(5668), SyncObjTypeName, NumFullScans + NumSubfolderScans)
 
                     EOJAlertRecord.Message = EOJAlertRecord.Message & vbCrLf & CloseTraceFmtArg
 
@@ -1608,9 +1608,9 @@ PostLogging:
                                         #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
                 End If
 
-                CloseTraceFmtArg = String.Format(SPI_Msg(6681),
+                CloseTraceFmtArg = String.Format(MELRADEX_Msg(6681),
                                     SyncObjTypeName, jobStats.NumWarnings, jobStats.NumExceptions,
-                                    cSPI.SPI_FormatByteCount(BytesTransmitted, False, False, False))
+                                    cMELRADEX.MELRADEX_FormatByteCount(BytesTransmitted, False, False, False))
 
                 EOJAlertRecord.Message = EOJAlertRecord.Message & vbCrLf & CloseTraceFmtArg
 
@@ -1622,13 +1622,13 @@ PostLogging:
 
                     If JobSet.RelationAborted Then
                         'Relation cancelation.
-                        CloseTraceFmtArg = String.Format(SPI_Msg(5667) &
-                                        SPI_Msg(4759), SyncObjTypeName, JobSet.Name,
-                                        cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False))
+                        CloseTraceFmtArg = String.Format(MELRADEX_Msg(5667) &
+                                        MELRADEX_Msg(4759), SyncObjTypeName, JobSet.Name,
+                                        cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False))
 
                         EOJAlertRecord.Message = EOJAlertRecord.Message & vbCrLf & CloseTraceFmtArg
 
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.Information,
                                         EventCategory.Job_12,
                                         CloseTraceFmtArg,
@@ -1641,13 +1641,13 @@ PostLogging:
                         If Len(CanceledBy) = 0 Then CanceledBy = "System"
                         If Len(CanceledFrom) = 0 Then CanceledFrom = MachineName.LocalMachine.ComputerName
 
-                        CloseTraceFmtArg = String.Format(SPI_Msg(4756) & SPI_Msg(4757),
+                        CloseTraceFmtArg = String.Format(MELRADEX_Msg(4756) & MELRADEX_Msg(4757),
                                         SyncObjTypeName, JobSet.Name, CanceledBy, CanceledFrom,
-                                        cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False))
+                                        cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False))
 
                         EOJAlertRecord.Message = EOJAlertRecord.Message & vbCrLf & CloseTraceFmtArg
 
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(ClosingMessageSeverity,
                                         EventCategory.Cancel_47,
                                         CloseTraceFmtArg,
@@ -1656,9 +1656,9 @@ PostLogging:
                     End If
 
                 Else
-                    CloseTraceFmtArg = String.Format(SPI_Msg(4758) &
-                                        SPI_Msg(4759), SyncObjTypeName, JobSet.Name,
-                                        cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False))
+                    CloseTraceFmtArg = String.Format(MELRADEX_Msg(4758) &
+                                        MELRADEX_Msg(4759), SyncObjTypeName, JobSet.Name,
+                                        cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False))
 
                     EOJAlertRecord.Message = EOJAlertRecord.Message & vbCrLf & CloseTraceFmtArg
 
@@ -1671,7 +1671,7 @@ PostLogging:
                 If jobStats.NumWarnings > 0 Then
                     cSyncCommon.LogEvent(EventSeverity.Information,
                                         EventCategory.System_67,
-                                        String.Format(SPI_Msg(4755),
+                                        String.Format(MELRADEX_Msg(4755),
                                              SyncObjTypeName, jobStats.NumWarnings, jobStats.NumExceptions),
                                         #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
@@ -1679,18 +1679,18 @@ PostLogging:
                         If Len(CanceledBy) = 0 Then CanceledBy = "System"
                         If Len(CanceledFrom) = 0 Then CanceledFrom = MachineName.LocalMachine.ComputerName
 
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.Information,
                                         EventCategory.Cancel_47,
-                                        SPI_Msg(599, JobSet.Name, CanceledBy, CanceledFrom,
-                                                cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False)),
+                                        MELRADEX_Msg(599, JobSet.Name, CanceledBy, CanceledFrom,
+                                                cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False)),
                                         #1/1/1900#, "", False, "", False, jobStats.BytesCopied, DurationInSeconds,
                                         -1, False, True, -1, -1, 0, "", 0)
                     Else
                         cSyncCommon.LogEvent(EventSeverity.Information,
                                         EventCategory.System_64,
-                                        SPI_Msg(600, JobSet.Name,
-                                                cSPI.SPI_FormatDuration(DurationInSeconds, False, True, False)),
+                                        MELRADEX_Msg(600, JobSet.Name,
+                                                cMELRADEX.MELRADEX_FormatDuration(DurationInSeconds, False, True, False)),
                                         #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
                     End If
                 Else
@@ -1711,7 +1711,7 @@ PostLogging:
         Catch ex As Exception
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPI_RoutinePop(rl_ProcessClosingLogEntries)
+            cMELRADEX.MELRADEX_RoutinePop(rl_ProcessClosingLogEntries)
         End Try
 
     End Sub
@@ -1731,7 +1731,7 @@ PostLogging:
         Dim rl_WriteStatistics As Integer
 
         Try
-            rl_WriteStatistics = cSPI.SPI_RoutinePush("JobItemsSet.WriteStatistics", -2)
+            rl_WriteStatistics = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.WriteStatistics", -2)
 
             cSyncCommon.LockTables.WaitOne()
 
@@ -1862,7 +1862,7 @@ PostLogging:
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
 
         Finally
-            cSPI.SPI_RoutinePop(rl_WriteStatistics)
+            cMELRADEX.MELRADEX_RoutinePop(rl_WriteStatistics)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -1876,8 +1876,8 @@ PostLogging:
     Private Sub UpdateStatusAndReschedule(ByRef NextExecution As Date)
 
         Dim rl_UpdateStatusAndReschedule As Integer
-        Dim SevInf As DorleTra.SPICommon.EventSeverity
-        Dim FmtId As DorleTra.SPICommon.EventCategory
+        Dim SevInf As DorleTra.MELRADEXCommon.EventSeverity
+        Dim FmtId As DorleTra.MELRADEXCommon.EventCategory
         Dim StatusBeforeCancel As Short
         Dim ErrMsg As String = ""
         Dim toDelete As SyncDBLib.DBTables.SchedulesRow = Nothing
@@ -1885,7 +1885,7 @@ PostLogging:
         Dim DbSchedRecord As SyncDBLib.DBTables.SchedulesRow = Nothing
 
         Try
-            rl_UpdateStatusAndReschedule = cSPI.SPI_RoutinePush("JobItemsSet.UpdateStatusAndReschedule", -2)
+            rl_UpdateStatusAndReschedule = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.UpdateStatusAndReschedule", -2)
             cSyncCommon.LockTables.WaitOne()
 
             NextExecution = #1/1/1900#
@@ -1904,13 +1904,13 @@ PostLogging:
 
             DbSchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
             If DbSchedRecord Is Nothing Then
-                Throw New Exception(String.Format(SPI_Msg(574), cSyncCommon.ScheduleId))
+                Throw New Exception(String.Format(MELRADEX_Msg(574), cSyncCommon.ScheduleId))
             End If
 
             ' A Cloud schedule needs two companion rows whose NextSecurityId equals this schedule
             ' id: one flagged IsCloudGroup and one flagged IsInitialSync. If more than one
             ' matches, the last one read wins, and if either is missing the routine throws.
-            If cSPI.ProductCategory = ProductCategories.Cloud Then
+            If cMELRADEX.ProductCategory = ProductCategories.Cloud Then
                 ' Jet takes a positional "?" parameter while SQL Server uses the named one.
                 If cAdoNet.IsJet Then
                     Call cAdoNet.FillDataTable("Select * From Schedules Where NextSecurityId=?", Nothing, CommandType.Text, 600,
@@ -1932,7 +1932,7 @@ PostLogging:
                 Next
 
                 If SchGroup Is Nothing OrElse toDelete Is Nothing Then
-                    Throw New Exception(String.Format(SPI_Msg(6136),
+                    Throw New Exception(String.Format(MELRADEX_Msg(6136),
                                                       cSyncCommon.ScheduleId))
                 End If
             End If
@@ -1944,7 +1944,7 @@ PostLogging:
                 CancelCopiesAtIntervalEnd = (.Flags And SchedulesFlags.CancelCopiesAtEndOfInterval) <> 0
 
                 If (.Flags And SchedulesFlags.UseDailyTermTime) <> 0 Then
-                    cSPI.cSPILog.InsertMsg("Using daily termination time.", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Using daily termination time.", True, True)
 
                     DailyTermTime = Today.AddSeconds(.Terminate.TimeOfDay.TotalSeconds)
 
@@ -1958,7 +1958,7 @@ PostLogging:
                 ' 01:00 on the day after NextExecution. RepeatUntil 64800 with RunTime 7200 gives
                 ' 18:00 today. The earlier of this value and any daily termination time wins.
                 If .Repeat <> 0 Then
-                    cSPI.cSPILog.InsertMsg("Repeating schedule.", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Repeating schedule.", True, True)
 
                     Dim TestDailyTermTime As Date 'next termination time for repeating schedule, based on repeat-until
 
@@ -1981,7 +1981,7 @@ PostLogging:
 
                 If AnyRelationAborted OrElse JobPathsInvalidated > 0 Then
                     If SyncRunMode <> SyncRunModes.NormalJob AndAlso SyncRunMode <> SyncRunModes.History AndAlso cSyncCommon.SyncStatus <> SyncStsTypes.REQUIREMENT_FAILED Then
-                        cSPI.cSPILog.InsertMsg("Job failure detected. AnyRelationAborted=" & AnyRelationAborted &
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Job failure detected. AnyRelationAborted=" & AnyRelationAborted &
                                 ", JobPathsInvalidated=" & JobPathsInvalidated, True, True)
 
                         ' Retries are counted in FailCount against RetryCount, and a RetryCount of
@@ -1989,7 +1989,7 @@ PostLogging:
                         ' retries and FailCount becomes 3. The next failure then falls through to
                         ' the normal reschedule below, which resets FailCount to 0.
                         If .FailCount < .RetryCount AndAlso .RetryCount <> 0 Then
-                            cSPI.cSPILog.InsertMsg("We have retries remaining.", True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("We have retries remaining.", True, True)
 
                             ' The retry delay is RetryWait seconds, or 10 minutes when RetryWait
                             ' is 0.
@@ -2020,7 +2020,7 @@ PostLogging:
                                 .NextExecution = NextExecution
                                 .FailCount = StatusBeforeCancel
 
-                                cSPI.cSPILog.InsertMsg("Schedule/Real-Time Monitor Status=" & .Status, True, True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Schedule/Real-Time Monitor Status=" & .Status, True, True)
                                 cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Schedules)
 
                                 'Rather than add the message to the queue and have someone else
@@ -2028,7 +2028,7 @@ PostLogging:
                                 ' in case this is a file job or fast backup job.
                                 cSyncCommon.LogEvent(EventSeverity.Information,
                                              EventCategory.Backup_66,
-                                             SPI_Msg(601, .ScheduleName,
+                                             MELRADEX_Msg(601, .ScheduleName,
                                                      .NextExecution.ToString, StatusBeforeCancel.ToString),
                                              #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
@@ -2056,7 +2056,7 @@ PostLogging:
 
                 If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
 
-                    cSPI.cSPILog.InsertMsg("Real-Time Monitor SystemShutdown = " & SystemShutdown, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Real-Time Monitor SystemShutdown = " & SystemShutdown, True, True)
 
                     ' During system shutdown the monitor is due 120 seconds out instead of now.
                     If SystemShutdown Then
@@ -2074,11 +2074,11 @@ PostLogging:
                         ' If we are shutting down, set to WAITING
                         '  so we restart on reboot.
                         If SystemShutdown Then
-                            cSPI.cSPILog.InsertMsg("Job Package canceling due to SystemShutdown", True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Job Package canceling due to SystemShutdown", True, True)
 
                             .Status = MonitorStatuses.Waiting
                         Else
-                            cSPI.cSPILog.InsertMsg("Job Package canceling due to normal cancel behavior", True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Job Package canceling due to normal cancel behavior", True, True)
 
                             .Status = MonitorStatuses.Hold
                         End If
@@ -2086,7 +2086,7 @@ PostLogging:
                         ' If not quitting, it must be an error.
                         'It currently should be set to WAITING,
                         ' set it to HOLD to not cancel this error.
-                        cSPI.cSPILog.InsertMsg("Job Package canceling for unknown reason. SyncStatus=" & cSyncCommon.SyncStatus.ToString, True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Job Package canceling for unknown reason. SyncStatus=" & cSyncCommon.SyncStatus.ToString, True, True)
 
                         .Status = MonitorStatuses.Hold
                     End If
@@ -2094,7 +2094,7 @@ PostLogging:
                 ElseIf (.Flags And SchedulesFlags.WasOnHold) <> 0 Then
                     'Schedule was forced to run due to a hold.
                     'Override next schedule date of NOW.
-                    cSPI.cSPILog.InsertMsg("Job Package was originally on hold", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Job Package was originally on hold", True, True)
 
                     .Status = MonitorStatuses.Hold
                     .Flags = .Flags And (Not CInt(SchedulesFlags.WasOnHold))
@@ -2126,7 +2126,7 @@ PostLogging:
                     ' initial-sync rows found above. Outside Cloud those rows stay Nothing.
                     If .Repeat <> 0 OrElse .SchedInterval <> 0 Then
                         If SyncObjType <> SyncObjectTypes.RealtimeMonitor Then
-                            If cSPI.ProductCategory = ProductCategories.Cloud Then
+                            If cMELRADEX.ProductCategory = ProductCategories.Cloud Then
                                 SyncScheduling.RescheduleSQL(SevInf, FmtId, ErrMsg, DbSchedRecord, SchGroup, toDelete, ForceFullSQLBackup, False)
                             Else
                                 SyncScheduling.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
@@ -2141,11 +2141,11 @@ PostLogging:
                 .FailCount = 0
                 .Flags = (.Flags And (Not CInt(SchedulesFlags.InitializeOnService Or SchedulesFlags.DoInitialize)))
 
-                cSPI.cSPILog.InsertMsg("Schedule/Real-Time Monitor Status=" & .Status, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Schedule/Real-Time Monitor Status=" & .Status, True, True)
                 Call cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Schedules)
 
                 If SevInf <> 0 Then
-                    cSPI.SPI_ErrClear()
+                    cMELRADEX.MELRADEX_ErrClear()
                     cSyncCommon.LogEvent(SevInf, FmtId, ErrMsg,
                                          #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
                 End If
@@ -2154,16 +2154,16 @@ PostLogging:
             End With
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             cSyncCommon.LogEvent(EventSeverity.Failure,
-                                 EventCategory.Schedule_0, SPI_Msg(603),
+                                 EventCategory.Schedule_0, MELRADEX_Msg(603),
                                  #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
         End Try
 
 ' Reached on every path: normal end, the retry GoTo that skips the final status update, and the
 ' catch. The lock taken at the top is therefore released exactly once.
 PostEval:
-        cSPI.SPI_RoutinePop(rl_UpdateStatusAndReschedule)
+        cMELRADEX.MELRADEX_RoutinePop(rl_UpdateStatusAndReschedule)
         cSyncCommon.LockTables.ReleaseMutex()
 
     End Sub
@@ -2204,12 +2204,12 @@ PostEval:
                 ' No objects accessing this class
                 ' may be touched from this point on.
 
-                cSPI.cSPILog.InsertMsg("JobItemsSet.Finalize called", True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("JobItemsSet.Finalize called", True, True)
                 Return
             End If
 
             Dim rl_Dispose As Integer
-            rl_Dispose = cSPI.SPI_RoutinePush("JobItemsSet.Dispose", -2)
+            rl_Dispose = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.Dispose", -2)
 
             ' Only a set that still holds relations clears its job log and schedule status. The
             ' log for this ExecId is deleted when a NormalJob or History run ended with no
@@ -2239,9 +2239,9 @@ PostEval:
                             SchedRecord = cSyncDBAccess.Tables.Schedules.FindByScheduleId(cSyncCommon.ScheduleId)
 
                             If SchedRecord Is Nothing Then
-                                cSPI.SPI_ErrAttach(1009, SPI_Msg(574,
+                                cMELRADEX.MELRADEX_ErrAttach(1009, MELRADEX_Msg(574,
                                                             CStr(cSyncCommon.ScheduleId)), True, False, -1, False, 0, 0, Nothing, "")
-                                cSPI.SPI_ErrRaise()
+                                cMELRADEX.MELRADEX_ErrRaise()
                             End If
 
                             With SchedRecord
@@ -2256,14 +2256,14 @@ PostEval:
                                     .Flags = .Flags And (Not CInt(SchedulesFlags.Delete))
                                 End If
 
-                                cSPI.cSPILog.InsertMsg("Schedule/Real-Time Monitor Status=" & .Status, True, True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Schedule/Real-Time Monitor Status=" & .Status, True, True)
                             End With
 
                             cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Schedules)
                             cProgress.SendRecScheduleChanged(SchedRecord)
 
                         Catch ex As Exception
-                            SPI_AssertErrAttach(ex, "", "")
+                            MELRADEX_AssertErrAttach(ex, "", "")
                         Finally
                             cSyncCommon.LockTables.ReleaseMutex()
                         End Try
@@ -2280,14 +2280,14 @@ PostEval:
 
             GC.SuppressFinalize(Me)
 
-            cSPI.SPI_RoutinePop(rl_Dispose)
+            cMELRADEX.MELRADEX_RoutinePop(rl_Dispose)
 
             ' No objects accessing this class
             ' may be touched from this point on.
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
-            cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical, False)
+            MELRADEX_AssertErrAttach(ex, "", "")
+            cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical, False)
         End Try
     End Sub
 
@@ -2300,19 +2300,19 @@ PostEval:
         Dim rl_EndJournalJobs As Integer
 
         Try
-            rl_EndJournalJobs = cSPI.SPI_RoutinePush("JobItemsSet.EndJournalJobs", -2)
+            rl_EndJournalJobs = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.EndJournalJobs", -2)
 
             'Make a private copy of the agent list.
-            Dim agents As List(Of SPIComServiceSetLib.ComServiceItem) = ServiceSet.CloneAgentList()
+            Dim agents As List(Of MELRADEXComServiceSetLib.ComServiceItem) = ServiceSet.CloneAgentList()
 
             ' Find the journaling entry for each server
             If (CancelFlags And SyncCommon.SyncStartFlags.LeaveLocksInPlace) <> 0 Then
                 'Skip attempt to release locks if we are preserving them for next job execution.
-                cSPI.cSPILog.InsertMsg("Preserving Locks - No EndJob will be sent. ", True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Preserving Locks - No EndJob will be sent. ", True, True)
                 Exit Sub
             End If
 
-            For Each JrnlLinkRecord As SPIComServiceSetLib.ComServiceItem In agents
+            For Each JrnlLinkRecord As MELRADEXComServiceSetLib.ComServiceItem In agents
                 If JrnlLinkRecord.JrnlConnected Then
                     Dim MonRequestRecord As New ZendaTec.RequestMonitor
                     MonRequestRecord.Flags = 0 'This stops the journal monitoring
@@ -2329,16 +2329,16 @@ PostEval:
                     Try
                         JrnlMonRequest(JrnlLinkRecord, MonRequestRecord)
                     Catch ex As Exception
-                        SPI_AssertErrAttach(ex, "", "")
+                        MELRADEX_AssertErrAttach(ex, "", "")
                     End Try
                 End If
 
             Next
 
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(rl_EndJournalJobs)
+            cMELRADEX.MELRADEX_RoutinePop(rl_EndJournalJobs)
         End Try
 
     End Sub
@@ -2355,7 +2355,7 @@ PostEval:
         Dim rl_LogBetweenIntervals As Integer
 
         Try
-            rl_LogBetweenIntervals = cSPI.SPI_RoutinePush("JobItemsSet.LogBetweenIntervals", -2)
+            rl_LogBetweenIntervals = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.LogBetweenIntervals", -2)
 
             Dim RelStats As ZendaTec.JobStatistics = cProgress.CurrentRelationStatistics
 
@@ -2371,23 +2371,23 @@ PostEval:
 
             cSyncCommon.LogEvent(EventSeverity.Information,
                                  EventCategory.System_69,
-                                 String.Format(SPI_Msg(3530), RelStats.FoldersAdded.ToString("#,##0"),
+                                 String.Format(MELRADEX_Msg(3530), RelStats.FoldersAdded.ToString("#,##0"),
                                                RelStats.FoldersAltered.ToString("#,##0"), RelStats.FoldersDeleted.ToString("#,##0"),
                                                RelStats.FoldersScanned.ToString("#,##0")),
                                  #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
             cSyncCommon.LogEvent(EventSeverity.Information,
                                  EventCategory.System_69,
-                                 String.Format(SPI_Msg(3531),
-                                               cSPI.SPI_FormatByteCount(RelStats.BytesCopied, False, False, False),
-                                               cSPI.SPI_FormatByteCount(BytesDeleted, False, False, False), RelStats.FilesAdded.ToString("#,##0"),
+                                 String.Format(MELRADEX_Msg(3531),
+                                               cMELRADEX.MELRADEX_FormatByteCount(RelStats.BytesCopied, False, False, False),
+                                               cMELRADEX.MELRADEX_FormatByteCount(BytesDeleted, False, False, False), RelStats.FilesAdded.ToString("#,##0"),
                                                RelStats.FilesReplaced.ToString("#,##0"), RelStats.FilesAltered.ToString("#,##0"),
                                                RelStats.FilesDeleted.ToString("#,##0"), RelStats.FilesScanned.ToString("#,##0")),
                                  #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
             cSyncCommon.LogEvent(EventSeverity.Information,
                         EventCategory.System_69,
-                        String.Format(SPI_Msg(3532),
+                        String.Format(MELRADEX_Msg(3532),
                                       RelStats.NumWarnings.ToString("#,##0"), RelStats.NumExceptions.ToString("#,##0")),
                         #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", 0)
 
@@ -2408,7 +2408,7 @@ PostEval:
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
 
         Finally
-            cSPI.SPI_RoutinePop(rl_LogBetweenIntervals)
+            cMELRADEX.MELRADEX_RoutinePop(rl_LogBetweenIntervals)
         End Try
 
     End Sub
@@ -2421,11 +2421,11 @@ PostEval:
         Dim rl_DeleteOldPreviewRecords As Integer
 
         Try
-            rl_DeleteOldPreviewRecords = cSPI.SPI_RoutinePush("JobItemsSet.DeleteOldPreviewRecords", -2)
+            rl_DeleteOldPreviewRecords = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.DeleteOldPreviewRecords", -2)
 
             cSyncCommon.LockTables.WaitOne()
 
-            cProgress.StartInitTask(SPI_Msg(4730), False, True)
+            cProgress.StartInitTask(MELRADEX_Msg(4730), False, True)
 
             Dim CurrentRelationIndex As Integer
             For CurrentRelationIndex = 1 To UBound(m_RelItems)
@@ -2446,10 +2446,10 @@ PostEval:
             Next
 
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
 
         Finally
-            cSPI.SPI_RoutinePop(rl_DeleteOldPreviewRecords)
+            cMELRADEX.MELRADEX_RoutinePop(rl_DeleteOldPreviewRecords)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 

@@ -1,14 +1,14 @@
 Imports System.Threading
 Imports ZendaTec
 Imports DorleTra
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Friend Class JrnlRequestItem
     Implements IDisposable
     ''' <summary>
     ''' Starts unsignaled, so waiters block until the request completes.
     ''' </summary>
     Friend Property CompletionEvent As ManualResetEvent = New ManualResetEvent(False)
-    Friend Ex As SPIException = Nothing
+    Friend Ex As MELRADEXException = Nothing
     Private m_RequestId As Guid
     Friend ReadOnly Property RequestId As Guid
         Get

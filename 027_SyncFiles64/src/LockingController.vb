@@ -17,7 +17,7 @@ Friend Class LockingController
         Friend FileName As String 'File name of locked file
         Friend LockOwner As String 'Login of user who locked file
         Friend LockingServiceComputerUpper As String 'Name of the service computer that has locked the file
-        Friend ServiceItem As SPIComServiceSetLib.ComServiceItem 'ServiceItem for the ComputerName
+        Friend ServiceItem As MELRADEXComServiceSetLib.ComServiceItem 'ServiceItem for the ComputerName
         Friend BlockedUsers() As String 'Sync user queued for update with file locked by this user
         Friend WhenLocked As DateTime 'Time file was locked
         Friend FileCloseReceived As Boolean 'If True, Journal agent has reported file has been closed and subsequently released
@@ -64,7 +64,7 @@ Friend Class LockingController
                 .Append(vbNewLine)
 
                 'LockOwner, Service Computer returning Lock Info, BlockedUsers, LockingServiceComputerUpper
-                .AppendFormat(spaces & "LockOwner={0}, ComServerName={1}, BlockedUsers={2}, LockingServiceComputerUpper={3}", LockOwner, ServiceItem.ComServerName, DorleTra.SPICommon.DisplayArray(BlockedUsers, True), LockingServiceComputerUpper)
+                .AppendFormat(spaces & "LockOwner={0}, ComServerName={1}, BlockedUsers={2}, LockingServiceComputerUpper={3}", LockOwner, ServiceItem.ComServerName, DorleTra.MELRADEXCommon.DisplayArray(BlockedUsers, True), LockingServiceComputerUpper)
                 .Append(vbNewLine)
 
                 'WhenLocked, FileCloseReceived, LockId, LastUpdateTime
@@ -112,8 +112,8 @@ Friend Class LockingController
     '* removed.
     '*
     Friend Sub LockRelease(RelationId As Integer, Subpath As String, ForceRelease As Boolean)
-        Dim hSPI_RoutinePush As Integer
-        Dim ServiceList As List(Of SPIComServiceSetLib.ComServiceItem)
+        Dim hMELRADEX_RoutinePush As Integer
+        Dim ServiceList As List(Of MELRADEXComServiceSetLib.ComServiceItem)
         Dim LogMsg As Boolean
         Dim Reload As Boolean
         Dim PendingChanged As Boolean = False
@@ -121,7 +121,7 @@ Friend Class LockingController
         Dim PendingList As List(Of ZendaTec.LockStatus)
 
         Try
-            hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.LockRelease")
+            hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.LockRelease")
             ' The agent list is a snapshot taken before the lock.
             ServiceList = ServiceSet.CloneAgentList
 
@@ -180,7 +180,7 @@ Friend Class LockingController
                 End If
 
                 'Transmit pendinglist
-                For Each Service As SPIComServiceSetLib.ComServiceItem In ServiceList
+                For Each Service As MELRADEXComServiceSetLib.ComServiceItem In ServiceList
                     For Each Lock As ZendaTec.LockStatus In PendingList
                         Service.PendingLockStatus.Add(Lock)
                         PendingChanged = True
@@ -197,23 +197,23 @@ Friend Class LockingController
                 PendingLocksChanged.Set()
             End If
 
-            If cSPI.cSPILog.LogIsActive = True Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
                 If LogMsg = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Lock queued for release for RelationId={0}, Subpath={1}, NumLockedFiles={2:n0}", RelationId, Subpath, NumLockedFiles), True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Lock queued for release for RelationId={0}, Subpath={1}, NumLockedFiles={2:n0}", RelationId, Subpath, NumLockedFiles), True)
                 ElseIf Reload = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Lock was not released because it was re-locked for RelationId={0}, Subpath={1}, NumLockedFiles={2:n0}", RelationId, Subpath, NumLockedFiles), True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Lock was not released because it was re-locked for RelationId={0}, Subpath={1}, NumLockedFiles={2:n0}", RelationId, Subpath, NumLockedFiles), True)
                 Else
-                    cSPI.cSPILog.InsertMsg(String.Format("Failed to release lock because it was not found for RelationId={0}, Subpath={1}, NumLockedFiles={2:n0}", RelationId, Subpath, NumLockedFiles), True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to release lock because it was not found for RelationId={0}, Subpath={1}, NumLockedFiles={2:n0}", RelationId, Subpath, NumLockedFiles), True)
                 End If
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             ' The exception is rethrown after its data is attached, and Finally still pops the
             ' routine.
             Throw
         Finally
-            cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+            cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
         End Try
     End Sub
 
@@ -264,8 +264,8 @@ Friend Class LockingController
 
         SyncLock m_LockLockedFiles
             LockCount = m_LockedFiles.Count
-            If cSPI.cSPILog.LogIsActive = True Then
-                cSPI.cSPILog.InsertMsg(String.Format("GetLockStatus AllLocks={0}, RefreshList={1}, m_LockedFiles.Count={2:n0}", AllLocks, RefreshList, m_LockedFiles.Count), True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetLockStatus AllLocks={0}, RefreshList={1}, m_LockedFiles.Count={2:n0}", AllLocks, RefreshList, m_LockedFiles.Count), True)
             End If
             ' When nothing changed and no refresh was asked for, LockList comes back as Nothing
             ' and the caller must read that as "unchanged". The count is the number of locked
@@ -355,40 +355,40 @@ Friend Class LockingController
     '* Inputs
     '*     LockList - List received from service
     Friend Sub LockListFromService(LockList As ZendaTec.LockList)
-        Dim hSPI_RoutinePush As Integer
+        Dim hMELRADEX_RoutinePush As Integer
 
-        Dim ServiceList As List(Of SPIComServiceSetLib.ComServiceItem)
+        Dim ServiceList As List(Of MELRADEXComServiceSetLib.ComServiceItem)
         Dim PendingChanged As Boolean = False
         Dim AddList As New List(Of ZendaTec.LockStatus)
         Dim DeleteList As New List(Of ZendaTec.LockStatus)
         Dim ChangeList As New List(Of ZendaTec.LockStatus)
         Dim NumLockedFiles As Integer
-        Dim Service As SPIComServiceSetLib.ComServiceItem
+        Dim Service As MELRADEXComServiceSetLib.ComServiceItem
 
         Try
-            hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.LockListFromService")
+            hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.LockListFromService")
             ServiceList = ServiceSet.CloneAgentList
 
             ' Both checks throw into the Catch below, which logs without rethrowing. The caller
             ' sees no error, and Finally still signals the sync watcher.
             If LockList.JobKey <> ServiceSet.JobKey Then
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Events received for incorrect JobKey={0}", LockList.JobKey) & vbNewLine & LockList.ToString, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Events received for incorrect JobKey={0}", LockList.JobKey) & vbNewLine & LockList.ToString, True)
                 End If
-                Throw New DorleTra.SPIException(cSPI, String.Format("Events received for incorrect JobKey={0}", LockList.JobKey))
+                Throw New DorleTra.MELRADEXException(cMELRADEX, String.Format("Events received for incorrect JobKey={0}", LockList.JobKey))
             End If
 
 
             With LockList
                 If ServiceSet.TryGetValue(.ComServiceId, Service) = False Then
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString) & vbNewLine & LockList.ToString, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString) & vbNewLine & LockList.ToString, True)
                     End If
-                    Throw New DorleTra.SPIException(cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString))
+                    Throw New DorleTra.MELRADEXException(cMELRADEX, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString))
                 End If
 
-                If cSPI.cSPILog.LogIsActive = True Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Lock list received from: {0}", Service.DisplayTraceName) & vbNewLine & LockList.ToString, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Lock list received from: {0}", Service.DisplayTraceName) & vbNewLine & LockList.ToString, True)
                 End If
 
                 SyncLock m_LockLockedFiles
@@ -574,7 +574,7 @@ Friend Class LockingController
                     NumLockedFiles = m_LockedFiles.Count
 
                     'Transmit message to all services except the Service that sent the list
-                    For Each ServiceX As SPIComServiceSetLib.ComServiceItem In ServiceList
+                    For Each ServiceX As MELRADEXComServiceSetLib.ComServiceItem In ServiceList
                         ' The sending agent is skipped, since these statuses came from it.
                         If ServiceX IsNot Service Then
                             'Should the new lock info be transmitted?
@@ -592,8 +592,8 @@ Friend Class LockingController
                 End SyncLock
             End With
 
-            If cSPI.cSPILog.LogIsActive = True Then
-                cSPI.cSPILog.InsertMsg(String.Format("{0:n0} files locked. ", NumLockedFiles), True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} files locked. ", NumLockedFiles), True)
             End If
 
             If PendingChanged = True Then
@@ -613,7 +613,7 @@ Friend Class LockingController
 
                 Dim NewItem As ZendaTec.FileTaskRequest = cSyncWatch.CreateJrnlWorkItem(JobSet(JobSet.FindRelIndexFromId(AddLock.RelationId)),
                                AddLock.RootIndex, AddLock.Folder, AddLock.FileName, False, EventTime,
-                               Date.UtcNow, SPIEnumLib.SPIEnums.USN_ReasonCodes.USN_REASON_CLOSE,
+                               Date.UtcNow, MELRADEXEnumLib.MELRADEXEnums.USN_ReasonCodes.USN_REASON_CLOSE,
                                0, New ZendaTec.FRN(), 0, Guid.NewGuid(),
                                True, AddLock.RuleIndex, 0)
                 Dim AlreadySynced As Boolean
@@ -628,12 +628,12 @@ Friend Class LockingController
 
         Catch ex As Exception
             ' Errors are logged and not rethrown.
-            SPI_AssertErrAttach(ex)
-            cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.Error, DorleTra.SPICommon.EventCategory.FileSystemInterface, "Unexpected error in LockListFromService")
+            MELRADEX_AssertErrAttach(ex)
+            cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Error, DorleTra.MELRADEXCommon.EventCategory.FileSystemInterface, "Unexpected error in LockListFromService")
         Finally
             ' The sync watcher is signalled even after an error.
             cSyncWatch.SignalWorkIsReady()
-            cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+            cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
         End Try
     End Sub
 
@@ -655,17 +655,17 @@ Friend Class LockingController
     '*   LockInfo messages may be sent to agents
     '*********************************************************************************
     Private Sub SendLockLists()
-        Dim hSPI_RoutinePush As Integer
-        Dim ServiceList As List(Of SPIComServiceSetLib.ComServiceItem)
+        Dim hMELRADEX_RoutinePush As Integer
+        Dim ServiceList As List(Of MELRADEXComServiceSetLib.ComServiceItem)
 
         Try
-            hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.SendLockLists")
+            hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.SendLockLists")
             ServiceList = ServiceSet.CloneAgentList
 
             'Clear event on assumption that is nothing left to do when this method exits
             PendingLocksChanged.Reset()
 
-            For Each Service As SPIComServiceSetLib.ComServiceItem In ServiceList
+            For Each Service As MELRADEXComServiceSetLib.ComServiceItem In ServiceList
                 ' A disconnected agent keeps its queued statuses. It is flagged so that, once
                 ' connected, it receives the full table.
                 If Service.JrnlConnected = False Then
@@ -754,9 +754,9 @@ Friend Class LockingController
                                 LockList.MoveLockStatus(LockList2, (ValriRiaLib.ServiceConfig.DefaultMaxBuffSize - 2048) >> 1)
 
                                 Service.JrnlSendLockList(LockList2)
-                                If cSPI.cSPILog.LogIsActive = True Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("{0:n0} of {1:n0} locks sent to {2}. {3:n0} locks remaining to be sent.", LockList2.Locks.Count, NumLocks, Service.DisplayTraceName, LockList.Locks.Count), True)
-                                    cSPI.cSPILog.InsertMsg(LockList2.ToString(), True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} of {1:n0} locks sent to {2}. {3:n0} locks remaining to be sent.", LockList2.Locks.Count, NumLocks, Service.DisplayTraceName, LockList.Locks.Count), True)
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(LockList2.ToString(), True)
                                 End If
 
                                 'Do not signal full list again
@@ -777,10 +777,10 @@ Friend Class LockingController
 
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+            cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
 
         End Try
     End Sub
@@ -794,19 +794,19 @@ Friend Class LockingController
     '* Inputs
     '*     None
     Private Sub WorkerThread()
-        Dim hSPI_RoutinePush As Integer
+        Dim hMELRADEX_RoutinePush As Integer
 
         Try
             ' A thread name can be set only once, so it is set only while empty.
             If Len(Threading.Thread.CurrentThread.Name) = 0 Then
                 m_Thread.Name = "LockController"
             End If
-            hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.WorkerThread")
-            Do While TerminateProg = False AndAlso cSPI.SPI_TerminateProgram = False
+            hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.WorkerThread")
+            Do While TerminateProg = False AndAlso cMELRADEX.MELRADEX_TerminateProgram = False
                 'Do not loop while there are no pending lock requests
                 PendingLocksChanged.WaitOne()
 
-                If TerminateProg = True OrElse cSPI.SPI_TerminateProgram = True Then
+                If TerminateProg = True OrElse cMELRADEX.MELRADEX_TerminateProgram = True Then
                     Exit Do
                 End If
 
@@ -815,9 +815,9 @@ Friend Class LockingController
 
             Loop
         Catch ex As Exception
-            SPI_AssertNotify(ex)
+            MELRADEX_AssertNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+            cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
         End Try
     End Sub
 
@@ -836,22 +836,22 @@ Friend Class LockingController
 
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
-        Dim hSPI_RoutinePush As Integer
+        Dim hMELRADEX_RoutinePush As Integer
 
         If Me.disposedValue = False Then
             If disposing Then
                 Try
-                    hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.Dispose")
+                    hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.Dispose")
                     ' The wait is at most ten seconds. A thread still running is only logged, not
                     ' stopped.
                     If m_Thread.Join(TimeSpan.FromSeconds(10)) = False Then
-                        cSPI.cSPILog.InsertMsg("Worker thread failed to terminate. ", True)
-                        cSPI.cSPILog.DumpWrapTrace(False)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Worker thread failed to terminate. ", True)
+                        cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
                     End If
                 Catch ex As Exception
-                    SPI_AssertNotify(ex)
+                    MELRADEX_AssertNotify(ex)
                 Finally
-                    cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+                    cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
                 End Try
             End If
         End If
@@ -874,19 +874,19 @@ Friend Class LockingController
     '* Inputs
     '*     None
     Public Sub New()
-        Dim hSPI_RoutinePush As Integer
+        Dim hMELRADEX_RoutinePush As Integer
         Try
-            hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.New")
+            hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.New")
             ' The worker starts in the constructor as a foreground thread, so it keeps the process
             ' alive until it exits.
             m_Thread = New Threading.Thread(AddressOf WorkerThread)
             m_Thread.Start()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+            cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
         End Try
     End Sub
 
@@ -901,14 +901,14 @@ Friend Class LockingController
         End Get
     End Property
 
-    Friend Function ReleaseLockById(LockId As Guid) As DorleTra.SPIExceptionData
-        Dim hSPI_RoutinePush As Integer
+    Friend Function ReleaseLockById(LockId As Guid) As DorleTra.MELRADEXExceptionData
+        Dim hMELRADEX_RoutinePush As Integer
 
-        Dim ExceptionData As DorleTra.SPIExceptionData = Nothing
+        Dim ExceptionData As DorleTra.MELRADEXExceptionData = Nothing
 
         Try
-            hSPI_RoutinePush = cSPI.SPI_RoutinePush("LockingController.ReleaseLockById")
-            Dim ServiceList As List(Of SPIComServiceSetLib.ComServiceItem)
+            hMELRADEX_RoutinePush = cMELRADEX.MELRADEX_RoutinePush("LockingController.ReleaseLockById")
+            Dim ServiceList As List(Of MELRADEXComServiceSetLib.ComServiceItem)
             ServiceList = ServiceSet.CloneAgentList
 
             Dim Lock As ZendaTec.LockStatus
@@ -918,7 +918,7 @@ Friend Class LockingController
                 ' An unknown LockId returns information-level exception data instead of throwing.
                 ' That Return still passes through Finally.
                 If m_LockedFilesById.TryGetValue(LockId, LockFile) = False Then
-                    ExceptionData = New DorleTra.SPIExceptionData(1010, SPI_Msg(6137), DorleTra.SPICommon.EventSeverity.Information, DorleTra.SPICommon.EventCategory.Security)
+                    ExceptionData = New DorleTra.MELRADEXExceptionData(1010, MELRADEX_Msg(6137), DorleTra.MELRADEXCommon.EventSeverity.Information, DorleTra.MELRADEXCommon.EventCategory.Security)
                     Return ExceptionData
                 Else
                     m_LockedFilesById.Remove(LockId)
@@ -971,7 +971,7 @@ Friend Class LockingController
                 Dim Item As ZendaTec.FileTaskRequest
                 Item = cSyncWatch.CreateJrnlWorkItem(JobSet(JobSet.FindRelIndexFromId(.RelationId)),
                     .RootIndex, .Folder, .FileName, False, Date.UtcNow,
-                    Date.UtcNow, SPIEnumLib.SPIEnums.USN_ReasonCodes.USN_REASON_CLOSE, 0,
+                    Date.UtcNow, MELRADEXEnumLib.MELRADEXEnums.USN_ReasonCodes.USN_REASON_CLOSE, 0,
                     New ZendaTec.FRN, 0, Guid.NewGuid(),
                     False, .RuleIndex, 0)
                 Dim AlreadySynced As Boolean
@@ -980,10 +980,10 @@ Friend Class LockingController
             ' The worker is woken only after the sync item is queued.
             PendingLocksChanged.Set()
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(hSPI_RoutinePush)
+            cMELRADEX.MELRADEX_RoutinePop(hMELRADEX_RoutinePush)
         End Try
 
         Return ExceptionData

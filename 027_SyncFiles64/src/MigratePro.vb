@@ -7,12 +7,12 @@ Imports System.Security.Principal
 Imports System.Security.AccessControl
 Imports System.Text
 Imports System.DirectoryServices.AccountManagement
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports System.Threading
 
 Imports Microsoft.Win32
-Imports SPIEnumLib.WinAPIs
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.WinAPIs
+Imports MELRADEXEnumLib.MFTEnums
 Imports DorleTra
 
 ''' <summary>
@@ -168,7 +168,7 @@ Friend Class MigratePro
     ''' CompareShare tests these bits against a SPIEnumLib SIDTransform_Flags value. Each member
     ''' must therefore keep the same numeric value as the matching flag there.
     ''' </summary>
-    <Flags()> Enum SPIAgentSIDTransform_Flags
+    <Flags()> Enum MELRADEXAgentSIDTransform_Flags
         SIDTransFlag_TransLocalUsers = &H1
         SIDTransFlag_TransLocalGroups = &H2
         SIDTransFlag_KeepBUILTINGroups = &H8
@@ -185,13 +185,13 @@ Friend Class MigratePro
     ''' must not be reordered or resized.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
-    Structure SPI_ENUM_USER_SIDS
+    Structure MELRADEX_ENUM_USER_SIDS
         Dim StructVersion As Int16
         Dim Reserved1 As Int16
         Dim ErrorCode As Int32
         Dim BufSize As Int32
         Dim SendSize As Int32
-        Dim Flags As SPI_ENUM_USER_SIDS_Flags
+        Dim Flags As MELRADEX_ENUM_USER_SIDS_Flags
         Dim NumEntries As Int32
         Dim Reserved2 As Int32
         Dim NextIndex As Int32
@@ -201,7 +201,7 @@ Friend Class MigratePro
         ''' </summary>
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Dim ServerName As String
     End Structure
-    <Flags()> Enum SPI_ENUM_USER_SIDS_Flags
+    <Flags()> Enum MELRADEX_ENUM_USER_SIDS_Flags
         EnumUsersFlag_LocalsOnly = &H1
         EnumUsersFlag_StartNewList = &H2
         EnumUsersFlag_ListComplete = &H4
@@ -214,10 +214,10 @@ Friend Class MigratePro
     ''' Sequential layout of fixed-size fields. The order must match the native structure.
     ''' </summary>
     <StructLayoutAttribute(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
-    Structure SPI_SIDName
+    Structure MELRADEX_SIDName
         Dim StructSize As Int32
         Dim SIDType As SID_NAME_USE
-        Dim Flags As SPI_SIDName_Flags
+        Dim Flags As MELRADEX_SIDName_Flags
         Dim SIDLength As Int32
         Dim NameLength As Int32
         Dim DestSIDLength As Int32
@@ -225,7 +225,7 @@ Friend Class MigratePro
     End Structure
 
     <Flags()>
-    Enum SPI_SIDName_Flags
+    Enum MELRADEX_SIDName_Flags
         SIDNameFlag_NeedCreate = &H1
         SIDNameFlag_NewSID = &H2
         SIDNameFlag_NamePresent = &H4
@@ -246,12 +246,12 @@ Friend Class MigratePro
     Public Sub New()
         Dim RoutineId As Integer
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.New", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.New", -2)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
         End Try
-        cSPI.SPI_RoutinePop(RoutineId)
+        cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 
         Exit Sub
 
@@ -264,7 +264,7 @@ Friend Class MigratePro
     Public Sub Destructor()
         Dim RoutineId As Integer
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.Destructor", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.Destructor", -2)
             ' A context that is already Nothing raises an exception here, which is reported
             ' through SPI_AssertErrAttach.
             g_ServerContext.Dispose()
@@ -272,9 +272,9 @@ Friend Class MigratePro
             GC.SuppressFinalize(Me)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
         End Try
-        cSPI.SPI_RoutinePop(RoutineId)
+        cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 
     End Sub
 
@@ -292,8 +292,8 @@ Friend Class MigratePro
         ' During finalization only a log entry is written. IsSPICommonInitialized is checked first
         ' because the common library may already be shut down.
         If FromFinalize Then
-            If IsSPICommonInitialized AndAlso cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("MigratePro.Finalize called", True, True)
+            If IsMELRADEXCommonInitialized AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("MigratePro.Finalize called", True, True)
             End If
         Else
             Destructor()
@@ -313,13 +313,13 @@ Friend Class MigratePro
         Dim Retval As Integer = 0
         Dim ParmNum As Int32 = 0
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.AddShare", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.AddShare", -2)
             Result = False   ' assume failure
             If ((ServerName IsNot Nothing) AndAlso (ServerName.Length > 0)) Then
                 UNCServerName = "\\" & ServerName
             End If
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Adding share to server {0}", UNCServerName) & vbCrLf & SH502.ToString(), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Adding share to server {0}", UNCServerName) & vbCrLf & SH502.ToString(), True, True)
             End If
 
             ' NetShareAdd rejects a path that does not exist, so the directory and any missing
@@ -336,21 +336,21 @@ Friend Class MigratePro
                 If Retval = ERROR_INVALID_PARAMETER Then
                     ErrText = ErrText & ", parameter index=" & AddShareParmNumToString(ParmNum) & " (" & ParmNum.ToString & ")"
                 End If
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.Imports, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ServerName, AlertFilter_FilterTypes.Server)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Imports, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ServerName, AlertFilter_FilterTypes.Server)
             Else
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Message, SPICommon.EventCategory.File, String.Format(SPI_Msg(4335), SH502.shi502_netname, ServerName), #1/1/1900#)
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Network share " & SH502.shi502_netname & " added to " & ServerName, True, True)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Message, MELRADEXCommon.EventCategory.File, String.Format(MELRADEX_Msg(4335), SH502.shi502_netname, ServerName), #1/1/1900#)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Network share " & SH502.shi502_netname & " added to " & ServerName, True, True)
                 End If
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -361,7 +361,7 @@ Friend Class MigratePro
     ''' several shares on one directory are all removed. It returns False if any NetShareDel call
     ''' fails. A UNC share name that cannot be found is logged as critical and leaves Result True.
     ''' </summary>
-    Friend Shared Function DeleteShares(ServerItem As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
+    Friend Shared Function DeleteShares(ServerItem As QuaroTo.MELRADEXServerItem, SourceAgent As MELRADEXComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
         Dim RoutineId As Integer
         Dim Result As Boolean
         Dim UNCServerName As String = Nothing
@@ -370,12 +370,12 @@ Friend Class MigratePro
 
         Result = True
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.DeleteShare", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.DeleteShare", -2)
             If ((ServerItem.ServerName IsNot Nothing) AndAlso (ServerItem.ServerName.Length > 0)) Then
                 UNCServerName = "\\" & ServerItem.ServerName
             End If
 
-            Dim PathParts As SPICommon.SPIPathParts = Nothing
+            Dim PathParts As MELRADEXCommon.MELRADEXPathParts = Nothing
             Call ParsePath(LocalPathName, PathParts)
             ' The share set is built on first use and stored on the server item, so later calls
             ' reuse it.
@@ -393,8 +393,8 @@ Friend Class MigratePro
                 ' name lookup.
                 SourceShare = ServerShareSet(PathParts.ShareName.TrimStart("\".ToCharArray))
                 If SourceShare Is Nothing Then
-                    Dim ErrText As String = String.Format(SPI_Msg(4336), LocalPathName)
-                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Critical, SPICommon.EventCategory.File, ErrText, #1/1/1900#, "",, DorleTra.MachineName.LocalMachine.ComputerName,, 0, 0, g_CurRelationId, , , , , 0, LocalPathName, AlertFilter_FilterTypes.Path)
+                    Dim ErrText As String = String.Format(MELRADEX_Msg(4336), LocalPathName)
+                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.File, ErrText, #1/1/1900#, "",, DorleTra.MachineName.LocalMachine.ComputerName,, 0, 0, g_CurRelationId, , , , , 0, LocalPathName, AlertFilter_FilterTypes.Path)
                     Exit Try
                 Else
                     Path = SourceShare.Path
@@ -414,8 +414,8 @@ Friend Class MigratePro
             Path = Path.Replace(":\\", ":\").TrimEnd("\".ToCharArray)
 
             Dim SharesToDelete As List(Of ShareItem) = ServerShareSet.GetSharesByPath(Path)
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Number of shares to delete: {0}", SharesToDelete.Count), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Number of shares to delete: {0}", SharesToDelete.Count), True, True)
             End If
             For Each SourceShare In SharesToDelete
                 ' The third argument is reserved by NetShareDel and must be zero. ParmNum is never
@@ -424,25 +424,25 @@ Friend Class MigratePro
                 ' A failed delete is logged and the loop goes on with the remaining shares.
                 If Retval <> 0 Then
                     Dim ErrText As String = "********** NetShareDel failure, error=" & NetAPIErrorToString(Retval) & " (" & Retval.ToString & ")"
-                    cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.Delete,
-                                              String.Format(SPI_Msg(4337) & SPI_Msg(4338), SourceShare.Netname, UNCServerName),
+                    cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Delete,
+                                              String.Format(MELRADEX_Msg(4337) & MELRADEX_Msg(4338), SourceShare.Netname, UNCServerName),
                                               #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, SourceShare.Netname, AlertFilter_FilterTypes.Server)
                     Result = False
                 Else
-                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Message, SPICommon.EventCategory.File, String.Format(SPI_Msg(4339), SourceShare.Netname, UNCServerName), #1/1/1900#)
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Network share {0} has been deleted from {1}", SourceShare.Netname, UNCServerName), True, True)
+                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Message, MELRADEXCommon.EventCategory.File, String.Format(MELRADEX_Msg(4339), SourceShare.Netname, UNCServerName), #1/1/1900#)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Network share {0} has been deleted from {1}", SourceShare.Netname, UNCServerName), True, True)
                     End If
                 End If
             Next
 
         Catch ex As Exception
             Result = False
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -458,7 +458,7 @@ Friend Class MigratePro
         Dim Retval As Integer
         Dim UNCName As String = Nothing
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetShareInfo", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetShareInfo", -2)
 
             If String.IsNullOrEmpty(ServerName) = False Then
                 UNCName = "\\" & ServerName
@@ -467,16 +467,16 @@ Friend Class MigratePro
             If Retval <> 0 Then
                 Dim ErrText As String = String.Format("NetShareGetInfo failure, Server={0}, ShareName={1}, error={2} ({3})",
                     UNCName, Sharename, NetAPIErrorToString(Retval), Retval.ToString)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "", AlertFilter_FilterTypes.Server)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "", AlertFilter_FilterTypes.Server)
             Else
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -492,7 +492,7 @@ Friend Class MigratePro
         Dim Retval As Integer
         Dim UNCName As String = Nothing
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.SetShareInfo", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.SetShareInfo", -2)
 
             If String.IsNullOrEmpty(ServerName) = False Then
                 UNCName = "\\" & ServerName
@@ -506,17 +506,17 @@ Friend Class MigratePro
                 If Retval = ERROR_INVALID_PARAMETER Then
                     ErrText = String.Format(ErrText & ", parameter index={0} ({1})", AddShareParmNumToString(ParmNum), ParmNum.ToString)
                 End If
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "", AlertFilter_FilterTypes.Server)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "", AlertFilter_FilterTypes.Server)
             Else
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -525,7 +525,7 @@ Friend Class MigratePro
     ''' <summary>
     ''' Builds and caches the server's share set on first use, then asks whether Path is shared.
     ''' </summary>
-    Private Shared Function IsPathAShare(Server As QuaroTo.SPIServerItem, Path As String) As Boolean
+    Private Shared Function IsPathAShare(Server As QuaroTo.MELRADEXServerItem, Path As String) As Boolean
         Dim ServerShareSet As ShareSet = Server.ShareSet
         If ServerShareSet Is Nothing Then
             ServerShareSet = New ShareSet(Server.ServerName)
@@ -543,8 +543,8 @@ Friend Class MigratePro
     ''' remaining shares are not checked. Shares already processed for this destination count as
     ''' matching.
     ''' </summary>
-    Friend Shared Function CompareShare(SourceServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem,
-                                        DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem,
+    Friend Shared Function CompareShare(SourceServer As QuaroTo.MELRADEXServerItem, SourceAgent As MELRADEXComServiceSetLib.ComServiceItem,
+                                        DestServer As QuaroTo.MELRADEXServerItem, DestAgent As MELRADEXComServiceSetLib.ComServiceItem,
                                         SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
         Dim RoutineId As Integer
         Dim Result As Boolean
@@ -553,20 +553,20 @@ Friend Class MigratePro
         Dim DestShare As ShareItem = Nothing
         Dim ShareName As String
         Dim BufPtr As IntPtr = IntPtr.Zero
-        Dim ShareInfo As SPIEnumLib.WinAPIs.SHARE_INFO_502
+        Dim ShareInfo As MELRADEXEnumLib.WinAPIs.SHARE_INFO_502
         Dim DestBufPtr As IntPtr = IntPtr.Zero
-        Dim DestShareInfo As SPIEnumLib.WinAPIs.SHARE_INFO_502
+        Dim DestShareInfo As MELRADEXEnumLib.WinAPIs.SHARE_INFO_502
         Dim TransBufPtr As IntPtr = IntPtr.Zero
         Result = False
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.CompareShare", -2)
-            Dim Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.CompareShare", -2)
+            Dim Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags
             Dim Path As String
             Dim Share As ShareItem
 
             'Split up the source path, if UNC then see if the path is a share.  Otherwise,
             ' see if the source path is contained in a share.
-            Dim SourcePathParts As New SPICommon.SPIPathParts()
+            Dim SourcePathParts As New MELRADEXCommon.MELRADEXPathParts()
             Call ParsePath(SourcePath, SourcePathParts)
             Dim ServerShareSet As ShareSet = SourceServer.ShareSet
             If ServerShareSet Is Nothing Then
@@ -579,9 +579,9 @@ Friend Class MigratePro
             If SourcePathParts.IsUNC = True Then
                 Share = ServerShareSet(SourcePathParts.ShareName.TrimStart("\".ToCharArray))
                 If Share Is Nothing Then
-                    Dim ErrText As String = String.Format(SPI_Msg(4336), SourcePath)
-                    cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "", AlertFilter_FilterTypes.Server)
+                    Dim ErrText As String = String.Format(MELRADEX_Msg(4336), SourcePath)
+                    cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "", AlertFilter_FilterTypes.Server)
                     Exit Try
                 Else
                     Path = Share.Path
@@ -648,13 +648,13 @@ Friend Class MigratePro
                 ' PtrToStructure copies the fields, but shi502_security_descriptor still points
                 ' into the buffer NetShareGetInfo returned. BufPtr must therefore stay allocated
                 ' until the descriptor bytes have been read below.
-                ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(SPIEnumLib.WinAPIs.SHARE_INFO_502)), SPIEnumLib.WinAPIs.SHARE_INFO_502)
+                ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)), MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)
                 ' Get the share info from the destination server
                 If GetShareInfo(DestServer.ServerName, DestShare.Netname, 502, DestBufPtr) = False Then
                     Result = False
                     Exit Try
                 End If
-                DestShareInfo = CType(Marshal.PtrToStructure(DestBufPtr, GetType(SPIEnumLib.WinAPIs.SHARE_INFO_502)), SPIEnumLib.WinAPIs.SHARE_INFO_502)
+                DestShareInfo = CType(Marshal.PtrToStructure(DestBufPtr, GetType(MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)), MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)
 
                 ' Security descriptors missing on both shares are equal. One missing descriptor
                 ' makes the shares unequal.
@@ -682,17 +682,17 @@ Friend Class MigratePro
                     Dim NewLenOfSD As Integer
                     ' Local users and groups are translated and BUILTIN groups are kept.
                     ' TranslateSecurity may change Flags on return.
-                    Flags = SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
-                            SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
-                            SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_KeepBUILTINGroups
+                    Flags = MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
+                            MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
+                            MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_KeepBUILTINGroups
                     If TranslateSecurity(DestAgent, DestServer, SourceAgent, SourceServer, CurRule, SourceSD, ModifiedSD, NewLenOfSD, Flags) = False Then
                         ' A returned CompareFails bit turns a failed translation into a plain
                         ' mismatch. Without that bit, the failure is raised as an exception.
-                        If (Flags And SPIAgentSIDTransform_Flags.SIDTransFlag_CompareFails) <> 0 Then
+                        If (Flags And MELRADEXAgentSIDTransform_Flags.SIDTransFlag_CompareFails) <> 0 Then
                             ' We are only checking security equivalence and we are told to fail
                             Result = False
                         Else
-                            Throw New Exception(SPI_Msg(4340))
+                            Throw New Exception(MELRADEX_Msg(4340))
                         End If
                         SourceSD = Nothing
                         ModifiedSD = Nothing
@@ -727,7 +727,7 @@ Friend Class MigratePro
             Next
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw ex
         Finally
             If BufPtr <> IntPtr.Zero Then
@@ -738,7 +738,7 @@ Friend Class MigratePro
                 NetApiBufferFree(DestBufPtr)
                 DestBufPtr = IntPtr.Zero
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
 
@@ -751,8 +751,8 @@ Friend Class MigratePro
     ''' when no shares cover the path. Otherwise it returns True only when the loop completes with
     ''' ErrorCount at zero. Every early Exit Try leaves the result False.
     ''' </summary>
-    Friend Shared Function MigrateShare(SourceServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem,
-                                        DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem,
+    Friend Shared Function MigrateShare(SourceServer As QuaroTo.MELRADEXServerItem, SourceAgent As MELRADEXComServiceSetLib.ComServiceItem,
+                                        DestServer As QuaroTo.MELRADEXServerItem, DestAgent As MELRADEXComServiceSetLib.ComServiceItem,
                                         SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
         Dim RoutineId As Integer
         Dim Result As Boolean = False
@@ -761,20 +761,20 @@ Friend Class MigratePro
         Dim pinnedArray As GCHandle = Nothing
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.MigrateShare", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.MigrateShare", -2)
             Dim SourceShares As List(Of ShareItem)
             Dim SourceShare As ShareItem = Nothing
             Dim DestShare As ShareItem = Nothing
             Dim ShareName As String = Nothing
             Dim LocalInfo2 As ShareSet.SHARE_INFO_2 = Nothing
-            Dim ShareInfo As SPIEnumLib.WinAPIs.SHARE_INFO_502 = Nothing
-            Dim Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags
+            Dim ShareInfo As MELRADEXEnumLib.WinAPIs.SHARE_INFO_502 = Nothing
+            Dim Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags
             Dim LocalPath As String
             Dim LocalShare As ShareItem
             Dim UseLocalShare As Boolean = False
-            Dim DestPathPart As SPICommon.SPIPathParts
+            Dim DestPathPart As MELRADEXCommon.MELRADEXPathParts
 
-            Dim SourcePathParts As New SPICommon.SPIPathParts()
+            Dim SourcePathParts As New MELRADEXCommon.MELRADEXPathParts()
             Call ParsePath(SourcePath, SourcePathParts)
             Dim ServerShareSet As ShareSet = SourceServer.ShareSet
             If ServerShareSet Is Nothing Then
@@ -786,8 +786,8 @@ Friend Class MigratePro
                 SourceShare = ServerShareSet(SourcePathParts.ShareName.TrimStart("\".ToCharArray))
                 If SourceShare Is Nothing Then
                     ErrorCount += 1
-                    Dim ErrText As String = String.Format(SPI_Msg(4336), SourcePath)
-                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Critical, SPICommon.EventCategory.File, ErrText, #1/1/1900#, "",, SourceAgent.ComServerName,, 0, 0, g_CurRelationId, , , , , 0, ,)
+                    Dim ErrText As String = String.Format(MELRADEX_Msg(4336), SourcePath)
+                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.File, ErrText, #1/1/1900#, "",, SourceAgent.ComServerName,, 0, 0, g_CurRelationId, , , , , 0, ,)
                     Exit Try
                 Else
                     LocalPath = SourceShare.Path
@@ -821,19 +821,19 @@ Friend Class MigratePro
             End If
 
             'Create the local path if needed
-            DestPathPart = New SPICommon.SPIPathParts()
-            Call ParsePath(DestPath, DestPathPart, SPICommon.PathPartFlags.CheckOnly, True)
+            DestPathPart = New MELRADEXCommon.MELRADEXPathParts()
+            Call ParsePath(DestPath, DestPathPart, MELRADEXCommon.PathPartFlags.CheckOnly, True)
             If DestPathPart.DirectoryExists = False Then
                 ' The directory is created before any share is added, because a share cannot point
                 ' at a directory that does not exist.
                 Directory.CreateDirectory(DestPathPart.Directory)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Message, SPICommon.EventCategory.MigratingSharesRetentionPolicies,
-                                          SPI_Msg(4950),
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Message, MELRADEXCommon.EventCategory.MigratingSharesRetentionPolicies,
+                                          MELRADEX_Msg(4950),
                                           #1/1/1900#, DestPathPart.Directory,, DestAgent.ComServerName,, 0, 0, g_CurRelationId)
             End If
             DestPathPart = Nothing
 
-            DestPathPart = New SPICommon.SPIPathParts()
+            DestPathPart = New MELRADEXCommon.MELRADEXPathParts()
             For Each SourceShare In SourceShares
                 If SourceShare.WasDestServerProcessed(DestServer.ServerId) = True Then
                     Continue For
@@ -841,7 +841,7 @@ Friend Class MigratePro
                 DestShare = Nothing
                 ' DestPath is parsed again for each share without CheckOnly, so that ShareName,
                 ' Drive and RawFile are available for the share lookups.
-                DestPathPart = New SPICommon.SPIPathParts()
+                DestPathPart = New MELRADEXCommon.MELRADEXPathParts()
                 Call ParsePath(DestPath, DestPathPart)
                 If DestPathPart.IsUNC = True Then
                     ' Find the share with the dest path but from our copy; otherwise, if we get the
@@ -849,8 +849,8 @@ Friend Class MigratePro
                     LocalShare = ServerShareSet(DestPathPart.ShareName.TrimStart("\".ToCharArray))
                     If LocalShare Is Nothing Then
                         ErrorCount += 1
-                        Dim ErrText As String = String.Format(SPI_Msg(4341), DestPath)
-                        Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Critical, SPICommon.EventCategory.File, ErrText, #1/1/1900#, "",, DestAgent.ComServerName,, 0, 0, g_CurRelationId, , , , , 0, ,)
+                        Dim ErrText As String = String.Format(MELRADEX_Msg(4341), DestPath)
+                        Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.File, ErrText, #1/1/1900#, "",, DestAgent.ComServerName,, 0, 0, g_CurRelationId, , , , , 0, ,)
                         Exit Try
                     Else
                         ' DestPathPart.Path contains the full path to the file(s) we migrate whether a shared structure or raw file;
@@ -889,9 +889,9 @@ Friend Class MigratePro
                     If (DestShare Is Nothing) OrElse ((DestShare.Path.ToUpperInvariant = LocalPath.ToUpperInvariant) AndAlso (DestShare.MProCreated = True)) Then
                         GoTo SkipDestShare
                     Else
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Share {0} exists on destination but not useable.  MProCreated = {1}", ShareName, DestShare.MProCreated), True, True)
-                            cSPI.cSPILog.InsertMsg(String.Format("Destination share path {0} : Desired share path {1}", DestShare.Path, LocalPath), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Share {0} exists on destination but not useable.  MProCreated = {1}", ShareName, DestShare.MProCreated), True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Destination share path {0} : Desired share path {1}", DestShare.Path, LocalPath), True, True)
                         End If
 
                         ' When migrated files are retained, the name checked becomes prefix + name
@@ -907,14 +907,14 @@ Friend Class MigratePro
                                 ' so ShareName keeps the prefixed name for the update call.
                                 If DestShare.Path.ToUpperInvariant = LocalPath.ToUpperInvariant Then
                                     ' We found the MPRO created SHARE and since the path matches
-                                    cSPI.cSPILog.InsertMsg("Existing share will be retained on destination since it matches source. ", True, True)
+                                    cMELRADEX.cMELRADEXLog.InsertMsg("Existing share will be retained on destination since it matches source. ", True, True)
                                 Else
-                                    If cSPI.cSPILog.LogIsActive Then
-                                        cSPI.cSPILog.InsertMsg(String.Format("Share {0} exists on destination but not useable.  MProCreated = {1}", ShareName, DestShare.MProCreated), True, True)
-                                        cSPI.cSPILog.InsertMsg(String.Format("Destination share path {0} : Desired share path {1}", DestShare.Path, LocalPath), True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Share {0} exists on destination but not useable.  MProCreated = {1}", ShareName, DestShare.MProCreated), True, True)
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Destination share path {0} : Desired share path {1}", DestShare.Path, LocalPath), True, True)
                                     End If
                                     ErrorCount += 1
-                                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(SPI_Msg(4342) & SPI_Msg(4343), ShareName, DestShare.Path, LocalPath, IIf(DestShare.MProCreated, SPI_Msg(4344), SPI_Msg(4345))), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ,)
+                                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(MELRADEX_Msg(4342) & MELRADEX_Msg(4343), ShareName, DestShare.Path, LocalPath, IIf(DestShare.MProCreated, MELRADEX_Msg(4344), MELRADEX_Msg(4345))), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ,)
                                 End If
                             Else
                                 ' We will create the renamed new MPRO share
@@ -925,11 +925,11 @@ Friend Class MigratePro
                             If DestShare.Path.ToUpperInvariant = LocalPath.ToUpperInvariant Then
                                 ' Without retention, a same-named share on the same path is kept
                                 ' as it is. A path mismatch is logged and counted in ErrorCount.
-                                cSPI.cSPILog.InsertMsg("Existing share will be retained on destination since it matches source. ", True, True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Existing share will be retained on destination since it matches source. ", True, True)
                                 GoTo SkipDestShare
                             Else
                                 ErrorCount += 1
-                                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(SPI_Msg(4342) & SPI_Msg(4343), ShareName, DestShare.Path, LocalPath, IIf(DestShare.MProCreated, SPI_Msg(4344), SPI_Msg(4345))), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ,)
+                                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(MELRADEX_Msg(4342) & MELRADEX_Msg(4343), ShareName, DestShare.Path, LocalPath, IIf(DestShare.MProCreated, MELRADEX_Msg(4344), MELRADEX_Msg(4345))), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ,)
                                 GoTo SkipDestShare
                             End If
                         End If
@@ -951,22 +951,22 @@ SkipDestShare:
                     ' with has NTFS/File permissions assigned and the agent account doesn't have permissions to the source
                     ' security after it has been translated.  The agent account is protected so we are not trying to change
                     ' the security for the account running the service, which would lock the agent out.
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Migrating share {0}\{1}", SourceServer.ServerName, SourceShare.Netname), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Migrating share {0}\{1}", SourceServer.ServerName, SourceShare.Netname), True, True)
                     End If
                     ' Get the share info from the source share
                     If GetShareInfo(SourceServer.ServerName, SourceShare.Netname, 502, BufPtr) = False Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("GetShareInfo for source returned false for share {0}\{1}", SourceServer.ServerName, SourceShare.Netname), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetShareInfo for source returned false for share {0}\{1}", SourceServer.ServerName, SourceShare.Netname), True, True)
                         End If
                         Exit Try
                     End If
 
-                    ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(SPIEnumLib.WinAPIs.SHARE_INFO_502)), SPIEnumLib.WinAPIs.SHARE_INFO_502)
+                    ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)), MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)
                     NetApiBufferFree(BufPtr)
                     BufPtr = IntPtr.Zero
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("GetShareInfo from Server={0}, Share={1}", SourceServer.ServerName, SourceShare.Netname) & vbCrLf &
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetShareInfo from Server={0}, Share={1}", SourceServer.ServerName, SourceShare.Netname) & vbCrLf &
                                     ShareInfo.ToString(), True, True)
                     End If
 
@@ -976,9 +976,9 @@ SkipDestShare:
                                     True, True,
                                     CType(Marshal.PtrToStructure(ShareInfo.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
                         Dim NewLenOfSD As Integer
-                        Flags = SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
-                                SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
-                                SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_KeepBUILTINGroups
+                        Flags = MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
+                                MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
+                                MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_KeepBUILTINGroups
                         If TranslateSecurity(DestAgent, DestServer, SourceAgent, SourceServer, CurRule, SourceSD, ModifiedSD, NewLenOfSD, Flags) = False Then
                             SourceSD = Nothing
                             ModifiedSD = Nothing
@@ -1021,10 +1021,10 @@ SkipDestShare:
                         LocalInfo2 = CType(Marshal.PtrToStructure(BufPtr, GetType(ShareSet.SHARE_INFO_2)), ShareSet.SHARE_INFO_2)
                         NetApiBufferFree(BufPtr)
                         BufPtr = IntPtr.Zero
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg("Local Share Info2: " & LocalInfo2.ToString(), True, True)
-                            cSPI.cSPILog.InsertMsg("DestPathParts.Path: " & DestPathPart.Path, True, True)
-                            cSPI.cSPILog.InsertMsg("             .Drive: " & DestPathPart.Drive, True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Local Share Info2: " & LocalInfo2.ToString(), True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("DestPathParts.Path: " & DestPathPart.Path, True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("             .Drive: " & DestPathPart.Drive, True, True)
                         End If
                         LocalPath = LocalInfo2.Path
                         If LocalInfo2.Path.EndsWith("\") = True AndAlso DestPathPart.Path.Substring(DestPathPart.Drive.Length).StartsWith("\") = True Then
@@ -1046,8 +1046,8 @@ SkipDestShare:
                     End If
                 Else
                     'We already have a destination share
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Share {0}\{1} exists on destination.", SourceServer.ServerName, SourceShare.Netname), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Share {0}\{1} exists on destination.", SourceServer.ServerName, SourceShare.Netname), True, True)
                     End If
                     ' Existing shares are updated only when the rule allows updating them, when
                     ' this tool created the share, or when the share is the destination share
@@ -1062,12 +1062,12 @@ SkipDestShare:
                             Exit Try
                         End If
 
-                        ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(SPIEnumLib.WinAPIs.SHARE_INFO_502)), SPIEnumLib.WinAPIs.SHARE_INFO_502)
+                        ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)), MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)
                         NetApiBufferFree(BufPtr)
                         BufPtr = IntPtr.Zero
                         ' Level 1501 carries only the security descriptor. Setting it changes the
                         ' share's permissions without touching its path or remark.
-                        Dim Info1501 As New SPIEnumLib.WinAPIs.SHARE_INFO_1501
+                        Dim Info1501 As New MELRADEXEnumLib.WinAPIs.SHARE_INFO_1501
                         Info1501.Init()
                         Dim TransBufPtr As IntPtr
                         If ShareInfo.shi502_security_descriptor <> IntPtr.Zero Then
@@ -1076,9 +1076,9 @@ SkipDestShare:
                                         True, True,
                                         CType(Marshal.PtrToStructure(ShareInfo.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
                             Dim NewLenOfSD As Integer
-                            Flags = SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
-                                    SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
-                                    SPIEnumLib.SPIEnums.SIDTransform_Flags.SIDTransFlag_KeepBUILTINGroups
+                            Flags = MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
+                                    MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
+                                    MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_KeepBUILTINGroups
                             If TranslateSecurity(DestAgent, DestServer, SourceAgent, SourceServer, CurRule, SourceSD, ModifiedSD, NewLenOfSD, Flags) = False Then
                                 Info1501 = Nothing
                                 SourceSD = Nothing
@@ -1103,27 +1103,27 @@ SkipDestShare:
                             SourcRawSecurityDescriptor.GetBinaryForm(sd, 0)
                             pinnedArray = GCHandle.Alloc(sd, GCHandleType.Pinned)
                             Info1501.shi1501_security_descriptor = pinnedArray.AddrOfPinnedObject
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(String.Format("SecurityDescriptor not returned by NetGetShareInfo - {0}\{1}", SourceServer.ServerName, SourceShare.Netname), True, True)
-                                cSPI.cSPILog.InsertMsg(ShareInfo.ToString(), True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SecurityDescriptor not returned by NetGetShareInfo - {0}\{1}", SourceServer.ServerName, SourceShare.Netname), True, True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg(ShareInfo.ToString(), True, True)
                             End If
                         End If
                         ' The structure is copied into native memory for the call. That memory is
                         ' released on both outcomes right after the call.
-                        TransBufPtr = cSPI.SPI_MemoryAllocate(Marshal.SizeOf(Info1501))
+                        TransBufPtr = cMELRADEX.MELRADEX_MemoryAllocate(Marshal.SizeOf(Info1501))
                         Marshal.StructureToPtr(Info1501, TransBufPtr, False)
 
                         If SetShareInfo(DestServer.ServerName, ShareName, 1501, TransBufPtr) = False Then
                             Info1501 = Nothing
-                            cSPI.SPI_MemoryFree(TransBufPtr)
+                            cMELRADEX.MELRADEX_MemoryFree(TransBufPtr)
                             Exit Try
                         Else
                             Info1501 = Nothing
-                            cSPI.SPI_MemoryFree(TransBufPtr)
+                            cMELRADEX.MELRADEX_MemoryFree(TransBufPtr)
                         End If
 
-                        Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Message, SPICommon.EventCategory.File,
-                                              String.Format(SPI_Msg(4346), ShareName),
+                        Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Message, MELRADEXCommon.EventCategory.File,
+                                              String.Format(MELRADEX_Msg(4346), ShareName),
                                               #1/1/1900#)
                     Else
                         ' We are told not to touch existing shares.
@@ -1144,7 +1144,7 @@ SkipDestShare:
             Result = (ErrorCount = 0)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw ex
         Finally
             If BufPtr <> IntPtr.Zero Then
@@ -1155,7 +1155,7 @@ SkipDestShare:
             If pinnedArray.IsAllocated Then
                 pinnedArray.Free()
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1170,29 +1170,29 @@ SkipDestShare:
         Dim Result As Integer = 0
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetSDLength", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetSDLength", -2)
             If (pSecurityDescriptor.ToInt64 = 0) Then
                 Exit Try
             End If
 
             ' First verify that the SecurityDescriptor is good
             If IsValidSecurityDescriptor(pSecurityDescriptor) = False Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Security descriptor is invalid", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Security descriptor is invalid", True, True)
                 End If
                 Exit Try
             End If
 
             Result = GetSecurityDescriptorLength(pSecurityDescriptor)
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("Security descriptor length is " & Result.ToString, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("Security descriptor length is " & Result.ToString, True, True)
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1208,7 +1208,7 @@ SkipDestShare:
         Dim Result As String = "unknown"
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.AddShareParmNumToString", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.AddShareParmNumToString", -2)
 
             Select Case ParmNum
                 Case SHARE_NETNAME_PARMNUM                      '   (1)
@@ -1232,9 +1232,9 @@ SkipDestShare:
             End Select
         Catch ex As Exception
             Dim ErrText As String = "********** AddShareParmNumToString exception: " & ex.ToString
-            cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
+            cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1255,7 +1255,7 @@ SkipDestShare:
         Dim DestGroup As GroupPrincipal = Nothing
         Dim SourceGroupMembers As PrincipalCollection = Nothing
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.CopyLocalGroup", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.CopyLocalGroup", -2)
             Result = False  'assume failure
 
             ' Get a principal context for source and destination servers
@@ -1265,8 +1265,8 @@ SkipDestShare:
             DestContext = New PrincipalContext(ContextType.Machine, DestServerName)
             SourceGroup = GroupPrincipal.FindByIdentity(SourceContext, SourceGroupName)
             If SourceGroup Is Nothing Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Group account {0} does not exist on {1}", SourceGroupName, SourceServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Group account {0} does not exist on {1}", SourceGroupName, SourceServerName), True, True)
                 End If
             Else
                 DestGroup = New GroupPrincipal(DestContext, DestGroupName)
@@ -1294,19 +1294,19 @@ SkipDestShare:
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
     End Function
 
-    Private Shared Function CreateLocalGroup(SrcServer As QuaroTo.SPIServerItem, SrcAgent As SPIComServiceSetLib.ComServiceItem,
-                                             DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem,
+    Private Shared Function CreateLocalGroup(SrcServer As QuaroTo.MELRADEXServerItem, SrcAgent As MELRADEXComServiceSetLib.ComServiceItem,
+                                             DestServer As QuaroTo.MELRADEXServerItem, DestAgent As MELRADEXComServiceSetLib.ComServiceItem,
                                              CurRule As RuleItem, DestGroupName As String, SourceGroupName As String,
-                                             Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags) As Boolean
+                                             Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags) As Boolean
         Dim Result As Boolean
         Return Result
     End Function
@@ -1324,7 +1324,7 @@ SkipDestShare:
         Dim ServerName As String
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.AddGroupToServer", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.AddGroupToServer", -2)
             Result = False  'assume failure
             ServerName = DorleTra.MachineName.LocalMachine.ComputerName
             If TargetServer IsNot Nothing Then
@@ -1338,24 +1338,24 @@ SkipDestShare:
                 Group.DisplayName = GroupName
                 Group.Description = "**MPRO**"
                 Group.Save()
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Adding group account {0} to {1}", GroupName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Adding group account {0} to {1}", GroupName, ServerName), True, True)
                 End If
                 Result = True
             Else
                 'Group already exists, do not add it and just leave the already existing 
                 'group as is.
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Group account {0} already exists on {1}", GroupName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Group account {0} already exists on {1}", GroupName, ServerName), True, True)
                 End If
             End If
             Group.Dispose()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1371,7 +1371,7 @@ SkipDestShare:
         Dim ServerName As String
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.DeleteGroupFromServer", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.DeleteGroupFromServer", -2)
             Result = False  'assume failure
             ServerName = DorleTra.MachineName.LocalMachine.ComputerName
             If TargetServer IsNot Nothing Then
@@ -1380,14 +1380,14 @@ SkipDestShare:
             Group = GroupPrincipal.FindByIdentity(GetServerContext(ServerName), GroupName)
             If Group IsNot Nothing Then
                 Group.Delete()
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Deleting group account {0} from {1}", GroupName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting group account {0} from {1}", GroupName, ServerName), True, True)
                 End If
                 Result = True
             Else
                 'Group does not exist
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Group account {0} does not exist on {1}", GroupName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Group account {0} does not exist on {1}", GroupName, ServerName), True, True)
                 End If
             End If
             If Group IsNot Nothing Then
@@ -1395,10 +1395,10 @@ SkipDestShare:
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1409,7 +1409,7 @@ SkipDestShare:
         Dim Result As String = "unknown"
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.AddLocalGroupParmNumToString", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.AddLocalGroupParmNumToString", -2)
 
             Select Case ParmNum
                 Case LOCALGROUP_NAME_PARMNUM              ' (1)
@@ -1420,11 +1420,11 @@ SkipDestShare:
             End Select
         Catch ex As Exception
             Dim ErrText As String = "********** AddLocalGroupParmNumToString exception: " & ex.ToString
-            cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
+            cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
             ' An exception's text becomes the result, so the caller still gets a string.
             Result = ErrText
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1437,7 +1437,7 @@ SkipDestShare:
     ''' </summary>
     Private Shared Function CheckUserLocalGroups(SourceServerName As String, DestServerName As String,
                                     LocalUserName As String, DestUserName As String, ptrTransUserSids As IntPtr, NewUser As Boolean,
-                                    ByRef Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags) As Boolean
+                                    ByRef Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags) As Boolean
         Dim RoutineId As Integer
         Dim Result As Boolean
         Dim SourceBufPtr As IntPtr = IntPtr.Zero
@@ -1453,14 +1453,14 @@ SkipDestShare:
         Dim GroupsDoneTrans As New List(Of String)
         Result = False  ' assume failure
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.CheckUserGroups", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.CheckUserGroups", -2)
 
             ' Get a SID for the destination user
             Dim DestUserRefDomain As New StringBuilder(255)
             Dim peUse As SID_NAME_USE = SidTypeInvalid
             ' 255 bytes exceeds the largest possible SID of 68 bytes. cbSid passes the buffer size
             ' and receives the size actually used.
-            UserSID = cSPI.SPI_MemoryAllocate(255)
+            UserSID = cMELRADEX.MELRADEX_MemoryAllocate(255)
             Dim cbSid As Integer = 255
             Dim UserRef As IntPtr
             Dim UserInfo0 As LOCALGROUP_USERS_INFO_0
@@ -1468,12 +1468,12 @@ SkipDestShare:
             If (LookupAccountName("\\" & DestServerName, DestUserName, UserSID, cbSid, DestUserRefDomain, 255, peUse)) = False Then
                 Retval = Marshal.GetLastWin32Error
                 Dim ErrText As String = String.Format("CheckUserGroups unable to locate user {0} on {1}, error={2} ({3})", DestUserName, DestServerName, NetAPIErrorToString(Retval), Retval.ToString)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
                 Exit Try
             End If
             ' Convert the SID to a Unicode string
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 Dim DestSidString As String = "SID is not valid"
                 Dim StrIntPtr As IntPtr = IntPtr.Zero
                 If ConvertSidToStringSid(UserSID, StrIntPtr) = True Then
@@ -1482,7 +1482,7 @@ SkipDestShare:
                 ' ConvertSidToStringSid allocates the string with LocalAlloc, so LocalFree
                 ' releases it.
                 LocalFree(StrIntPtr)
-                cSPI.cSPILog.InsertMsg(String.Format("Local user name:{0}, destination user name:{1}, SID:{2}", LocalUserName, DestUserName, DestSidString), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Local user name:{0}, destination user name:{1}, SID:{2}", LocalUserName, DestUserName, DestSidString), True, True)
             End If
 
             ' Get the Local Groups that the source user belongs to
@@ -1490,14 +1490,14 @@ SkipDestShare:
             If Retval <> 0 Then
                 Dim ErrText As String = String.Format("CheckUserGroups failure getting Source Users Groups, Sever = {0}, UserName={1}, error={2} ({3})",
                     SourceServerName, LocalUserName, NetAPIErrorToString(Retval), Retval.ToString)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
                 Exit Try
             End If
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 Dim Strings As New StringBuilder
                 If TotalSourceEntriesRead = 0 Then
-                    Strings.Append(SPI_Msg(4349))
+                    Strings.Append(MELRADEX_Msg(4349))
                 Else
                     UserRef = SourceBufPtr
                     For Entry As Integer = 1 To TotalSourceEntriesRead
@@ -1512,13 +1512,13 @@ SkipDestShare:
                         Strings.Remove(Strings.Length - 1, 1)
                     End If
                 End If
-                cSPI.cSPILog.InsertMsg(String.Format("Source user {0} belongs to Groups{1}", SourceServerName & "\" & LocalUserName, Strings.ToString), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Source user {0} belongs to Groups{1}", SourceServerName & "\" & LocalUserName, Strings.ToString), True, True)
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 Dim TransGroups As New StringBuilder
                 If TotalEntries = 0 Then
-                    TransGroups.Append(SPI_Msg(4349))
+                    TransGroups.Append(MELRADEX_Msg(4349))
                 Else
                     UserRef = TransBufPtr
                     For Entry As Integer = 1 To TotalEntries
@@ -1531,7 +1531,7 @@ SkipDestShare:
                         TransGroups.Remove(TransGroups.Length - 1, 1)
                     End If
                 End If
-                cSPI.cSPILog.InsertMsg(String.Format("Destination user {0} translated Groups={1}", DestServerName & "\" & DestUserName, TransGroups.ToString), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Destination user {0} translated Groups={1}", DestServerName & "\" & DestUserName, TransGroups.ToString), True, True)
             End If
 
             ' If this is an update to an existing user check to see if
@@ -1546,8 +1546,8 @@ SkipDestShare:
                 If Retval <> 0 Then
                     Dim ErrText As String = String.Format("CheckUserGroups failure getting Destination Users Groups, Server={0}, UserName={1}, error={2} ({3})",
                         DestServerName, DestUserName, NetAPIErrorToString(Retval), Retval.ToString)
-                    cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                    Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                    cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                    Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
                     Exit Try
                 End If
                 If TotalDestEntriesRead <> 0 Then
@@ -1560,17 +1560,17 @@ SkipDestShare:
                     Next
                 End If
 
-                If cSPI.cSPILog.LogIsActive Then
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     Dim DestGroups As New StringBuilder
                     If GroupsDoneTrans.Count = 0 Then
-                        DestGroups.Append(SPI_Msg(4349))
+                        DestGroups.Append(MELRADEX_Msg(4349))
                     Else
                         For Each Entry As String In GroupsDoneTrans
                             DestGroups.Append(Entry & ",")
                         Next
                         DestGroups.Remove(DestGroups.Length - 1, 1)
                     End If
-                    cSPI.cSPILog.InsertMsg(String.Format("Destination user {0} belongs to Groups{1}", DestServerName & "\" & DestUserName, DestGroups.ToString), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Destination user {0} belongs to Groups{1}", DestServerName & "\" & DestUserName, DestGroups.ToString), True, True)
                 End If
 
             End If
@@ -1581,7 +1581,7 @@ SkipDestShare:
             ' The member entry holds only a pointer to UserSID. That buffer must stay allocated
             ' until every add call is done, so it is freed in Finally.
             MemberInfo0.lgrmi0_sid = UserSID
-            MemberInfo3 = cSPI.SPI_MemoryAllocate(Marshal.SizeOf(MemberInfo0))
+            MemberInfo3 = cMELRADEX.MELRADEX_MemoryAllocate(Marshal.SizeOf(MemberInfo0))
             Marshal.StructureToPtr(MemberInfo0, MemberInfo3, False)
 
             For Entry As Integer = 1 To TotalEntries
@@ -1593,16 +1593,16 @@ SkipDestShare:
                     If Retval <> 0 Then
                         Dim ErrText As String = String.Format("CheckUserGroups failure adding user {0} on {1} to group {3}, error={4} ({5})",
                             DestUserName, DestServerName, UserInfo0.lgrui0_name, NetAPIErrorToString(Retval), Retval.ToString)
-                        cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                        Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                        cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                        Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
                         ' The first failure ends the method. Groups added before it stay in place.
                         Exit Try
                     Else
-                        Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Message, SPICommon.EventCategory.File,
-                                              String.Format(SPI_Msg(4350), DestUserName, DestServerName & "\" & UserInfo0.lgrui0_name),
+                        Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Message, MELRADEXCommon.EventCategory.File,
+                                              String.Format(MELRADEX_Msg(4350), DestUserName, DestServerName & "\" & UserInfo0.lgrui0_name),
                                               #1/1/1900#)
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("User {0} added to group {1}", DestUserName, DestServerName & "\" & UserInfo0.lgrui0_name), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("User {0} added to group {1}", DestUserName, DestServerName & "\" & UserInfo0.lgrui0_name), True, True)
                         End If
                     End If
                 End If
@@ -1610,7 +1610,7 @@ SkipDestShare:
             Result = True
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             If SourceBufPtr <> IntPtr.Zero Then
@@ -1620,21 +1620,21 @@ SkipDestShare:
                 NetApiBufferFree(DestBufPtr)
             End If
             If UserSID <> IntPtr.Zero Then
-                cSPI.SPI_MemoryFree(UserSID)
+                cMELRADEX.MELRADEX_MemoryFree(UserSID)
             End If
             If MemberInfo3 <> IntPtr.Zero Then
-                cSPI.SPI_MemoryFree(MemberInfo3)
+                cMELRADEX.MELRADEX_MemoryFree(MemberInfo3)
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
     End Function
 
-    Private Shared Function CheckLocalGroupMembers(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                          SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+    Private Shared Function CheckLocalGroupMembers(DestAgent As MELRADEXComServiceSetLib.ComServiceItem, DestServer As QuaroTo.MELRADEXServerItem,
+                                          SourceAgent As MELRADEXComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.MELRADEXServerItem,
                                           CurrRule As RuleItem, SourceGroupName As String, DestGroupName As String, MergeWithDest As Boolean,
-                                          ByRef Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags) As Boolean
+                                          ByRef Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags) As Boolean
         Dim Result As Boolean
         Return Result
     End Function
@@ -1651,24 +1651,24 @@ SkipDestShare:
         Dim EntriesRead As Integer
         Dim PartialHandle As IntPtr
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetLocalGroupMembers", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetLocalGroupMembers", -2)
 
             ' PartialHandle starts at zero, so the enumeration begins with the first member.
             Retval = NetLocalGroupGetMembers("\\" & ServerName, LocalGroupName, 0, MembersInfo0, MAX_PREFERRED_LENGTH, EntriesRead, TotalMemberCnt, PartialHandle)
             If (Retval <> 0) AndAlso (Retval <> ERROR_MORE_DATA) Then
                 Dim ErrText As String = String.Format("GetLocalGroupMembers failure, Server={0}, Group={1}, error={2} ({3})",
                     ServerName, LocalGroupName, NetAPIErrorToString(Retval), Retval.ToString)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
             Else
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1684,22 +1684,22 @@ SkipDestShare:
         Dim Retval As Integer
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.SetLocalGroupMembers", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.SetLocalGroupMembers", -2)
             Retval = NetLocalGroupSetMembers("\\" & ServerName, LocalGroupName, 0, MembersInfo0, TotalMemberCnt)
             If (Retval <> 0) Then
                 Dim ErrText As String = String.Format("SetLocalGroupMembers failure, Server={0}, Group={1}, error={2} ({3})",
                     ServerName, LocalGroupName, NetAPIErrorToString(Retval), Retval.ToString)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
             Else
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1715,7 +1715,7 @@ SkipDestShare:
         Dim Retval As Integer
         Dim UNCName As String = Nothing
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.SetUserGroups", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.SetUserGroups", -2)
 
             If String.IsNullOrEmpty(ServerName) = False Then
                 UNCName = "\\" & ServerName
@@ -1724,17 +1724,17 @@ SkipDestShare:
             If Retval <> 0 Then
                 Dim ErrText As String = String.Format("SetUserGroups failure, Server={0}, User={1} error={2} ({3})",
                     UNCName, UserName, NetAPIErrorToString(Retval), Retval)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, -1, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, -1, , , , , 0, "",)
             Else
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1751,7 +1751,7 @@ SkipDestShare:
         Dim UNCServerName As String = Nothing
         Dim Retval As Integer = 0
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.DeleteLocalGroupMember", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.DeleteLocalGroupMember", -2)
 
             Result = False
             If ((ServerName IsNot Nothing) AndAlso (ServerName.Length > 0)) Then
@@ -1765,9 +1765,9 @@ SkipDestShare:
             End If
 
             Dim Members As LOCALGROUP_MEMBERS_INFO_0
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 Dim TraceMsg As String = String.Format("Issuing NetLocalGroupDelMembers for member {0}, group {1}, on server {2}", LGMInfo1.lgrmi1_name, LocalGroupName, IIf(String.IsNullOrEmpty(UNCServerName), "Local", UNCServerName))
-                cSPI.cSPILog.InsertMsg(TraceMsg, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(TraceMsg, True, True)
             End If
 
             Members.lgrmi0_sid = LGMInfo1.lgrmi1_sid
@@ -1775,20 +1775,20 @@ SkipDestShare:
             If Retval <> 0 Then
                 Dim ErrText As String = String.Format("NetLocalGroupDelMembers failure, Server={0}, Group={1} error={2} ({3})",
                     UNCServerName, LocalGroupName, NetAPIErrorToString(Retval), Retval.ToString)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
             Else
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("NetLocalGroupDelMembers was successful", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg("NetLocalGroupDelMembers was successful", True, True)
                 End If
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1805,7 +1805,7 @@ SkipDestShare:
         Dim totalEntries As Integer = 0
         Result = False  'assume failure
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetUserGroups", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetUserGroups", -2)
 
             If String.IsNullOrEmpty(ServerName) = False Then
                 UNCName = "\\" & ServerName
@@ -1814,17 +1814,17 @@ SkipDestShare:
             If Retval <> 0 Then
                 Dim ErrText As String = String.Format("GetUserGroups failure, Server={0}, User={1} error={2} ({3})",
                     UNCName, UserName, NetAPIErrorToString(Retval), Retval)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
             Else
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1841,7 +1841,7 @@ SkipDestShare:
         Dim UNCName As String = Nothing
         Result = False  'assume failure
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetUserInfo", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetUserInfo", -2)
 
             If String.IsNullOrEmpty(ServerName) = False Then
                 UNCName = "\\" & ServerName
@@ -1850,19 +1850,19 @@ SkipDestShare:
             If Retval <> 0 Then
                 Dim ErrText As String = String.Format("GetUserInfo failure, server={0} User={1}, error={2} ({3})",
                     UNCName, UserName, NetAPIErrorToString(Retval), Retval)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
                 Exit Try
             Else
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Returned USER_INFO_x structure for level {0}", level), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Returned USER_INFO_x structure for level {0}", level), True, True)
                 End If
 
                 Result = True
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw   ' Rethrow to preserve the stack details
         Finally
             If (Result = False) Then
@@ -1871,7 +1871,7 @@ SkipDestShare:
                     BuffPtr = IntPtr.Zero
                 End If
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -1888,39 +1888,39 @@ SkipDestShare:
         Dim BufPtr As IntPtr = IntPtr.Zero
         Result = False  'assume failure
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetLocalGroupInfo", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetLocalGroupInfo", -2)
 
             If String.IsNullOrEmpty(ServerName) = False Then
                 UNCName = "\\" & ServerName
             End If
             Retval = NetLocalGroupGetInfo(ServerName, GroupName, 1, BufPtr)
             If Retval = 0 Then
-                GroupInfo1 = CType(Marshal.PtrToStructure(BufPtr, GetType(SPIEnumLib.WinAPIs.LOCALGROUP_INFO_1)), SPIEnumLib.WinAPIs.LOCALGROUP_INFO_1)
+                GroupInfo1 = CType(Marshal.PtrToStructure(BufPtr, GetType(MELRADEXEnumLib.WinAPIs.LOCALGROUP_INFO_1)), MELRADEXEnumLib.WinAPIs.LOCALGROUP_INFO_1)
             Else
                 Dim ErrText As String = String.Format("GetUserInfo failure, Server={0}, Group={1}, error={2} ({3})",
                     ServerName, GroupName, NetAPIErrorToString(Retval), Retval)
-                cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
-                Call cSyncCommon.LogEvent(SPICommon.EventSeverity.Error, SPICommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
+                cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
+                Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
                 Exit Try
             End If
 
             Result = True
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             If BufPtr <> IntPtr.Zero Then
                 NetApiBufferFree(BufPtr)
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
     End Function
 
-    Private Shared Function CreateUser(SrcServer As QuaroTo.SPIServerItem, DestServer As QuaroTo.SPIServerItem,
+    Private Shared Function CreateUser(SrcServer As QuaroTo.MELRADEXServerItem, DestServer As QuaroTo.MELRADEXServerItem,
                                             CurRule As RuleItem, NewAcctName As String, SourceAcctName As String, ptrTransUserSids As IntPtr,
-                                            Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags) As Boolean
+                                            Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags) As Boolean
         Dim Result As Boolean
         Return Result
     End Function
@@ -1938,7 +1938,7 @@ SkipDestShare:
         Dim ServerName As String
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.AddUser", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.AddUser", -2)
             Result = False  'assume failure
             ServerName = DorleTra.MachineName.LocalMachine.ComputerName
             If TargetServer IsNot Nothing Then
@@ -1951,7 +1951,7 @@ SkipDestShare:
                 If String.IsNullOrEmpty(CurRule.MigratedUserPassword) Then
                     pwd = CreateRandomPassword()
                 Else
-                    pwd = SPILicenseLib4.SPICrypto.Symmetric.TranslateFrom(CurRule.MigratedUserPassword, 2)
+                    pwd = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(CurRule.MigratedUserPassword, 2)
                 End If
                 User = New UserPrincipal(Context, UserName, pwd, True)
                 pwd = Nothing
@@ -1964,24 +1964,24 @@ SkipDestShare:
                     User.ExpirePasswordNow()
                 End If
                 User.Save()
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Adding user account {0} to {1}", UserName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Adding user account {0} to {1}", UserName, ServerName), True, True)
                 End If
                 Result = True
             Else
                 'User already exists, do not add it and just leave the already existing 
                 'user as is.
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("User account {0} already exists on {1}", UserName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("User account {0} already exists on {1}", UserName, ServerName), True, True)
                 End If
             End If
             User.Dispose()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -2009,7 +2009,7 @@ SkipDestShare:
         Dim ServerName As String
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.DeleteUser", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.DeleteUser", -2)
             Result = False  'assume failure
             ServerName = DorleTra.MachineName.LocalMachine.ComputerName
             If TargetServer IsNot Nothing Then
@@ -2018,14 +2018,14 @@ SkipDestShare:
             User = UserPrincipal.FindByIdentity(GetServerContext(ServerName), UserName)
             If User IsNot Nothing Then
                 User.Delete()
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Deleting user account {0} from {1}", UserName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting user account {0} from {1}", UserName, ServerName), True, True)
                 End If
                 Result = True
             Else
                 'User does not exist
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("User account {0} does not exist on {1}", UserName, ServerName), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("User account {0} does not exist on {1}", UserName, ServerName), True, True)
                 End If
             End If
             If User IsNot Nothing Then
@@ -2033,10 +2033,10 @@ SkipDestShare:
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -2051,7 +2051,7 @@ SkipDestShare:
         Dim Result As String = "unknown"
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.NetAPIErrorToString", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.NetAPIErrorToString", -2)
 
             Select Case NetRet
                 Case ERROR_ACCESS_DENIED          ' (5) 
@@ -2087,52 +2087,52 @@ SkipDestShare:
                 Case NERR_InvalidComputer          ' (2351)
                     Result = "NERR_InvalidComputer"
                 Case Else
-                    cSPI.SPI_ErrAttach(0, "", True, False, NetRet)
-                    If Len(cSPI.SPIErr_Description) = 0 Then
+                    cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, NetRet)
+                    If Len(cMELRADEX.MELRADEXErr_Description) = 0 Then
                         Result = "ERROR_UNKNOWN"
                     Else
-                        Result = CStr(cSPI.SPIErr_Description)
+                        Result = CStr(cMELRADEX.MELRADEXErr_Description)
                     End If
             End Select
         Catch ex As Exception
             ' This runs while error text is being built, so an exception becomes the returned text
             ' instead of being rethrown.
             Dim ErrText As String = String.Format("NetAPIErrorToString exception: {0}", ex.ToString)
-            cSPI.SPI_LogEvent(ErrText, EventLogEntryType.Error, 0)
+            cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
             Result = ErrText
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
     End Function
 
-    Friend Shared Function TranslateSecurity(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                      SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+    Friend Shared Function TranslateSecurity(DestAgent As MELRADEXComServiceSetLib.ComServiceItem, DestServer As QuaroTo.MELRADEXServerItem,
+                                      SourceAgent As MELRADEXComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.MELRADEXServerItem,
                                       CurrRule As RuleItem,
                                       ptrSourceSecurityDesc As CommonSecurityDescriptor,
                                       ByRef ptrModSecurityDesc As CommonSecurityDescriptor, ByRef LenNewDescriptor As Integer,
-                                      ByRef Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags) As Boolean
+                                      ByRef Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags) As Boolean
         Dim Result As Boolean
         Dim RoutineId As Integer
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.TranslateSecurity", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.TranslateSecurity", -2)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
     End Function
 
-    Private Shared Function CheckAndCreateAccounts(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                    SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+    Private Shared Function CheckAndCreateAccounts(DestAgent As MELRADEXComServiceSetLib.ComServiceItem, DestServer As QuaroTo.MELRADEXServerItem,
+                                    SourceAgent As MELRADEXComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.MELRADEXServerItem,
                                     CurrRule As RuleItem, ptrTransSIDs As IntPtr,
-                                                   ByRef Flags As SPIEnumLib.SPIEnums.SIDTransform_Flags) As Boolean
+                                                   ByRef Flags As MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags) As Boolean
         Dim Result As Boolean
 
 
@@ -2140,7 +2140,7 @@ SkipDestShare:
     End Function
 
     Private Shared Sub TraceSIDList(ptrSIDs As IntPtr)
-        If cSPI.cSPILog.LogIsActive Then
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
         End If
     End Sub
 
@@ -2151,8 +2151,8 @@ SkipDestShare:
     ''' result is False with PathParts possibly half filled.
     ''' </summary>
     Private Shared Function ParsePath(Path As String,
-                                      ByRef PathParts As SPICommon.SPIPathParts,
-                                      Optional ParseOptions As SPICommon.PathPartFlags = SPICommon.PathPartFlags.None,
+                                      ByRef PathParts As MELRADEXCommon.MELRADEXPathParts,
+                                      Optional ParseOptions As MELRADEXCommon.PathPartFlags = MELRADEXCommon.PathPartFlags.None,
                                       Optional ConvertToUNC As Boolean = False) As Boolean
 
         Dim RoutineId As Integer
@@ -2160,7 +2160,7 @@ SkipDestShare:
         Dim Result As Boolean = False
         Dim WorkPath As String = ""
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.ParsePath", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.ParsePath", -2)
 
             If Path.Contains("%") Then
                 Dim EnvString As Boolean = False
@@ -2192,7 +2192,7 @@ SkipDestShare:
             Else
                 WorkPath = Path
             End If
-            Call cSPI.SPI_SplitPath(WorkPath, PathParts, ParseOptions, True, False, ConvertToUNC, False, False)
+            Call cMELRADEX.MELRADEX_SplitPath(WorkPath, PathParts, ParseOptions, True, False, ConvertToUNC, False, False)
             ' Paths without a server are treated as local, so later share lookups run against this
             ' machine.
             If PathParts.ServerName Is Nothing OrElse PathParts.ServerName = "" Then
@@ -2201,9 +2201,9 @@ SkipDestShare:
             End If
             Result = True
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
 
@@ -2216,7 +2216,7 @@ SkipDestShare:
     ''' because it is not rethrown.
     ''' </summary>
     Private Shared Function CompareSecurityDescriptors(SecDesc1 As CommonSecurityDescriptor, SecDesc2 As CommonSecurityDescriptor,
-                                                       CompareOptions As SPIEnumLib.WinAPIs.SECURITY_INFORMATION) As Boolean
+                                                       CompareOptions As MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION) As Boolean
         Dim RoutineId As Integer
         Dim Result As Boolean
         Dim OwnersMatch As Boolean = False
@@ -2226,13 +2226,13 @@ SkipDestShare:
 
         Result = False          ' assume failure
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.CompareSecurityDescriptors", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.CompareSecurityDescriptors", -2)
             If (SecDesc1 Is Nothing) OrElse (SecDesc2 Is Nothing) Then
                 Return Result
             End If
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("Security Descriptor: " & SecDesc1.ToString(), True, True)
-                cSPI.cSPILog.InsertMsg("Security Descriptor: " & SecDesc2.ToString(), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("Security Descriptor: " & SecDesc1.ToString(), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Security Descriptor: " & SecDesc2.ToString(), True, True)
             End If
 
             ' First make sure the Owners are the same
@@ -2317,13 +2317,13 @@ SkipDestShare:
                 Result = True
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
         Finally
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 LogText = LogText & " Return value=" & Result.ToString()
-                cSPI.cSPILog.InsertMsg(LogText, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(LogText, True, True)
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result
@@ -2349,7 +2349,7 @@ SkipDestShare:
 
         Result = False
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.CompareACLs", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.CompareACLs", -2)
             If ((ACL1 Is Nothing) AndAlso (ACL2 IsNot Nothing)) OrElse ((ACL1 IsNot Nothing) AndAlso (ACL2 Is Nothing)) Then
                 Exit Try
             End If
@@ -2357,9 +2357,9 @@ SkipDestShare:
                 Result = True
                 Exit Try
             End If
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("ACL: " & ACL1.ToString(), True, True)
-                cSPI.cSPILog.InsertMsg("ACL: " & ACL2.ToString(), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("ACL: " & ACL1.ToString(), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("ACL: " & ACL2.ToString(), True, True)
             End If
 
             ' Make sure all non-inherited ACEs in the first list is in the second
@@ -2411,12 +2411,12 @@ SkipDestShare:
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
         Finally
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("Return value=" & Result.ToString(), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("Return value=" & Result.ToString(), True, True)
             End If
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
 
@@ -2435,7 +2435,7 @@ SkipDestShare:
         Dim ContextServerName As String = Nothing
 
         Try
-            RoutineId = cSPI.SPI_RoutinePush("MigratePro.GetServerContext", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MigratePro.GetServerContext", -2)
             ContextServerName = DorleTra.MachineName.LocalMachine.ComputerName
             ' An empty string is treated like Nothing and resolves to the local computer.
             If (ServerName IsNot Nothing) AndAlso (ServerName.Length > 0) Then
@@ -2454,10 +2454,10 @@ SkipDestShare:
             Result = g_ServerContext
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Result

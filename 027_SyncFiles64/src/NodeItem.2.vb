@@ -2,7 +2,7 @@
 Imports System.Data.OleDb
 Imports System.Threading
 Imports SyncCommonLib
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports DorleTra
 Imports ZendaTec
 
@@ -19,7 +19,7 @@ Partial Friend Class NodeItem
     Dim FnVi As Int32
     Dim NewNodeFlags As Int32
     Try
-      FnVi = cSPI.SPI_RoutinePush(ModuleName & ".ScanRequest", SPI_Status_GroupId.GroupId_cSPI)
+      FnVi = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ScanRequest", MELRADEX_Status_GroupId.GroupId_cMELRADEX)
       ' The mutex is taken before s_LockNodes here and in PurgeObsoleteNodes. Keep that order
       ' wherever both are held. The early Return below still releases the mutex in Finally.
       s_LockNodesTable.WaitOne()
@@ -48,8 +48,8 @@ Partial Friend Class NodeItem
           SyncLock s_LockNodes
             If s_NodesToScan.ContainsKey(SearchId) Then
               'Don't schedule a scan because a parent already has a scan scheduled
-              If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("Ignoring ScanRequest because parent node has a scan pending. " & vbCrLf _
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring ScanRequest because parent node has a scan pending. " & vbCrLf _
                                        & String.Format("Request RelationId={0}, NodeId={1}, NodeItemId={2}", m_Relation.Id, Me.NodeId, Me.NodeItemId) & vbCrLf _
                                        & String.Format("Parent with scan NodeId={0}, NodeItemId={1}", NodeParent.NodeId, NodeParent.NodeItemId), True, True)
               End If
@@ -71,7 +71,7 @@ Partial Friend Class NodeItem
         End If
       End If
 
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ScanSubfolders={0}, ScanReason={1}, NextArchiveThin.ToLocalTime={2}, RelationId={3}, NodeId={4}", ScanSubfolders, ScanReason.ToString, NextArchiveThin.ToLocalTime, m_Relation.Id, Me.NodeId) & vbCrLf &
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ScanSubfolders={0}, ScanReason={1}, NextArchiveThin.ToLocalTime={2}, RelationId={3}, NodeId={4}", ScanSubfolders, ScanReason.ToString, NextArchiveThin.ToLocalTime, m_Relation.Id, Me.NodeId) & vbCrLf &
                                                      "FullSubFolder=" & Me.FullSubFolder, True, True)
 
       ' Old reason bits 16-23 are cleared before the new reason and ScanPending are set. And binds
@@ -101,7 +101,7 @@ Partial Friend Class NodeItem
         End If
         If s_NodesToScan.ContainsKey(LongNodeId) = False Then
           If NextArchiveThin > ScanDateLimit Then
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ScanRequest not queued due to future scan time={0}. s_NodesToScan.Count={1:n0}, s_NodesReturnedForScan.Count={2:n0}", NextArchiveThin, s_NodesToScan.Count, s_NodesReturnedForScan.Count), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ScanRequest not queued due to future scan time={0}. s_NodesToScan.Count={1:n0}, s_NodesReturnedForScan.Count={2:n0}", NextArchiveThin, s_NodesToScan.Count, s_NodesReturnedForScan.Count), True, True)
           Else
             s_NodesToScan.Add(LongNodeId, NextArchiveThin)
             TraceChangeToScan(LongNodeId, NextArchiveThin, "Added to s_NodesToScan")
@@ -134,10 +134,10 @@ Partial Friend Class NodeItem
         DisposeIfNotInUse()
       End If
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPI_RoutinePop(FnVi)
+      cMELRADEX.MELRADEX_RoutinePop(FnVi)
       s_LockNodesTable.ReleaseMutex()
     End Try
   End Sub
@@ -149,7 +149,7 @@ Partial Friend Class NodeItem
       DisposeIfNotInUse()
       Return
     End If
-    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ScanCompleted SubfoldersScanned={0}, NextArchiveThin={1}, NodeId={2}, NodeItemId={3}", SubfoldersScanned, NextArchiveThin, Me.NodeId, Me.NodeItemId), True, True)
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ScanCompleted SubfoldersScanned={0}, NextArchiveThin={1}, NodeId={2}, NodeItemId={3}", SubfoldersScanned, NextArchiveThin, Me.NodeId, Me.NodeItemId), True, True)
 
     ' The 1/1/2100 value is left untouched. Every other time becomes 12/31/2099 when the relation
     ' has no archive roots.
@@ -159,7 +159,7 @@ Partial Friend Class NodeItem
     End If
     ' Remove the entry from the ActiveNodes array so a new cache scan can be scheduled.
     RemoveNodeToScan((CType(m_Relation.Id, Int64) << 32) + Me.NodeId)
-    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("s_NodesToScan.Count={0:n0}, s_NodesReturnedForScan={1:n0}", s_NodesToScan.Count, s_NodesReturnedForScan.Count), True, True)
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("s_NodesToScan.Count={0:n0}, s_NodesReturnedForScan={1:n0}", s_NodesToScan.Count, s_NodesReturnedForScan.Count), True, True)
     cProgress.UpdateQueuedFolderScans(NumPendingScans)
 
     ' Setup mode records the result in s_PreviewCompletedScans instead of writing the row.
@@ -197,7 +197,7 @@ Partial Friend Class NodeItem
       ' The completion is parked in s_CompletedScans until the blocking requests finish. Nothing
       ' is written and the node is not released.
       If List.Count > 0 Then
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("ScanCompleted delayed due to active requests.", True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("ScanCompleted delayed due to active requests.", True, True)
         Dim NodeScan As SavedCompletedScan = Nothing
         If s_CompletedScans.TryGetValue(Me.NodeItemId, NodeScan) = False Then
           NodeScan = New SavedCompletedScan
@@ -283,7 +283,7 @@ Partial Friend Class NodeItem
     Dim NodesToPurge As LinkedList(Of NodeItem)
     Dim SearchList As LinkedList(Of String)
     Try
-      FnVi = cSPI.SPI_RoutinePush("SPINodeItem.PurgeObsoleteNodes PurgeAll=" & CStr(PurgeAll), SPI_Status_GroupId.GroupId_cSPI)
+      FnVi = cMELRADEX.MELRADEX_RoutinePush("SPINodeItem.PurgeObsoleteNodes PurgeAll=" & CStr(PurgeAll), MELRADEX_Status_GroupId.GroupId_cMELRADEX)
 
       ' No purging happens while backup thinning is active.
       If g_BackupThinningActive Then Return
@@ -299,7 +299,7 @@ Partial Friend Class NodeItem
       For Each Node As KeyValuePair(Of String, NodeItem) In s_Nodes
         ' Nodes touched in the last ten seconds are kept unless PurgeAll is set.
         If Node.Value.m_LastAccess > ObsoleteId AndAlso PurgeAll = False Then
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Node not yet expired. LastAccess.ToLocalTime={0}, Node={1}", Node.Value.m_LastAccess.ToLocalTime, Node.Key), True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Node not yet expired. LastAccess.ToLocalTime={0}, Node={1}", Node.Value.m_LastAccess.ToLocalTime, Node.Key), True, True)
           SearchList.AddLast(Node.Key)
         ElseIf Node.Value.ScanPending Then
           SearchList.AddLast(Node.Key)
@@ -309,7 +309,7 @@ Partial Friend Class NodeItem
             ' A node is kept if any node already kept earlier in this pass has a key beginning
             ' with this node's key.
             If NodeId.StartsWith(Node.Key) Then
-              If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Node '{0}' is parent of saved node Node='{1}'. ", Node.Key, NodeId), True, True)
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Node '{0}' is parent of saved node Node='{1}'. ", Node.Key, NodeId), True, True)
               GoTo ContinueLoop
             End If
           Next
@@ -363,10 +363,10 @@ ContinueLoop:
 
     Catch ex As Exception
       ' Failures here are reported, not rethrown, so callers of the purge never see an exception.
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0:n0} Nodes remain active. ", s_Nodes.Count), True, True)
-      cSPI.SPI_RoutinePop(FnVi)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Nodes remain active. ", s_Nodes.Count), True, True)
+      cMELRADEX.MELRADEX_RoutinePop(FnVi)
     End Try
 
   End Sub
@@ -398,7 +398,7 @@ ContinueLoop:
     Dim FnVi As Integer
     Try
       'Read all child nodes. This will become the cSyncDBAccess.Tables.Nodes Collection.
-      FnVi = cSPI.SPI_RoutinePush(ModuleName & ".ReadNodesForFolderContents", SPI_Status_GroupId.GroupId_cSPI)
+      FnVi = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReadNodesForFolderContents", MELRADEX_Status_GroupId.GroupId_cMELRADEX)
       Dim FillCount As Int32 = 0
       ' Jet gets positional ? parameters, while other providers get named ones. The values are the
       ' same in both cases.
@@ -427,12 +427,12 @@ ContinueLoop:
       ' Set only after a successful fill, so a failed read is retried on the next call.
       m_ChildNodesLoaded = True
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
       ' LastAccess is refreshed even when the read fails.
       m_LastAccess = Date.UtcNow
-      cSPI.SPI_RoutinePop(FnVi)
+      cMELRADEX.MELRADEX_RoutinePop(FnVi)
     End Try
   End Sub
 

@@ -2,10 +2,10 @@ Imports ZendaTec.ActionPath
 Imports ZendaTec.FileTaskRequest
 Imports SyncCommonLib.SyncCommon
 Imports System.Security.AccessControl
-Imports DorleTra.SPICommon
-Imports SPIEnumLib
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXEnumLib
 Imports ZendaTec
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 
 Partial Friend Class NodeItem
     Implements IDisposable
@@ -30,7 +30,7 @@ Partial Friend Class NodeItem
         Dim iRoot As Integer
 
         Try
-            Proc = cSPI.SPI_RoutinePush(ModuleName & ".NextFile", -2)
+            Proc = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".NextFile", -2)
 
             ' The folder pass reads m_FolderList and its consumed count; the file pass uses
             ' m_FileList.
@@ -78,7 +78,7 @@ NewCache:
                             ListToProcess.TrimExcess()
                         Else
 
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0:n0} items remaining to process, {1:n0} FileActions rows in memory, {2:n0} Nodes rows in memory. ", ListToProcess.Count, cSyncDBAccess.Tables.FileActions.Rows.Count, cSyncDBAccess.Tables.Nodes.Rows.Count), True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} items remaining to process, {1:n0} FileActions rows in memory, {2:n0} Nodes rows in memory. ", ListToProcess.Count, cSyncDBAccess.Tables.FileActions.Rows.Count, cSyncDBAccess.Tables.Nodes.Rows.Count), True, True)
 
 NextCache:
 
@@ -354,7 +354,7 @@ NextCache:
 
                                         If .FileActionsRow IsNot Nothing AndAlso .FileHistoryRow Is Nothing Then
                                             .FileHistoryRow = GetHistoryRow(m_Relation.Id, .FileActionsRow.FileId, Globals.CurJobItem.Roots(iRoot).PathNum)
-                                            If .FileHistoryRow IsNot Nothing AndAlso cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("FileHistoryRow referenced for long file name for RootNumber={0}", .FileHistoryRow.RootNumber), True, True)
+                                            If .FileHistoryRow IsNot Nothing AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FileHistoryRow referenced for long file name for RootNumber={0}", .FileHistoryRow.RootNumber), True, True)
                                         End If
 
                                         Hist(iRoot).FileHistoryRow = .FileHistoryRow
@@ -424,12 +424,12 @@ NextCache:
 
                                             Select Case Globals.ActnMethod
                                                 Case RuleMethods.ArchAction, RuleMethods.ArchDelete, RuleMethods.ArchToBin
-                                                    .ArchiveType = SPIEnumLib.SPIEnums.ArchInternalTypes.ArchiveOutersection
+                                                    .ArchiveType = MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.ArchiveOutersection
                                                     .ArchiveSelVer = Globals.ActnArchiveVersion
 
                                                     '' Changes made for Bug#03939:
                                                     If .AlterDate = 0 Then
-                                                        .ArchiveType = SPIEnumLib.SPIEnums.ArchInternalTypes.KeepEntry
+                                                        .ArchiveType = MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.KeepEntry
                                                         .AlterDate = Date.UtcNow.ToFileTimeUtc
 
                                                     End If
@@ -479,10 +479,10 @@ NextCache:
                                                     ' creation time.
                                                     If .ArchiveVersionInfo.VersionCount = 0 AndAlso Globals.DirFound Then
                                                         Dim sFile As String = m_Relation.Roots(iRoot).Path & m_Relation.SubDir & ArchiveBuildName(m_CacheByPath(iRoot).CacheEntry.FileName, 1, ArchInternalTypes.HistoryCopy)
-                                                        Dim SFR2 As New ZendaTec.SPIFileRequest2
+                                                        Dim SFR2 As New ZendaTec.MELRADEXFileRequest2
                                                         SFR2.NewAttributes = m_CacheByPath(iRoot).CacheEntry.OrigAttr
                                                         SFR2.NewCreationTime = m_CacheByPath(iRoot).CacheEntry.CreateDate
-                                                        Dim FTR As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.SetSPIFileInfo,
+                                                        Dim FTR As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.SetMELRADEXFileInfo,
                                                                 .ComServiceAccessName = m_Relation.Roots(iRoot).ComService.AccessName, .ComServerName = m_Relation.Roots(iRoot).ComService.ComServerName,
                                                                 .JobDisplayId = Globals.ServiceSet.JobDisplayId}
 
@@ -510,7 +510,7 @@ NextCache:
                                                         ' covers them.
                                                         If FTR.ex IsNot Nothing Then
                                                             FTR.ActionPaths(0).ActionResult = ActionResults.Exception
-                                                            FTR.ActionPaths(0).ResultExData = New DorleTra.SPIExceptionData(FTR.ex)
+                                                            FTR.ActionPaths(0).ResultExData = New DorleTra.MELRADEXExceptionData(FTR.ex)
                                                         ElseIf FTR.exData IsNot Nothing Then
                                                             FTR.ActionPaths(0).ActionResult = ActionResults.Exception
                                                             FTR.ActionPaths(0).ResultExData = FTR.exData
@@ -519,19 +519,19 @@ NextCache:
                                                         ' Any result other than Completed cancels the job,
                                                         ' marks the relation aborted and returns False.
                                                         If FTR.ActionPaths(0).ActionResult <> ActionResults.Completed Then
-                                                            cSPI.SPI_ErrAttach(0, , , , , , , , FTR.ActionPaths(0).ResultExData.CreateSPIException(cSPI), "")
-                                                            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.Archived, SPI_Msg(4451), #1/1/1900#, sFile, , , , , , m_Relation.Id, , , -1, .PathNum, Me(True, True), "[" & .ComService.DisplayName(False) & "]" & sFile)
+                                                            cMELRADEX.MELRADEX_ErrAttach(0, , , , , , , , FTR.ActionPaths(0).ResultExData.CreateMELRADEXException(cMELRADEX), "")
+                                                            Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.Archived, MELRADEX_Msg(4451), #1/1/1900#, sFile, , , , , , m_Relation.Id, , , -1, .PathNum, Me(True, True), "[" & .ComService.DisplayName(False) & "]" & sFile)
                                                             Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
                                                             Globals.JobSet.RelationAborted = True
                                                             Exit Function
                                                         Else
-                                                            Dim WFD As ZendaTec.SPIFindDataMember = Nothing
+                                                            Dim WFD As ZendaTec.MELRADEXFindDataMember = Nothing
                                                             Dim iRtn As Integer = m_Relation.Roots(iRoot).GetFindData(sFile, WFD, False)
                                                             ' A non-zero return from GetFindData is an error;
                                                             ' the job is cancelled and the relation marked
                                                             ' aborted.
                                                             If iRtn Then
-                                                                cSPI.SPI_ErrAttach(0, , , , iRtn)
+                                                                cMELRADEX.MELRADEX_ErrAttach(0, , , , iRtn)
                                                                 Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.Archived, "Error in GetFindData for new Archive record. ", #1/1/1900#, sFile, , , , , , m_Relation.Id, , , -1, .PathNum, Me(True, True), "[" & .ComService.DisplayName(False) & "]" & sFile)
                                                                 Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
                                                                 Globals.JobSet.RelationAborted = True
@@ -584,7 +584,7 @@ NextCache:
                                             ' For archive methods, a file with no newer version
                                             ' index is skipped rather than restored.
                                             If (Globals.ActnMethod = RuleMethods.ArchAction OrElse Globals.ActnMethod = RuleMethods.ArchDelete OrElse Globals.ActnMethod = RuleMethods.ArchToBin) AndAlso Not (Globals.DirFound OrElse .ArchiveFileVerIdx >= 0) Then
-                                                cSPI.cSPILog.InsertMsg("Skipping archive file restore since no restore index was set.", True, True)
+                                                cMELRADEX.cMELRADEXLog.InsertMsg("Skipping archive file restore since no restore index was set.", True, True)
                                                 GoTo NewCache
                                             End If
                                         Else
@@ -660,8 +660,8 @@ NextCache:
                 Globals.ActnSaveHistory = False
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Returning next file={0}, DirFound={1}, AddDirPaths={2}, NodeId={3}, ActnFlags={4}, ListToProcess.Count={5}",
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Returning next file={0}, DirFound={1}, AddDirPaths={2}, NodeId={3}, ActnFlags={4}, ListToProcess.Count={5}",
                     Globals.ActnFileName, Globals.DirFound, Globals.AllDirPaths, m_NodeId, Globals.ActnFlags.ToString, ListToProcess.Count), True, True)
                 ' This logging block also fills a missing Hist history row from CacheEntryByRoot.
                 ' That fill-in therefore only happens when the log is active and a directory was
@@ -691,7 +691,7 @@ NextCache:
                             End If
 
                         End If
-                        cSPI.cSPILog.InsertMsg(String.Format("Root Idx={0}, CacheEntryByRoot={1}, FileActionsRow={2}, FileHistoryRow={3}, FileId={4}", iRoot, F1, F2, F3, F4), True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Root Idx={0}, CacheEntryByRoot={1}, FileActionsRow={2}, FileHistoryRow={3}, FileId={4}", iRoot, F1, F2, F3, F4), True, True)
                     Next
                 End If
             End If
@@ -701,16 +701,16 @@ NextCache:
         Catch ex As Exception
             ' Any exception cancels the job, marks the relation aborted and dumps the remaining
             ' entries to the log; the function then returns False.
-            cSPI.DebugMode = True
+            cMELRADEX.DebugMode = True
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
             Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
             Globals.JobSet.RelationAborted = True
-            cSPI.cSPILog.InsertMsg(String.Format("CurJobItem Is m_Relation={0}", Globals.CurJobItem Is m_Relation), True, True)
-            cSPI.cSPILog.InsertMsg(String.Format("CurJobItem.Roots Is Nothing={0}", Globals.CurJobItem.Roots Is Nothing), True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CurJobItem Is m_Relation={0}", Globals.CurJobItem Is m_Relation), True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CurJobItem.Roots Is Nothing={0}", Globals.CurJobItem.Roots Is Nothing), True, True)
             If ListToProcess IsNot Nothing Then
-                cSPI.cSPILog.InsertMsg(String.Format("ListToProcess.count={0}", ListToProcess.Count), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ListToProcess.count={0}", ListToProcess.Count), True, True)
                 For Each CE In ListToProcess.Values
-                    cSPI.cSPILog.InsertMsg(CE.ToString, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(CE.ToString, True, True)
                 Next
             End If
         Finally
@@ -718,7 +718,7 @@ NextCache:
             ' and routine stack stay balanced.
             UpdateNodeCount()
             m_LastAccess = DateTime.UtcNow
-            cSPI.SPI_RoutinePop(Proc)
+            cMELRADEX.MELRADEX_RoutinePop(Proc)
         End Try
 
     End Function

@@ -1,9 +1,9 @@
-Imports SPI
+Imports MELRADEX
 Imports SyncDBLib
 Imports SyncQMgrLib
 Imports SyncUtilLib
 Imports ZendaTec
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncCommonLib.SyncCommon
 Imports System.Runtime.InteropServices
 Imports System.Security.Principal
@@ -61,7 +61,7 @@ Partial Friend Class NodeItem
     Dim CacheInfo As CacheEntry = Nothing
 
     Try
-      RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SaveUpdatedFileInfo for " & ActnFileName)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SaveUpdatedFileInfo for " & ActnFileName)
 
       'Save the request information if we have one and cache information is enabled.
       For IdxRoot As Integer = 1 To m_Relation.Roots.Count
@@ -94,7 +94,7 @@ Partial Friend Class NodeItem
               .OrigFileAction = Hist(IdxRoot).OrigFileAction
               .RuleNumber = ActnRuleNum
 
-              If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("ArchiveVersions IdxArch={0}, NodeId={1}, FileId={2}, Root Idx={3}, ActnFlags={4}", IdxArch, m_NodeId, If(.FileActionsRow Is Nothing, 0, .FileActionsRow.FileId), IdxRoot, .ActnFlags.ToString))
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ArchiveVersions IdxArch={0}, NodeId={1}, FileId={2}, Root Idx={3}, ActnFlags={4}", IdxArch, m_NodeId, If(.FileActionsRow Is Nothing, 0, .FileActionsRow.FileId), IdxRoot, .ActnFlags.ToString))
             End With
           Next
         End If
@@ -129,7 +129,7 @@ Partial Friend Class NodeItem
               .CreateDate = Hist(IdxRoot).CreateDate
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
               Dim FAStr As String
               Dim FHStr As String
               Dim FISuffix As String
@@ -146,13 +146,13 @@ Partial Friend Class NodeItem
                 FHStr = "Present, RootNumber=" & CInt(.FileHistoryRow.RootNumber)
                 FISuffix = FISuffix & "(" & .FileHistoryRow.FileId & ")"
               End If
-              cSPI.cSPILog.InsertMsg(
+              cMELRADEX.cMELRADEXLog.InsertMsg(
                 (String.Format("NodeId={0}, Root Idx={1}, FileActionsRow={2}, FileHistoryRow={3}, FileId={4}, ActnFlags={5}", m_NodeId, IdxRoot, FAStr, FHStr, FISuffix, .ActnFlags.ToString)))
             End If
 
             ' Linked action and history rows for different FileIds belong to different files.
             ' The throw is caught below and cancels the job as critical.
-            If (.FileActionsRow IsNot Nothing) AndAlso (.FileHistoryRow IsNot Nothing) AndAlso (.FileActionsRow.FileId <> .FileHistoryRow.FileId) Then Throw New InvalidOperationException(SPI_Msg(3906))
+            If (.FileActionsRow IsNot Nothing) AndAlso (.FileHistoryRow IsNot Nothing) AndAlso (.FileActionsRow.FileId <> .FileHistoryRow.FileId) Then Throw New InvalidOperationException(MELRADEX_Msg(3906))
           End With
         End If
 
@@ -164,7 +164,7 @@ Partial Friend Class NodeItem
       ' reaching the caller.
       cSyncWatch.CancelJob(SyncStsTypes.jsCrit)
     Finally
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
   End Sub
@@ -201,8 +201,8 @@ Partial Friend Class NodeItem
     Get
       Dim AC As CacheEntryForRoot = m_CacheByPath(IdxRoot)
       If AC Is Nothing Then
-        If cSPI.cSPILog.LogIsActive Then _
-          cSPI.cSPILog.InsertMsg(String.Format("NumArchiveVersions=0 because m_CacheByPath(IdxRoot) is nothing for IdxRoot={0}", IdxRoot))
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumArchiveVersions=0 because m_CacheByPath(IdxRoot) is nothing for IdxRoot={0}", IdxRoot))
         Return 0
       Else
         Return AC.NumArchiveVersions
@@ -218,7 +218,7 @@ Partial Friend Class NodeItem
     'the name of this node is kept the same. We include a different interface for subfolders instead.
     Dim RoutineId As Integer
     Try
-      RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".RenameNode")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RenameNode")
       s_LockNodesTable.WaitOne()
       Dim NodeNameUC As String
       Dim OrigName As String
@@ -278,7 +278,7 @@ Partial Friend Class NodeItem
           If DelNode.m_NodesRow IsNot Nothing Then DelNode.NodesRow.Delete() : DelNode.m_NodesRow = Nothing
           m_ParentNodeItem.RemoveSubNode(DelNode.NodeName.ToUpperInvariant)
           DelNode = Nothing
-          cSPI.cSPILog.InsertMsg("Deleted obsolete Sub-node for new parent. ")
+          cMELRADEX.cMELRADEXLog.InsertMsg("Deleted obsolete Sub-node for new parent. ")
         Else
           'Not an existing subnode just read it.
           'Now if the database has an existing subnode record, delete that also
@@ -293,7 +293,7 @@ Partial Friend Class NodeItem
 
           If DelList.Count > 0 Then
             DelList(0).Delete()
-            cSPI.cSPILog.InsertMsg("Deleted obsolete node for new parent. ")
+            cMELRADEX.cMELRADEXLog.InsertMsg("Deleted obsolete node for new parent. ")
           End If
         End If
         'Record that this node is now a subnode in the new parent node.
@@ -314,7 +314,7 @@ Partial Friend Class NodeItem
         End If
       End If
 
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Node renamed from ""{0}"" to ""{1}""", OrigFullSubfolder, m_FullSubFolder))
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Node renamed from ""{0}"" to ""{1}""", OrigFullSubfolder, m_FullSubFolder))
       ' One update writes the rename, the reparent and any row deletions made above.
       cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
 
@@ -323,7 +323,7 @@ Partial Friend Class NodeItem
         ' A row deleted earlier ends as Deleted, or as Detached once the update accepts changes.
         ' Keeping it would leave this node pointing at a dead row.
         If (Me.NodesRow.RowState = DataRowState.Deleted) OrElse (Me.NodesRow.RowState = DataRowState.Detached) Then
-          cSPI.cSPILog.InsertMsg("Reference to nodes record released because it appears to have been deleted. ")
+          cMELRADEX.cMELRADEXLog.InsertMsg("Reference to nodes record released because it appears to have been deleted. ")
           m_NodesRow = Nothing
         End If
       End If
@@ -334,7 +334,7 @@ Partial Friend Class NodeItem
       cSyncWatch.CancelJob(SyncStsTypes.jsWarn)
     Finally
       m_LastAccess = Date.UtcNow
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       s_LockNodesTable.ReleaseMutex()
     End Try
   End Sub
@@ -358,7 +358,7 @@ Partial Friend Class NodeItem
       m_NodeItemId = m_Relation.RelIndex.ToString & "|" & m_FullSubFolder.ToUpperInvariant
     End If
 
-    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Renaming NodeItemId from '{0}' to '{1}'", PrevId, m_NodeItemId))
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Renaming NodeItemId from '{0}' to '{1}'", PrevId, m_NodeItemId))
 
     'Update the module name based on folder name (important for debugging name when tracing so we know which node is which).
     ModuleName = "SPINodeItem[" & Me.NodeItemId & "]"
@@ -368,8 +368,8 @@ Partial Friend Class NodeItem
     SyncLock CType(s_LockNodes, Object)
       If s_Nodes.ContainsKey(PrevId) Then s_Nodes.Remove(PrevId)
       If s_Nodes.ContainsKey(Me.NodeItemId) Then
-        If cSPI.cSPILog.LogIsActive Then _
-          cSPI.cSPILog.InsertMsg(String.Format("Changing s_Nodes reference, formerly for NodeItemId={0}", s_Nodes(Me.NodeItemId).NodeItemId))
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Changing s_Nodes reference, formerly for NodeItemId={0}", s_Nodes(Me.NodeItemId).NodeItemId))
         ' Another node already registered under the new key loses its s_Nodes entry to this one.
         s_Nodes(Me.NodeItemId) = Me
       Else
@@ -393,7 +393,7 @@ Partial Friend Class NodeItem
     'Remove a NodeItem object from the cache. 
     Dim RoutineId As Integer
     Try
-      RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".RemoveSubNode " & Key)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RemoveSubNode " & Key)
 
       'Remove the entry from the subnodes list.
       SyncLock CType(m_LockSubNodes, Object)
@@ -425,7 +425,7 @@ Partial Friend Class NodeItem
     Catch ex As Exception
       AssertDebugNotify(ex, , , , , MsgBoxStyle.OkOnly)
     Finally
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
   End Sub
@@ -437,9 +437,9 @@ Partial Friend Class NodeItem
     Dim RoutineId As Integer
 
     Try
-      RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".RemoveSubfolder")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RemoveSubfolder")
       ' Subnode keys end with a backslash, so the name must match that form before lookup.
-      FolderName = cSPI.SPI_BackslashAtEnd(FolderName)
+      FolderName = cMELRADEX.MELRADEX_BackslashAtEnd(FolderName)
 
       Dim NI As NodeItem = Nothing
       SyncLock CType(m_LockSubNodes, Object)
@@ -481,7 +481,7 @@ Partial Friend Class NodeItem
           'Make sure that we are deleting the folder as well.
           Dim dNodeEnq As Long = (CType(m_Relation.Id, Long) << 32) Or CType(UseNodeId, Long)
           g_NodeIdsToDelete.Enqueue(dNodeEnq)
-          cSPI.cSPILog.InsertMsg(String.Format("Queued node delete for NodeId={0}, ""{1}"".", UseNodeId, m_FullSubFolder & FolderName))
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Queued node delete for NodeId={0}, ""{1}"".", UseNodeId, m_FullSubFolder & FolderName))
         End If
 
       Catch ex As Exception
@@ -492,10 +492,10 @@ Partial Friend Class NodeItem
       End Try
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
   End Sub
@@ -505,7 +505,7 @@ Partial Friend Class NodeItem
     'Because folders names can be multipart, we need to delete all folders whose first part matches what we delete.
     Dim RoutineId As Integer
     Try
-      RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".RemoveFromFolderList")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RemoveFromFolderList")
       If m_FolderList IsNot Nothing Then
         Dim DelNameStart As String = Subfolder.ToUpperInvariant & ChrW(1)
         For IxRemove As Integer = m_FolderList.Count - 1 To 0 Step -1
@@ -516,10 +516,10 @@ Partial Friend Class NodeItem
       End If
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
   End Sub
@@ -533,7 +533,7 @@ Partial Friend Class NodeItem
     Dim RoutineId As Integer
     Try
 
-      RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".DisposeIfNotInUse")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DisposeIfNotInUse")
 
       ' This also protects root nodes while the backup thinning process and FileIO processing
       ' run.
@@ -554,10 +554,10 @@ Partial Friend Class NodeItem
       End If
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
     ' Reached whenever a guard kept the node.

@@ -20,19 +20,19 @@ Partial Friend Class NodeItem
     Try
       If FromFinalize Then
         'Don't reference anything that might have already been freed or finalized!
-        If SPIMsgManager4.IsSPICommonInitialized Then
-          SPIMsgManager4.cSPI.cSPILog.InsertMsg(ModuleName & ".Finalize called", True, True)
+        If MELRADEXMsgManager4.IsMELRADEXCommonInitialized Then
+          MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & ".Finalize called", True, True)
         End If
       Else
         'Dispose of this module.
-        Dim iMsg As Integer = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".Dispose", SPIMsgManager4.MsgTypes.Routine_Entry_Only)
+        Dim iMsg As Integer = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", MELRADEXMsgManager4.MsgTypes.Routine_Entry_Only)
 
         ' m_Relation doubles as the disposed marker. It is cleared near the end of this method, so
         ' a second Dispose call logs and returns without repeating the cleanup.
         If m_Relation Is Nothing Then
           'Already disposed.
-          SPIMsgManager4.cSPI.cSPILog.InsertMsg("Class already disposed.", True, True)
-          SPIMsgManager4.cSPI.SPI_RoutinePop(iMsg)
+          MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Class already disposed.", True, True)
+          MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iMsg)
           Return
         Else
           'Normal - disposing of the class.
@@ -91,8 +91,8 @@ Partial Friend Class NodeItem
             s_LockNodesTable.WaitOne()
             Dim oNodes As DBTables.NodesRow() = CType(cSyncDBAccess.Tables.Nodes.Select("RelationId=" & CStr(m_Relation.Id) & " and ParentNodeId=" & CStr(m_NodeId)), DBTables.NodesRow())
             lSubFolderCount += oNodes.Length
-            If cSPI.cSPILog.LogIsActive Then
-              cSPI.cSPILog.InsertMsg(String.Format("Releasing {0} Nodes rows. ", oNodes.Length), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+              cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Releasing {0} Nodes rows. ", oNodes.Length), True, True)
             End If
             For Each oNodesRow As DBTables.NodesRow In oNodes
               cSyncDBAccess.Tables.Nodes.Rows.Remove(oNodesRow)
@@ -160,12 +160,12 @@ Partial Friend Class NodeItem
         'Force garbage collection.
         Globals.GarbageCollect()
 
-        SPIMsgManager4.cSPI.SPI_RoutinePop(iMsg)
+        MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iMsg)
       End If
 
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
-      SPIMsgManager4.cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical, False)
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical, False)
     End Try
 
   End Sub
@@ -182,7 +182,7 @@ Partial Friend Class NodeItem
   Protected Function ReleaseHistoryRecords() As Boolean
     Dim iMsg As Integer
     Try
-      iMsg = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ReleaseHistoryRecords", SPIMsgManager4.MsgTypes.Routine_Entry_Only)
+      iMsg = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReleaseHistoryRecords", MELRADEXMsgManager4.MsgTypes.Routine_Entry_Only)
 
       'Only release History records once the sync has been refreshed.
       cSyncCommon.LockTables.WaitOne()
@@ -216,10 +216,10 @@ Partial Friend Class NodeItem
       End If
 
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      SPIMsgManager4.cSPI.SPI_RoutinePop(iMsg)
+      MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iMsg)
       cSyncCommon.LockTables.ReleaseMutex()
     End Try
 
@@ -235,17 +235,17 @@ Partial Friend Class NodeItem
 
     Dim iMsg As Integer
     Try
-      iMsg = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".ReleaseNonFolderRecords", SPIMsgManager4.MsgTypes.Routine_Entry_Only)
+      iMsg = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReleaseNonFolderRecords", MELRADEXMsgManager4.MsgTypes.Routine_Entry_Only)
 
       If m_NodesRow Is Nothing Then
       Else
         SaveHistoryTables(False, False, 0)
       End If
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      SPIMsgManager4.cSPI.SPI_RoutinePop(iMsg)
+      MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iMsg)
     End Try
 
   End Sub
@@ -324,7 +324,7 @@ Partial Friend Class NodeItem
   Public Sub New(ByVal Job As JobItem, ByVal ParentNode As NodeItem, ByVal NodeName As String, Optional ByVal NodesRow As DBTables.NodesRow = Nothing) 'filename with no trailing backslash
     Dim iMsg As Integer
     Try
-      iMsg = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".New", SPIMsgManager4.MsgTypes.Routine_Entry_Only)
+      iMsg = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New", MELRADEXMsgManager4.MsgTypes.Routine_Entry_Only)
       cSyncCommon.LockTables.WaitOne()
 
       m_Relation = Job
@@ -348,14 +348,14 @@ Partial Friend Class NodeItem
         m_NodeItemId = m_Relation.RelIndex.ToString & "|" & m_FullSubFolder.ToUpperInvariant()
       End If
       ModuleName = "SPINodeItem[" & Me.NodeItemId & "]"
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("New NodeItemId=" & Me.NodeItemId, True, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("New NodeItemId=" & Me.NodeItemId, True, True)
 
       'Duplicate nodes will refer to the original node by FullSubFolder name.
       SyncLock s_LockNodes
         ' When a second node is created with the same id, the registry entry is replaced by the
         ' newer node.
         If s_Nodes.ContainsKey(NodeItemId) Then
-          If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Changing s_Nodes reference, formerly for NodeItemId={0}", CStr(s_Nodes(NodeItemId).NodeItemId)), True, True)
+          If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Changing s_Nodes reference, formerly for NodeItemId={0}", CStr(s_Nodes(NodeItemId).NodeItemId)), True, True)
           s_Nodes(NodeItemId) = Me
         Else
           s_Nodes.Add(NodeItemId, Me)
@@ -385,7 +385,7 @@ Partial Friend Class NodeItem
           SyncLock s_LockNodes
             s_NodesByNodeId.Add((CLng(m_Relation.Id) << 32) + m_NodeId, Me)
           End SyncLock
-          cSPI.cSPILog.InsertMsg("NodeId=" & CStr(m_NodeId) & " assigned to folder node from passed NodesRow record. ", True, True)
+          cMELRADEX.cMELRADEXLog.InsertMsg("NodeId=" & CStr(m_NodeId) & " assigned to folder node from passed NodesRow record. ", True, True)
 
           NextArchiveThin = .NextArchiveThin
 
@@ -421,7 +421,7 @@ Partial Friend Class NodeItem
             m_NodesRow = oNodesRow.Item(0)
             If oNodesRow.Count > 1 Then
               For iPtr As Integer = 1 To oNodesRow.Count - 1
-                cSPI.cSPILog.InsertMsg(String.Format("Removing duplicate Nodes record for NodeId={0}, ParentNodeId={1}, NodeName={2}", oNodesRow(iPtr).NodeId, oNodesRow(iPtr).ParentNodeId, m_NodeName), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing duplicate Nodes record for NodeId={0}, ParentNodeId={1}, NodeName={2}", oNodesRow(iPtr).NodeId, oNodesRow(iPtr).ParentNodeId, m_NodeName), True, True)
                 oNodesRow(iPtr).Delete()
               Next
               cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
@@ -436,7 +436,7 @@ Partial Friend Class NodeItem
               SyncLock s_LockNodes
                 s_NodesByNodeId.Add((CLng(m_Relation.Id) << 32) + m_NodeId, Me)
               End SyncLock
-              cSPI.cSPILog.InsertMsg("NodeId=" & CStr(m_NodeId) & " assigned to folder node from Nodes table. ", True, True)
+              cMELRADEX.cMELRADEXLog.InsertMsg("NodeId=" & CStr(m_NodeId) & " assigned to folder node from Nodes table. ", True, True)
 
               NextArchiveThin = .NextArchiveThin
 
@@ -444,7 +444,7 @@ Partial Friend Class NodeItem
             End With
           End If
         Catch ex As Exception
-          SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+          MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
           Throw
         Finally
           s_LockNodesTable.ReleaseMutex()
@@ -457,7 +457,7 @@ Partial Friend Class NodeItem
       Globals.AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
       Globals.cSyncWatch.CancelJob(SyncCommonLib.SyncCommon.SyncStsTypes.Failed)
     Finally
-      SPIMsgManager4.cSPI.SPI_RoutinePop(iMsg)
+      MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iMsg)
       cSyncCommon.LockTables.ReleaseMutex()
     End Try
 
@@ -470,7 +470,7 @@ Partial Friend Class NodeItem
   Friend Sub UpdateCacheForFile(ByVal IdxRoot As Integer, ByVal FileActionsRow As DBTables.FileActionsRow, ByVal FileHistoryRow As DBTables.FileHistoryRow)
     Dim iMsg As Integer
     Try
-      iMsg = SPIMsgManager4.cSPI.SPI_RoutinePush(ModuleName & ".UpdateCacheForFile", SPIMsgManager4.MsgTypes.Routine_Entry_Only)
+      iMsg = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".UpdateCacheForFile", MELRADEXMsgManager4.MsgTypes.Routine_Entry_Only)
 
       If m_FileList Is Nothing Then
         Return
@@ -491,16 +491,16 @@ Partial Friend Class NodeItem
         With oCacheEntry
           .FileActionsRow = FileActionsRow
           .FileHistoryRow = FileHistoryRow
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(String.Format("Updated cache entry to reference history for Key={0}", sKey.ToString()), True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Updated cache entry to reference history for Key={0}", sKey.ToString()), True, True)
           End If
         End With
       End If
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      SPIMsgManager4.cSPI.SPI_RoutinePop(iMsg)
+      MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iMsg)
     End Try
   End Sub
 
@@ -514,7 +514,7 @@ Partial Friend Class NodeItem
     Catch ex As Exception
       'Probably would be better to take the item out of service
       'and release all handles with their try finally calls.
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
       If ReadFolderReq.Root.ReadFolderException Is Nothing Then
         ReadFolderReq.Root.ReadFolderException = ex
       End If
@@ -546,7 +546,7 @@ Partial Friend Class NodeItem
     Catch ex As Exception
       'Probably would be better to take the item out of service
       'and release all handles with their try finally calls.
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
       If ReadFolderReq.Root.ReadFolderException Is Nothing Then
         ReadFolderReq.Root.ReadFolderException = ex
       End If
@@ -639,19 +639,19 @@ Partial Friend Class NodeItem
     Static OrphanedWaitHandles As New List(Of System.Threading.WaitHandle)
     Dim iMsg As Integer
     Try
-      iMsg = cSPI.SPI_RoutinePush("NodeItem.OrphanWaitHandle", SPIMsgManager4.MsgTypes.Routine_Entry_Only)
+      iMsg = cMELRADEX.MELRADEX_RoutinePush("NodeItem.OrphanWaitHandle", MELRADEXMsgManager4.MsgTypes.Routine_Entry_Only)
       SyncLock OrphanedWaitHandles
         'Place the orphaned wait handle in a list that we never watch so that they'll never be signaled and we can call Dispose.
         OrphanedWaitHandles.Add(WaitHandle)
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg(String.Format("Saving un-signaled event as an orphan. OrphanedWaitHandles.Count={0:n0}", OrphanedWaitHandles.Count), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Saving un-signaled event as an orphan. OrphanedWaitHandles.Count={0:n0}", OrphanedWaitHandles.Count), True, True)
         End If
       End SyncLock
     Catch ex As Exception
-      SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+      MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPI_RoutinePop(iMsg)
+      cMELRADEX.MELRADEX_RoutinePop(iMsg)
     End Try
   End Sub
 

@@ -1,8 +1,8 @@
 Imports System.Text
 Imports System.Threading
-Imports SPIDBLib4
-Imports SPILicenseLib4
-Imports SPIEnumLib
+Imports MELRADEXDBLib4
+Imports MELRADEXLicenseLib4
+Imports MELRADEXEnumLib
 Imports DorleTra
 Imports ZendaTec
 Imports SyncDBLib.DBTables
@@ -21,7 +21,7 @@ Partial Class NodeItem : Implements IDisposable
         Dim Hdl As Integer
 
         Try
-            Hdl = cSPI.SPI_RoutinePush("NodeItem.DeleteCompletedPreviewScans", -2)
+            Hdl = cMELRADEX.MELRADEX_RoutinePush("NodeItem.DeleteCompletedPreviewScans", -2)
 
             s_LockNodesTable.WaitOne()
 
@@ -38,10 +38,10 @@ Partial Class NodeItem : Implements IDisposable
             cProgress.UpdateQueuedFolderScans(NumPendingScans)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(Hdl)
+            cMELRADEX.MELRADEX_RoutinePop(Hdl)
             s_LockNodesTable.ReleaseMutex()
         End Try
     End Sub
@@ -51,7 +51,7 @@ Partial Class NodeItem : Implements IDisposable
     Friend Sub ScanRootFolder(ScanReason As FileTaskRequest.RequestFlags)
         Dim Hdl As Integer
         Try
-            Hdl = cSPI.SPI_RoutinePush(ModuleName & ".ScanRootFolder", -2)
+            Hdl = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ScanRootFolder", -2)
             s_LockNodesTable.WaitOne()
 
             Try
@@ -87,11 +87,11 @@ Partial Class NodeItem : Implements IDisposable
             cAdoNet.CommitTransaction(False)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             cAdoNet.RollbackTransaction(False)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(Hdl)
+            cMELRADEX.MELRADEX_RoutinePop(Hdl)
             s_LockNodesTable.ReleaseMutex()
         End Try
     End Sub
@@ -104,13 +104,13 @@ Partial Class NodeItem : Implements IDisposable
         Dim Result As Integer = 0
         Dim TotalDeletedRows As Integer = 0
         Try
-            Hdl = cSPI.SPI_RoutinePush("NodeItem.DeleteObsoleteNodes", -2)
+            Hdl = cMELRADEX.MELRADEX_RoutinePush("NodeItem.DeleteObsoleteNodes", -2)
             ' Lock order is LockTables then s_LockNodesTable, matching
             ' DeleteNodeIdsForDeletedFolders. The releases run in reverse order.
             cSyncCommon.LockTables.WaitOne()
             s_LockNodesTable.WaitOne()
 
-            cProgress.StartInitTask(SPI_Msg(6134), False, True)
+            cProgress.StartInitTask(MELRADEX_Msg(6134), False, True)
             'Clear out node records no longer needed based on NextBackupThin  & LastSFileDetect date/times
             PurgeObsoleteNodes(True)
 
@@ -204,8 +204,8 @@ Partial Class NodeItem : Implements IDisposable
                 NodeIdsTable.Dispose()
                 NodeIdsTable = Nothing
             End If
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0} total records deleted. ", TotalDeletedRows), True, True)
-            cSPI.SPI_RoutinePop(Hdl)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} total records deleted. ", TotalDeletedRows), True, True)
+            cMELRADEX.MELRADEX_RoutinePop(Hdl)
             s_LockNodesTable.ReleaseMutex()
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
@@ -220,11 +220,11 @@ Partial Class NodeItem : Implements IDisposable
     Friend Shared Sub DeleteNodeIdsForDeletedFolders()
         Dim Hdl As Integer
         Try
-            Hdl = cSPI.SPI_RoutinePush("NodeItem.DeleteNodeIdsForDeletedFolders", -2)
+            Hdl = cMELRADEX.MELRADEX_RoutinePush("NodeItem.DeleteNodeIdsForDeletedFolders", -2)
 
             cSyncCommon.LockTables.WaitOne()
             s_LockNodesTable.WaitOne()
-            cProgress.StartInitTask(SPI_Msg(6134), False, True)
+            cProgress.StartInitTask(MELRADEX_Msg(6134), False, True)
 
             PurgeObsoleteNodes(True)
 
@@ -263,9 +263,9 @@ Partial Class NodeItem : Implements IDisposable
                 DeleteNodesRecByBatch(ParentId, NodeIdsToDelete, MaxRunTime)
             End If
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(Hdl)
+            cMELRADEX.MELRADEX_RoutinePop(Hdl)
             s_LockNodesTable.ReleaseMutex()
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
@@ -330,8 +330,8 @@ Partial Class NodeItem : Implements IDisposable
                 ' Each parent is looked up once. Entries are skipped when they are roots (0), when
                 ' their parent is already kept, or when their parent is known to be removed.
                 If NodeIdToKeep.Value <> 0 AndAlso NodeIdsToKeep.ContainsKey(NodeIdToKeep.Value) = False AndAlso RemovedNodeIds.Contains(NodeIdToKeep.Value) = False Then
-                    If cSPI.cSPILog.LogIsActive = True Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Searching for ParentNodeId={0} for NodeId={1}", NodeIdToKeep.Value, NodeIdToKeep.Key), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Searching for ParentNodeId={0} for NodeId={1}", NodeIdToKeep.Value, NodeIdToKeep.Key), True, True)
                     End If
                     'See if parent nodeid was already deleted
                     Dim NewParent As New DataTable
@@ -343,15 +343,15 @@ Partial Class NodeItem : Implements IDisposable
                     If NewParent IsNot Nothing AndAlso NewParent.Rows.Count > 0 AndAlso RemovedNodeIds.Contains(CInt(NewParent(0)("ParentNodeId"))) = False Then
                         Dim nid As Integer = CInt(NewParent(0)("NodeId"))
                         Dim pnid As Integer = CInt(NewParent(0)("ParentNodeId"))
-                        If cSPI.cSPILog.LogIsActive = True Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Saving NodeId={0}, ParentNodeId={1} into NodeIdsToKeep", nid, pnid), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Saving NodeId={0}, ParentNodeId={1} into NodeIdsToKeep", nid, pnid), True, True)
                         End If
                         NodeIdsToKeep.Add(nid, pnid)
                     Else
                         'Cannot add parent NodeId since it was already deleted.
                         'Also cannot keep any other NodeId that declared the deleted ParentNodeId as one of its original ParentNodeId
-                        If cSPI.cSPILog.LogIsActive = True Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Removing NodeId={0} from NodeIdsToKeep since ParentNodeId={1} does Not exist.", NodeIdToKeep.Key, NodeIdToKeep.Value), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing NodeId={0} from NodeIdsToKeep since ParentNodeId={1} does Not exist.", NodeIdToKeep.Key, NodeIdToKeep.Value), True, True)
                         End If
                         If RemovedNodeIds.Contains(NodeIdToKeep.Key) = False Then RemovedNodeIds.Add(NodeIdToKeep.Key)
                         NodeIdsToKeep.Remove(NodeIdToKeep.Key)
@@ -369,8 +369,8 @@ Partial Class NodeItem : Implements IDisposable
 
                         'Also remove later child noid that declared the deleted ParentNodeId as one of its original ParentNodeId
                         For Each NodeIdToRemove As Integer In RemovedNodeIds
-                            If cSPI.cSPILog.LogIsActive = True Then
-                                cSPI.cSPILog.InsertMsg(String.Format("Removing NodeId={0} from NodeIdsToKeep since ParentNodeId={1} does Not exist.", NodeIdToRemove, NodeIdToKeep.Value), True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing NodeId={0} from NodeIdsToKeep since ParentNodeId={1} does Not exist.", NodeIdToRemove, NodeIdToKeep.Value), True, True)
                             End If
                             If NodeIdsToKeep.ContainsKey(NodeIdToRemove) Then NodeIdsToKeep.Remove(NodeIdToRemove)
                         Next
@@ -388,7 +388,7 @@ Partial Class NodeItem : Implements IDisposable
         If NodeIdsToProcess.Count = 0 Then Return 0
         Dim TotalDeleted As Integer = 0
         Dim CommitCount As Integer = 0
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("DeleteNodesRecByBatch: {0:n0} NodeIdsToProcess", NodeIdsToProcess.Count), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DeleteNodesRecByBatch: {0:n0} NodeIdsToProcess", NodeIdsToProcess.Count), True, True)
         Dim NodeIds As New StringBuilder(2048)
 
         While NodeIdsToProcess.Count > 0

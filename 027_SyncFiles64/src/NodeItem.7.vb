@@ -1,6 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Text
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports SyncDBLib.DBTables
 Imports ZendaTec
 Imports ZendaTec.ActionPath
@@ -9,11 +9,11 @@ Imports SyncCommonLib.SyncCommon
 Imports ZendaTec.RootPathItem
 Imports System.Security.Permissions
 Imports System.Threading
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
-Imports SPIEnumLib.WinAPIs
-Imports SPIEnumLib
+Imports MELRADEXEnumLib.WinAPIs
+Imports MELRADEXEnumLib
 
 Partial Friend Class NodeItem
   Implements IDisposable
@@ -155,7 +155,7 @@ Partial Friend Class NodeItem
 
   Private Shared Sub TraceChangeToScan(ByVal Key As Long, ByVal WhenToProcess As Date, ByVal Msg As String)
     ' Traces additions or changes to the scan table
-    If cSPI.cSPILog.LogIsActive Then
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then
       Dim RelIndex As Int32 = CInt(Key >> 32)
       ' Keys are (RelationId << 32) + NodeId, so the high half gives the relation and the low 31
       ' bits give the node; NodeId 17 in relation 3 is key 12884901905, which splits back to 3 and
@@ -166,16 +166,16 @@ Partial Friend Class NodeItem
         ' 1/1/1900 is passed when there is no scan time to show, and the time is then left out of
         ' the message.
         If WhenToProcess = #1/1/1900# Then
-          cSPI.cSPILog.InsertMsg(String.Format("Scan for {0}{1}, ", Node.FullSubFolder, If((Node.m_NodesRow.Flags And Nodes_Flags.ScanSubfolders) <> 0, "*", "")) & Msg, True, True)
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Scan for {0}{1}, ", Node.FullSubFolder, If((Node.m_NodesRow.Flags And Nodes_Flags.ScanSubfolders) <> 0, "*", "")) & Msg, True, True)
         Else
-          cSPI.cSPILog.InsertMsg(String.Format("Scan for {0}{1}, WhenToProcess={2}, ", Node.FullSubFolder, If((Node.m_NodesRow.Flags And Nodes_Flags.ScanSubfolders) <> 0, "*", ""), WhenToProcess) & Msg, True, True)
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Scan for {0}{1}, WhenToProcess={2}, ", Node.FullSubFolder, If((Node.m_NodesRow.Flags And Nodes_Flags.ScanSubfolders) <> 0, "*", ""), WhenToProcess) & Msg, True, True)
         End If
       End If
     End If
   End Sub
   Private Shared Sub TraceNodesToScan()
     ' This little routine traces all in progress scans.
-    If cSPI.cSPILog.LogIsActive Then
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then
       ' The counts are read before the lock is taken, so they are only a quick check for whether
       ' there is anything to trace.
       If Not (s_NodesToScan.Count = 0 AndAlso s_NodesReturnedForScan.Count = 0) Then
@@ -209,7 +209,7 @@ Partial Friend Class NodeItem
           End If
         End SyncLock
         ' Must trace outside synclock for the tracing DB not to cause a deadlock
-        cSPI.cSPILog.InsertMsg(sb.ToString, True, True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(sb.ToString, True, True)
       End If
     End If
   End Sub
@@ -228,7 +228,7 @@ Partial Friend Class NodeItem
     Dim AddedCount As Integer
 
     Try
-      ThisRtn = cSPI.SPI_RoutinePush(ModuleName & ".AddMissingFolders", -2)
+      ThisRtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".AddMissingFolders", -2)
       m_FileListLock.WaitOne()
       ' The list is created when the scan left none, so history-only folders can still be added.
       If m_FileList Is Nothing Then
@@ -297,14 +297,14 @@ Partial Friend Class NodeItem
       Next
 
       ' The count is logged only when at least one folder was added.
-      If AddedCount > 0 AndAlso cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg(String.Format("{0:n0} added so history can be removed. ", AddedCount), True, True)
+      If AddedCount > 0 AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} added so history can be removed. ", AddedCount), True, True)
       End If
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPI_RoutinePop(ThisRtn)
+      cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
       m_FileListLock.ReleaseMutex()
     End Try
 
@@ -317,7 +317,7 @@ Partial Friend Class NodeItem
 
     Dim ThisRtn As Integer
     Try
-      ThisRtn = cSPI.SPI_RoutinePush("NodeItem.DeleteFolderIfMissing", -2)
+      ThisRtn = cMELRADEX.MELRADEX_RoutinePush("NodeItem.DeleteFolderIfMissing", -2)
 
       '
       ' Remove any actions that might be pending for this item.
@@ -337,10 +337,10 @@ Partial Friend Class NodeItem
       IsCompleted = True
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPI_RoutinePop(ThisRtn)
+      cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
     End Try
 
     Return IsCompleted
@@ -361,7 +361,7 @@ Partial Friend Class NodeItem
       ' OK to trigger preview scanning.
 
       Try
-        ThisRtn = cSPI.SPI_RoutinePush("NodeItem.ScanNodesForRecoveredRoot", -2)
+        ThisRtn = cMELRADEX.MELRADEX_RoutinePush("NodeItem.ScanNodesForRecoveredRoot", -2)
 
 
         ' The nodes table mutex is taken before s_LockNodes. Keep that order in other code that
@@ -415,10 +415,10 @@ Partial Friend Class NodeItem
         End If
 
       Catch ex As Exception
-        SPI_AssertErrAttach(ex, "", "")
+        MELRADEX_AssertErrAttach(ex, "", "")
         Throw
       Finally
-        cSPI.SPI_RoutinePop(ThisRtn)
+        cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         s_LockNodesTable.ReleaseMutex()
       End Try
 
@@ -464,8 +464,8 @@ Partial Friend Class NodeItem
         ' The scan and subfolder flags have been set appropriately.
         Node.NodesRow.NextArchiveThin = Node.NextArchiveThin ' update the next scan time, which may have been modified.
         Node.NodesRow.Flags = CInt(NewFlags)
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg(String.Format("NodeId={0}, NodeItemId={1} marked as a satisfied scan completion", Node(False, True), Node.NodeItemId), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NodeId={0}, NodeItemId={1} marked as a satisfied scan completion", Node(False, True), Node.NodeItemId), True, True)
         End If
         cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
       End If

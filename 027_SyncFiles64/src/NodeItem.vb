@@ -1,12 +1,12 @@
-Imports SPIEnumLib.TypeEnums
-Imports SPIEnumLib.SPIEnums
-Imports DorleTra.SPICommon
+Imports MELRADEXEnumLib.TypeEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports DorleTra.MELRADEXCommon
 Imports ZendaTec
 Imports ZendaTec.FileIOProcedures
 Imports ZendaTec.FileIOSharedModule
 Imports ZendaTec.FileTaskRequest
 
-Imports SPIMsgManager4.SPIMsgs
+Imports MELRADEXMsgManager4.MELRADEXMsgs
 Imports SyncCommonLib.SyncCommon.SyncRunModes
 Imports SyncObjSecurityLib
 Imports System.Collections.Concurrent
@@ -220,8 +220,8 @@ Partial Friend Class NodeItem
         Dim NodeItemKeyPrefix As String
         SyncLock Globals.g_LockCommandQueue
             ' While a single-folder delete trigger is being handled, every caller is told to wait.
-            If g_TriggerRequest IsNot Nothing AndAlso g_TriggerRequest.IsFolder AndAlso g_TriggerRequest.ChangeEvent = SPIEnumLib.SPIEnums.MonitorChangeEvents.RcdDeleted Then
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("AnyScanPending: Must wait to un-nest single folder delete event. ", True, True)
+            If g_TriggerRequest IsNot Nothing AndAlso g_TriggerRequest.IsFolder AndAlso g_TriggerRequest.ChangeEvent = MELRADEXEnumLib.MELRADEXEnums.MonitorChangeEvents.RcdDeleted Then
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("AnyScanPending: Must wait to un-nest single folder delete event. ", True, True)
                 Return True
             End If
         End SyncLock
@@ -311,14 +311,14 @@ Partial Friend Class NodeItem
         ' In Preview mode nothing is queued from the database.
         If Globals.SyncRunMode <> SyncCommonLib.SyncCommon.SyncRunModes.Preview Then
             Try
-                RoutineId = SPIMsgManager4.cSPI.SPI_RoutinePush("NodeItem.ScansQueueFromDatabase", -SPIMsgs.AssertPresent)
+                RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("NodeItem.ScansQueueFromDatabase", -MELRADEXMsgs.AssertPresent)
                 ' The mutex is held for the whole load and is released in Finally, also on the
                 ' early returns below.
                 s_LockNodesTable.WaitOne()
 
-                Globals.cProgress.StartInitTask(SPIMsgManager4.SPI_Msg(6138), False, False)
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg($"SelectRelId={SelectRelId}, ForThinning={ForThinning}", True, True)
+                Globals.cProgress.StartInitTask(MELRADEXMsgManager4.MELRADEX_Msg(6138), False, False)
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"SelectRelId={SelectRelId}, ForThinning={ForThinning}", True, True)
                 End If
                 If SelectRelId <> 0 Then
                     ' A thinning load for a relation without archive roots returns before any
@@ -414,8 +414,8 @@ Partial Friend Class NodeItem
                             ' carries on.
                             Dim oNodeItem As NodeItem = LoadNodeFromNodeId(iRelId, row.NodeId, row)
                             If oNodeItem Is Nothing Then
-                                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                                    SPIMsgManager4.cSPI.cSPILog.InsertMsg($"ParentNodeId={row.ParentNodeId} for NodeId={row.NodeId} as not found in the database.", True, True)
+                                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"ParentNodeId={row.ParentNodeId} for NodeId={row.NodeId} as not found in the database.", True, True)
                                 End If
                             Else
                                 ' Cancelling stops the load at once. Scans already queued stay in
@@ -429,7 +429,7 @@ Partial Friend Class NodeItem
                                 ' Progress text is refreshed on every 100th queued node, not on
                                 ' each one.
                                 If s_NodesToScan.Count > 0 AndAlso s_NodesToScan.Count Mod 100 = 0 Then
-                                    Globals.cProgress.StartInitTask(String.Format(SPIMsgManager4.SPI_Msg(6139), s_NodesToScan.Count), False, False)
+                                    Globals.cProgress.StartInitTask(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(6139), s_NodesToScan.Count), False, False)
                                 End If
                             End If
                         Next
@@ -438,11 +438,11 @@ Partial Friend Class NodeItem
                 TraceNodesToScan()
 
             Catch ex As Exception
-                SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
                 Throw
 
             Finally
-                SPIMsgManager4.cSPI.SPI_RoutinePop(RoutineId)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                 s_LockNodesTable.ReleaseMutex()
             End Try
         End If
@@ -451,8 +451,8 @@ Partial Friend Class NodeItem
 
     Friend Shared Sub ClearFoldersToScan()
         SyncLock s_LockNodes
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg($"ClearFoldersToScan removed {s_NodesToScan.Count:n0} NodesToScan, {s_NodesReturnedForScan.Count:n0} NodesReturnedForScan", True, True)
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"ClearFoldersToScan removed {s_NodesToScan.Count:n0} NodesToScan, {s_NodesReturnedForScan.Count:n0} NodesReturnedForScan", True, True)
                 TraceNodesToScan()
             End If
             ' Both the waiting queue and the returned set are emptied, which includes any scan
@@ -466,8 +466,8 @@ Partial Friend Class NodeItem
             ' The returned set is expected to be empty here. Leftovers are logged before they are
             ' cleared.
             If s_NodesReturnedForScan.Count > 0 Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg($"Found s_NodesReturnedForScan.Count={s_NodesReturnedForScan.Count:n0} when we expected zero. ", True, True)
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"Found s_NodesReturnedForScan.Count={s_NodesReturnedForScan.Count:n0} when we expected zero. ", True, True)
                     TraceNodesToScan()
                 End If
                 s_NodesReturnedForScan.Clear()
@@ -504,8 +504,8 @@ Partial Friend Class NodeItem
             RemoveNodeToScan(ScanKey)
             oNode = LoadNodeFromNodeId(RelationId, NodeId, Nothing)
             If oNode Is Nothing Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg($"NodeId={NodeId} for RelationId={RelationId} was not found in the database. Scan request ignored. ", True, True)
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"NodeId={NodeId} for RelationId={RelationId} was not found in the database. Scan request ignored. ", True, True)
                 End If
             Else
                 SyncLock s_LockNodes
@@ -524,13 +524,13 @@ Partial Friend Class NodeItem
                                                                   0, New ZendaTec.FRN With {.FRN1 = 0L, .FRN2 = 0L}, 0L, Guid.NewGuid,
                                                                   False, 0, oNode.m_ScanReason)
 
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg($"Adding folder scan for RelationId={oNode.m_Relation.Id}, Path={ftq.Subfolder & ftq.PrimaryFileName}, s_NodesToScan.Count={s_NodesToScan.Count:n0}, s_NodesReturnedForScan.Count={s_NodesReturnedForScan.Count:n0}", True, True)
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"Adding folder scan for RelationId={oNode.m_Relation.Id}, Path={ftq.Subfolder & ftq.PrimaryFileName}, s_NodesToScan.Count={s_NodesToScan.Count:n0}, s_NodesReturnedForScan.Count={s_NodesReturnedForScan.Count:n0}", True, True)
                 End If
                 ' A duplicate already in the work queue is not added again, but the scan stays in
                 ' the returned set.
                 If Not Globals.cQueueMgr.QueueJrnlWork(ftq, False, False) Then
-                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg($"Ignoring duplicate entry for RelationId={oNode.m_Relation.Id}, Subfolder={oNode.FullSubFolder}", True, True)
+                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg($"Ignoring duplicate entry for RelationId={oNode.m_Relation.Id}, Subfolder={oNode.FullSubFolder}", True, True)
                     ftq = Nothing
                 End If
                 ' The work queue hands out its own next item, which need not be the scan just

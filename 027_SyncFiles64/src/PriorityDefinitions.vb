@@ -53,7 +53,7 @@ Friend Class PriorityDefinitions
         Dim DefaultId As Integer
 
         Try
-            Routine = cSPI.SPI_RoutinePush(ModuleName & ".Initialize")
+            Routine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Initialize")
             ' The table mutex is held for the whole load. The Finally block releases it on every
             ' path, including failures.
             cSyncCommon.LockTables.WaitOne()
@@ -110,7 +110,7 @@ Friend Class PriorityDefinitions
             ' their type defaults of False and 0.
             With m_PriorityDefs(0)
                 .PriorityID = 0
-                .PriorityName = SPI_Msg(7)
+                .PriorityName = MELRADEX_Msg(7)
                 .MaxNetLoad = 100
                 .MaxSduSize = 0
                 .PeakBandwidth = 0
@@ -131,7 +131,7 @@ Friend Class PriorityDefinitions
             ' remain Nothing.
             AssertDebugNotify(Ex)
         Finally
-            cSPI.SPI_RoutinePop(Routine)
+            cMELRADEX.MELRADEX_RoutinePop(Routine)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 

@@ -1,11 +1,11 @@
 Imports ZendaTec
 Imports ZendaTec.StatusPackage
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports DorleTra
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports ValriRiaLib
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports SyncCommonLib
 
 'Status tracking for a Sure Sync Run
@@ -18,7 +18,7 @@ Friend Class Progress
 
     Private Const ModuleName As String = "Progress"
     Public WaitingForPreview As Boolean
-    Public TimerPreview As SPITimer
+    Public TimerPreview As MELRADEXTimer
     Friend NeedRetryCounts As Boolean = True
 
 
@@ -48,13 +48,13 @@ Friend Class Progress
             If value = _BackupRootScanMessage Then Return
             _BackupRootScanMessage = value
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Msgs
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("BackupRootScanMessage: " & BackupRootScanMessage, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("BackupRootScanMessage: " & BackupRootScanMessage, True, True)
         End Set
     End Property
     Dim _BackupRootScanMessage As String = ""
     Private m_CurrentStatus As New PublisherInfo
     Private m_SchedulerServers As New List(Of SchedulerServer)
-    Private m_TimerStatus As SPITimer       'Time used to report status periodically
+    Private m_TimerStatus As MELRADEXTimer       'Time used to report status periodically
     Private m_LockStatus As New Object      'ObjectLock used as Lock point for any change to any status variable
     Private m_CurStep As Integer            'Current Pass Number
     Private m_FolderItemsLoaded As Integer  'Number of Folder Items Loaded From the File System  'N.B. It is assumed that the Folder Items loaded for the internal MirrorFolders are not counted as they are not aded to the collection.
@@ -86,7 +86,7 @@ Friend Class Progress
             .JobDisplayId = ServiceSet.JobDisplayId
             .PublisherUserId = Environment.UserDomainName & "\" & Environment.UserName
             .PublisherMachine = MachineName.LocalMachine.ComputerName
-            .PublisherType = cSPI.SPIProgramId
+            .PublisherType = cMELRADEX.MELRADEXProgramId
             .JobStatus = New JobStatus
             With .JobStatus
                 .JobCompletedTime = s_DateZero
@@ -280,7 +280,7 @@ Friend Class Progress
             End If
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Msgs
         End SyncLock
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("StartInitTask: " & Msg, True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("StartInitTask: " & Msg, True, True)
         ' The immediate send happens after the lock is released, because SendStatus takes the
         ' same lock.
         If SendImmediately Then SendStatus()
@@ -290,7 +290,7 @@ Friend Class Progress
         SyncLock m_LockStatus
             m_CurrentStatus.JobStatus.JobName = JobName
             If SyncRunMode = SyncCommon.SyncRunModes.Preview Then
-                m_CurrentStatus.JobStatus.JobName &= SPI_Msg(MsgId.cMsgPreviewModeLabel)
+                m_CurrentStatus.JobStatus.JobName &= MELRADEX_Msg(MsgId.cMsgPreviewModeLabel)
             End If
             m_CurrentStatus.JobStatus.JobType = ObjType
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.JobInfo
@@ -300,7 +300,7 @@ Friend Class Progress
     Public Sub StartJob()
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.StartJob")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.StartJob")
             SyncLock m_LockStatus
                 With m_CurrentStatus
                     .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID())
@@ -320,7 +320,7 @@ Friend Class Progress
                         .JobDisplayId = ServiceSet.JobDisplayId
                         .JobName = JobSet.Name
                         If SyncRunMode = SyncCommon.SyncRunModes.Preview Then
-                            .JobName &= SPI_Msg(MsgId.cMsgPreviewModeLabel)
+                            .JobName &= MELRADEX_Msg(MsgId.cMsgPreviewModeLabel)
                         End If
                         .JobStartTime = Date.UtcNow
                         .JobStatus = JobObjectStatus.Running
@@ -339,7 +339,7 @@ Friend Class Progress
                         .Register1 = cAdoNet.Register1
                         .Register2 = cAdoNet.Register2
                         .SQLFailServer = cAdoNet.SQLFailoverPartner
-                        Dim cObjSec As New SyncObjSecurityLib.SyncObjSecurity(cSPI, cSyncCommon)
+                        Dim cObjSec As New SyncObjSecurityLib.SyncObjSecurity(cMELRADEX, cSyncCommon)
                         Dim RelationId As Integer
                         ' Permissions are looked up with a relation only for unscheduled runs.
                         If cSyncCommon.ScheduleId = 0 AndAlso JobSet.Count > 0 Then
@@ -357,10 +357,10 @@ Friend Class Progress
                 End With
             End SyncLock
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
@@ -397,20 +397,20 @@ Friend Class Progress
     Private Sub StartStatusTimer()
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.StartStatusTimer")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.StartStatusTimer")
             SyncLock m_LockStatus
                 If m_TimerStatus Is Nothing Then
                     ' The status timer fires every 1000 ms. Only one timer exists at a time.
-                    m_TimerStatus = New SPITimer(1000, SPITimer.TimerTypes.SyncProgressTimer)
+                    m_TimerStatus = New MELRADEXTimer(1000, MELRADEXTimer.TimerTypes.SyncProgressTimer)
                     m_TimerStatus.EventType = EnumTimers.SendStatus
                     m_TimerStatus.StartTimer()
                 End If
             End SyncLock
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
@@ -421,7 +421,7 @@ Friend Class Progress
     Private Sub StopStatusTimer()
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.StopStatusTimer")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.StopStatusTimer")
             SyncLock m_LockStatus
                 If m_TimerStatus IsNot Nothing Then
                     m_TimerStatus.StopTimer()
@@ -430,10 +430,10 @@ Friend Class Progress
                 End If
             End SyncLock
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
@@ -444,7 +444,7 @@ Friend Class Progress
     Public Sub StartStep(ByVal StepName As String, ByVal RelId As Integer, ByVal ClearStats As Boolean, Optional ByVal IncrementStep As Boolean = False)
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.StartStep " & StepName)
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.StartStep " & StepName)
             SyncLock m_LockStatus
                 'Initialize the Step data
                 If IncrementStep Then m_CurStep += 1
@@ -465,9 +465,9 @@ Friend Class Progress
                 ' A step-start audit event is logged only for relations with more than one
                 ' step.
                 If m_CurrentStatus.JobStatus.NumSteps > 1 AndAlso SyncObjType = SyncObjectTypes.Relation Then
-                    cSyncCommon.LogEvent(SPICommon.EventSeverity.Audit, _
-                                         SPICommon.EventCategory.StepStart, _
-                                         String.Format(SPI_Msg(MsgId.cMsgCompOfStep), StepName), _
+                    cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Audit, _
+                                         MELRADEXCommon.EventCategory.StepStart, _
+                                         String.Format(MELRADEX_Msg(MsgId.cMsgCompOfStep), StepName), _
                                          s_DateZero, _
                                          "", _
                                          False, _
@@ -490,7 +490,7 @@ Friend Class Progress
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
@@ -510,9 +510,9 @@ Friend Class Progress
                     ' else is a single-folder scan.
                     If .PrimaryFileName.EndsWith("*") Then
                         m_ScanningSingleFolder = False
-                        m_CurrentStatus.Messages = SPI_Msg(MsgId.cMsgScanningFolderTree)
+                        m_CurrentStatus.Messages = MELRADEX_Msg(MsgId.cMsgScanningFolderTree)
                     Else
-                        m_CurrentStatus.Messages = SPI_Msg(MsgId.cMsgScanningFolder)
+                        m_CurrentStatus.Messages = MELRADEX_Msg(MsgId.cMsgScanningFolder)
                     End If
                     m_CurrentStatus.Messages &= cSyncWatch.DisplayScanReason(TriggerRequest.Flags) & OfflinePathsMsg
                 Else
@@ -521,7 +521,7 @@ Friend Class Progress
             End With
             MsgStr = "StartFolder " & CurJobItem.SubDir & vbCrLf & m_CurrentStatus.Messages
         End SyncLock
-        cSPI.cSPILog.InsertMsg(MsgStr, , True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(MsgStr, , True)
     End Sub
 
     Public Sub IncrementItemsRead()
@@ -533,11 +533,11 @@ Friend Class Progress
             m_FolderItemsLoaded += 1
             If (m_FolderItemsLoaded Mod MsgBump) = 0 Then
                 If m_ScanningSingleFolder Then
-                    m_CurrentStatus.Messages = SPI_Msg(MsgId.cMsgScanningFolder)
+                    m_CurrentStatus.Messages = MELRADEX_Msg(MsgId.cMsgScanningFolder)
                 Else
-                    m_CurrentStatus.Messages = SPI_Msg(MsgId.cMsgScanningFolderTree)
+                    m_CurrentStatus.Messages = MELRADEX_Msg(MsgId.cMsgScanningFolderTree)
                 End If
-                m_CurrentStatus.Messages &= String.Format(SPI_Msg(MsgId.cMsgLoopStatus), m_FolderItemsLoaded) & OfflinePathsMsg
+                m_CurrentStatus.Messages &= String.Format(MELRADEX_Msg(MsgId.cMsgLoopStatus), m_FolderItemsLoaded) & OfflinePathsMsg
                 m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Msgs
             End If
         End SyncLock
@@ -548,26 +548,26 @@ Friend Class Progress
     ''' CancelReason is appended only when the job is cancelling.
     ''' </summary>
     Public Sub JobCompleted(ByVal NextExecution As Date, Optional ByVal CancelReason As String = "")
-        Dim StkLvl As Integer = cSPI.SPI_RoutinePush("Progress.JobCompleted")
+        Dim StkLvl As Integer = cMELRADEX.MELRADEX_RoutinePush("Progress.JobCompleted")
         SyncLock m_LockStatus
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.JobInfo Or PublisherInfo.StatusChangeFlags.Msgs
             m_CurrentStatus.JobStatus.JobCompletedTime = Date.UtcNow
             m_CurrentStatus.JobStatus.NextExecution = NextExecution
             'Report finish of Backup operation in the Messages
             If cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.CancelJob Then
-                m_CurrentStatus.Messages = String.Format(SPI_Msg(MsgId.cMsgEndJob), SyncObjTypeName)
+                m_CurrentStatus.Messages = String.Format(MELRADEX_Msg(MsgId.cMsgEndJob), SyncObjTypeName)
                 If Len(CancelReason) > 0 Then
                     m_CurrentStatus.Messages &= vbCrLf & CancelReason
                 End If
             Else
-                m_CurrentStatus.Messages = String.Format(SPI_Msg(MsgId.cMsgFinished), SyncObjTypeName)
+                m_CurrentStatus.Messages = String.Format(MELRADEX_Msg(MsgId.cMsgFinished), SyncObjTypeName)
             End If
             m_CurrentStatus.Messages &= OfflinePathsMsg
             m_CurrentStatus.SendImmediately = True
         End SyncLock
         ' The final send happens outside the lock, because SendStatus takes the same lock.
         SendStatus()
-        cSPI.SPI_RoutinePop(StkLvl)
+        cMELRADEX.MELRADEX_RoutinePop(StkLvl)
     End Sub
 
     Public Sub IncrementFolderAndSubScans()
@@ -618,7 +618,7 @@ Friend Class Progress
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.RelationStatistics
         End SyncLock
     End Sub
-    Public Sub IncrementErrors(ByVal Severity As SPICommon.EventSeverity)
+    Public Sub IncrementErrors(ByVal Severity As MELRADEXCommon.EventSeverity)
         SyncLock m_LockStatus
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
             ' Alert counts are copied from the alert message object on every call, whatever
@@ -628,7 +628,7 @@ Friend Class Progress
             ' Severities at or above Warning count as warnings. AssertError counts as an
             ' exception only when the first test did not already catch it. Other severities
             ' change only the alert counts.
-            If Severity >= SPICommon.EventSeverity.Warning Then
+            If Severity >= MELRADEXCommon.EventSeverity.Warning Then
                 With m_CurrentStatus.JobStatistics
                     .NumWarnings += 1
                 End With
@@ -636,7 +636,7 @@ Friend Class Progress
                     .NumWarnings += 1
                 End With
                 m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.RelationStatistics
-            ElseIf Severity = SPICommon.EventSeverity.AssertError Then
+            ElseIf Severity = MELRADEXCommon.EventSeverity.AssertError Then
                 With m_CurrentStatus.JobStatistics
                     .NumExceptions += 1
                 End With
@@ -801,25 +801,25 @@ Friend Class Progress
                 TimerPreview = Nothing
             End If
             If FromFinalize Then
-                cSPI.cSPILog.InsertMsg("Progress.Finalize called", True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Progress.Finalize called", True, True)
             Else
                 Dim StkLvl As Integer
-                StkLvl = cSPI.SPI_RoutinePush("Progress.Dispose")
-                cSPI.SPI_RoutinePop(StkLvl)
+                StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.Dispose")
+                cMELRADEX.MELRADEX_RoutinePop(StkLvl)
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical)
         End Try
     End Sub
 #End Region
 
 #Region "Timer Event Routines"
     'Handles the timer elapsed event which will result in sending a status update
-    Friend Sub StatusTimer_Elapsed(ByVal Timer As SPITimer)
+    Friend Sub StatusTimer_Elapsed(ByVal Timer As MELRADEXTimer)
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.StatusTimer_Elapsed")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.StatusTimer_Elapsed")
             ' Only SendStatus and PingPreview timer types act here. Other values are ignored.
             Select Case CType(Timer.EventType, EnumTimers)
                 Case EnumTimers.SendStatus
@@ -832,7 +832,7 @@ Friend Class Progress
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 #End Region
@@ -852,7 +852,7 @@ Friend Class Progress
 
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.SendStatus")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.SendStatus")
             ' The agent list is cloned before the mutex is taken, so the journal totals below
             ' are summed over a fixed list.
             Dim ServiceList As List(Of ComServiceItem) = ServiceSet.CloneAgentList
@@ -1115,19 +1115,19 @@ Friend Class Progress
                     If .StatusChanges = PublisherInfo.StatusChangeFlags.None Then Continue While
                     Static StatusServiceConnectFailTime As Date = s_DateZero
                     Try
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Cloning CurrentStatus for StatusNeeded={0}, for Destination={1}", _
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cloning CurrentStatus for StatusNeeded={0}, for Destination={1}", _
                                .StatusChanges.ToString, .ServiceItem.DisplayTraceName), True, True)
                         End If
                         Dim DestStatus As PublisherInfo = StatusInfo.Clone(.StatusChanges)
                         ' When the target is not the local service and the product category is
                         ' the one tested here, ObjectChange is removed and ReleaseStatistics
                         ' is set. The other category tested below only gets the Nolocks flag.
-                        If Not Object.ReferenceEquals(.ServiceItem, ServiceSet.LocalServiceItem) AndAlso cSPI.ProductCategory = SPICommon.ProductCategories.SureSyncStation Then
+                        If Not Object.ReferenceEquals(.ServiceItem, ServiceSet.LocalServiceItem) AndAlso cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSyncStation Then
                             DestStatus.Flags = DestStatus.Flags Or StatusPackage.StatusPkg_Flags.ReleaseStatistics
                             DestStatus.ObjectChange = Nothing
                             DestStatus.StatusChange = DestStatus.StatusChange And Not PublisherInfo.StatusChangeFlags.ObjectChange
-                        ElseIf cSPI.ProductCategory = SPICommon.ProductCategories.SureSyncCdp Then
+                        ElseIf cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSyncCdp Then
                             DestStatus.Flags = DestStatus.Flags Or StatusPackage.StatusPkg_Flags.Nolocks
                         End If
                         'Set the Locks updated if indecated
@@ -1164,22 +1164,22 @@ Friend Class Progress
                                 StatusServiceConnectFailTime = s_DateZero
                             End If
                         End While
-                    Catch spiex As DorleTra.SPIException
+                    Catch spiex As DorleTra.MELRADEXException
                         ' The failure clock is Static and shared by every subscriber. The
                         ' first failure starts it, and any successful publish at 1050 resets
                         ' it. Only a failure 60 or more seconds after the first, with no
                         ' success in between, cancels the job.
                         If StatusServiceConnectFailTime > s_DateZero Then
                             If (Date.UtcNow - StatusServiceConnectFailTime).TotalSeconds >= 60 Then
-                                cSPI.cSPILog.InsertMsg("Unable to send status for over 60 seconds. Canceling the job package. ", True, True)
-                                cSPI.cSPILog.DumpWrapTrace()
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Unable to send status for over 60 seconds. Canceling the job package. ", True, True)
+                                cMELRADEX.cMELRADEXLog.DumpWrapTrace()
                                 cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.CancelJob
                             End If
                         Else
                             StatusServiceConnectFailTime = Date.UtcNow
                         End If
-                        spiex.EventSeverity = SPICommon.EventSeverity.Information
-                        spiex.AddMessagePrefix(SPI_Msg(MsgId.cMsgExcSendingStatus))
+                        spiex.EventSeverity = MELRADEXCommon.EventSeverity.Information
+                        spiex.AddMessagePrefix(MELRADEX_Msg(MsgId.cMsgExcSendingStatus))
                         cSyncCommon.LogEvent(spiex, .ServiceItem.DisplayName)
 
                         'Force all status to be sent when service becomes available again
@@ -1189,17 +1189,17 @@ Friend Class Progress
                         ' above, applied to any other exception raised while publishing.
                         If StatusServiceConnectFailTime > s_DateZero Then
                             If (Date.UtcNow - StatusServiceConnectFailTime).TotalSeconds >= 60 Then
-                                cSPI.cSPILog.InsertMsg("Unable to send status for over 60 seconds. Canceling the job package. ", True, True)
-                                cSPI.cSPILog.DumpWrapTrace()
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Unable to send status for over 60 seconds. Canceling the job package. ", True, True)
+                                cMELRADEX.cMELRADEXLog.DumpWrapTrace()
                                 cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.CancelJob
                             End If
                         Else
                             StatusServiceConnectFailTime = Date.UtcNow
                         End If
-                        SPI_AssertErrAttach(ex)
-                        cSyncCommon.LogEvent(SPICommon.EventSeverity.Information, _
-                                             SPICommon.EventCategory.SystemError, _
-                                             SPI_Msg(MsgId.cMsgExcSendingStatus), _
+                        MELRADEX_AssertErrAttach(ex)
+                        cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Information, _
+                                             MELRADEXCommon.EventCategory.SystemError, _
+                                             MELRADEX_Msg(MsgId.cMsgExcSendingStatus), _
                                              s_DateZero, _
                                              "", _
                                              False, _
@@ -1211,9 +1211,9 @@ Friend Class Progress
                 End With
             End While
         Catch ex As Exception
-            SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
             LastSimplifyMutex.ReleaseMutex()
         End Try
     End Sub
@@ -1221,7 +1221,7 @@ Friend Class Progress
     Private Sub PingPreview()
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.PingPreview")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.PingPreview")
             ' The preview timer is stopped while the ping is outstanding. On failure the job
             ' is cancelled and the timer stays stopped; on success it is restarted.
             cProgress.TimerPreview.StopTimer()
@@ -1232,8 +1232,8 @@ Friend Class Progress
             PingRequest.RelationId = 0
             ServiceSet.LocalServiceItem.StatusSendCommand(PingRequest)
             If Not PingRequest.ExData Is Nothing Then
-                Dim spiex As DorleTra.SPIException = PingRequest.ExData.CreateSPIException(cSPI)
-                spiex.AddMessagePrefix(SPI_Msg(MsgId.cMsgExcPingingPreview))
+                Dim spiex As DorleTra.MELRADEXException = PingRequest.ExData.CreateMELRADEXException(cMELRADEX)
+                spiex.AddMessagePrefix(MELRADEX_Msg(MsgId.cMsgExcPingingPreview))
                 cSyncCommon.LogEvent(spiex, "", "", False, 0, 0, -1, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.Preview)
                 cSyncWatch.CancelJob(SyncCommon.SyncStsTypes.CancelJob)
             Else
@@ -1242,7 +1242,7 @@ Friend Class Progress
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, , MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
@@ -1302,7 +1302,7 @@ Friend Class Progress
             If cSyncWatch IsNot Nothing AndAlso Len(cSyncWatch.RelationIdList) <> 0 Then
                 Dim StkLvl As Integer
                 Try
-                    StkLvl = cSPI.SPI_RoutinePush("Progress.ComputeNumQueuedForRetry")
+                    StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.ComputeNumQueuedForRetry")
                     ' The table mutex is held across all queries here. The Finally releases
                     ' it, including on the early Exit Sub paths inside this Try.
                     cSyncCommon.LockTables.WaitOne()
@@ -1322,7 +1322,7 @@ Friend Class Progress
                         Dim LowestRunTime As Date
                         LowestRunTime = CDate(Cmd)
                         If LowestRunTime <> cSyncWatch.DBQueueLowDate Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("DBQueueLowDate updated from query from {0} to {1} (local times). ", cSyncWatch.DBQueueLowDate.ToLocalTime, LowestRunTime.ToLocalTime), True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DBQueueLowDate updated from query from {0} to {1} (local times). ", cSyncWatch.DBQueueLowDate.ToLocalTime, LowestRunTime.ToLocalTime), True, True)
                             cSyncWatch.DBQueueLowDate = LowestRunTime
                         End If
                     End If
@@ -1396,7 +1396,7 @@ Friend Class Progress
                         NumQueued = 0
                     End If
                     'Get the Number of File or Open Retries ( exclude EventType or Flags that indicate this is a SureSync desired attempt.)
-                    cAdoNet.ExecuteCmd(Sqlcmd & "and EventType <> " & CInt(SPICommon.EventCategory.QueuedFileCopyLocked) _
+                    cAdoNet.ExecuteCmd(Sqlcmd & "and EventType <> " & CInt(MELRADEXCommon.EventCategory.QueuedFileCopyLocked) _
                                        & " and Flags <> " & CInt(FileTaskRequest.RequestFlags.SSFileUpdate) & " ", , , , , Cmd, True)
                     If Cmd IsNot Nothing Then
                         JobSet.NumFileRetriesQueued = CInt(Cmd)
@@ -1409,7 +1409,7 @@ Friend Class Progress
                             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
                         End If
                     End SyncLock
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("NumFileRetriesQueued={0:n0}, NumQueuedMustProcess={1:n0}, TotalQueueItems={2:n0}", JobSet.NumFileRetriesQueued, JobSet.NumQueuedMustProcess, NumQueued), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumFileRetriesQueued={0:n0}, NumQueuedMustProcess={1:n0}, TotalQueueItems={2:n0}", JobSet.NumFileRetriesQueued, JobSet.NumQueuedMustProcess, NumQueued), True, True)
 
                     'We only need the first X# of the soonest entries to display which will be the ones that expired the soonest.
                     Dim UseTable As SyncDBLib.DBTables.QueueDataTable = Nothing
@@ -1426,10 +1426,10 @@ Friend Class Progress
                             UseTable.Constraints.Clear()
                             cAdoNet.FillDataTable(Sqlcmd, , , , , , , UseTable)
                         Catch ex As Exception
-                            SPI_AssertErrAttach(ex)
+                            MELRADEX_AssertErrAttach(ex)
                             ' A failed fill is logged with whatever rows were loaded. Those
                             ' rows are still used for the display below.
-                            cSPI.cSPILog.InsertMsg("QueryResult:" & SPIAdoNet.DisplayTableRows(UseTable, True), True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("QueryResult:" & MELRADEXAdoNet.DisplayTableRows(UseTable, True), True, True)
                         End Try
                     End If
 
@@ -1477,9 +1477,9 @@ Friend Class Progress
                                     ' so a row due in 90 seconds gets the scheduled-in text.
                                     ' Within 5 seconds, no time text is added.
                                     If RunTimeDiff.TotalHours > 24 Then
-                                        S.Append(SPI_Msg(MsgId.cMsgRetryNoScheduledTime))
+                                        S.Append(MELRADEX_Msg(MsgId.cMsgRetryNoScheduledTime))
                                     ElseIf RunTimeDiff.TotalSeconds > 5 Then
-                                        S.AppendFormat(SPI_Msg(MsgId.cMsgRetryScheduledInN), cSPI.SPI_TimeSpanDisplay(RunTimeDiff))
+                                        S.AppendFormat(MELRADEX_Msg(MsgId.cMsgRetryScheduledInN), cMELRADEX.MELRADEX_TimeSpanDisplay(RunTimeDiff))
                                     End If
                                     S.Append(DescribeRetry(QueueRow))
                                     RetryLines.Add(S.ToString)
@@ -1516,7 +1516,7 @@ Friend Class Progress
                 Catch ex As Exception
                     cSyncCommon.DebugNotify(ex, , MsgBoxStyle.Exclamation)
                 Finally
-                    cSPI.SPI_RoutinePop(StkLvl)
+                    cMELRADEX.MELRADEX_RoutinePop(StkLvl)
                     cSyncCommon.LockTables.ReleaseMutex()
                 End Try
             End If
@@ -1532,15 +1532,15 @@ Friend Class Progress
         With QueueRow
             If .OpenRetries > 0 Then
                 If .OpenRetries = 1 Then
-                    AddText.Append(SPI_Msg(MsgId.cMsgRetyIn1Open))
+                    AddText.Append(MELRADEX_Msg(MsgId.cMsgRetyIn1Open))
                 Else
-                    AddText.AppendFormat(SPI_Msg(MsgId.cMsgRetyInNOpen), .OpenRetries)
+                    AddText.AppendFormat(MELRADEX_Msg(MsgId.cMsgRetyInNOpen), .OpenRetries)
                 End If
             ElseIf .FileRetries > 0 Then
                 If .FileRetries = 1 Then
-                    AddText.Append(SPI_Msg(MsgId.cMsgRetyIn1File))
+                    AddText.Append(MELRADEX_Msg(MsgId.cMsgRetyIn1File))
                 Else
-                    AddText.AppendFormat(SPI_Msg(MsgId.cMsgRetyInNN), .FileRetries)
+                    AddText.AppendFormat(MELRADEX_Msg(MsgId.cMsgRetyInNN), .FileRetries)
                 End If
             End If
             If .EventType <> 0 OrElse (.Flags And &HFF0000) <> 0 Then
@@ -1549,34 +1549,34 @@ Friend Class Progress
                     Dim SubPath As String = .QItemSubPath & .QItemSubPath2 & .QItemSubPath3 & .QItemSubPath4
                     If SubPath.EndsWith("*") OrElse SubPath.EndsWith("\.") Then 'The item scan of a folder
                         'Add Scan type
-                        AddText.Append(SPI_Msg(MsgId.cMsgScanTypeIs))
+                        AddText.Append(MELRADEX_Msg(MsgId.cMsgScanTypeIs))
                         AddText.Append(cSyncWatch.DisplayScanReason(CType(.Flags, FileTaskRequest.RequestFlags)))
                     End If
                 Else
-                    Select Case CType(.EventType, SPICommon.EventCategory)
-                        Case SPICommon.EventCategory.RootPathLocked
-                            AddText.Append(SPI_Msg(MsgId.cMsgWaitingAccess))
-                        Case SPICommon.EventCategory.FailureToPerformLockAction
-                            AddText.Append(SPI_Msg(MsgId.cMsgRetyingRootAccess))
-                        Case SPICommon.EventCategory.FolderScanLost
-                            AddText.Append(SPI_Msg(MsgId.cMsgWaitingForRescan))
-                        Case SPICommon.EventCategory.FailureToScanFolder
-                            AddText.Append(SPI_Msg(MsgId.cMsgRetrytingFolderScan))
-                        Case SPICommon.EventCategory.FailureToSyncFolderScan
-                            AddText.Append(SPI_Msg(MsgId.cMsgFolderScaniCompletion))
-                        Case SPICommon.EventCategory.FolderPathAccessDenied
-                            AddText.Append(SPI_Msg(MsgId.cMsgWaitingForFolderAccess))
-                        Case SPICommon.EventCategory.QueuedFileNotFound
-                            AddText.Append(SPI_Msg(MsgId.cMsgWaitingForFileCreation))
-                        Case SPICommon.EventCategory.JobRestartWaiting
-                            AddText.Append(SPI_Msg(MsgId.cMsgWaitingJobRestrart))
-                        Case SPICommon.EventCategory.QueuedFileCopyLocked
-                            AddText.Append(SPI_Msg(MsgId.cMsgDetectedLocking))
-                        Case SPICommon.EventCategory.FileLockRetryWaiting
-                            AddText.Append(SPI_Msg(MsgId.cMsgWaitingForLockRelease))
+                    Select Case CType(.EventType, MELRADEXCommon.EventCategory)
+                        Case MELRADEXCommon.EventCategory.RootPathLocked
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgWaitingAccess))
+                        Case MELRADEXCommon.EventCategory.FailureToPerformLockAction
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgRetyingRootAccess))
+                        Case MELRADEXCommon.EventCategory.FolderScanLost
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgWaitingForRescan))
+                        Case MELRADEXCommon.EventCategory.FailureToScanFolder
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgRetrytingFolderScan))
+                        Case MELRADEXCommon.EventCategory.FailureToSyncFolderScan
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgFolderScaniCompletion))
+                        Case MELRADEXCommon.EventCategory.FolderPathAccessDenied
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgWaitingForFolderAccess))
+                        Case MELRADEXCommon.EventCategory.QueuedFileNotFound
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgWaitingForFileCreation))
+                        Case MELRADEXCommon.EventCategory.JobRestartWaiting
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgWaitingJobRestrart))
+                        Case MELRADEXCommon.EventCategory.QueuedFileCopyLocked
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgDetectedLocking))
+                        Case MELRADEXCommon.EventCategory.FileLockRetryWaiting
+                            AddText.Append(MELRADEX_Msg(MsgId.cMsgWaitingForLockRelease))
                         ' Unlisted event types are shown by their enum name followed by ". ".
                         Case Else
-                            AddText.Append(CType(.EventType, SPICommon.EventCategory).ToString())
+                            AddText.Append(CType(.EventType, MELRADEXCommon.EventCategory).ToString())
                             AddText.Append(". ")
                     End Select
                 End If
@@ -1602,19 +1602,19 @@ Friend Class Progress
 
         Dim StkLvl As Integer
         'Only allow an attempt to connect to the scheduler status service if a run is in progress.
-        If TerminateProg OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+        If TerminateProg OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
         'Only try once an hour or when forced.
         If LastAttemptTime < Date.UtcNow OrElse ForceAttempt Then
             Try
-                StkLvl = cSPI.SPI_RoutinePush("Progress.ConnectToSchedulerServers")
+                StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.ConnectToSchedulerServers")
                 LastAttemptTime = Date.UtcNow.AddHours(1)
                 SyncLock m_LockStatus
-                    For Each LSR As QuaroTo.SPIServerItem In ServerSet.Servers
+                    For Each LSR As QuaroTo.MELRADEXServerItem In ServerSet.Servers
                         If LSR.HasScheduler Then
                             ' A scheduler is added only when it has a busy process, or for the
                             ' product category tested here. Entries are matched by reference,
                             ' so the same service is never added twice.
-                            If LSR.SchedBusyProcessId <> 0 OrElse cSPI.ProductCategory = SPICommon.ProductCategories.SureSyncStation Then
+                            If LSR.SchedBusyProcessId <> 0 OrElse cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSyncStation Then
                                 'Only add if not already added
                                 Dim Found As Boolean = False
                                 For Each SchedSvr As SchedulerServer In m_SchedulerServers
@@ -1633,7 +1633,7 @@ Friend Class Progress
                     Next
                     ' When nothing was found, the local service is added with no subscription,
                     ' except for the product category tested here.
-                    If m_SchedulerServers.Count = 0 AndAlso cSPI.ProductCategory <> SPICommon.ProductCategories.SureSyncStation Then
+                    If m_SchedulerServers.Count = 0 AndAlso cMELRADEX.ProductCategory <> MELRADEXCommon.ProductCategories.SureSyncStation Then
                         'Always add the LocalServerItem with no subscription
                         Dim OutSched As New SchedulerServer
                         OutSched.ServiceItem = ServiceSet.LocalServiceItem
@@ -1648,7 +1648,7 @@ Friend Class Progress
                         ' A subscription is attempted on each call. A failure only delays the
                         ' next attempt for that scheduler.
                         SendStatusSubscription(SchedSvr)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Processing Scheduler={0}, StatusConnected={1}", .ServiceItem.DisplayName(), .ServiceItem.StatusConnected), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Processing Scheduler={0}, StatusConnected={1}", .ServiceItem.DisplayName(), .ServiceItem.StatusConnected), True, True)
                         If .ServiceItem.StatusConnected Then LocalSchedSvcDCOM = .ServiceItem
                         ' The local-scheduler-active setting follows the connection state of
                         ' the local service entry.
@@ -1658,16 +1658,16 @@ Friend Class Progress
                     End With
                 Next
 
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("SPI_ProductId={0}, ProductCategory={1}, JobSet IsNot Nothing={2}, RemoteSchedulerAgent IsNot Nothing={3}", cSPI.SPI_ProductId.ToString, cSPI.ProductCategory.ToString, JobSet IsNot Nothing, LocalSchedSvcDCOM IsNot Nothing), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SPI_ProductId={0}, ProductCategory={1}, JobSet IsNot Nothing={2}, RemoteSchedulerAgent IsNot Nothing={3}", cMELRADEX.MELRADEX_ProductId.ToString, cMELRADEX.ProductCategory.ToString, JobSet IsNot Nothing, LocalSchedSvcDCOM IsNot Nothing), True, True)
                 ' The server log agent becomes the last connected scheduler in list order.
-                If JobSet IsNot Nothing AndAlso cSPI.ProductCategory = SPICommon.ProductCategories.SureSyncStation AndAlso LocalSchedSvcDCOM IsNot Nothing Then
+                If JobSet IsNot Nothing AndAlso cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSyncStation AndAlso LocalSchedSvcDCOM IsNot Nothing Then
                     cSyncCommon.ServerLogAgent = LocalSchedSvcDCOM
                 End If
                 CheckIfStatusTimerIsNeeded()
             Catch ex As Exception
                 AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
             End Try
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End If
     End Sub
 
@@ -1678,16 +1678,16 @@ Friend Class Progress
     Private Function SendStatusSubscription(ByVal SchedServer As SchedulerServer) As Boolean
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.SendStatusSubscription")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.SendStatusSubscription")
             With SchedServer
                 If Date.UtcNow < .NextConnectAttempt OrElse .ServiceItem.StatusConnected Then Exit Try
                 'Try to connect
-                Dim spiEx As DorleTra.SPIException = Nothing
+                Dim spiEx As DorleTra.MELRADEXException = Nothing
                 If Not .ServiceItem.StatusConnectToService(spiEx) Then
                     'Failed, but do not retry until later.
                     .NextConnectAttempt = Date.UtcNow.AddMinutes(5)
-                    cSPI.SPI_ErrClear()
-                    spiEx.EventSeverity = SPICommon.EventSeverity.Information
+                    cMELRADEX.MELRADEX_ErrClear()
+                    spiEx.EventSeverity = MELRADEXCommon.EventSeverity.Information
                     cSyncCommon.LogEvent(spiEx, .ServiceItem.DisplayName)
                     Exit Try
                 End If
@@ -1698,9 +1698,9 @@ Friend Class Progress
                 .StatusChanges = PublisherInfo.StatusChangeFlags.Msgs
             End With
         Catch ex As Exception
-            cSyncCommon.DebugNotify(ex, SPI_Msg(MsgId.cMsgExcConectingToAgent), MsgBoxStyle.Critical)
+            cSyncCommon.DebugNotify(ex, MELRADEX_Msg(MsgId.cMsgExcConectingToAgent), MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Function
 
@@ -1716,12 +1716,12 @@ Friend Class Progress
 
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.StatusPublisherRequest")
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(StatusNeedChangeInfo.ToString, , True)
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.StatusPublisherRequest")
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(StatusNeedChangeInfo.ToString, , True)
             Dim NewSvc As ComServiceItem = Nothing
             If Not ServiceSet.TryGetValue(StatusNeedChangeInfo.ComServiceId, NewSvc) Then
                 'error in parameters. Log the error
-                cSPI.cSPILog.InsertMsg(String.Format("Failed to find ComServiceItem for Key={0}", StatusNeedChangeInfo.ComServiceId.ToString), , True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find ComServiceItem for Key={0}", StatusNeedChangeInfo.ComServiceId.ToString), , True)
                 Exit Sub
             End If
             SyncLock m_LockStatus
@@ -1734,7 +1734,7 @@ Friend Class Progress
                 Next
                 If OutSched Is Nothing Then
                     'If we can add additional scheduler objects, check their Audit trails to determine which one is the real one.
-                    cSPI.cSPILog.InsertMsg(String.Format("Adding new Status Service for Key={0}", StatusNeedChangeInfo.ComServiceId.ToString), , True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Adding new Status Service for Key={0}", StatusNeedChangeInfo.ComServiceId.ToString), , True)
                     OutSched = New SchedulerServer
                     OutSched.ServiceItem = NewSvc
                     m_SchedulerServers.Add(OutSched)
@@ -1749,7 +1749,7 @@ Friend Class Progress
                 m_NeedLockStatus = False
                 m_NeedAllLockStatus = False
                 For Each SchedSvr As SchedulerServer In m_SchedulerServers
-                    cSPI.cSPILog.InsertMsg(String.Format("Examining needs for {0}, StatusNeeds={1}.", SchedSvr.ServiceItem.DisplayTraceName, SchedSvr.StatusNeeds.ToString), , True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Examining needs for {0}, StatusNeeds={1}.", SchedSvr.ServiceItem.DisplayTraceName, SchedSvr.StatusNeeds.ToString), , True)
                     With SchedSvr.StatusNeeds
                         If (.DetailsNeeded And SubscribeRequest.StatusDetailFlags.Diagnostics) <> 0 Then
                             If Not m_NeedDetailedStatus Then
@@ -1775,9 +1775,9 @@ Friend Class Progress
             End SyncLock
             CheckIfStatusTimerIsNeeded()
         Catch ex As Exception
-            SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
@@ -1796,7 +1796,7 @@ Friend Class Progress
         PermissionsGranted = PermissionGrantedFlags.NoData
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.PermissionsGranted")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.PermissionsGranted")
             SyncLock m_LockStatus
                 If m_CurrentStatus.DBConnectInfo Is Nothing OrElse _
                         m_CurrentStatus.DBConnectInfo.PermissionsGroups Is Nothing Then
@@ -1861,10 +1861,10 @@ Friend Class Progress
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Function
 
@@ -1876,7 +1876,7 @@ Friend Class Progress
     Friend Sub SendRecScheduleChanged(ByVal SchedulesRow As SyncDBLib.DBTables.SchedulesRow)
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.SendRecScheduleChanged")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.SendRecScheduleChanged")
             'Locate Active Scheduler for this Job
             'Currently only the Local Scheduler is notified.
             cProgress.ConnectToSchedulerServers()
@@ -1930,14 +1930,14 @@ Friend Class Progress
         Catch ex As Exception
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Information)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
 
     Friend Sub SendRecRelationChanged(ByVal RelationRow As SyncDBLib.DBTables.RelationRootsRow)
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.SendRecRelationChanged")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.SendRecRelationChanged")
             'Locate Active Scheduler for this Job
             'Currently only the Local Scheduler is notified.
             cProgress.ConnectToSchedulerServers()
@@ -1979,13 +1979,13 @@ Friend Class Progress
         Catch ex As Exception
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Information)
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
     End Sub
     Friend Sub SaveDBInfo()
         Dim StkLvl As Integer
         Try
-            StkLvl = cSPI.SPI_RoutinePush("Progress.SaveDBInfo")
+            StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.SaveDBInfo")
             SyncLock m_LockStatus
                 m_CurrentStatus.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID())
                 m_CurrentStatus.DBConnectInfo = New DBConnectInfo
@@ -1997,7 +1997,7 @@ Friend Class Progress
                     .Register1 = cAdoNet.Register1
                     .Register2 = cAdoNet.Register2
                     .SQLFailServer = cAdoNet.SQLFailoverPartner
-                    Dim cObjSec As New SyncObjSecurityLib.SyncObjSecurity(cSPI, cSyncCommon)
+                    Dim cObjSec As New SyncObjSecurityLib.SyncObjSecurity(cMELRADEX, cSyncCommon)
                     ' RelationId is left at 0 here, so permissions are looked up without a
                     ' relation.
                     Dim RelationId As Integer
@@ -2012,10 +2012,10 @@ Friend Class Progress
                 m_CurrentStatus.JobStatus.DBGuid = m_CurrentStatus.DBGuid
             End SyncLock
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(StkLvl)
+            cMELRADEX.MELRADEX_RoutinePop(StkLvl)
         End Try
 
     End Sub
@@ -2045,7 +2045,7 @@ Friend Class Progress
                             With JobSet(i, False).Roots(k)
                                 If Not .IsValid Then
                                     If Len(_OfflinePathsMsg) = 0 Then
-                                        _OfflinePathsMsg = vbCrLf & SPI_Msg(MsgId.cMsgOfflineRootPaths) & .ComService.DisplayName(True) & .Path
+                                        _OfflinePathsMsg = vbCrLf & MELRADEX_Msg(MsgId.cMsgOfflineRootPaths) & .ComService.DisplayName(True) & .Path
                                     Else
                                         _OfflinePathsMsg &= vbCrLf & .ComService.DisplayName(True) & .Path
                                     End If

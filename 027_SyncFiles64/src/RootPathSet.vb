@@ -2,15 +2,15 @@ Option Explicit On
 Option Strict On
 
 Imports SyncCommonLib.SyncCommon
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SyncObjSecurityLib.SyncCommonObjSecurity
 Imports ZendaTec
-Imports ZendaTec.SPIEnums
-Imports SPIComServiceSetLib
+Imports ZendaTec.MELRADEXEnums
+Imports MELRADEXComServiceSetLib
 Imports QuaroTo
-Imports FenraLia.SPISql
+Imports FenraLia.MELRADEXSql
 Imports SyncDBLib
 Imports Microsoft.VisualBasic.FileIO.FileSystem
 Imports SyncFiles64.User_Partner_Functions
@@ -59,13 +59,13 @@ Friend Class RootPathSet : Implements IDisposable
       Dim AgentReg1 As String
       Dim BackupRootPath As String
       Dim cServiceItem As ComServiceItem
-      Dim FileIOEx As SPIException
+      Dim FileIOEx As MELRADEXException
       Dim Indx As Integer
       Dim ServerCount As Integer
       Dim RoutineLevel As Integer
 
       Try
-         RoutineLevel = cSPI.SPI_RoutinePush(ModuleName & ".BuildPathList", -2)
+         RoutineLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".BuildPathList", -2)
 
          ' Rebuilding on the same instance first releases the previous roots. Destructor also
          ' clears m_RelItem, so the new job item is assigned after it.
@@ -135,7 +135,7 @@ Friend Class RootPathSet : Implements IDisposable
 
          Dim vRules As New DataView(cSyncDBAccess.Tables.RelationRules, "RelationId=" & m_RelItem.Id, "RuleNumber", DataViewRowState.CurrentRows)
          If vRules.Count = 0 Then
-            Throw New Exception(String.Format(SPI_Msg(5670), m_RelItem.Name))
+            Throw New Exception(String.Format(MELRADEX_Msg(5670), m_RelItem.Name))
          End If
 
          LastRowCount = cSyncDBAccess.Tables.RootPaths.Rows.Count
@@ -154,14 +154,14 @@ Friend Class RootPathSet : Implements IDisposable
 
          ' Should never hit this condition
          If ThisRootPaths.Length = 0 Then
-            Throw New ApplicationException(SPI_Msg(5671))
+            Throw New ApplicationException(MELRADEX_Msg(5671))
          End If
 
          ' Slot 0 is never filled; Z counted roots go in slots 1 to Z. With Z = 2 the array is
          ' RootArray(0 To 2) and Count is 2.
          ReDim RootArray(Z)
 
-         If SyncObjType <> SPIEnumLib.SPIEnums.SyncObjectTypes.SQLDB Then
+         If SyncObjType <> MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.SQLDB Then
             ServerSet.ClearServerPrivileges()
          End If
 
@@ -213,8 +213,8 @@ Friend Class RootPathSet : Implements IDisposable
                         .BackupRetention = drRootItem.BackupRetention
                         .BackupPathReg1 = drRootItem.FtpRegister1
                         .BackupPathReg2 = drRootItem.FtpRegister2
-                     ElseIf cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Backup root path {0} not found for {1}", ThisRootPath.BackupRootPathId, ThisRootPath.RootPath), True, True)
+                     ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Backup root path {0} not found for {1}", ThisRootPath.BackupRootPathId, ThisRootPath.RootPath), True, True)
                      End If
                   End If
 
@@ -262,7 +262,7 @@ Friend Class RootPathSet : Implements IDisposable
 
                   ' For SQLsync a root with a SQLUpdate rule becomes the protect source and any
                   ' other root the destination; with several of either, the last one loaded wins.
-                  If cSPI.ProductCategory = ProductCategories.SQLsync Then
+                  If cMELRADEX.ProductCategory = ProductCategories.SQLsync Then
                      Dim rrp = From p In cSyncDBAccess.Tables.RelationRulePaths
                                Where p.RelationId = m_RelItem.Id And
                                      p.RootNumber = .PathNum And
@@ -285,17 +285,17 @@ Friend Class RootPathSet : Implements IDisposable
                   ' the array partly filled.
                   If ThisRootPath.AgentId = 0 Then
                      ServerCount = 0
-                     For Each Svr As SPIServerItem In ServerSet.Servers
+                     For Each Svr As MELRADEXServerItem In ServerSet.Servers
                         If Svr.HasScheduler Then
                            ServerCount += 1
                         End If
                      Next
 
                      If ServerCount > 1 Then
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.Operations,
-                                             SPI_Msg(4783) &
-                                             String.Format(SPI_Msg(4784), ThisRootPath.RootPath, RootArray(ValidRootCount).RelItem.Name),
+                                             MELRADEX_Msg(4783) &
+                                             String.Format(MELRADEX_Msg(4784), ThisRootPath.RootPath, RootArray(ValidRootCount).RelItem.Name),
                                              #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.Configuration)
                         cSyncCommon.SyncStatus = SyncStsTypes.CancelioSoft : Return
                      End If
@@ -310,10 +310,10 @@ Friend Class RootPathSet : Implements IDisposable
                         If (rp.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
                            For Each toRoot In ThisRootPaths
                               If toRoot.RootNumber <> RootArray(ValidRootCount).PathNum AndAlso toRoot.AgentId <> 0 Then
-                                 cSPI.SPI_ErrClear()
+                                 cMELRADEX.MELRADEX_ErrClear()
                                  cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.Operations,
-                                                      SPI_Msg(4785) & SPI_Msg(4786) &
-                                                      String.Format(SPI_Msg(4784), ThisRootPath.RootPath, RootArray(ValidRootCount).RelItem.Name), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, True, -1, RootArray(ValidRootCount).PathNum, 0, RootArray(ValidRootCount)(False), MFTEnums.AlertFilter_FilterTypes.Configuration)
+                                                      MELRADEX_Msg(4785) & MELRADEX_Msg(4786) &
+                                                      String.Format(MELRADEX_Msg(4784), ThisRootPath.RootPath, RootArray(ValidRootCount).RelItem.Name), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, True, -1, RootArray(ValidRootCount).PathNum, 0, RootArray(ValidRootCount)(False), MFTEnums.AlertFilter_FilterTypes.Configuration)
 
                                  cSyncCommon.SyncStatus = SyncStsTypes.CancelioSoft
                                  Return
@@ -342,7 +342,7 @@ Friend Class RootPathSet : Implements IDisposable
                cServiceItem = RootArray(ValidRootCount).AgentServer.ComService
                FileIOEx = Nothing
 
-               cProgress.StartInitTask(String.Format(SPI_Msg(4464),
+               cProgress.StartInitTask(String.Format(MELRADEX_Msg(4464),
                                                      "[" & RootArray(ValidRootCount).AgentServer.ComService.DisplayName(False) & "]" & ThisRootPath.RootPath), True, True)
                ' Call the File I/O service to insure that it is attached
                ' to the agent. This could take a minute or so depending on how
@@ -358,8 +358,8 @@ Friend Class RootPathSet : Implements IDisposable
                ' Only events above Information are logged. A failed connection that reports no
                ' exception just leaves the root invalid.
                If FileIOEx IsNot Nothing AndAlso FileIOEx.EventSeverity > EventSeverity.Information Then
-                  cSPI.SPI_ErrClear()
-                  cSyncCommon.LogEvent(FileIOEx.EventSeverity, FileIOEx.EventCategory, SPIException.SPI_ExceptionMessage(FileIOEx), #1/1/1900#, ThisRootPath.RootPath, False,
+                  cMELRADEX.MELRADEX_ErrClear()
+                  cSyncCommon.LogEvent(FileIOEx.EventSeverity, FileIOEx.EventCategory, MELRADEXException.MELRADEX_ExceptionMessage(FileIOEx), #1/1/1900#, ThisRootPath.RootPath, False,
                                        cServiceItem.DisplayName(False), False, 0, 0, m_RelItem.Id, False, True, -1, RootArray(ValidRootCount).PathNum, 0, ThisRootPath.RootPath)
                End If
                RootArray(ValidRootCount).IsValid = RootArray(ValidRootCount).Validated
@@ -369,9 +369,9 @@ Friend Class RootPathSet : Implements IDisposable
                   ' Send the config data to the service
                   SendConfigToAgent(cServiceItem, RootArray(ValidRootCount).AgentServer)
 
-                  Dim Credentials As New SPICredentials()
-                  If cSPI.ProductCategory = ProductCategories.DRsync AndAlso cServiceItem Is ServiceSet.LocalServiceItem Then
-                     Credentials.Flags = Credentials.Flags Or SPICredentials.CredentialsFlags.LocalHostDRsync
+                  Dim Credentials As New MELRADEXCredentials()
+                  If cMELRADEX.ProductCategory = ProductCategories.DRsync AndAlso cServiceItem Is ServiceSet.LocalServiceItem Then
+                     Credentials.Flags = Credentials.Flags Or MELRADEXCredentials.CredentialsFlags.LocalHostDRsync
                   End If
 
                   ' Send the credentials to the service
@@ -427,8 +427,8 @@ Friend Class RootPathSet : Implements IDisposable
                      ' A ServerId correction is written to the database at once. ChangesMade also
                      ' triggers the license check after the loop.
                      If ThisRootPath.ServerId <> .Server.ServerId Then
-                        If cSPI.cSPILog.LogIsActive Then
-                           cSPI.cSPILog.InsertMsg($"Correcting ServiceId from {ThisRootPath.ServerId} to {.Server.ServerId} for {ThisRootPath.RootPath}", True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                           cMELRADEX.cMELRADEXLog.InsertMsg($"Correcting ServiceId from {ThisRootPath.ServerId} to {.Server.ServerId} for {ThisRootPath.RootPath}", True, True)
                         End If
                         ThisRootPath.ServerId = .Server.ServerId
                         ThisRootPath.AlterDate = Date.UtcNow
@@ -442,7 +442,7 @@ Friend Class RootPathSet : Implements IDisposable
                      ' this Sub is entered.
                      .RootPathParts_NetType = .Server.NetType
                      If .RootPathInfo.IsURL Then
-                        .Server.Flags = .Server.Flags Or QuaroTo.SPIServerItem.ServersFlags.UseFTPProfile
+                        .Server.Flags = .Server.Flags Or QuaroTo.MELRADEXServerItem.ServersFlags.UseFTPProfile
                         .LoadFTPProfile()
                      End If
                      ' Pass an instance of the FileIO service for this server to use. The idea
@@ -496,9 +496,9 @@ Friend Class RootPathSet : Implements IDisposable
          If UseMyServerItem Then
             SendConfigToAgent(ServiceSet.LocalServiceItem, ServerSet.LocalServer)
 
-            Dim Credentials As New SPICredentials()
-            If cSPI.ProductCategory = ProductCategories.DRsync Then
-               Credentials.Flags = Credentials.Flags Or SPICredentials.CredentialsFlags.LocalHostDRsync
+            Dim Credentials As New MELRADEXCredentials()
+            If cMELRADEX.ProductCategory = ProductCategories.DRsync Then
+               Credentials.Flags = Credentials.Flags Or MELRADEXCredentials.CredentialsFlags.LocalHostDRsync
             End If
 
             ServiceSet.LocalServiceItem.FileIOSetCredentials(Credentials)
@@ -508,15 +508,15 @@ Friend Class RootPathSet : Implements IDisposable
          ' DRsync skips the license check. For the others it runs with the table mutex held and
          ' the database closed; the Finally releases the mutex on the early Return too.
          If ServerSet.UpdateDatabase OrElse ChangesMade Then
-            If cSPI.ProductCategory <> ProductCategories.DRsync Then
+            If cMELRADEX.ProductCategory <> ProductCategories.DRsync Then
                Try
                   cSyncCommon.LockTables.WaitOne()
                   cAdoNet.CloseDB(False)
                   ' we changed a server name so update the license record
                   If Not cSyncLicense.VerifyLicense(ChangesMade, cAdoNet.JetPath, cAdoNet.SQLServerName, cAdoNet.SQLFailoverPartner, cAdoNet.SQLDBName, cAdoNet.Register1, cAdoNet.Register2, True) Then
-                     cSPI.SPI_ErrClear()
+                     cMELRADEX.MELRADEX_ErrClear()
                      cSyncCommon.LogEvent(EventSeverity.Shutdown, EventCategory.License,
-                                          SPI_Msg(4363) & String.Format(SPI_Msg(6159), SyncObjTypeName), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                          MELRADEX_Msg(4363) & String.Format(MELRADEX_Msg(6159), SyncObjTypeName), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                      cSyncWatch.CancelJob(SyncStsTypes.CancelioSoft) : Return
                   End If
                Catch ex As Exception
@@ -529,10 +529,10 @@ Friend Class RootPathSet : Implements IDisposable
       Catch ex As Exception
          ' The error is not rethrown. Destructor always sets RootArray to Nothing, so callers then
          ' see Count = 0.
-         AssertDebugNotify(ex, SPI_Msg(608), "", "", True, MsgBoxStyle.OkOnly)
+         AssertDebugNotify(ex, MELRADEX_Msg(608), "", "", True, MsgBoxStyle.OkOnly)
          Destructor()
       Finally
-         cSPI.SPI_RoutinePop(RoutineLevel)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
       End Try
 
    End Sub
@@ -547,7 +547,7 @@ Friend Class RootPathSet : Implements IDisposable
       Dim RoutineLevel As Integer
 
       Try
-         RoutineLevel = cSPI.SPI_RoutinePush(ModuleName & ".ConnectRoots", -2)
+         RoutineLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectRoots", -2)
 
          ' Cancellation during BuildPathList can leave trailing slots empty; the first empty slot
          ' ends the scan.
@@ -573,10 +573,10 @@ Friend Class RootPathSet : Implements IDisposable
          End If
 
       Catch ex As Exception
-         SPI_AssertErrAttach(ex, "", "")
+         MELRADEX_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cSPI.SPI_RoutinePop(RoutineLevel)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
       End Try
 
    End Sub
@@ -656,17 +656,17 @@ Friend Class RootPathSet : Implements IDisposable
    Protected Overridable Sub Dispose(FromFinalize As Boolean)
       Try
          If FromFinalize Then
-            cSPI.cSPILog.InsertMsg("RootPathSet.Finalize called", True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("RootPathSet.Finalize called", True, True)
          Else
-            Dim RoutineLevel As Integer = cSPI.SPI_RoutinePush(ModuleName & ".Dispose", -2)
+            Dim RoutineLevel As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", -2)
 
             Destructor()
 
-            cSPI.SPI_RoutinePop(RoutineLevel)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
          End If
       Catch ex As Exception
-         SPI_AssertErrAttach(ex, "", "")
-         cSPI.SPI_DebugNotify("", vbCritical, False)
+         MELRADEX_AssertErrAttach(ex, "", "")
+         cMELRADEX.MELRADEX_DebugNotify("", vbCritical, False)
       End Try
    End Sub
 
@@ -676,7 +676,7 @@ Friend Class RootPathSet : Implements IDisposable
       Dim RoutineLevel As Integer
 
       Try
-         RoutineLevel = cSPI.SPI_RoutinePush(ModuleName & ".Destructor", -2)
+         RoutineLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Destructor", -2)
 
          ' ThinBackups is released before the initialized check, so it is disposed even when the
          ' roots are not.
@@ -696,13 +696,13 @@ Friend Class RootPathSet : Implements IDisposable
          Next
 
       Catch ex As Exception
-         SPI_AssertErrAttach(ex, "", "")
+         MELRADEX_AssertErrAttach(ex, "", "")
          Throw
       Finally
          m_Initialized = False
          RootArray = Nothing
          GC.SuppressFinalize(Me)
-         cSPI.SPI_RoutinePop(RoutineLevel)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
       End Try
    End Sub
 
@@ -727,14 +727,14 @@ Friend Class RootPathSet : Implements IDisposable
       Dim RoutineLevel As Integer
 
       Try
-         RoutineLevel = cSPI.SPI_RoutinePush(ModuleName & ".GetRootInfo", -2)
+         RoutineLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetRootInfo", -2)
          ' The license test below reads the value this field holds after the roots are validated,
          ' starting from 0.
          m_RelItem.LicServerFlags = 0
 
 
          If Count = 0 Then
-            cSPI.cSPILog.InsertMsg("Aborting. There are no root paths defined.", True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("Aborting. There are no root paths defined.", True, True)
             ' Exit Try leaves the function result at its default of False.
             Exit Try
          End If
@@ -742,7 +742,7 @@ Friend Class RootPathSet : Implements IDisposable
          For rootIndx = 1 To Count
 
             If IsJobCanceling(SyncStsTypes.CancelioRequested) Then Exit Try
-            cProgress.StartInitTask(String.Format(SPI_Msg(4467), RootArray(rootIndx)(False)), True, True)
+            cProgress.StartInitTask(String.Format(MELRADEX_Msg(4467), RootArray(rootIndx)(False)), True, True)
 
             ' ***************************************************************************************
             '   Init the Report bit for this path
@@ -761,11 +761,11 @@ Friend Class RootPathSet : Implements IDisposable
          ' Count the # of servers in the set. If there more than one then there's a problem,
          ' we can't support that with any product
          '[2.13]
-         If cSPI.ProductCategory <> ProductCategories.SQLsync AndAlso cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId).Servers = 0 Then
+         If cMELRADEX.ProductCategory <> ProductCategories.SQLsync AndAlso cSyncLicense.cMELRADEXLicense.LicenseSummary(cMELRADEX.MELRADEX_ProductId).Servers = 0 Then
 
-            If cSPI.ProductCategory = ProductCategories.DataSync Then
+            If cMELRADEX.ProductCategory = ProductCategories.DataSync Then
                Dim serverCount As Integer
-               For Each servr As SPIServerItem In ServerSet.Servers
+               For Each servr As MELRADEXServerItem In ServerSet.Servers
                   If servr.IsServer Then
                      serverCount += 1
                   End If
@@ -773,11 +773,11 @@ Friend Class RootPathSet : Implements IDisposable
 
                ' DataSync allows at most two servers in the set; a third hard-cancels the job.
                If serverCount > 2 Then
-                  cSPI.SPI_ErrClear()
+                  cMELRADEX.MELRADEX_ErrClear()
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
-                                       SPI_Msg(6698) &
-                                       SPI_Msg(6699) &
-                                       SPI_Msg(4789),
+                                       MELRADEX_Msg(6698) &
+                                       MELRADEX_Msg(6699) &
+                                       MELRADEX_Msg(4789),
                                        #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                   cSyncWatch.CancelJob(SyncStsTypes.CancelioHard) : Return False
 
@@ -786,17 +786,17 @@ Friend Class RootPathSet : Implements IDisposable
 
             ' Anything other than exactly 1 hard-cancels the job.
             If m_RelItem.LicServerFlags <> 1 Then
-               cSPI.SPI_ErrClear()
-               If cSPI.ProductCategory = ProductCategories.DRsync Then
+               cMELRADEX.MELRADEX_ErrClear()
+               If cMELRADEX.ProductCategory = ProductCategories.DRsync Then
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
-                                       SPI_Msg(6700) &
-                                       SPI_Msg(6701) &
-                                       SPI_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       MELRADEX_Msg(6700) &
+                                       MELRADEX_Msg(6701) &
+                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                Else
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
-                                       SPI_Msg(6702) &
-                                       SPI_Msg(6703) &
-                                       SPI_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       MELRADEX_Msg(6702) &
+                                       MELRADEX_Msg(6703) &
+                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                End If
                cSyncWatch.CancelJob(SyncStsTypes.CancelioHard) : Return False
             End If
@@ -824,8 +824,8 @@ Friend Class RootPathSet : Implements IDisposable
                         If RootArray(i).IsValid And Not RootArray(i).IsFtp Then
                            If RootArray(i).Volume.MaxNameLength <> RootArray(rootIndx).Volume.MaxNameLength Then
                               cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.Files,
-                                                   SPI_Msg(613) &
-                                                   String.Format(SPI_Msg(3554), RootArray(i).Volume.MaxNameLength, RootArray(rootIndx).Volume.MaxNameLength), #1/1/1900#, "", True, "", False, 0, 0, m_RelItem.Id)
+                                                   MELRADEX_Msg(613) &
+                                                   String.Format(MELRADEX_Msg(3554), RootArray(i).Volume.MaxNameLength, RootArray(rootIndx).Volume.MaxNameLength), #1/1/1900#, "", True, "", False, 0, 0, m_RelItem.Id)
                               m_ReportedHasDifPathChar = True
                               Exit Try
                            End If
@@ -838,10 +838,10 @@ Friend Class RootPathSet : Implements IDisposable
 
 
       Catch ex As Exception
-         SPI_AssertErrAttach(ex, "", "")
+         MELRADEX_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cSPI.SPI_RoutinePop(RoutineLevel)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
       End Try
    End Function
 

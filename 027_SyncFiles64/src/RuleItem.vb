@@ -1,5 +1,5 @@
 Imports SyncCommonLib
-Imports SPIEnumLib.WinAPIs
+Imports MELRADEXEnumLib.WinAPIs
 
 Friend Class RuleItem
     Implements IDisposable
@@ -34,7 +34,7 @@ Friend Class RuleItem
             Dim Result As Boolean
             'If there are any restrictive folder attributes, then no truncate delete is allowed
             If (FolderIncludeAttr And FileAttributes.Directory) = 0 Then
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("AllowTruncateDelete=False because folders are not included in rule. ", True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("AllowTruncateDelete=False because folders are not included in rule. ", True, True)
                 Return False
             End If
 
@@ -43,7 +43,7 @@ Friend Class RuleItem
                 Case SyncCommon.RuleMethods.Delete, SyncCommon.RuleMethods.Mirror, SyncCommon.RuleMethods.Migrate
                     'This is the only valid case, just break
                 Case Else
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg("AllowTruncateDelete=False because rule type is not Delete, Mirror, or Migrate.", True, True)
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("AllowTruncateDelete=False because rule type is not Delete, Mirror, or Migrate.", True, True)
                     Return False
             End Select
 
@@ -52,7 +52,7 @@ Friend Class RuleItem
             ' like "*.BAK" matches "-*.bak".
             For i As Integer = 1 To FileMasks.FileMaskCount
                 If Not TempFileMasks.Contains(FileMasks(i).ToLower) Then
-                    SPIMsgManager4.cSPI.cSPILog.InsertMsg("AllowTruncateDelete=False because of file masks.", True, True)
+                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("AllowTruncateDelete=False because of file masks.", True, True)
                     Result = False
                     Exit For
                 End If
@@ -60,7 +60,7 @@ Friend Class RuleItem
 
             'Check other parameters than file masks.
             If Result AndAlso HasQualifiers Then
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("AllowTruncateDelete=False because rule has attribute or other qualifiers.", True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("AllowTruncateDelete=False because rule has attribute or other qualifiers.", True, True)
                 Result = False
             End If
 
@@ -362,7 +362,7 @@ Friend Class RuleItem
             Dest.Append(vbCrLf)
             Dest.AppendFormat("Flags={0}, Flags2={1}", Flags.ToString, Flags2.ToString)
         Catch ex As Exception
-            Call SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+            Call MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
         End Try
         Return Dest.ToString
     End Function
@@ -398,19 +398,19 @@ Friend Class RuleItem
             If FromFinalize Then
                 ' The finalizer path only logs. It is guarded because the message system may not
                 ' be initialized at that point. No fields are touched here.
-                If SPIMsgManager4.IsSPICommonInitialized Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("RuleItem.Finalize called", True, True)
+                If MELRADEXMsgManager4.IsMELRADEXCommonInitialized Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("RuleItem.Finalize called", True, True)
             Else
                 ' The handle from the push must be given back to the pop so the routine stack
                 ' stays balanced.
-                Dim mh As Integer = SPIMsgManager4.cSPI.SPI_RoutinePush("RuleItem.Dispose", -2)
+                Dim mh As Integer = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("RuleItem.Dispose", -2)
                 'Free Unmanaged objects
                 'Free Managed objects
                 FileMasks = Nothing
-                SPIMsgManager4.cSPI.SPI_RoutinePop(mh)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(mh)
             End If
         Catch ex As Exception
-            Call SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
-            SPIMsgManager4.cSPI.SPI_DebugNotify("", vbCritical, False)
+            Call MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_DebugNotify("", vbCritical, False)
         End Try
     End Sub
 

@@ -4,13 +4,13 @@ Option Explicit On
 Imports ZendaTec
 Imports SyncCommonLib
 Imports SyncDBLib
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports SyncLicenseLib
 Imports SyncQMgrLib
-Imports SPILicenseLib4.SPILicenseBase
-Imports SPIWPFLib
+Imports MELRADEXLicenseLib4.MELRADEXLicenseBase
+Imports MELRADEXWPFLib
 Imports QuaroTo
 Imports SyncObjSecurityLib
 Imports FenraLia
@@ -75,24 +75,24 @@ Friend Class RuleSet
         Dim iRule As Integer
 
         Try
-            iPush = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            iPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             iRules = UBound(m_Rules)
             For iRule = 1 To iRules
                 If (m_Rules(iRule).Method = RuleFrom) Then
-                    cSPI.SPI_ErrClear()
-                    sMsg = SPI_Msg(614)
+                    cMELRADEX.MELRADEX_ErrClear()
+                    sMsg = MELRADEX_Msg(614)
                     sMsg = String.Format(sMsg, cSyncCommon.MethodName(RuleFrom, False), cSyncCommon.MethodName(RuleTo, False))
-                    cSyncCommon.LogEvent(SPICommon.EventSeverity.Warning, SPICommon.EventCategory.SpiSyncObjectRules, _
+                    cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Warning, MELRADEXCommon.EventCategory.SpiSyncObjectRules, _
                                          sMsg, #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.ID, _
                                          False, True, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.Default)
                     Exit For
                 End If
             Next iRule
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(iPush)
+            cMELRADEX.MELRADEX_RoutinePop(iPush)
         End Try
     End Sub
 
@@ -112,7 +112,7 @@ Friend Class RuleSet
         Dim bHasDeleteRuleWWalk As Boolean
         Dim ts As TimeSpan
         Try
-            iPush = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            iPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             ' Reinitializing releases the previous rules first. The job-level flags are not
             ' reset here.
@@ -127,7 +127,7 @@ Friend Class RuleSet
             rsRelationRules = New DataView(cSyncDBAccess.Tables.RelationRules, "RelationId=" & m_RelItem.Id, "RuleNumber", DataViewRowState.CurrentRows)
             If (rsRelationRules.Count = 0) Then
                 ' A job with no rules is an error, not an empty rule set.
-                Throw New Exception(String.Format(SPI_Msg(5670), m_RelItem.Name))
+                Throw New Exception(String.Format(MELRADEX_Msg(5670), m_RelItem.Name))
             End If
             ' Rules are 1-based; slot 0 is never filled. Count is UBound, which equals the
             ' number of rules and is 0 before any rules are loaded.
@@ -156,17 +156,17 @@ Friend Class RuleSet
                     .FileMasks.Initialize(strSubDir, strFileMask, rr.DoSubs, True, False, bRecursive)
                     ' Multi-way rules are not allowed for file sync objects; the rule runs as
                     ' ArchReplace and a warning is logged.
-                    If (.Method = SyncCommon.RuleMethods.MultiWay AndAlso SyncObjType = SPIEnums.SyncObjectTypes.File) Then
+                    If (.Method = SyncCommon.RuleMethods.MultiWay AndAlso SyncObjType = MELRADEXEnums.SyncObjectTypes.File) Then
                         .Method = SyncCommon.RuleMethods.ArchReplace
-                        cSPI.SPI_ErrClear()
-                        cSyncCommon.LogEvent(SPICommon.EventSeverity.Warning, SPICommon.EventCategory.SpiSyncObjectRules, _
-                                             SPI_Msg(616), #1/1/1900#, "", False, "", False, 0, _
+                        cMELRADEX.MELRADEX_ErrClear()
+                        cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Warning, MELRADEXCommon.EventCategory.SpiSyncObjectRules, _
+                                             MELRADEX_Msg(616), #1/1/1900#, "", False, "", False, 0, _
                                              0, m_RelItem.ID, False, True, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.Default)
                     End If
                     If (.Method = SyncCommon.RuleMethods.RecentMaster AndAlso CurJobItem.IsSQLProtectionJob) Then
                         .Method = SyncCommon.RuleMethods.Mirror
-                        cSPI.SPI_ErrClear()
-                        cSPI.cSPILog.InsertMsg("RecentMaster changed to Mirror for SQL Rule", True, True)
+                        cMELRADEX.MELRADEX_ErrClear()
+                        cMELRADEX.cMELRADEXLog.InsertMsg("RecentMaster changed to Mirror for SQL Rule", True, True)
                     End If
                     .DoSubs = rr.DoSubs
                     .IncludeAttr = rr.IncludeAttr
@@ -288,8 +288,8 @@ Friend Class RuleSet
                     ' the 1/1/1900 sentinel and the relative flag is cleared on the data row
                     ' itself.
                     If System.Math.Abs(ts.TotalMinutes) <= 1 Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg($"Ignoring bad rule dates. LowDate={dtLow}, HighDate={dtHigh}", True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"Ignoring bad rule dates. LowDate={dtLow}, HighDate={dtHigh}", True, True)
                         End If
                         dtLow = #1/1/1900#
                         dtHigh = #1/1/1900#
@@ -384,8 +384,8 @@ NextRootRow:
                 Next drvPath
                 rsRelationRulePaths.Dispose()
                 rsRelationRulePaths = Nothing
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(m_Rules(iRules).DisplayRule(), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(m_Rules(iRules).DisplayRule(), True, True)
                 End If
             Next
             rsRelationRules.Dispose()
@@ -394,16 +394,16 @@ NextRootRow:
             ' Restore rules cannot be combined with rules that walk and delete within one job.
             If m_HasRestoreRule Then
                 If bHasDeleteRuleWWalk Then
-                    Throw New ApplicationException(SPI_Msg(4791))
+                    Throw New ApplicationException(MELRADEX_Msg(4791))
                 End If
             End If
 
             Initialize = True
         Catch ex2 As Exception
-            SPI_AssertErrAttach(ex2, "", "")
+            MELRADEX_AssertErrAttach(ex2, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(iPush)
+            cMELRADEX.MELRADEX_RoutinePop(iPush)
         End Try
     End Function
 
@@ -464,7 +464,7 @@ NextRootRow:
     ''' time per RuleSet.
     ''' </summary>
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)>
-    Public Function ProcessFile(ByVal FileData As SPIFindDataMember, ByVal FileName As String, ByRef IsParentDir As Boolean, ByRef UnNestDir As Boolean, ByRef RuleNumber As Integer, ByVal ArchiveType As SPIEnums.ArchInternalTypes, ByVal Subfolder As String, ByRef NextRelDate As Date, Optional ByVal ForLocking As Boolean = False) As Boolean
+    Public Function ProcessFile(ByVal FileData As MELRADEXFindDataMember, ByVal FileName As String, ByRef IsParentDir As Boolean, ByRef UnNestDir As Boolean, ByRef RuleNumber As Integer, ByVal ArchiveType As MELRADEXEnums.ArchInternalTypes, ByVal Subfolder As String, ByRef NextRelDate As Date, Optional ByVal ForLocking As Boolean = False) As Boolean
         Dim RetValue As Boolean
         Dim RuleNbr As Integer
 
@@ -498,7 +498,7 @@ NextRootRow:
         Select Case ArchiveType
             ' Stub entries are forced to look like directories, so they follow the directory
             ' path below whatever their real attributes are.
-            Case SPIEnums.ArchInternalTypes.CAStub, SPIEnums.ArchInternalTypes.CAStubFolder   'Call ignores all rules as processing is based on stub file existing...
+            Case MELRADEXEnums.ArchInternalTypes.CAStub, MELRADEXEnums.ArchInternalTypes.CAStubFolder   'Call ignores all rules as processing is based on stub file existing...
                 FileData.dwFileAttributes = CInt(FileData.dwFileAttributes) Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY
             Case Else
         End Select
@@ -623,9 +623,9 @@ NextStepRecurse:
             RetValue = RetValue OrElse UnNestDir OrElse IsParentDir OrElse RuleNumber > 0 OrElse NextRelDate <> #1/1/1900#
 
             'Log and quickly determine IncludeDir calls...
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 If (IncludeDir) Then
-                    cSPI.cSPILog.InsertMsg("ProcessFile=" & RetValue & ", " &
+                    cMELRADEX.cMELRADEXLog.InsertMsg("ProcessFile=" & RetValue & ", " &
                                            "UnNestDir=" & UnNestDir & ", " &
                                            "IsParentDir=" & IsParentDir & ", " &
                                            "RuleNumber=" & RuleNumber, True, True)
@@ -684,10 +684,10 @@ NextStepRecurse:
 
         Try
             If FromFinalize Then
-                cSPI.cSPILog.InsertMsg("RuleSet.Finalize called", True, True) 'Typically used to log memory optimization.
+                cMELRADEX.cMELRADEXLog.InsertMsg("RuleSet.Finalize called", True, True) 'Typically used to log memory optimization.
                 Exit Sub
             End If
-            iPush = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            iPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             m_RelItem = Nothing
             For indexRule = 1 To UBound(m_Rules)
@@ -696,11 +696,11 @@ NextStepRecurse:
                     m_Rules(indexRule) = Nothing
                 End If
             Next
-            cSPI.SPI_RoutinePop(iPush)
+            cMELRADEX.MELRADEX_RoutinePop(iPush)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
-            cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical, False)
+            MELRADEX_AssertErrAttach(ex, "", "")
+            cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical, False)
         End Try
     End Sub
 
@@ -723,14 +723,14 @@ NextStepRecurse:
                                 OrElse m_Rules(iRule).Method = SyncCommon.RuleMethods.CopyAll _
                                 OrElse m_Rules(iRule).Method = SyncCommon.RuleMethods.CopyAllButPreserve _
                                 OrElse m_Rules(iRule).Method = SyncCommon.RuleMethods.ArchiveReplace Then
-                            cSPI.cSPILog.InsertMsg("Must scan Job and cannot use Journal because Rule=" & m_Rules(iRule).Method.ToString(), True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Must scan Job and cannot use Journal because Rule=" & m_Rules(iRule).Method.ToString(), True, True)
                             s_MustScanRelation = True
                             Exit For
                         End If
                     Next
                 End If
             Catch ex As Exception
-                SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
             End Try
             Return s_MustScanRelation
         End Get

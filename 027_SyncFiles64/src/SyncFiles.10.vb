@@ -7,25 +7,25 @@ Imports SyncDBLib
 Imports SyncObjSecurityLib
 Imports SyncWorkFilters
 Imports ValriRiaLib
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SyncCommonLib.SyncCommon
 Imports FileHistory
-Imports SPIEnumLib
-Imports SPIEnumLib.MFTEnums
-Imports SPIEnumLib.WinAPIs
-Imports SPIWorkFilters
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXEnumLib.WinAPIs
+Imports MELRADEXWorkFilters
 Imports FenraLia
 Imports FenraLia.SQLEnums
 Imports ZendaTec
 Imports ZendaTec.FileTaskRequest
 Imports ZendaTec.ActionPath
-Imports ZendaTec.SPIFileRequest
-Imports ZendaTec.SPIFileRequest2
-Imports ZendaTec.SPIFileRequest.SPI_File_Request_Flags
-Imports ZendaTec.SPIFileRequest2.SPI_File_Request_Flags2
-Imports ZendaTec.SPIFileIOEnums
+Imports ZendaTec.MELRADEXFileRequest
+Imports ZendaTec.MELRADEXFileRequest2
+Imports ZendaTec.MELRADEXFileRequest.MELRADEX_File_Request_Flags
+Imports ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2
+Imports ZendaTec.MELRADEXFileIOEnums
 Imports ZendaTec.FileInfoClasses
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports DorleTra
 
 Partial Module SyncFiles
@@ -38,7 +38,7 @@ Partial Module SyncFiles
                 ' entry.
                 If CurJobItem.HasRestoreRule Then
                     .ArchiveVersion = Hist(.RootIndex).ArchiveSelVer
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_By_Archive_Version
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_By_Archive_Version
                 End If
                 If .ArchiveVersion Then
                     .Flags = .Flags Or ActionPathFlags.ActionPathSrcArchiveVersion
@@ -49,12 +49,12 @@ Partial Module SyncFiles
                     ' Win2K agent. Otherwise an error is logged and the flag stays off. Backup
                     ' semantics below are skipped for encrypted files either way.
                     If CurJobItem.Roots(.RootIndex).Volume.Encryption AndAlso CurJobItem.Roots(.RootIndex).AgentServer.IsWin2K Then
-                        .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Force_Encryption
+                        .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption
                     Else
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.esrError, EventCategory.SyncProcessing, _
-                            SPI_Msg(SPIMsgs.SPI_Msg_Unable_To_Process) & SPI_Msg(SPIMsgs.SPI_Msg_Path) & _
-                                SPI_Msg(SPIMsgs.SPI_Msg_Win2K_Required_For_Encryption), _
+                            MELRADEX_Msg(MELRADEXMsgs.MELRADEX_Msg_Unable_To_Process) & MELRADEX_Msg(MELRADEXMsgs.MELRADEX_Msg_Path) & _
+                                MELRADEX_Msg(MELRADEXMsgs.MELRADEX_Msg_Win2K_Required_For_Encryption), _
                                 #1/1/1900#, CurJobItem.Roots(.RootIndex).PathFromRoot(True, True, False, True, 0, ArchInternalTypes.ArchInternalNone), _
                                 False, CurJobItem.Roots(.RootIndex).ComServiceName, False, 0L, 0.0, CurJobItem.Id, False, True, -1, _
                                 CurJobItem.Roots(.RootIndex).PathNum, CurJobItem.CurrentNodeItem(True, True), _
@@ -66,7 +66,7 @@ Partial Module SyncFiles
                 If (Hist(SrcActionPath.RootIndex).Attr And FileAttributes.Encrypted) = 0 AndAlso Not .IsFTP AndAlso (cRuleSet(ActnRuleNum).Flags2 And RuleFlags2BackupRead) = 0 AndAlso _
                     CurJobItem.Roots(SrcActionPath.RootIndex).Volume.AllowBackupRead Then
                     ' Turn on FILE_FLAG_BACKUP_SEMANTICS for source regardless of whether or not the source file is readonly!
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_BackupSemantics
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics
                 End If
             End With
 
@@ -74,26 +74,26 @@ Partial Module SyncFiles
                 If (CurJobItem.Flags And JobFlags.ArchiveFileVersions) Then
                 End If
                 'For Delete processing later. Always allow for sufficient time to delete a file.
-                If (CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagAlwaysExclusive) AndAlso (SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_Force_Encryption) = 0 Then
+                If (CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagAlwaysExclusive) AndAlso (SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption) = 0 Then
                     ' for syncobjtype.syncobjtype.syncobjtype users the delete may be before a sync and requires more time to delete files.
                     If SyncObjType = SyncObjectTypes.SyncObjTypeUsers AndAlso Request.OpenRetryDelay < 30 Then Request.OpenRetryDelay = 30
                     ' Exclusive open is only requested when the source is not force-encrypted.
                     ' CloseDelAfterOpen requires ForceExclusiveOpen, which in turn requires
                     ' AlwaysExclusive.
-                    .Flags = .Flags Or SPI_File_Request_CloseStopSharingAfterOpen
+                    .Flags = .Flags Or MELRADEX_File_Request_CloseStopSharingAfterOpen
                     If CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagForceExclusiveOpen Then
-                        .Flags = .Flags Or SPI_File_Request_CloseStopForceExclusiveAfterOpen
-                        If CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagCloseDelAfterOpen Then SrcActionPath.OpenFlags = SrcActionPath.OpenFlags Or SPI_File_Request_CloseDelAfterOpen
+                        .Flags = .Flags Or MELRADEX_File_Request_CloseStopForceExclusiveAfterOpen
+                        If CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagCloseDelAfterOpen Then SrcActionPath.OpenFlags = SrcActionPath.OpenFlags Or MELRADEX_File_Request_CloseDelAfterOpen
                     End If
                 End If
                 If (CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagLockFileDuringCopy) Then
-                    .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Lock_File_During_Copy
+                    .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Lock_File_During_Copy
                 End If
                 ' The creation time always comes from the source history. Access and write times
                 ' are only set when the root keeps created dates.
                 .NewCreationTime = Hist(SrcActionPath.RootIndex).CreateDate
                 If CurJobItem.Roots(SrcActionPath.RootIndex).DateCreated Then
-                    .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Set_All_TimeStamps
+                    .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Set_All_TimeStamps
                     .NewLastAccessTime = Hist(SrcActionPath.RootIndex).AccessDate
                     .NewLastWriteTime = Hist(SrcActionPath.RootIndex).AlterDate
                     .NewCreationTime = Hist(SrcActionPath.RootIndex).CreateDate
@@ -113,31 +113,31 @@ Partial Module SyncFiles
                     ' version. With a rule, opening by version requires KeepAccessDate.
                     If ActnRuleNum Then 'Archive
                         If cRuleSet(ActnRuleNum).Flags And RuleFlagKeepAccessDate Then
-                            .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_By_Archive_Version
+                            .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_By_Archive_Version
                             ' KeepModifyDate takes precedence over KeepCreateDate; only one of the
                             ' two extra flags is set.
                             If (cRuleSet(ActnRuleNum).Flags And RuleFlagKeepModifyDate) Then
-                                .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_FILE_WRITE_ATTRIBUTES
+                                .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_FILE_WRITE_ATTRIBUTES
                             ElseIf cRuleSet(ActnRuleNum).Flags And RuleFlagKeepCreateDate Then
-                                .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Preserve_Create_Time
+                                .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Preserve_Create_Time
                             End If
                         End If
                     Else
-                        .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_By_Archive_Version
+                        .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_By_Archive_Version
                     End If
                 End If
                 ' The destination only inherits force-encryption from the source when its own
                 ' volume supports encryption and its agent is Win2K. Otherwise the flag is cleared
                 ' and the error is logged against iRoot.
-                If (SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_Force_Encryption) Then
+                If (SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption) Then
                     If CurJobItem.Roots(.RootIndex).Volume.Encryption AndAlso CurJobItem.Roots(.RootIndex).AgentServer.IsWin2K Then
-                        .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Force_Encryption
+                        .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption
                     Else
-                        .OpenFlags = .OpenFlags And Not SPI_File_Request_Flags.SPI_File_Request_Force_Encryption
-                        cSPI.SPI_ErrClear()
+                        .OpenFlags = .OpenFlags And Not MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.esrError, EventCategory.SyncProcessing, _
-                            SPI_Msg(SPIMsgs.SPI_Msg_Unable_To_Create) & SPI_Msg(SPIMsgs.SPI_Msg_Path) & _
-                                SPI_Msg(SPIMsgs.SPI_Msg_Win2K_Required_For_Encryption), _
+                            MELRADEX_Msg(MELRADEXMsgs.MELRADEX_Msg_Unable_To_Create) & MELRADEX_Msg(MELRADEXMsgs.MELRADEX_Msg_Path) & _
+                                MELRADEX_Msg(MELRADEXMsgs.MELRADEX_Msg_Win2K_Required_For_Encryption), _
                                 #1/1/1900#, CurJobItem.Roots(iRoot).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.ArchInternalNone), _
                                 False, CurJobItem.Roots(iRoot).ComServiceName, False, 0L, 0.0, CurJobItem.Id, False, True, -1, _
                                 CurJobItem.Roots(iRoot).PathNum, CurJobItem.CurrentNodeItem(True, True), _
@@ -148,20 +148,20 @@ Partial Module SyncFiles
 
                 ' Deltas are never considered for force-encrypted or delete requests, for FTP on
                 ' either side, or when DeltaOption is "N".
-                If (.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_Force_Encryption) = 0 AndAlso Request.FileAction <> FileTaskRequest.ActionRequests.rqDelete AndAlso Not .IsFTP AndAlso Not SrcActionPath.IsFTP AndAlso DeltaOption <> "N" Then
+                If (.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption) = 0 AndAlso Request.FileAction <> FileTaskRequest.ActionRequests.rqDelete AndAlso Not .IsFTP AndAlso Not SrcActionPath.IsFTP AndAlso DeltaOption <> "N" Then
                     ' now see if we need to send a signature for the source file if it is on the same server.
                     If (CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagsDisableDelta) <> 0 Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Delta processing has been forced off by rule. RootPath=[{0}]{1}", .ComServerName, .RootPath), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delta processing has been forced off by rule. RootPath=[{0}]{1}", .ComServerName, .RootPath), True, True)
                         End If
                         ' The disable rule is checked first, so it wins when a rule sets both
                         ' disable and force.
-                        .OpenFlags = .OpenFlags And Not (SPI_File_Request_Flags.SPI_File_Request_Process_Deltas Or SPI_File_Request_Flags.SPI_File_Request_Skip_Meta_Data)
+                        .OpenFlags = .OpenFlags And Not (MELRADEX_File_Request_Flags.MELRADEX_File_Request_Process_Deltas Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Skip_Meta_Data)
                     ElseIf (CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagsForceDeltaProcessing) <> 0 Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Delta processing has been forced on for all files by rule. RootPath=[{0}]{1}", .ComServerName, .RootPath), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delta processing has been forced on for all files by rule. RootPath=[{0}]{1}", .ComServerName, .RootPath), True, True)
                         End If
-                        .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Process_Deltas Or SPI_File_Request_Flags.SPI_File_Request_Skip_Meta_Data
+                        .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Process_Deltas Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Skip_Meta_Data
                     ' Delta transfer needs both files at or above MinFileSizeForDelta. The
                     ' destination must be below DeleteFileSize, where a value of zero or less
                     ' means no limit. The job must allow deltas across servers, or the root's
@@ -172,45 +172,45 @@ Partial Module SyncFiles
                         If ((.SuperOpenParams.CurFileSize < CurJobItem.Rules(ActnRuleNum).DeleteFileSize) OrElse (CurJobItem.Rules(ActnRuleNum).DeleteFileSize <= 0)) Then
                             If ((CurJobItem.Flags And JobFlags.AllowDeltaAcrossServers) <> 0) OrElse (CurJobItem.Roots(.RootIndex).Server.ServerName.ToUpperInvariant = CurJobItem.Roots(.RootIndex).ComService.ComServerNameUpper AndAlso .ComServerNameUpper <> SrcActionPath.ComServerNameUpper) Then
                                 If Request.FileRetriesAttempted = 0 Then
-                                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Process_Deltas
+                                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Process_Deltas
                                 End If
                             End If
                         End If
                     End If
                     ' This also runs after the rule that forces deltas on. Source and destination
                     ' on the same server always lose both delta flags.
-                    If (.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_Process_Deltas) AndAlso .ComServerNameUpper = SrcActionPath.ComServerNameUpper Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Suppressing deltas for ineligible path for RootPath=[{0}]{1}", .ComServerName, .RootPath), True, True)
+                    If (.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_Process_Deltas) AndAlso .ComServerNameUpper = SrcActionPath.ComServerNameUpper Then
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Suppressing deltas for ineligible path for RootPath=[{0}]{1}", .ComServerName, .RootPath), True, True)
                         End If
                         ' we do not need to request meta-deltas for files on same computer because we can always use
                         ' local file operations.
-                        .OpenFlags = .OpenFlags And Not (SPI_File_Request_Flags.SPI_File_Request_Process_Deltas Or SPI_File_Request_Flags.SPI_File_Request_Skip_Meta_Data)
+                        .OpenFlags = .OpenFlags And Not (MELRADEX_File_Request_Flags.MELRADEX_File_Request_Process_Deltas Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Skip_Meta_Data)
                     End If
                 End If
                 ' Every destination gets AlwaysZeroLengthFile; sparse sources also exclude special
                 ' files.
-                .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_AlwaysZeroLengthFile
+                .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_AlwaysZeroLengthFile
                 If SrcActionPath.SuperOpenParams.CurAttributes And FileAttributes.SparseFile Then
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_ExcludeSpecialFiles
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_ExcludeSpecialFiles
                 End If
 
                 ' Sparse and attribute handling is only decided when the source was read with
                 ' GetActualSize, and only for NTFS or ReFS destinations.
-                If SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_GetActualSize Then ' only set thing if we read with the getactualsize flag.
+                If SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_GetActualSize Then ' only set thing if we read with the getactualsize flag.
                     If CurJobItem.Roots(.RootIndex).Volume.FileSystemType = "NTFS" OrElse CurJobItem.Roots(.RootIndex).Volume.FileSystemType = "ReFS" Then
                         'IF (COMPRESSED, SPARSE) then Set SPI_File_Request_Write_SetSparseFile flag. If actual size = file size,. Call SetSparse(false) after open so it gets cleared.
                         If CurJobItem.Roots(.RootIndex).IsArchiveRoot Then
                             If Request.FileAction <> FileTaskRequest.ActionRequests.rqArchiveSet Then 'Last Archive version of file is kept in the same state as last sync version.
-                                .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Write_SetSparseFile
+                                .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Write_SetSparseFile
                             End If
                         ElseIf CurJobItem.Roots(SrcActionPath.RootIndex).IsArchiveRoot Then
                             ' this case prevents SPI from applying any file attributes that are not set on this archive root path
-                            .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Write_CopyAttributesFromSrcPath
+                            .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Write_CopyAttributesFromSrcPath
                             ' if we are not reading and writing the Owner, Permission and Auditing info, then we want to check for and make sure we ignore the acl from the original
                             ' source file when trying to figure out if we have to copy the acl or not. (for example drop/add volume).
                             ' however since the code checks the archive secinfo flags, that will not happen anyway if we are not copying that info.
-                            If Not (((SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_GetActualSize) <> 0) And CurJobItem.Roots(.RootIndex).Volume.PersistentACLs) Then
+                            If Not (((SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_GetActualSize) <> 0) And CurJobItem.Roots(.RootIndex).Volume.PersistentACLs) Then
                                 ' The enclosing check already requires GetActualSize, so this sets
                                 ' the flag exactly when the destination volume does not keep
                                 ' persistent ACLs.
@@ -229,21 +229,21 @@ Partial Module SyncFiles
                 End If
                 ' An archive destination that takes deltas is always recreated, except for an
                 ' archive set action.
-                If CurJobItem.Roots(.RootIndex).IsArchiveRoot AndAlso CBool(.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_Process_Deltas) AndAlso Request.FileAction <> FileTaskRequest.ActionRequests.rqArchiveSet Then
+                If CurJobItem.Roots(.RootIndex).IsArchiveRoot AndAlso CBool(.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_Process_Deltas) AndAlso Request.FileAction <> FileTaskRequest.ActionRequests.rqArchiveSet Then
                     ' we always need to create a new file to deltas are necessary.
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Force_ReCreate
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_ReCreate
                 End If
-                If CurJobItem.Roots(.RootIndex).Volume.Streams AndAlso SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_BackupSemantics Then
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_OpenDestSecurityReadWrite ' open seperate stream reads.
+                If CurJobItem.Roots(.RootIndex).Volume.Streams AndAlso SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics Then
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_OpenDestSecurityReadWrite ' open seperate stream reads.
                 End If
-                If CurJobItem.Roots(.RootIndex).Volume.Streams = False AndAlso SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_BackupSemantics Then ' make sure we read the ACL's for the root path.
+                If CurJobItem.Roots(.RootIndex).Volume.Streams = False AndAlso SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics Then ' make sure we read the ACL's for the root path.
                     If ((CurJobItem.Flags And JobFlags.ReplicateACLs) <> 0) OrElse CurJobItem.Roots(.RootIndex).IsFtp Then
                         .Flags = .Flags Or ActionPathFlags.ActionPathSyncReadSec
                     End If
                 End If
                 ' Delete requests zero the end of file and last write time.
                 If Request.FileAction = FileTaskRequest.ActionRequests.rqDelete Then
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_Eof_Zero_Last_Write_Time
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Eof_Zero_Last_Write_Time
                 End If
                 ' The first matching rule wins: IncludeACL, then ExcludeDACL, then IncludeAtts or
                 ' any method other than the two archive methods; the remaining archive cases
@@ -252,13 +252,13 @@ Partial Module SyncFiles
                 If (CurJobItem.Rules(ActnRuleNum).Flags2 And SecurityIncludeACL) Then
                     .Flags = .Flags Or ActionPathFlags.ActionPathPreserveDacl
                     With .SuperOpenParams
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Modify_DACL_Only
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Modify_DACL_Only
                         .NewAttributes = .NewAttributes Or FileAttributes.Compressed
                     End With
                 ElseIf (CurJobItem.Rules(ActnRuleNum).Flags2 And SecurityExcludeDACL) Then
                     .Flags = .Flags Or ActionPathFlags.ActionPathPreserveDacl
                     With .SuperOpenParams
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Preserve_DACL
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Preserve_DACL
                         ' The compressed bit is copied from the source's current attributes; all
                         ' other bits of NewAttributes are kept.
                         .NewAttributes = (.NewAttributes And Not FileAttributes.Compressed) Or (SrcActionPath.SuperOpenParams.CurAttributes And FileAttributes.Compressed)
@@ -266,12 +266,12 @@ Partial Module SyncFiles
                 ElseIf (CurJobItem.Rules(ActnRuleNum).Flags2 And SecurityIncludeAtts) OrElse (CurJobItem.Rules(ActnRuleNum).Method <> RuleMethods.RuleMethodArchive AndAlso CurJobItem.Rules(ActnRuleNum).Method <> RuleMethods.RuleMethodArchiveAfterAge) Then
                     .Flags = .Flags And Not ActionPathFlags.ActionPathPreserveDacl
                     With .SuperOpenParams
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Include_Atts
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Include_Atts
                     End With
                 Else
                     .Flags = .Flags Or ActionPathFlags.ActionPathPreserveDacl
                     With .SuperOpenParams
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Preserve_Atts
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Preserve_Atts
                         .NewAttributes = .NewAttributes And Not FileAttributes.Compressed
                     End With
                 End If
@@ -299,28 +299,28 @@ Partial Module SyncFiles
                         ' Truncate only applies when DeleteFileSize is positive and the current
                         ' size exceeds it. For example, a limit of 100 with a size of 150 sets the
                         ' flag. The two backup-delete-archive methods are excluded.
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Truncate_When_File_Too_Big
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Truncate_When_File_Too_Big
                     End If
                     ' If we do not attempt to open the file with write timestamps set, then always force null write timestamps on close.
                     If Not CurJobItem.Roots(ActionPath.RootIndex).IsArchiveRoot AndAlso .CurLastWriteTime = 0 Then
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Beyond_Set_Null_Last_Write_Time
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Beyond_Set_Null_Last_Write_Time
                     End If
                     If (CurJobItem.Rules(ActnRuleNum).Flags And JobFlags.ForceDeleteOfFiles) Then
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_ForceDelete
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_ForceDelete
                     End If
                     ' This reads the ForceDelete and Truncate flags, so it must stay after those
                     ' are set. File names ending in .MDB or .ACCDB, compared case-insensitively,
                     ' never get SetStdInfoAfter. Right returns the whole name when it is shorter
                     ' than the suffix.
-                    If (.Flags And SPI_File_Request_Flags2.SPI_File_Request_Flags2_ForceDelete) = 0 AndAlso CBool(ActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_Force_Encryption) = 0 AndAlso Not ActionPath.IsFTP AndAlso (.Flags And SPI_File_Request_Flags2.SPI_File_Request_Flags2_Truncate_When_File_Too_Big) = 0 AndAlso Right(Request.PrimaryFileName, 4).ToUpperInvariant <> ".MDB" AndAlso Right(Request.PrimaryFileName, 5).ToUpperInvariant <> ".ACCDB" Then
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_SetStdInfoAfter
+                    If (.Flags And MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_ForceDelete) = 0 AndAlso CBool(ActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_Encryption) = 0 AndAlso Not ActionPath.IsFTP AndAlso (.Flags And MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Truncate_When_File_Too_Big) = 0 AndAlso Right(Request.PrimaryFileName, 4).ToUpperInvariant <> ".MDB" AndAlso Right(Request.PrimaryFileName, 5).ToUpperInvariant <> ".ACCDB" Then
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_SetStdInfoAfter
                     End If
                     If CanCopySecurity(SrcActionPath.RootIndex, iRoot, True, False) AndAlso Not CurJobItem.Roots(SrcActionPath.RootIndex).IsArchiveRoot AndAlso Not CurJobItem.Roots(iRoot).IsArchiveRoot AndAlso (CurJobItem.Rules(ActnRuleNum).Flags And RuleFlagIncludeNTFSAccessPermissions) AndAlso ((Not CurJobItem.Rules(ActnRuleNum).PermissionMask And (RuleItem.PermissionMaskEnum.RuleCopyOwner Or RuleItem.PermissionMaskEnum.RuleCopyAuditing Or RuleItem.PermissionMaskEnum.RuleCopyPermissions))) Then
                         ' tell the work engine that we do not want noacl when get security fails.
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Do_Not_Apply_NO_ACL_Flag_When_Get_Security_Fails
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Do_Not_Apply_NO_ACL_Flag_When_Get_Security_Fails
                     End If
                     If CurJobItem.Roots(iRoot).DateCreated Then
-                        .Flags = .Flags Or SPI_File_Request_Flags2.SPI_File_Request_Flags2_Set_Parent_Created_TimeStamp
+                        .Flags = .Flags Or MELRADEX_File_Request_Flags2.MELRADEX_File_Request_Flags2_Set_Parent_Created_TimeStamp
                     End If
                     ' Creation time for an archive destination is recalculated below, so the value
                     ' set here only survives for other roots.
@@ -375,15 +375,15 @@ Partial Module SyncFiles
                 ' This must run last: it reads the completed destination paths and their
                 ' WriteSecBefore and WriteSecAfter flags, which are set above.
                 If ShouldReadSecurityStreams(Request) Then
-                    .OpenFlags = .OpenFlags Or SPI_File_Request_Flags.SPI_File_Request_OpenSourceSourceSecurityRead
+                    .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_OpenSourceSourceSecurityRead
                 Else
-                    .OpenFlags = .OpenFlags And Not SPI_File_Request_Flags.SPI_File_Request_OpenSourceSourceSecurityRead
+                    .OpenFlags = .OpenFlags And Not MELRADEX_File_Request_Flags.MELRADEX_File_Request_OpenSourceSourceSecurityRead
                 End If
             End With
         Catch e As Exception
             ' The error is attached and rethrown, so the request may be left with only some flags
             ' set.
-            SPI_AssertErrAttach(e, "", "")
+            MELRADEX_AssertErrAttach(e, "", "")
             Throw
         End Try
     End Sub
@@ -395,7 +395,7 @@ Partial Module SyncFiles
     ''' </summary>
     Private Function ShouldReadSecurityStreams(ByVal Request As FileTaskRequest) As Boolean
         Dim SrcActionPath As ZendaTec.ActionPath = Request.ActionPaths(Request.SourcePathIdx)
-        If SrcActionPath.OpenFlags And SPI_File_Request_Flags.SPI_File_Request_BackupSemantics AndAlso Not CurJobItem.Roots(SrcActionPath.RootIndex).IsArchiveRoot AndAlso cRuleSet(ActnRuleNum).Method <> RuleMethods.RuleMethodIncludeRootPath Then
+        If SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics AndAlso Not CurJobItem.Roots(SrcActionPath.RootIndex).IsArchiveRoot AndAlso cRuleSet(ActnRuleNum).Method <> RuleMethods.RuleMethodIncludeRootPath Then
             For Each pathItem As ZendaTec.ActionPath In Request.ActionPaths
                 With pathItem
                     'START: There is a valid write destination path that imliedly allows backup semantics

@@ -8,16 +8,16 @@ Imports System.Security.Permissions
 Imports PInvoke.Kernel32
 Imports PInvoke.ktmw32
 
-Imports SPIAPIStructs
-Imports SPIAPIconstants
-Imports SPIAPIEnums
+Imports MELRADEXAPIStructs
+Imports MELRADEXAPIconstants
+Imports MELRADEXAPIEnums
 
 Imports ZendaTec
 Imports ZendaTec.ActionPath
 Imports SyncCommonLib.SyncCommon
-Imports DorleTra.SPIMsgManager4
+Imports DorleTra.MELRADEXMsgManager4
 Imports SyncDBLib.DBTables
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 
 Partial Friend Module SyncFiles
     ''' <summary>
@@ -26,7 +26,7 @@ Partial Friend Module SyncFiles
     ''' </summary>
     Private Sub ProcessDirComplete(ByVal TriggerRequest As FileTaskRequest)
         Const hSP As Int32 = -2
-        Dim rc As Int32 = cSPI.SPI_RoutinePush("SyncFiles.ProcessDirComplete", hSP)
+        Dim rc As Int32 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.ProcessDirComplete", hSP)
         Try
             Dim NodeId As Int32 = CurJobItem.CurrentNodeItem.NodeId(False)
             Dim SubDirName As String = CurJobItem.CurrentNodeItem.NodeName.Trim($"\")
@@ -62,8 +62,8 @@ Partial Friend Module SyncFiles
                 End Try
             End If
             DirFound = True
-            If cSPI.cSPILog.LogIsActive Then _
-                cSPI.cSPILog.InsertMsg(
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                cMELRADEX.cMELRADEXLog.InsertMsg(
                     $"Completing folder for NodeId={CurJobItem.CurrentNodeItem.NodeId(False)}, Subfolder={CurJobItem.CurrentNodeItem.NodeName}", True, True)
             ' NodeName is expected to end with one path separator, which is dropped here, so
             ' "Docs\" gives "Docs"; an empty NodeName would throw.
@@ -194,12 +194,12 @@ Partial Friend Module SyncFiles
             CurNode.ScanCompleted(TriggerRequest.PrimaryFileName = "*")
             PurgeSelfGenFilters(False)
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, SPI_Msg(432), "")
+            MELRADEX_AssertErrAttach(ex, MELRADEX_Msg(432), "")
             Throw
         Finally
             ' The folder scan counter advances even when processing throws.
             If TriggerRequest.IsFolderScan Then cProgress.IncrementFolderScans()
-            cSPI.SPI_RoutinePop(rc)
+            cMELRADEX.MELRADEX_RoutinePop(rc)
         End Try
     End Sub
 
@@ -208,7 +208,7 @@ Partial Friend Module SyncFiles
     ''' </summary>
     Private Sub LoadHistFromNodeCache(ByVal ParentNode As NodeItem)
         Const hSP As Int32 = -2
-        Dim rc As Int32 = cSPI.SPI_RoutinePush("SyncFiles.LoadHistFromNodeCache", hSP)
+        Dim rc As Int32 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.LoadHistFromNodeCache", hSP)
         Try
             ' All Actn values are reset so nothing carries over from the previous folder.
             ActnFileActionsRow = Nothing
@@ -232,8 +232,8 @@ Partial Friend Module SyncFiles
                             ActnFileActionsRow = Nothing
                             ParentNode.CacheEntryByRoot(iRoot).FileActionsRow = Nothing
                             ParentNode.CacheEntryByRoot(iRoot).FileHistoryRow = Nothing
-                            If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg(
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                                cMELRADEX.cMELRADEXLog.InsertMsg(
                                     "Removing actions and history from cache due to row already deleted.", True, True)
                         Else
                             ActnRuleNum = ActnFileActionsRow.RuleNumber
@@ -277,10 +277,10 @@ Partial Friend Module SyncFiles
                 End With
             Next
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(rc)
+            cMELRADEX.MELRADEX_RoutinePop(rc)
         End Try
     End Sub
 
@@ -291,8 +291,8 @@ Partial Friend Module SyncFiles
         Const hSP As Int32 = -2
         Dim rc As Int32
         Try
-            rc = cSPI.SPI_RoutinePush("SyncFiles.SyncUsingPreview", hSP)
-            cSPI.SPI_TerminateProgram = False
+            rc = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.SyncUsingPreview", hSP)
+            cMELRADEX.MELRADEX_TerminateProgram = False
 
             If cProgress.TimerPreview IsNot Nothing Then cProgress.TimerPreview.StopTimer()
             JobSet.BytesDeleted = 0
@@ -330,7 +330,7 @@ Partial Friend Module SyncFiles
             If cSyncCommon.SyncStatus < SyncStsTypes.Complete Then cSyncCommon.SyncStatus = SyncStsTypes.Executing
             cProgress.StartJob()
             cProgress.StepCount = JobSet.Count
-            cProgress.StartInitTask(SPI_Msg(3469), False, True)
+            cProgress.StartInitTask(MELRADEX_Msg(3469), False, True)
             cProgress.CheckIfStatusTimerIsNeeded()
             Return True
         Catch ex As Exception
@@ -339,7 +339,7 @@ Partial Friend Module SyncFiles
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
             cSyncWatch.CancelJob(SyncStsTypes.ErrorComplete)
         Finally
-            cSPI.SPI_RoutinePop(rc)
+            cMELRADEX.MELRADEX_RoutinePop(rc)
         End Try
     End Function
 

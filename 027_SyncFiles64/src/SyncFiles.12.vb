@@ -6,8 +6,8 @@ Imports ZendaTec.ActionPath
 Imports MELRADEXEnumLib.WinAPIs
 Imports DorleTra
 Imports DorleTra.MELRADEXCommon
-Imports SPIDBLib4.MELRADEXAdoNet
-Imports MELRADEXEnumLib.SPIENums
+Imports MELRADEXDBLib4.MELRADEXAdoNet
+Imports MELRADEXEnumLib.MELRADEXENums
 Imports QuaroTo4.MELRADEXServerSet4
 Imports MELRADEXMsgManager4
 Imports MELRADEXMsgManager4.cMELRADEX

@@ -3,23 +3,23 @@
 Imports System.Math
 Imports System.IO
 Imports Microsoft.Win32.SafeHandles
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncDBLib
 Imports SyncQMgrLib
 Imports SyncUtilLib
 Imports DorleTra
-Imports DorleTra.SPICommon
-Imports SPILicenseLib4
-Imports SPIEnumLib.MFTEnums
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXLicenseLib4
+Imports MELRADEXEnumLib.MFTEnums
 Imports SyncCommonLib.SyncCommon
 Imports QuaroTo
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports Microsoft.Win32
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports ZendaTec
 Imports SyncObjSecurityLib
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 
 #End Region
 
@@ -50,7 +50,7 @@ Partial Module SyncFiles
         Dim tForm As SIDTransform_Flags
 
         Try
-            k1 = cSPI.SPI_RoutinePush("SyncFiles.FileCopySecurity", RoutinePriorities.ProfileLevel12)
+            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.FileCopySecurity", RoutinePriorities.ProfileLevel12)
 
             ArchiveRoot = CurJobItem.Roots(iDest).IsArchiveRoot And Not IgnoreDestArchive
 
@@ -89,7 +89,7 @@ Partial Module SyncFiles
                 Else
                     ' A failed translation is thrown here so the Catch below logs it and the
                     ' function returns False.
-                    Throw New Exception(SPI_Msg(MsgNums.SecurityError))
+                    Throw New Exception(MELRADEX_Msg(MsgNums.SecurityError))
                 End If
 
             End If
@@ -112,7 +112,7 @@ Partial Module SyncFiles
                 .ActionResult = ActionPath.ActionResults.NotPerformed
                 .ComServiceAccessName = CurJobItem.Roots(iDest).ComServiceName
                 .ComServerName = CurJobItem.Roots(iDest).ComService.ComServerName
-                .SuperOpenParams = New ZendaTec.SPIFileRequest2
+                .SuperOpenParams = New ZendaTec.MELRADEXFileRequest2
                 .Flags = ActionPath.ActionPathFlags.Dir
                 If CurJobItem.Roots(iDest).UseChangeJournal Then .Flags = .Flags Or ActionPath.ActionPathFlags.UseChangeJournal
                 ' Bit &H40000 of the destination root flags maps to the ReadOnly action path
@@ -129,10 +129,10 @@ Partial Module SyncFiles
                     ' Backup disk and tape archives mark the DACL as backup; all other archive
                     ' types mark it clean.
                     Select Case Hist(iDest).ArchiveType
-                        Case SPIEnumLib.SPIEnums.ArchInternalTypes.BackupDisk, SPIEnumLib.SPIEnums.ArchInternalTypes.BackupTape
-                            .SecFlags = SPISecurityDescriptor.SPI_SecurityDescriptor_Flags.SPI_DACL_IS_BACKUP
+                        Case MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.BackupDisk, MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.BackupTape
+                            .SecFlags = MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_DACL_IS_BACKUP
                         Case Else
-                            .SecFlags = SPISecurityDescriptor.SPI_SecurityDescriptor_Flags.SPI_DACL_IS_CLEAN
+                            .SecFlags = MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_DACL_IS_CLEAN
                     End Select
                 End If
 
@@ -147,7 +147,7 @@ Partial Module SyncFiles
             If Not Request2.ex Is Nothing Then
                 Throw Request2.ex
             ElseIf Not Request2.exData Is Nothing Then
-                Throw Request2.exData.CreateSPIException(cSPI)
+                Throw Request2.exData.CreateMELRADEXException(cMELRADEX)
             End If
             ActionResult = Request2.ActionPaths(0).ActionResult
             If ActionResult <> ActionPath.ActionResults.Success Then
@@ -157,13 +157,13 @@ Partial Module SyncFiles
                 Select Case ActnPath.ResultEx.ErrNumber
                     Case FILE_Exceptions.FILE_NOTFOUND, FILE_Exceptions.FILE_PATHNOTFOUND
                         cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.SyncFailure, _
-                                SPI_Msg(MsgNums.NoSecurityChangeOnSkip), #1/1/1900#, _
+                                MELRADEX_Msg(MsgNums.NoSecurityChangeOnSkip), #1/1/1900#, _
                                 CurJobItem.Roots(iDest).PathFromRoot(True, True, False, True), , CurJobItem.Roots(iDest).ComServiceName, _
                                 , , , CurJobItem.Id, False, , , _
                                 CurJobItem.Roots(iDest).PathNum)
                     Case Else
                         cSyncCommon.LogEvent(EventSeverity.ActionFailure, EventCategory.SyncFailure, _
-                                SPI_Msg(MsgNums.NoSecurityChangeOnSkip), #1/1/1900#, _
+                                MELRADEX_Msg(MsgNums.NoSecurityChangeOnSkip), #1/1/1900#, _
                                 CurJobItem.Roots(iDest).PathFromRoot(True, True, False, True), , CurJobItem.Roots(iDest).ComServiceName, _
                                 , , , CurJobItem.Id, False, , , _
                                 CurJobItem.Roots(iDest).PathNum, CurJobItem.CurrentNodeItem(True, True), _
@@ -174,12 +174,12 @@ Partial Module SyncFiles
             End If
             Return True
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
 
             ' Exceptions are logged under the FileCopy alert filter, unlike action failures
             ' above.
             cSyncCommon.LogEvent(EventSeverity.ActionException, EventCategory.SyncException, _
-                    SPI_Msg(MsgNums.NoSecurityChangeOnException), #1/1/1900#, _
+                    MELRADEX_Msg(MsgNums.NoSecurityChangeOnException), #1/1/1900#, _
                     CurJobItem.Roots(iDest).PathFromRoot(True, True, False, True), , CurJobItem.Roots(iDest).ComServiceName, _
                     , , , CurJobItem.Id, False, , , _
                     CurJobItem.Roots(iDest).PathNum, CurJobItem.CurrentNodeItem(True, True), _
@@ -187,7 +187,7 @@ Partial Module SyncFiles
                     AlertFilter_FilterTypes.FileCopy)
 
         Finally
-            cSPI.SPI_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(k1)
         End Try
 
         Return False
@@ -199,10 +199,10 @@ Partial Module SyncFiles
         Dim k1 As Integer
         Dim JobName As String
         Dim dictRelationNames As Dictionary(Of Integer, String)
-        Dim xServer As QuaroTo.SPIServerItem
+        Dim xServer As QuaroTo.MELRADEXServerItem
 
         Try
-            k1 = cSPI.SPI_RoutinePush("SyncFiles.TerminateSyncProg", RoutinePriorities.ProfileLevel12)
+            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.TerminateSyncProg", RoutinePriorities.ProfileLevel12)
 
             ' The flag is set before any work, so a second call returns at once even if the
             ' first failed part way; Exit Sub still runs Finally and pops k1.
@@ -306,7 +306,7 @@ Partial Module SyncFiles
                 End If
                 Exit Try
             Catch ex As Exception
-                SPI_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Exit Try
             End Try
 
@@ -315,13 +315,13 @@ Partial Module SyncFiles
             ' With no database left the error is shown as a critical message; otherwise it
             ' goes to debug notification.
             If cAdoNet Is Nothing Then
-                SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+                MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
             Else
                 AssertDebugNotify(ex)
             End If
             Exit Try
         Finally
-            cSPI.SPI_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(k1)
         End Try
 
     End Sub
@@ -549,7 +549,7 @@ Partial Module SyncFiles
                                     If (Hist(Index2).CreateDate > RootItem.LastJournalEventTime OrElse _
                                             Hist(Index2).AlterDate > RootItem.LastJournalEventTime) Then
                                         Protect1 = False
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("File {0} modified or created after trigger journal entry.", Hist(Index2).FileName), True)
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File {0} modified or created after trigger journal entry.", Hist(Index2).FileName), True)
                                     End If
                                 End If
                             End If
@@ -604,13 +604,13 @@ Partial Module SyncFiles
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
             ' Runs even when an exception is rethrown, so the log can show a partial
             ' selection.
-            If cSPI.cSPILog.LogIsActive AndAlso GetMultiWaySourcePath > 0 Then
-                cSPI.cSPILog.InsertMsg(String.Format("Selected RootIdx={0}, Root={1}", GetMultiWaySourcePath, CurJobItem.Roots(GetMultiWaySourcePath).Item(False)) & vbCrLf & _
+            If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso GetMultiWaySourcePath > 0 Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Selected RootIdx={0}, Root={1}", GetMultiWaySourcePath, CurJobItem.Roots(GetMultiWaySourcePath).Item(False)) & vbCrLf & _
                   String.Format("TriggerPathIdx={0}, HiDateIdx={1}, NumDateChanges={2}, NumDelChanges={3}, NumAddChanges={4}, DateChgPath={5}, HiDateVaries={6}, CaseChgPath={7}", _
                                 TriggerRequest.TriggerPathIdx, NewFileNum, BuildDateNum, NumDelChanges, NumAddChanges, DateChgPath, UseFileMatch, CaseChgPath), True)
             End If
@@ -642,7 +642,7 @@ Partial Module SyncFiles
         Dim Index1 As Integer
 
         Try
-            k1 = cSPI.SPI_RoutinePush("SyncFiles.MarkDeletesToCleanArchive", RoutinePriorities.ProfileLevel12)
+            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.MarkDeletesToCleanArchive", RoutinePriorities.ProfileLevel12)
 
             ' Restore rules, jobs without archives and rule sets with subfolder references
             ' never mark archive deletes.
@@ -657,7 +657,7 @@ Partial Module SyncFiles
                                 ' ORing the same flag for several archive roots has the effect
                                 ' of setting it once.
                                 ActnFlags = ActnFlags Or FileTaskRequest.FileActionsFlags.ArchiveDeleteOldVers
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Marking Archive item to delete because no rule applies. Path={0}", CurJobItem.SubDir & ActnFileName), True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Marking Archive item to delete because no rule applies. Path={0}", CurJobItem.SubDir & ActnFileName), True)
                             End If
                         End If
                     End If
@@ -666,10 +666,10 @@ Partial Module SyncFiles
 
             Exit Try
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(k1)
         End Try
 
     End Sub

@@ -1,15 +1,15 @@
-Imports SPIEnumLib
-Imports SPIEnumLib.ActPathEnums
-Imports SPIEnumLib.MFTEnums
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.WinAPIs
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.ActPathEnums
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.WinAPIs
 Imports ZendaTec
 Imports ZendaTec.LinkEnums
 Imports ZendaTec.ReparsePoint
-Imports ZendaTec.SPIFileIO
-Imports ZendaTec.SPIFileIO.FileIOCommon
-Imports SPILicenseLib
-Imports SPILicenseLib4
+Imports ZendaTec.MELRADEXFileIO
+Imports ZendaTec.MELRADEXFileIO.FileIOCommon
+Imports MELRADEXLicenseLib
+Imports MELRADEXLicenseLib4
 Imports QuaroTo
 Imports FenraLia
 Imports SyncCommonLib
@@ -523,7 +523,7 @@ GetAttrDiff:
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw 'this will allow call stack to be raised immediately
         End Try
 
@@ -566,7 +566,7 @@ GetAttrDiff:
         Dim hProc As Integer
         Dim bRetry As Boolean
 
-        hProc = cSPI.SPI_RoutinePush("SyncFiles.StartNewDirectory", -2)
+        hProc = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.StartNewDirectory", -2)
 
         Do
             bRetry = False
@@ -595,32 +595,32 @@ GetAttrDiff:
                 Rslt = True
 
             Catch Ex As Exception
-                SPI_AssertErrAttach(Ex, "", "")
+                MELRADEX_AssertErrAttach(Ex, "", "")
                 If ErrRootIdx > 0 Then
                     'If the bRetry flag was reset then the job will complete and log the mismatch error
                     If CurJobItem.RetryPath(ErrRootIdx) Then
-                        cSPI.SPI_ErrClear()
-                        cSPI.cSPILog.InsertMsg("Routine will be retried. ", True, True)
+                        cMELRADEX.MELRADEX_ErrClear()
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Routine will be retried. ", True, True)
                         bRetry = True
                         Continue Do
                     End If
                 End If
                 If Len(ErrMsg) = 0 Then
-                    ErrMsg = SPI_Msg(ZendaTec.ErrorCodes.eInvFileProcFailed)
+                    ErrMsg = MELRADEX_Msg(ZendaTec.ErrorCodes.eInvFileProcFailed)
                 End If
 
                 ' A failure not tied to a valid path index aborts the relation and cancels the
                 ' whole job.
                 If ErrRootIdx = 0 OrElse ErrRootIdx > CurJobItem.Roots.Count Then
 
-                    cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.eNormalErr, DorleTra.SPICommon.EventCategory.eActionAlert, SPI_Msg(SPIEnumLib.ErrorCodes.eInvFileProcFailed4), #1/1/1900#, SPI_Msg(ZendaTec.ErrorCodes.eInvFileProcFailed1, CurJobItem.SubDir), False, "", False, 0, 0, CurJobItem.Id, False, True, -1, -1, 0, CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eNotSet)
+                    cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.eNormalErr, DorleTra.MELRADEXCommon.EventCategory.eActionAlert, MELRADEX_Msg(MELRADEXEnumLib.ErrorCodes.eInvFileProcFailed4), #1/1/1900#, MELRADEX_Msg(ZendaTec.ErrorCodes.eInvFileProcFailed1, CurJobItem.SubDir), False, "", False, 0, 0, CurJobItem.Id, False, True, -1, -1, 0, CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eNotSet)
                     JobSet.RelationAborted = True
                     cSyncWatch.CancelJob(SyncStsTypes.eJobDone)
 
                     cProgress.SendStatus()
                 Else
-                    cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.eError, DorleTra.SPICommon.EventCategory.eFolderAlert, ErrMsg & " " & SPI_Msg(SPIEnumLib.ErrorCodes.eMsgHasBeenAutoCorrected4), #1/1/1900#, CurJobItem.Roots(ErrRootIdx).Path & CurJobItem.SubDir, False, CurJobItem.Roots(ErrRootIdx).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(ErrRootIdx).PathNum, CurJobItem.CurrentNodeItem(True, True), CurJobItem.Roots(ErrRootIdx).ReportName(False) & CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eSubDirAcessed)
-                    If cSPI.SPIErr_Number = DorleTra.SPICommon.ErrorCodes.eInsufficientRights OrElse cSPI.SPIErr_Number = DorleTra.SPICommon.ErrorCodes.ePathError OrElse cSPI.SPIErr_Number = SyncCommonLib.SyncCommon.ErrorCodes.eSourcePathFound Then
+                    cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.eError, DorleTra.MELRADEXCommon.EventCategory.eFolderAlert, ErrMsg & " " & MELRADEX_Msg(MELRADEXEnumLib.ErrorCodes.eMsgHasBeenAutoCorrected4), #1/1/1900#, CurJobItem.Roots(ErrRootIdx).Path & CurJobItem.SubDir, False, CurJobItem.Roots(ErrRootIdx).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(ErrRootIdx).PathNum, CurJobItem.CurrentNodeItem(True, True), CurJobItem.Roots(ErrRootIdx).ReportName(False) & CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eSubDirAcessed)
+                    If cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eInsufficientRights OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.ePathError OrElse cMELRADEX.MELRADEXErr_Number = SyncCommonLib.SyncCommon.ErrorCodes.eSourcePathFound Then
                         If cSyncCommon.SyncStatus < SyncStsTypes.eJobDone Then cSyncCommon.SyncStatus = SyncStsTypes.eFailDone
                         bRetry = False
                     Else
@@ -632,7 +632,7 @@ GetAttrDiff:
                             Hist(ErrRootIdx).DirAction = SyncActions.eInvalid
 
                             If cSyncCommon.SyncStatus = SyncStsTypes.eRunning Then
-                                cSPI.cSPILog.InsertMsg("Routine will be retried. ", True, True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Routine will be retried. ", True, True)
                                 bRetry = True
                                 Continue Do
                             End If
@@ -652,7 +652,7 @@ GetAttrDiff:
 
         Loop Until bRetry = False
 
-        cSPI.SPI_RoutinePop(hProc)
+        cMELRADEX.MELRADEX_RoutinePop(hProc)
         Return Rslt
     End Function
 #End Region

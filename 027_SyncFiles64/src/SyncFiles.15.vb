@@ -1,6 +1,6 @@
-Imports SPIComServiceSetLib.SPIComServiceSet
-Imports SPIMsgManager4
-Imports SPIDBLib4.SPIDBTransLib.SPIDBTrans4
+Imports MELRADEXComServiceSetLib.MELRADEXComServiceSet
+Imports MELRADEXMsgManager4
+Imports MELRADEXDBLib4.MELRADEXDBTransLib.MELRADEXDBTrans4
 Imports SyncDBLib.DBSyncDBAccess
 Imports SyncDBLib.DBTables
 Imports SyncObjSecurityLib.SyncObjSecurity4
@@ -8,8 +8,8 @@ Imports SyncQMgrLib.SyncQMgr
 Imports System.Runtime.InteropServices
 Imports ZendaTec
 Imports ZendaTec.FileTaskRequest
-Imports SPIEnumLib.WinAPIs
-Imports DorleTra.SPICommonTools
+Imports MELRADEXEnumLib.WinAPIs
+Imports DorleTra.MELRADEXCommonTools
 Imports SyncCommonLib.SyncCommon
 
 Partial Module SyncFiles
@@ -27,7 +27,7 @@ Partial Module SyncFiles
         ' The result is False only when an exception is caught. Every other exit returns True.
         WriteFileHistory = True
         Try 'Catch
-            cRed = cSPI.SPI_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
+            cRed = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
             ' Returning from inside Try still runs the Finally block, so the tables are saved even
             ' in TestMode.
             If SyncRunMode = SyncRunModes.TestMode Then Return True
@@ -39,8 +39,8 @@ Partial Module SyncFiles
 
             'If NOT saving history then delete it.
             If Not ActnSaveHistory OrElse ActnRuleNum = 0 Then
-                If cSPI.cSPILog.LogIsActive Then _
-                    cSPI.cSPILog.InsertMsg($"SyncRunMode={SyncRunMode.ToString}, " &
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                    cMELRADEX.cMELRADEXLog.InsertMsg($"SyncRunMode={SyncRunMode.ToString}, " &
                                            $"ActnSaveHistory={ActnSaveHistory}, ActnRuleNum={ActnRuleNum}, DirFound={DirFound}", True, True)
                 ' Exiting here still runs the Finally save.
                 DeleteDBHistory(False)
@@ -73,7 +73,7 @@ Partial Module SyncFiles
                 ' history.
                 AsscHistExists = True
 
-                cSPI.cSPILog.InsertMsg("FileActions record added for " & ActnFileName &
+                cMELRADEX.cMELRADEXLog.InsertMsg("FileActions record added for " & ActnFileName &
                                        ", FileId=" & ActnFileActionsRow.FileId &
                                        ", NodeId=" & ActnFileActionsRow.NodeId, True, True)
             End If
@@ -134,9 +134,9 @@ Partial Module SyncFiles
                     g_NumPendingUpdates += 1
                     AsscHistExists = True
 
-                    If cSPI.cSPILog.LogIsActive Then
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
                         With Hist(LastHist).FileHistoryRow
-                            cSPI.cSPILog.InsertMsg("FileHistory record added for " & ActnFileName &
+                            cMELRADEX.cMELRADEXLog.InsertMsg("FileHistory record added for " & ActnFileName &
                                                ", FileId=" & .FileId & ", RootNumber=" & .RootNumber &
                                                ", FileAction=" & CType(.FileAction, SyncActions).ToString &
                                                ", DirAction=" & CType(.DirAction, SyncActions).ToString &
@@ -263,8 +263,8 @@ Partial Module SyncFiles
                 ' When all roots qualify for deletion but the directory is found and not
                 ' dirs-only, the routine exits without deleting or updating any rows.
                 If (ProcessDirsOnly OrElse Not DirFound) Then 'Cant delete history unless we process the directory.
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg($"Deleting history. DeletedPaths={DeletedPaths}, Rel.Roots.Count={CurJobItem.Roots.Count}, ProcessDirsOnly={ProcessDirsOnly}, DirFound={DirFound}", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Deleting history. DeletedPaths={DeletedPaths}, Rel.Roots.Count={CurJobItem.Roots.Count}, ProcessDirsOnly={ProcessDirsOnly}, DirFound={DirFound}", True, True)
                     ' Rows added earlier in this call are saved before DeleteDBHistory runs.
                     If AsscHistExists Then SaveHistoryTables(False, True, 0) 'Save any history that we entered in this routine.
                     DeleteDBHistory(False)
@@ -287,7 +287,7 @@ Partial Module SyncFiles
                     ' so neither the log entry nor the pending count fires for it.
                     VerifyFileActionsRowChanged()
                     If .RowState <> DataRowState.Unchanged Then
-                        cSPI.cSPILog.InsertMsg("FileActions record updated for " & ActnFileName &
+                        cMELRADEX.cMELRADEXLog.InsertMsg("FileActions record updated for " & ActnFileName &
                                                ", FileId=" & .FileId & ", NodeId=" & .NodeId, True, True)
                         g_NumPendingUpdates += 1
                     End If
@@ -320,8 +320,8 @@ Partial Module SyncFiles
                         VerifyFileHistoryRowChanged(Hist(LastHist).FileHistoryRow)
                         If .RowState <> DataRowState.Unchanged Then
                             g_NumPendingUpdates += 1
-                            If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg($"FileHistory record updated for '{ActnFileName}', " &
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                                cMELRADEX.cMELRADEXLog.InsertMsg($"FileHistory record updated for '{ActnFileName}', " &
                                            $"FileId={.FileId}, RootNumber={.RootNumber}, " &
                                            $"FileAction={Hist(LastHist).FileAction.ToString}, DirAction={Hist(LastHist).DirAction.ToString}, " &
                                            $"AlterDate={.AlterDate}, OrigDate={.OrigDate}, Match={.AlterDate = .OrigDate}", True, True)
@@ -336,7 +336,7 @@ Partial Module SyncFiles
             ' This runs on every exit: the TestMode return, both Exit Function paths, the early
             ' Return for adds, and after an exception.
             SaveHistoryTables(False, False, 0)
-            cSPI.SPI_RoutinePop(cRed)
+            cMELRADEX.MELRADEX_RoutinePop(cRed)
         End Try
     End Function
 
@@ -376,12 +376,12 @@ Partial Module SyncFiles
                 'Current and Original versions have same values for all columns.
                 .AcceptChanges()
             End With
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("VerifyFileActionsRowChanged: Row state reset to Unchanged for Table=FileActions", True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("VerifyFileActionsRowChanged: Row state reset to Unchanged for Table=FileActions", True, True)
             End If
         Catch ex As Exception
             ' Errors are tagged and rethrown, so the caller's Catch decides the result.
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         End Try
 
@@ -432,11 +432,11 @@ Partial Module SyncFiles
                 'Current and Original versions have same values for all columns.
                 .AcceptChanges()
             End With
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("VerifyFileHistoryRowChanged: Row state reset to Unchanged for Table=FileHistory", True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("VerifyFileHistoryRowChanged: Row state reset to Unchanged for Table=FileHistory", True, True)
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         End Try
 
@@ -468,9 +468,9 @@ Partial Module SyncFiles
         Const cRoutine As String = "SyncFiles.SyncCloseJob"
         Dim cRed As Integer
         Try 'Catch
-            cRed = cSPI.SPI_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
+            cRed = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
 
-            cProgress.StartInitTask(SPI_Msg(6707), False, True)
+            cProgress.StartInitTask(MELRADEX_Msg(6707), False, True)
             ' Queue items are written before the history tables are saved.
             cSyncWatch.WriteQueueTableItems()
             SaveHistoryTables(True, True, 0)
@@ -484,7 +484,7 @@ Partial Module SyncFiles
             ' Errors are shown and swallowed, so closing never throws to the caller.
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(cRed)
+            cMELRADEX.MELRADEX_RoutinePop(cRed)
         End Try
     End Sub
 

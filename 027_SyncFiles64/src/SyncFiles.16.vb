@@ -1,20 +1,20 @@
 Imports SyncCommonLib.SyncCommon
 Imports System.IO
-Imports DorleTra.SPI_MsgManager
+Imports DorleTra.MELRADEX_MsgManager
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports ZendaTec
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports SyncDBLib
-Imports SPILicenseLib4
+Imports MELRADEXLicenseLib4
 Imports SyncQMgrLib
 Imports SyncObjSecurityLib
 Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.DirectoryServices.AccountManagement
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 Imports QuaroTo
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports System.Security.Permissions
 Imports System.Security.AccessControl
 Imports System.Security.Principal
@@ -34,7 +34,7 @@ Partial Module SyncFiles
     Dim SrcSecDesc As CommonSecurityDescriptor = Nothing
 
     Try
-      iSts = cSPI.SPI_RoutinePush(sFn)
+      iSts = cMELRADEX.MELRADEX_RoutinePush(sFn)
 
       'See if USN says that this scan was limited to security changes
       For Each Path As ActionPath In TriggerRequest.ActionPaths
@@ -49,7 +49,7 @@ Partial Module SyncFiles
       AndAlso Not CurJobItem.Roots.Item(iSrc).Server.IsNetwareNet _
       AndAlso Not CurJobItem.Roots.Item(iDest).Server.IsNetwareNet _
       AndAlso (TriggerRequest.MonReason And 2048US) = 0US Then
-        cSPI.cSPILog.InsertMsg("Security not compared because of lack of USN_REASON_SECURITY_CHANGE flag. ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("Security not compared because of lack of USN_REASON_SECURITY_CHANGE flag. ", True)
         retvalue = True
         Return retvalue
       End If
@@ -65,7 +65,7 @@ Partial Module SyncFiles
             AndAlso Hist(iDest).AccessDate <= CurJobItem.ScanSecurDate Then
         ' Dates are FILETIME values. The shortcut is never taken for Vista, NetWare or archive
         ' roots.
-        cSPI.cSPILog.InsertMsg("Security not compared because of no recent change. " + vbCrLf _
+        cMELRADEX.cMELRADEXLog.InsertMsg("Security not compared because of no recent change. " + vbCrLf _
                                + "UTC Rel.ScanSecurDate=" + DateTime.FromFileTimeUtc(CurJobItem.ScanSecurDate).ToString _
                                + ", UTC Source AccessDate=" + DateTime.FromFileTimeUtc(Hist(iSrc).AccessDate).ToString _
                                + ", UTC Dest AccessDate=" + DateTime.FromFileTimeUtc(Hist(iDest).AccessDate).ToString _
@@ -104,7 +104,7 @@ Partial Module SyncFiles
       ' that equal SIDs can match.
       If CurJobItem.Rules(ActnRuleNum).Method = RuleMethods.CopyToIfNewer OrElse CurJobItem.Rules(ActnRuleNum).Method = RuleMethods.CopyToIfDifferent Then
         Dim NewSrcSecDesc As CommonSecurityDescriptor = Nothing
-        Dim outflags As SPIEnums.SIDTransform_Flags = SPIEnums.SIDTransform_Flags.OverrideDNSDomainNotInDestForest Or SPIEnums.SIDTransform_Flags.OverrideDNSDomainNotInSourceForest Or SPIEnums.SIDTransform_Flags.OverrideSourceServerName Or SPIEnums.SIDTransform_Flags.UseNewOwnerForSystem
+        Dim outflags As MELRADEXEnums.SIDTransform_Flags = MELRADEXEnums.SIDTransform_Flags.OverrideDNSDomainNotInDestForest Or MELRADEXEnums.SIDTransform_Flags.OverrideDNSDomainNotInSourceForest Or MELRADEXEnums.SIDTransform_Flags.OverrideSourceServerName Or MELRADEXEnums.SIDTransform_Flags.UseNewOwnerForSystem
         If MigratePro.TranslateSecurity(CurJobItem.Roots.Item(iDest).ComService, CurJobItem.Roots.Item(iDest).Server, _
             CurJobItem.Roots.Item(iSrc).ComService, CurJobItem.Roots.Item(iSrc).Server, _
             CurJobItem.Rules(ActnRuleNum), SrcSecDesc, _
@@ -113,12 +113,12 @@ Partial Module SyncFiles
         Else
           ' With IgnoreSecurityError, a failed translation marks the destination changed and
           ' returns False instead of raising message 4340.
-          If outflags And SPIEnums.SIDTransform_Flags.IgnoreSecurityError Then
+          If outflags And MELRADEXEnums.SIDTransform_Flags.IgnoreSecurityError Then
             'In Options - Rules, can use flag NoTransSecur so that we complete the compare rather than aborting below
             retvalue = False
             Hist(iDest).Flags = Hist(iDest).Flags Or ActionPath.FileHistoryFlags.FHDestSecurityChng
           Else
-            Throw New Exception(SPI_Msg(4340))
+            Throw New Exception(MELRADEX_Msg(4340))
           End If
           Return retvalue
         End If
@@ -127,15 +127,15 @@ Partial Module SyncFiles
       If Hist(iDest).SecurityDescriptor Is Nothing Then Return False
 
       'Compare security
-      Dim DestSecurFile As New SPISecurityDescriptor
+      Dim DestSecurFile As New MELRADEXSecurityDescriptor
       DestSecurFile.SecurityDescriptor = Hist(iDest).SecurityDescriptor
       DestSecurFile.SecInfo = SecurInfo
 
-      If cSPI.cSPILog.DetailLevel And SPIDefs.LogLevelDebug Then
-        cSPI.cSPILog.InsertMsg("Source SD: ", True)
-        cSPI.cSPILog.InsertMsg(SPISecurityDescriptor.TraceSecurityDescriptor(SrcSecDesc), True)
-        cSPI.cSPILog.InsertMsg("Destination SD: ", True)
-        cSPI.cSPILog.InsertMsg(SPISecurityDescriptor.TraceSecurityDescriptor(DestSecurFile.SecurityDescriptor), True)
+      If cMELRADEX.cMELRADEXLog.DetailLevel And MELRADEXDefs.LogLevelDebug Then
+        cMELRADEX.cMELRADEXLog.InsertMsg("Source SD: ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(SrcSecDesc), True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("Destination SD: ", True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(DestSecurFile.SecurityDescriptor), True)
       End If
       retvalue = DestSecurFile.CompareSecurity(SrcSecDesc)
       If retvalue = False Then
@@ -155,8 +155,8 @@ Partial Module SyncFiles
       AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
     Finally
       ' This also logs for early False returns and for exceptions.
-      If Not retvalue AndAlso cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Security values differ. ", True)
-      cSPI.SPI_RoutinePop(iSts)
+      If Not retvalue AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Security values differ. ", True)
+      cMELRADEX.MELRADEX_RoutinePop(iSts)
     End Try
 
     Return retvalue
@@ -171,39 +171,39 @@ Partial Module SyncFiles
   Private Function LoadSecurity(ByVal iRoot As Integer, ByVal SecurityFlags As WinAPIs.SECURITY_INFORMATION) As Boolean
     Const sFn As String = "SyncFiles.LoadSecurity"
     Dim iSts As Integer
-    Dim Fd As SPIFindDataMember = Nothing
+    Dim Fd As MELRADEXFindDataMember = Nothing
     Dim sPath As String = ""
 
     Try
-      iSts = cSPI.SPI_RoutinePush(sFn)
+      iSts = cMELRADEX.MELRADEX_RoutinePush(sFn)
       If CurJobItem.Roots(iRoot).IsArchiveRoot Then
         ' Archive roots read the selected archived version, not the live file.
         sPath = CurJobItem.Roots(iRoot).Path & CurJobItem.SubDir _
           & ArchiveBuildName(ActnFileName, Hist(iRoot).ArchiveSelVer, Hist(iRoot).ArchiveType)
       Else
-        sPath = cSPI.SPI_NoBackslashAtEnd(CurJobItem.Roots(iRoot).PathFromRoot(True, True, False))
+        sPath = cMELRADEX.MELRADEX_NoBackslashAtEnd(CurJobItem.Roots(iRoot).PathFromRoot(True, True, False))
       End If
 
       Dim sts As Integer
       'Don't want to follow link on directories with reparse points
       sts = CurJobItem.Roots(iRoot).GetFindData(sPath, Fd, True, SecurityFlags)
       If sts Then
-        cSPI.SPI_ErrClear()
-        cSPI.SPI_ErrAttach(0, "", True, False, sts)
+        cMELRADEX.MELRADEX_ErrClear()
+        cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, sts)
         ' Job objects log no event. Statuses 2 and 3 are warnings, and any other status is a
         ' stopped, critical path alert.
-        If SyncObjType <> SPIEnums.SyncObjectTypes.Jobs Then
+        If SyncObjType <> MELRADEXEnums.SyncObjectTypes.Jobs Then
           If sts = 2 OrElse sts = 3 Then
-            cSyncCommon.LogEvent(SPICommon.EventSeverity.Warning, SPICommon.EventCategory.Operations, SPI_Msg(514), #1900-01-01#, sPath, , CurJobItem.Roots(iRoot).ComServiceName, , 0, 0, CurJobItem.Id, , True, -1, CurJobItem.Roots(iRoot).PathNum)
+            cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Warning, MELRADEXCommon.EventCategory.Operations, MELRADEX_Msg(514), #1900-01-01#, sPath, , CurJobItem.Roots(iRoot).ComServiceName, , 0, 0, CurJobItem.Id, , True, -1, CurJobItem.Roots(iRoot).PathNum)
           Else
-            cSyncCommon.LogEvent(SPICommon.EventSeverity.Stopped Or SPICommon.EventSeverity.Critical, SPICommon.EventCategory.Operations, SPI_Msg(514), #1900-01-01#, sPath, , CurJobItem.Roots(iRoot).ComServiceName, , 0, 0, CurJobItem.Id, , True, -1, CurJobItem.Roots(iRoot).PathNum, CurJobItem.CurrentNodeItem(True, True), "[" & CurJobItem.Roots(iRoot).ComService.DisplayName & "]" & sPath, MFTEnums.AlertFilter_FilterTypes.PathErrors)
+            cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Stopped Or MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.Operations, MELRADEX_Msg(514), #1900-01-01#, sPath, , CurJobItem.Roots(iRoot).ComServiceName, , 0, 0, CurJobItem.Id, , True, -1, CurJobItem.Roots(iRoot).PathNum, CurJobItem.CurrentNodeItem(True, True), "[" & CurJobItem.Roots(iRoot).ComService.DisplayName & "]" & sPath, MFTEnums.AlertFilter_FilterTypes.PathErrors)
           End If
         End If
         Return False
       End If
       If Fd.SecurityError <> 0 Then
-        cSPI.SPI_ErrClear()
-        cSPI.SPI_ErrAttach(0, "", True, False, sts)
+        cMELRADEX.MELRADEX_ErrClear()
+        cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, sts)
         Return False
       End If
 
@@ -213,10 +213,10 @@ Partial Module SyncFiles
       Return True
 
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(iSts)
+      cMELRADEX.MELRADEX_RoutinePop(iSts)
     End Try
 
   End Function
@@ -235,7 +235,7 @@ Partial Module SyncFiles
     Dim PriorJobItem As JobItem = CurJobItem
 
     Try
-      iSts = cSPI.SPI_RoutinePush(sFn & " ForceQueue=" & ForceQueue)
+      iSts = cMELRADEX.MELRADEX_RoutinePush(sFn & " ForceQueue=" & ForceQueue)
 
       With request
         'Adjust delta settings to the lowest denominator during a multi-source folder copy
@@ -243,12 +243,12 @@ Partial Module SyncFiles
           Dim MinRDCVersion As Integer = -1
           Dim MinAgentVersion As Integer = -1
           ' Agents below this packed version get no deltas.
-          Dim MinFileSvcDLLVersion As Integer = cSPI.BytesToInt(7, 2, 7, 10)
+          Dim MinFileSvcDLLVersion As Integer = cMELRADEX.BytesToInt(7, 2, 7, 10)
           Dim SvrCom As ComServiceItem
           Dim RDCVersion As Integer
           Dim MinimumRDCVersion As Integer
           For Each Path As ActionPath In .ActionPaths
-            If Path.ActionResult = ActionPath.ActionResults.Success AndAlso ((Path.OpenFlags And SPIFileRequest.SPI_File_Request_Flags.FileRDCWanted) <> 0 OrElse Path.IsSourcePath) Then
+            If Path.ActionResult = ActionPath.ActionResults.Success AndAlso ((Path.OpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileRDCWanted) <> 0 OrElse Path.IsSourcePath) Then
               SvrCom = ServiceSet.FindServiceByComputerName(Path.ComServerName)
               RDCVersion = SvrCom.RDCVersion
               MinimumRDCVersion = SvrCom.MinimumRDCVersion
@@ -261,14 +261,14 @@ Partial Module SyncFiles
               End If
               If SvrCom.AgentVersion < MinFileSvcDLLVersion Then
                 If SvrCom.AgentVersion = 0 Then
-                  cSPI.cSPILog.InsertMsg("Deltas suppressed because Agent Version is not available.", True)
+                  cMELRADEX.cMELRADEXLog.InsertMsg("Deltas suppressed because Agent Version is not available.", True)
                 Else
-                  cSPI.cSPILog.InsertMsg(String.Format("Deltas suppressed because AgentVersion={0} is not supported on {1}.", SvrCom.FileSvcDLLVersion, SvrCom.DisplayName), True)
+                  cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deltas suppressed because AgentVersion={0} is not supported on {1}.", SvrCom.FileSvcDLLVersion, SvrCom.DisplayName), True)
                 End If
                 MinRDCVersion = 0
                 Exit For
               ElseIf RDCVersion = 0 Then
-                cSPI.cSPILog.InsertMsg("Deltas suppressed because RDC is not available on all paths.", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Deltas suppressed because RDC is not available on all paths.", True)
                 MinRDCVersion = 0
                 Exit For
               Else
@@ -278,14 +278,14 @@ Partial Module SyncFiles
                 ' minimum 3 lowers MinRDCVersion to 2 and raises MinAgentVersion to 3, so deltas
                 ' are suppressed.
                 If RDCVersion < MinAgentVersion Then
-                  cSPI.cSPILog.InsertMsg("Deltas suppressed because RDC is not of the sufficient version on all paths.", True)
+                  cMELRADEX.cMELRADEXLog.InsertMsg("Deltas suppressed because RDC is not of the sufficient version on all paths.", True)
                   MinRDCVersion = 0
                   Exit For
                 ElseIf MinimumRDCVersion > MinAgentVersion Then
                   MinAgentVersion = MinimumRDCVersion
                   If MinRDCVersion < MinAgentVersion Then
                     MinRDCVersion = 0
-                    cSPI.cSPILog.InsertMsg("Deltas suppressed because RDC is not of the sufficient version on all paths.", True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Deltas suppressed because RDC is not of the sufficient version on all paths.", True)
                     Exit For
                   End If
                 End If
@@ -297,7 +297,7 @@ Partial Module SyncFiles
           If MinRDCVersion = 0 Then
             For Each Path As ActionPath In .ActionPaths
               If Path.ActionResult = ActionPath.ActionResults.Success Then
-                Path.OpenFlags = Path.OpenFlags And Not SPIFileRequest.SPI_File_Request_Flags.FileRDCWanted
+                Path.OpenFlags = Path.OpenFlags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileRDCWanted
               End If
             Next
           End If
@@ -345,13 +345,13 @@ Partial Module SyncFiles
           AndAlso ((cQueueMgr.DelayedRequestCountForNonTemp < 30 OrElse cQueueMgr.RequestQueueCount < 20) AndAlso Not cQueueMgr.IsFolderDeleteQueued(request, False) _
               AndAlso (Not request.IsCopyAction OrElse Date.UtcNow >= dtDelayCopiesUntil)) _
           OrElse CBool(request.Flags And FileTaskRequest.FileTaskRequestFlags.FTrbExternalEvent) _
-          OrElse (g_TriggerRequest IsNot Nothing AndAlso g_TriggerRequest.IsFolder AndAlso g_TriggerRequest.ChangeEvent = SPIEnums.MonitorChangeEvents.FullQueue) Then
+          OrElse (g_TriggerRequest IsNot Nothing AndAlso g_TriggerRequest.IsFolder AndAlso g_TriggerRequest.ChangeEvent = MELRADEXEnums.MonitorChangeEvents.FullQueue) Then
             Exit While
           Else
             If Not StatusMsg Then
-              If DelayRequest Then cProgress.StartInitTask(SPI_Msg(6708)) Else cProgress.StartInitTask(SPI_Msg(4508))
+              If DelayRequest Then cProgress.StartInitTask(MELRADEX_Msg(6708)) Else cProgress.StartInitTask(MELRADEX_Msg(4508))
               StatusMsg = True
-              If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("RequestQueueCount={0:n0}, DelayRequest={1}, DelayedRequestCountForNonTemp={2:n0}", cQueueMgr.RequestQueueCount, DelayRequest, cQueueMgr.DelayedRequestCountForNonTemp) + vbCrLf _
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RequestQueueCount={0:n0}, DelayRequest={1}, DelayedRequestCountForNonTemp={2:n0}", cQueueMgr.RequestQueueCount, DelayRequest, cQueueMgr.DelayedRequestCountForNonTemp) + vbCrLf _
                            & String.Format("IsFolderDeleteQueued={0}, IsCopyAction={1}, DelayCopiesUntil={2}", cQueueMgr.IsFolderDeleteQueued(request, False), request.IsCopyAction, dtDelayCopiesUntil.ToLocalTime), True)
             End If
             ' Waits up to one second for completions and drains them so the queue can shrink while
@@ -399,11 +399,11 @@ Partial Module SyncFiles
                   ' translated copy.
                   If Path.ActionResult = ActionPath.ActionResults.Success AndAlso Not Path.IsSourcePath Then
                     Dim DestSecDesc As CommonSecurityDescriptor = Nothing
-                    Dim flags As SPIEnums.SIDTransform_Flags = SPIEnums.SIDTransform_Flags.OverrideDNSDomainNotInDestForest Or SPIEnums.SIDTransform_Flags.OverrideDNSDomainNotInSourceForest Or SPIEnums.SIDTransform_Flags.OverrideSourceServerName
+                    Dim flags As MELRADEXEnums.SIDTransform_Flags = MELRADEXEnums.SIDTransform_Flags.OverrideDNSDomainNotInDestForest Or MELRADEXEnums.SIDTransform_Flags.OverrideDNSDomainNotInSourceForest Or MELRADEXEnums.SIDTransform_Flags.OverrideSourceServerName
                     If Not MigratePro.TranslateSecurity(CurJobItem.Roots.Item(Path.RootIndex).ComService, CurJobItem.Roots.Item(Path.RootIndex).Server, _
                       CurJobItem.Roots.Item(iSourceRoot).ComService, CurJobItem.Roots.Item(iSourceRoot).Server, _
                       CurJobItem.Rules(request.RuleNum), Hist(iSourceRoot).SecurityDescriptor, _
-                      DestSecDesc, iBytes, flags) Then Throw New Exception(SPI_Msg(4340))
+                      DestSecDesc, iBytes, flags) Then Throw New Exception(MELRADEX_Msg(4340))
                     ReDim Path.SuperOpenParams.SecurityDescriptor(DestSecDesc.BinaryLength)
                     DestSecDesc.GetBinaryForm(Path.SuperOpenParams.SecurityDescriptor, 0)
                   End If
@@ -423,7 +423,7 @@ Partial Module SyncFiles
       If PriorJobItem IsNot Nothing Then PriorJobItem.ScanResume()
       CurJobItem = PriorJobItem
 
-      cSPI.SPI_RoutinePop(iSts)
+      cMELRADEX.MELRADEX_RoutinePop(iSts)
     End Try
   End Sub
 
@@ -440,7 +440,7 @@ Partial Module SyncFiles
     Dim FlushRequest As FileTaskRequest
 
     Try
-      iSts = cSPI.SPI_RoutinePush(sFn)
+      iSts = cMELRADEX.MELRADEX_RoutinePush(sFn)
       'Force out all completed requests
       FlushRequest = cQueueMgr.GetCompletedFileTskReq
       While Not FlushRequest Is Nothing
@@ -458,7 +458,7 @@ Partial Module SyncFiles
         ' A relation that no longer exists is logged, and its item is neither checkpointed nor
         ' released.
         If JobSet(CJItem.IdxRel, False) Is Nothing Then
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Ignoring completed journal item for a prior relation. " & vbCrLf _
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring completed journal item for a prior relation. " & vbCrLf _
                      & CJItem.ToString, True)
         Else
           With CJItem
@@ -471,7 +471,7 @@ Partial Module SyncFiles
 
                 If (.Flags And FileTaskRequest.FileTaskRequestFlags.Requeued) _
                 OrElse JobSet(CJItem.IdxRel, False).Roots.Count <> JobSet(CJItem.IdxRel, False).Roots.NumValidPaths Then
-                  cSPI.cSPILog.InsertMsg("Preserving request in database. ", True)
+                  cMELRADEX.cMELRADEXLog.InsertMsg("Preserving request in database. ", True)
                   If Not DBQueueRow Is Nothing Then
                     ' The row is kept but moved far into the future, so it stays in the database
                     ' without running again.
@@ -489,7 +489,7 @@ Partial Module SyncFiles
                   ' deleted and 12:00:30 survives.
                   Dim OldTime As DateTime = Date.UtcNow.AddSeconds(20)
                   If Not DBQueueRow Is Nothing AndAlso DBQueueRow.QRunTime < OldTime Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Deleting completed journal record from database, QID={0}.", DBQueueRow.QID.ToString), True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting completed journal record from database, QID={0}.", DBQueueRow.QID.ToString), True)
                     DBQueueRow.Delete()
                     RecsAffected = cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Queue)
                   Else
@@ -521,10 +521,10 @@ ExitPt:
       cProgress.ComputeNumQueuedForRetry()
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(iSts)
+      cMELRADEX.MELRADEX_RoutinePop(iSts)
     End Try
 
   End Sub

@@ -1,13 +1,13 @@
 Imports SyncUtilLib.SyncUtil
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports ZendaTec
 Imports SyncDBLib.SyncDBDataSet.FileHistoryDataTable
-Imports SPIEnumLib.WinAPIs
+Imports MELRADEXEnumLib.WinAPIs
 Imports ZendaTec.FileTaskRequest
-Imports ZendaTec.SPIFileRequest
-Imports ZendaTec.SPIFileRequest2
-Imports SPIEnumLib.MFTEnums
-Imports SPIEnumLib.SPIEnums
+Imports ZendaTec.MELRADEXFileRequest
+Imports ZendaTec.MELRADEXFileRequest2
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncCommonLib.SyncCommon
 
 
@@ -35,7 +35,7 @@ Partial Friend Module SyncFiles
         Dim AllDestPathsCompleted As Boolean
         Try
             ' The Finally block pops this step on every exit, including both Exit Sub paths.
-            intStep = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncFiles.ProcessCompletedFileTask", -2)
+            intStep = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncFiles.ProcessCompletedFileTask", -2)
             Dim CurJob As JobItem = Globals.JobSet(ftRequest.IdxRel)
 
             ' Missing times are filled from the next known later time: finish from now, start
@@ -45,7 +45,7 @@ Partial Friend Module SyncFiles
             If ftRequest.TaskStartTime < MinIODate Then ftRequest.TaskStartTime = ftRequest.TaskFinishTime
             If ftRequest.TaskQueueTime < MinIODate Then ftRequest.TaskQueueTime = ftRequest.TaskStartTime
             If ftRequest.JrnlStartTime < MinIODate Then ftRequest.JrnlStartTime = ftRequest.TaskQueueTime
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(ftRequest.ToString(), True, True)
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(ftRequest.ToString(), True, True)
             ' This flag is cleared first, so a requeued request never carries it.
             ftRequest.Flags = ftRequest.Flags And (Not RequestFlags.PathRenameForDeletes)
             Dim TaskDuration As Double = 0
@@ -57,7 +57,7 @@ Partial Friend Module SyncFiles
             ' Cancel paths elsewhere also become unknown.
             If Not ftRequest.ex Is Nothing AndAlso
                                             ftRequest.ex.EventCategory = EventCategory.FileIOErrDisconnect Then
-                If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(
+                If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(
                     "Marking dropped paths for exception: " & vbCrLf & ftRequest.ex.ToString(), True, True)
                 For Each ap In ftRequest.ActionPaths
                     If ap.ComServerNameUpper = ftRequest.ComServerNameUpper AndAlso ap.ActionResult <> ActionPath.ActionResults.NoAction Then
@@ -152,7 +152,7 @@ Partial Friend Module SyncFiles
                                     APIErrors.ErrorNoNetOrBadPath, APIErrors.ErrorNoNetwork, APIErrors.ErrorNetworkUnreachable
                                     'Check path, then path could have moved or renamed or network could be down. Invalidate path if not there
                                     'Verify the path was not deleted
-                                    If Not RPI.DirExists(SPIMsgManager4.cSPI.SPI_BackslashAtEnd(RPI.Path)) Then
+                                    If Not RPI.DirExists(MELRADEXMsgManager4.cMELRADEX.MELRADEX_BackslashAtEnd(RPI.Path)) Then
                                         'Directory does not exist - invalidate
                                         RPI.InvalidateRequested = True
                                     End If
@@ -163,7 +163,7 @@ Partial Friend Module SyncFiles
                                         Case ActionRequests.UpdatePathOnly, ActionRequests.CopyFile, ActionRequests.RestoreFiles, ActionRequests.MoveFolder,
                                             ActionRequests.FileRetention, ActionRequests.CreateSQLDb, ActionRequests.FileNotification
                                             'Verify the path was not deleted
-                                            If Not RPI.DirExists(SPIMsgManager4.cSPI.SPI_BackslashAtEnd(RPI.Path)) Then
+                                            If Not RPI.DirExists(MELRADEXMsgManager4.cMELRADEX.MELRADEX_BackslashAtEnd(RPI.Path)) Then
                                                 'Directory does not exist - invalidate
                                                 RPI.InvalidateRequested = True
                                             End If
@@ -172,7 +172,7 @@ Partial Friend Module SyncFiles
                                     'Check for error that could be halted by moving a physical drive
                                     If ap.ResultEx.Message.Contains("IOException") AndAlso
                                         ap.ResultEx.Message.Contains("I/O device error") AndAlso
-                                        Not RPI.DirExists(SPIMsgManager4.cSPI.SPI_BackslashAtEnd(RPI.Path)) Then
+                                        Not RPI.DirExists(MELRADEXMsgManager4.cMELRADEX.MELRADEX_BackslashAtEnd(RPI.Path)) Then
                                         'Directory does not exist - invalidate
                                         RPI.InvalidateRequested = True
                                     End If
@@ -195,10 +195,10 @@ Partial Friend Module SyncFiles
                     ' path-not-found warning. Every warning path then becomes a failure, so it
                     ' takes the open-retry branch below instead of the warning branch.
                     If .ActionResult = ActionPath.ActionResults.ErrActionWarning AndAlso OpenPendingRetry Then .ActionResult = ActionPath.ActionResults.ErrActionFailure
-                    If (.OpenFlags And SPI_File_Request_Flags.UseBackupRead) <> 0 Then CurJob.Roots(.RootIndex).Volume.AllowBackupRead = False
+                    If (.OpenFlags And MELRADEX_File_Request_Flags.UseBackupRead) <> 0 Then CurJob.Roots(.RootIndex).Volume.AllowBackupRead = False
                     ' A path whose error carries message 6165 is marked NotExecuted, and the
                     ' whole sync status becomes canceled.
-                    If Not .ResultEx Is Nothing AndAlso .ResultEx.Message.Contains(SPI_Msg(6165)) Then
+                    If Not .ResultEx Is Nothing AndAlso .ResultEx.Message.Contains(MELRADEX_Msg(6165)) Then
                         .ActionResult = ActionPath.ActionResults.NotExecuted
                         cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.SyncCanceled
                     End If
@@ -284,7 +284,7 @@ SkipInvalidate:
                                     ' the single-item branch above; folder deletes counted
                                     ' from CopyStats do not raise it.
                                     If CurJob.MaxDelCancel > 0 AndAlso CurJob.NumFilesDeleted >= CurJob.MaxDelCancel Then
-                                        cSyncCommon.LogEvent(EventSeverity.SyncErrJobCanceled, EventCategory.SyncTextWarning, SPI_Msg(3474), cDateNull,
+                                        cSyncCommon.LogEvent(EventSeverity.SyncErrJobCanceled, EventCategory.SyncTextWarning, MELRADEX_Msg(3474), cDateNull,
                                             ftRequest.FullPath(ap.IdxPath), False,
                                             CurJob.Roots(.RootIndex).ComService.DisplayName(), False, 0, TaskDuration, CurJob.Id, False, True,
                                             -1, CurJob.Roots(.RootIndex).PathNum, CType(ap.ParentFolderId, Integer), ftRequest.FullPath(ap.IdxPath),
@@ -296,7 +296,7 @@ SkipInvalidate:
                                         Exit Sub
                                     ElseIf CurJob.MaxDelWarning > 0 AndAlso CurJob.NumFilesDeleted >= CurJob.MaxDelWarning Then
                                         cSyncCommon.LogEvent(EventSeverity.SyncErrResults, EventCategory.SyncTextWarning,
-                                                             String.Format(SPI_Msg(4802), CurJob.NumFilesDeleted) & SPI_Msg(4803), cDateNull,
+                                                             String.Format(MELRADEX_Msg(4802), CurJob.NumFilesDeleted) & MELRADEX_Msg(4803), cDateNull,
                                                              ftRequest.FullPath(ap.IdxPath), False,
                                                              CurJob.Roots(.RootIndex).ComService.DisplayName(), False, 0, TaskDuration, CurJob.Id, False,
                                                              True, -1, CurJob.Roots(.RootIndex).PathNum, CType(ap.ParentFolderId, Integer),
@@ -309,12 +309,12 @@ SkipInvalidate:
                                     If ftRequest.IsFolder Then numFoldersUpdated = 1 Else numFilesUpdated = 1
                                     If Not .ResultEx Is Nothing Then
                                         If (.FileHistFlags And FileHistoryFlags.RestoredFromBackup) <> 0 Then
-                                            .ResultEx.AddMessage(SPI_Msg(6166))
+                                            .ResultEx.AddMessage(MELRADEX_Msg(6166))
                                         ElseIf (.FileHistFlags And FileHistoryFlags.BackupPriorToTransfer) <> 0 AndAlso Not ftRequest.IsFolder Then
                                             If CurJob.FirstUse Then
-                                                .ResultEx.AddMessage(SPI_Msg(6167))
+                                                .ResultEx.AddMessage(MELRADEX_Msg(6167))
                                             Else
-                                                .ResultEx.AddMessage(SPI_Msg(6168))
+                                                .ResultEx.AddMessage(MELRADEX_Msg(6168))
                                                 .ResultEx.EventSeverity = EventSeverity.SyncErrRootPath 'Notify the user
                                             End If
                                         End If
@@ -323,7 +323,7 @@ SkipInvalidate:
                                Not .ResultEx Is Nothing Then
                                     ' A failed rename's error is dropped because each path is
                                     ' retried later as a modify event.
-                                    SPIMsgManager4.cSPI.cSPILog.InsertMsg("Clearing rename error since it will be retried on each path as a modify event. ", True, True)
+                                    MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Clearing rename error since it will be retried on each path as a modify event. ", True, True)
                                     .ResultEx = Nothing
                                 End If
                             Case ActionRequests.UpdatePathOnly, ActionRequests.CopyFile, ActionRequests.RestoreFiles
@@ -367,12 +367,12 @@ SkipInvalidate:
                                         End If
                                         If Not .ResultEx Is Nothing Then
                                             If (.FileHistFlags And FileHistoryFlags.RestoredFromBackup) <> 0 Then
-                                                .ResultEx.AddMessage(SPI_Msg(6166))
+                                                .ResultEx.AddMessage(MELRADEX_Msg(6166))
                                             ElseIf (.FileHistFlags And FileHistoryFlags.BackupPriorToTransfer) <> 0 Then
                                                 If CurJob.FirstUse Then
-                                                    .ResultEx.AddMessage(SPI_Msg(6167))
+                                                    .ResultEx.AddMessage(MELRADEX_Msg(6167))
                                                 Else
-                                                    .ResultEx.AddMessage(SPI_Msg(6168))
+                                                    .ResultEx.AddMessage(MELRADEX_Msg(6168))
                                                     .ResultEx.EventSeverity = EventSeverity.SyncErrRootPath 'Notify the user
                                                 End If
                                             End If
@@ -395,7 +395,7 @@ SkipInvalidate:
                                         CurJob.LocalDeltaBytes += .CopyStats.BytesFromLocal
                                         JobSet.SourceBytesForDelta += .CopyStats.DeltaBytes
                                         JobSet.LocalDeltaBytes += .CopyStats.BytesFromLocal
-                                        If (.OpenFlags And SPI_File_Request_Flags.DeltaModeOn) <> 0 Then
+                                        If (.OpenFlags And MELRADEX_File_Request_Flags.DeltaModeOn) <> 0 Then
                                             CurJob.DeltaModeBytes += .CopyStats.BytesCopied
                                             JobSet.DeltaModeBytes += .CopyStats.BytesCopied
                                         End If
@@ -488,10 +488,10 @@ SkipInvalidate:
                                             SyncObjType <> SyncObjectTypes.Files Then
                                         .ActionResult = ActionPath.ActionResults.NotExecuted
                                         If .ResultEx Is Nothing Then
-                                            .ResultEx = New DorleTra.SPIException(SPIMsgManager4.cSPI, "", 0)
+                                            .ResultEx = New DorleTra.MELRADEXException(MELRADEXMsgManager4.cMELRADEX, "", 0)
                                             .ResultEx.EventSeverity = EventSeverity.SyncErrResults
                                         End If
-                                        .ResultEx.AddMessagePrefix(SPI_Msg(4304))
+                                        .ResultEx.AddMessagePrefix(MELRADEX_Msg(4304))
                                         ' Jumping to SkipLog leaves RetryTime untouched, so
                                         ' this path does not by itself cause a requeue.
                                         GoTo SkipLog
@@ -519,8 +519,8 @@ SkipInvalidate:
                                             ' later attempts use FileRetryDelay again.
                                             If IsVCoreLocal AndAlso ftRequest.FileRetriesAttempted = 20 Then 'May be repeating encrypted files with deleted certificates
                                                 RetryTime = Date.UtcNow.AddMinutes(30)
-                                                SPIMsgManager4.cSPI.SPI_ErrAttach(ex:= .ResultEx)
-                                                Globals.cSyncCommon.LogEvent(EventSeverity.SyncErrRootPath, EventCategory.FileIOErrEncryption, SPIMsgManager4.SPI_Msg(6709), cDateNull, ftRequest.FullPath(ap.IdxPath), False,
+                                                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(ex:= .ResultEx)
+                                                Globals.cSyncCommon.LogEvent(EventSeverity.SyncErrRootPath, EventCategory.FileIOErrEncryption, MELRADEXMsgManager4.MELRADEX_Msg(6709), cDateNull, ftRequest.FullPath(ap.IdxPath), False,
                                                     ap.ComServerName, False, 0, TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, False, True, -1,
                                                     Globals.JobSet(ftRequest.IdxRel).Roots(.RootIndex).PathNum,
                                                     CType(ap.ParentFolderId, Integer), "[" & ap.ComServerName & "]" & ftRequest.FullPath(ap.IdxPath),
@@ -541,7 +541,7 @@ SkipInvalidate:
                             If ftRequest.OpenRetriesAttempted >= ftRequest.OpenRetriesAllowed AndAlso SyncObjType <> SyncObjectTypes.Files Then
                                 '!!! Sync Only - do not try to open a file more than the defined retries - exception if the last error
                                 .ActionResult = ActionPath.ActionResults.NotExecuted
-                                .ResultEx.AddMessagePrefix(SPI_Msg(4305) & SPI_Msg(6710)) 'Retries for MODIFIED files are exceeded.
+                                .ResultEx.AddMessagePrefix(MELRADEX_Msg(4305) & MELRADEX_Msg(6710)) 'Retries for MODIFIED files are exceeded.
                                 .ResultEx.EventSeverity = EventSeverity.SyncErrRootPath
                                 RetryEventCat = EventCategory.FileIOErrAccessDenied
                                 RetryTime = cDateMaxValue
@@ -552,14 +552,14 @@ SkipInvalidate:
                                 ' is added only when the rule allows local copy.
                                 If (Globals.JobSet(ftRequest.IdxRel).Rules(ftRequest.RuleNum).Flags And RuleFlags.AllowDeltaFileTransfer) <> 0 AndAlso
                                    SyncObjType = SyncObjectTypes.Files AndAlso
-                                    (.SuperOpenParams.Flags And SPI_File_Request_Flags2.DeltaModeOn) = 0 AndAlso
-                                    (.OpenFlags And SPI_File_Request_Flags.ForceFullFileCopy) = 0 Then
-                                    .SuperOpenParams.Flags = .SuperOpenParams.Flags Or SPI_File_Request_Flags2.DeltaModeOn
+                                    (.SuperOpenParams.Flags And MELRADEX_File_Request_Flags2.DeltaModeOn) = 0 AndAlso
+                                    (.OpenFlags And MELRADEX_File_Request_Flags.ForceFullFileCopy) = 0 Then
+                                    .SuperOpenParams.Flags = .SuperOpenParams.Flags Or MELRADEX_File_Request_Flags2.DeltaModeOn
                                     If (Globals.JobSet(ftRequest.IdxRel).Rules(ftRequest.RuleNum).Flags And RuleFlags.AllowLocalCopy) <> 0 Then
-                                        .SuperOpenParams.Flags = .SuperOpenParams.Flags Or SPI_File_Request_Flags2.LocalDeltaCopy
+                                        .SuperOpenParams.Flags = .SuperOpenParams.Flags Or MELRADEX_File_Request_Flags2.LocalDeltaCopy
                                     End If
                                     If cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.SyncMissDepedency OrElse IsJobCanceling(SyncCommonLib.SyncCommon.SyncStsTypes.SyncCanceled) Then
-                                        cSyncCommon.LogEvent(EventSeverity.SyncErrRootPath, EventCategory.FileIOErrAccessDenied, SPI_Msg(4509) & String.Format(SPI_Msg(4804), SyncObjTypeName), cDateNull, ftRequest.FullPath(ap.IdxPath), False, CurJob.Roots(.RootIndex).ComService.DisplayName(), False, 0, TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, False, True, Globals.JobSet(ftRequest.IdxRel).Roots(ap.IdxPath).PathNum, -1, CType(ap.ParentFolderId, Integer),
+                                        cSyncCommon.LogEvent(EventSeverity.SyncErrRootPath, EventCategory.FileIOErrAccessDenied, MELRADEX_Msg(4509) & String.Format(MELRADEX_Msg(4804), SyncObjTypeName), cDateNull, ftRequest.FullPath(ap.IdxPath), False, CurJob.Roots(.RootIndex).ComService.DisplayName(), False, 0, TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, False, True, Globals.JobSet(ftRequest.IdxRel).Roots(ap.IdxPath).PathNum, -1, CType(ap.ParentFolderId, Integer),
                                         "[" & ap.ComServerName & "]" & ftRequest.FullPath(ap.IdxPath), AlertFilter_FilterTypes.Errors Or AlertFilter_FilterTypes.Warnings)
                                     End If
                                 ElseIf ((ftRequest.OpenRetriesAllowed > 0 AndAlso ftRequest.OpenRetriesAttempted = ftRequest.OpenRetriesAllowed) OrElse
@@ -569,7 +569,7 @@ SkipInvalidate:
                                         LogSev = EventSeverity.SyncErrFilesOnRetry
                                     End If
                                     cSyncCommon.LogEvent(LogSev, EventCategory.FileIOErrAccessDenied,
-                                    String.Format(SPI_Msg(4511), ftRequest.OpenRetriesAttempted) & SPI_Msg(4512), cDateNull,
+                                    String.Format(MELRADEX_Msg(4511), ftRequest.OpenRetriesAttempted) & MELRADEX_Msg(4512), cDateNull,
                                     ftRequest.FullPath(ap.IdxPath), False, CurJob.Roots(.RootIndex).ComService.DisplayName(), False, 0, TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, False,
                                     True, CurJob.Roots(.RootIndex).PathNum, -1, CType(ap.ParentFolderId, Integer),
                                     "[" & ap.ComServerName & "]" & ftRequest.FullPath(ap.IdxPath), AlertFilter_FilterTypes.Errors Or AlertFilter_FilterTypes.Warnings)
@@ -602,9 +602,9 @@ SkipInvalidate:
                                     If SyncObjType = SyncObjectTypes.Files OrElse (ftRequest.Flags And RequestFlags.IsOrphanedRecord) <> 0 Then
                                         LogSev = EventSeverity.SyncErrFilesOnRetry
                                     End If
-                                    SPIMsgManager4.cSPI.SPI_ErrClear()
+                                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
                                     cSyncCommon.LogEvent(LogSev, EventCategory.FileIOErrAccessDenied,
-                                    SPI_Msg(4513) & SPI_Msg(4514), cDateNull,
+                                    MELRADEX_Msg(4513) & MELRADEX_Msg(4514), cDateNull,
                                     ftRequest.FullPath(ap.IdxPath), False, CurJob.Roots(.RootIndex).ComService.DisplayName(), False, 0, TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, False,
                                     True, CurJob.Roots(.RootIndex).PathNum, -1, CType(ap.ParentFolderId, Integer),
                                     "[" & ap.ComServerName & "]" & ftRequest.FullPath(ap.IdxPath), AlertFilter_FilterTypes.Errors Or AlertFilter_FilterTypes.Warnings)
@@ -704,7 +704,7 @@ SkipLog:
                                         ' DeltaBytes 200, BytesCopied 1000 gives 0.6.
                                         DeltaCompression = CSng(CType(.CopyStats.BytesFromLocal - .CopyStats.DeltaBytes, Double) / .CopyStats.BytesCopied)
                                     End If
-                                    If Not .ResultEx Is Nothing Then .ResultEx.AddMessage(String.Format(SPI_Msg(6169), DeltaCompression))
+                                    If Not .ResultEx Is Nothing Then .ResultEx.AddMessage(String.Format(MELRADEX_Msg(6169), DeltaCompression))
                                 End If
                                 If JobSet.WriteFileStatistics AndAlso
                                 (ftRequest.Flags And RequestFlags.IgnoreActionFailures) = 0 Then
@@ -726,7 +726,7 @@ SkipLog:
                                     NumWarningErrors, DorleTra.MachineName.LocalMachine.ComputerName, Environment.UserDomainName & "\" & Environment.UserName, 0,
                                      CurJob.Roots(.RootIndex).PathNum,
                                        If(cAdoNet.IsJet, Left(ftRequest.Subfolder, 255), Left(ftRequest.Subfolder, 4000)), .FileName, .IsSourcePath,
-                                     (.OpenFlags And SPI_File_Request_Flags.DeltaModeOn) <> 0, ftRequest.FileAction)
+                                     (.OpenFlags And MELRADEX_File_Request_Flags.DeltaModeOn) <> 0, ftRequest.FileAction)
                                     ' Each path's row is saved and the table cleared right
                                     ' away, so it never holds more than one pending row.
                                     cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.JobStatistics)
@@ -740,7 +740,7 @@ SkipLog:
                                         cQueueMgr.MaxThreadPoolSize > (TotalNumberOfVolumes(CurJob.Id) - 1) Then
                                         If TotalNumberOfVolumes(CurJob.Id) = 1 Then
                                             If cQueueMgr.MaxThreadPoolSize <> 1 Then
-                                                SPIMsgManager4.cSPI.cSPILog.InsertMsg(
+                                                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(
                                                     String.Format(
                                                         "Restricting Max Threads to {0} based on volume count of {1} and Bytes/Sec={2}. ",
                                                         1, TotalNumberOfVolumes(CurJob.Id), SourceBytes / TaskDuration), True, True)
@@ -748,7 +748,7 @@ SkipLog:
                                             End If
                                         Else
                                             If Not cQueueMgr.MaxThreadPoolSize = (TotalNumberOfVolumes(CurJob.Id) - 1) Then
-                                                SPIMsgManager4.cSPI.cSPILog.InsertMsg(
+                                                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(
                                                     String.Format(
                                                         "Restricting Max Threads to {0} based on volume count of {1} and Bytes/Sec={2}. ",
                                                         TotalNumberOfVolumes(CurJob.Id) - 1, TotalNumberOfVolumes(CurJob.Id), SourceBytes / TaskDuration), True, True)
@@ -779,7 +779,7 @@ SkipLog:
                     If ap.ActionResult <> ActionPath.ActionResults.Completed AndAlso
                         ap.ActionResult <> ActionPath.ActionResults.NoAction Then
                         AllDestPathsCompleted = False
-                        SPIMsgManager4.cSPI.cSPILog.InsertMsg(
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(
                             String.Concat("An action failed. Root=", CurJob.Roots(ap.RootIndex)(False), "; ActionResult = ", ap.ActionResult.ToString(), "; FileAction = ", ftRequest.FileAction.ToString()),
                             True, True)
                     End If
@@ -795,7 +795,7 @@ SkipLog:
                 Dim Next30Sec As Date = DateTime.UtcNow.AddSeconds(30)
                 If RetryTime < Next30Sec Then RetryTime = Next30Sec
             End If
-            If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("AllDestPathsCompleted={0}, RetryTime.ToLocalTime={1}", AllDestPathsCompleted, RetryTime.ToLocalTime()), True, True)
+            If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AllDestPathsCompleted={0}, RetryTime.ToLocalTime={1}", AllDestPathsCompleted, RetryTime.ToLocalTime()), True, True)
             If ftRequest.FileAction = ActionRequests.CopyFile Then
                 'Retried failed open with full file copy
                 For Each ap In ftRequest.ActionPaths
@@ -804,7 +804,7 @@ SkipLog:
                     If ap.ActionResult = ActionPath.ActionResults.NotExecuted OrElse 'This path needs to be opened
                         ap.ActionResult = ActionPath.ActionResults.ErrActionRemoteFailure OrElse 'Force a full copy if previous update failed
                         ap.ActionResult = ActionPath.ActionResults.ErrActionUnknown OrElse
-                        (ap.IsSourcePath AndAlso (ap.OpenFlags And SPI_File_Request_Flags.ForceFullFileOpenRetry) <> 0) Then
+                        (ap.IsSourcePath AndAlso (ap.OpenFlags And MELRADEX_File_Request_Flags.ForceFullFileOpenRetry) <> 0) Then
                         ftRequest.FileAction = ActionRequests.UpdatePathOnly
                         CopyPendingRetry = True
                         Exit For
@@ -868,7 +868,7 @@ SkipLog:
                         End If
                     Next
                     If QueueTempRenameRequest Then
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Queuing temp folder delete request. RequestQueueCount={0:n0}", cQueueMgr.RequestQueueCount), True, True)
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Queuing temp folder delete request. RequestQueueCount={0:n0}", cQueueMgr.RequestQueueCount), True, True)
                         QueueFileTaskRequest(TmpRenameRequest, True)
                     End If
                 End With
@@ -895,7 +895,7 @@ SkipLog:
                 'Log any errors found when the request was processed - excluding those for the backup copy to user folder
                 For Each ap In ftRequest.ActionPaths
                     If ap.ActionResult = ActionPath.ActionResults.Completed AndAlso
-                            (ap.OpenFlags And SPI_File_Request_Flags.UseBackupFolder) <> 0 AndAlso
+                            (ap.OpenFlags And MELRADEX_File_Request_Flags.UseBackupFolder) <> 0 AndAlso
                             Not ap.ResultEx Is Nothing Then
                         ap.ResultEx.AddMessage("Prior version was saved to the Backup Folder. ")
                         'ap.ParentFolderId can be zero if all paths unbound during move
@@ -925,7 +925,7 @@ SkipLog:
                         ' retry.
                         If ap.ResultEx.EventSeverity >= EventSeverity.SyncErrResults AndAlso
                             ap.ActionResult = ActionPath.ActionResults.NotExecuted AndAlso
-                            RetryTime = cDateNull Then ap.ResultEx.AddMessage(SPI_Msg(6170))
+                            RetryTime = cDateNull Then ap.ResultEx.AddMessage(MELRADEX_Msg(6170))
                         ' Path errors no more severe than the request's own exception, or on
                         ' orphaned records, are lowered to retry severity.
                         If (ftRequest.ex IsNot Nothing AndAlso ftRequest.ex.EventSeverity >= ap.ResultEx.EventSeverity) OrElse
@@ -936,9 +936,9 @@ SkipLog:
                         cSyncCommon.LogEvent(ap.ResultEx, CurJob.Roots(ap.RootIndex).ComService.DisplayName(), ftRequest.FullPath(ap.IdxPath, IsSqlDbAction), False, If(ap.CopyStats Is Nothing, If(ap.SuperOpenParams Is Nothing, 0, ap.SuperOpenParams.NewFileSize), ap.CopyStats.BytesCopied),
                             TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, If(ap.IsSourcePath, CurJob.Roots(ap.RootIndex).PathNum, -1), If(ap.IsSourcePath, -1, CurJob.Roots(ap.RootIndex).PathNum), CType(ap.ParentFolderId, Integer), "[" & ap.ComServerName & "]" & ftRequest.FullPath(ap.IdxPath, IsSqlDbAction))
                     ElseIf ap.ActionResult = ActionPath.ActionResults.Completed AndAlso ap.IsSourcePath Then
-                        If CopyPendingRetry AndAlso (ap.OpenFlags And SPI_File_Request_Flags.ForceFullFileOpenRetry) <> 0 Then
+                        If CopyPendingRetry AndAlso (ap.OpenFlags And MELRADEX_File_Request_Flags.ForceFullFileOpenRetry) <> 0 Then
                             cSyncCommon.LogEvent(EventSeverity.SyncErrRootPath, EventCategory.FileIOErrEncryption,
-                                SPI_Msg(6711) & SPI_Msg(6712) & SPI_Msg(6713), cDateNull, ftRequest.FullPath(ap.IdxPath), False,
+                                MELRADEX_Msg(6711) & MELRADEX_Msg(6712) & MELRADEX_Msg(6713), cDateNull, ftRequest.FullPath(ap.IdxPath), False,
                                 CurJob.Roots(ap.RootIndex).ComService.DisplayName(), False, 0, 0, Globals.JobSet(ftRequest.IdxRel).Id, False,
                                 True, CurJob.Roots(ap.RootIndex).PathNum, -1, CType(ap.ParentFolderId, Integer), "[" & ap.ComServerName & "]" & ftRequest.FullPath(ap.IdxPath),
                                 AlertFilter_FilterTypes.Errors Or AlertFilter_FilterTypes.Warnings)
@@ -971,7 +971,7 @@ SkipLog:
                 RetryEventCat = EventCategory.FileIOAlternateStreamRetry
                 ftRequest.OpenRetriesAttempted += 1
                 If ftRequest.OpenRetryDelay = 30 Then
-                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg("Forcing 8 minute delay for retry. ", True, True)
+                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Forcing 8 minute delay for retry. ", True, True)
                     ftRequest.OpenRetryDelay = 60 * 8
                 End If
                 RetryTime = Date.UtcNow.AddSeconds(ftRequest.OpenRetryDelay)
@@ -997,7 +997,7 @@ SkipLog:
                     CopyRetryRequest.FileActionsRow = ftRequest.FileActionsRow
                     With CopyRetryRequest
                         .WhenToProcess = DateTime.UtcNow
-                        .ActionPaths(.SourcePathIdx).OpenFlags = .ActionPaths(.SourcePathIdx).OpenFlags And Not (SPI_File_Request_Flags.UseExistingSnapshot Or SPI_File_Request_Flags.DeltaModeOn)
+                        .ActionPaths(.SourcePathIdx).OpenFlags = .ActionPaths(.SourcePathIdx).OpenFlags And Not (MELRADEX_File_Request_Flags.UseExistingSnapshot Or MELRADEX_File_Request_Flags.DeltaModeOn)
                         .OpenRetryDelay = 3 'Force new source file open and new backup using snap clones
                         .ParentRequestId = Guid.Empty
                         ' This assumes the clone has the same number of action paths as the
@@ -1016,7 +1016,7 @@ SkipLog:
                     ' asked to retry the journal lock instead.
                     If (ftRequest.Flags And RequestFlags.IsJournalRecord) <> 0 AndAlso
                         Not Globals.cQueueMgr.ReQueueCompeletedJrnl(ftRequest.QID, RetryTime) Then
-                        SPIMsgManager4.cSPI.cSPILog.InsertMsg("Requesting RetryJournalLockRequest", True, True)
+                        MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Requesting RetryJournalLockRequest", True, True)
                         cSyncWatch.RetryJournalLockRequest = True
                     End If
                     cSyncWatch.CheckpointRequest(ftRequest)
@@ -1042,7 +1042,7 @@ SkipLog:
             ' history are saved.
             NodeItem.CheckForCompletedScan(ftRequest)
             SaveHistoryTables()
-            SPIMsgManager4.cSPI.SPI_RoutinePop(intStep)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(intStep)
         End Try
     End Sub 'Procedure ProcessCompletedFileTask
 #End Region '"Move/Unmove"

@@ -1,12 +1,12 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports SPIEnums = SPIEnumLib.SPIEnums
+Imports MELRADEXEnums = MELRADEXEnumLib.MELRADEXEnums
 Imports SyncCommon = SyncCommonLib.SyncCommon
 Imports ActionPath = ZendaTec.ActionPath
-Imports WinAPIs = SPIEnumLib.WinAPIs
-Imports SPILicense = SPILicenseLib4.SPILicense
-Imports SPIServerItem = QuaroTo.SPIServerItem
+Imports WinAPIs = MELRADEXEnumLib.WinAPIs
+Imports MELRADEXLicense = MELRADEXLicenseLib4.MELRADEXLicense
+Imports MELRADEXServerItem = QuaroTo.MELRADEXServerItem
 Imports FileTaskRequest = ZendaTec.FileTaskRequest
 Partial Module SyncFiles
 #Region "Quarter Options"
@@ -26,7 +26,7 @@ Partial Module SyncFiles
 
         ' For job sync objects RelId is ignored, so the first count is kept for the life of the
         ' module. Other types recount when RelId changes.
-        If Globals.SyncObjType <> SPIEnums.SyncObjectTypes.SyncTypeJob Then
+        If Globals.SyncObjType <> MELRADEXEnums.SyncObjectTypes.SyncTypeJob Then
             If RelId <> du Then
                 du = RelId
                 dt = False
@@ -37,7 +37,7 @@ Partial Module SyncFiles
             dt = True
             dv = 0
 
-            For Each ServItem As SPIServerItem In Globals.ServerSet.Servers
+            For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers
                 If ServItem.Volumes IsNot Nothing Then
                     dv += CInt(DirectCast(ServItem.Volumes, VolumeSet).Count())
                 End If
@@ -48,7 +48,7 @@ Partial Module SyncFiles
 
     Friend Function HasRemovableDrive(RelId As Integer) As Boolean
 
-        If SyncObjType <> SPIEnums.SyncObjectTypes.SyncTypeJob Then
+        If SyncObjType <> MELRADEXEnums.SyncObjectTypes.SyncTypeJob Then
             If RelId <> dx Then
                 dx = RelId
                 dw = False
@@ -59,7 +59,7 @@ Partial Module SyncFiles
             dw = True
             dy = False
 
-            For Each ServItem As SPIServerItem In Globals.ServerSet.Servers
+            For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers
                 If ServItem.Volumes IsNot Nothing Then
                     If DirectCast(ServItem.Volumes, VolumeSet).HasRemovableDrive Then
                         dy = True
@@ -74,17 +74,17 @@ Partial Module SyncFiles
 
         ' Usage is counted only for the Sync product category, and only when at least one limit is
         ' above zero.
-        If cSPI.ProductCategory <> DorleTra.SPICommon.ProductCategories.Sync Then Exit Sub
+        If cMELRADEX.ProductCategory <> DorleTra.MELRADEXCommon.ProductCategories.Sync Then Exit Sub
 
-        Dim cSPILicense As SPILicense.SPI_LicenseSummary = _
-            cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId)
+        Dim cMELRADEXLicense As MELRADEXLicense.MELRADEX_LicenseSummary = _
+            cSyncLicense.cMELRADEXLicense.LicenseSummary(cMELRADEX.MELRADEX_ProductId)
 
-        If CDec(0) < cSPILicense.Limit1Each OrElse
-            CDec(0) < cSPILicense.Limit1Total OrElse
-                CDec(0) < cSPILicense.Limit2Each OrElse
-                    CDec(0) < cSPILicense.Limit2Total OrElse
-                        CDec(0) < cSPILicense.Limit3Each OrElse
-                            CDec(0) < cSPILicense.Limit3Total Then
+        If CDec(0) < cMELRADEXLicense.Limit1Each OrElse
+            CDec(0) < cMELRADEXLicense.Limit1Total OrElse
+                CDec(0) < cMELRADEXLicense.Limit2Each OrElse
+                    CDec(0) < cMELRADEXLicense.Limit2Total OrElse
+                        CDec(0) < cMELRADEXLicense.Limit3Each OrElse
+                            CDec(0) < cMELRADEXLicense.Limit3Total Then
 
             Dim SaveNow As Boolean
             Dim Idx1 As Integer
@@ -92,40 +92,40 @@ Partial Module SyncFiles
 
             ' Baselines are taken only when no update is pending, so the save thresholds measure
             ' growth since the last save.
-            If cSPILicense.UpdatePending = False Then
-                dz = Convert.ToDouble(cSPILicense.Limit1TotalCurrent)
-                ea = Convert.ToDouble(cSPILicense.Limit2TotalCurrent)
+            If cMELRADEXLicense.UpdatePending = False Then
+                dz = Convert.ToDouble(cMELRADEXLicense.Limit1TotalCurrent)
+                ea = Convert.ToDouble(cMELRADEXLicense.Limit2TotalCurrent)
             End If
 
             ' If the 1-total set for max amount of file data
             ' copied then increment by number of bytes of a file if
             ' any bytes copied
-            If CDec(0) < cSPILicense.Limit1Total Then
+            If CDec(0) < cMELRADEXLicense.Limit1Total Then
                 ' UpdatePending is set even when there are no copy statistics to add.
                 If Nothing IsNot ActionPath.CopyStats Then
 
-                    cSPILicense.Limit1TotalCurrent += ActionPath.CopyStats.BytesCopied
+                    cMELRADEXLicense.Limit1TotalCurrent += ActionPath.CopyStats.BytesCopied
 
                 End If
 
-                cSPILicense.UpdatePending = True
+                cMELRADEXLicense.UpdatePending = True
 
                 ' After 10meg of file data save all updated license counts
                 '
-                If (Convert.ToDouble(cSPILicense.Limit1TotalCurrent) - dz) > _
+                If (Convert.ToDouble(cMELRADEXLicense.Limit1TotalCurrent) - dz) > _
                     10000000 Then SaveNow = True
             End If
 
             ' If total number of files copied is being limited then update
             ' count here
-            If CDec(0) < cSPILicense.Limit2Total Then
+            If CDec(0) < cMELRADEXLicense.Limit2Total Then
 
-                cSPILicense.Limit2TotalCurrent += 1
+                cMELRADEXLicense.Limit2TotalCurrent += 1
 
-                cSPILicense.UpdatePending = True
+                cMELRADEXLicense.UpdatePending = True
 
                 ' After 100 files copied update license counts in database
-                If (Convert.ToDouble(cSPILicense.Limit2TotalCurrent) - ea) > _
+                If (Convert.ToDouble(cMELRADEXLicense.Limit2TotalCurrent) - ea) > _
                     100 Then SaveNow = True
             End If
 
@@ -133,12 +133,12 @@ Partial Module SyncFiles
             If SaveNow Then
                 cSyncLicense.SaveLicenseChanges(Idx1, Idx2, False, True)
                 ' After a save the baselines restart from the saved totals.
-                dz = Convert.ToDouble(cSPILicense.Limit1TotalCurrent)
-                ea = Convert.ToDouble(cSPILicense.Limit2TotalCurrent)
+                dz = Convert.ToDouble(cMELRADEXLicense.Limit1TotalCurrent)
+                ea = Convert.ToDouble(cMELRADEXLicense.Limit2TotalCurrent)
             End If
         End If
 
-        cSPILicense = Nothing
+        cMELRADEXLicense = Nothing
 
     End Sub
 
@@ -150,7 +150,7 @@ Partial Module SyncFiles
 
         Try
 
-            RtnIndex = cSPI.SPI_RoutinePush("SyncFiles.WriteCompletedHistory", -2)
+            RtnIndex = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.WriteCompletedHistory", -2)
 
             ' Every Exit Sub inside this Try still runs the Finally block, which saves the tables,
             ' pops the routine and releases this mutex.
@@ -264,7 +264,7 @@ Partial Module SyncFiles
                                     ' not the temp or new filename or else the following compares will not match
 
                                     If RenameToUpdDBOnly Then
-                                        FileName = cSPI.SPI_GetFileFromPath(.NewFileName)
+                                        FileName = cMELRADEX.MELRADEX_GetFileFromPath(.NewFileName)
                                     End If
                                 End If
 
@@ -395,9 +395,9 @@ Partial Module SyncFiles
                 ' Only a row that really changed is logged and counted in g_NumPendingUpdates.
                 If UpdFARow.RowState <> DataRowState.Unchanged Then
 
-                    If cSPI.cSPILog.LogIsActive Then
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
 
-                        cSPI.cSPILog.InsertMsg("FileActions record updated for " & UpdFARow.FileName & ", FileId=" & _
+                        cMELRADEX.cMELRADEXLog.InsertMsg("FileActions record updated for " & UpdFARow.FileName & ", FileId=" & _
                                       UpdFARow.FileId & ", NodeId=" & UpdFARow.NodeId, True, True)
 
                     End If
@@ -432,7 +432,7 @@ Partial Module SyncFiles
 
                         If RenameToUpdDBOnly Then
 
-                            FileName = cSPI.SPI_GetFileFromPath(FileName)
+                            FileName = cMELRADEX.MELRADEX_GetFileFromPath(FileName)
 
                         End If
                     End If
@@ -481,7 +481,7 @@ Partial Module SyncFiles
                     If UpdFHRow.RowState <> DataRowState.Unchanged Then
                         g_NumPendingUpdates += 1
 
-                        If cSPI.cSPILog.LogIsActive Then
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
 
                             Dim AlterDate As Date
                             Dim OrigDate As Date
@@ -501,7 +501,7 @@ Partial Module SyncFiles
                                 OrigDate = Date.FromFileTime(CLng(UpdFHRow.OrigDate * 1000))
                             End If
 
-                            cSPI.cSPILog.InsertMsg( _
+                            cMELRADEX.cMELRADEXLog.InsertMsg( _
                                 String.Format("FileHistory record updated for '{0}', FileId={1}, RootNumber={2}, AlterDate={3}, OrigDate={4}, Match={5}", _
                                     ftRequest.PrimaryFileName, UpdFHRow.FileId, UpdFHRow.RootNumber, _
                                     AlterDate, OrigDate, UpdFHRow.AlterDate = UpdFHRow.OrigDate), True, True)
@@ -526,7 +526,7 @@ Partial Module SyncFiles
 
             SaveHistoryTables(False, False, 0)
 
-            cSPI.SPI_RoutinePop(RtnIndex)
+            cMELRADEX.MELRADEX_RoutinePop(RtnIndex)
 
             cSyncCommon.LockTables.ReleaseMutex()
 
@@ -542,7 +542,7 @@ Partial Module SyncFiles
 
         Try
 
-            RtnIndex = cSPI.SPI_RoutinePush("SyncFiles.SplitItemStillQueued", -2)
+            RtnIndex = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.SplitItemStillQueued", -2)
 
             ' A file still in use in the queue manager counts as queued without checking any queue
             ' table.
@@ -621,11 +621,11 @@ Partial Module SyncFiles
             Exit Function
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
 
         Finally
-            cSPI.SPI_RoutinePop(RtnIndex)
+            cMELRADEX.MELRADEX_RoutinePop(RtnIndex)
 
         End Try
 
@@ -638,7 +638,7 @@ Partial Module SyncFiles
         Try
 
             Dim FHRow As SyncDBLib.DBTables.FileHistoryRow
-            RtnIndex = cSPI.SPI_RoutinePush("SyncFiles.DeleteCompletedDBHistory", -2)
+            RtnIndex = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.DeleteCompletedDBHistory", -2)
 
             If ftRequest.FileActionsRow Is Nothing Then Exit Sub
 
@@ -647,7 +647,7 @@ Partial Module SyncFiles
             ' History is not deleted while any root path is inactive.
             If CurRelation.Roots.NumValidPaths <> CurRelation.Roots.Count Then
 
-                cSPI.cSPILog.InsertMsg("Cannot delete history for file because not all root paths are active. ", True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Cannot delete history for file because not all root paths are active. ", True, True)
 
                 Exit Sub
 
@@ -662,9 +662,9 @@ Partial Module SyncFiles
                 FHRow = DirectCast(ActionPath.FileHistoryRow, SyncDBLib.DBTables.FileHistoryRow)
 
                 If FHRow IsNot Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
 
-                        cSPI.cSPILog.InsertMsg("Deleting FileHistory for RelationId=" & _
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Deleting FileHistory for RelationId=" & _
                                                JobSet(ftRequest.IdxRel, False).Id & _
                                                    ", FileId=" & FHRow.FileId & _
                                                     ", Path=" & _
@@ -684,9 +684,9 @@ Partial Module SyncFiles
             Dim FARow As SyncDBLib.DBTables.FileActionsRow = _
                     DirectCast(ftRequest.FileActionsRow, SyncDBLib.DBTables.FileActionsRow)
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
 
-                cSPI.cSPILog.InsertMsg("Deleting FileActions for RelationId=" & _
+                cMELRADEX.cMELRADEXLog.InsertMsg("Deleting FileActions for RelationId=" & _
                                        JobSet(ftRequest.IdxRel, False).Id & _
                                            ", FileId=" & FARow.FileId & _
                                             ", Path=" & _
@@ -705,22 +705,22 @@ Partial Module SyncFiles
             ' 
             If ftRequest.IsFolder Then
 
-                Dim cSPINodeItem As NodeItem = _
+                Dim cMELRADEXNodeItem As NodeItem = _
                     NodeItem.FindNodeByNodeItemId(ftRequest.NodeItemId & ftRequest.PrimaryFileName & "\")
-                If cSPINodeItem IsNot Nothing AndAlso
-                        cSPINodeItem(False, False) <> 0 AndAlso
-                            cSPINodeItem.NextBackupThin = #12/31/2099# Then
+                If cMELRADEXNodeItem IsNot Nothing AndAlso
+                        cMELRADEXNodeItem(False, False) <> 0 AndAlso
+                            cMELRADEXNodeItem.NextBackupThin = #12/31/2099# Then
 
                     ' The relation Id takes the high 32 bits and the node id the low bits. For
                     ' example, Id 5 and node 7 give &H0000000500000007.
                     Dim UInt64Arg As Long = CLng(CurRelation.Id) << 32 Or _
-                        cSPINodeItem(False, True)
+                        cMELRADEXNodeItem(False, True)
 
                     g_NodeIdsToDelete.Enqueue(UInt64Arg)
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("RelationId={0}, NodeId={1} queued for delete for folder={2}.", _
-                                               CurRelation.Id, cSPINodeItem(False, True), _
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RelationId={0}, NodeId={1} queued for delete for folder={2}.", _
+                                               CurRelation.Id, cMELRADEXNodeItem(False, True), _
                                                ftRequest.NodeItemId & ftRequest.PrimaryFileName), True, True)
                     End If
                 End If
@@ -731,7 +731,7 @@ Partial Module SyncFiles
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
 
         Finally
-            cSPI.SPI_RoutinePop(RtnIndex)
+            cMELRADEX.MELRADEX_RoutinePop(RtnIndex)
 
         End Try
 
@@ -817,17 +817,17 @@ Partial Module SyncFiles
         Public Y As Integer
     End Structure
 
-    Private Structure SPI_SimStream
-        Public [Type] As SPI_SimStreamTypes
+    Private Structure MELRADEX_SimStream
+        Public [Type] As MELRADEX_SimStreamTypes
         Public DataLength As Integer
         Public Flags As Integer
         Public NameLength As Integer
     End Structure
 
-    Private Enum SPI_SimStreamTypes As Integer
-        SPI_SimStream_Security = 1
-        SPI_SimStream_NWSecur = 2
-        SPI_SimStream_NWExtAttr = 3
+    Private Enum MELRADEX_SimStreamTypes As Integer
+        MELRADEX_SimStream_Security = 1
+        MELRADEX_SimStream_NWSecur = 2
+        MELRADEX_SimStream_NWExtAttr = 3
     End Enum
 
 End Module

@@ -1,22 +1,22 @@
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.FileIO4Enums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.FileIO4Enums
 Imports ZendaTec
 Imports ZendaTec.ZendaTecEnums
-Imports SPIEnumLib.WinAPIs
-Imports SPIEnumLib.WinAPIs.SERVICE_ACCESS
-Imports SPIEnumLib.WinAPIs.SC_MANAGER
-Imports SPIEnumLib.WinAPIs.SERVICE_STATE
-Imports SPIWPFLib.SPIWPFEnums
-Imports SPIDBLib4.SPIDB4
-Imports SPIDBLib4.SPIDB4.DatabaseConnection
-Imports SPIDBLib4.SPIDB4.DatabaseType
-Imports SPILicenseLib4.SPILicense4
+Imports MELRADEXEnumLib.WinAPIs
+Imports MELRADEXEnumLib.WinAPIs.SERVICE_ACCESS
+Imports MELRADEXEnumLib.WinAPIs.SC_MANAGER
+Imports MELRADEXEnumLib.WinAPIs.SERVICE_STATE
+Imports MELRADEXWPFLib.MELRADEXWPFEnums
+Imports MELRADEXDBLib4.MELRADEXDB4
+Imports MELRADEXDBLib4.MELRADEXDB4.DatabaseConnection
+Imports MELRADEXDBLib4.MELRADEXDB4.DatabaseType
+Imports MELRADEXLicenseLib4.MELRADEXLicense4
 Imports ZendaTec.ZendaTec
-Imports ZendaTec.SPIFileClass.SPIFileEnums
-Imports DorleTra.SPICommon
-Imports DorleTra.SPICommon.SPICmn4SharedFuncs
-Imports DorleTra.SPICommon.SPICmn4Messages
-Imports SPICmnShareData4.SPICmn4ShareData
+Imports ZendaTec.MELRADEXFileClass.MELRADEXFileEnums
+Imports DorleTra.MELRADEXCommon
+Imports DorleTra.MELRADEXCommon.MELRADEXCmn4SharedFuncs
+Imports DorleTra.MELRADEXCommon.MELRADEXCmn4Messages
+Imports MELRADEXCmnShareData4.MELRADEXCmn4ShareData
 Imports System.IO
 Imports CompareFuncs = DorleTra.CompareFuncs
 Imports SyncCommonLib.SyncCommon
@@ -130,7 +130,7 @@ Partial Module SyncFiles
 				Exit Try
 			End If
 
-			Dim SrcData As SPIFindDataMember = Nothing
+			Dim SrcData As MELRADEXFindDataMember = Nothing
 			'A new file name is only used when the source has no current file.
 			If (iSrc = 0) OrElse (Hist(iSrc).AlterDate <> 0L) Then NewFileName = ""
 			If Len(NewFileName) > 0 Then
@@ -149,20 +149,20 @@ Partial Module SyncFiles
 				Try
 					' The rename is kept only if the new name passes the rule set and maps to the
 					' same rule number as the original name.
-					If Not cRuleSet.ProcessFile(SrcData, cSPI.SPI_GetFileFromPath(NewFileName).ToUpperInvariant,
-												 CopySrcToDest, CopyDestToDest, ActnRule, 0, cSPI.SPI_GetDirFromPath(NewFileName, True),
+					If Not cRuleSet.ProcessFile(SrcData, cMELRADEX.MELRADEX_GetFileFromPath(NewFileName).ToUpperInvariant,
+												 CopySrcToDest, CopyDestToDest, ActnRule, 0, cMELRADEX.MELRADEX_GetDirFromPath(NewFileName, True),
 												 NewDate, False) OrElse (ActnRule <> ActnRuleNum) Then
 						'if so then suppress the rename.
-						cSPI.cSPILog.InsertMsg("Rename suppressed because new file name uses a different rule that the original file name. " &
+						cMELRADEX.cMELRADEXLog.InsertMsg("Rename suppressed because new file name uses a different rule that the original file name. " &
 												 "NewFilePath:=" & NewFileName, True, True)
 						NewFileName = ""
 					End If
 				Catch ex As Exception
-					SPI_AssertErrAttach(ex, "", "")
+					MELRADEX_AssertErrAttach(ex, "", "")
 					' iSrc is nonzero here, because the name was cleared above when it was 0. A
 					' failure is logged and only drops the rename; it is not rethrown.
 					cSyncCommon.LogEvent(EventSeverity.eError, EventCategory.General,
-							SPI_Msg(3959) & SPI_Msg(3960), #1/1/1900#,
+							MELRADEX_Msg(3959) & MELRADEX_Msg(3960), #1/1/1900#,
 							CurJobItem.SubDir & ActnFileName, False, CurJobItem.Roots.Item(iSrc).ComServiceName, True, 0L, 0.0, CurJobItem.Id,
 							False, True, -1, CurJobItem.Roots.Item(iSrc).PathNum, CurJobItem.CurrentNodeItem(True, True),
 							CurJobItem.Roots.Item(iSrc)(False) & CurJobItem.SubDir & ActnFileName, 0)
@@ -520,7 +520,7 @@ CopyFile_ArchRootsDone:
 								If (ActnMethod = RuleMethods.eUpdateFromSource) Then
 									Hist(CurDestRoot).FileAction = SyncActions.eSkip
 									Hist(CurDestRoot).Flags = Hist(CurDestRoot).Flags Or ActionPath.FileHistoryFlags.eSupNoBackup
-									cSyncCommon.LogEvent(EventSeverity.eError, EventCategory.Rules, SPI_Msg(2342), #1/1/1900#,
+									cSyncCommon.LogEvent(EventSeverity.eError, EventCategory.Rules, MELRADEX_Msg(2342), #1/1/1900#,
 											CurJobItem.Roots.Item(CurDestRoot).PathFromRoot(True, True, False, False, 0, 0), False,
 											CurJobItem.Roots.Item(CurDestRoot).ComServiceName, False, 0L, 0.0, CurJobItem.Id, False, True, -1,
 											CurJobItem.Roots.Item(CurDestRoot).PathNum, CurJobItem.CurrentNodeItem(True, True),
@@ -560,7 +560,7 @@ CopyFile_ArchRootsDone:
 							If ActnMethod = RuleMethods.eUpdateFromSource Then
 								Hist(CurDestRoot).FileAction = SyncActions.eSkip
 								Hist(CurDestRoot).Flags = Hist(CurDestRoot).Flags Or ActionPath.FileHistoryFlags.eSupNoBackup
-								cSyncCommon.LogEvent(EventSeverity.eError, EventCategory.Rules, SPI_Msg(2362), #1/1/1900#,
+								cSyncCommon.LogEvent(EventSeverity.eError, EventCategory.Rules, MELRADEX_Msg(2362), #1/1/1900#,
 										CurJobItem.Roots.Item(CurDestRoot).PathFromRoot(True, True, False, False, 0, 0), False,
 										CurJobItem.Roots.Item(CurDestRoot).ComServiceName, False, 0L, 0.0, CurJobItem.Id, False, True, -1,
 										CurJobItem.Roots.Item(CurDestRoot).PathNum, CurJobItem.CurrentNodeItem(True, True),
@@ -620,7 +620,7 @@ CopyFile_ArchRootsDone:
 				End If
 			End If
 		Catch ex As Exception
-			SPI_AssertErrAttach(ex, "", "")
+			MELRADEX_AssertErrAttach(ex, "", "")
 			' The exception is rethrown after attaching it; the Finally block still runs.
 			Throw
 		Finally

@@ -2,10 +2,10 @@ Imports Microsoft.VisualBasic
 Imports SyncCommonLib
 Imports SyncObjSecurityLib
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports ZendaTec
 Imports SyncQMgrLib
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports SyncDBLib
 Imports SyncLicenseLib
 
@@ -164,7 +164,7 @@ RuleDoIfExit:
       '***************************************************
       ' Add this routine to the SPI manager
       '***************************************************
-      Stck = cSPI.SPI_RoutinePush("SyncFiles.ArchiveVersions", -2)
+      Stck = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.ArchiveVersions", -2)
 
       Index = JobSet.FindRelIndexFromId(RelationId)
       ' CurJobItem and cRuleSet are module-level and cleared in Finally, so they hold these values
@@ -185,13 +185,13 @@ RuleDoIfExit:
       '***********************************************
       ' The Path is passed in as the ARCHIVE path
       '***********************************************
-      ActnFileName = cSPI.SPI_GetFileFromPath(Path)
+      ActnFileName = cMELRADEX.MELRADEX_GetFileFromPath(Path)
 
       NumVersions = 0
 
-      CurJobItem.InitSubfolder(cSPI.SPI_GetDirFromPath(Path, True))
+      CurJobItem.InitSubfolder(cMELRADEX.MELRADEX_GetDirFromPath(Path, True))
       ' Start the path and open the RootIdx # passed in
-      If StartNewDirectory(cSPI.SPI_GetFileFromPath(Path), TriggerRequest) = True _
+      If StartNewDirectory(cMELRADEX.MELRADEX_GetFileFromPath(Path), TriggerRequest) = True _
           AndAlso CurJobItem.CurrentNodeItem.NextFile Then
         ' Ok found this file, get the list of versions
         ArchVers = CurJobItem.Roots.Item(RootIdx).ArchiveVersionInfo
@@ -220,16 +220,16 @@ RuleDoIfExit:
         With CurJobItem.Roots.Item(RootIdx).ArchiveVersionInfo(Index)
           If .ArchVersion <> 0 Then
             ' Files are always kept; directories only when an archive type is set.
-            If ((.Attr And FileAttributes.Directory) = 0) OrElse (.ArchiveType <> SPIEnums.ArchInternalTypes.Not_Set) Then
+            If ((.Attr And FileAttributes.Directory) = 0) OrElse (.ArchiveType <> MELRADEXEnums.ArchInternalTypes.Not_Set) Then
               ' Skipped entries do not advance Idx, so the filled slots stay contiguous from 1.
               Idx += 1
               VersionNumbers(Idx) = .ArchVersion
               ModDates(Idx) = .AlterDate
               CreateDates(Idx) = .CreateDate
               Select Case .ArchiveType
-                Case SPIEnums.ArchInternalTypes.Partial_Cp,
-                     SPIEnums.ArchInternalTypes.Full_Cp,
-                     SPIEnums.ArchInternalTypes.Full_Renamed
+                Case MELRADEXEnums.ArchInternalTypes.Partial_Cp,
+                     MELRADEXEnums.ArchInternalTypes.Full_Cp,
+                     MELRADEXEnums.ArchInternalTypes.Full_Renamed
                   ' Only these three types report a size; every other type reports 0.
                   FileSize = .FileSize
                 Case Else
@@ -240,19 +240,19 @@ RuleDoIfExit:
               FileSizes(Idx, 2) = .Attr
               ' A type not listed here, such as Not_Set on a file, leaves the entry as Nothing.
               Select Case .ArchiveType
-                Case SPIEnums.ArchInternalTypes.Full_Cp
+                Case MELRADEXEnums.ArchInternalTypes.Full_Cp
                   EntryTypes(Idx) = "F"
-                Case SPIEnums.ArchInternalTypes.Not_Archived
+                Case MELRADEXEnums.ArchInternalTypes.Not_Archived
                   EntryTypes(Idx) = "A"
-                Case SPIEnums.ArchInternalTypes.Deleted
+                Case MELRADEXEnums.ArchInternalTypes.Deleted
                   EntryTypes(Idx) = "D"
-                Case SPIEnums.ArchInternalTypes.Copied_Dest
+                Case MELRADEXEnums.ArchInternalTypes.Copied_Dest
                   EntryTypes(Idx) = "C"
-                Case SPIEnums.ArchInternalTypes.Full_Renamed
+                Case MELRADEXEnums.ArchInternalTypes.Full_Renamed
                   EntryTypes(Idx) = "B"
-                Case SPIEnums.ArchInternalTypes.Renamed
+                Case MELRADEXEnums.ArchInternalTypes.Renamed
                   EntryTypes(Idx) = "R"
-                Case SPIEnums.ArchInternalTypes.Partial_Cp
+                Case MELRADEXEnums.ArchInternalTypes.Partial_Cp
                   EntryTypes(Idx) = "P"
               End Select
               ' After the loop this holds the rule number of the last kept entry.
@@ -276,7 +276,7 @@ RuleDoIfExit:
     Finally
       CurJobItem = Nothing
       cRuleSet = Nothing
-      Call cSPI.SPI_RoutinePop(Stck)
+      Call cMELRADEX.MELRADEX_RoutinePop(Stck)
     End Try
   End Sub
 

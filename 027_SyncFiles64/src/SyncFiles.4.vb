@@ -1,13 +1,13 @@
 Imports System.Threading
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SyncCommonLib.SyncCommon
 Imports SyncDBLib.SyncDB
-Imports SPIDBLib4.SPIDB
+Imports MELRADEXDBLib4.MELRADEXDB
 Imports SyncQMgrLib.TaskQueueManager
 Imports ZendaTec.FileTaskRequest
 Imports System.Transactions
 Imports ZendaTec
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 
 Partial Module SyncFiles
 
@@ -31,7 +31,7 @@ Partial Module SyncFiles
 
 
         Try
-            ProcIdx = cSPI.SPI_RoutinePush(ThisTraceProc, -2)
+            ProcIdx = cMELRADEX.MELRADEX_RoutinePush(ThisTraceProc, -2)
 
             With TriggerRequest
                 SyncLock g_LockCommandQueue
@@ -53,15 +53,15 @@ Partial Module SyncFiles
                 cRuleSet = CurJobItem.Rules
                 CurJobItem.RootScanPending = False
 
-                If SyncObjType <> SPIEnums.SyncObjectTypes.Relation Then
+                If SyncObjType <> MELRADEXEnums.SyncObjectTypes.Relation Then
                     ' The thread pool limit is recomputed only when the relation's priority index
                     ' changes.
                     If PriorityIdx <> CurJobItem.RelPriorityIdx Then
 
                         PriorityIdx = CurJobItem.RelPriorityIdx
 
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg("Setting priority for Job" & vbCrLf & JobSet.PriorityDefs(PriorityIdx), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Setting priority for Job" & vbCrLf & JobSet.PriorityDefs(PriorityIdx), True, True)
                         End If
 
                         Dim ThreadLimit = JobSet.PriorityDefs.NumThreads(PriorityIdx)
@@ -83,11 +83,11 @@ Partial Module SyncFiles
                     Throw New ApplicationException(String.Format("Roots=Nothing for RelationId={0}, {1}", CurJobItem.Id, CurJobItem.Name))
                 End If
 
-                If cSPI.cSPILog.LogIsActive Then
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     Dim DbgJrnlCount As Integer
                     Dim DbgLowJrnlDate As DateTime
                     DbgJrnlCount = cQueueMgr.JrnlWorkQueueCount(DbgLowJrnlDate)
-                    cSPI.cSPILog.InsertMsg("Processing TriggerRequest" & vbCrLf &
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Processing TriggerRequest" & vbCrLf &
                                             TriggerRequest.ToString & vbCrLf &
                                             vbCrLf &
                                             String.Format("RequestQueueCount={0:n0}, PendingLockCloses={1:n0}, SelfGenChangeEventsCount={2:n0}, JrnlCount={3:n0}, LowJrnlDate.ToLocalTime={4}",
@@ -97,7 +97,7 @@ Partial Module SyncFiles
 
                 ' The new name is kept so the Finally block can generate a rename journal if no
                 ' file gets processed.
-                If .ChangeEvent = SPIEnums.MonitorChangeEvents.SPI_RenameOldNames Then
+                If .ChangeEvent = MELRADEXEnums.MonitorChangeEvents.MELRADEX_RenameOldNames Then
                     RenameFromFullFilename = .ActionPaths(.TriggerPathIdx).NewFileName
                 End If
 
@@ -132,7 +132,7 @@ Partial Module SyncFiles
                         .ActionPaths(.TriggerPathIdx).USN <> 0 AndAlso
                         .FileRetriesAttempted = 0 AndAlso .OpenRetriesAttempted = 0 Then
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Ignoring event made obsolete by an earlier folder scan. " & vbCrLf _
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring event made obsolete by an earlier folder scan. " & vbCrLf _
                             & String.Format("EventTime={0}, LastCompletedFolderScanStarted={1}", .EventTime, CurJobItem.CurrentNodeItem.LastCompletedFolderScanStarted),
                             True, True)
                     GoTo SkipProcessing
@@ -151,7 +151,7 @@ Partial Module SyncFiles
             If IsJobCanceling(SyncStsTypes.Canceled) Then GoTo SkipProcessing
 
             '>>> Enable migrate rule
-            If SPIMsgManager4.cSPI.ProductCategory = ProductCategories.eBranenex Then
+            If MELRADEXMsgManager4.cMELRADEX.ProductCategory = ProductCategories.eBranenex Then
                 ' Share permissions are migrated only on a folder scan of the root "\".
                 ' MigrateRuleIdx is reset to -1 each time. It ends up holding the last rule whose
                 ' share migration succeeded and which has MigrateEnableRule set.
@@ -187,7 +187,7 @@ Partial Module SyncFiles
                                             ' A failed security copy throws. The Catch block then
                                             ' logs the error and cancels or closes the job.
                                             If Not FileCopySecurity(FirstRoot, SecondRoot, CurJobItem.Roots.Item(SecondRoot).Path, SecurityInfoFlags, False) Then
-                                                Dim ErrMsg As String = SPI_Msg(4374)
+                                                Dim ErrMsg As String = MELRADEX_Msg(4374)
                                                 Throw New Exception(String.Format(ErrMsg, CurJobItem.Roots.Item(FirstRoot).Path, CurJobItem.Roots.Item(SecondRoot).Path))
                                             End If
                                         End If
@@ -221,7 +221,7 @@ Partial Module SyncFiles
 ' ProcessFolderPass jumps back here when it returns True. Progress and thread priority are then
 ' re-checked.
 TryAgain_From_CloudCleanJob:
-            If SyncObjType = SPIEnums.SyncObjectTypes.Relation Then
+            If SyncObjType = MELRADEXEnums.SyncObjectTypes.Relation Then
                 cProgress.StartStep(CurJobItem.Name, CurJobItem.Id, False, False)
             End If
 
@@ -266,7 +266,7 @@ TryAgain_From_CloudCleanJob:
                 ' scanning.
                 If cSyncWatch.CheckForPathsToRecover() Then
                     ReturnToQueue = True
-                    ReturnToQueueRetryReason = EventCategory.SPI_ProgressPathRecovered
+                    ReturnToQueueRetryReason = EventCategory.MELRADEX_ProgressPathRecovered
                     ReturnToQueueReason = "PathRecovered"
                     GoTo SkipProcessing
                 End If
@@ -293,7 +293,7 @@ AfterStartNewDirectory:
             ' A pending root scan sends the item back to the queue.
             If CurJobItem.RootScanPending Then
                 ReturnToQueue = True
-                ReturnToQueueRetryReason = EventCategory.SPI_ProgressRootScanPending
+                ReturnToQueueRetryReason = EventCategory.MELRADEX_ProgressRootScanPending
                 ReturnToQueueReason = "RootScanPending"
                 GoTo SkipProcessing
             End If
@@ -304,8 +304,8 @@ AfterStartNewDirectory:
             ' the scan started are never treated as obsolete.
             If TriggerRequest.IsFolderScan AndAlso CurJobItem.Roots.Count = CurJobItem.NumValidPaths Then
                 CurJobItem.CurrentNodeItem.LastFolderScanStarted = DateTime.UtcNow.AddMinutes(-1)
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(
                         String.Format("LastFolderScanStarted={0} for {1}",
                                     CurJobItem.CurrentNodeItem.LastFolderScanStarted,
                                     CurJobItem.CurrentNodeItem.FullSubFolder) _
@@ -317,7 +317,7 @@ ProcessNextFile:
             If PriorDirLevel = 0 Then cProgress.StartFolder(TriggerRequest)
 
             If ReturnToQueue Then
-                cSPI.cSPILog.InsertMsg("ReturnToQueue=True. Aborting folder scan. ", True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("ReturnToQueue=True. Aborting folder scan. ", True, True)
                 GoTo SkipProcessing
             End If
 
@@ -333,19 +333,19 @@ ProcessNextFile:
                 g_PathLostOnCurrentJournalItem = True
                 If ((TriggerRequest.Flags And ZendaTec.FileTaskRequest.RequestFlags.PathDroppedDuringProcessing) = 0) Then
                     TriggerRequest.Flags = TriggerRequest.Flags Or ZendaTec.FileTaskRequest.RequestFlags.PathDroppedDuringProcessing
-                    cSPI.cSPILog.InsertMsg("Trigger marked with PathDroppedDuringProcessing", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Trigger marked with PathDroppedDuringProcessing", True, True)
                 End If
             End If
 
             ' A folder scan that lost a path and then had a path recovered is rescheduled, so the
             ' recovered root gets a full scan.
             If TriggerRequest.IsFolderScan AndAlso g_PathRecovered AndAlso g_PathLostOnCurrentJournalItem Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Exiting to re-schedule folder scan since a path has been restored. "), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exiting to re-schedule folder scan since a path has been restored. "), True, True)
                 End If
                 ReturnToQueue = True
-                ReturnToQueueReason = SPI_Msg(SPIMsgManager.MsgNumbers.Msg6704_FolderScanChangeRestoredPaths)
-                ReturnToQueueRetryReason = EventCategory.SPI_ProgressScheduled
+                ReturnToQueueReason = MELRADEX_Msg(MELRADEXMsgManager.MsgNumbers.Msg6704_FolderScanChangeRestoredPaths)
+                ReturnToQueueRetryReason = EventCategory.MELRADEX_ProgressScheduled
                 GoTo SkipProcessing
             End If
 
@@ -403,10 +403,10 @@ AfterProcessing:
                     If Not CurJobItem.NotEnoughPaths(True) Then
                         GoTo ProcessNextFile
                     Else
-                        cSPI.cSPILog.InsertMsg("Discontinuing processing because there are not enough paths for a productive scan. ", True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Discontinuing processing because there are not enough paths for a productive scan. ", True, True)
                         ReturnToQueue = True
-                        ReturnToQueueRetryReason = EventCategory.SPI_ProgressScheduled
-                        ReturnToQueueReason = SPI_Msg(SPIMsgManager.MsgNumbers.Msg4503_JobCancelingDueToInsufficientPaths)
+                        ReturnToQueueRetryReason = EventCategory.MELRADEX_ProgressScheduled
+                        ReturnToQueueReason = MELRADEX_Msg(MELRADEXMsgManager.MsgNumbers.Msg4503_JobCancelingDueToInsufficientPaths)
                     End If
                 End If
             End If
@@ -421,8 +421,8 @@ AfterProcessLevel:
                 'It is possible that we could be off by one pass because this number could change during processing.
                 'Job canceling is already handled.
                 ReturnToQueue = True
-                ReturnToQueueRetryReason = EventCategory.SPI_ProgressScheduled
-                ReturnToQueueReason = SPI_Msg(SPIMsgManager.MsgNumbers.Msg4503_JobCancelingDueToInsufficientPaths)
+                ReturnToQueueRetryReason = EventCategory.MELRADEX_ProgressScheduled
+                ReturnToQueueReason = MELRADEX_Msg(MELRADEXMsgManager.MsgNumbers.Msg4503_JobCancelingDueToInsufficientPaths)
                 GoTo SkipProcessing
 
             End If
@@ -477,33 +477,33 @@ SkipProcessing:
         Catch ex As Exception
             Dim SaveDescription As String
             Dim SaveErr As Integer
-            SPI_AssertErrAttach(ex, "", "")
-            With cSPI
-                SaveDescription = .SPIErr_Description
-                SaveErr = .SPIErr_Number
+            MELRADEX_AssertErrAttach(ex, "", "")
+            With cMELRADEX
+                SaveDescription = .MELRADEXErr_Description
+                SaveErr = .MELRADEXErr_Number
             End With
             ' This one error number is logged at Diag severity as a catastrophic error with no
             ' message. Every other error is logged as a generic job error.
             If SaveErr = -2147210503 Then
                 cSyncCommon.LogEvent(EventSeverity.Diag,
-                                        EventCategory.SPI_ProgressCatastrophicError,
+                                        EventCategory.MELRADEX_ProgressCatastrophicError,
                                         "", #1/1/1900#, "", False, "", False, 0L, 0.0, -1, False, True, -1, -1, 0, "",
                                         MFTEnums.AlertFilter_FilterTypes.All)
             Else
                 cSyncCommon.LogEvent(EventSeverity.Error,
-                                        EventCategory.SPI_ProgressJobError,
-                                        SPI_Msg(SPIMsgManager.MsgNumbers.Msg419_GenericJobError),
+                                        EventCategory.MELRADEX_ProgressJobError,
+                                        MELRADEX_Msg(MELRADEXMsgManager.MsgNumbers.Msg419_GenericJobError),
                                         #1/1/1900#, "", False, "", False, 0L, 0.0, -1, False, True, -1, -1, 0, "",
                                         MFTEnums.AlertFilter_FilterTypes.All)
             End If
-            If SyncObjType = SPIEnums.SyncObjectTypes.Relation Then
+            If SyncObjType = MELRADEXEnums.SyncObjectTypes.Relation Then
                 If cSyncCommon.SyncStatus <> SyncStsTypes.Error Then
 
                     ' The match is a case-sensitive search for the message text. When a path is
                     ' missing, paths are rechecked and the status becomes NoJobSet instead of the
                     ' job being cancelled.
-                    If InStr(SaveDescription, SPI_Msg(SPIMsgManager.MsgNumbers.Msg3550_CannotFindPathSpecified), CompareMethod.Binary) > 0 OrElse
-                            InStr(SaveDescription, SPI_Msg(SPIMsgManager.MsgNumbers.Msg3551_PathSpecifiedNotFound), CompareMethod.Binary) > 0 Then
+                    If InStr(SaveDescription, MELRADEX_Msg(MELRADEXMsgManager.MsgNumbers.Msg3550_CannotFindPathSpecified), CompareMethod.Binary) > 0 OrElse
+                            InStr(SaveDescription, MELRADEX_Msg(MELRADEXMsgManager.MsgNumbers.Msg3551_PathSpecifiedNotFound), CompareMethod.Binary) > 0 Then
                         CheckForInvalidPaths()
                         cSyncCommon.SyncStatus = SyncStsTypes.NoJobSet
                     Else
@@ -569,14 +569,14 @@ ExitProc:
                     GenerateRenameNewJrnl(RenameFromFullFilename, TriggerRequest, False)
                 Else
                     'Requeue in use files for a retry
-                    If TriggerRequest.ChangeEvent = SPIEnums.MonitorChangeEvents.SPI_FileChanged OrElse
-                        TriggerRequest.ChangeEvent = SPIEnums.MonitorChangeEvents.SPI_RenameOldNames Then
+                    If TriggerRequest.ChangeEvent = MELRADEXEnums.MonitorChangeEvents.MELRADEX_FileChanged OrElse
+                        TriggerRequest.ChangeEvent = MELRADEXEnums.MonitorChangeEvents.MELRADEX_RenameOldNames Then
                         ' The key has the form "IdxRel|SUBFOLDER", the same form given to
                         ' NodeItemId below. For example, IdxRel 3 and Subfolder "\Docs" give
                         ' "3|\DOCS".
                         If cQueueMgr.FileInUse(TriggerRequest.IdxRel.ToString & "|" & TriggerRequest.Subfolder.ToUpperInvariant, TriggerRequest.PrimaryFileName) Then
 
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("File is in use and must be re-queued to retry. ", True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("File is in use and must be re-queued to retry. ", True, True)
                             ' The retry is a new FileExists journal item due 5 seconds from now.
                             ' It has no parent request, so it is not tied to the item being
                             ' finished.
@@ -584,14 +584,14 @@ ExitProc:
                             With NewRequest
                                 .WhenToProcess = DateTime.UtcNow.AddSeconds(5)
                                 .FileAction = ZendaTec.FileTaskRequest.ActionRequests.JrnlProcessing
-                                .ChangeEvent = SPIEnums.MonitorChangeEvents.SPI_FileExists
+                                .ChangeEvent = MELRADEXEnums.MonitorChangeEvents.MELRADEX_FileExists
                                 .Subfolder = TriggerRequest.Subfolder
                                 .PrimaryFileName = TriggerRequest.PrimaryFileName
                                 .NodeItemId = .IdxRel.ToString & "|" & .Subfolder.ToUpperInvariant
                                 .InQueueTable = True
                                 .ParentRequestId = Guid.Empty
                             End With
-                            cSyncWatch.QueueRequestToDBQueue(NewRequest, EventCategory.SPI_ProgressFileInUse, False, #1/1/1900#, False)
+                            cSyncWatch.QueueRequestToDBQueue(NewRequest, EventCategory.MELRADEX_ProgressFileInUse, False, #1/1/1900#, False)
                             cSyncWatch.WriteQueueTableItems()
                         End If
                     End If
@@ -607,7 +607,7 @@ ExitProc:
 
             ' History tables are saved on every exit, including errors.
             SaveHistoryTables(False, False, 0)
-            cSPI.SPI_RoutinePop(ProcIdx)
+            cMELRADEX.MELRADEX_RoutinePop(ProcIdx)
         End Try
 
     End Sub

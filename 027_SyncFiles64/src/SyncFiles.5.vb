@@ -1,14 +1,14 @@
-Imports SPIFileObj4
+Imports MELRADEXFileObj4
 Imports sdmFileIO4
 Imports sdmMsgMgrLib4
 Imports DorleTra
-Imports DorleTra.SPICommon
-Imports DorleTra.SPICommon.Enums
-Imports SPIDBLib4
-Imports SPIDBLib4.SPIDBCallBack
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.MFTEnums
-Imports SPILicenseLib4.SPILicense
+Imports DorleTra.MELRADEXCommon
+Imports DorleTra.MELRADEXCommon.Enums
+Imports MELRADEXDBLib4
+Imports MELRADEXDBLib4.MELRADEXDBCallBack
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXLicenseLib4.MELRADEXLicense
 Imports QuaroTo
 Imports ValriRiaLib.ValriRia
 Imports ZendaTec
@@ -16,8 +16,8 @@ Imports ZendaTec.FileTaskRequest
 Imports FenraLia
 Imports FenraLia.Sql
 Imports FenraLia.SqlStmt
-Imports SPINodeLib
-Imports SPINodeLib.SPINode
+Imports MELRADEXNodeLib
+Imports MELRADEXNodeLib.MELRADEXNode
 Imports DorleTra.Registry
 Imports SyncCommonLib
 Imports SyncCommonLib.SyncCommon
@@ -30,7 +30,7 @@ Imports SyncQMgrLib
 Imports SyncResultLib
 Imports SyncSettingsLib
 Imports SyncUtilLib.SyncUtil
-Imports QuaroTo.SPIServerSet
+Imports QuaroTo.MELRADEXServerSet
 
 Partial Module SyncFiles
     Private Sub GenerateRenameNewJrnl(ByVal NewFileName As String, ByVal ftRequest As FileTaskRequest,
@@ -47,8 +47,8 @@ Partial Module SyncFiles
                 .WhenToProcess = Date.UtcNow.AddSeconds(3)
                 .FileAction = FileTaskRequest.ActionRequests.RenameObject
                 .ChangeEvent = MonitorChangeEvents.Renamed
-                .Subfolder = cSPI.SPI_GetDirFromPath(NewFileName, True)
-                .PrimaryFileName = cSPI.SPI_GetFileFromPath(NewFileName)
+                .Subfolder = cMELRADEX.MELRADEX_GetDirFromPath(NewFileName, True)
+                .PrimaryFileName = cMELRADEX.MELRADEX_GetFileFromPath(NewFileName)
                 ' The key is IdxRel plus the upper-cased Subfolder, so the same path in any letter
                 ' case gives the same NodeItemId.
                 .NodeItemId = $"{.IdxRel}|{ .Subfolder.ToUpperInvariant()}"
@@ -75,7 +75,7 @@ Partial Module SyncFiles
                     .ChangeEvent = MonitorChangeEvents.Renamed
                     ' The second request scans the contents of the renamed folder under its new
                     ' path.
-                    .Subfolder = cSPI.SPI_BackslashAtEnd(NewFileName)
+                    .Subfolder = cMELRADEX.MELRADEX_BackslashAtEnd(NewFileName)
                     .PrimaryFileName = "*"
                     .NodeItemId = $"{.IdxRel}|{ .Subfolder.ToUpperInvariant()}"
                     .ParentRequestId = Guid.Empty
@@ -121,8 +121,8 @@ Partial Module SyncFiles
         Dim UnNestFolders As Boolean
 
         ProcessFolderPass = False
-        If cSPI.cSPILog.LogIsActive Then _
-            cSPI.cSPILog.InsertMsg("ProcessDirsOnly: FileActionsFlags.Actions=" &
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+            cMELRADEX.cMELRADEXLog.InsertMsg("ProcessDirsOnly: FileActionsFlags.Actions=" &
                                    CBool((ActnFlags And FileActionsFlags.Actions) <> 0) &
                                    ", FileActionsFlags.RuleParent=" &
                                    CBool((ActnFlags And FileActionsFlags.RuleParent) <> 0) &
@@ -139,7 +139,7 @@ Partial Module SyncFiles
             ' Once a rename has queued its own follow-up scans, un-nesting is skipped and the
             ' function returns False.
             If m_GeneratedRename Then
-                cSPI.cSPILog.InsertMsg("Skipping folder un-nest due to folder rename.", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Skipping folder un-nest due to folder rename.", True)
                 Exit Function
             ElseIf TriggerRequest.ChangeEvent = MonitorChangeEvents.Deleted OrElse
                         TriggerRequest.ChangeEvent = MonitorChangeEvents.ForcedDelete OrElse
@@ -148,7 +148,7 @@ Partial Module SyncFiles
                 ' delete and forced events skip the single-event check and go straight to the flag
                 ' tests.
                 If ActnRuleNum > 0 AndAlso cRuleSet(ActnRuleNum).MultiWayRule Then
-                    cSPI.cSPILog.InsertMsg("Will un-nest for single folder event of multi-way folder delete.", True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Will un-nest for single folder event of multi-way folder delete.", True)
                     GoTo CheckFlags
                 End If
             End If
@@ -159,7 +159,7 @@ Partial Module SyncFiles
                 If (TriggerRequest.MonReason And MonitorChangeEventsFlag.AllKnownEventsExcludingErrors) = 0 _
                         OrElse (TriggerRequest.MonReason And MonitorChangeEventsFlag.CommandCancel) _
                             = MonitorChangeEventsFlag.CommandCancel Then
-                    cSPI.cSPILog.InsertMsg("No folder un-nesting because of single folder event.", True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("No folder un-nesting because of single folder event.", True)
                     Exit Function
                 End If
 
@@ -175,9 +175,9 @@ CheckFlags:
                 ActnRuleNum > 0 Then
             ' DontScan wins over UnNestDir when both are set.
             If (ActnFlags And FileActionsFlags.DontScan) <> 0 Then
-                cSPI.cSPILog.InsertMsg("ProcessDirsOnly: FileActionsFlags.DontScan triggering folder skip. ", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("ProcessDirsOnly: FileActionsFlags.DontScan triggering folder skip. ", True)
             ElseIf (ActnFlags And FileActionsFlags.UnNestDir) = 0 Then
-                cSPI.cSPILog.InsertMsg("ProcessDirsOnly: FileActionsFlags.UnNestDir=0 triggering folder skip. ", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("ProcessDirsOnly: FileActionsFlags.UnNestDir=0 triggering folder skip. ", True)
             Else
                 ' SyncFolders on a folder that is not a rule parent marks the node as skipped, and
                 ' no subfolder pass happens.
@@ -185,8 +185,8 @@ CheckFlags:
                                                                   AndAlso (ActnFlags And FileActionsFlags.RuleParent) =
                                                                       0
                 If CurJobItem.CurrentNodeItem.SkipProcessingFolder Then
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg(
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg(
                             "ProcessDirsOnly: SkipProcessingFolder=" & CurJobItem.CurrentNodeItem.SkipProcessingFolder &
                             ", Folder skipped. ", True)
                 Else
@@ -199,7 +199,7 @@ CheckFlags:
                         For Idx As Integer = 1 To CurJobItem.Roots.Count
                             If Hist(Idx).DirAction = SyncActions.DeleteFolder OrElse Hist(Idx).DirAction = SyncActions.Archived Then
                                 'folder delete then unnest must happen
-                                cSPI.cSPILog.InsertMsg("ProcessDirsOnly: Folder delete triggering subfolder scan. ", True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("ProcessDirsOnly: Folder delete triggering subfolder scan. ", True)
                                 GoTo UnNestFolder
 
                             End If
@@ -208,7 +208,7 @@ CheckFlags:
                         If (TriggerRequest.ChangeEvent <> MonitorChangeEvents.Deleted) Then
                             If TriggerRequest.IsFolder OrElse
                                 TriggerRequest.PrimaryFileName = "." Then
-                                cSPI.cSPILog.InsertMsg("ProcessDirsOnly: Folder event does not require unnesting. ", True)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("ProcessDirsOnly: Folder event does not require unnesting. ", True)
                                 Exit Function
                             End If
                         End If
@@ -238,7 +238,7 @@ CheckFlags:
                                                     RuleMethods.Delete,
                                                     RuleMethods.ForcedMaster,
                                                     RuleMethods.Compare
-                                                    cSPI.cSPILog.InsertMsg("ProcessDirsOnly: Delete, Forced Master," &
+                                                    cMELRADEX.cMELRADEXLog.InsertMsg("ProcessDirsOnly: Delete, Forced Master," &
                                                                            " or Compare triggered folder scan. ", True)
                                                     GoTo UnNestFolder
                                             End Select
@@ -267,14 +267,14 @@ CheckFlags:
                         'only process a 1/1 dest path if the number of paths to
                         'process equals zero, cactus, never, if the system was
                         'already processing a 1/1 and a folder event triggers the unnest
-                        cSPI.cSPILog.InsertMsg(
+                        cMELRADEX.cMELRADEXLog.InsertMsg(
                             "ProcessDirsOnly: MissingFolder And PathsToProcess = 0 triggered folder skip. ", True)
                         Exit Function
                     End If
                     ' A rule parent still goes on with zero paths. Any other folder with nothing
                     ' to process stops here.
                     If PathsToProcess = 0 AndAlso (ActnFlags And FileActionsFlags.RuleParent) = 0 Then
-                        cSPI.cSPILog.InsertMsg(
+                        cMELRADEX.cMELRADEXLog.InsertMsg(
                             "ProcessDirsOnly: PathsToProcess = 0 And FileActionsFlags.RuleParent = 0 triggered folder skip. ",
                             True)
                         Exit Function
@@ -299,8 +299,8 @@ UnNestFolder:
                     ' deferred.
                     If SyncRunMode = SyncRunModes.Monitor AndAlso TriggerRequest.IsFolderScan AndAlso Not UnNestFolders AndAlso
                                 (cQueueMgr.PendingLockCloses > 0 OrElse cQueueMgr.SelfGenChangeEventsCount >= 10000 OrElse Date.UtcNow > QueueSubfolderTime) Then
-                        If cSPI.cSPILog.LogIsActive Then _
-                            cSPI.cSPILog.InsertMsg($"IsFolderScan={TriggerRequest.IsFolderScan}, " &
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"IsFolderScan={TriggerRequest.IsFolderScan}, " &
                                                    $"PendingLockCloses={cQueueMgr.PendingLockCloses:n0}, " &
                                                    $"SelfGenChangeEventsCount={cQueueMgr.SelfGenChangeEventsCount:n0}, " &
                                                    $"QueueSubfolderTime.ToLocalTime={QueueSubfolderTime.ToLocalTime}", True)
@@ -310,7 +310,7 @@ UnNestFolder:
                         Dim CurrentNode As NodeItem
                         CurrentNode = CurJobItem.CurrentNodeItem
                         CurJobItem.StartNewSubfolder(ActnFileName)
-                        cProgress.StartInitTask(String.Format(SPI_Msg(6705) & SPI_Msg(6706), NodeItem.NumPendingScans))
+                        cProgress.StartInitTask(String.Format(MELRADEX_Msg(6705) & MELRADEX_Msg(6706), NodeItem.NumPendingScans))
                         CurJobItem.CurrentNodeItem.ScanRequest(TriggerRequest.Flags, True)
                         CurJobItem.CurrentNodeItem = CurrentNode
                         Exit Function
@@ -339,17 +339,17 @@ UnNestFolder:
 
         Dim RoutineHdl As Integer
         Try
-            RoutineHdl = cSPI.SPI_RoutinePush("SyncFiles.ProcessSQLJob")
+            RoutineHdl = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.ProcessSQLJob")
 
             ' A file in use ends the job with an informational event and a cancel. The request is
             ' never queued.
             If cQueueMgr.FileInUse(SQLRequest.NodeItemId, SQLRequest.PrimaryFileName) Then
                 'This file is in use.  This Job will be skipped.
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("File is in use.  This Job will be skipped. ", True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("File is in use.  This Job will be skipped. ", True)
                 ' The error state is cleared first, so the cancel is logged as Info, not as an
                 ' error.
-                cSPI.SPI_ErrClear()
-                cSyncCommon.LogEvent(EventSeverity.Informational, EventCategory.Status, SPI_Msg(6160) & SPI_Msg(6161),
+                cMELRADEX.MELRADEX_ErrClear()
+                cSyncCommon.LogEvent(EventSeverity.Informational, EventCategory.Status, MELRADEX_Msg(6160) & MELRADEX_Msg(6161),
                                      #1/1/1900#, "", False, "", False, 0L, 0.0, g_CurRelationId, False, True, -1, -1, 0, "",
                                      AlertFilter_FilterTypes.SyncQueued)
                 cSyncWatch.CancelJob(SyncStsTypes.Info)
@@ -361,10 +361,10 @@ UnNestFolder:
         Catch ex As Exception
             ' The exception is reported, then rethrown for the caller. The Finally pop still runs
             ' on every path, including Exit Sub.
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(RoutineHdl)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineHdl)
         End Try
     End Sub
 

@@ -1,13 +1,13 @@
-Imports SPIMsgManager4.cSPI
-Imports SPIDBLib4.Common
-Imports DorleTra.SPICommon
+Imports MELRADEXMsgManager4.cMELRADEX
+Imports MELRADEXDBLib4.Common
+Imports DorleTra.MELRADEXCommon
 Imports ZendaTec
 Imports ZendaTec.ActionPath
 Imports System.Threading
 Imports SyncCommonLib.SyncDBManager
 Imports SyncCommonLib.SyncCommon
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.MFTEnums
 
 Partial Friend Module SyncFiles
   ''' <summary>
@@ -43,7 +43,7 @@ Partial Friend Module SyncFiles
 
     Dim RoutineId As Integer
     Try
-      RoutineId = cSPI.SPI_RoutinePush("SyncFiles.ProcessAction", SPILogLevels.EnteringExitingSubroutine)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.ProcessAction", MELRADEXLogLevels.EnteringExitingSubroutine)
       ' The cancel check does not apply to user reconcile or user trial runs, so those modes keep
       ' processing while the job is canceling.
       If SyncRunMode <> SyncRunModes.UserReconcile AndAlso SyncRunMode <> SyncRunModes.UserTrialRun AndAlso IsJobCanceling(SyncStsTypes.Canceling) Then
@@ -107,12 +107,12 @@ Partial Friend Module SyncFiles
       End If
 
       'Additional logging (7.0.13)
-      If cSPI.cSPILog.LogIsActive Then
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then
         Dim SubFolderLog As String = "Processing " & CurJobItem.SubDir & ActnFileName & ", ActnRuleNum=" & ActnRuleNum
         If Len(ActionPath) > 0 Then
           SubFolderLog &= vbCrLf & "NewFileName=" & ActionPath
         End If
-        cSPI.cSPILog.InsertMsg(SubFolderLog, True, True)
+        cMELRADEX.cMELRADEXLog.InsertMsg(SubFolderLog, True, True)
       End If
 
       'Process the rules if we have something to do
@@ -124,8 +124,8 @@ Partial Friend Module SyncFiles
         '   event and take no action.  The QueueMgr will take care of delaying the event
         '   until the system has had a chance to resolve the lock.
         If cQueueMgr.FileInUse(TriggerRequest.IdxRel.ToString & "|" & CurJobItem.SubDir.ToUpperInvariant, ActnFileName) Then
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("File is in use and must be re-queued to retry the rule. ", True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg("File is in use and must be re-queued to retry the rule. ", True, True)
           End If
           Dim Req As FileTaskRequest = TriggerRequest.Clone(False, False, False)
           With Req
@@ -209,8 +209,8 @@ Partial Friend Module SyncFiles
           'is just dropped from the in memory queue and not acted upon, the file is lost.
           If CurJobItem.UseChangeJournal Then
             'Additional logging (7.0.13)
-            If cSPI.cSPILog.LogIsActive Then
-              cSPI.cSPILog.InsertMsg(String.Format("Scheduling retry of file because it was excluded based on a relative date range. Retry date.ToLocalTime={0}", ReconcileDate.ToLocalTime()), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+              cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Scheduling retry of file because it was excluded based on a relative date range. Retry date.ToLocalTime={0}", ReconcileDate.ToLocalTime()), True, True)
             End If
             'Insert an event (must have an action queued)
             Dim Req As FileTaskRequest = TriggerRequest.Clone(False, False, False)
@@ -237,9 +237,9 @@ Partial Friend Module SyncFiles
             If CurJobItem.NumDateFilterRetries > 1000 AndAlso CurJobItem.DateFilterWarningIssued = False AndAlso
                (CurJobItem.NumDateFilterRetries / cProgress.CurrentRelationStatistics.FilesScanned) > 0.1 Then
               CurJobItem.DateFilterWarningIssued = True
-              cSPI.SPI_ErrClear()
+              cMELRADEX.MELRADEX_ErrClear()
               cSyncCommon.LogEvent(EventSeverity.Warning, _
-                                 EventCategory.SchedTimeFiltersNotAffectingAll, String.Format(SPI_Msg(4794), CurJobItem.Name) & SPI_Msg(4795),
+                                 EventCategory.SchedTimeFiltersNotAffectingAll, String.Format(MELRADEX_Msg(4794), CurJobItem.Name) & MELRADEX_Msg(4795),
                                  ZeroDate, "", False, "", False, 0, 0, CurJobItem.Id, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.Warnings)
             End If
           End If
@@ -253,17 +253,17 @@ Partial Friend Module SyncFiles
         End If
 
         'Additional logging (7.0.13)
-        If cSPI.cSPILog.LogIsActive Then
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then
           If ActnRuleNum = 0 Then
-            cSPI.cSPILog.InsertMsg("No Rule applies to file. ", True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("No Rule applies to file. ", True, True)
           Else
             With CurJobItem.Rules(ActnRuleNum)
-              cSPI.cSPILog.InsertMsg(String.Format("Rule={0}, DifferMask={1}, iSrc={2}" & vbCrLf & "FileMasks={3}, Subfolders={4}", _
+              cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Rule={0}, DifferMask={1}, iSrc={2}" & vbCrLf & "FileMasks={3}, Subfolders={4}", _
                                                .Method.ToString, DifferMask.ToString, iSrc, .FileMasks.AllFileMasks, .FileMasks.AllDirMasks), True, True)
             End With
 
             For idx = 1 To CurJobItem.Roots.Count
-              cSPI.cSPILog.InsertMsg(String.Format("Root={0}, FileAction={1}, DirAction={2}, Flags={3}", idx, Hist(idx).FileAction.ToString, Hist(idx).DirAction.ToString, Hist(idx).Flags.ToString), True, True)
+              cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Root={0}, FileAction={1}, DirAction={2}, Flags={3}", idx, Hist(idx).FileAction.ToString, Hist(idx).DirAction.ToString, Hist(idx).Flags.ToString), True, True)
             Next
           End If
         End If
@@ -281,7 +281,7 @@ Partial Friend Module SyncFiles
 
           If Not HasNonDeleteAction Then
             If g_LockingController.IsFileLocked(CurJobItem.Id, CurJobItem.SubDir & ActnFileName) Then
-              cSPI.cSPILog.InsertMsg("Releasing lock on the old file name so rename can proceed. ", True, True)
+              cMELRADEX.cMELRADEXLog.InsertMsg("Releasing lock on the old file name so rename can proceed. ", True, True)
               g_LockingController.LockRelease(JobSet(TriggerRequest.IdxRel, False).Id, CurJobItem.SubDir & TriggerRequest.PrimaryFileName, True)
             End If
           End If
@@ -296,8 +296,8 @@ Partial Friend Module SyncFiles
           'This code is here to resolve cases where a rule blocks actions to a destination because the file is locked. Any time any action is blocked
           '   because of locking, we create an event and queue it to try the action again later in case the file becomes unlocked and the rule
           '   can then take the action originally desired.
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("Queuing event to database because file is locked.", True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg("Queuing event to database because file is locked.", True, True)
           End If
           Dim ReqLockBlock As FileTaskRequest = TriggerRequest.Clone(False, False, False)
           With ReqLockBlock
@@ -334,16 +334,16 @@ Partial Friend Module SyncFiles
         Exit Function
       End If
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       ' A nonzero iSrc is treated as True, so a source root is known and its path goes into the
       ' event. Zero logs the event without a path.
       If iSrc Then
-        cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.ErrorReadingFileDir, SPI_Msg(431), _
+        cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.ErrorReadingFileDir, MELRADEX_Msg(431), _
                          ZeroDate, CurJobItem.Roots(iSrc).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(iSrc).ComServiceName, False, 0, _
                          0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(iSrc).PathNum, CurJobItem.CurrentNodeItem(True, True), _
                          "[" & CurJobItem.Roots(iSrc).ComService.DisplayName(False) & "]" & CurJobItem.Roots(iSrc).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), AlertFilter_FilterTypes.Errors)
       Else
-        cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.ErrorReadingFileDir, SPI_Msg(431), _
+        cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.ErrorReadingFileDir, MELRADEX_Msg(431), _
                          ZeroDate, "", False, "", False, 0, 0, CurJobItem.Id, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.Errors)
       End If
       ' Every root except the source is marked change-logged with ProcessAbortedError.
@@ -366,7 +366,7 @@ Partial Friend Module SyncFiles
         Call GenerateRenameNewJrnl(RenameNewPath, TriggerRequest, TriggerRequest.IsFolder AndAlso ActnRuleNum = 0)
       End If
 
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Function
 
@@ -379,7 +379,7 @@ Partial Friend Module SyncFiles
     Dim RoutineId As Integer
 
     Try
-      RoutineId = cSPI.SPI_RoutinePush("SyncFiles.SavePreviewActions", SPILogLevels.EnteringExitingSubroutine)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.SavePreviewActions", MELRADEXLogLevels.EnteringExitingSubroutine)
 
       'AS OF build 7.0.17.210 - code has been restructured to count the preview actions before we record whether we will insert
       '                         an action in the trial preview table or not. This is to deal with the problem of nothing showing
@@ -391,24 +391,24 @@ Partial Friend Module SyncFiles
         ' ItemSkipped, then DestRequestedButDisabled, then an informational catch-all. Only the
         ' first match is logged.
         If .FileAction = SyncActions.cChangeLogged Then
-          SPI_ErrClear()
+          MELRADEX_ErrClear()
           If Not ((CInt(.Flags)) And FileHistoryFlags.PlaceholderError) = 0 Then
-            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileInUseRetriesExhausted, SPI_Msg(428), ZeroDate, _
+            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileInUseRetriesExhausted, MELRADEX_Msg(428), ZeroDate, _
                          CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
                          0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(1).PathNum, CurJobItem.CurrentNodeItem(True, True), _
                          "[" & CurJobItem.Roots(1).ComService.DisplayName(False) & "]" & CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), AlertFilter_FilterTypes.FileInUse)
           ElseIf (CInt(.Flags) And FileHistoryFlags.ItemSkipped) Then
-            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileInUseRetriesExhausted, SPI_Msg(6162) & SPI_Msg(6163), ZeroDate, _
+            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileInUseRetriesExhausted, MELRADEX_Msg(6162) & MELRADEX_Msg(6163), ZeroDate, _
                          CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
                          0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(1).PathNum, CurJobItem.CurrentNodeItem(True, True), _
                          "[" & CurJobItem.Roots(1).ComService.DisplayName(False) & "]" & CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), AlertFilter_FilterTypes.FileInUse)
           ElseIf (CInt(.Flags) And FileHistoryFlags.DestRequestedButDisabled) Then
-            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.UnknownError, SPI_Msg(429), ZeroDate, _
+            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.UnknownError, MELRADEX_Msg(429), ZeroDate, _
                          CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
                          0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(1).PathNum, CurJobItem.CurrentNodeItem(True, True), _
                          "[" & CurJobItem.Roots(1).ComService.DisplayName(False) & "]" & CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), AlertFilter_FilterTypes.Errors)
           Else
-            cSyncCommon.LogEvent(EventSeverity.Info, EventCategory.UnknownError, SPI_Msg(4796) & String.Format(SPI_Msg(4797), .Flags.ToString), ZeroDate, _
+            cSyncCommon.LogEvent(EventSeverity.Info, EventCategory.UnknownError, MELRADEX_Msg(4796) & String.Format(MELRADEX_Msg(4797), .Flags.ToString), ZeroDate, _
                          CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
                          0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(1).PathNum, CurJobItem.CurrentNodeItem(True, True), _
                          "[" & CurJobItem.Roots(1).ComService.DisplayName(False) & "]" & CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), AlertFilter_FilterTypes.None)
@@ -416,8 +416,8 @@ Partial Friend Module SyncFiles
         ElseIf .FileAction = SyncActions.PlaceholderWithNoChange Then
           'AS OF build 7.0.18.217 - need to not log or count actions with errors or exceptions, if no action is requested on the other need to know
           If ActnRuleNum <> 0 Then
-            SPI_ErrClear()
-            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileActionAborted, SPI_Msg(430), ZeroDate, _
+            MELRADEX_ErrClear()
+            cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileActionAborted, MELRADEX_Msg(430), ZeroDate, _
                              CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
                              0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(1).PathNum, CurJobItem.CurrentNodeItem(True, True), _
                              "[" & CurJobItem.Roots(1).ComService.DisplayName(False) & "]" & CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), AlertFilter_FilterTypes.Errors)
@@ -438,12 +438,12 @@ Partial Friend Module SyncFiles
       End If
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       ' The exception is rethrown after being attached, unlike ProcessAction, which logs and
       ' swallows it.
       Throw
     Finally
-      cSPI.SPI_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
 

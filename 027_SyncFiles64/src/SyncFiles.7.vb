@@ -1,6 +1,6 @@
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncCommonLib.SyncCommon
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports ZendaTec
 
 Partial Module SyncFiles
@@ -35,7 +35,7 @@ Partial Module SyncFiles
         RenameQueued = False
         Try
             ' SamplePos must be kept for the matching pop in Finally.
-            SamplePos = cSPI.SPI_RoutinePush("SyncFiles.QueueActions", -2)
+            SamplePos = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.QueueActions", -2)
 
             cProgress.IncrementScanned(DirFound)
 
@@ -75,10 +75,10 @@ Partial Module SyncFiles
 
                 'For source of service based archive, make sure the compare returns the file do be deleted
                 If CurJobItem.Roots(iSrc).IsArchiveRoot AndAlso CurJobItem.Roots(iSrc).ArchiveFileVersionNum = 0 AndAlso Hist(iSrc).DirAction = SyncActions.VerTrimPurgeOlder Then
-                    cSPI.SPI_ErrClear()
+                    cMELRADEX.MELRADEX_ErrClear()
                     cSyncCommon.LogEvent(EventSeverity.Info,
                         EventCategory.General,
-                        SPI_Msg(4504) & SPI_Msg(4505),
+                        MELRADEX_Msg(4504) & MELRADEX_Msg(4505),
                         New Date(599266080000000000),
                         CurJobItem.Roots(iSrc).PathFromRoot(True, True),
                         False,
@@ -86,7 +86,7 @@ Partial Module SyncFiles
                         False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(iSrc).PathNum,
                         CurJobItem.CurrentNodeItem(True, True),
                         "[" & CurJobItem.Roots(iSrc).ComService.DisplayName & "]" & CurJobItem.Roots(iSrc).PathFromRoot(True, True),
-                        SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs)
+                        MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs)
                     For curRoot As Integer = 1 To CurJobItem.Roots.Count
                         Hist(curRoot).DirAction = SyncActions.CreatePassiveCopy
                     Next
@@ -118,7 +118,7 @@ Partial Module SyncFiles
                     'Interval is already wathcing this file size
                     cSyncCommon.LogEvent(EventSeverity.Info,
                          EventCategory.FileSizeFilter,
-                         SPI_Msg(5672),
+                         MELRADEX_Msg(5672),
                          New Date(599266080000000000),
                          CurJobItem.SubDir & ActnFileName,
                          False,
@@ -126,7 +126,7 @@ Partial Module SyncFiles
                          False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(iSrc).PathNum,
                          CurJobItem.CurrentNodeItem(True, True),
                          CurJobItem.Roots(iSrc)(False) & CurJobItem.SubDir & ActnFileName,
-                         SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs
+                         MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs
                     )
                     Exit Try
                 Else
@@ -137,7 +137,7 @@ Partial Module SyncFiles
                     With newRequest
                         .WhenToProcess = sizeInterval
                         .FileAction = FileTaskRequest.ActionRequests.SourceOnlyNoAction
-                        .ChangeEvent = SPIEnumLib.SPIEnums.MonitorChangeEvents.Recreated
+                        .ChangeEvent = MELRADEXEnumLib.MELRADEXEnums.MonitorChangeEvents.Recreated
                         .Subfolder = CurJobItem.SubDir
                         .PrimaryFileName = ActnFileName
                         ' NodeItemId is the relative index, a pipe, then the upper-cased
@@ -157,7 +157,7 @@ Partial Module SyncFiles
                     With newRequest
                         .WhenToProcess = Date.UtcNow.AddSeconds(2)
                         .FileAction = FileTaskRequest.ActionRequests.SourceOnlyNoAction
-                        .ChangeEvent = SPIEnumLib.SPIEnums.MonitorChangeEvents.Recreated
+                        .ChangeEvent = MELRADEXEnumLib.MELRADEXEnums.MonitorChangeEvents.Recreated
                         .Subfolder = CurJobItem.SubDir
                         .PrimaryFileName = ActnFileName
                         .NodeItemId = .IdxRel.ToString & "|" & .Subfolder.ToUpperInvariant
@@ -285,7 +285,7 @@ Partial Module SyncFiles
                                                     For ctr As Integer = 0 To rqst.ActionPaths.Length - 1
                                                         Dim actPath As ActionPath = rqst.ActionPaths(ctr)
                                                         If actPath.RootIndex = curRoot Then
-                                                            actPath.Flags = actPath.Flags Or ActionPath.ActionPathFlags.SPIIOAllowDeleteSingleInstance
+                                                            actPath.Flags = actPath.Flags Or ActionPath.ActionPathFlags.MELRADEXIOAllowDeleteSingleInstance
                                                             Exit For
                                                         End If
                                                         actPath = Nothing
@@ -310,11 +310,11 @@ Partial Module SyncFiles
                                         If CurJobItem.Roots(curRoot).IsArchiveRoot AndAlso Len(ActnFileName) + 10 > 260 Then
                                             Hist(curRoot).FileAction = SyncActions.VerFaildAddLongName
                                             cSyncCommon.LogEvent(
-                                                EventSeverity.Warning, EventCategory.VerAddLongName, SPI_Msg(2434), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
+                                                EventSeverity.Warning, EventCategory.VerAddLongName, MELRADEX_Msg(2434), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
                                                 False, CurJobItem.Roots(curRoot).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(curRoot).PathNum,
                                                 CurJobItem.CurrentNodeItem(True, True),
                                                 "[" & CurJobItem.Roots(curRoot).ComService.DisplayName & "]" & CurJobItem.Roots(curRoot).PathFromRoot(True, True),
-                                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs
+                                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs
                                             )
 
                                         Else
@@ -331,30 +331,30 @@ Partial Module SyncFiles
                                                     ' Only limits 1 and 2 are compared, and only a
                                                     ' current value strictly above the total cancels the
                                                     ' job.
-                                                    If cSPI.ProductCategory = DorleTra.SPICommon.ProductCategories.ObjectMover Then
-                                                        Dim limits As SPILicenseLib4.SPILicense.SPI_LicenseSummary = cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId)
+                                                    If cMELRADEX.ProductCategory = DorleTra.MELRADEXCommon.ProductCategories.ObjectMover Then
+                                                        Dim limits As MELRADEXLicenseLib4.MELRADEXLicense.MELRADEX_LicenseSummary = cSyncLicense.cMELRADEXLicense.LicenseSummary(cMELRADEX.MELRADEX_ProductId)
 
                                                         If limits.Limit1Each > 0 OrElse limits.Limit1Total > 0 OrElse limits.Limit2Each > 0 OrElse limits.Limit2Total > 0 OrElse limits.Limit3Each > 0 OrElse limits.Limit3Total > 0 Then
 
                                                             'If a license limit is active we restrict the file sync
                                                             If limits.Limit1TotalCurrent > limits.Limit1Total Then
-                                                                cSPI.SPI_ErrClear()
+                                                                cMELRADEX.MELRADEX_ErrClear()
                                                                 cSyncCommon.LogEvent(EventSeverity.Critical,
                                                                 EventCategory.Licensing,
-                                                                String.Format(SPI_Msg(4377) & SPI_Msg(4798), cSPI.ProductName, cSPI.SPI_ByteCountToString(limits.Limit1Total), SyncObjTypeName),
+                                                                String.Format(MELRADEX_Msg(4377) & MELRADEX_Msg(4798), cMELRADEX.ProductName, cMELRADEX.MELRADEX_ByteCountToString(limits.Limit1Total), SyncObjTypeName),
                                                                 New Date(599266080000000000), "", False, "", False, 0, 0, CurJobItem.Id, False, True, -1, -1, 0, "",
-                                                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLicense)
+                                                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLicense)
                                                                 cSyncWatch.CancelJob(SyncStsTypes.CanceledByScheduleExpiration)
                                                                 Exit Try
                                                             End If
 
                                                             If limits.Limit2TotalCurrent > limits.Limit2Total Then
-                                                                cSPI.SPI_ErrClear()
+                                                                cMELRADEX.MELRADEX_ErrClear()
                                                                 cSyncCommon.LogEvent(EventSeverity.Critical,
                                                                 EventCategory.Licensing,
-                                                                String.Format(SPI_Msg(4379) & SPI_Msg(4798), cSPI.ProductName, cSPI.SPI_ByteCountToString(limits.Limit2Total), SyncObjTypeName),
+                                                                String.Format(MELRADEX_Msg(4379) & MELRADEX_Msg(4798), cMELRADEX.ProductName, cMELRADEX.MELRADEX_ByteCountToString(limits.Limit2Total), SyncObjTypeName),
                                                                 New Date(599266080000000000), "", False, "", False, 0, 0, CurJobItem.Id, False, True, -1, -1, 0, "",
-                                                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLicense)
+                                                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLicense)
                                                                 cSyncWatch.CancelJob(SyncStsTypes.CanceledByScheduleExpiration)
                                                                 Exit Try
                                                             End If
@@ -436,43 +436,43 @@ Partial Module SyncFiles
                                     ' roots after this one are not visited in this pass. If no
                                     ' earlier root produced a request, the Do loop ends here.
                                     Case SyncActions.SkipFlagged
-                                        cSPI.SPI_ErrClear()
+                                        cMELRADEX.MELRADEX_ErrClear()
 
                                         With Hist(curRoot)
                                             If (.Flags And DontSyncFlag) <> 0 Then
 
-                                                cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.NoActionNeeded, SPI_Msg(424), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
+                                                cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.NoActionNeeded, MELRADEX_Msg(424), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
                                                                 False, CurJobItem.Roots(curRoot).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(curRoot).PathNum,
                                                                 CurJobItem.CurrentNodeItem(True, True),
                                                                 "[" & CurJobItem.Roots(curRoot).ComService.DisplayName & "]" & CurJobItem.Roots(curRoot).PathFromRoot(True, True),
-                                                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eErrors)
+                                                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eErrors)
 
                                             ElseIf (.Flags And DontTransferFlag) <> 0 Then
 
                                                 'Leave the file history alone or the sync will reload the file every time it runs, or the folder list will get re-written with a zero date
 
-                                                cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.NoActionNeeded, SPI_Msg(6162) & SPI_Msg(6164), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
+                                                cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.NoActionNeeded, MELRADEX_Msg(6162) & MELRADEX_Msg(6164), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
                                                                 False, CurJobItem.Roots(curRoot).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(curRoot).PathNum,
                                                                 CurJobItem.CurrentNodeItem(True, True),
                                                                 "[" & CurJobItem.Roots(curRoot).ComService.DisplayName & "]" & CurJobItem.Roots(curRoot).PathFromRoot(True, True),
-                                                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eErrors)
+                                                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eErrors)
 
                                             ElseIf (.Flags And DontDeleteFlag) <> 0 Then
                                                 'If the file has already been deleted, then just remove the file from the file history
                                                 'Else unmark for delete.  If the user wants the file deleted it will be marked again for deletion during the next sync
-                                                cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.General, SPI_Msg(425), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
+                                                cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.General, MELRADEX_Msg(425), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
                                                                 False, CurJobItem.Roots(curRoot).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(curRoot).PathNum,
                                                                 CurJobItem.CurrentNodeItem(True, True),
                                                                 "[" & CurJobItem.Roots(curRoot).ComService.DisplayName & "]" & CurJobItem.Roots(curRoot).PathFromRoot(True, True),
-                                                                SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs)
+                                                                MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs)
 
                                             Else
-                                                Dim sMsg As String = SPI_Msg(4796) & String.Format(SPI_Msg(4797), .Flags.ToString)
+                                                Dim sMsg As String = MELRADEX_Msg(4796) & String.Format(MELRADEX_Msg(4797), .Flags.ToString)
                                                 cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.General, sMsg, New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
                                                                False, CurJobItem.Roots(curRoot).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(curRoot).PathNum,
                                                                CurJobItem.CurrentNodeItem(True, True),
                                                                "[" & CurJobItem.Roots(curRoot).ComService.DisplayName & "]" & CurJobItem.Roots(curRoot).PathFromRoot(True, True),
-                                                               SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eNone)
+                                                               MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eNone)
                                             End If
                                         End With
                                         Exit For
@@ -480,13 +480,13 @@ Partial Module SyncFiles
                                     Case SyncActions.SkipFileFilterExcluded
 
                                         If ActnRuleNum <> 0 Then
-                                            cSPI.SPI_ErrClear()
+                                            cMELRADEX.MELRADEX_ErrClear()
 
-                                            cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.FileFilterExcluded, SPI_Msg(426), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
+                                            cSyncCommon.LogEvent(EventSeverity.Warning, EventCategory.FileFilterExcluded, MELRADEX_Msg(426), New Date(599266080000000000), CurJobItem.Roots(curRoot).PathFromRoot(True, True),
                                                              False, CurJobItem.Roots(curRoot).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(curRoot).PathNum,
                                                              CurJobItem.CurrentNodeItem(True, True),
                                                              "[" & CurJobItem.Roots(curRoot).ComService.DisplayName & "]" & CurJobItem.Roots(curRoot).PathFromRoot(True, True),
-                                                             SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs)
+                                                             MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.eLogs)
 
                                         End If
                                         ' iSrc is cleared for the rest of this call. Later
@@ -510,7 +510,7 @@ Partial Module SyncFiles
                                                 If CurJobItem.Roots(actPath.RootIndex).IsArchiveRoot Then
                                                     'Normal archive operations do not know what the archive number is until this point. Set it here
                                                     actPath.ArchiveVersion = Hist(actPath.RootIndex).ArchiveSelVer
-                                                    actPath.Flags = actPath.Flags Or ActionPath.ActionPathFlags.SPIIOArchiveOpMatchName
+                                                    actPath.Flags = actPath.Flags Or ActionPath.ActionPathFlags.MELRADEXIOArchiveOpMatchName
                                                 End If
                                             Next
                                             RootCol(curRoot) = True
@@ -527,7 +527,7 @@ Partial Module SyncFiles
                                                 If CurJobItem.Roots(actPath.RootIndex).IsArchiveRoot Then
                                                     'Normal archive operations do not know what the archive number is until this point. Set it here
                                                     actPath.ArchiveVersion = Hist(actPath.RootIndex).ArchiveSelVer
-                                                    actPath.Flags = actPath.Flags Or ActionPath.ActionPathFlags.SPIIOArchiveOpMatchName
+                                                    actPath.Flags = actPath.Flags Or ActionPath.ActionPathFlags.MELRADEXIOArchiveOpMatchName
                                                 End If
                                             Next
                                             RootCol(curRoot) = True
@@ -636,8 +636,8 @@ Partial Module SyncFiles
             ' on each turn so the create can finish. The wait stops after 30 seconds or as soon as
             ' any root stops being valid.
             If Len(firstFolderCreateId) > 0 AndAlso Not SyncRunMode = SyncRunModes.Preview AndAlso CurJobItem.HasArchiveRoots Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Waiting for folder create to finish. ", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Waiting for folder create to finish. ", True, True)
                 End If
                 Dim holdExpire As Date = Date.UtcNow.AddSeconds(30)
                 While cQueueMgr.FileInUse(firstFolderCreateId, firstFolderCreatePrimaryFileName)
@@ -647,7 +647,7 @@ Partial Module SyncFiles
                     If Date.UtcNow > holdExpire OrElse CurJobItem.Roots.NumValidPaths <> CurJobItem.Roots.Count Then
                         Exit While
                     End If
-                    cSPI.SPI_Sleep(60, False)
+                    cMELRADEX.MELRADEX_Sleep(60, False)
 
                 End While
 
@@ -655,7 +655,7 @@ Partial Module SyncFiles
 
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
 
@@ -713,13 +713,13 @@ Partial Module SyncFiles
             If Len(firstFolderCreateId) > 0 AndAlso TriggerRequest.IsFolder AndAlso Not TriggerRequest.IsFolderScan Then
                 'A full copy attempted for all folders under this folder
                 If TriggerRequest.InQueueTable OrElse CBool(TriggerRequest.Flags And FileTaskRequest.RequestFlags.SecInheritedCopy) OrElse CBool(TriggerRequest.MonReason And SyncCommonLib.SyncCommon.MonitorReasons.SingleLocFolderCreate) Then
-                    cSPI.cSPILog.InsertMsg("Generating scan of new folder.", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Generating scan of new folder.", True, True)
                     Dim newRequest As FileTaskRequest = TriggerRequest.Clone(False, False, False)
                     With newRequest
                         .WhenToProcess = Date.UtcNow.AddSeconds(4)
                         .FileAction = FileTaskRequest.ActionRequests.SourceOnlyNoAction
                         .Flags = .Flags Or FileTaskRequest.RequestFlags.FullScanReattempt
-                        .ChangeEvent = SPIEnumLib.SPIEnums.MonitorChangeEvents.Recreated
+                        .ChangeEvent = MELRADEXEnumLib.MELRADEXEnums.MonitorChangeEvents.Recreated
                         ' For example, Subfolder "Docs\" with PrimaryFileName "New" gives
                         ' "Docs\New\" scanned with "*".
                         .Subfolder = TriggerRequest.Subfolder & TriggerRequest.PrimaryFileName & "\"
@@ -738,7 +738,7 @@ Partial Module SyncFiles
             End If
 
             ' The pop is in Finally so it runs on every exit, including a rethrown exception.
-            cSPI.SPI_RoutinePop(SamplePos)
+            cMELRADEX.MELRADEX_RoutinePop(SamplePos)
         End Try
 
         Return lastAlterDate

@@ -1,7 +1,7 @@
-Imports DorleTra.SPICommon
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.WinAPIs
-Imports SPIEnumLib.MFTEnums
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.WinAPIs
+Imports MELRADEXEnumLib.MFTEnums
 Imports ZendaTec
 Imports ZendaTec.SyncIOShared
 Imports ZendaTec.FileTaskRequest
@@ -14,7 +14,7 @@ Partial Module SyncFiles
         Dim pushCode As Integer
         Dim sharesMigrated As Integer
         Try
-            pushCode = cSPI.SPI_RoutinePush("SyncFiles.MigrateNeededShares", -2)
+            pushCode = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.MigrateNeededShares", -2)
             ' Destination roots are numbered from 1, and the rule maps each slot to an index in
             ' Roots.
             For k As Integer = 1 To CurJobItem.Rules(ActnRuleNum).NumDestRoots
@@ -53,7 +53,7 @@ Partial Module SyncFiles
                     ' stays 0, so the destination's attributes are reset to 0.
                     If setAttr Then
                         If Not CurJobItem.Roots.Item(x).SetFileAttributes(CurJobItem.Roots.Item(x).PathFromRoot(, True), newAttr, Nothing) Then
-                            cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Service, SPI_Msg(4506), , CurJobItem.Roots.Item(x).PathFromRoot(, True), , CurJobItem.Roots.Item(x).ComService.DisplayName, , , , CurJobItem.Id, , True, , CurJobItem.Roots.Item(x).PathNum, CurJobItem.CurrentNodeItem(True), "[" & CurJobItem.Roots.Item(x).ComService.DisplayName & "]" & CurJobItem.Roots.Item(x).PathFromRoot(, True), AlertFilter_FilterTypes.HandledExceptions)
+                            cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Service, MELRADEX_Msg(4506), , CurJobItem.Roots.Item(x).PathFromRoot(, True), , CurJobItem.Roots.Item(x).ComService.DisplayName, , , , CurJobItem.Id, , True, , CurJobItem.Roots.Item(x).PathNum, CurJobItem.CurrentNodeItem(True), "[" & CurJobItem.Roots.Item(x).ComService.DisplayName & "]" & CurJobItem.Roots.Item(x).PathFromRoot(, True), AlertFilter_FilterTypes.HandledExceptions)
                         End If
                     End If
                 End If
@@ -65,14 +65,14 @@ Partial Module SyncFiles
                 If sharesMigrated <> 0 AndAlso sharesMigrated = CurJobItem.Rules(ActnRuleNum).NumDestRoots Then
                     MigratePro.DeleteShares(CurJobItem.Roots.Item(iSrc).Server, CurJobItem.Roots.Item(iSrc).ComService, CurJobItem.Roots.Item(iSrc).PathFromRoot(, True))
                 Else
-                    cSPI.cSPILog.InsertMsg(String.Format("Source share deletion bypassed. Shares migrated:{0}/Destinations:{1}", sharesMigrated, NumDestinations), True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Source share deletion bypassed. Shares migrated:{0}/Destinations:{1}", sharesMigrated, NumDestinations), True)
                 End If
             End If
         Catch ex As Exception
-            SPI_AssertNotify(ex, , , MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, , , MsgBoxStyle.Critical)
         Finally
             ' The pop runs in Finally so each push is paired even when the body throws.
-            cSPI.SPI_RoutinePop(pushCode)
+            cMELRADEX.MELRADEX_RoutinePop(pushCode)
         End Try
     End Sub
     ''' <summary>
@@ -85,7 +85,7 @@ Partial Module SyncFiles
         Dim ftTransferRequest As FileTaskRequest
         Dim destTypeFlags As String
         Try
-            pushCode = cSPI.SPI_RoutinePush("SyncFiles.SplitAndQueueRequest", -2)
+            pushCode = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.SplitAndQueueRequest", -2)
             ' A request with a source and one destination, or one that is not a copy, needs no
             ' split and is queued as is.
             If Not ftRequest.IsCopyAction OrElse (ftRequest.ActionPaths.Count <= 2) Then
@@ -175,7 +175,7 @@ Partial Module SyncFiles
                 Else
                     ' The last type group is never split off and stays on ftRequest.
                     If arDestTypeFlag.Count = 1 Then Exit Do
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Splitting request. DestTypeCounts={0:n0}", arDestTypeFlag.Count), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Splitting request. DestTypeCounts={0:n0}", arDestTypeFlag.Count), True, True)
                     destTypeFlags = arDestTypeFlag(0)
                     arDestTypeFlag.RemoveAt(0)
                     ftRequest.Flags = ftRequest.Flags Or RequestFlags.QueuedItemIsFTP
@@ -207,12 +207,12 @@ Partial Module SyncFiles
             QueueFileTaskRequest(ftRequest, False)
             Return True
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             ' The error is rethrown after details are attached, so callers see the failure and
             ' never get False.
             Throw
         Finally
-            cSPI.SPI_RoutinePop(pushCode)
+            cMELRADEX.MELRADEX_RoutinePop(pushCode)
         End Try
     End Function
 

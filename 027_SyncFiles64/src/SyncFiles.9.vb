@@ -27,7 +27,7 @@ Partial Module SyncFiles
         Dim IsNewRequest As Boolean
 
         Try
-            ErrNum = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncFiles.CreateFileTaskRequest", -2)
+            ErrNum = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncFiles.CreateFileTaskRequest", -2)
 
             'Regenerating pending request - Primarily due to a rename change where we keep the same request item
             If (Request IsNot Nothing AndAlso Request.FileAction <> NewAction) Then Return False
@@ -118,9 +118,9 @@ Partial Module SyncFiles
                 With Hist(IdxSrc)
                     ' This normalizes the shared history entry in place, so later users of Hist
                     ' see the corrected times.
-                    .AlterDate = SPIMsgManager4.cSPI.ValidFileTime(.AlterDate, False)
-                    .AccessDate = SPIMsgManager4.cSPI.ValidFileTime(.AccessDate, False)
-                    .CreateDate = SPIMsgManager4.cSPI.ValidFileTime(.CreateDate, False)
+                    .AlterDate = MELRADEXMsgManager4.cMELRADEX.ValidFileTime(.AlterDate, False)
+                    .AccessDate = MELRADEXMsgManager4.cMELRADEX.ValidFileTime(.AccessDate, False)
+                    .CreateDate = MELRADEXMsgManager4.cMELRADEX.ValidFileTime(.CreateDate, False)
                 End With
             End If
 
@@ -175,8 +175,8 @@ skip1:
                 If (CurJobItem.Roots(idx).IsValid) Then
                     Path.ServerName = CurJobItem.Roots(idx).Server.ServerName
                     'Start with the root path
-                    Path.FileName = SPIMsgManager4.cSPI.SPI_GetFileFromPath(CurJobItem.Roots(idx).PathFromRoot(True, True, False, Path.IsSourcePath, Hist(idx).ArchiveFileVer, Hist(idx).ArchiveType))
-                    If (CurJobItem.Roots(idx).IsArchiveRoot) Then Path.ArchAttrFileName = SPIMsgManager4.cSPI.SPI_GetFileFromPath(CurJobItem.Roots(idx).PathFromRoot(True, True, Path.IsSourcePath, False, Hist(idx).ArchiveSelVer, Hist(idx).ArchiveType))
+                    Path.FileName = MELRADEXMsgManager4.cMELRADEX.MELRADEX_GetFileFromPath(CurJobItem.Roots(idx).PathFromRoot(True, True, False, Path.IsSourcePath, Hist(idx).ArchiveFileVer, Hist(idx).ArchiveType))
+                    If (CurJobItem.Roots(idx).IsArchiveRoot) Then Path.ArchAttrFileName = MELRADEXMsgManager4.cMELRADEX.MELRADEX_GetFileFromPath(CurJobItem.Roots(idx).PathFromRoot(True, True, Path.IsSourcePath, False, Hist(idx).ArchiveSelVer, Hist(idx).ArchiveType))
                 End If
                 ' The new name goes to every path except the source, which keeps its current name.
                 If Len(NewFileName) > 0 AndAlso idx <> IdxSrc Then
@@ -185,7 +185,7 @@ skip1:
                     Path.NewFileName = ""
                 End If
                 Path.RootIndex = idx
-                Path.SuperOpenParams = New ZendaTec.SPIFileRequest2
+                Path.SuperOpenParams = New ZendaTec.MELRADEXFileRequest2
                 Path.USN = 0
                 Path.USNDate = #1/1/1900#
                 If (CurJobItem.Roots(idx).IsValid) Then
@@ -212,18 +212,18 @@ skip1:
                     .CurFileSize = 0
                     ' A zero write time means no usable history. Attributes and size then stay 0,
                     ' which also keeps DoReplace off below.
-                    .CurLastWriteTime = SPIMsgManager4.cSPI.ValidFileTime(Hist(idx).AlterDate, False)
+                    .CurLastWriteTime = MELRADEXMsgManager4.cMELRADEX.ValidFileTime(Hist(idx).AlterDate, False)
                     If (.CurLastWriteTime <> 0) Then
                         .CurAttributes = AttrWindowsOnly(Hist(idx).Attr)
                         .CurFileSize = Hist(idx).FileSize
-                        .CurLastWriteTime = SPIMsgManager4.cSPI.ValidFileTime(Hist(idx).AlterDate, False)
+                        .CurLastWriteTime = MELRADEXMsgManager4.cMELRADEX.ValidFileTime(Hist(idx).AlterDate, False)
                     End If
                     If (CurJobItem.Roots(idx).IsValid) Then .NetType = CurJobItem.Roots(idx).Server.NetType
                     ' With a source, the target values come from the source history. Without one,
                     ' they come from this path's own current values.
                     If (IdxSrc <> 0) Then
-                        If ((Hist(IdxSrc).Attr And SPIEnumLib.WinAPIs.FileAttributes.Directory) <> SPIEnumLib.WinAPIs.FileAttributes.None) Then
-                            If (CurJobItem.Rules(ActnRuleNum).IncludeAttr And SPIEnumLib.WinAPIs.FileAttributes.Directory) <> SPIEnumLib.WinAPIs.FileAttributes.None Then
+                        If ((Hist(IdxSrc).Attr And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) <> MELRADEXEnumLib.WinAPIs.FileAttributes.None) Then
+                            If (CurJobItem.Rules(ActnRuleNum).IncludeAttr And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) <> MELRADEXEnumLib.WinAPIs.FileAttributes.None Then
                                 .NewAttributes = AttrWindowsOnly(Hist(IdxSrc).Attr) Or (CurJobItem.Rules(ActnRuleNum).FolderForceAttrOn And (Not CurJobItem.Rules(ActnRuleNum).FolderForceAttrOff))
                             Else
                                 .NewAttributes = AttrWindowsOnly(Hist(IdxSrc).Attr)
@@ -250,8 +250,8 @@ skip1:
                             .NewLastWriteTime = Hist(IdxSrc).OrigDate
                         End If
                     ElseIf (ActnRuleNum <> 0 AndAlso Request.FileAction <> FileTaskRequest.ActionRequests.ArchiveClear) Then
-                        If (.CurAttributes And SPIEnumLib.WinAPIs.FileAttributes.Directory) <> SPIEnumLib.WinAPIs.FileAttributes.None Then
-                            If (CurJobItem.Rules(ActnRuleNum).IncludeAttr And SPIEnumLib.WinAPIs.FileAttributes.Directory) <> SPIEnumLib.WinAPIs.FileAttributes.None Then
+                        If (.CurAttributes And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) <> MELRADEXEnumLib.WinAPIs.FileAttributes.None Then
+                            If (CurJobItem.Rules(ActnRuleNum).IncludeAttr And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) <> MELRADEXEnumLib.WinAPIs.FileAttributes.None Then
                                 .NewAttributes = .CurAttributes Or (CurJobItem.Rules(ActnRuleNum).FolderForceAttrOn And (Not CurJobItem.Rules(ActnRuleNum).FolderForceAttrOff))
                             Else
                                 .NewAttributes = .CurAttributes
@@ -265,22 +265,22 @@ skip1:
                     End If
                     If (CurJobItem.Roots(idx).IsValid AndAlso CurJobItem.Roots(idx).IsArchiveRoot) Then
                         Select Case Hist(idx).ArchiveType
-                            Case SPIEnumLib.SPIEnums.ArchInternalTypes.Current, SPIEnumLib.SPIEnums.ArchInternalTypes.Selected
-                                .SecFlags = .SecFlags Or SPISecurityDescriptor.SPI_SecurityDescriptor_Flags.SecRootPath
+                            Case MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.Current, MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.Selected
+                                .SecFlags = .SecFlags Or MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.SecRootPath
                             Case Else
-                                .SecFlags = .SecFlags Or SPISecurityDescriptor.SPI_SecurityDescriptor_Flags.SecSourcePath
+                                .SecFlags = .SecFlags Or MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.SecSourcePath
                         End Select
-                        If Not String.IsNullOrEmpty(Request.ActionPaths(idx - 1).ArchAttrFileName) Then .Flags = .Flags Or ZendaTec.SPIFileRequest2.SPI_File_Request_Flags2.UseArchiveAttrFile
+                        If Not String.IsNullOrEmpty(Request.ActionPaths(idx - 1).ArchAttrFileName) Then .Flags = .Flags Or ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.UseArchiveAttrFile
                     End If
-                    If (CurJobItem.Roots(idx).IsValid AndAlso CurJobItem.Roots(idx).Server.IsNetwareNet) Then .SecFlags = .SecFlags Or SPISecurityDescriptor.SPI_SecurityDescriptor_Flags.IsNetware
-                    .Flags = .Flags Or ZendaTec.SPIFileRequest2.SPI_File_Request_Flags2.CreateComputedTargetAttr 'Add this flag for now to test the access denied problem
+                    If (CurJobItem.Roots(idx).IsValid AndAlso CurJobItem.Roots(idx).Server.IsNetwareNet) Then .SecFlags = .SecFlags Or MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.IsNetware
+                    .Flags = .Flags Or ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.CreateComputedTargetAttr 'Add this flag for now to test the access denied problem
 
                     If (.CurLastWriteTime <> 0) Then
                         ' Replace only when history shows an existing file, the action is Copy or
                         ' Move, and the root is not an archive root.
                         If (NewAction = ZendaTec.FileTaskRequest.ActionRequests.Copy OrElse NewAction = ZendaTec.FileTaskRequest.ActionRequests.Move) Then
                             If (Not CurJobItem.Roots(idx).IsArchiveRoot) Then
-                                .Flags = .Flags Or ZendaTec.SPIFileRequest2.SPI_File_Request_Flags2.DoReplace
+                                .Flags = .Flags Or ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.DoReplace
                             End If
                         End If
                     End If
@@ -290,24 +290,24 @@ skip1:
                     .SecInfo = 0
                     If (ActnRuleNum <> 0) Then
                         ' Unless the rule asks to add security, the request is told not to add it.
-                        If ((CurJobItem.Rules(ActnRuleNum).Flags2 And RuleItem.RuleFlagsEnum.AddSecurity) = 0) Then .Flags = .Flags Or ZendaTec.SPIFileRequest2.SPI_File_Request_Flags2.DoNotAddSecurity
+                        If ((CurJobItem.Rules(ActnRuleNum).Flags2 And RuleItem.RuleFlagsEnum.AddSecurity) = 0) Then .Flags = .Flags Or ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.DoNotAddSecurity
                         'Is Audit info being changed or preserved
                         If (CBool(CurJobItem.Rules(ActnRuleNum).PermissionMask And RuleItem.PermissionMaskEnum.RuleCopyAuditing)) Then
-                            .SecInfo = .SecInfo Or SPIEnumLib.WinAPIs.SECURITY_INFORMATION.SACL_SECURITY_INFORMATION
+                            .SecInfo = .SecInfo Or MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION.SACL_SECURITY_INFORMATION
                         End If
                         'Is profile group changed or preserved
                         If (CBool(CurJobItem.Rules(ActnRuleNum).PermissionMask And RuleItem.PermissionMaskEnum.RuleCopyOwner)) Then
-                            .SecInfo = .SecInfo Or SPIEnumLib.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION
+                            .SecInfo = .SecInfo Or MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION
                         End If
                         'Is DACL info being changed of preserved
                         If (CBool(CurJobItem.Rules(ActnRuleNum).PermissionMask And RuleItem.PermissionMaskEnum.RuleCopyPermissions)) Then
-                            .SecInfo = .SecInfo Or SPIEnumLib.WinAPIs.SECURITY_INFORMATION.DACL_SECURITY_INFORMATION
+                            .SecInfo = .SecInfo Or MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION.DACL_SECURITY_INFORMATION
                         End If
                     End If
                     ' This replaces, rather than adds to, the rule-derived SecInfo. It tests iSrc,
                     ' not IdxSrc, so it also applies to ArchiveClear actions whose IdxSrc was
                     ' forced to 0.
-                    If (CurJobItem.Roots(idx).IsArchiveRoot OrElse (iSrc <> 0 AndAlso CurJobItem.Roots(iSrc).IsArchiveRoot)) Then .SecInfo = SPIEnumLib.WinAPIs.SECURITY_INFORMATION.DACL_SECURITY_INFORMATION + SPIEnumLib.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION + SPIEnumLib.WinAPIs.SECURITY_INFORMATION.SACL_SECURITY_INFORMATION
+                    If (CurJobItem.Roots(idx).IsArchiveRoot OrElse (iSrc <> 0 AndAlso CurJobItem.Roots(iSrc).IsArchiveRoot)) Then .SecInfo = MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION.DACL_SECURITY_INFORMATION + MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION + MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION.SACL_SECURITY_INFORMATION
                     If (.SecInfo <> 0 AndAlso iSrc <> 0) Then
                         .SecurityDescriptor = Nothing
                         If (Hist(iSrc).SecurityDescriptor IsNot Nothing AndAlso idx <> iSrc) Then
@@ -358,11 +358,11 @@ skip1:
             '------------------------------------------------------------------------------------------------
         Catch ex As Exception
             ' Errors are annotated and rethrown, so a failure never shows up as a False return.
-            SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
             ' This runs on every exit, keeping it paired with the push at the top of the routine.
-            SPIMsgManager4.cSPI.SPI_RoutinePop(ErrNum)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ErrNum)
         End Try
 
     End Function

@@ -1,4 +1,4 @@
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports SyncLicenseLib
 Imports DorleTra
 Imports System.DirectoryServices
@@ -8,7 +8,7 @@ Imports SyncDBLib
 Imports System.Transactions
 Imports SyncCommonLib
 Imports SyncUtilLib
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports System.Security
 Imports System.Security.AccessControl
 

@@ -1,7 +1,7 @@
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 Imports ZendaTec
 Imports DorleTra.MELRADEXCommon
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports MELRADEXEnumLib.MFTEnums
 Imports SyncCommonLib
 Imports SyncDBLib.DBTables
@@ -338,7 +338,7 @@ NextDay:
 GetOut:
         ' NextSchedExec mirrors NextExecution on every exit, including after disabling.
         Schedule.SchedulesRow.NextSchedExec = Schedule.SchedulesRow.NextExecution
-        SPIDBLib4.MELRADEXAdoNet.VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.Schedules, Schedule.SchedulesRow)
+        MELRADEXDBLib4.MELRADEXAdoNet.VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.Schedules, Schedule.SchedulesRow)
         cMELRADEX.MELRADEX_RoutinePop(FxN)
 
     End Sub

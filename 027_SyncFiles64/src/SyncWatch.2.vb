@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports System.Transactions
 Imports System.Data.SqlClient
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports ZendaTec.FileObj
 Imports ZendaTec.FileTaskRequest
 Imports ZendaTec.CommandRequest.CommandTypes
@@ -11,21 +11,21 @@ Imports ZendaTec.FileCopy
 Imports SyncCommonLib.SyncCommon
 Imports SyncCommonLib.SyncCommon.SyncRunModes
 Imports SyncLicenseLib.SyncLicense
-Imports SPILicenseLib4.SPILicense
-Imports QuaroTo.SPIServer
+Imports MELRADEXLicenseLib4.MELRADEXLicense
+Imports QuaroTo.MELRADEXServer
 Imports System.Xml.Serialization
 Imports QuaroTo
 Imports System.IO.IsolatedStorage
 Imports Microsoft.VisualBasic.ApplicationServices
 Imports System.ServiceModel
 Imports ZendaTec
-Imports SPIServiceProgressLib
+Imports MELRADEXServiceProgressLib
 Imports System.Data.SqlTypes
 Imports <xmlns:ns="SyncProfile.xsd">
 Imports System.Data.DataRow
 Imports DorleTra
 Imports System.ServiceProcess
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports System.Data.OleDb
 Imports SyncQMgrLib
 
@@ -35,7 +35,7 @@ Partial Friend Class SyncWatch
     Public Sub Mainline()
         Dim iRoutineLvl As Integer
         Try  'Has to be for all code after
-            iRoutineLvl = cSPI.SPI_RoutinePush("SyncWatch.Mainline")
+            iRoutineLvl = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.Mainline")
             cSyncCommon.SyncStatus = SyncStsTypes.None
             ' These delegates are handed to the queue manager before any scan is generated,
             ' because the scans below may call them.
@@ -45,7 +45,7 @@ Partial Friend Class SyncWatch
 
             'Loop thru the jobs generating the rootfolder scans and monitors ( and relations if no cdp with monitors )
 
-            If SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.Profile Then
+            If SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Profile Then
                 ' A profile takes a single pass: scans for every job are queued first, then
                 ' everything is processed once.
                 For sJob = 1 To JobSet.Count
@@ -67,7 +67,7 @@ Partial Friend Class SyncWatch
                             ' be gone after a move. For every other type the error ends the run.
                             RelItem = JobSet(sJob, -1)
                         Catch ex As Exception
-                            If SyncObjType <> SPIEnumLib.SPIEnums.SyncObjectTypes.JobforType Then
+                            If SyncObjType <> MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.JobforType Then
                                 Throw
                             End If
                             'On the Move or on an error I can't find the item
@@ -93,46 +93,46 @@ Partial Friend Class SyncWatch
                                     bCheckDoMonFound = True
                                 End If
                             Next
-                            If bCheckDoMonFound AndAlso cSPI.ProductCategory <> DorleTra.SPICommon.ProductCategories.CloudP _
-                                    AndAlso (bMonRelFound OrElse SyncObjType = SPIEnumLib.SPIEnums.SyncObjectTypes.Profile) Then
+                            If bCheckDoMonFound AndAlso cMELRADEX.ProductCategory <> DorleTra.MELRADEXCommon.ProductCategories.CloudP _
+                                    AndAlso (bMonRelFound OrElse SyncObjType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Profile) Then
                                 With ServerSet.LocalServer
-                                    If CBool(.Flags And QuaroTo.SPIServerItem.ProductFlags.WorkStation) Then
+                                    If CBool(.Flags And QuaroTo.MELRADEXServerItem.ProductFlags.WorkStation) Then
                                         ' The SyncSlot flag marks this machine as already counted,
                                         ' so it takes at most one slot. With Workstations=2, the
                                         ' third count gives UsedWrksta=3 > 2 and fails. The
                                         ' counter stays raised when that happens.
-                                        If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.SyncSlot) = 0 Then
-                                            With cSyncLicense.cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.Sync)
+                                        If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SyncSlot) = 0 Then
+                                            With cSyncLicense.cMELRADEXLicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.Sync)
                                                 .UsedWrksta += 1
                                                 If .UsedWrksta > .Workstations Then
                                                     'Only licensed for x sessions and we already used that number
-                                                    cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.STRC, DorleTra.SPICommon.EventCategory.License, SPI_Msg(4806),
+                                                    cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.STRC, DorleTra.MELRADEXCommon.EventCategory.License, MELRADEX_Msg(4806),
                                                                    #1/1/1900#, "", False,
                                                                    ServerSet.LocalServer.ComService.DisplayName(False),
                                                                    False, 0L, 0D, -1, False, True, -1, -1, 0, "",
-                                                                   SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.Licensing)
+                                                                   MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.Licensing)
                                                     ' An unlicensed job is skipped, but the loop goes on
                                                     ' to the next job.
                                                     bLicensed = False
                                                 Else
-                                                    ServerSet.LocalServer.LicensedUse = ServerSet.LocalServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SyncSlot 'Set License Flag
+                                                    ServerSet.LocalServer.LicensedUse = ServerSet.LocalServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SyncSlot 'Set License Flag
                                                 End If
                                             End With
                                         End If
                                     Else 'No station flag set so use a server license
-                                        If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.SyncSlot) = 0 Then
-                                            With cSyncLicense.cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.Sync)
+                                        If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SyncSlot) = 0 Then
+                                            With cSyncLicense.cMELRADEXLicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.Sync)
                                                 .UsedServers += 1
                                                 If .UsedServers > .Servers Then
                                                     'Only licensed for x sessions and we already used that number
-                                                    cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.STRC, DorleTra.SPICommon.EventCategory.License, String.Format(SPI_Msg(4807), SyncObjTypeName),
+                                                    cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.STRC, DorleTra.MELRADEXCommon.EventCategory.License, String.Format(MELRADEX_Msg(4807), SyncObjTypeName),
                                                                    #1/1/1900#, "", False,
                                                                    ServerSet.LocalServer.ServerName,
                                                                    False, 0L, 0D, -1, False, True, -1, -1, 0, "",
-                                                                   SPIEnumLib.MFTEnums.AlertFilter_FilterTypes.Licensing)
+                                                                   MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.Licensing)
                                                     bLicensed = False
                                                 Else
-                                                    ServerSet.LocalServer.LicensedUse = ServerSet.LocalServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SyncSlot 'Set License Flag
+                                                    ServerSet.LocalServer.LicensedUse = ServerSet.LocalServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SyncSlot 'Set License Flag
                                                 End If
                                             End With
                                         End If
@@ -209,19 +209,19 @@ Partial Friend Class SyncWatch
                     ' ExData set means the service rejected the command, so the whole run is
                     ' aborted rather than waiting for a preview that will not come.
                     If oRequest.ExData IsNot Nothing Then
-                        Dim oExd As DorleTra.SPIException
-                        oExd = oRequest.ExData.CreateSPIException(cSPI)
-                        oExd.AddMessagePrefix(SPI_Msg(4768))
+                        Dim oExd As DorleTra.MELRADEXException
+                        oExd = oRequest.ExData.CreateMELRADEXException(cMELRADEX)
+                        oExd.AddMessagePrefix(MELRADEX_Msg(4768))
                         cSyncCommon.LogEvent(oExd)
                         CancelJob(SyncStsTypes.AbortingRttf)
                         Exit While
                     End If
                     If IsJobCanceling(SyncStsTypes.AbortingRttf) Then Exit While
 
-                    cProgress.StartInitTask(SPI_Msg(4726), True)
+                    cProgress.StartInitTask(MELRADEX_Msg(4726), True)
 
                     ' This pings the preview every 5 seconds while waiting for it.
-                    cProgress.TimerPreview = New SPITimer(5000, SPITimer.TimerTypes.SyncProgressTimer)
+                    cProgress.TimerPreview = New MELRADEXTimer(5000, MELRADEXTimer.TimerTypes.SyncProgressTimer)
                     cProgress.TimerPreview.EventType = Progress.EnumTimers.PingPreview
                     cProgress.TimerPreview.StartTimer()
 
@@ -249,7 +249,7 @@ Partial Friend Class SyncWatch
                     End If
 
                     If cSyncCommon.SyncStatus <> SyncStsTypes.None Then Exit While
-                    cSPI.cSPILog.InsertMsg("Clearing counters and starting run from preview", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Clearing counters and starting run from preview", True, True)
                     ' The counters are reset so the real run's statistics don't include the
                     ' preview pass.
                     cProgress.ResetJobCounters()
@@ -270,15 +270,15 @@ Partial Friend Class SyncWatch
 
             SyncCloseJob()
         Catch ex As Exception
-            cSPI.SPI_DebugNotify(ex, "", MsgBoxStyle.Critical)
+            cMELRADEX.MELRADEX_DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(iRoutineLvl)
-            cSPI.cSPILog.InsertMsg(cSPI.SPI_MemoryReport(), True, True)
+            cMELRADEX.MELRADEX_RoutinePop(iRoutineLvl)
+            cMELRADEX.cMELRADEXLog.InsertMsg(cMELRADEX.MELRADEX_MemoryReport(), True, True)
 
-            cSPI.cSPILog.LogStop()
+            cMELRADEX.cMELRADEXLog.LogStop()
             ' cSPI is disposed and cleared here, so nothing may call it after Mainline returns.
-            cSPI.Dispose()
-            cSPI = Nothing
+            cMELRADEX.Dispose()
+            cMELRADEX = Nothing
         End Try
     End Sub
 
@@ -292,7 +292,7 @@ Partial Friend Class SyncWatch
 
         Dim iRoutineLvl As Integer
         Try  'Has to be for all code after
-            iRoutineLvl = cSPI.SPI_RoutinePush("SyncWatch.GenerateNeededFullScan ScanReason=" & ScanReason.ToString)
+            iRoutineLvl = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.GenerateNeededFullScan ScanReason=" & ScanReason.ToString)
             ' The table mutex is held for the whole method and released in Finally, even when the
             ' scan or the delete throws.
             cSyncCommon.LockTables.WaitOne()
@@ -340,7 +340,7 @@ Partial Friend Class SyncWatch
             End If
 
             If ScanReason Then
-                cSPI.cSPILog.InsertMsg(String.Format("Generating scan for ScanReason={0}", ScanReason.ToString), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Generating scan for ScanReason={0}", ScanReason.ToString), True, True)
                 RelItem.RootNode.ScanRootFolder(ScanReason)
                 Dim iRow As SyncDBLib.DBTables.QueueRow
                 ' Rows already marked Deleted are skipped because reading a field of a deleted
@@ -364,10 +364,10 @@ Partial Friend Class SyncWatch
             End If
             Return
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
+            MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPI_RoutinePop(iRoutineLvl)
+            cMELRADEX.MELRADEX_RoutinePop(iRoutineLvl)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub

@@ -1,13 +1,13 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Math
-Imports ValriRiaLib.SPIDispDbLib
-Imports ZendaTec.SPIFileIO
-Imports SPIEnumLib.SPIEnums
-Imports SPIComServiceSetLib.SPIComServiceSet
+Imports ValriRiaLib.MELRADEXDispDbLib
+Imports ZendaTec.MELRADEXFileIO
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXComServiceSetLib.MELRADEXComServiceSet
 Imports ValriRiaLib.ValriRia
-Imports DorleTra.SPIConfigData4
-Imports SPIEnumLib
+Imports DorleTra.MELRADEXConfigData4
+Imports MELRADEXEnumLib
 Imports SyncCommonLib
 
 Partial Friend Class SyncWatch
@@ -28,15 +28,15 @@ Partial Friend Class SyncWatch
         Dim NotEnoughPaths As Boolean
 
         Try
-            IncFrameID = cSPI.SPI_RoutinePush("SyncWatch." & cProcName, -2)
+            IncFrameID = cMELRADEX.MELRADEX_RoutinePush("SyncWatch." & cProcName, -2)
 
             cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.NotSpecified
 
-            If (SyncObjType <> SPIEnums.SyncObjectTypes.StandaloneMonitorMgr) Then
-                cSPI.cSPILog.InsertMsg(String.Format("Starting Job Index={0}, ID={1}, Name={2}", CurJobItem.RelIndex, CurJobItem.Id, CurJobItem.Name), True, True)
+            If (SyncObjType <> MELRADEXEnums.SyncObjectTypes.StandaloneMonitorMgr) Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Starting Job Index={0}, ID={1}, Name={2}", CurJobItem.RelIndex, CurJobItem.Id, CurJobItem.Name), True, True)
             End If
 
-            If SyncObjType = SPIEnums.SyncObjectTypes.StandaloneMonitorMgr Then
+            If SyncObjType = MELRADEXEnums.SyncObjectTypes.StandaloneMonitorMgr Then
                 If cSyncCommon.SyncStatus <> Global.SyncCommonLib.SyncCommon.SyncStsTypes.SchedIdle Then
                     For i As Integer = 1 To JobSet.Count
                         'see if any automatic restore point(s) were recovered; get Root item for each and process RestorePoint entries.
@@ -69,11 +69,11 @@ Partial Friend Class SyncWatch
                 ' #1/1/1900# means no journal read is scheduled, so the wait computation below
                 ' ignores it.
                 m_TimeForNextJrnlWork = #1/1/1900#
-                cProgress.StartInitTask(SPI_Msg(4808), False, True)
+                cProgress.StartInitTask(MELRADEX_Msg(4808), False, True)
 
                 'queue backlog work from preview database
                 QueueWorkFromPreview()
-                cProgress.StartInitTask(SPI_Msg(4477), False, True)
+                cProgress.StartInitTask(MELRADEX_Msg(4477), False, True)
             Else
                 ' This is set so the first pass reads the change journals.
                 cQueueMgr.JrnlWorkQueued.Set() 'set to read change journals
@@ -130,12 +130,12 @@ Partial Friend Class SyncWatch
                 ' The return value is ignored. Every condition below is re-evaluated on each
                 ' wake, whether it came from a signal or a timeout.
                 System.Threading.WaitHandle.WaitAny(m_EventWaits, nextEventTime, True)
-                If cSPI.cSPILog.LogIsActive Then
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     ' A zero timeout only polls the state and does not change it.
                     Dim eventSignaled As Boolean = m_WorkIsReadyEvent.WaitOne(0)
                     Dim requestReady As Boolean = cQueueMgr.CompletedRequestReady.WaitOne(0)
                     Dim workQueued As Boolean = cQueueMgr.JrnlWorkQueued.WaitOne(0)
-                    cSPI.cSPILog.InsertMsg(String.Format("WorkIsReadyEventSignaled={0}, CompletedRequestReadySignaled={1}, JrnlWorkQueuedSignaled={2}, WaitTimeout={3}",
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WorkIsReadyEventSignaled={0}, CompletedRequestReadySignaled={1}, JrnlWorkQueuedSignaled={2}, WaitTimeout={3}",
                                                          eventSignaled, requestReady, workQueued, nextEventTime), True, True)
                 End If
                 ' Reset comes after the log read so the log shows which events fired. A
@@ -173,9 +173,9 @@ Partial Friend Class SyncWatch
 
                 If cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.SchedStarted Then
                     If m_FlushingChangeJournal Then
-                        cProgress.StartInitTask(SPI_Msg(4476), False, True)
+                        cProgress.StartInitTask(MELRADEX_Msg(4476), False, True)
                     Else
-                        cProgress.StartInitTask(SPI_Msg(4477), False, True)
+                        cProgress.StartInitTask(MELRADEX_Msg(4477), False, True)
                     End If
                 End If
 
@@ -191,12 +191,12 @@ Partial Friend Class SyncWatch
                     cProgress.NeedRetryCounts = True
                     cProgress.ComputeNumQueuedForRetry()
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("JobSet.NumQueuedMustProcess={0}, m_TimeForNextJrnlWork.ToLocalTime={1}, FlushMinTime.ToLocalTime={2}, NumPendingScans={3:n0}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JobSet.NumQueuedMustProcess={0}, m_TimeForNextJrnlWork.ToLocalTime={1}, FlushMinTime.ToLocalTime={2}, NumPendingScans={3:n0}",
                                                              JobSet.NumQueuedMustProcess, m_TimeForNextJrnlWork.ToLocalTime, FlushMinTime.ToLocalTime, NodeItem.NumPendingScans), True, True)
                     End If
 
-                    If TerminateProg OrElse SPIMsgManager4.cSPI.SPI_TerminateProgram Then
+                    If TerminateProg OrElse MELRADEXMsgManager4.cMELRADEX.MELRADEX_TerminateProgram Then
                         'Commit pending task completions, write pending history records, based on option
                         ProcessCompletedFileTasks("")
                         SaveHistoryTables(False, True, 0)
@@ -209,7 +209,7 @@ Partial Friend Class SyncWatch
                             NodeItem.NumPendingScans = 0 AndAlso
                             CurJobItem.SQLJobStepInProgress = SyncCommon.SyncStsTypes.NotSpecified AndAlso
                             CurJobItem.SQLNextJobStepToProcess = SyncCommon.SyncStsTypes.NotSpecified AndAlso
-                            cQueueMgr.AllTaskRequestsComplete) OrElse TerminateProg OrElse SPIMsgManager4.cSPI.SPI_TerminateProgram Then
+                            cQueueMgr.AllTaskRequestsComplete) OrElse TerminateProg OrElse MELRADEXMsgManager4.cMELRADEX.MELRADEX_TerminateProgram Then
                         'check to see if everthing is really complete
                         JobComplete = True
                         ' The journal flush is two-phase. The first pass starts the flush and
@@ -219,18 +219,18 @@ Partial Friend Class SyncWatch
                         ' standalone monitor manager, jobs without change journals, or an
                         ' empty filter.
                         If SyncRunMode <> SyncCommon.SyncRunModes.JobReset AndAlso
-                            SyncObjType <> SPIEnums.SyncObjectTypes.StandaloneMonitorMgr _
+                            SyncObjType <> MELRADEXEnums.SyncObjectTypes.StandaloneMonitorMgr _
                                     AndAlso CurJobItem.UseChangeJournal AndAlso cQueueMgr.SelfGenChangeEventsCount <> 0 Then
                             ' True is passed only here, just before the flush decision. Every
                             ' other pass purges with False.
                             PurgeSelfGenFilters(True)
                             If m_FlushingChangeJournal = False Then
                                 'start flushing pending change journal postings
-                                cSPI.SPI_Sleep(2000, False)
+                                cMELRADEX.MELRADEX_Sleep(2000, False)
                                 m_FlushingChangeJournal = True
                                 JobComplete = False
-                                If cSPI.cSPILog.LogIsActive() Then
-                                    cSPI.cSPILog.InsertMsg("Calling ReadChangeJournals to begin Journal Flush.", True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive() Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg("Calling ReadChangeJournals to begin Journal Flush.", True, True)
                                 End If
                                 ReadChangeJournals(True)
                                 ' Completion at the check above needs Date.UtcNow >
@@ -280,12 +280,12 @@ Partial Friend Class SyncWatch
                                 End If
 
                                 If JobComplete = True Then
-                                    If cSPI.cSPILog.LogIsActive() Then
-                                        cSPI.cSPILog.InsertMsg(String.Format("Journal Flush completed."), True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive() Then
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Journal Flush completed."), True, True)
                                     End If
                                 Else
-                                    If cSPI.cSPILog.LogIsActive() Then
-                                        cSPI.cSPILog.InsertMsg(String.Format("Journal Flush continues. Filter contains {0:n0} items.", cQueueMgr.SelfGenChangeEventsCount), True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive() Then
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Journal Flush continues. Filter contains {0:n0} items.", cQueueMgr.SelfGenChangeEventsCount), True, True)
                                     End If
                                     ReadChangeJournals(False)
                                 End If
@@ -334,7 +334,7 @@ Partial Friend Class SyncWatch
                     If ActiveInterval = 0 Then
                         If cSyncCommon.SyncStatus <> SyncCommon.SyncStsTypes.SchedIdle Then
                             cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.SchedIdle
-                            cProgress.StartInitTask(SPI_Msg(620), False, True)
+                            cProgress.StartInitTask(MELRADEX_Msg(620), False, True)
                         End If
                         ' While idle, the next journal time is the next interval start, so the
                         ' wait wakes then. The journal event is cleared so idle passes do not
@@ -356,12 +356,12 @@ Partial Friend Class SyncWatch
                                 (m_TimeForNextJrnlWork <> #1/1/1900# AndAlso Date.UtcNow > m_TimeForNextJrnlWork) OrElse
                                 NodeItem.NumPendingScans > 0 OrElse
                                 CurJobItem.SQLJobStepInProgress = SyncCommon.SyncStsTypes.NotSpecified OrElse
-                                (SyncObjType <> SPIEnums.SyncObjectTypes.StandaloneMonitorMgr AndAlso
+                                (SyncObjType <> MELRADEXEnums.SyncObjectTypes.StandaloneMonitorMgr AndAlso
                                 (cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.SchedWaiting OrElse
                                         cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.SchedStarted) AndAlso
                                  MoreJournalReadsReqd()) Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueued={0}, m_TimeForNextJrnlWork.ToLocalTime={1}, NumPendingScans={2:n0}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueued={0}, m_TimeForNextJrnlWork.ToLocalTime={1}, NumPendingScans={2:n0}",
                                                              cQueueMgr.JrnlWorkQueued.WaitOne(0), m_TimeForNextJrnlWork.ToLocalTime, NodeItem.NumPendingScans), True, True)
                     End If
                     cQueueMgr.JrnlWorkQueued.Reset()
@@ -374,8 +374,8 @@ Partial Friend Class SyncWatch
                             ProcessIdle()
                             cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.SchedIdle
                         Else
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg("Between intervals and already idle. ", True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Between intervals and already idle. ", True, True)
                             End If
                         End If
                         CloseDatabase()
@@ -398,7 +398,7 @@ Partial Friend Class SyncWatch
 
                         ' The standalone monitor manager pulls events only when the flag is
                         ' set. Otherwise it postpones the next journal read by 2 minutes.
-                        If NotEnoughPaths OrElse SyncObjType <> SPIEnums.SyncObjectTypes.StandaloneMonitorMgr Then
+                        If NotEnoughPaths OrElse SyncObjType <> MELRADEXEnums.SyncObjectTypes.StandaloneMonitorMgr Then
                             NextRequest = GetNextEvent()
                         ElseIf Not NotEnoughPaths Then
                             cQueueMgr.JrnlWorkQueued.Reset()
@@ -434,8 +434,8 @@ Partial Friend Class SyncWatch
                     'Commit pending task completions, write pending history records, based on option
                     ProcessCompletedFileTasks("")
                     SaveHistoryTables(False, True, 0)
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("local m_TimeForNextJrnlWork={0}, SyncStatus={1}",
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("local m_TimeForNextJrnlWork={0}, SyncStatus={1}",
                                                              m_TimeForNextJrnlWork.ToLocalTime, cSyncCommon.SyncStatus), True, True)
                     End If
 
@@ -461,7 +461,7 @@ Partial Friend Class SyncWatch
 
             End Try
             ' This pop matches the push at the start of the method.
-            cSPI.SPI_RoutinePop(IncFrameID)
+            cMELRADEX.MELRADEX_RoutinePop(IncFrameID)
         End Try
     End Sub
 

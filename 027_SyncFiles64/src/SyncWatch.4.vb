@@ -7,15 +7,15 @@ Imports SyncFiles64.Globals
 Imports SyncDBLib.DBTables
 Imports SyncCommonLib.SyncCommon
 Imports ZendaTec.NtfsApi
-Imports SPIEnumLib.WinAPIs
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.WinAPIs
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports DorleTra.APIMisc
 Imports ZendaTec
 
-Imports SPIDBLib4.SPIAdoNet
+Imports MELRADEXDBLib4.MELRADEXAdoNet
 Imports DorleTra.Format_Lib
-Imports DorleTra.cSPIFile
-Imports SPIWPFLib.frmModal
+Imports DorleTra.cMELRADEXFile
+Imports MELRADEXWPFLib.frmModal
 Imports ZendaTec.FileTaskRequest
 Imports SyncFiles64.cSyncJobWait
 
@@ -30,7 +30,7 @@ Partial Friend Class SyncWatch
   ''' </summary>
   Private Sub QueueWorkFromPreview()
     Dim iRtn As Integer
-    Dim cDB As SPIDBLib4.SPIAdoNet = Nothing
+    Dim cDB As MELRADEXDBLib4.MELRADEXAdoNet = Nothing
     Dim sSql As String
     Dim dr As Data.Common.DbDataReader
     Dim rsPreview As Data.Common.DbDataReader
@@ -43,10 +43,10 @@ Partial Friend Class SyncWatch
     Dim IdxFileHistoryFlags, IdxArchiveType, IdxNumVersions, IdxArchiveSelVerNum As Integer
     Dim IdxSourceCreateDate As Integer
     Try
-      iRtn = cSPI.SPI_RoutinePush("SyncWatch.QueueWorkFromPreview", MsgReporting.Assert)
+      iRtn = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.QueueWorkFromPreview", MsgReporting.Assert)
       cProgress.ClearRelationStatistics()
 
-      cDB = New SPIAdoNet(cSPI)
+      cDB = New MELRADEXAdoNet(cMELRADEX)
       cDB.DBConnString = cAdoNet.DBConnString
       cDB.OpenDatabase("", False, True)
       ' Rows with FileAction 0 are left out here. The eReqs = 0 check below guards the same case
@@ -98,13 +98,13 @@ Partial Friend Class SyncWatch
         Dim sFileName As String = rsPreview.GetString(IdxFileName)
         Dim eReqs As FileTaskRequest.ActionRequests = rsPreview.GetByte(IdxFileAction)
         Dim dSrcModTime As Date = rsPreview.GetDateTime(IdxSrcModDate)
-        Dim eSrcAttr As SPIEnumLib.WinAPIs.FileAttributes = rsPreview.GetInt32(IdxSrcAttr)
+        Dim eSrcAttr As MELRADEXEnumLib.WinAPIs.FileAttributes = rsPreview.GetInt32(IdxSrcAttr)
         ' Sizes are stored as decimals. Convert.ToInt64 rounds any fraction and throws
         ' OverflowException outside the Long range.
         Dim iSrcSize As Long = Convert.ToInt64(rsPreview.GetDecimal(IdxSrcFileSize))
         Dim dDestModTime As Date = rsPreview.GetDateTime(IdxDestModDate)
         Dim dDestCreateTime As Date = rsPreview.GetDateTime(IdxDestCreateDate)
-        Dim iDestAttr As SPIEnumLib.WinAPIs.FileAttributes = rsPreview.GetInt32(IdxDestAttr)
+        Dim iDestAttr As MELRADEXEnumLib.WinAPIs.FileAttributes = rsPreview.GetInt32(IdxDestAttr)
         Dim iDestSize As Long = Convert.ToInt64(rsPreview.GetDecimal(IdxDestFileSize))
         Dim VerNum As Integer = rsPreview.GetInt32(IdxArchiveFileVerNum)
         Dim sDetectUSN As String = rsPreview.GetString(IdxUSN)
@@ -125,7 +125,7 @@ Partial Friend Class SyncWatch
         Dim iDstTriggerRootIdx As Integer = rsPreview.GetInt16(IdxTriggerRootIdx)
         Dim iDstArchHistVerNum As Integer = rsPreview.GetInt32(IdxArchiveVerPrior)
         Dim FileHistoryFlags As ActionPath.FileHistoryFlags = rsPreview.GetInt32(IdxFileHistoryFlags)
-        Dim ArchiveType As SPIEnumLib.SPIEnums.ArchInternalTypes = rsPreview.GetByte(IdxArchiveType)
+        Dim ArchiveType As MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes = rsPreview.GetByte(IdxArchiveType)
         Dim NumVersions As Integer = rsPreview.GetInt16(IdxNumVersions)
         Dim ArchVerSel As Integer = rsPreview.GetInt32(IdxArchiveSelVerNum)
         Dim SourceCreateDate As Date = rsPreview.GetDateTime(IdxSourceCreateDate)
@@ -166,7 +166,7 @@ Partial Friend Class SyncWatch
           If Not CurJobItem.Roots(iSrcRootIdx).IsValid Then
             Continue Do
           End If
-          DirFound = CBool(eSrcAttr And SPIEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY)
+          DirFound = CBool(eSrcAttr And MELRADEXEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY)
           With Hist(iSrc)
             ' 1/1/1900 marks "no date" and is stored as 0 instead of being converted to a
             ' FILETIME.
@@ -177,7 +177,7 @@ Partial Friend Class SyncWatch
             End If
             .AlterDate = .AccessDate
             .ArchiveSelVer = 0
-            .ArchiveType = SPIEnumLib.SPIEnums.ArchInternalTypes.NotArchived
+            .ArchiveType = MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.NotArchived
             .Attr = eSrcAttr
             If SourceCreateDate = #1/1/1900# Then
               .CreateDate = 0
@@ -207,7 +207,7 @@ Partial Friend Class SyncWatch
             End If
           End With
         Else
-          DirFound = CBool(iDestAttr And SPIEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY)
+          DirFound = CBool(iDestAttr And MELRADEXEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY)
         End If
         If iDstRootIdx > 0 Then
           If CurJobItem.Roots(iDstRootIdx).InvalidateRequested Then
@@ -226,7 +226,7 @@ Partial Friend Class SyncWatch
             End If
             .AlterDate = .AccessDate
             .ArchiveSelVer = 0
-            .ArchiveType = SPIEnumLib.SPIEnums.ArchInternalTypes.NotArchived
+            .ArchiveType = MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.NotArchived
             .Attr = iDestAttr
             If dDestCreateTime = #1/1/1900# Then
               .CreateDate = 0
@@ -420,26 +420,26 @@ Partial Friend Class SyncWatch
         ' every 200 ms. Completed tasks are processed and history is saved on each pass so the
         ' queue can drain. The wait also ends early as soon as any root becomes invalid.
         If Len(NodeItemIdToWaitFor) > 0 AndAlso CurJobItem.HasArchiveRoots Then
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Waiting for folder create to finish. ", True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Waiting for folder create to finish. ", True, True)
           Dim Timeout As DateTime = Date.UtcNow.AddSeconds(30)
           Do While cQueueMgr.FileInUse(NodeItemIdToWaitFor, FileToWaitForCreateFinish)
             ProcessCompletedFileTasks(CurJobItem.CurrentNodeItem.NodeItemId)
             SaveHistoryTables(False, True, 0)
             If Date.UtcNow > Timeout OrElse CurJobItem.Roots.NumValidPaths <> CurJobItem.Roots.Count Then Exit Do
-            cSPI.SPI_Sleep(200, False)
+            cMELRADEX.MELRADEX_Sleep(200, False)
           Loop
         End If
 
       Loop
       rsPreview = Nothing
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
       ' The connection is disposed on both success and failure. The routine pop always pairs with
       ' the push at the start.
       If cDB IsNot Nothing Then cDB.Dispose() : cDB = Nothing
-      cSPI.SPI_RoutinePop(iRtn)
+      cMELRADEX.MELRADEX_RoutinePop(iRtn)
     End Try
   End Sub
 

@@ -8,26 +8,26 @@ Imports System.Security.Permissions
 Imports System.Threading.Thread
 Imports System.Timers
 Imports Microsoft.VisualBasic.ControlChars
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 Imports DorleTra
-Imports DorleTra.SPICommon
-Imports DorleTra.SPIExtensions
+Imports DorleTra.MELRADEXCommon
+Imports DorleTra.MELRADEXExtensions
 Imports SyncCommonLib.SyncCommon
-Imports SPILicenseLib4.SPILicense
+Imports MELRADEXLicenseLib4.MELRADEXLicense
 Imports QuaroTo
-Imports SPIDBLib4.SPIAdoNet
-Imports SPIDBLib4.SPIDBCommon
-Imports SPIDBLib4.SPIDBCommon.DBConnectionItem
-Imports FenraLia.SPISqlAccess
+Imports MELRADEXDBLib4.MELRADEXAdoNet
+Imports MELRADEXDBLib4.MELRADEXDBCommon
+Imports MELRADEXDBLib4.MELRADEXDBCommon.DBConnectionItem
+Imports FenraLia.MELRADEXSqlAccess
 Imports SyncDBLib
 Imports SyncDBLib.DBTables
 Imports SyncDBLib.DBTables.JobsRelationsRow
 Imports SyncDBLib.SyncDBAccess
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports ValriRiaLib
 Imports ZendaTec.FileTaskRequest
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.MFTEnums
 Imports ZendaTec
 
 Partial Friend Class SyncWatch
@@ -49,7 +49,7 @@ Partial Friend Class SyncWatch
       Dim ProcessId As Integer
 
       Try
-         ProcessId = cSPI.SPI_RoutinePush("SyncWatch.ProcessQueue", -2)
+         ProcessId = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ProcessQueue", -2)
 
          ' These are cleared for every request, so a return decision made for an earlier request
          ' is not reused. They are read after the work step.
@@ -95,7 +95,7 @@ Partial Friend Class SyncWatch
                      ' A missing schedule row raises an error. The outer Catch then cancels the
                      ' job, and the mutex is still released.
                      If SchedRow Is Nothing Then
-                        Throw New ApplicationException(String.Format(SPI_Msg(574), cSyncCommon.ScheduleId))
+                        Throw New ApplicationException(String.Format(MELRADEX_Msg(574), cSyncCommon.ScheduleId))
                      End If
                      ' Only the CustomCalled bit is removed. All other schedule flags stay as they
                      ' were.
@@ -165,12 +165,12 @@ Partial Friend Class SyncWatch
             If JobItem.Roots.NumValidPaths <= 1 AndAlso JobItem.NotEnoughPaths(True) Then
                'This is a problem.  We are dealing with the first folder in the setup because we should have at least two paths that are ready to sync
                'before this point
-               cSPI.cSPILog.InsertMsg("Ignoring queue event because there are not enough paths for a productive scan. ", True, True)
+               cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring queue event because there are not enough paths for a productive scan. ", True, True)
                If CurJobItem.IsSQLProtectionJob Then
                   'For SQL Protection, there is no need to retry this event
                   'Wait for the next SQLScan
                   'InQueueTable may have been flagged as false, after some attempts, so CurrentRequest may be false
-                  ftRequest.ex = New SPIException(SPI_Msg(6714), New Exception)
+                  ftRequest.ex = New MELRADEXException(MELRADEX_Msg(6714), New Exception)
                   CurJobItem.SQLTaskCompleted(ftRequest)
                Else
                   ' A request already in the queue table, or one that carries a USN, is not queued
@@ -212,20 +212,20 @@ Partial Friend Class SyncWatch
                      ' Journals are checkpointed after all the USNs have been saved.
                      CheckpointChangeJournals(False)
                   End If
-                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, SPI_Msg(2407) & DisplayScanReason(.Flags), #1/1/1900#,
+                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, MELRADEX_Msg(2407) & DisplayScanReason(.Flags), #1/1/1900#,
                               .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, True, ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
                Else
                   PurgeQueueForFolderAndSubfolderScan(ftRequest)
                   JobItem.NumSubfolderScans += 1
                   JobSet.NumSubfolderScans += 1
-                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, SPI_Msg(2407) & DisplayScanReason(.Flags), #1/1/1900#,
+                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, MELRADEX_Msg(2407) & DisplayScanReason(.Flags), #1/1/1900#,
                                    .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, False, ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
                End If
             ElseIf .PrimaryFileName = "." Then
                PurgeQueueForSingleFolder(ftRequest)
                JobItem.NumFolderScans += 1
                JobSet.NumFolderScans += 1
-               cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFolderStart, SPI_Msg(3535) & DisplayScanReason(.Flags), #1/1/1900#,
+               cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFolderStart, MELRADEX_Msg(3535) & DisplayScanReason(.Flags), #1/1/1900#,
                      .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, False, ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
             End If
 
@@ -242,7 +242,7 @@ Partial Friend Class SyncWatch
                'Issue 4054 Lost Path but following code replaced the true with false and the Request was deleted from work
                ' only if this is in the list then return it
                ReturnToQueue = True
-               ReturnToQueueReason = SPI_Msg(6715)
+               ReturnToQueueReason = MELRADEX_Msg(6715)
                ReturnToQueueRetryReason = EventCategory.DirtreeSyncLib_DitorHeavy
             End If
 
@@ -251,10 +251,10 @@ Partial Friend Class SyncWatch
             If ReturnToQueue OrElse cSyncCommon.SyncStatus >= SyncStsTypes.SyncStoppingJob Then
                'Issue 4935 Generate an alert
                If .IsFolderScan Then
-                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, SPI_Msg(5673) & ReturnToQueueReason, #1/1/1900#,
+                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, MELRADEX_Msg(5673) & ReturnToQueueReason, #1/1/1900#,
                                    .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, True, ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
                Else
-                  cSPI.cSPILog.InsertMsg("ReturnToQueue=True. " & ReturnToQueueReason, True, True)
+                  cMELRADEX.cMELRADEXLog.InsertMsg("ReturnToQueue=True. " & ReturnToQueueReason, True, True)
                End If
 
                'Incident 5680 - need a delayed start start to prevent looping
@@ -290,11 +290,11 @@ Partial Friend Class SyncWatch
                If Microsoft.VisualBasic.Right(.PrimaryFileName, 1) = "*" Then
                   ' The sixth argument matches the start event: it is True only for a full scan of
                   ' the root.
-                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, SPI_Msg(4371), #1/1/1900#,
+                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, MELRADEX_Msg(4371), #1/1/1900#,
                          .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, .Subfolder = "\",
                          ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
                ElseIf .PrimaryFileName = "." Then
-                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFolderStart, SPI_Msg(4372), #1/1/1900#,
+                  cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFolderStart, MELRADEX_Msg(4372), #1/1/1900#,
                          .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, False, ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
                End If
             End If
@@ -340,8 +340,8 @@ Partial Friend Class SyncWatch
                If SyncObjType <> SyncObjectTypes.SyncLibJob AndAlso NodeItem.NumPendingScans = 0 AndAlso cQueueMgr.RequestQueueCount = 0 AndAlso cQueueMgr.DelayedRequestQueueCount = 0 Then
                   If Ok OrElse JobItem.Roots.NumValidPaths <> JobItem.Roots.Count Then
                      If cSyncCommon.SyncStatus <> SyncStsTypes.SyncStoppingWaitForCompletion AndAlso cSyncCommon.SyncStatus < SyncStsTypes.SyncStoppingJob Then
-                        If cSPI.cSPILog.LogIsActive Then
-                           cSPI.cSPILog.InsertMsg("WaitForCompletion set in ProcessQueue", True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                           cMELRADEX.cMELRADEXLog.InsertMsg("WaitForCompletion set in ProcessQueue", True, True)
                         End If
                         ' The status is set before the delayed requests are moved, so the delayed
                         ' requests are queued under the draining state.
@@ -392,8 +392,8 @@ Partial Friend Class SyncWatch
                               'Give a chance to other requests to run.
                               DbRow.QRunTime = #1/1/2100# 'For Initialize Offline. Do not Delete the item
                            ElseIf DbRow.QRunTime < QRunTime OrElse (cSyncCommon.SyncStatus <= SyncStsTypes.SyncStoppingWaitForCompletion AndAlso ftRequest.IsFolderScan) Then
-                              If cSPI.cSPILog.LogIsActive Then
-                                 cSPI.cSPILog.InsertMsg(String.Format("Deleting QID={0} from Queue table. ", ftRequest.QID.ToString), True, True)
+                              If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting QID={0} from Queue table. ", ftRequest.QID.ToString), True, True)
                               End If
                               DbRow.Delete()
                               cProgress.RetryCountChanged()
@@ -450,7 +450,7 @@ Partial Friend Class SyncWatch
                ftRequest = Nothing
             End If
          End If
-         cSPI.SPI_RoutinePop(ProcessId)
+         cMELRADEX.MELRADEX_RoutinePop(ProcessId)
       End Try
 
    End Sub
@@ -467,37 +467,37 @@ Partial Friend Class SyncWatch
       ScanFlags = ScanFlags And RequestFlags.ScanTypeFlags
       Select Case ScanFlags
          Case RequestFlags.FullScan
-            Msg = SPI_Msg(4478)
+            Msg = MELRADEX_Msg(4478)
          Case RequestFlags.Baseline
-            Msg = SPI_Msg(4479)
+            Msg = MELRADEX_Msg(4479)
          Case RequestFlags.RescanNextOnly
-            Msg = SPI_Msg(4809)
+            Msg = MELRADEX_Msg(4809)
          Case RequestFlags.SubFldScan
-            Msg = SPI_Msg(4481)
+            Msg = MELRADEX_Msg(4481)
          Case RequestFlags.SessionChange
-            Msg = SPI_Msg(4482)
+            Msg = MELRADEX_Msg(4482)
          Case RequestFlags.SubFldSession
-            Msg = SPI_Msg(4483)
+            Msg = MELRADEX_Msg(4483)
          Case RequestFlags.CustomCall
-            Msg = SPI_Msg(4484)
+            Msg = MELRADEX_Msg(4484)
          Case RequestFlags.RestartLoading
-            Msg = SPI_Msg(4810)
+            Msg = MELRADEX_Msg(4810)
          Case RequestFlags.Mirror
-            Msg = SPI_Msg(4486)
+            Msg = MELRADEX_Msg(4486)
          Case RequestFlags.SubFldClean
-            Msg = SPI_Msg(4487)
+            Msg = MELRADEX_Msg(4487)
          Case RequestFlags.Clean
-            Msg = SPI_Msg(4488)
+            Msg = MELRADEX_Msg(4488)
          Case RequestFlags.SQLScan
-            Msg = SPI_Msg(4811)
+            Msg = MELRADEX_Msg(4811)
          Case RequestFlags.SQLClean
-            Msg = SPI_Msg(4490)
+            Msg = MELRADEX_Msg(4490)
          Case RequestFlags.SchedulerReinitialize
-            Msg = SPI_Msg(4491)
+            Msg = MELRADEX_Msg(4491)
          Case RequestFlags.CDPFullScan
-            Msg = SPI_Msg(6716)
+            Msg = MELRADEX_Msg(6716)
          Case RequestFlags.CDPSubFolder
-            Msg = SPI_Msg(6174)
+            Msg = MELRADEX_Msg(6174)
          Case Else
             Msg = ""
       End Select

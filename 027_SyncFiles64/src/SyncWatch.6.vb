@@ -4,7 +4,7 @@ Option Explicit On
 Imports SyncCommonLib.SyncCommon
 Imports System.Threading
 Imports ZendaTec
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 
 Partial Friend Class SyncWatch
     Implements IDisposable    
@@ -18,10 +18,10 @@ Partial Friend Class SyncWatch
         Dim intIdx As Integer
         Dim CurInterval As SyncScheduling.TInterval
 
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.TestIfInInterval", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.TestIfInInterval", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
             CurInterval = m_Intervals(IntervalIdx)
             intIdx = Weekday(CurDate, FirstDayOfWeek.Sunday)
             ' Times are seconds after midnight. An EndTime beyond 86400 means the window runs past
@@ -52,10 +52,10 @@ Partial Friend Class SyncWatch
             End If
             CurInterval = Nothing
         Catch exc As System.Exception
-            SPI_AssertErrAttach(exc, "", "")
+            MELRADEX_AssertErrAttach(exc, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
         End Try
 
     End Function
@@ -63,16 +63,16 @@ Partial Friend Class SyncWatch
 
     Private Sub StartMonitoring()
         Dim Idx As Integer
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.StartMonitoring", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.StartMonitoring", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
 
             ' The write-queue lock is held while every relation starts monitoring.
             WriteQueueCollectionLock.WaitOne()
             If (g_LockingController IsNot Nothing) AndAlso ((JobSet.SchedFlags And 524288) > 0) Then
-                cSPI.SPI_ErrClear()
-                cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.SeverityInfo, DorleTra.SPICommon.EventCategory.EventCategoryINFO, SPI_Msg(6175), #1/1/1900#)
+                cMELRADEX.MELRADEX_ErrClear()
+                cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.SeverityInfo, DorleTra.MELRADEXCommon.EventCategory.EventCategoryINFO, MELRADEX_Msg(6175), #1/1/1900#)
             End If
             With JobSet
                 ' JobSet is 1-based and may hold empty slots, which are skipped.
@@ -86,24 +86,24 @@ Partial Friend Class SyncWatch
             End With
             RequestRetryOfNonMonitoredPaths()
         Catch exc As System.Exception
-            SPI_AssertErrAttach(exc, "", "")
+            MELRADEX_AssertErrAttach(exc, "", "")
             Throw
         Finally
             WriteQueueCollectionLock.ReleaseMutex()
             ' This runs in Finally, after the lock is released, so change journals start even when
             ' the loop leaves early on cancel or an exception is rethrown.
             StartChangeJournals(0)
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
         End Try
     End Sub
 
 
     Private Sub SetChangeJournalUse()
         Dim Idx As Integer
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.SetChangeJournalUse", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.SetChangeJournalUse", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
 
             With JobSet
                 For Idx = 1 To .Count
@@ -117,7 +117,7 @@ Partial Friend Class SyncWatch
             AssertDebugNotify(exc, "", "", "", True, MsgBoxStyle.Exclamation)
             Me.CancelJob(SyncStsTypes.StatusError)
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
         End Try
     End Sub
 
@@ -128,10 +128,10 @@ Partial Friend Class SyncWatch
         Dim CurRoot As RootPathItem
         Dim crlVolumes As List(Of VolumeInfo)
         Dim CurVolume As VolumeInfo
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.StartChangeJournals", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.StartChangeJournals", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
             crlVolumes = New List(Of VolumeInfo)
 
             With JobSet
@@ -171,7 +171,7 @@ Partial Friend Class SyncWatch
                                 ' Datatype jobs schedule a full scan for every selected relation,
                                 ' while others do so only for the current job item.
                                 ' RunModeCheckForFiles schedules none.
-                                If (SyncObjType = SPIEnums.SyncObjectTypes.ObjType_Datatype) OrElse _
+                                If (SyncObjType = MELRADEXEnums.SyncObjectTypes.ObjType_Datatype) OrElse _
                                         (JobSet.Item(Idx, False) Is CurJobItem) Then
                                     Call GenerateNeededFullScan(JobSet.Item(Idx, False))
                                 End If
@@ -186,7 +186,7 @@ Partial Friend Class SyncWatch
             AssertDebugNotify(exc, "", "", "", True, MsgBoxStyle.Exclamation)
             Me.CancelJob(SyncStsTypes.StatusError)
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
         End Try
 
     End Sub
@@ -199,7 +199,7 @@ Partial Friend Class SyncWatch
 
         Dim Idx As Integer
         Dim RootIdx As Integer
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
         Dim crlVolumes As List(Of VolumeInfo)
         Dim CurVolume As VolumeInfo
         Dim ValidPathFound As Boolean
@@ -208,7 +208,7 @@ Partial Friend Class SyncWatch
         ReadChangeJournals = False
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.ReadChangeJournals", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ReadChangeJournals", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
 
             crlVolumes = New List(Of VolumeInfo)
             With JobSet
@@ -249,11 +249,11 @@ Partial Friend Class SyncWatch
             End With
             ' When no relation has enough paths, nothing is read and the job is not paused.
             If Not ValidPathFound Then
-                cSPI.cSPILog.InsertMsg("Not enough paths active to be productive. ", True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Not enough paths active to be productive. ", True, True)
             ElseIf crlVolumes.Count > 0 Then
                 For Each CurVolume In crlVolumes
                     With CurVolume
-                        If SyncObjType = SPIEnums.SyncObjectTypes.ObjType_Datatype Then
+                        If SyncObjType = MELRADEXEnums.SyncObjectTypes.ObjType_Datatype Then
                             .ReadChangeJournal(False, False)
                             ReadChangeJournals = True
                         ElseIf StartJournalFlush Then
@@ -268,8 +268,8 @@ Partial Friend Class SyncWatch
                             ' Read a batch of entries.
                             If .NextUSNtoRead >= .StopJournalUSN Then
                                 .StopJrnlUSNReached = True
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("NextUSNtoRead={0} is the stop point, Change Journal will not be read.", .NextUSNtoRead), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NextUSNtoRead={0} is the stop point, Change Journal will not be read.", .NextUSNtoRead), True, True)
                                 End If
                             Else
                                 .ReadChangeJournal(False, False)
@@ -288,7 +288,7 @@ Partial Friend Class SyncWatch
                 ' Switches to Pause only when nothing is left: no further reads, no queued journal
                 ' work, no pending scans, and the job is not paused, in error or canceling.
                 ' Datatype jobs never pause here.
-                If (SyncObjType <> SPIEnums.SyncObjectTypes.ObjType_Datatype) AndAlso _
+                If (SyncObjType <> MELRADEXEnums.SyncObjectTypes.ObjType_Datatype) AndAlso _
                    (cSyncCommon.SyncStatus <> SyncStsTypes.StatusPause) AndAlso _
                    (cSyncCommon.SyncStatus < SyncStsTypes.StatusError) AndAlso _
                    (Not ReadChangeJournals) AndAlso _
@@ -298,8 +298,8 @@ Partial Friend Class SyncWatch
                    (Not IsJobCanceling(SyncStsTypes.StatusCanceling)) Then
                     cSyncCommon.SyncStatus = SyncStsTypes.StatusPause
                     cQueueMgr.QueueAllDelayedRequests()
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("WaitForCompletion set in ReadChangeJournals", True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("WaitForCompletion set in ReadChangeJournals", True, True)
                     End If
                 End If
             End If
@@ -307,21 +307,21 @@ Partial Friend Class SyncWatch
             AssertDebugNotify(exc, "", "", "", True, MsgBoxStyle.Exclamation)
             Me.CancelJob(SyncStsTypes.StatusError)
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
         End Try
 
     End Function
 
 
     Private Sub PurgeQueueDuplicates(ByVal ftRequest As ZendaTec.FileTaskRequest)
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
         Dim strQID As String
         Dim QueueRow As SyncDBLib.DBTables.QueueRow
         Dim strSQLCmd As String
         Dim DBQueueItemsDeleted As Integer
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.PurgeQueueDuplicates", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.PurgeQueueDuplicates", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
             cSyncCommon.LockTables.WaitOne()
 
             With ftRequest
@@ -334,8 +334,8 @@ Partial Friend Class SyncWatch
                 ' A row loaded in the cached Queue table is deleted there and written back.
                 ' Otherwise the row is deleted in the database directly.
                 If QueueRow IsNot Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Deleting queue item for SubPath=""" & .Subfolder & .PrimaryFileName & _
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Deleting queue item for SubPath=""" & .Subfolder & .PrimaryFileName & _
                             """, QueueRow.QID=" & strQID, True, True)
                     End If
                     QueueRow.Delete()
@@ -358,8 +358,8 @@ Partial Friend Class SyncWatch
                                                              New String() {"@RelationId", "@QID"}, Nothing, False)
                 End If
 
-                If cSPI.cSPILog.LogIsActive AndAlso DBQueueItemsDeleted > 0 Then
-                    cSPI.cSPILog.InsertMsg(String.Format("{0} database Queue items deleted.", DBQueueItemsDeleted), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso DBQueueItemsDeleted > 0 Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} database Queue items deleted.", DBQueueItemsDeleted), True, True)
                 End If
                 If DBQueueItemsDeleted > 0 Then
                     'Make sure RetryCounter is already decremented.
@@ -371,7 +371,7 @@ Partial Friend Class SyncWatch
             AssertDebugNotify(exc, "", "", "", True, MsgBoxStyle.OkOnly)
 
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -381,12 +381,12 @@ Partial Friend Class SyncWatch
 
     Private Sub PurgeQueueForFolderAndSubfolderScan(ByVal ftRequest As ZendaTec.FileTaskRequest)
 
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
         Dim lngNumDeleted As Integer
         Dim lngDBQueueItemsDeleted As Integer
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.PurgeQueueForFolderAndSubfolderScan", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.PurgeQueueForFolderAndSubfolderScan", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
 
             ' In-memory journal tasks for the folder are purged whether or not the database purge
             ' runs.
@@ -397,9 +397,9 @@ Partial Friend Class SyncWatch
                 lngDBQueueItemsDeleted = PurgeQueueEntriesForSubfolders(JobSet.Item(ftRequest.IdxRel, False).Id, _
                                                                             ftRequest.Subfolder, ftRequest.QID.ToString)
             End If
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 If lngNumDeleted > 0 OrElse lngDBQueueItemsDeleted > 0 Then
-                    cSPI.cSPILog.InsertMsg(String.Format("{0} queue items deleted, {1} database queued items deleted.", lngNumDeleted, lngDBQueueItemsDeleted), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} queue items deleted, {1} database queued items deleted.", lngNumDeleted, lngDBQueueItemsDeleted), True, True)
                 End If
             End If
             If lngDBQueueItemsDeleted > 0 Then
@@ -410,13 +410,13 @@ Partial Friend Class SyncWatch
         Catch exc As System.Exception
             AssertDebugNotify(exc, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
         End Try
     End Sub
 
 
     Public Function PurgeQueueEntriesForSubfolders(ByVal RelId As Integer, ByVal Subfolder As String, ByVal QIDtoKeep As String) As Integer
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
         Dim CurRow As SyncDBLib.DBTables.QueueRow
         Dim strPathToComp As String
         Dim strLikePath As String
@@ -426,12 +426,12 @@ Partial Friend Class SyncWatch
         PurgeQueueEntriesForSubfolders = 0
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.PurgeQueueEntriesForSubfolders", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.PurgeQueueEntriesForSubfolders", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
             cSyncCommon.LockTables.WaitOne()
             ' This builds a VB Like prefix pattern: the subfolder, upper-cased, followed by "*".
             ' The folder and everything beneath it match, and the row path is upper-cased too for
             ' a case-insensitive compare.
-            strLikePath = cSPI.SPI_RemoveLikeCharacters(Subfolder).ToUpperInvariant & "*"
+            strLikePath = cMELRADEX.MELRADEX_RemoveLikeCharacters(Subfolder).ToUpperInvariant & "*"
             For Each CurRow In cSyncDBAccess.Tables.Queue.Rows
                 ' Only rows of this relation are considered, and never the row QIDtoKeep.
                 If CurRow.RelationId = RelId AndAlso CurRow.QID <> QIDtoKeep Then
@@ -440,8 +440,8 @@ Partial Friend Class SyncWatch
                     strPathToComp = CurRow.QItemSubPath & CurRow.QItemSubPath2 & CurRow.QItemSubPath3 & CurRow.QItemSubPath4
                     If Right(strPathToComp, 1) = "\" Then strPathToComp = Mid(strPathToComp, 1, Len(strPathToComp) - 1)
                     If (strPathToComp.ToUpperInvariant Like strLikePath) Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Deleting from database QID={0}, RelationId={1}, Path={2}", _
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting from database QID={0}, RelationId={1}, Path={2}", _
                                                                  CurRow.QID, CurRow.RelationId, strPathToComp), True, True)
                         End If
                         CurRow.Delete()
@@ -480,19 +480,19 @@ Partial Friend Class SyncWatch
                 PurgeQueueEntriesForSubfolders += lngDBQueueItemsDeleted
             End If
         Catch exc As System.Exception
-            SPI_AssertErrAttach(exc, "", "")
+            MELRADEX_AssertErrAttach(exc, "", "")
             ' Unlike the other purge routines, errors here are rethrown to the caller. The Finally
             ' block still releases LockTables.
             Throw
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)            
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)            
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Function
 
 
     Private Sub PurgeQueueForSingleFolder(ByVal ftRequest As ZendaTec.FileTaskRequest)
-        Dim lngSPIRoutineIdx As Int32
+        Dim lngMELRADEXRoutineIdx As Int32
         Dim CurId As Guid
         Dim strIdToCompare As String
         Dim DBQueueItemsDeleted As Integer
@@ -505,7 +505,7 @@ Partial Friend Class SyncWatch
         Dim QueueRow As SyncDBLib.DBTables.QueueRow
 
         Try
-            lngSPIRoutineIdx = cSPI.SPI_RoutinePush("SyncWatch.PurgeQueueForSingleFolder", SPIMsgManager4.SPIRoutinePriorities.MinPriority)
+            lngMELRADEXRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.PurgeQueueForSingleFolder", MELRADEXMsgManager4.MELRADEXRoutinePriorities.MinPriority)
             cSyncCommon.LockTables.WaitOne()
             ' LockTables is held across both the in-memory and the database purge.
             lngNumDeleted = cQueueMgr.JrnlPurgeForFolder(ftRequest)
@@ -521,8 +521,8 @@ Partial Friend Class SyncWatch
                         ' folder and the file part is empty, so such a row for this folder is also
                         ' deleted.
                         If Right(DBQItemTaskPath, 1) <> "\" Then
-                            DBQItemFolder = cSPI.SPI_GetDirFromPath(DBQItemTaskPath, True)
-                            DBQItemFile = cSPI.SPI_GetFileFromPath(DBQItemTaskPath)
+                            DBQItemFolder = cMELRADEX.MELRADEX_GetDirFromPath(DBQItemTaskPath, True)
+                            DBQItemFile = cMELRADEX.MELRADEX_GetFileFromPath(DBQItemTaskPath)
                         Else
                             DBQItemFolder = DBQItemTaskPath
                             DBQItemFile = ""
@@ -581,9 +581,9 @@ Partial Friend Class SyncWatch
                 End If
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 If lngNumDeleted > 0 OrElse DBQueueItemsDeleted > 0 Then
-                    cSPI.cSPILog.InsertMsg(String.Format("{0} queue items deleted, {1} database queued items deleted.", lngNumDeleted, DBQueueItemsDeleted), True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} queue items deleted, {1} database queued items deleted.", lngNumDeleted, DBQueueItemsDeleted), True, True)
                 End If
             End If
             If DBQueueItemsDeleted > 0 Then
@@ -594,7 +594,7 @@ Partial Friend Class SyncWatch
         Catch exc As System.Exception
             AssertDebugNotify(exc, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cSPI.SPI_RoutinePop(lngSPIRoutineIdx)
+            cMELRADEX.MELRADEX_RoutinePop(lngMELRADEXRoutineIdx)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub
@@ -606,7 +606,7 @@ Partial Friend Class SyncWatch
 
     Friend Sub TriggerPathRetry(ByVal RootPath As RootPathItem)
         With RootPath
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("TriggerPathRetry for " & .ComService.DisplayName(True) & .Path, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("TriggerPathRetry for " & .ComService.DisplayName(True) & .Path, True, True)
             ' This only brings the retry alarm forward. A retry already due earlier is not
             ' postponed to this root's time.
             If m_AlarmTimes(EnumTimerAlarms.AlarmMonitorRetry) > .NextPathRetryTime Then

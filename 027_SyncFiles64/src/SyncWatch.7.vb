@@ -2,17 +2,17 @@ Imports DorleTra
 Imports System.IO
 Imports SyncCommonLib.SyncCommon
 Imports SyncLicenseLib.SyncLicense
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncQMgrLib.TaskQueueManager
 Imports ZendaTec.FileIO
-Imports SPIWPFLib.CustomMessages
+Imports MELRADEXWPFLib.CustomMessages
 Imports SyncUtilLib.SyncUtility
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 
 Imports System.Threading
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MFTEnums
 Imports SyncDBLib.DBTables
-Imports SPIDBLib4.SPIAdoNet
+Imports MELRADEXDBLib4.MELRADEXAdoNet
 Imports System.Data
 Imports ZendaTec
 Imports Microsoft.VisualBasic
@@ -35,7 +35,7 @@ Partial Friend Class SyncWatch
 
     RetryFailedMonitors = False
     Try
-      RoutineItem = cSPI.SPI_RoutinePush("SyncWatch.RetryFailedMonitors", EnumMsgSeverity.Internal)
+      RoutineItem = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.RetryFailedMonitors", EnumMsgSeverity.Internal)
 
       ' Each call gets a 20 second budget. Once it is used up, the remaining paths are left for a
       ' retry alarm 8 seconds later.
@@ -82,7 +82,7 @@ Partial Friend Class SyncWatch
                   Dim TempSeverity As EventSeverity = EventSeverity.Info_Detail
                   If Not RootPath.ReportedAsOffline Then TempSeverity = EventSeverity.Warning
                   cSyncCommon.LogEvent(TempSeverity,
-                    EventCategory.System_Event_125, SPI_Msg(625),
+                    EventCategory.System_Event_125, MELRADEX_Msg(625),
                     #1/1/1900#, RootPath.Path, True,
                     RootPath.ComServiceName, False,
                     0, 0, RootPath.RelItem.Id, False, True, -1, RootPath.PathNum, 0,
@@ -133,11 +133,11 @@ Partial Friend Class SyncWatch
                   RetryFailedMonitors = True
                   RecoveredAPath = True
                   'Clear any prior error
-                  cSPI.SPI_ErrClear()
+                  cMELRADEX.MELRADEX_ErrClear()
                   Dim TempSeverity As EventSeverity = EventSeverity.Info_Detail
                   If Not RootPath.ReportedAsOffline Then TempSeverity = EventSeverity.Warning
                   cSyncCommon.LogEvent(TempSeverity,
-                    EventCategory.System_Event_125, SPI_Msg(625),
+                    EventCategory.System_Event_125, MELRADEX_Msg(625),
                     #1/1/1900#, RootPath.Path, True,
                     RootPath.ComServiceName, False,
                     0, 0, RootPath.RelItem.Id, False, True, -1, RootPath.PathNum, 0,
@@ -229,7 +229,7 @@ Partial Friend Class SyncWatch
       'Reset the source code file the the calling procedure
       CurJobItem = cSourceJob
       SendMonitorAlert(True)
-      cSPI.SPI_RoutinePop(RoutineItem)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineItem)
     End Try
 
   End Function
@@ -276,8 +276,8 @@ Partial Friend Class SyncWatch
       Next
     End If
 
-    If cSPI.cSPILog.LogIsActive Then
-      cSPI.cSPILog.InsertMsg(String.Format(("QueueRequestToDBQueue for SubPathAndFile={0} " & vbCrLf &
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+      cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(("QueueRequestToDBQueue for SubPathAndFile={0} " & vbCrLf &
           "for local time={1}, NeedClone={2}, OldQid={3}, NewQid={4}" & vbCrLf &
           "QueueOriginal={5}, RetryReason={6}, NewName={7}, RetryPathIdx={8}"),
           ftRequest.Subfolder & ftRequest.PrimaryFileName,
@@ -314,7 +314,7 @@ Partial Friend Class SyncWatch
               JobSet.Item(ftRequest.IdxRel).RootScanPending = True
             End If
           Else
-            cSPI.cSPILog.InsertMsg("Duplicate journal request ignored. ", True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("Duplicate journal request ignored. ", True, True)
             ftRequest = Nothing
           End If
 
@@ -340,8 +340,8 @@ Partial Friend Class SyncWatch
         NewRequest.InQueueTable = True
         NewRequest.WhenToProcess = NewWhenToProcess
         NewRequest.RetryReason = RetryReason
-        NewRequest.Subfolder = cSPI.SPI_GetDirFromPath(OtherSideFN, True)
-        NewRequest.PrimaryFileName = cSPI.SPI_GetFileFromPath(OtherSideFN)
+        NewRequest.Subfolder = cMELRADEX.MELRADEX_GetDirFromPath(OtherSideFN, True)
+        NewRequest.PrimaryFileName = cMELRADEX.MELRADEX_GetFileFromPath(OtherSideFN)
         For Each fic In NewRequest.ActionPaths
           fic.FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
           fic.USN = 0
@@ -365,7 +365,7 @@ Partial Friend Class SyncWatch
     Dim OnlyRequeueWork As Boolean
 
     Try
-      RoutineItem = cSPI.SPI_RoutinePush("SyncWatch.WriteQueueTableItems", EnumMsgSeverity.Internal)
+      RoutineItem = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.WriteQueueTableItems", EnumMsgSeverity.Internal)
 
       cSyncCommon.LockTables.WaitOne()
 
@@ -385,7 +385,7 @@ Partial Friend Class SyncWatch
         ModName = NextRec.Subfolder & NextRec.PrimaryFileName
         'Fix for SPI-7340
         If Len(ModName) > (cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength) Then
-          cSPI.cSPILog.InsertMsg("Event Sub-path is too long and triggering a re-scan. ", True, True)
+          cMELRADEX.cMELRADEXLog.InsertMsg("Event Sub-path is too long and triggering a re-scan. ", True, True)
           Dim TrimPos As Integer = InStrRev(Left(ModName, cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength - 1), "\")
           If TrimPos = 0 Then
             ModName = "\*"
@@ -444,7 +444,7 @@ Partial Friend Class SyncWatch
                 Not cQueueMgr.QIDInUse(New Guid(.QID)) Then
               AddedToMemoryTable = True
               'The queue is not in use, so don't delay the time.
-              cSPI.cSPILog.InsertMsg(
+              cMELRADEX.cMELRADEXLog.InsertMsg(
                   String.Format("Updating existing entry in memory for QID={0}.",
                   .QID.ToString), True, True)
               ' The run time only moves later, except for folder scans, which always take the new
@@ -473,8 +473,8 @@ Partial Friend Class SyncWatch
               ' This flag is set even when the time is unchanged; such an update alone does not
               ' set OnlyRequeueWork.
               If ((NextRec.Flags And FileTaskRequest.RequestFlags.PartialFileCopy) <> 0) Then .Flags = .Flags Or CInt(queue_flags.is_partial_copy)
-              If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(cAdoNet.DisplayRow(cSyncDBAccess.Tables.Queue, QueueItem), True, True)
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(cAdoNet.DisplayRow(cSyncDBAccess.Tables.Queue, QueueItem), True, True)
               End If
               Exit For
             End If
@@ -498,7 +498,7 @@ Partial Friend Class SyncWatch
             .RelationId = JobSet.Item(NextRec.IdxRel).Id
             'SPI-5895 Strategy to prevent invalid date from crashing sync
             If NextRec.WhenToProcess < #1/1/1900# Then
-              cSPI.cSPILog.InsertMsg("Invalid WhenToProcess date corrected. " & vbCrLf & NextRec.ToString, True, True)
+              cMELRADEX.cMELRADEXLog.InsertMsg("Invalid WhenToProcess date corrected. " & vbCrLf & NextRec.ToString, True, True)
               .QRunTime = #1/1/1900#
             Else
               .QRunTime = NextRec.WhenToProcess
@@ -541,8 +541,8 @@ Partial Friend Class SyncWatch
             SaveLockRetryRecord(newRow)
           End If
 
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("Adding Queue record: " & cAdoNet.DisplayRow(cSyncDBAccess.Tables.Queue, newRow), True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg("Adding Queue record: " & cAdoNet.DisplayRow(cSyncDBAccess.Tables.Queue, newRow), True, True)
           End If
 
           OnlyRequeueWork = True
@@ -556,7 +556,7 @@ Partial Friend Class SyncWatch
       End If
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
       'In all cases, see if message threads should be signaled
@@ -575,13 +575,13 @@ Partial Friend Class SyncWatch
           End If
         Next
         If cQueueMgr.RequestQueueCount = 0 Then
-          If AtLeastOneValidRelation OrElse SyncObjType <> SPIEnumLib.SPIEnums.SyncObjectTypes.Standard Then
+          If AtLeastOneValidRelation OrElse SyncObjType <> MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.Standard Then
             cQueueMgr.JrnlWorkQueued.Set()
           End If
         End If
       End If
 
-      cSPI.SPI_RoutinePop(RoutineItem)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineItem)
       cSyncCommon.LockTables.ReleaseMutex()
 
     End Try
@@ -591,7 +591,7 @@ Partial Friend Class SyncWatch
   Public Sub RootPathWasDropped(RootPath As RootPathItem)
     Dim RoutineItem As Integer
 
-    RoutineItem = cSPI.SPI_RoutinePush("SyncWatch.RootPathWasDropped", EnumMsgSeverity.Internal)
+    RoutineItem = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.RootPathWasDropped", EnumMsgSeverity.Internal)
 
     With RootPath
       ' A local path that once connected, while the service's file I/O is disconnected, gets the
@@ -609,7 +609,7 @@ Partial Friend Class SyncWatch
         End If
       End If
     End With
-    cSPI.SPI_RoutinePop(RoutineItem)
+    cMELRADEX.MELRADEX_RoutinePop(RoutineItem)
 
   End Sub
 

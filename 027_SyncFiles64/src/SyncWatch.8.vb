@@ -4,13 +4,13 @@ Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Threading
 
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports SyncCommonLib
 Imports ZendaTec
 Imports DorleTra
-Imports SPILicenseLib4
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXLicenseLib4
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
 
 #End Region
 
@@ -64,12 +64,12 @@ Partial Friend Class SyncWatch
 	Public Sub TerminateSyncWatch()
 		Dim RoutineId As Integer
 		Try
-			RoutineId = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.TerminateSyncWatch", -2)
+			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.TerminateSyncWatch", -2)
 			' The first timer marks that monitoring started. Without it, nothing is stopped or
 			' cancelled.
 			If m_Timers(1) IsNot Nothing Then
 				StopMonitoring()
-				Dim Tmr As SPITimer
+				Dim Tmr As MELRADEXTimer
 				For Each Tmr In m_Timers
 					If Tmr IsNot Nothing Then
 						Tmr.StopTimer()
@@ -80,10 +80,10 @@ Partial Friend Class SyncWatch
 				cQueueMgr.CancelJob(False, True)
 			End If
 		Catch ex As Exception
-			SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+			MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
-			SPIMsgManager4.cSPI.SPI_RoutinePop(RoutineId)
+			MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 	End Sub
 
@@ -101,11 +101,11 @@ Partial Friend Class SyncWatch
 		Next IdxRel
 	End Sub
 
-	Friend Function CreateJrnlWorkItem(ByVal Job As JobItem, ByVal IdxRoot As Integer, ByVal Subfolder As String, ByVal FileName As String, ByVal IsFolder As Boolean, ByVal WhenToProcess As Date, ByVal EventTime As Date, ByVal MonReason As SPIEnums.USN_ReasonCodes, ByVal RetryReason As SPICommon.EventCategory, ByVal FRN As ZendaTec.FRN, ByVal USN As Long, ByVal QID As Guid, ByVal FileLockHeld As Boolean, Optional ByVal RuleNumber As Integer = 0, Optional ByVal ScanReasonFlags As FileTaskRequest.RequestFlags = FileTaskRequest.RequestFlags.None) As FileTaskRequest
+	Friend Function CreateJrnlWorkItem(ByVal Job As JobItem, ByVal IdxRoot As Integer, ByVal Subfolder As String, ByVal FileName As String, ByVal IsFolder As Boolean, ByVal WhenToProcess As Date, ByVal EventTime As Date, ByVal MonReason As MELRADEXEnums.USN_ReasonCodes, ByVal RetryReason As MELRADEXCommon.EventCategory, ByVal FRN As ZendaTec.FRN, ByVal USN As Long, ByVal QID As Guid, ByVal FileLockHeld As Boolean, Optional ByVal RuleNumber As Integer = 0, Optional ByVal ScanReasonFlags As FileTaskRequest.RequestFlags = FileTaskRequest.RequestFlags.None) As FileTaskRequest
 		Dim RoutineId As Integer
 		Dim WorkItem As FileTaskRequest
 		Try
-			RoutineId = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.CreateJrnlWorkItem", -2)
+			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CreateJrnlWorkItem", -2)
 			' A root index of zero or less falls back to the first root.
 			If IdxRoot <= 0 Then
 				IdxRoot = 1
@@ -226,7 +226,7 @@ Partial Friend Class SyncWatch
 						.FRN = FRN
 					End If
 					.Flags = ActionPath.ActionPathFlags.None
-					.OpenFlags = SPIFileRequest.SPI_File_Request_Flags.None
+					.OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.None
 					If Job.Roots(IdxPath).UseChangeJournal Then
 						.Flags = .Flags Or ActionPath.ActionPathFlags.UseChangeJournal
 					End If
@@ -238,10 +238,10 @@ Partial Friend Class SyncWatch
 				End With
 			Next IdxPath
 		Catch ex As Exception
-			SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+			MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
-			SPIMsgManager4.cSPI.SPI_RoutinePop(RoutineId)
+			MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 		Return WorkItem
 	End Function
@@ -258,7 +258,7 @@ Partial Friend Class SyncWatch
 		Dim IdxFound As Integer = -1
 		Dim TestDate As Date = Now
 		Try
-			RoutineId = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.NextIntervalForSizeFilter", -2)
+			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.NextIntervalForSizeFilter", -2)
 			Dim FirstInterval As Integer = -1
 			Do
 				Dim IdxInterval As Integer = FindMonitorInterval(TestDate, IdxNextInterval, NextIntervalDate)
@@ -275,8 +275,8 @@ Partial Friend Class SyncWatch
 						Exit Do
 					End If
 					With m_Intervals(IdxInterval)
-						If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-							SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("TestDate={0}, IdxInterval={1}, FileSize={2:n0}, FilterFileSize={3:n0}, StartTime={4:n0}, EndTime={5:n0}", TestDate, IdxInterval, FileSize, .FilterFileSize, .StartTime, .EndTime), True, True)
+						If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+							MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("TestDate={0}, IdxInterval={1}, FileSize={2:n0}, FilterFileSize={3:n0}, StartTime={4:n0}, EndTime={5:n0}", TestDate, IdxInterval, FileSize, .FilterFileSize, .StartTime, .EndTime), True, True)
 						End If
 						If .FilterFileSize >= 0 Then
 							If FileSize >= .FilterFileSize Then
@@ -294,15 +294,15 @@ Partial Friend Class SyncWatch
 						If NextTestDate < TestDate Then
 							NextTestDate = NextTestDate.AddDays(1)
 						End If
-						If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-							SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Skipping IdxInterval={0} for TestDate={1}. Next TestDate={2}", IdxInterval, TestDate, NextTestDate), True, True)
+						If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+							MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping IdxInterval={0} for TestDate={1}. Next TestDate={2}", IdxInterval, TestDate, NextTestDate), True, True)
 						End If
 						TestDate = NextTestDate
 					End With
 				End If
 			Loop
 		Catch ex As Exception
-			SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+			MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
 			If IdxFound >= 0 Then
@@ -310,7 +310,7 @@ Partial Friend Class SyncWatch
 			Else
 				NextIntervalForSizeFilter = #1/1/1900#
 			End If
-			SPIMsgManager4.cSPI.SPI_RoutinePop(RoutineId)
+			MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 	End Function
 
@@ -364,14 +364,14 @@ Partial Friend Class SyncWatch
 		Dim RoutineId As Integer
 		Dim RowsRead As Integer
 		Try
-			RoutineId = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.ProcessRelationComplete", -2)
+			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ProcessRelationComplete", -2)
 			' LockTables is held for the whole completion and released last in Finally, which
 			' every exit path, including the Continuous return, goes through.
 			cSyncCommon.LockTables.WaitOne()
 			If CurJobItem IsNot Nothing Then
-				SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Completing Job Index={0}, ID={1}, Name={2}", CurJobItem.RelIndex, CurJobItem.Id, CurJobItem.Name), True, True)
+				MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Completing Job Index={0}, ID={1}, Name={2}", CurJobItem.RelIndex, CurJobItem.Id, CurJobItem.Name), True, True)
 			End If
-			cProgress.StartInitTask(SPIMsgManager4.SPI_Msg(4477), False, True)
+			cProgress.StartInitTask(MELRADEXMsgManager4.MELRADEX_Msg(4477), False, True)
 			SyncFiles.ProcessCompletedFileTasks("")
 			SaveHistoryTables(False, False, 0)
 			WriteQueueTableItems()
@@ -383,7 +383,7 @@ Partial Friend Class SyncWatch
 				m_TimeForNextJrnlWork = #1/1/1900#
 				m_FlushingChangeJournal = False
 			Catch ex As Exception
-				SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+				MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
 				Throw
 			Finally
 				WriteQueueCollectionLock.ReleaseMutex()
@@ -398,7 +398,7 @@ Partial Friend Class SyncWatch
 			' complete. There is no timeout.
 			Do Until cQueueMgr.AllTaskRequestsComplete()
 				SyncFiles.ProcessCompletedFileTasks("")
-				SPIMsgManager4.cSPI.SPI_Sleep(500, False)
+				MELRADEXMsgManager4.cMELRADEX.MELRADEX_Sleep(500, False)
 			Loop
 			SaveHistoryTables(True, True, 0)
 			' Rows for this relation with QRunTime #1/1/2100# are removed only after an uncanceled
@@ -433,12 +433,12 @@ Partial Friend Class SyncWatch
 						' Only retries due within the next day whose root index lies inside the
 						' job's roots are reported.
 						If .QRunTime < ReportDate AndAlso .RootIdx > 0 AndAlso .RootIdx <= CurJobItem.Roots.Count Then
-							Select Case CType(.EventType, SPICommon.EventCategory)
-								Case SPICommon.EventCategory.RescanRequest
+							Select Case CType(.EventType, MELRADEXCommon.EventCategory)
+								Case MELRADEXCommon.EventCategory.RescanRequest
 									Continue For
-								Case SPICommon.EventCategory.RescanFolder
+								Case MELRADEXCommon.EventCategory.RescanFolder
 									Continue For
-								Case SPICommon.EventCategory.RescanRoot
+								Case MELRADEXCommon.EventCategory.RescanRoot
 									Continue For
 							End Select
 							' The subpath is stored across four columns and joined here.
@@ -447,17 +447,17 @@ Partial Friend Class SyncWatch
 								Continue For
 							End If
 							Dim RetryDesc As String = cProgress.DescribeRetry(QRow)
-							Dim Severity As SPICommon.EventSeverity = SPICommon.EventSeverity.Error
-							Dim Category As SPICommon.EventCategory = CType(.EventType, SPICommon.EventCategory)
+							Dim Severity As MELRADEXCommon.EventSeverity = MELRADEXCommon.EventSeverity.Error
+							Dim Category As MELRADEXCommon.EventCategory = CType(.EventType, MELRADEXCommon.EventCategory)
 							Select Case Category
-								Case SPICommon.EventCategory.FileSkipped, SPICommon.EventCategory.FileExcluded, SPICommon.EventCategory.FileFiltered
-									Severity = SPICommon.EventSeverity.Information
-								Case SPICommon.EventCategory.FileLocked, SPICommon.EventCategory.FileInUse
-									Severity = SPICommon.EventSeverity.Detail
+								Case MELRADEXCommon.EventCategory.FileSkipped, MELRADEXCommon.EventCategory.FileExcluded, MELRADEXCommon.EventCategory.FileFiltered
+									Severity = MELRADEXCommon.EventSeverity.Information
+								Case MELRADEXCommon.EventCategory.FileLocked, MELRADEXCommon.EventCategory.FileInUse
+									Severity = MELRADEXCommon.EventSeverity.Detail
 							End Select
 							Dim Root As RootPathItem = CurJobItem.Roots(.RootIdx)
-							SPIMsgManager4.cSPI.SPI_ErrClear()
-							cSyncCommon.LogEvent(Severity, Category, RetryDesc & SPIMsgManager4.SPI_Msg(6176), #1/1/1900#, Root.Path & SubPath, False, Root.ComServiceName, False, 0, 0, Root.RelItem.Id, False, True, -1, Root.PathNum, 0, Root(False) & SubPath, MFTEnums.AlertFilter_FilterTypes.None)
+							MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
+							cSyncCommon.LogEvent(Severity, Category, RetryDesc & MELRADEXMsgManager4.MELRADEX_Msg(6176), #1/1/1900#, Root.Path & SubPath, False, Root.ComServiceName, False, 0, 0, Root.RelItem.Id, False, True, -1, Root.PathNum, 0, Root(False) & SubPath, MFTEnums.AlertFilter_FilterTypes.None)
 						End If
 					End With
 				Next
@@ -471,7 +471,7 @@ Partial Friend Class SyncWatch
 			End If
 			If SyncObjType <> SyncObjectTypes.SyncMonitor Then
 				If CurJobItem.Rules IsNot Nothing AndAlso CurJobItem.MigrateRuleIdx > 0 AndAlso Not MigratePro.DeleteShares(CurJobItem.Roots(CurJobItem.Rules(CurJobItem.MigrateRuleIdx).iSourceRoot).Server, CurJobItem.Roots(CurJobItem.Rules(CurJobItem.MigrateRuleIdx).iSourceRoot).ComService, CurJobItem.Roots(CurJobItem.Rules(CurJobItem.MigrateRuleIdx).iSourceRoot).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None)) Then
-					Throw New Exception(String.Format(SPIMsgManager4.SPI_Msg(4373), CurJobItem.Roots(CurJobItem.Rules(CurJobItem.MigrateRuleIdx).iSourceRoot).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None)))
+					Throw New Exception(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4373), CurJobItem.Roots(CurJobItem.Rules(CurJobItem.MigrateRuleIdx).iSourceRoot).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None)))
 				End If
 				JobSet.CloseRelation(CurJobItem.RelIndex)
 			End If
@@ -484,13 +484,13 @@ Partial Friend Class SyncWatch
 				cSyncWatch.CancelJob(SyncCommon.SyncStsTypes.CancelAll)
 			End If
 		Catch ex As Exception
-			SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+			MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
 			' Queue items are written again even when completion fails, before the table lock is
 			' released.
 			WriteQueueTableItems()
-			SPIMsgManager4.cSPI.SPI_RoutinePop(RoutineId)
+			MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 			cSyncCommon.LockTables.ReleaseMutex()
 		End Try
 	End Sub
@@ -499,7 +499,7 @@ Partial Friend Class SyncWatch
 		Dim RoutineId As Integer
 		Static LastCanceledId As Integer = -1
 		Try
-			RoutineId = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.CancelJob " & CancelType.ToString(), -2)
+			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CancelJob " & CancelType.ToString(), -2)
 			' LastCanceledId 0 records that a CancelJob or stronger cancel was already handled, so
 			' repeats return here.
 			If cSyncCommon.SyncStatus >= SyncCommon.SyncStsTypes.CancelJob AndAlso LastCanceledId = 0 Then
@@ -510,7 +510,7 @@ Partial Friend Class SyncWatch
 			' Off the main thread only the status changes. Logging, the queue cancel and the
 			' history save run later on the main thread.
 			If MainThreadId <> Thread.CurrentThread.ManagedThreadId Then
-				SPIMsgManager4.cSPI.cSPILog.InsertMsg("Cancel delayed until it can be processed by the Main Thread.", True, True)
+				MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Cancel delayed until it can be processed by the Main Thread.", True, True)
 				Return
 			End If
 			' A weaker cancel stores the job Id below, so a later CancelJob for that same job does
@@ -524,15 +524,15 @@ Partial Friend Class SyncWatch
 			If Len(CanceledFrom) = 0 Then
 				CanceledFrom = MachineName.LocalMachine.ComputerName
 			End If
-			Dim Severity As SPICommon.EventSeverity = SPICommon.EventSeverity.Warning
+			Dim Severity As MELRADEXCommon.EventSeverity = MELRADEXCommon.EventSeverity.Warning
 			If SyncObjType <> SyncObjectTypes.SyncMonitor AndAlso JobSet.RelationAborted Then
-				Severity = SPICommon.EventSeverity.Error
+				Severity = MELRADEXCommon.EventSeverity.Error
 			End If
-			SPIMsgManager4.cSPI.SPI_ErrClear()
+			MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
 			If cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.CancelAll Then
-				cSyncCommon.LogEvent(Severity, SPICommon.EventCategory.SyncCanceled, String.Format(SPIMsgManager4.SPI_Msg(5674), SyncObjTypeName, CanceledBy, CanceledFrom), #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.None)
+				cSyncCommon.LogEvent(Severity, MELRADEXCommon.EventCategory.SyncCanceled, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(5674), SyncObjTypeName, CanceledBy, CanceledFrom), #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.None)
 			ElseIf CurJobItem IsNot Nothing Then
-				cSyncCommon.LogEvent(Severity, SPICommon.EventCategory.JobCanceled, String.Format(SPIMsgManager4.SPI_Msg(4819), CurJobItem.Name, CanceledBy, CanceledFrom), #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.None)
+				cSyncCommon.LogEvent(Severity, MELRADEXCommon.EventCategory.JobCanceled, String.Format(MELRADEXMsgManager4.MELRADEX_Msg(4819), CurJobItem.Name, CanceledBy, CanceledFrom), #1/1/1900#, "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", MFTEnums.AlertFilter_FilterTypes.None)
 			End If
 			If cQueueMgr IsNot Nothing Then
 				cQueueMgr.CancelJob(cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.CancelJob, True)
@@ -545,10 +545,10 @@ Partial Friend Class SyncWatch
 				LastCanceledId = CurJobItem.Id
 			End If
 		Catch ex As Exception
-			SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+			MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
-			SPIMsgManager4.cSPI.SPI_RoutinePop(RoutineId)
+			MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 	End Sub
 End Class

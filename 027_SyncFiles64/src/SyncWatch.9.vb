@@ -1,23 +1,23 @@
 Imports System.ServiceProcess
 Imports System.Threading
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MFTEnums
 Imports SyncDBLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncQMgrLib
 Imports SyncCommonLib.SyncCommon
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports DorleTra
 Imports ZendaTec
 Imports SyncObjSecurityLib
-Imports DorleTra.SPIException
-Imports DorleTra.SPIException.SPIExceptionTypes
+Imports DorleTra.MELRADEXException
+Imports DorleTra.MELRADEXException.MELRADEXExceptionTypes
 Imports SyncUtilLib
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 Imports ZendaTec.ActionPath
 Imports ZendaTec.FileTaskRequest
 Imports ZendaTec.ResponseActionHeader
 Imports ZendaTec.ResponseToRequest
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 
 Partial Friend Class SyncWatch
     Implements IDisposable
@@ -73,7 +73,7 @@ Partial Friend Class SyncWatch
         Try
             'Several actions on Active situations can cause to be retained as files being processed. 
             ' When they finish, we need to be sure they are released.
-            StkKey = cSPI.SPI_RoutinePush(ThisRoutine, -2)
+            StkKey = cMELRADEX.MELRADEX_RoutinePush(ThisRoutine, -2)
             ' The lock is keyed by relation id plus subfolder and file name. It is released before
             ' RetryQueuedLocks so that entries waiting on the same path can take it.
             If g_LockingController IsNot Nothing Then g_LockingController.LockRelease(JobSet(ftRequest.IdxRel, False).Id, ftRequest.Subfolder & ftRequest.PrimaryFileName, False)
@@ -82,15 +82,15 @@ Partial Friend Class SyncWatch
         Catch ex As Exception
             ' Failures are logged against the relation and file path and not rethrown, so the
             ' caller carries on.
-            Dim SPIEx As New SPIException(cSPI, ex, 0, "", EventSeverity.Error, EventCategory.Processing_File_Locks, "")
-            SPIEx.AddMessage(String.Format(SPI_Msg(cSPIMsgMgr.MsgIds.COMServerHadException) & SPI_Msg(cSPIMsgMgr.MsgIds.RequestRetryAttempt), ftRequest.Subfolder & ftRequest.PrimaryFileName))
-            SPIEx.EventSeverity = EventSeverity.Error
+            Dim MELRADEXEx As New MELRADEXException(cMELRADEX, ex, 0, "", EventSeverity.Error, EventCategory.Processing_File_Locks, "")
+            MELRADEXEx.AddMessage(String.Format(MELRADEX_Msg(cMELRADEXMsgMgr.MsgIds.COMServerHadException) & MELRADEX_Msg(cMELRADEXMsgMgr.MsgIds.RequestRetryAttempt), ftRequest.Subfolder & ftRequest.PrimaryFileName))
+            MELRADEXEx.EventSeverity = EventSeverity.Error
 
-            cSyncCommon.LogEvent(SPIEx, AgentDisplayName(ftRequest.ComServerName, ftRequest.ComServiceAccessName), ftRequest.Subfolder & ftRequest.PrimaryFileName, False, 0L, 0R, JobSet(ftRequest.IdxRel, False).Id, -1, -1, 0, ftRequest.Subfolder & ftRequest.PrimaryFileName, AlertFilter_FilterTypes.Path) 'Log the audit
+            cSyncCommon.LogEvent(MELRADEXEx, AgentDisplayName(ftRequest.ComServerName, ftRequest.ComServiceAccessName), ftRequest.Subfolder & ftRequest.PrimaryFileName, False, 0L, 0R, JobSet(ftRequest.IdxRel, False).Id, -1, -1, 0, ftRequest.Subfolder & ftRequest.PrimaryFileName, AlertFilter_FilterTypes.Path) 'Log the audit
         Finally
             ' Pop in Finally keeps the routine stack balanced on every exit, including the early
             ' Return and exceptions.
-            cSPI.SPI_RoutinePop(StkKey)
+            cMELRADEX.MELRADEX_RoutinePop(StkKey)
         End Try
     End Sub
 
@@ -103,7 +103,7 @@ Partial Friend Class SyncWatch
         Const ThisRoutine As String = "SyncWatch.StartMonitoringRelation"
         Dim StkKey As Integer
         Try
-            StkKey = cSPI.SPI_RoutinePush(ThisRoutine, -2)
+            StkKey = cMELRADEX.MELRADEX_RoutinePush(ThisRoutine, -2)
             With JobSet(RelationIndex, False)
                 ' Returning here still runs the Finally, so the stack pop is not skipped.
                 If Not .UseChangeJournal Then Return 'Ignore the relation if not monitored using the change journals
@@ -190,7 +190,7 @@ Partial Friend Class SyncWatch
                             MonRule.FileMasks = Filters.ToArray
                             For DirRow As Integer = 1 To .FileMasks.SubDirCount
                                 Dim Subfldr As New MonitorRule.TSubfolder
-                                Subfldr.SubfolderMask = cSPI.SPI_RemoveLikeCharacters(.FileMasks.DirMask(DirRow).DirPath.ToUpperInvariant)
+                                Subfldr.SubfolderMask = cMELRADEX.MELRADEX_RemoveLikeCharacters(.FileMasks.DirMask(DirRow).DirPath.ToUpperInvariant)
                                 Subfldr.Exclude = .FileMasks.DirMask(DirRow).Exclude
                                 Dirs.Add(Subfldr)
                             Next
@@ -205,16 +205,16 @@ Partial Friend Class SyncWatch
                         Dim RespToMonReq As ResponseToRequest = JrnlMonRequest(JobSet(RelationIndex, False).Roots(Row).ComService, TrgMonPath)
                         ' An error carried in the response becomes an SPIException so the catch
                         ' below logs it and invalidates the root.
-                        If RespToMonReq.ExData IsNot Nothing Then Throw RespToMonReq.ExData.CreateSPIException(cSPI)
-                    Catch SPIEx As SPIException
-                        SPIEx.AddMessage(SPI_Msg(cSPIMsgMgr.MsgIds.MonitorDirStart))
-                        cSyncCommon.LogEvent(SPIEx, .Roots(Row).ComServiceName, "", False, 0L, 0R, .Id, -1, .Roots(Row).PathNum, 0, .Roots(Row)(False), AlertFilter_FilterTypes.Path)   'Log the audit
+                        If RespToMonReq.ExData IsNot Nothing Then Throw RespToMonReq.ExData.CreateMELRADEXException(cMELRADEX)
+                    Catch MELRADEXEx As MELRADEXException
+                        MELRADEXEx.AddMessage(MELRADEX_Msg(cMELRADEXMsgMgr.MsgIds.MonitorDirStart))
+                        cSyncCommon.LogEvent(MELRADEXEx, .Roots(Row).ComServiceName, "", False, 0L, 0R, .Id, -1, .Roots(Row).PathNum, 0, .Roots(Row)(False), AlertFilter_FilterTypes.Path)   'Log the audit
                         ' A failed start invalidates only this root; the loop goes on to the next
                         ' one.
                         .InvalidatePath(Row, True)
                     Catch ex As Exception
-                        SPI_AssertErrAttach(ex, "", "")
-                        cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Monitoring_Change_Journals, SPI_Msg(cSPIMsgMgr.MsgIds.MonitorDirStart), #1/1/1900#, "", False, .Roots(Row).ComServiceName, False, 0L, 0R, .Id, False, True, -1, .Roots(Row).PathNum, 0, .Roots(Row)(False), AlertFilter_FilterTypes.Path)
+                        MELRADEX_AssertErrAttach(ex, "", "")
+                        cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Monitoring_Change_Journals, MELRADEX_Msg(cMELRADEXMsgMgr.MsgIds.MonitorDirStart), #1/1/1900#, "", False, .Roots(Row).ComServiceName, False, 0L, 0R, .Id, False, True, -1, .Roots(Row).PathNum, 0, .Roots(Row)(False), AlertFilter_FilterTypes.Path)
                         .InvalidatePath(Row, True)
                     End Try
                     'If we can set monitored roots as data changes occur then we need to pass that information to the lock controller.
@@ -232,14 +232,14 @@ Partial Friend Class SyncWatch
             ' not rethrown.
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPI_RoutinePop(StkKey)
+            cMELRADEX.MELRADEX_RoutinePop(StkKey)
         End Try
     End Sub
 
     Private Sub SaveQueuedJrnlItems()
         Dim StkKey As Integer
         Try
-            StkKey = cSPI.SPI_RoutinePush("SyncWatch.SaveQueuedJrnlItems", -2)
+            StkKey = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.SaveQueuedJrnlItems", -2)
             'Look at each item waiting for scans to set values so that they can be processed
             Dim NextTime As DateTime
             Dim NextTask As FileTaskRequest
@@ -260,13 +260,13 @@ Partial Friend Class SyncWatch
                                     Case ActionRequests.Create, ActionRequests.ChgFile, ActionRequests.Move
                                         EvtCode = EventSeverity.Audit 'Log that the scan bumped this request to processing.
                                 End Select
-                                Dim Msg As String = String.Format(SPI_Msg(cSPIMsgMgr.MsgIds.JrnlMonChgScanPermitted), NextTask.FileAction)
+                                Dim Msg As String = String.Format(MELRADEX_Msg(cMELRADEXMsgMgr.MsgIds.JrnlMonChgScanPermitted), NextTask.FileAction)
 
                                 'There could have been an exception for this file/path.
-                                If .ResultEx IsNot Nothing Then Msg &= SPIException.SPI_ExceptionMessage(.ResultEx)
+                                If .ResultEx IsNot Nothing Then Msg &= MELRADEXException.MELRADEX_ExceptionMessage(.ResultEx)
                                 ' The error state is cleared once its text has been captured in
                                 ' Msg.
-                                cSPI.SPI_ErrClear()
+                                cMELRADEX.MELRADEX_ErrClear()
                                 'Log the audit
                                 cSyncCommon.LogEvent(EvtCode, EventCategory.Processing_Change_Journals, Msg, #1/1/1900#, NextTask.FullPath(.IdxPath, False), False, AgentDisplayName(.ComServerName, .ComServiceAccessName), False, 0L, 0R, JobSet(NextTask.IdxRel, False).Id, False, True, -1, JobSet(NextTask.IdxRel, False).Roots(.IdxPath).PathNum, 0, "[" & .ComServerName & "]" & NextTask.FullPath(.IdxPath, False), AlertFilter_FilterTypes.None)
                             End If
@@ -283,10 +283,10 @@ Partial Friend Class SyncWatch
 
         Catch ex As Exception
             ' Rethrown, so WriteQueueTableItems is skipped and the caller sees the failure.
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(StkKey)
+            cMELRADEX.MELRADEX_RoutinePop(StkKey)
         End Try
     End Sub
 

@@ -22,7 +22,7 @@ Partial Friend Class SyncWatch
     Private m_SyncDBFolder As String
     Private m_SyncDBDirAndFile As String
     Public PropChangeToken As Integer
-    Private m_Timers(SyncWatch.EnumTimerAlarms.AlarmPropChangeNotifyMax) As SPITimer
+    Private m_Timers(SyncWatch.EnumTimerAlarms.AlarmPropChangeNotifyMax) As MELRADEXTimer
     Private m_AlarmTimes(SyncWatch.EnumTimerAlarms.AlarmPropChangeNotifyMax) As Date
     Private m_RelationIdList As String
     Public ActiveInterval As Integer
@@ -55,7 +55,7 @@ Partial Friend Class SyncWatch
         Set(ByVal value As Date)
             If value <> Me._TimeForNextJrnlWork Then
                 Me._TimeForNextJrnlWork = value
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("TimeForNextJrnlWork.ToLocalTime={0}", Me._TimeForNextJrnlWork.ToLocalTime))
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("TimeForNextJrnlWork.ToLocalTime={0}", Me._TimeForNextJrnlWork.ToLocalTime))
             End If
         End Set
     End Property
@@ -64,7 +64,7 @@ Partial Friend Class SyncWatch
     ''' Signals that work is ready to be processed
     ''' </summary>
     Friend Sub SignalWorkIsReady()
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Signal WorkIsReadyEvent")
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Signal WorkIsReadyEvent")
         m_WorkIsReadyEvent.Set()
     End Sub
 
@@ -81,7 +81,7 @@ Partial Friend Class SyncWatch
         Set(ByVal value As Date)
             If Me._DBQueueLowDate <> value Then
                 Me._DBQueueLowDate = value
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("DBQueueLowDate: " & Me._DBQueueLowDate)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("DBQueueLowDate: " & Me._DBQueueLowDate)
                 NewJournalItemAdded(Me._DBQueueLowDate)
             End If
         End Set
@@ -121,9 +121,9 @@ Partial Friend Class SyncWatch
     ''' </summary>
     Friend Sub AddAlarm(ByVal DateTime As Date, ByVal ItemData As SyncWatch.EnumTimerAlarms)
         Const RoutineName As String = "AddAlarm"
-        Dim SPIHandle As Integer
+        Dim MELRADEXHandle As Integer
         Try
-            SPIHandle = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+            MELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
 
             ' An already running alarm is kept unless the new time is earlier, so each slot always
             ' holds the earliest requested time.
@@ -149,10 +149,10 @@ Partial Friend Class SyncWatch
             m_Timers(ItemData).StartTimer(0)
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(SPIHandle)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXHandle)
         End Try
     End Sub
 
@@ -181,9 +181,9 @@ Partial Friend Class SyncWatch
     ''' </summary>
     Public Sub StopMonitoringRelation(ByVal RelationIndex As Integer)
         Const RoutineName As String = "StopMonitoringRelation"
-        Dim SPIHandle As Integer
+        Dim MELRADEXHandle As Integer
         Try
-            SPIHandle = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+            MELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
 
             ' Relations that do not use the change journal have no monitor to stop.
             If JobSet(RelationIndex, False) Is Nothing OrElse Not JobSet(RelationIndex, False).UseChangeJournal Then
@@ -203,7 +203,7 @@ Partial Friend Class SyncWatch
                     ' When bit 2 of CancelFlags is set, no end request goes out, but MonitorDir is
                     ' still cleared.
                     If (CInt(CancelFlags) And 2) <> 0 Then
-                        cSPI.cSPILog.InsertMsg("Preserving Locks - No EndRelation will be sent. ")
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Preserving Locks - No EndRelation will be sent. ")
                     Else
                         Dim Request As New RequestMonitor
                         Request.Flags = CType(0, RequestMonitor.RequestFlags)
@@ -223,10 +223,10 @@ Partial Friend Class SyncWatch
                         Try
                             Dim Response As ResponseToRequest = JrnlMonRequest(JobSet(RelationIndex, False).Roots.Item(RootIndex).ComService, Request)
                             If Response.ExData IsNot Nothing Then
-                                Throw Response.ExData.CreateSPIException(cSPI)
+                                Throw Response.ExData.CreateMELRADEXException(cMELRADEX)
                             End If
                         Catch exRequest As Exception
-                            cSPI.SPI_ErrAttach(0, SPI_Msg(4475), True, False, -1, False, CType(0, SPICommon.EventSeverity), CType(0, SPICommon.EventCategory), exRequest, "")
+                            cMELRADEX.MELRADEX_ErrAttach(0, MELRADEX_Msg(4475), True, False, -1, False, CType(0, MELRADEXCommon.EventSeverity), CType(0, MELRADEXCommon.EventCategory), exRequest, "")
                         End Try
                     End If
                 End If
@@ -234,9 +234,9 @@ Partial Friend Class SyncWatch
 
         Catch ex As Exception
             ' Errors here are logged but not rethrown.
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
         Finally
-            cSPI.SPI_RoutinePop(SPIHandle)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXHandle)
         End Try
     End Sub
 #End Region
@@ -247,9 +247,9 @@ Partial Friend Class SyncWatch
     ''' </summary>
     Public Sub New()
         Const RoutineName As String = "New"
-        Dim SPIHandle As Integer
+        Dim MELRADEXHandle As Integer
         Try
-            SPIHandle = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+            MELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
 
             'Start an array of wait events
             ReDim m_EventWaits(2)
@@ -265,16 +265,16 @@ Partial Friend Class SyncWatch
 
             'Create the timers
             For indx As Integer = 1 To UBound(m_Timers)
-                m_Timers(indx) = New SPITimer(0, SPITimer.TimerTypes.SyncWatchAlarm)
+                m_Timers(indx) = New MELRADEXTimer(0, MELRADEXTimer.TimerTypes.SyncWatchAlarm)
                 m_Timers(indx).EventType = Progress.EnumTimers.SyncWatch
                 m_Timers(indx).AlarmType = CType(indx, EnumTimerAlarms)
             Next
 
             'Find the cache DB location
             If cAdoNet.IsJet AndAlso IO.File.Exists(cAdoNet.DatabasePath) Then
-                Dim DBInfo As New SPIPathInfo(cAdoNet.DatabasePath, False, False, 0, False, 0, "")
+                Dim DBInfo As New MELRADEXPathInfo(cAdoNet.DatabasePath, False, False, 0, False, 0, "")
                 Me.m_SyncDBDirAndFile = DBInfo.LocalPath.ToUpperInvariant
-                Me.m_SyncDBFolder = cSPI.SPI_GetDirFromPath(m_SyncDBDirAndFile)
+                Me.m_SyncDBFolder = cMELRADEX.MELRADEX_GetDirFromPath(m_SyncDBDirAndFile)
             End If
 
         Catch ex As Exception
@@ -282,7 +282,7 @@ Partial Friend Class SyncWatch
             AssertDebugNotify(ex)
             cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.NotInitial_Error
         Finally
-            cSPI.SPI_RoutinePop(SPIHandle)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXHandle)
         End Try
     End Sub
 
@@ -297,10 +297,10 @@ Partial Friend Class SyncWatch
     ''' </summary>
     Private Sub PrepareMonitor()
         Const RoutineName As String = "PrepareMonitor"
-        Dim SPIHandle As Integer
+        Dim MELRADEXHandle As Integer
 
         Try
-            SPIHandle = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName)
+            MELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName)
             ' LockTables is held for the whole routine. The Finally releases it even on the early
             ' Exit Sub below.
             cSyncCommon.LockTables.WaitOne()
@@ -389,10 +389,10 @@ Partial Friend Class SyncWatch
             InitializeMonitorIntervals()
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(SPIHandle)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXHandle)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -405,12 +405,12 @@ Partial Friend Class SyncWatch
     ''' <summary>
     ''' Fired when any of the alarms fires
     ''' </summary>
-    Public Sub SPIAlarm_Alarm(ByVal Timer As SPITimer, ByVal AlarmId As EnumTimerAlarms)
+    Public Sub MELRADEXAlarm_Alarm(ByVal Timer As MELRADEXTimer, ByVal AlarmId As EnumTimerAlarms)
         Const RoutineName As String = "SPIAlarm_Alarm"
 
-        Dim SPIHandle As Integer
+        Dim MELRADEXHandle As Integer
         Try
-            SPIHandle = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName & " AlarmId=" & AlarmId.ToString)
+            MELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName & " AlarmId=" & AlarmId.ToString)
 
             'Examine the individual alarm now
             Select Case AlarmId
@@ -423,9 +423,9 @@ Partial Friend Class SyncWatch
                     SignalWorkIsReady()
             End Select
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
         Finally
-            cSPI.SPI_RoutinePop(SPIHandle)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXHandle)
         End Try
     End Sub
 

@@ -1,15 +1,15 @@
 Imports System.Threading
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncCommonLib.SyncCommon
-Imports DorleTra.SPICommon
-Imports SPIEnumLib.MFTEnums
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXEnumLib.MFTEnums
 Imports DorleTra
 Imports SyncDBLib
 Imports ZendaTec
 Imports SyncObjSecurityLib
-Imports DorleTra.SPIException
-Imports DorleTra.SPIException.SPIExceptionTypes
-Imports SPIWPFLib
+Imports DorleTra.MELRADEXException
+Imports DorleTra.MELRADEXException.MELRADEXExceptionTypes
+Imports MELRADEXWPFLib
 Imports SyncUtilLib
 
 #Region "SPITimer Class"
@@ -18,7 +18,7 @@ Imports SyncUtilLib
 ''' Wrapper class for timers used for progress notifications and for the SyncWatch class
 ''' </summary>
 ''' <remarks>The entire class MUST remain within this file</remarks>
-Friend Class SPITimer
+Friend Class MELRADEXTimer
     Implements IDisposable
 
     Private Const ModuleName As String = "SPITimer"
@@ -57,7 +57,7 @@ Friend Class SPITimer
     Public Sub New(Optional Interval As Double = 0, Optional TimerType As TimerTypes = TimerTypes.SyncWatchAlarm)
         Dim StkKey As Integer
         Try
-            StkKey = cSPI.SPI_RoutinePush(String.Format("{0}.New Interval={1}, TimerType={2}", ModuleName, Interval, TimerType.ToString), -2)
+            StkKey = cMELRADEX.MELRADEX_RoutinePush(String.Format("{0}.New Interval={1}, TimerType={2}", ModuleName, Interval, TimerType.ToString), -2)
             m_Timer.Enabled = False 'When created make sure the timer does not run
             ' One-shot: each handler decides whether the timer runs again.
             m_Timer.AutoReset = False 'Wants to be triggered just once
@@ -77,7 +77,7 @@ Friend Class SPITimer
                 m_Timer.AutoReset = False
             End If
         Finally
-            cSPI.SPI_RoutinePop(StkKey)
+            cMELRADEX.MELRADEX_RoutinePop(StkKey)
         End Try
     End Sub
 
@@ -88,7 +88,7 @@ Friend Class SPITimer
         Set(value As SyncWatch.EnumTimerAlarms)
             m_Timer.AutoReset = False
             m_AlarmType = value
-            cSPI.cSPILog.InsertMsg("SPITimer AlarmType set to " & value.ToString, True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("SPITimer AlarmType set to " & value.ToString, True, True)
         End Set
     End Property
 
@@ -98,7 +98,7 @@ Friend Class SPITimer
         End Get
         Set(value As Progress.EnumTimers)
             m_EventType = value
-            cSPI.cSPILog.InsertMsg("SPITimer EventType set to " & value.ToString, True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("SPITimer EventType set to " & value.ToString, True, True)
         End Set
     End Property
 
@@ -115,7 +115,7 @@ Friend Class SPITimer
                 m_Timer.AutoReset = True
                 m_Timer.Interval = value
                 m_Timer.AutoReset = False
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ModuleName & String.Format(" EventType={0}, AlarmType={1}, Interval set to {2}", m_EventType.ToString, m_AlarmType.ToString, value), True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & String.Format(" EventType={0}, AlarmType={1}, Interval set to {2}", m_EventType.ToString, m_AlarmType.ToString, value), True, True)
             End If
         End Set
     End Property
@@ -137,7 +137,7 @@ Friend Class SPITimer
         ' Stopping first makes a restart count the full interval from now.
         If Not m_Timer Is Nothing AndAlso m_Timer.Enabled Then m_Timer.Stop() 'Shut off the existing timer because we're about to start up its value again
         ' During shutdown, or without cProgress, the timer stays stopped.
-        If cSPI.SPI_TerminateProgram OrElse cProgress Is Nothing Then Return
+        If cMELRADEX.MELRADEX_TerminateProgram OrElse cProgress Is Nothing Then Return
         If Interval > 0 Then
             ' Bounded to 15 ms through 22,896,000,000 ms (265 days).
             If Interval < 15 Then Interval = 15 'cannot go lower than 15 milliseconds
@@ -150,14 +150,14 @@ Friend Class SPITimer
             Interval = m_Timer.Interval
         End If
         m_Timer.Start()
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ModuleName & String.Format("Timer Started for EventType={0}, AlarmType={1}" & vbCrLf & "Interval={2:n0}, ExpireTime.ToLocalTime={3:HH:mm:ss.fff}", m_EventType.ToString, m_AlarmType.ToString, Interval, Now.AddMilliseconds(Interval)), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & String.Format("Timer Started for EventType={0}, AlarmType={1}" & vbCrLf & "Interval={2:n0}, ExpireTime.ToLocalTime={3:HH:mm:ss.fff}", m_EventType.ToString, m_AlarmType.ToString, Interval, Now.AddMilliseconds(Interval)), True, True)
     End Sub
 
     Public Sub StopTimer()
         If Not m_Timer Is Nothing AndAlso m_Timer.Enabled Then
             If Not m_Timer Is Nothing Then m_Timer.Stop()
             m_CancelTimer = True
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ModuleName & String.Format(" Timer Stopped for EventType={0}, AlarmType={1}", m_EventType.ToString, m_AlarmType.ToString), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & String.Format(" Timer Stopped for EventType={0}, AlarmType={1}", m_EventType.ToString, m_AlarmType.ToString), True, True)
         End If
     End Sub
 
@@ -170,14 +170,14 @@ Friend Class SPITimer
     Private Sub AlarmFired(sender As Object, e As Timers.ElapsedEventArgs)
         ' Cleared on entry, so only a cancel made during this run counts.
         m_CancelTimer = False
-        If m_Timer Is Nothing OrElse cSPI.SPI_TerminateProgram OrElse cProgress Is Nothing Then Return
+        If m_Timer Is Nothing OrElse cMELRADEX.MELRADEX_TerminateProgram OrElse cProgress Is Nothing Then Return
         m_Timer.Enabled = False 'Don't allow it to run again while we are processing it.
         ' A thread's Name can only be set once, so only unnamed pool threads are named.
         If Thread.CurrentThread.Name Is Nothing Then Thread.CurrentThread.Name = m_AlarmType.ToString()
         'SPIAlarm_Alarm will reset the alarm when appropriate
-        If cSyncWatch IsNot Nothing Then cSyncWatch.SPIAlarm_Alarm(Me, m_AlarmType)
-        cSPI.cSPILog.FlushBufferedLines()
-        cSPI.ThreadRelease()
+        If cSyncWatch IsNot Nothing Then cSyncWatch.MELRADEXAlarm_Alarm(Me, m_AlarmType)
+        cMELRADEX.cMELRADEXLog.FlushBufferedLines()
+        cMELRADEX.ThreadRelease()
     End Sub
 
     ''' <summary>
@@ -188,7 +188,7 @@ Friend Class SPITimer
     ''' <remarks>AutoRESET is set to false, so the timer is turned off when it expires and needs to be re-enabled as long as a time is returned</remarks>
     Private Sub TimerFired(sender As Object, e As Timers.ElapsedEventArgs)
         m_CancelTimer = False
-        If m_Timer Is Nothing OrElse cSPI.SPI_TerminateProgram OrElse cProgress Is Nothing Then Return
+        If m_Timer Is Nothing OrElse cMELRADEX.MELRADEX_TerminateProgram OrElse cProgress Is Nothing Then Return
         If m_Timer.Enabled Then m_Timer.Stop()
         If cProgress IsNot Nothing Then
             If Thread.CurrentThread.Name Is Nothing Then Thread.CurrentThread.Name = "SPITimer for Progress"
@@ -196,10 +196,10 @@ Friend Class SPITimer
             ' begun.
             cProgress.StatusTimer_Elapsed(Me)
             'Start the Timer again if it has been requested to happen
-            If Not m_CancelTimer AndAlso Not cSPI.SPI_TerminateProgram AndAlso Not cProgress Is Nothing Then m_Timer.Start()
+            If Not m_CancelTimer AndAlso Not cMELRADEX.MELRADEX_TerminateProgram AndAlso Not cProgress Is Nothing Then m_Timer.Start()
         End If
-        cSPI.cSPILog.FlushBufferedLines()
-        cSPI.ThreadRelease()
+        cMELRADEX.cMELRADEXLog.FlushBufferedLines()
+        cMELRADEX.ThreadRelease()
     End Sub
 
 #End Region
@@ -209,7 +209,7 @@ Friend Class SPITimer
             If disposing Then
                 Dim StkKey As Integer
                 Try
-                    StkKey = cSPI.SPI_RoutinePush("SPITimer.Dispose", -2)
+                    StkKey = cMELRADEX.MELRADEX_RoutinePush("SPITimer.Dispose", -2)
                     If Not m_Timer Is Nothing Then
                         m_Timer.Stop()
                         ' Detaches the handler that the constructor attached for this timer
@@ -225,9 +225,9 @@ Friend Class SPITimer
                         m_Timer = Nothing
                     End If
                 Catch ex As Exception
-                    SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                    MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                 Finally
-                    cSPI.SPI_RoutinePop(StkKey)
+                    cMELRADEX.MELRADEX_RoutinePop(StkKey)
                 End Try
             End If
         End If

@@ -1,14 +1,14 @@
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports DorleTra
 Imports ZendaTec
 Imports SyncCommonLib
-Imports SPIEnumLib.MFTEnums
-Imports SPIDBLib4.DBEnums
-Imports SPIDBLib4
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXDBLib4.DBEnums
+Imports MELRADEXDBLib4
 Imports SyncQMgrLib
 Imports SyncDBLib
-Imports SPIEnumLib.USNFileEnums
+Imports MELRADEXEnumLib.USNFileEnums
 Imports System.Text
 Imports System.Data.SqlClient
 
@@ -25,13 +25,13 @@ Partial Friend Class SyncWatch
 
         Dim RB As Integer
         Try
-            RB = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.ProcessIdle", -2)
+            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ProcessIdle", -2)
 
             ProcessCompletedFileTasks("")
 
             Dim limJournalRoots, iRoot As Integer
 
-            If Globals.SyncObjType <> SPIEnums.SyncObjectTypes.FileCopy Then
+            If Globals.SyncObjType <> MELRADEXEnums.SyncObjectTypes.FileCopy Then
                 ' Now that no paths have USNs on the SystemJournalQueue, set the EndingUSN for any paths
                 ' that are complete with all files queued.
                 For iJob = 1 To Globals.JobSet.Count
@@ -65,8 +65,8 @@ Partial Friend Class SyncWatch
                 ' request queue rows are now eligible to be processed, and all in memory database accesses have
                 ' been flushed to the database. As such, we should receive no more errors, except as from the watchdog.
 
-                If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg("ProcessIdle entered with WaitForCompletion set. ", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                        cMELRADEX.cMELRADEXLog.InsertMsg("ProcessIdle entered with WaitForCompletion set. ", True, True)
 
                 'We can consider ourselves stopped if 1) all Journal requests have been satisfied, or
                 '2) we already have a JrnWorkQueued event set. This event will get reset in ProcessJrnlWorkQueue
@@ -129,19 +129,19 @@ Partial Friend Class SyncWatch
             End If
 
 
-            If Globals.SyncObjType = SPIEnums.SyncObjectTypes.FileCopy Then
+            If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then
                 Globals.cProgress.StartStep("", -1, False, False)
             End If
             If m_FlushingChangeJournal Then
-                Globals.cProgress.StartInitTask(SPI_Msg(4476), False, True)   'idle - flushing ChangeJournal
+                Globals.cProgress.StartInitTask(MELRADEX_Msg(4476), False, True)   'idle - flushing ChangeJournal
             ElseIf Globals.cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.WaitForCompletion Then
-                Globals.cProgress.StartInitTask(SPI_Msg(4477), False, True)   'Shutdown - Waiting for database update
+                Globals.cProgress.StartInitTask(MELRADEX_Msg(4477), False, True)   'Shutdown - Waiting for database update
             ElseIf ActiveInterval > 0 Then
-                Globals.cProgress.StartInitTask(SPI_Msg(4493), False, True) 'idle during scheduled interval.
+                Globals.cProgress.StartInitTask(MELRADEX_Msg(4493), False, True) 'idle during scheduled interval.
                 ' This call is throttled to once every three minutes.
                 SendMonitorAlert(False)
             ElseIf m_AlarmTimes(1) <> #1/1/2099# Then 'this is not the value when not initialized
-                Globals.cProgress.StartInitTask(SPI_Msg(620), False, True) 'idle in scheduled interval.
+                Globals.cProgress.StartInitTask(MELRADEX_Msg(620), False, True) 'idle in scheduled interval.
                 SendMonitorAlert(True) ' Always send an alert, not just the first time.
             End If
 
@@ -155,14 +155,14 @@ Partial Friend Class SyncWatch
 
             ' Must be in the same routine to ensure atomic operation.  Otherwise we could queue a request before
             ' setting [WaitForCompletion]
-            If Globals.SyncObjType <> SPIEnums.SyncObjectTypes.FileCopy AndAlso
+            If Globals.SyncObjType <> MELRADEXEnums.SyncObjectTypes.FileCopy AndAlso
                 Not Globals.cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.WaitForCompletion AndAlso
                 Globals.cSyncCommon.SyncStatus < SyncCommon.SyncStsTypes.StopReceived AndAlso
                 NodeItem.NumPendingScans = 0 AndAlso
                 Not MoreJournalReadsReqd() Then
 
-                If cSPI.cSPILog.LogIsActive Then _
-                    cSPI.cSPILog.InsertMsg("Setting WaitForCompletion in ProcessIdle", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Setting WaitForCompletion in ProcessIdle", True, True)
 
                 ' At this point we have exhausted our tasks and as such, we enter the WaitForCompletion state where
                 ' we are waiting for shutdown.
@@ -185,12 +185,12 @@ Partial Friend Class SyncWatch
             End If
 
         Catch exp1 As Exception 'ThreadAbortException
-            SPIMsgManager4.SPI_AssertErrAttach(exp1, "", "")
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(exp1, "", "")
             Throw                           'SPI_AssertErrAttach handles the cleanup
 
         Finally
             ' This Finally also runs on the early Return, keeping push and pop paired.
-            SPIMsgManager4.cSPI.SPI_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
         End Try
     End Sub
 
@@ -227,7 +227,7 @@ Partial Friend Class SyncWatch
                                     If Not .Volume.JournalFlushed Then
                                         'else we are still waiting for this root to reach .Volume.StopJournalUSN
                                         MoreJournalReadsReqd = True
-                                        If cSPI.cSPILog.LogIsActive Then
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
                                             If logStrings Is Nothing Then
                                                 logStrings = New StringBuilder(1024)
                                             Else
@@ -240,7 +240,7 @@ Partial Friend Class SyncWatch
                                 ElseIf Not .Volume.StopJrnlUSNReached Then
                                     'else we are still waiting for this root to reach .Volume.StopJournalUSN
                                     MoreJournalReadsReqd = True
-                                    If cSPI.cSPILog.LogIsActive Then
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
                                         If logStrings Is Nothing Then
                                             logStrings = New StringBuilder(1024)
                                         Else
@@ -262,7 +262,7 @@ Partial Friend Class SyncWatch
         Next iJob
         ' logStrings is only created while logging is active, so nothing is written otherwise.
         If logStrings IsNot Nothing Then _
-            cSPI.cSPILog.InsertMsg("MoreJournalReadsReqd found: " & vbCrLf & logStrings.ToString(), True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("MoreJournalReadsReqd found: " & vbCrLf & logStrings.ToString(), True, True)
     End Function
 
     ''' <summary>
@@ -283,7 +283,7 @@ Partial Friend Class SyncWatch
                 Exit Sub
 
         Try
-            RB = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.CheckpointRequest", -2)
+            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CheckpointRequest", -2)
             'Since the journal was not updated in some obscure case, this can get called and assert asking the limit
             'The buffer overflow interval will not have any journal record to processes.
 
@@ -328,7 +328,7 @@ Partial Friend Class SyncWatch
                         Dim pQRunTime As Date = Date.UtcNow.AddSeconds(20) ' Add 20 seconds for any possible sub millisecond times.
                         If Not Queue Is Nothing AndAlso Queue.QRunTime < pQRunTime Then
                             ' Delete the row so we will not look for this request when we process restart requests.
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg(String.Format("Deleting completed journal record from database, QID={0}.", Queue.QID.ToString), True, True)
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting completed journal record from database, QID={0}.", Queue.QID.ToString), True, True)
                             Queue.Delete()
                             ' Delete only marks the row; this update writes the deletion to the
                             ' database.
@@ -361,12 +361,12 @@ Partial Friend Class SyncWatch
             End If
 
         Catch exp1 As Exception 'ThreadAbortException
-            SPIMsgManager4.SPI_AssertErrAttach(exp1, "", "")
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg(ftRequest.ToString, True, True)
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(exp1, "", "")
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(ftRequest.ToString, True, True)
             Throw                           'SPI_AssertErrAttach handles the cleanup
 
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
         End Try
     End Sub
 
@@ -385,7 +385,7 @@ Partial Friend Class SyncWatch
         Dim rootItem As RootPathItem
         Dim VolKey As String
         Try
-            RB = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.CheckpointChangeJournals", -2)
+            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CheckpointChangeJournals", -2)
 
             ' Queue table items are written before the stop check, so they are saved even when no
             ' checkpoint follows.
@@ -442,7 +442,7 @@ Partial Friend Class SyncWatch
             ' Errors are reported here and not rethrown, so callers carry on.
             Globals.AssertDebugNotify(exp1, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            SPIMsgManager4.cSPI.SPI_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
         End Try
     End Sub
 
@@ -462,9 +462,9 @@ Partial Friend Class SyncWatch
     Private Sub InitializeMonitorIntervals()
 
         Dim RB As Integer
-        RB = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.InitializeMonitorIntervals", -2)
+        RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.InitializeMonitorIntervals", -2)
 
-        If Globals.SyncObjType = SPIEnums.SyncObjectTypes.FileCopy Then
+        If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then
             SyncScheduling.LoadMonitorIntervals(Globals.cSyncCommon.ScheduleId, m_Intervals)
         Else
             ' Non-FileCopy jobs use one synthetic interval. ReDim (1) creates indexes 0 and 1, and
@@ -497,7 +497,7 @@ Partial Friend Class SyncWatch
         ActiveInterval = -1
         ScanMonitorIntervals(False)
 
-        SPIMsgManager4.cSPI.SPI_RoutinePop(RB)
+        MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
     End Sub
 
     ''' <summary>
@@ -521,7 +521,7 @@ Partial Friend Class SyncWatch
         Dim RB As Integer
 
         Try
-            RB = SPIMsgManager4.cSPI.SPI_RoutinePush("SyncWatch.ScanMonitorIntervals", -2)
+            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ScanMonitorIntervals", -2)
 
             ' check for updated Monitor intervals.
 
@@ -529,7 +529,7 @@ Partial Friend Class SyncWatch
             ' Cleared first, so every early Exit Sub below leaves BetweenIntervals False.
             BetweenIntervals = False
 
-            SPIMsgManager4.cSPI.cSPILog.InsertMsg("Starting with ActiveInterval=" & CStr(ActiveInterval), True, True)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Starting with ActiveInterval=" & CStr(ActiveInterval), True, True)
 
             If Globals.IsJobCanceling(SyncCommon.SyncStsTypes.StopReceived) Then Exit Sub
 
@@ -560,7 +560,7 @@ Partial Friend Class SyncWatch
                     ActiveInterval = 0
                     'We are no longer in the preceding active interval.
                     CancelTimers(EnumTimerAlarms.AlarmIntervalEnds)
-                    If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(
+                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(
                              String.Format("Interval={0} is no longer active. ", OldActiveInterval), True, True)
                 End If
             End If
@@ -593,7 +593,7 @@ Partial Friend Class SyncWatch
                         ' UTC.
                         m_AlarmTimes(2) = nowDateLocal.AddSeconds(IntEndTime).ToUniversalTime()
 
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then SPIMsgManager4.cSPI.cSPILog.InsertMsg(
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(
                                  String.Format("Changing to Interval={0}, Ending={1} local time. ", ActiveInterval, m_AlarmTimes(2).ToLocalTime), True, True)
                         Exit For
 
@@ -633,11 +633,11 @@ Partial Friend Class SyncWatch
 
             BetweenIntervals = ActiveInterval = 0
             If BetweenIntervals Then
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("Now between intervals.", True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Now between intervals.", True, True)
             End If
 
             If BetweenIntervals Then
-                If Globals.SyncObjType = SPIEnums.SyncObjectTypes.FileCopy Then
+                If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then
                     ' In Sync, "Running copy jobs (interval)" #483910 - "Cancel all active and queued copies at end of interval (For
                     ' configured Managed Seeds or for threads with Force Completong Copies set to False.)
                     ' Don't Cancel Mirrors as the default.  Add option to check and cancel mirrors.  VSS delays cause intervals to be exceeded, but we want to finish the copy.
@@ -651,11 +651,11 @@ Partial Friend Class SyncWatch
 
                     ' Stop all our DMA queues by signaling to the threads running in the pool, then
                     ' Issue the queue stop requests for any queue threads that are running completions..
-                    SPIMsgManager4.cSPI.SPI_ErrClear()
-                    Globals.cSyncCommon.LogEvent(SPICommon.EventSeverity.FileInfo,
-                             SPICommon.EventCategory.Interval_Begins,
-                             SPI_Msg(4813) &    '"Monitoring suspended at end of interval. "
-                             SPI_Msg(4814), #1/1/1900#,  '"File monitoring will resume at beginning of next interval."
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrClear()
+                    Globals.cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.FileInfo,
+                             MELRADEXCommon.EventCategory.Interval_Begins,
+                             MELRADEX_Msg(4813) &    '"Monitoring suspended at end of interval. "
+                             MELRADEX_Msg(4814), #1/1/1900#,  '"File monitoring will resume at beginning of next interval."
                              "", False, "", False, 0, 0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.SynchronizeReported)
 
                     'Stop all work in queue until we start or restart again.
@@ -678,13 +678,13 @@ Partial Friend Class SyncWatch
                     ' interval, then let go here when it is restarted. eg. if now=3am.
                     ActiveInterval = OldActiveInterval
                     ReturnToQueue = True
-                    If Globals.SyncObjType = SPIEnums.SyncObjectTypes.FileCopy Then
-                        ReturnToQueueRetryReason = SPICommon.EventCategory.Interval_Ends
-                        ReturnToQueueReason = SPI_Msg(4815) &   'Scanning can not complete before end of the scheduled interval.
-                                SPI_Msg(4496)             'Additional scanning will resume in the next scheduled interval.
+                    If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then
+                        ReturnToQueueRetryReason = MELRADEXCommon.EventCategory.Interval_Ends
+                        ReturnToQueueReason = MELRADEX_Msg(4815) &   'Scanning can not complete before end of the scheduled interval.
+                                MELRADEX_Msg(4496)             'Additional scanning will resume in the next scheduled interval.
                     Else
-                        ReturnToQueueRetryReason = SPICommon.EventCategory.Processing_Retry
-                        ReturnToQueueReason = SPI_Msg(6717)
+                        ReturnToQueueRetryReason = MELRADEXCommon.EventCategory.Processing_Retry
+                        ReturnToQueueReason = MELRADEX_Msg(6717)
                     End If
 
                     Exit Sub
@@ -702,7 +702,7 @@ Partial Friend Class SyncWatch
                         ' We are going from an interval with monitoring to idle time
 
                         'Run the EndScript if it has not yet been run.
-                        If Globals.SyncObjType = SPIEnums.SyncObjectTypes.FileCopy Then _
+                        If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then _
                             Globals.JobSet.RunEndScript()
 
                         If Globals.JobSet.Count > 0 AndAlso Not Globals.JobSet.Item(1, False) Is Nothing Then
@@ -713,7 +713,7 @@ Partial Friend Class SyncWatch
                     Globals.JobSet.ChangeMonitorStatus("M")
                 ElseIf OldActiveInterval <= 0 Then
                     If OldActiveInterval = 0 Then Globals.JobSet.ChangeMonitorStatus("B")
-                    If Globals.SyncObjType = SPIEnums.SyncObjectTypes.FileCopy Then _
+                    If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then _
                             Globals.JobSet.RunStartScript() ' We are now actively monitoring
 
                 Else
@@ -733,7 +733,7 @@ Partial Friend Class SyncWatch
                 If Globals.cSyncCommon.SyncStatus < SyncCommon.SyncStsTypes.StopReceived Then ' This may be a restart
                     Globals.cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.Monitoring
                 End If
-                Globals.cProgress.StartInitTask(SPI_Msg(620), False, True) 'idle in scheduled interval.
+                Globals.cProgress.StartInitTask(MELRADEX_Msg(620), False, True) 'idle in scheduled interval.
 
             ElseIf ActiveInterval > 0 Then
                 'In sync, the Default file filter size is stored in JobSet
@@ -767,7 +767,7 @@ Partial Friend Class SyncWatch
                     If Globals.cSyncCommon.SyncStatus < SyncCommon.SyncStsTypes.StopReceived Then
                         Globals.cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.Processing
                     End If
-                    Globals.cProgress.StartInitTask(SPI_Msg(4493), False, True)  'idle during scheduled interval.
+                    Globals.cProgress.StartInitTask(MELRADEX_Msg(4493), False, True)  'idle during scheduled interval.
                 End If
                 ' Runs only when coming back from idle time (0), not on an initial start (-1).
                 If OldActiveInterval = 0 Then
@@ -776,7 +776,7 @@ Partial Friend Class SyncWatch
                 End If
 
             Else
-                SPIMsgManager4.cSPI.cSPILog.InsertMsg("We have not Initialized our active interval at the end of ScanMonitorIntervals.", True, True)
+                MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("We have not Initialized our active interval at the end of ScanMonitorIntervals.", True, True)
 
             End If
 
@@ -785,7 +785,7 @@ Partial Friend Class SyncWatch
             Globals.AssertDebugNotify(exp1, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
             ReCursingON = False
-            SPIMsgManager4.cSPI.SPI_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
         End Try
 
     End Sub

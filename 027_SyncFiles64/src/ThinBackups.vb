@@ -1,13 +1,13 @@
 Imports System.Threading
 Imports SyncDBLib
 Imports SyncDBLib.DBTables
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports ZendaTec
 Imports DorleTra
-Imports DorleTra.SPICommon
-Imports SPIEnumLib
-Imports SPIEnumLib.MFTEnums
-Imports SPIEnumLib.WinAPIs
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXEnumLib.WinAPIs
 Imports SyncCommonLib
 
 Friend Class ThinBackups
@@ -33,8 +33,8 @@ Friend Class ThinBackups
     Public Property NodeIdsProcessed As New List(Of Integer)
 
     Private m_RelationId As Integer
-    Private m_SPIFindData As SPIFindData
-    Private m_FindDataMembers As Queue(Of SPIFindDataMember)
+    Private m_MELRADEXFindData As MELRADEXFindData
+    Private m_FindDataMembers As Queue(Of MELRADEXFindDataMember)
 
     Public Sub New(RootPathSet As RootPathSet, RelationId As Integer)
         m_RootPathSet = RootPathSet
@@ -44,7 +44,7 @@ Friend Class ThinBackups
         ModuleName &= String.Format("[{0}]", m_RelationId)
         Dim ModuleIndex As Integer
         Try
-            ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".New", -2)
+            ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New", -2)
             ' Only roots with a backup path and a positive retention take part. With none, no
             ' worker is started and m_WorkerTask stays Nothing.
             m_BackupRoots =
@@ -57,10 +57,10 @@ Friend Class ThinBackups
                                                      ThinBackupsWorker()
                                                  End Sub, TaskCreationOptions.LongRunning)
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(ModuleIndex)
+            cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
         End Try
     End Sub
     Public Sub WakeBackupThread()
@@ -73,9 +73,9 @@ Friend Class ThinBackups
     Private Sub ThinBackupsWorker()
         Dim ModuleIndex As Integer
         Try
-            ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".ThinBackupsWorker", -2)
+            ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ThinBackupsWorker", -2)
 
-            While Not m_StopWorker AndAlso Not cSPI.SPI_TerminateProgram
+            While Not m_StopWorker AndAlso Not cMELRADEX.MELRADEX_TerminateProgram
                 ' The sentinel keeps the one-day wait. A time already reached gives a one-second
                 ' wait, so the loop runs at once without a negative timeout.
                 Dim WaitTime = TimeSpan.FromDays(1)
@@ -89,9 +89,9 @@ Friend Class ThinBackups
                 End If
 
                 m_WorkerWait.WaitOne(WaitTime)
-                If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+                If m_StopWorker OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
                 If Not JobSet.Initialized Then
-                    cSPI.SPI_Sleep(1000, False)
+                    cMELRADEX.MELRADEX_Sleep(1000, False)
                     Continue While
                 End If
                 ' The reset comes only after JobSet is initialized. Until then the event stays
@@ -120,13 +120,13 @@ Friend Class ThinBackups
                 End If
             End While
         Catch ex As Exception
-            cSPI.SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+            cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
             cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Error while trying to thin files in the backup root folder. Backup thinning terminated. ", New Date(1900, 1, 1), "", False, "", False, 0L, 0.0, m_RelationId, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.Errors)
         Finally
             ' This is cleared in the Finally block so the flag cannot stay set if PerformThinning
             ' throws out of the worker.
             g_BackupThinningActive = False 'Reset in case terminating due to a major error condition.
-            cSPI.SPI_RoutinePop(ModuleIndex)
+            cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
         End Try
     End Sub
     ''' <summary>
@@ -137,7 +137,7 @@ Friend Class ThinBackups
         Dim ModuleIndex As Integer
         Dim BackupFileSemaphore As New Semaphore(16, 16)
         Try
-            ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".PerformThinning", -2)
+            ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".PerformThinning", -2)
             For Each Root In m_BackupRoots
                 If Not Root.IsValid Then
                     m_NodeRowsNeedingThinning.Clear()
@@ -175,7 +175,7 @@ Friend Class ThinBackups
                     End If
 
                     If Not Root.BackupPathIsValid Then
-                        cSPI.SPI_ErrClear()
+                        cMELRADEX.MELRADEX_ErrClear()
                         cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_FolderCreateFailure, "Backup root folder was not found and could not be created. No backup copies can be thinned from any root path. ", New Date(1900, 1, 1), Root.BackupRootPath,
                                                           False, Root.ComServiceName, False, 0L, 0.0, m_RelationId, False, True, -1, Root.PathNum, 0, "", AlertFilter_FilterTypes.Errors)
                         ' Clearing the queue and resetting to the sentinel makes the worker wait a
@@ -188,7 +188,7 @@ Friend Class ThinBackups
                 End If
             Next
             While m_NodeRowsNeedingThinning.Count > 0
-                If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+                If m_StopWorker OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
                 Dim NodeRowNode = m_NodeRowsNeedingThinning.First
                 Dim NodeRow = NodeRowNode.Value
                 ' The queue is in NextBackupThin order, so the first entry not yet due gives the
@@ -201,8 +201,8 @@ Friend Class ThinBackups
                 ' being stored.
                 Dim NodeItem As NodeItem = NodeItem.LoadNodeFromNodeId(m_RelationId, NodeRow.NodeId, Nothing)
                 If NodeItem Is Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Failed to find RelationId={0}, NodeId={1}", m_RelationId, NodeRow.NodeId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find RelationId={0}, NodeId={1}", m_RelationId, NodeRow.NodeId), True, True)
                     End If
                     m_NodeRowsNeedingThinning.RemoveFirst()
                     Continue While
@@ -212,7 +212,7 @@ Friend Class ThinBackups
                 ' roots becomes too old. If no file is kept, the node is stored with the sentinel.
                 Dim NextBackupThin As DateTime = New DateTime(662379552000000000L)
                 For Each Root In m_BackupRoots
-                    If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not Root.IsValid OrElse Not Root.BackupPathIsValid Then Exit Sub
+                    If m_StopWorker OrElse cMELRADEX.MELRADEX_TerminateProgram OrElse Not Root.IsValid OrElse Not Root.BackupPathIsValid Then Exit Sub
 
                     Dim AllFilesThinned = True
                     ' A root lacking this subfolder adds nothing to NextBackupThin for this node.
@@ -220,19 +220,19 @@ Friend Class ThinBackups
                     ' Example: with a retention of 30, a file created 31 days ago is deleted. A
                     ' file created 10 days ago is kept and gives a ThinDate 20 days from now.
                     Dim ThinDateGTE As DateTime = DateTime.UtcNow.AddDays(-Root.BackupRetention)
-                    Dim BackupFoldersAndFilesFound As New List(Of SPIFindDataMember)
+                    Dim BackupFoldersAndFilesFound As New List(Of MELRADEXFindDataMember)
                     StartFolderEnumeration(Root.BackupRootPath & NodeItem.FullSubFolder, Root)
                     While True
                         Dim BackupFoldersOrFile = GetNextFolderEntry(Root.BackupRootPath & NodeItem.FullSubFolder, Root)
                         If BackupFoldersOrFile Is Nothing Then Exit While
-                        If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not Root.IsValid OrElse Not Root.BackupPathIsValid Then Exit Sub
+                        If m_StopWorker OrElse cMELRADEX.MELRADEX_TerminateProgram OrElse Not Root.IsValid OrElse Not Root.BackupPathIsValid Then Exit Sub
 
                         ' Any entry, whether deleted or kept, keeps the folder for this pass. A
                         ' folder is removed only when a later pass finds it empty.
                         AllFilesThinned = False
                         With BackupFoldersOrFile
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg("Processing: " & .ToString(), True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Processing: " & .ToString(), True, True)
                             End If
                             Dim attribs As FileAttributes = BackupFoldersOrFile.dwFileAttributes
                             If Not CBool(attribs And FileAttributes.Directory) Then
@@ -255,8 +255,8 @@ Friend Class ThinBackups
                                 ' the head of the loop lets them through. That keeps the queue
                                 ' front due now and the scan moving.
                                 SubfolderNode.SetNextBackupThin(Date.UtcNow, False, True)
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("Queuing thinning for NodeId={0}, NodeName={1}", SubfolderNode.NodeId(False, True), SubfolderNode.NodeName), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Queuing thinning for NodeId={0}, NodeName={1}", SubfolderNode.NodeId(False, True), SubfolderNode.NodeName), True, True)
                                 End If
                                 m_NodeRowsNeedingThinning.AddFirst(SubfolderNode.NodesRow)
                             End If
@@ -292,7 +292,7 @@ Friend Class ThinBackups
                                 .RootIndex = Root.RootIndex
                                 .RootPath = Root.BackupRootPath
                                 .ServerName = Root.Server.ServerName
-                                .SuperOpenParams = New SPIFileRequest2
+                                .SuperOpenParams = New MELRADEXFileRequest2
                             End With
                         End With
                         ' The one request object is reused for every deletion. Each pass sets a
@@ -318,8 +318,8 @@ Friend Class ThinBackups
                                 End If
                             Next
                             If ElapsedRequestWait.ActionPaths(0).ActionResult = ActionPath.ActionResults.Completed Then
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg("Completed Request: " & ElapsedRequestWait.ToString(), True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg("Completed Request: " & ElapsedRequestWait.ToString(), True, True)
                                 End If
                                 cSyncCommon.LogEvent(EventSeverity.Informational, EventCategory.Backups_DeleteFileOrFolder, "Backup file deleted while thinning. ", New Date(1900, 1, 1), Root.BackupRootPath & NodeItem.FullSubFolder & Item.FileName,
                                     False, Root.ComService.ComServerName, False, 0L, 0.0, Root.RelItem.Id, False, True, 0, Root.PathNum, NodeItem.NodeId(False, True), "[" & Root.ComService.DisplayName(False) & "]" & NodeItem.FullSubFolder & Item.FileName, AlertFilter_FilterTypes.None)
@@ -331,7 +331,7 @@ Friend Class ThinBackups
                             End If
                             ' This check runs after every deletion so a stop request is not held
                             ' up by a long list.
-                            If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not Root.IsValid OrElse Not Root.BackupPathIsValid Then Exit Sub
+                            If m_StopWorker OrElse cMELRADEX.MELRADEX_TerminateProgram OrElse Not Root.IsValid OrElse Not Root.BackupPathIsValid Then Exit Sub
                         Next
                     End If
                     cProgress.IncrementScanned(True)
@@ -352,8 +352,8 @@ Friend Class ThinBackups
                             .InQueueTable = False
                             .IsFolder = True
                             .NodeItemId = ""
-                            .Subfolder = cSPI.SPI_GetDirFromPath(RemovedBackupFolder, True)
-                            .PrimaryFileName = cSPI.SPI_GetFileFromPath(RemovedBackupFolder)
+                            .Subfolder = cMELRADEX.MELRADEX_GetDirFromPath(RemovedBackupFolder, True)
+                            .PrimaryFileName = cMELRADEX.MELRADEX_GetFileFromPath(RemovedBackupFolder)
                             .RequestId = Guid.NewGuid
                             With .ActionPaths(0)
                                 .ActionResult = ActionPath.ActionResults.Pending
@@ -369,7 +369,7 @@ Friend Class ThinBackups
                                 .RootIndex = Root.RootIndex
                                 .RootPath = Root.BackupRootPath
                                 .ServerName = Root.Server.ServerName
-                                .SuperOpenParams = New SPIFileRequest2
+                                .SuperOpenParams = New MELRADEXFileRequest2
                                 .SuperOpenParams.CurAttributes = FileAttributes.Directory
                             End With
                         End With
@@ -383,8 +383,8 @@ Friend Class ThinBackups
                                 ElapsedRequestWait.ActionPaths(ap).MergeUnSerializedMembers(ftr.ActionPaths(ap))
                             End If
                         Next
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg("Completed Request: " & ElapsedRequestWait.ToString(), True, True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Completed Request: " & ElapsedRequestWait.ToString(), True, True)
                         End If
                         If ElapsedRequestWait.ActionPaths(0).ActionResult = ActionPath.ActionResults.Completed Then
                             cSyncCommon.LogEvent(EventSeverity.Informational, EventCategory.Backups_DeleteFileOrFolder,
@@ -394,7 +394,7 @@ Friend Class ThinBackups
                     End If
                 Next
 
-                If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+                If m_StopWorker OrElse cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
                 NodeItem.SetNextBackupThin(NextBackupThin, True, False)
                 ' The parent is removed by its own list node, not with RemoveFirst, because
                 ' subfolders found during this pass were inserted ahead of it with AddFirst. Those
@@ -402,7 +402,7 @@ Friend Class ThinBackups
                 m_NodeRowsNeedingThinning.Remove(NodeRowNode)
             End While
         Catch ex As Exception
-            cSPI.SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+            cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
             cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Error while trying to thin files in the backup root folder. Backup thinning terminated. ", New Date(1900, 1, 1), "", False, "", False, 0L, 0.0, m_RelationId, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.Errors)
             ' After an exception, every root is flagged invalid, so the worker loop stops
             ' thinning.
@@ -411,13 +411,13 @@ Friend Class ThinBackups
             Next
         Finally
             cProgress.BackupRootScanMessage = ""
-            cSPI.SPI_RoutinePop(ModuleIndex)
+            cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
         End Try
     End Sub
     Private Sub ComputeNextBackupThinDate()
         Dim ModuleIndex As Integer
         Try
-            ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".ComputeNextBackupThinDate", -2)
+            ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ComputeNextBackupThinDate", -2)
 
             m_NextThinRootTime = New DateTime(662379552000000000L)
             m_NeedNewBackupQuery = False
@@ -446,41 +446,41 @@ Friend Class ThinBackups
                 m_NodeRowsNeedingThinning.AddLast(nr)
             Next
         Catch ex As Exception
-            cSPI.SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+            cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
             cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Error while trying to thin files in the backup root folder. Backup thinning terminated. ", New Date(1900, 1, 1), "", False, "", False, 0L, 0.0, m_RelationId, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.Errors)
             For Each Root In m_BackupRoots
                 Root.BackupPathIsValid = False
             Next
         Finally
-            cSPI.SPI_RoutinePop(ModuleIndex)
+            cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
         End Try
     End Sub
     Private Sub StartFolderEnumeration(Directory As String, Root As RootPathItem)
         Dim ModuleIndex As Integer
         Try
-            ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".StartFolderEnumeration", -2)
+            ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartFolderEnumeration", -2)
             ' A fresh queue and a closed prior handle ensure entries from the last folder never
             ' leak into this one.
-            m_FindDataMembers = New Queue(Of SPIFindDataMember)
+            m_FindDataMembers = New Queue(Of MELRADEXFindDataMember)
             CloseFindHandle(Root)
 
             ' There are at most three attempts. Only the listed error codes are retried, after a
             ' 3-second sleep, so the longest delay is two sleeps. Any other code stops at once.
             Dim Retries As Integer = 0
             While True
-                m_SPIFindData = New SPIFindData
-                With m_SPIFindData
-                    .SearchPath = New SPIPathInfo(cSPI.SPI_BackslashAtEnd(Directory, "\") & "*", False, False, 0, False, 0, "")
-                    .RequestType = SPIFindData.SPIFindData_Requests.Request_INIT
+                m_MELRADEXFindData = New MELRADEXFindData
+                With m_MELRADEXFindData
+                    .SearchPath = New MELRADEXPathInfo(cMELRADEX.MELRADEX_BackslashAtEnd(Directory, "\") & "*", False, False, 0, False, 0, "")
+                    .RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_INIT
                     .NetType = Root.Server.NetType
                     .SecurityToReturn = 0
                     ' This is the number of entries asked for per request. Later batches are
                     ' fetched by GetNextFolderEntry.
                     .FilesToReturn = 70
                     .IsFTPPath = False
-                    .Flags = SPIFindData.SPIFindData_Flags.Empty
-                    .Flags = If(Root.Volume.FileSystemType = "UDF", .Flags Or SPIFindData.SPIFindData_Flags.UDF, .Flags)
-                    .Flags = If((Root.Flags And RootPathFlags.BackupMFT) <> 0, .Flags Or SPIFindData.SPIFindData_Flags.Backup, .Flags)
+                    .Flags = MELRADEXFindData.MELRADEXFindData_Flags.Empty
+                    .Flags = If(Root.Volume.FileSystemType = "UDF", .Flags Or MELRADEXFindData.MELRADEXFindData_Flags.UDF, .Flags)
+                    .Flags = If((Root.Flags And RootPathFlags.BackupMFT) <> 0, .Flags Or MELRADEXFindData.MELRADEXFindData_Flags.Backup, .Flags)
                     .RequiredPrivileges = Root.Volume.Server.PrivilegesNeeded
                     .IsArchivePath = False
                     .ServerName = Root.Volume.Server.ServerName
@@ -488,47 +488,47 @@ Friend Class ThinBackups
                     .PathUserName = Root.BackupPathReg1
                     .PathPassword = Root.BackupPathReg2
                 End With
-                Dim spiEx As SPIException = Nothing
-                m_SPIFindData = Root.ComService.FindDataRequest(m_SPIFindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, spiEx)
+                Dim spiEx As MELRADEXException = Nothing
+                m_MELRADEXFindData = Root.ComService.FindDataRequest(m_MELRADEXFindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, spiEx)
                 If spiEx IsNot Nothing Then Throw spiEx
                 ' An error code of 0 means the search opened.
-                If m_SPIFindData.ErrorCode = 0 Then Exit While
+                If m_MELRADEXFindData.ErrorCode = 0 Then Exit While
                 Retries += 1
                 If Retries > 2 Then Exit While
-                Select Case m_SPIFindData.ErrorCode
+                Select Case m_MELRADEXFindData.ErrorCode
                     Case 5, 12030, 15, 32, 51, 53, 54, 55, 59, 64, 67, 70, 71, 72, 240, 12003, 12012, 12017, 12111, 12031
-                        cSPI.SPI_Sleep(3000, False)
+                        cMELRADEX.MELRADEX_Sleep(3000, False)
                     Case Else
                         Exit While
                 End Select
             End While
-            If m_SPIFindData.FindDataMembers IsNot Nothing AndAlso m_SPIFindData.FindDataMembers.Length > 0 Then
-                m_FindDataMembers = New Queue(Of SPIFindDataMember)(m_SPIFindData.FindDataMembers)
+            If m_MELRADEXFindData.FindDataMembers IsNot Nothing AndAlso m_MELRADEXFindData.FindDataMembers.Length > 0 Then
+                m_FindDataMembers = New Queue(Of MELRADEXFindDataMember)(m_MELRADEXFindData.FindDataMembers)
             End If
-        Catch ex As SPIException
-            cSPI.SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+        Catch ex As MELRADEXException
+            cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
             ' Clearing the find state makes GetNextFolderEntry return Nothing, which ends the scan
             ' of this folder.
-            m_SPIFindData = Nothing
+            m_MELRADEXFindData = Nothing
             ' SPIErr_Number holds these codes as negatives. Codes 2, 18 and 3 are cleared here, so
             ' no event is logged for them.
-            Select Case -cSPI.SPIErr_Number
+            Select Case -cMELRADEX.MELRADEXErr_Number
                 Case 2, 18 'Path not found
-                    cSPI.SPI_ErrClear()
+                    cMELRADEX.MELRADEX_ErrClear()
                 Case 3
-                    cSPI.SPI_ErrClear()
+                    cMELRADEX.MELRADEX_ErrClear()
                 Case 21
-                    cSPI.SPI_ApiRaise(21, ModuleName & ".FirstFile", SPI_Msg(391, {Directory}), True)
+                    cMELRADEX.MELRADEX_ApiRaise(21, ModuleName & ".FirstFile", MELRADEX_Msg(391, {Directory}), True)
             End Select
-            If cSPI.SPIErr_Number <> 0 Then cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Unable to enumerate backup folder. ", New Date(1900, 1, 1), Directory,
+            If cMELRADEX.MELRADEXErr_Number <> 0 Then cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Unable to enumerate backup folder. ", New Date(1900, 1, 1), Directory,
               False, Root.ComServiceName, False, 0L, 0.0, m_RelationId, False, True, -1, Root.PathNum, 0, "[" & Root.ComService.DisplayName(False) & "]" & Directory, AlertFilter_FilterTypes.Errors)
 
         Catch ex As Exception
-            cSPI.SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+            cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
             cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Unable to enumerate backup folder. ", New Date(1900, 1, 1), Directory,
               False, Root.ComServiceName, False, 0L, 0.0, m_RelationId, False, True, -1, Root.PathNum, 0, "[" & Root.ComService.DisplayName(False) & "]" & Directory, AlertFilter_FilterTypes.Errors)
         Finally
-            cSPI.SPI_RoutinePop(ModuleIndex)
+            cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
         End Try
     End Sub
 
@@ -536,21 +536,21 @@ Friend Class ThinBackups
     ''' Entries are handed out one at a time from the buffered batch, and the next batch is
     ''' requested when the buffer is empty. Nothing means the listing ended or failed.
     ''' </summary>
-    Private Function GetNextFolderEntry(Directory As String, Root As RootPathItem) As SPIFindDataMember
-        Dim Item As SPIFindDataMember = Nothing
+    Private Function GetNextFolderEntry(Directory As String, Root As RootPathItem) As MELRADEXFindDataMember
+        Dim Item As MELRADEXFindDataMember = Nothing
         Try
             If m_FindDataMembers.Count = 0 Then
                 'Look for more data:
-                If m_SPIFindData Is Nothing OrElse m_SPIFindData.FileIOGuid = Guid.Empty Then Exit Function 'Must be empty due to error condition.
-                m_SPIFindData.RequestType = SPIFindData.SPIFindData_Requests.Request_NEXT
-                m_SPIFindData.FindDataMembers = Nothing
-                Dim spiEx As SPIException = Nothing
-                m_SPIFindData = Root.ComService.FindDataRequest(m_SPIFindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, spiEx)
+                If m_MELRADEXFindData Is Nothing OrElse m_MELRADEXFindData.FileIOGuid = Guid.Empty Then Exit Function 'Must be empty due to error condition.
+                m_MELRADEXFindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_NEXT
+                m_MELRADEXFindData.FindDataMembers = Nothing
+                Dim spiEx As MELRADEXException = Nothing
+                m_MELRADEXFindData = Root.ComService.FindDataRequest(m_MELRADEXFindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, spiEx)
                 If spiEx IsNot Nothing Then Throw spiEx
                 ' An empty batch leaves the queue empty, so Nothing is returned and the listing
                 ' ends.
-                If m_SPIFindData.FindDataMembers IsNot Nothing AndAlso m_SPIFindData.FindDataMembers.Length > 0 Then
-                    m_FindDataMembers = New Queue(Of SPIFindDataMember)(m_SPIFindData.FindDataMembers)
+                If m_MELRADEXFindData.FindDataMembers IsNot Nothing AndAlso m_MELRADEXFindData.FindDataMembers.Length > 0 Then
+                    m_FindDataMembers = New Queue(Of MELRADEXFindDataMember)(m_MELRADEXFindData.FindDataMembers)
                 End If
             End If
             If m_FindDataMembers.Count > 0 Then
@@ -558,7 +558,7 @@ Friend Class ThinBackups
             End If
         Catch ex As Exception
             ' Errors are logged and end the listing instead of propagating into PerformThinning.
-            cSPI.SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+            cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
             cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Backups_BackupThinning, "Unable to enumerate backup folder. ", New Date(1900, 1, 1), Directory,
               False, Root.ComServiceName, False, 0L, 0.0, m_RelationId, False, True, -1, Root.PathNum, 0, "[" & Root.ComService.DisplayName(False) & "]" & Directory, AlertFilter_FilterTypes.Errors)
         End Try
@@ -568,21 +568,21 @@ Friend Class ThinBackups
     Private Sub CloseFindHandle(Root As RootPathItem)
         Dim ModuleIndex As Integer
         ' A close is sent only when a search handle is open.
-        If m_SPIFindData Is Nothing OrElse m_SPIFindData.FileIOGuid = Guid.Empty Then Exit Sub
+        If m_MELRADEXFindData Is Nothing OrElse m_MELRADEXFindData.FileIOGuid = Guid.Empty Then Exit Sub
         Try
-            ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".CloseFindHandle", -2)
-            m_SPIFindData.RequestType = SPIFindData.SPIFindData_Requests.Request_CLOSEHANDLE
-            m_SPIFindData.Flags = SPIFindData.SPIFindData_Flags.Empty
-            m_SPIFindData.FindDataMembers = Nothing
-            Dim spiEx As SPIException = Nothing
-            m_SPIFindData = Root.ComService.FindDataRequest(m_SPIFindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, spiEx)
+            ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CloseFindHandle", -2)
+            m_MELRADEXFindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_CLOSEHANDLE
+            m_MELRADEXFindData.Flags = MELRADEXFindData.MELRADEXFindData_Flags.Empty
+            m_MELRADEXFindData.FindDataMembers = Nothing
+            Dim spiEx As MELRADEXException = Nothing
+            m_MELRADEXFindData = Root.ComService.FindDataRequest(m_MELRADEXFindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, spiEx)
             If spiEx IsNot Nothing Then Throw spiEx
         Catch ex As Exception
             'Ignore all errors on this call.
         Finally
             ' The find state is always cleared, even when the close request fails.
-            m_SPIFindData = Nothing
-            cSPI.SPI_RoutinePop(ModuleIndex)
+            m_MELRADEXFindData = Nothing
+            cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
         End Try
 
     End Sub
@@ -594,7 +594,7 @@ Friend Class ThinBackups
             If disposing Then
                 Dim ModuleIndex As Integer
                 Try
-                    ModuleIndex = cSPI.SPI_RoutinePush(ModuleName & ".Dispose", -2)
+                    ModuleIndex = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", -2)
 
                     ' The event is set after the stop flag so a worker blocked in a wait of up to
                     ' a day wakes, sees the flag and exits. Without it, Wait would block that
@@ -613,9 +613,9 @@ Friend Class ThinBackups
                         m_WorkerWait = Nothing
                     End If
                 Catch ex As Exception
-                    SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+                    MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                 Finally
-                    cSPI.SPI_RoutinePop(ModuleIndex)
+                    cMELRADEX.MELRADEX_RoutinePop(ModuleIndex)
                 End Try
             End If
         End If

@@ -4,8 +4,8 @@ Option Infer Off
 
 Imports System.IO
 Imports DorleTra
-Imports SPIDBLib4
-Imports SPIEnumLib
+Imports MELRADEXDBLib4
+Imports MELRADEXEnumLib
 Imports ZendaTec
 Imports System.Text
 Imports SyncCommonLib.SyncCommon
@@ -23,7 +23,7 @@ Public Class TrialRun
     ''' Trial Run Log object.
     ''' </summary>
     ''' <remarks></remarks>
-	Private m_TrialLog As SPILog
+	Private m_TrialLog As MELRADEXLog
 
     '--------------------------------------------------------------------------
     Public Sub New()
@@ -37,13 +37,13 @@ Public Class TrialRun
 
             ' The routine push is always matched by the pop in Finally, so the routine stack
             ' unwinds even when an exception is raised.
-            Pop = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            Pop = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             ' An empty TrialRunFolder control value falls back to the standard log folder.
-            LogFolder = cSyncDBAccess.ControlValueGet("TrialRunFolder", cSPI.cSPILog.LogFolder)
+            LogFolder = cSyncDBAccess.ControlValueGet("TrialRunFolder", cMELRADEX.cMELRADEXLog.LogFolder)
             If Len(LogFolder) = 0 Then
 
-                LogFolder = cSPI.cSPILog.LogFolder
+                LogFolder = cMELRADEX.cMELRADEXLog.LogFolder
             End If
 
             If Not Directory.Exists(LogFolder) Then
@@ -52,7 +52,7 @@ Public Class TrialRun
                 Directory.CreateDirectory(LogFolder)
             End If
 
-            m_TrialLog = New SPILog(cSPI, LogFolder, cProgress.JobName, ".SPI_Preview", False)
+            m_TrialLog = New MELRADEXLog(cMELRADEX, LogFolder, cProgress.JobName, ".SPI_Preview", False)
 
             m_TrialLog.LogStart(False, 0)
 
@@ -81,14 +81,14 @@ Public Class TrialRun
         Catch ex As Exception
 
             AssertDebugNotify(ex, _
-                String.Format(SPI_Msg(AltSyncErrors.ExceptionOpeningFolder), LogFolder), "", "", True, MsgBoxStyle.OkOnly)
+                String.Format(MELRADEX_Msg(AltSyncErrors.ExceptionOpeningFolder), LogFolder), "", "", True, MsgBoxStyle.OkOnly)
             ' If the preview log cannot be opened, the whole job is cancelled with an error
             ' status.
             cSyncWatch.CancelJob(SyncStsTypes.SyncStsType_Error)
 
         Finally
 
-            cSPI.SPI_RoutinePop(Pop)
+            cMELRADEX.MELRADEX_RoutinePop(Pop)
         End Try
 
     End Sub
@@ -109,7 +109,7 @@ Public Class TrialRun
 
         Try
 
-			Pop = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+			Pop = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, -2)
 
 			Dim logLineStringBuilder As New System.Text.StringBuilder(512)
 
@@ -176,7 +176,7 @@ Public Class TrialRun
                     If DirFound OrElse Hist(RootIdx).AlterDate = 0 Then
                         .Append(" ")
                     Else
-                        .Append(cSPI.SPI_FormatByteCount(Hist(RootIdx).FileSize, False, False, False))
+                        .Append(cMELRADEX.MELRADEX_FormatByteCount(Hist(RootIdx).FileSize, False, False, False))
                     End If
                     .Append(ControlChars.Tab)
 
@@ -206,7 +206,7 @@ Public Class TrialRun
                     End If
 
                     '*** Attributes
-                    .Append(WinAPIs.SPI_FormatFileAttr(Hist(RootIdx).Attr))
+                    .Append(WinAPIs.MELRADEX_FormatFileAttr(Hist(RootIdx).Attr))
                     .Append(ControlChars.Tab)
 
                     '*** Relationship ID
@@ -248,12 +248,12 @@ Public Class TrialRun
 		Catch ex As Exception
 
             AssertDebugNotify(ex, _
-                String.Format(SPI_Msg(AltSyncErrors.ExceptionOpeningFolder), m_TrialLog.LogFolder), "", "", True, MsgBoxStyle.OkOnly)
+                String.Format(MELRADEX_Msg(AltSyncErrors.ExceptionOpeningFolder), m_TrialLog.LogFolder), "", "", True, MsgBoxStyle.OkOnly)
             cSyncWatch.CancelJob(SyncStsTypes.SyncStsType_Error)
 
 		Finally
 
-			cSPI.SPI_RoutinePop(Pop)
+			cMELRADEX.MELRADEX_RoutinePop(Pop)
 		End Try
 
     End Sub

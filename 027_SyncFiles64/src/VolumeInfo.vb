@@ -1,14 +1,14 @@
 Imports DorleTra
-Imports DorleTra.SPICommon.EventCategory
-Imports DorleTra.SPICommon.EventSeverity
-Imports SPIDBLib4.SPIDBCommon
-Imports SPIEnumLib.MFTEnums
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.WinAPIs
+Imports DorleTra.MELRADEXCommon.EventCategory
+Imports DorleTra.MELRADEXCommon.EventSeverity
+Imports MELRADEXDBLib4.MELRADEXDBCommon
+Imports MELRADEXEnumLib.MFTEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.WinAPIs
 Imports ZendaTec
 Imports ZendaTec.FileTaskRequest
-Imports SPIMsgCodes
-Imports SPIMsgManager4
+Imports MELRADEXMsgCodes
+Imports MELRADEXMsgManager4
 Imports QuaroTo
 Imports SyncCommonLib
 Imports SyncCommonLib.SyncCommon.SyncRunModes
@@ -76,8 +76,8 @@ Friend Class VolumeInfo
             Set(ByVal value As Long)
                 If value <> _USNtoCheckpoint Then
                     _USNtoCheckpoint = value
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("VolumeName={0}, USNtoCheckpoint=0x{1:x}", VolumeName, USNtoCheckpoint), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("VolumeName={0}, USNtoCheckpoint=0x{1:x}", VolumeName, USNtoCheckpoint), True, True)
                     End If
                 End If
             End Set
@@ -159,7 +159,7 @@ Friend Class VolumeInfo
                     If Active = False _
                             AndAlso cSyncCommon.SyncStatus < SyncCommon.SyncStsTypes.WaitForCompletion _
                             AndAlso NodeItem.NumPendingScans = 0 Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Setting WaitForCompletion in StopJrnlUSNReached", True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Setting WaitForCompletion in StopJrnlUSNReached", True)
                         cSyncCommon.SyncStatus = SyncCommon.SyncStsTypes.WaitForCompletion
                         cQueueMgr.QueueAllDelayedRequests()
                         ' Wait for the queues to become empty
@@ -171,7 +171,7 @@ Friend Class VolumeInfo
         End Set
     End Property
 
-    Public ReadOnly Property Server() As SPIServerItem
+    Public ReadOnly Property Server() As MELRADEXServerItem
         Get
             Server = m_Server
         End Get
@@ -180,9 +180,9 @@ Friend Class VolumeInfo
     Public Function PrepChangeJournal(ByVal RelIdx As Integer) As Boolean
         Dim PrevModule As Integer
         Dim Result As Boolean = False
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".PrepChangeJournal", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".PrepChangeJournal", MELRADEX_ACTION_NO_ERROR)
                 ' From here on USNProcessingComplete records completions. Before the first
                 ' preparation, m_PreparingJournal is True and completions are discarded.
                 m_PreparingJournal = False
@@ -219,7 +219,7 @@ Friend Class VolumeInfo
                         ' branch below and gets an ImportJrnlUSNStartInitial scan instead of
                         ' resuming.
                         If (.StartUSN Mod 2L) <> 0L Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg( _
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg( _
                                     String.Format("StartUSN forced to zero as saved value 0x{0:x} is invalid", .StartUSN), True)
                             .StartUSN = 0L
                         End If
@@ -234,7 +234,7 @@ Friend Class VolumeInfo
                         ' With MaxJrnlScanBytes left at Long.MaxValue, the UseOldTransitionScan
                         ' branch below can never fire for this relation.
                         If Rel.HasMultiWayRule AndAlso Rel.SavesHistory = False Then
-                            cSPI.cSPILog.InsertMsg("MaxJrnlScanBytes set to max because multi-way rule is present without saving history. ", True, True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("MaxJrnlScanBytes set to max because multi-way rule is present without saving history. ", True, True)
                             UStatus.MaxJrnlScanBytes = Long.MaxValue
                         ElseIf Rel.LastFullScanDuration > 0.1 _
                                 AndAlso Rel.LastFullScanDuration < 24 * 60 * 60 Then
@@ -253,7 +253,7 @@ Friend Class VolumeInfo
                             If EstMaxJrnlScanBytes > Long.MaxValue Then EstMaxJrnlScanBytes = Long.MaxValue
                             If EstMaxJrnlScanBytes < (1024 * 1024) Then EstMaxJrnlScanBytes = 1024 * 1024
                             UStatus.MaxJrnlScanBytes = CLng(EstMaxJrnlScanBytes)
-                            cSPI.cSPILog.InsertMsg(String.Format("Relation='{0}', RelIdx={1:n0}, LastFullScanDuration={2}, JrnlBytesPerSecond={3:n0}, MaxJrnlScanBytes={4:n0}", _
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Relation='{0}', RelIdx={1:n0}, LastFullScanDuration={2}, JrnlBytesPerSecond={3:n0}, MaxJrnlScanBytes={4:n0}", _
                                     Rel.Name, RelIdx, Rel.LastFullScanDuration, JrnlBytesPerSecond, UStatus.MaxJrnlScanBytes), True, True)
                         End If
                     End If
@@ -277,11 +277,11 @@ Friend Class VolumeInfo
                 End If
                 m_LastJrnlQuery = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, True)
                 If m_LastJrnlQuery.ExData Is Nothing = False Then
-                    Throw m_LastJrnlQuery.ExData.CreateSPIException(cSPI)
+                    Throw m_LastJrnlQuery.ExData.CreateMELRADEXException(cMELRADEX)
                 End If
                 Dim JQ As ResponseQueryJournal = m_LastJrnlQuery
                 Dim UnusedSize As Long = JQ.MaximumSize - JQ.JournalSize
-                cSPI.cSPILog.InsertMsg(String.Format("MaxJrnlScanBytes={0:n0}, BytesToRead={1:n0}, UnusedSize={2:n0}", UStatus.MaxJrnlScanBytes, _
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MaxJrnlScanBytes={0:n0}, BytesToRead={1:n0}, UnusedSize={2:n0}", UStatus.MaxJrnlScanBytes, _
                         JQ.USNCurrentEnd - UStatus.StartUSN, UnusedSize), True, True)
                 ' The journal is enlarged in two cases: it holds less than one day of history and
                 ' has under 128 MiB unused, or its maximum is below 128 MiB. The new size is the
@@ -350,7 +350,7 @@ Friend Class VolumeInfo
                 ' not just RelIdx, restart reading from the current journal end.
                 If m_JrnlRoot.RelItem.RootNode.ScanFullPendingForNode Then
                     ' On startup, the other root may be ready to start the scan.  It will signal when ready
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Will read from the current journal location since a root scan is pending. ", True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Will read from the current journal location since a root scan is pending. ", True)
                     SyncLock m_LockUSNStatusList
                         For Each UStatus In m_USNstatusList.Values
                             UStatus.JournalId = m_JournalId
@@ -360,10 +360,10 @@ Friend Class VolumeInfo
                 End If
                 Result = True
             Catch ex As Exception
-                AssertDebugNotify(ex, SPI_Msg(SYNC_ERR_GEN_CANTREADJRNL), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path, True, MsgBoxStyle.Exclamation)
+                AssertDebugNotify(ex, MELRADEX_Msg(SYNC_ERR_GEN_CANTREADJRNL), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path, True, MsgBoxStyle.Exclamation)
                 InvalidateAllRootsOnVolume()
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
         Return Result
@@ -411,9 +411,9 @@ Friend Class VolumeInfo
         ' Any changes which occurred after that USN will have to be logged again into the change journal
         ' and will be processed.
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".StartChangeJournal", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".StartChangeJournal", MELRADEX_ACTION_NO_ERROR)
                 Dim IsValidRootPath As Boolean
                 SyncLock m_LockUSNStatusList
                     For Each KVP As KeyValuePair(Of Integer, USNStatus) In m_USNstatusList
@@ -429,7 +429,7 @@ Friend Class VolumeInfo
                                         IsValidRootPath = True
                                         m_JrnlRoot = .Roots(Idx)
                                     Else
-                                        cSPI.cSPILog.InsertMsg(String.Format("Unable to start Change Journal because the root path is offline. Path={0}", .Roots(Idx)(False)), True)
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Unable to start Change Journal because the root path is offline. Path={0}", .Roots(Idx)(False)), True)
                                     End If
                                 End If
                             Next
@@ -438,7 +438,7 @@ Friend Class VolumeInfo
 
                     If IsValidRootPath = False Then
                         ' A valid scan has not been made of a value root path on this volume. 
-                        cSPI.cSPILog.InsertMsg("No valid root path was found on volume. ", True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("No valid root path was found on volume. ", True)
                         ' Leaving from inside SyncLock and Try still releases the lock and runs
                         ' the Finally pop.
                         Exit Sub
@@ -459,7 +459,7 @@ Friend Class VolumeInfo
                         End If
                     Next
                 End SyncLock
-                cSPI.cSPILog.InsertMsg(String.Format("Starting JournalId=0x{0:x}, NextUSNtoRead=0x{1:x}", m_JournalId, NextUSNtoRead), True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Starting JournalId=0x{0:x}, NextUSNtoRead=0x{1:x}", m_JournalId, NextUSNtoRead), True)
                 NeedJournalRead = True
                 ' NeedJournalRead was just set, so this read always runs and starts at
                 ' NextUSNtoRead.
@@ -468,11 +468,11 @@ Friend Class VolumeInfo
                     Dim Message As String = String.Format("Change Journal Started on [{0}]{1}:, " & _
                             "Journal Area Size={2}, Bytes to Read={3}, Maximum Size={4} ", _
                             m_JrnlRoot.ComService.DisplayName(False), m_DrivePath.Substring(0, 1), _
-                            cSPI.SPI_ByteCountToString(m_LastJrnlQuery.JournalSize), _
-                            cSPI.SPI_ByteCountToString(m_LastJrnlQuery.USNCurrentEnd - NextUSNtoRead), _
-                            cSPI.SPI_ByteCountToString(m_LastJrnlQuery.MaximumSize))
+                            cMELRADEX.MELRADEX_ByteCountToString(m_LastJrnlQuery.JournalSize), _
+                            cMELRADEX.MELRADEX_ByteCountToString(m_LastJrnlQuery.USNCurrentEnd - NextUSNtoRead), _
+                            cMELRADEX.MELRADEX_ByteCountToString(m_LastJrnlQuery.MaximumSize))
                     If m_LastJrnlQuery.AgeOldest.TotalSeconds > 0 Then
-                        Message &= String.Format(", Age of oldest entry={0}", SPICommon.TimeSpanDisplay(m_LastJrnlQuery.AgeOldest))
+                        Message &= String.Format(", Age of oldest entry={0}", MELRADEXCommon.TimeSpanDisplay(m_LastJrnlQuery.AgeOldest))
                     End If
                     cSyncCommon.LogEvent(ASTYP_DTL, ACAT_USNJRNLSTART, Message, DteMM0, m_DrivePath, True, _
                             m_JrnlRoot.ComService.DisplayName(False), False, 0, 0.0, m_JrnlRoot.RelItem.Id, _
@@ -480,10 +480,10 @@ Friend Class VolumeInfo
                             String.Format("{0}{1}", m_JrnlRoot.ComService.DisplayName(True), m_DrivePath))
                 End If
             Catch ex As Exception
-                AssertDebugNotify(ex, SPI_Msg(SYNC_ERR_GEN_CANTREADJRNL), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path, True, MsgBoxStyle.Exclamation)
+                AssertDebugNotify(ex, MELRADEX_Msg(SYNC_ERR_GEN_CANTREADJRNL), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path, True, MsgBoxStyle.Exclamation)
                 InvalidateAllRootsOnVolume()
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -498,16 +498,16 @@ Friend Class VolumeInfo
             Optional ByVal UseNextUSNtoRead As Boolean = False)
         If NeedJournalRead OrElse ResetStopAtCurLocation Then
             Dim PrevModule As Integer
-            With cSPI
+            With cMELRADEX
                 Try
-                    PrevModule = .SPI_RoutinePush(ModuleName & ".ReadChangeJournal", SPI_ACTION_NO_ERROR)
+                    PrevModule = .MELRADEX_RoutinePush(ModuleName & ".ReadChangeJournal", MELRADEX_ACTION_NO_ERROR)
                     If ResetStopAtCurLocation Then
                         m_LastJrnlQuery = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, False)
                         If m_LastJrnlQuery.ExData Is Nothing = False Then
-                            Throw m_LastJrnlQuery.ExData.CreateSPIException(cSPI)
+                            Throw m_LastJrnlQuery.ExData.CreateMELRADEXException(cMELRADEX)
                         End If
-                        If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg(String.Format("StopJournalUSN is being updated from 0x{0:x} to 0x{1:x}.", m_StopJournalUSN, _
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StopJournalUSN is being updated from 0x{0:x} to 0x{1:x}.", m_StopJournalUSN, _
                                         m_LastJrnlQuery.USNCurrentEnd), True)
                         ' When the earlier stop point was reached, reading resumes there and runs
                         ' up to the new end. For example, stop 0x5000 reached with end now 0x9000
@@ -521,8 +521,8 @@ Friend Class VolumeInfo
                         m_StopJournalUSN = m_LastJrnlQuery.USNCurrentEnd
                         m_StopJournalUSNReached = False
                     End If
-                    If cSPI.cSPILog.LogIsActive Then _
-                            cSPI.cSPILog.InsertMsg(String.Format("NextUSNtoRead=0x{0:x}, StopJournalUSN=0x{1:x}", NextUSNtoRead, _
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then _
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NextUSNtoRead=0x{0:x}, StopJournalUSN=0x{1:x}", NextUSNtoRead, _
                                     m_StopJournalUSN), True)
 
                     Dim RequestData As New RequestMonitor
@@ -556,11 +556,11 @@ Friend Class VolumeInfo
 
                     Dim Resp As ResponseToRequest = JrnlMonRequest(m_JrnlRoot.ComService, RequestData)
                     If Resp.ExData Is Nothing = False Then
-                        Dim ex As SPIException = Resp.ExData.CreateSPIException(cSPI)
+                        Dim ex As MELRADEXException = Resp.ExData.CreateMELRADEXException(cMELRADEX)
                         ' The error number is compared by absolute value, so either sign matches.
                         ' Lost journal entries, and any error in the ACAT_USNJRNL category, cause
                         ' full scans instead of invalidating roots.
-                        If Math.Abs(ex.ErrNumber) = MSG_SPI_JOURNAL_ENTRY_DELETED Then
+                        If Math.Abs(ex.ErrNumber) = MSG_MELRADEX_JOURNAL_ENTRY_DELETED Then
                             AttemptedToReadOldUSN(If(UseNextUSNtoRead, NextUSNtoRead, 0L))
                             NeedJournalRead = True  ' A better journal read attempt is needed
                         ElseIf ex.EventCategory = ACAT_USNJRNL Then
@@ -575,12 +575,12 @@ Friend Class VolumeInfo
                         NeedJournalRead = False
                     End If
                 Catch ex As Exception
-                    AssertDebugNotify(ex, SPI_Msg(SYNC_ERR_GEN_CANTINITIATEJRNL), m_JrnlRoot.ComService.DisplayName(False), _
+                    AssertDebugNotify(ex, MELRADEX_Msg(SYNC_ERR_GEN_CANTINITIATEJRNL), m_JrnlRoot.ComService.DisplayName(False), _
                             m_JrnlRoot.Path, True, MsgBoxStyle.Exclamation)
                     InvalidateAllRootsOnVolume()
                 Finally
                     m_PreparingJournal = False
-                    .SPI_RoutinePop(PrevModule)
+                    .MELRADEX_RoutinePop(PrevModule)
                 End Try
             End With
         End If
@@ -590,12 +590,12 @@ Friend Class VolumeInfo
         ' The application attempted to read from a location which is no longer
         ' available in the journal.
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".AttemptedToReadOldUSN", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".AttemptedToReadOldUSN", MELRADEX_ACTION_NO_ERROR)
                 Dim QueryJournal As ResponseQueryJournal = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, True)
                 If QueryJournal.ExData Is Nothing = False Then
-                    Throw QueryJournal.ExData.CreateSPIException(cSPI)
+                    Throw QueryJournal.ExData.CreateMELRADEXException(cMELRADEX)
                 End If
                 ' Growth is only tried when a real position was attempted. The full scan after
                 ' this block runs in every case, even when no growth is needed.
@@ -617,13 +617,13 @@ Friend Class VolumeInfo
                 ' It is not a desirable condition.
                 GenerateScanForAllJobsOnVolume(QueryJournal.USNCurrentEnd, RequestFlags.JrnlSizeExceeded)
             Catch ex As Exception
-                cSyncCommon.DebugNotify(ex, String.Format(SPI_Msg(SYNC_ERR_GEN_CANTREADJRNLNOMORE), _
+                cSyncCommon.DebugNotify(ex, String.Format(MELRADEX_Msg(SYNC_ERR_GEN_CANTREADJRNLNOMORE), _
                         m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path), MsgBoxStyle.Critical)
                 ' Unlike the other read failures, only this root is marked, rather than every root
                 ' on the volume.
                 m_JrnlRoot.InvalidateForConnectionLoss = True
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
 
@@ -633,15 +633,15 @@ Friend Class VolumeInfo
     Private Sub ExpandJournal(ByVal JrnlSizeNeeded As Long, ByVal QueryJournal As ResponseQueryJournal)
 
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".ExpandJournal", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".ExpandJournal", MELRADEX_ACTION_NO_ERROR)
                 ' Rounds up to a 2 MiB boundary, and an exact multiple still gains one more step,
                 ' so the result is always above the size asked for. For example, 129 MiB becomes
                 ' 130 MiB and 1600 MiB becomes 1602 MiB.
                 JrnlSizeNeeded = ((JrnlSizeNeeded + (2L * 1024 * 1024)) \ (2 * 1024 * 1024)) * (2L * 1024 * 1024)
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Journal size is being increased from {0:n0} to {1:n0}, UnusedSize={2:n0}. ", _
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Journal size is being increased from {0:n0} to {1:n0}, UnusedSize={2:n0}. ", _
                             QueryJournal.MaximumSize, JrnlSizeNeeded, QueryJournal.MaximumSize - QueryJournal.JournalSize), True)
                 End If
                 Try
@@ -667,20 +667,20 @@ Friend Class VolumeInfo
                         ' A failed enlargement is logged as an alert and not thrown, so callers go
                         ' on with the current size.
                         If Resp.ExData Is Nothing = False Then
-                            Dim ex As SPIException = Resp.ExData.CreateSPIException(cSPI)
+                            Dim ex As MELRADEXException = Resp.ExData.CreateMELRADEXException(cMELRADEX)
                             ' A SyncError has already been attached.  We need to set the Eventtype to warning
                             ex.EventSeverity = ASTYP_ALRT
                             ex.EventCategory = ACAT_USNJRNLCREATE
-                            ex.SetMessage(SPI_Msg(SYNC_ERR_JRNL_ENLARGE_RESPONSE) & SPIException.SPI_ExceptionMessage(ex))
+                            ex.SetMessage(MELRADEX_Msg(SYNC_ERR_JRNL_ENLARGE_RESPONSE) & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                             cSyncCommon.LogEvent(ex, m_JrnlRoot.ComServiceName, m_JrnlRoot.Path, False, 0, 0.0, m_JrnlRoot.RelItem.Id, _
                                     -1, m_JrnlRoot.PathNum, 0, String.Format("{0}{1}", m_JrnlRoot.ComService.DisplayName(True), m_JrnlRoot.Path), _
                                     SEF_PREVFULLCKDELAY)
                         Else
                             ' No waiting or response expected right now.  It may not succeed at the time.
-                            cSPI.SPI_ErrClear()
-                            cSyncCommon.LogEvent(ASTYP_ALRT, ACAT_USNJRNL, String.Format(SPI_Msg(SYNC_JRNL_SIZE_INCREASED), _
-                                    cSPI.SPI_FormatByteCount(QueryJournal.MaximumSize, False), _
-                                    cSPI.SPI_FormatByteCount(RequestData.MaxJournalSize, False)), _
+                            cMELRADEX.MELRADEX_ErrClear()
+                            cSyncCommon.LogEvent(ASTYP_ALRT, ACAT_USNJRNL, String.Format(MELRADEX_Msg(SYNC_JRNL_SIZE_INCREASED), _
+                                    cMELRADEX.MELRADEX_FormatByteCount(QueryJournal.MaximumSize, False), _
+                                    cMELRADEX.MELRADEX_FormatByteCount(RequestData.MaxJournalSize, False)), _
                                     DteMM0, m_JrnlRoot.Path, False, m_JrnlRoot.ComServiceName, False, 0, 0.0, m_JrnlRoot.RelItem.Id, _
                                     False, True, -1, m_JrnlRoot.PathNum, 0, String.Format("{0}{1}", m_JrnlRoot.ComService.DisplayName(True), m_JrnlRoot.Path), _
                                     SEF_PREVFULLCKDELAY)
@@ -689,25 +689,25 @@ Friend Class VolumeInfo
                 Catch ex As Exception
                     ' Request exceptions are logged and swallowed here. Only failures outside this
                     ' inner Try reach the outer rethrow.
-                    cSPI.SPI_ErrAttach(0, "", True, False, -1, False, , ACAT_NONE, ex)
-                    cSyncCommon.LogEvent(ASTYP_ERR, ACAT_USNJRNLCREATE, SPI_Msg(SYNC_ERR_JRNL_ENLARGE_RESPONSE), _
+                    cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, , ACAT_NONE, ex)
+                    cSyncCommon.LogEvent(ASTYP_ERR, ACAT_USNJRNLCREATE, MELRADEX_Msg(SYNC_ERR_JRNL_ENLARGE_RESPONSE), _
                             DteMM0, m_JrnlRoot.Path, False, m_JrnlRoot.ComServiceName, False, 0, 0.0, m_JrnlRoot.RelItem.Id, False, True, -1, _
                             m_JrnlRoot.PathNum, 0, String.Format("{0}{1}", m_JrnlRoot.ComService.DisplayName(True), m_JrnlRoot.Path), SEF_LASTERR)
                 End Try
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
 
     Public Sub UpdateCheckpointsForIdle()
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".UpdateCheckpointsForIdle", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".UpdateCheckpointsForIdle", MELRADEX_ACTION_NO_ERROR)
                 SyncLock m_LockUSNStatusList
                     ' With one status or none there is nothing to align. Exit Try still releases
                     ' the lock.
@@ -737,10 +737,10 @@ Friend Class VolumeInfo
                     Next
                 End SyncLock
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -748,19 +748,19 @@ Friend Class VolumeInfo
     Public Sub CkptChangeJournal(ByVal RelIdx As Integer)
         If SyncRunMode <> SyncTestMode AndAlso cSyncCommon.SyncStatus < SyncCommon.SyncStsTypes.Stopping Then
             Dim PrevModule As Integer
-            With cSPI
+            With cMELRADEX
                 Try
-                    PrevModule = .SPI_RoutinePush(ModuleName & ".CkptChangeJournal", SPI_ACTION_NO_ERROR)
+                    PrevModule = .MELRADEX_RoutinePush(ModuleName & ".CkptChangeJournal", MELRADEX_ACTION_NO_ERROR)
                     Dim UStatus As USNStatus = Nothing
                     SyncLock m_LockUSNStatusList
                         If m_USNstatusList.TryGetValue(RelIdx, UStatus) = False Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Failed to find USNStatus for RelIdx={0}. ", RelIdx), True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find USNStatus for RelIdx={0}. ", RelIdx), True)
                             Exit Try
                         End If
                     End SyncLock
                     With UStatus
                         If .JournalId <= 0L Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Skipping checkpoint for RelIdx={0} because JournalId=0. ", RelIdx), True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping checkpoint for RelIdx={0} because JournalId=0. ", RelIdx), True)
                             Exit Try
                         End If
                         ' Completions are promoted before the offline check, so USNtoCheckpoint
@@ -768,7 +768,7 @@ Friend Class VolumeInfo
                         ProcessCompletedUSNs(RelIdx)
                         ' Nothing is persisted while any root of the relation is offline.
                         If JobSet(RelIdx).Roots.Count <> JobSet(RelIdx).Roots.NumValidPaths Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Skipping checkpoint for RelIdx={0} because a root path is offline. ", RelIdx), True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping checkpoint for RelIdx={0} because a root path is offline. ", RelIdx), True)
                             Exit Try
                         End If
                         Dim JobId As Integer = JobSet(RelIdx).Id
@@ -788,14 +788,14 @@ Friend Class VolumeInfo
                             If .USNEventTime < DteMM0 Then .USNEventTime = DteMM0
                             cSyncDBAccess.ControlValueSet("USN." & JobId.ToString & "." & VolumeKey, .USNtoCheckpoint, pDte:=.USNEventTime)
                             .CheckpointedUSN = .USNtoCheckpoint
-                            cSPI.cSPILog.InsertMsg(String.Format("Checkpointed JournalId=0x{0:x}, USN=0x{1:x}", .JournalId, .USNtoCheckpoint), True)
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Checkpointed JournalId=0x{0:x}, USN=0x{1:x}", .JournalId, .USNtoCheckpoint), True)
                         End If
                     End With
                 Catch ex As Exception
-                    cSPI.SPI_AssertErrAttach(ex)
+                    cMELRADEX.MELRADEX_AssertErrAttach(ex)
                     Throw
                 Finally
-                    .SPI_RoutinePop(PrevModule)
+                    .MELRADEX_RoutinePop(PrevModule)
                 End Try
             End With
         End If
@@ -808,13 +808,13 @@ Friend Class VolumeInfo
     Public Sub CheckpointFromPreviewComplete(ByVal RelIdx As Integer)
         ' Do a CkptChangeJournal ignoring some tests that would not allow the checkpoint
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".CheckpointFromPreviewComplete", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".CheckpointFromPreviewComplete", MELRADEX_ACTION_NO_ERROR)
                 Dim UStatus As USNStatus = Nothing
                 SyncLock m_LockUSNStatusList
                     If m_USNstatusList.TryGetValue(RelIdx, UStatus) = False Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Failed to find USNStatus for RelIdx={0}. ", RelIdx), True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find USNStatus for RelIdx={0}. ", RelIdx), True)
                         Exit Try
                     End If
                 End SyncLock
@@ -822,11 +822,11 @@ Friend Class VolumeInfo
                     ' A zero USNtoCheckpoint means there is no position to save, and it is never
                     ' written as one.
                     If .USNtoCheckpoint = 0L Then
-                        cSPI.cSPILog.InsertMsg(String.Format("No saved journal USN for RelIdx={0}. ", RelIdx), True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("No saved journal USN for RelIdx={0}. ", RelIdx), True)
                         Exit Try
                     End If
                     If .JournalId <= 0L Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Skipping checkpoint for RelIdx={0} because JournalId=0. ", RelIdx), True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping checkpoint for RelIdx={0} because JournalId=0. ", RelIdx), True)
                         Exit Try
                     End If
                     Dim JobId As Integer = JobSet(RelIdx).Id
@@ -838,14 +838,14 @@ Friend Class VolumeInfo
                     If .USNtoCheckpoint <> .CheckpointedUSN Then
                         cSyncDBAccess.ControlValueSet("USN." & JobId.ToString & "." & VolumeKey, .USNtoCheckpoint, pDte:=.USNEventTime)
                         .CheckpointedUSN = .USNtoCheckpoint
-                        cSPI.cSPILog.InsertMsg(String.Format("Checkpointed JournalId=0x{0:x}, USN=0x{1:x}", .JournalId, .USNtoCheckpoint), True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Checkpointed JournalId=0x{0:x}, USN=0x{1:x}", .JournalId, .USNtoCheckpoint), True)
                     End If
                 End With
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -853,9 +853,9 @@ Friend Class VolumeInfo
     ' The Attached() function returns True if the attach successfully completes
     ' or False,if either canRecover = True or False and the attach is unable
     ' to complete or verify the attach.
-    Private m_DrvInfo As SPIVolumeInfoData
+    Private m_DrvInfo As MELRADEXVolumeInfoData
     Private Initialized As Boolean
-    Private m_Server As SPIServerItem
+    Private m_Server As MELRADEXServerItem
     Public AllowBackupRead As Boolean
     Public AllowBackupWrite As Boolean
     Private m_IsFTP As Boolean
@@ -867,14 +867,14 @@ Friend Class VolumeInfo
         ' Otherwise, an error will be raised.
         Dim PrevModule As Integer
         Dim Result As Boolean = False
-        With cSPI
+        With cMELRADEX
             Try
                 ' Initialized is set True before Refresh, because Refresh calls Validate and would
                 ' otherwise raise.
                 Initialized = False
                 m_JrnlRoot = clsRootPath
-                m_DrvInfo = New SPIVolumeInfoData
-                m_DrivePath = .SPI_BackslashAtEnd(clsRootPath.RootPathInfo.DriveOrShare(False).ToUpperInvariant, "\")
+                m_DrvInfo = New MELRADEXVolumeInfoData
+                m_DrivePath = .MELRADEX_BackslashAtEnd(clsRootPath.RootPathInfo.DriveOrShare(False).ToUpperInvariant, "\")
                 m_DrvInfo.Path = m_DrivePath
 
                 ' These variables are not filled during Refresh unless it succeeds
@@ -894,7 +894,7 @@ Friend Class VolumeInfo
                 End If
                 ModuleName &= m_Server.ServerName & " " & m_DrivePath & "}"
 
-                PrevModule = .SPI_RoutinePush(ModuleName & ".Attach", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".Attach", MELRADEX_ACTION_NO_ERROR)
 
                 ' FTP roots return without Refresh and get fixed volume data.
                 If clsRootPath.IsFtp Then
@@ -920,17 +920,17 @@ Friend Class VolumeInfo
                 ' information could not be read still attaches with default values.
                 Refresh(clsRootPath.Validated, clsRootPath)
 
-                .SPI_ErrClear()
+                .MELRADEX_ErrClear()
 
                 Result = True
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
             Finally
                 ' Initialized always ends equal to Result. After a failure, only the path,
                 ' credentials and server fields of a blank data object are filled.
                 Initialized = Result
                 If Result = False Then
-                    Dim dvi As New ZendaTec.SPIVolumeInfoData
+                    Dim dvi As New ZendaTec.MELRADEXVolumeInfoData
                     m_DrvInfo = dvi
                     m_DrvInfo.Path = m_DrivePath
                     m_DrvInfo.AgentReg1 = clsRootPath.PathUserId
@@ -940,10 +940,10 @@ Friend Class VolumeInfo
                         m_DrvInfo.ServerName = m_Server.ServerName
                     End If
                     If CanRecover = False Then
-                        cSPI.SPI_ApiRaise(.SPIErr_Number, SPI_Msg(SYNC_ERR_GEN_INVALIDPATH, clsRootPath.RootPathInfo.DriveOrShare(False)))
+                        cMELRADEX.MELRADEX_ApiRaise(.MELRADEXErr_Number, MELRADEX_Msg(SYNC_ERR_GEN_INVALIDPATH, clsRootPath.RootPathInfo.DriveOrShare(False)))
                     End If
                 End If
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
         Return Result
@@ -1044,9 +1044,9 @@ Friend Class VolumeInfo
 
     Public Sub Refresh(ByVal PathValidated As Boolean, ByVal clsRootPath As RootPathItem)
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".Refresh", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".Refresh", MELRADEX_ACTION_NO_ERROR)
                 Validate()
 
                 ' Will get the volume information except for paths which were not validated
@@ -1055,7 +1055,7 @@ Friend Class VolumeInfo
                     ' FreeBytesAvailable at Long.MaxValue stands for unknown space, and 260 is the
                     ' name-length default. HasVolumeInfo is True for FTP or skipped volumes and
                     ' False for unvalidated paths.
-                    Dim dvi As New SPIVolumeInfoData
+                    Dim dvi As New MELRADEXVolumeInfoData
                     m_DrvInfo = dvi
                     m_DrvInfo.Path = m_DrivePath
                     m_DrvInfo.FreeBytesAvailable = Long.MaxValue
@@ -1068,9 +1068,9 @@ Friend Class VolumeInfo
                     HasVolumeInfo = m_IsFTP Or m_SkipVolumeInfo
                 Else
                     ' Get the file system information but only for this drive
-                    Dim UseEx As SPIException = Nothing
+                    Dim UseEx As MELRADEXException = Nothing
                     m_DrvInfo = m_JrnlRoot.ComService.GetVolumeInfo(m_DrvInfo, clsRootPath.AgentServer.AgentReg1S, clsRootPath.AgentServer.AgentReg2S, UseEx)
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(m_DrvInfo.ToString, True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(m_DrvInfo.ToString, True, True)
                     If UseEx Is Nothing = False Then
                         Throw UseEx
                     End If
@@ -1091,14 +1091,14 @@ Friend Class VolumeInfo
                             ' Will raise an error later if access is really denied
                             ' Try again later, it is possible the local drive is exclusively locked.
                             cSyncCommon.LogEvent(ASTYP_DTL, ACAT_NONE, _
-                                    SPI_Msg(SYNC_WRN_CANTGETVOLINFO) & SPI_Msg(SYNC_WRN_TRYAGAINLATER), DteMM0, m_DrivePath, _
+                                    MELRADEX_Msg(SYNC_WRN_CANTGETVOLINFO) & MELRADEX_Msg(SYNC_WRN_TRYAGAINLATER), DteMM0, m_DrivePath, _
                                     True, m_JrnlRoot.ComService.DisplayName(False), False, 0, 0.0, m_JrnlRoot.RelItem.Id, _
                                     False, True, -1, m_JrnlRoot.PathNum, 0)
                             m_DrvInfo.FileSystemType = "NTFS"
                             m_DrvInfo.Flags = m_DrvInfo.Flags Or VolumeFlags.FILE_NAMED_STREAMS
                         Else
-                            .SPI_ErrAttach(0, "", True, False, m_DrvInfo.ErrorCode)
-                            .SPI_ErrRaise()
+                            .MELRADEX_ErrAttach(0, "", True, False, m_DrvInfo.ErrorCode)
+                            .MELRADEX_ErrRaise()
                         End If
                     End If
                     If m_Server.IsWinNT AndAlso m_Server.VersionMajor = 4 AndAlso m_Server.VersionMinor = 0 Then
@@ -1129,14 +1129,14 @@ Friend Class VolumeInfo
                     End If
                 End If
             Catch ex As Exception
-                cSyncCommon.LogEvent(ASTYP_ALRT, ACAT_UNABLETOLOCKDOWN, SPI_Msg(SYNC_ERR_CANTCONFIGLOCKDOWN) & vbCrLf & _
-                        SPIException.SPI_ExceptionMessage(ex), DteMM0, m_DrivePath, True, m_JrnlRoot.ComService.DisplayName(False), False, _
+                cSyncCommon.LogEvent(ASTYP_ALRT, ACAT_UNABLETOLOCKDOWN, MELRADEX_Msg(SYNC_ERR_CANTCONFIGLOCKDOWN) & vbCrLf & _
+                        MELRADEXException.MELRADEX_ExceptionMessage(ex), DteMM0, m_DrivePath, True, m_JrnlRoot.ComService.DisplayName(False), False, _
                         0, 0.0, m_JrnlRoot.RelItem.Id, False, True, -1, m_JrnlRoot.PathNum, 0, String.Format("{0}{1}", m_JrnlRoot.ComService.DisplayName(True), _
                         m_DrivePath), SEF_PREVFULLCKDELAY)
 
                 ' The Catch never rethrows. Flags, FileSystemType and ErrorCode keep whatever
                 ' m_DrvInfo already held.
-                If m_DrvInfo Is Nothing Then m_DrvInfo = New ZendaTec.SPIVolumeInfoData
+                If m_DrvInfo Is Nothing Then m_DrvInfo = New ZendaTec.MELRADEXVolumeInfoData
                 m_DrvInfo.Path = m_DrivePath
                 m_DrvInfo.FreeBytesAvailable = Long.MaxValue
                 m_DrvInfo.TotalNumberOfFreeBytes = Long.MaxValue
@@ -1150,7 +1150,7 @@ Friend Class VolumeInfo
                 AllowBackupRead = False
                 AllowBackupWrite = False
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -1158,7 +1158,7 @@ Friend Class VolumeInfo
     Private Sub Validate()
         If Not Initialized Then
             ' Every Validate-guarded property raises error 1010 until Attach succeeds.
-            Err.Raise(1010, ModuleName & ".Validate", SPI_Msg(SYNC_ERR_VOLNOTINITIALIZED), Nothing, Nothing)
+            Err.Raise(1010, ModuleName & ".Validate", MELRADEX_Msg(SYNC_ERR_VOLNOTINITIALIZED), Nothing, Nothing)
         End If
     End Sub
 
@@ -1182,15 +1182,15 @@ Friend Class VolumeInfo
         Dim ModuleNo As Integer
         Try
             If FromFinalize Then
-                cSPI.cSPILog.InsertMsg(ModuleName & ".Finalize called", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & ".Finalize called", True)
             Else
-                ModuleNo = cSPI.SPI_RoutinePush(ModuleName & ".Dispose", SPI_ACTION_NO_ERROR)
+                ModuleNo = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", MELRADEX_ACTION_NO_ERROR)
                 Destructor()
-                cSPI.SPI_RoutinePop(ModuleNo)
+                cMELRADEX.MELRADEX_RoutinePop(ModuleNo)
             End If
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify(, MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -1205,16 +1205,16 @@ Friend Class VolumeInfo
                 AndAlso cSyncCommon.SyncStatus < SyncCommon.SyncStsTypes.Stopping _
                 AndAlso CompletedUSN <> Long.MaxValue Then
             Dim PrevModule As Integer
-            With cSPI
+            With cMELRADEX
                 Try
-                    PrevModule = .SPI_RoutinePush(ModuleName & ".USNProcessingComplete", SPI_ACTION_NO_ERROR)
+                    PrevModule = .MELRADEX_RoutinePush(ModuleName & ".USNProcessingComplete", MELRADEX_ACTION_NO_ERROR)
                     SyncLock m_LockUSNStatusList
                         ' Pending completions of all relations are dropped, not only those of
                         ' RelIdx.
                         If m_PreparingJournal Then
                             ' While the journal scan is starting, the StopUSN is not set yet to the 
                             ' value of the last entry read on startup.
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Discarding checkpoint request because journal appears to be restarting. USN=0x{0:x}", CompletedUSN), True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Discarding checkpoint request because journal appears to be restarting. USN=0x{0:x}", CompletedUSN), True)
                             For Each UStatus In m_USNstatusList.Values
                                 UStatus.CompletedUSNs.Clear()
                             Next
@@ -1235,8 +1235,8 @@ Friend Class VolumeInfo
                                                 ' the ContainsKey test. A repeated completion keeps
                                                 ' its first date.
                                                 .CompletedUSNs.Add(CompletedUSN, CompletedUSNDate)
-                                                If cSPI.cSPILog.LogIsActive Then
-                                                    cSPI.cSPILog.InsertMsg(String.Format("RelIdx={0}, USN=0x{1:x} saved for DELAYED checkpointing on {2}, Volume={3}. ", _
+                                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RelIdx={0}, USN=0x{1:x} saved for DELAYED checkpointing on {2}, Volume={3}. ", _
                                                             KVP.Key, CompletedUSN, Server.ServerName, DrivePath), True)
                                                 End If
                                             End If
@@ -1246,8 +1246,8 @@ Friend Class VolumeInfo
                                             ' The event time travels with the USN so the
                                             ' checkpoint row carries the time of that entry.
                                             .USNEventTime = CompletedUSNDate
-                                            If cSPI.cSPILog.LogIsActive Then
-                                                cSPI.cSPILog.InsertMsg(String.Format("RelIdx={0}, USN=0x{1:x} saved for checkpointing on {2}, Volume={3}. ", _
+                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RelIdx={0}, USN=0x{1:x} saved for checkpointing on {2}, Volume={3}. ", _
                                                         KVP.Key, CompletedUSN, Server.ServerName, DrivePath), True)
                                             End If
                                             ' No queued work exists that has an older USN, so do complete this checkpoint.
@@ -1259,10 +1259,10 @@ Friend Class VolumeInfo
                         Next
                     End SyncLock
                 Catch ex As Exception
-                    cSPI.SPI_AssertErrAttach(ex)
+                    cMELRADEX.MELRADEX_AssertErrAttach(ex)
                     Throw
                 Finally
-                    .SPI_RoutinePop(PrevModule)
+                    .MELRADEX_RoutinePop(PrevModule)
                 End Try
             End With
         End If
@@ -1278,9 +1278,9 @@ Friend Class VolumeInfo
         ' If not, then the completed USN is saved for checkpointing later.
 
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".ProcessCompletedUSNs", 0)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".ProcessCompletedUSNs", 0)
                 SyncLock m_LockUSNStatusList
                     For Each KVP As KeyValuePair(Of Integer, USNStatus) In m_USNstatusList
                         With KVP.Value
@@ -1303,8 +1303,8 @@ Friend Class VolumeInfo
                                         .USNtoCheckpoint = KVP2.Key
                                         .USNEventTime = KVP2.Value
                                         .CompletedUSNs.RemoveAt(0)
-                                        If cSPI.cSPILog.LogIsActive Then
-                                            cSPI.cSPILog.InsertMsg(String.Format("USN=0x{0:x} saved for checkpointing on {1}, Volume={2}, USNDate={3}. ", _
+                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("USN=0x{0:x} saved for checkpointing on {1}, Volume={2}, USNDate={3}. ", _
                                                     .USNtoCheckpoint, Server.ServerName, DrivePath, .USNEventTime.ToString), True)
                                         End If
                                     Else
@@ -1318,10 +1318,10 @@ Friend Class VolumeInfo
                     Next
                 End SyncLock
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -1331,9 +1331,9 @@ Friend Class VolumeInfo
         ' Must be called after the NodeItem for each relation is dropped
         ' io the NodeItem.NumRelations properly reflects the change.
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".DropRelationsFromVolume", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".DropRelationsFromVolume", MELRADEX_ACTION_NO_ERROR)
                 SyncLock m_LockUSNStatusList
                     ' The next PrepChangeJournal recreates statuses and reloads positions from the
                     ' database.
@@ -1341,10 +1341,10 @@ Friend Class VolumeInfo
                     m_JournalId = 0L
                 End SyncLock
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -1358,9 +1358,9 @@ Friend Class VolumeInfo
         ' Any changes that were not detected during the scan process will be detected now.
         ' CkptChangeJournal must be called after this if it is needed.
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".SaveUSNForFullScan", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".SaveUSNForFullScan", MELRADEX_ACTION_NO_ERROR)
                 Dim UStatus As USNStatus = Nothing
                 SyncLock m_LockUSNStatusList
                     If m_USNstatusList.TryGetValue(RelIdx, UStatus) = False Then
@@ -1370,10 +1370,10 @@ Friend Class VolumeInfo
                 With UStatus
                     m_LastJrnlQuery = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, False)
                     If m_LastJrnlQuery.ExData Is Nothing = False Then
-                        Throw m_LastJrnlQuery.ExData.CreateSPIException(cSPI)
+                        Throw m_LastJrnlQuery.ExData.CreateMELRADEXException(cMELRADEX)
                     End If
                     ' The following USN represents the journal position when the scan started
-                    cSPI.cSPILog.InsertMsg(String.Format("Updating checkpoint USN from 0x{0:x} to 0x{1:x}. ", .USNtoCheckpoint, m_LastJrnlQuery.USNCurrentEnd), True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Updating checkpoint USN from 0x{0:x} to 0x{1:x}. ", .USNtoCheckpoint, m_LastJrnlQuery.USNCurrentEnd), True)
                     ' Only the in-memory checkpoint moves here. It reaches the database only when
                     ' CkptChangeJournal runs.
                     .USNtoCheckpoint = m_LastJrnlQuery.USNCurrentEnd
@@ -1387,10 +1387,10 @@ Friend Class VolumeInfo
                     StartChangeJournal()
                 End With
             Catch ex As Exception
-                cSyncCommon.DebugNotify(ex, String.Format(SPI_Msg(SYNC_ERR_GEN_CANTREADJRNLNOMORE), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path), MsgBoxStyle.Critical)
+                cSyncCommon.DebugNotify(ex, String.Format(MELRADEX_Msg(SYNC_ERR_GEN_CANTREADJRNLNOMORE), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path), MsgBoxStyle.Critical)
                 m_JrnlRoot.InvalidateForConnectionLoss = True
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
     End Sub
@@ -1400,9 +1400,9 @@ Friend Class VolumeInfo
         ' to Long.MaxValue. RelIdx is only checked for a status entry.
         If SyncObjType <> 2 AndAlso m_StopJournalUSN = Long.MaxValue Then
             Dim PrevModule As Integer
-            With cSPI
+            With cMELRADEX
                 Try
-                    PrevModule = .SPI_RoutinePush(ModuleName & ".SetStopJournalUSN", SPI_ACTION_NO_ERROR)
+                    PrevModule = .MELRADEX_RoutinePush(ModuleName & ".SetStopJournalUSN", MELRADEX_ACTION_NO_ERROR)
                     Dim UStatus As USNStatus = Nothing
                     SyncLock m_LockUSNStatusList
                         If m_USNstatusList.TryGetValue(RelIdx, UStatus) = False Then
@@ -1411,16 +1411,16 @@ Friend Class VolumeInfo
                     End SyncLock
                     m_LastJrnlQuery = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, False)
                     If m_LastJrnlQuery.ExData Is Nothing = False Then
-                        Throw m_LastJrnlQuery.ExData.CreateSPIException(cSPI)
+                        Throw m_LastJrnlQuery.ExData.CreateMELRADEXException(cMELRADEX)
                     End If
                     ' This reflects the end of the change journal
                     m_StopJournalUSN = m_LastJrnlQuery.USNCurrentEnd
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("StopJournalUSN set to 0x{0:x}", m_StopJournalUSN), True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StopJournalUSN set to 0x{0:x}", m_StopJournalUSN), True)
                 Catch ex As Exception
-                    cSyncCommon.DebugNotify(ex, String.Format(SPI_Msg(SYNC_ERR_GEN_CANTREADJRNLNOMORE), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path), MsgBoxStyle.Critical)
+                    cSyncCommon.DebugNotify(ex, String.Format(MELRADEX_Msg(SYNC_ERR_GEN_CANTREADJRNLNOMORE), m_JrnlRoot.ComService.DisplayName(False), m_JrnlRoot.Path), MsgBoxStyle.Critical)
                     m_JrnlRoot.InvalidateForConnectionLoss = True
                 Finally
-                    .SPI_RoutinePop(PrevModule)
+                    .MELRADEX_RoutinePop(PrevModule)
                 End Try
             End With
         End If
@@ -1454,9 +1454,9 @@ Friend Class VolumeInfo
 
     Private Sub GenerateScanForAllJobsOnVolume(ByVal USNCurrentEnd As Long, ByVal ScanReason As RequestFlags)
         Dim PrevModule As Integer
-        With cSPI
+        With cMELRADEX
             Try
-                PrevModule = .SPI_RoutinePush(ModuleName & ".GenerateScanForAllJobsOnVolume", SPI_ACTION_NO_ERROR)
+                PrevModule = .MELRADEX_RoutinePush(ModuleName & ".GenerateScanForAllJobsOnVolume", MELRADEX_ACTION_NO_ERROR)
                 SyncLock m_LockUSNStatusList
                     ' Every relation with a status on this volume is rescanned, not only the one
                     ' that triggered it.
@@ -1471,10 +1471,10 @@ Friend Class VolumeInfo
                     Next
                 End SyncLock
             Catch ex As Exception
-                cSPI.SPI_AssertErrAttach(ex)
+                cMELRADEX.MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
-                .SPI_RoutinePop(PrevModule)
+                .MELRADEX_RoutinePop(PrevModule)
             End Try
         End With
 

@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports ZendaTec
 
 ''' <summary>
@@ -62,7 +62,7 @@ Friend Class VolumeSet
         Dim lRoutineIdx As Integer
         Dim lIdx As Integer
 
-        lRoutineIdx = cSPI.SPI_RoutinePush("VolumeSet.Add")
+        lRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("VolumeSet.Add")
 
         ' - Find an existing volume that contains this root path's drive  
         For lIdx = 1 To m_NumVolumes
@@ -70,7 +70,7 @@ Friend Class VolumeSet
             If m_Volumes(lIdx) IsNot Nothing Then
 
                 ' Both sides are upper-cased, so drive or share names match regardless of case.
-                If (m_Volumes(lIdx).DrivePath.ToUpperInvariant() = cSPI.SPI_BackslashAtEnd(clsRootPath.RootPathInfo.DriveOrShare.ToUpperInvariant)) Then
+                If (m_Volumes(lIdx).DrivePath.ToUpperInvariant() = cMELRADEX.MELRADEX_BackslashAtEnd(clsRootPath.RootPathInfo.DriveOrShare.ToUpperInvariant)) Then
 
                     mvRes = m_Volumes(lIdx)
                     Exit For
@@ -102,7 +102,7 @@ Friend Class VolumeSet
 
         Add = mvRes
 
-        cSPI.SPI_RoutinePop(lRoutineIdx)
+        cMELRADEX.MELRADEX_RoutinePop(lRoutineIdx)
 
     End Function
 
@@ -128,7 +128,7 @@ Friend Class VolumeSet
         Dim lIdx As Integer
         Dim lRoutineIdx As Integer
 
-        lRoutineIdx = cSPI.SPI_RoutinePush("VolumeSet.Destructor")
+        lRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("VolumeSet.Destructor")
 
         For lIdx = 1 To m_NumVolumes
 
@@ -143,7 +143,7 @@ Friend Class VolumeSet
 
         ' Once the volumes are released, the finalizer will not run and log.
         GC.SuppressFinalize(Me)
-        cSPI.SPI_RoutinePop(lRoutineIdx)
+        cMELRADEX.MELRADEX_RoutinePop(lRoutineIdx)
 
     End Sub
 
@@ -162,22 +162,22 @@ Friend Class VolumeSet
             ' already be finalized.
             If (FromFinalize) Then
 
-                cSPI.cSPILog.InsertMsg("VolumeSet.Finalize called", True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("VolumeSet.Finalize called", True)
 
             Else
 
                 Dim lRoutineIdx As Integer
-                lRoutineIdx = cSPI.SPI_RoutinePush("VolumeSet.Dispose")
+                lRoutineIdx = cMELRADEX.MELRADEX_RoutinePush("VolumeSet.Dispose")
 
                 Destructor()
-                cSPI.SPI_RoutinePop(lRoutineIdx)
+                cMELRADEX.MELRADEX_RoutinePop(lRoutineIdx)
 
             End If
 
         Catch ex As Exception
 
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify()
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify()
 
         End Try
 

@@ -1,6 +1,6 @@
 Imports Microsoft.VisualBasic
 Imports System.Windows
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 
 Public Class About
 
@@ -62,8 +62,8 @@ Public Class About
 			MyBase.ShowDialog()
 
 		Catch ex As Exception
-			SPI_AssertErrAttach(ex, "", "")
-			cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical, False)
+			MELRADEX_AssertErrAttach(ex, "", "")
+			cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical, False)
 		End Try
 	End Sub
 
@@ -73,7 +73,7 @@ Public Class About
 			System.Diagnostics.Process.Start(e.Uri.ToString())
 		End If
 	End Sub
-	Sub New(clsspi As DorleTra.SPICommon)
+	Sub New(clsspi As DorleTra.MELRADEXCommon)
 
 		' This call is required by the designer.
 		InitializeComponent()

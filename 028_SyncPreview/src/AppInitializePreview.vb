@@ -1,14 +1,14 @@
 Option Explicit On
 
-Imports SPIWPFLib
-Imports SPIAppLib = SPIComServiceSetLib
+Imports MELRADEXWPFLib
+Imports MELRADEXAppLib = MELRADEXComServiceSetLib
 Imports ValriRiaLib
-Imports SPICommonLib
+Imports MELRADEXCommonLib
 Imports DorleTra
-Imports SPIDBLib4
-Imports SPIEnumLib
-Imports SPILicenseLib4
-Imports SPIMsgManager4
+Imports MELRADEXDBLib4
+Imports MELRADEXEnumLib
+Imports MELRADEXLicenseLib4
+Imports MELRADEXMsgManager4
 Imports QuaroTo
 Imports SyncCommonLib
 Imports SyncDBLib
@@ -34,10 +34,10 @@ Friend Class AppInitializePreview
         Try
             ' This is paired with SPI_RoutinePop in Finally, so the pop runs on every exit,
             ' including Exit Try and exceptions.
-            pushStatus = cSPI.SPI_RoutinePush("AppInitializePreview.AppInit", -2)
+            pushStatus = cMELRADEX.MELRADEX_RoutinePush("AppInitializePreview.AppInit", -2)
 
             With g_CurrentStatus
-                .Messages = SPI_Msg(658)
+                .Messages = MELRADEX_Msg(658)
                 .ScanSubFolder = ""
 
                 .JobStatus = New JobStatus()
@@ -101,8 +101,8 @@ Friend Class AppInitializePreview
                         ' Only a reply of Error severity or worse stops the launch. Exit Try skips
                         ' the Return True below, so AppInit returns False, and Finally still pops
                         ' the routine.
-                        If .EventSeverity >= SPILogSeverity.Error Then
-                            g_WPFThemes.DisplayAlert(SPI_Msg(5409) & vbCrLf & .Message)
+                        If .EventSeverity >= MELRADEXLogSeverity.Error Then
+                            g_WPFThemes.DisplayAlert(MELRADEX_Msg(5409) & vbCrLf & .Message)
                             Exit Try
                         End If
                     End With
@@ -114,7 +114,7 @@ Friend Class AppInitializePreview
                 ' SyncFiles64.exe is chosen only for a schedule, on SQL Server, when the
                 ' SPI_IsVista and Is_x64 checks are true and the schedule's Run64Bit flag is set.
                 ' A relation preview (ScheduleId 0) and any Jet database always run SyncFiles.exe.
-                If cAdoNet.IsSqlServer AndAlso cSPI.SPI_IsVista AndAlso ScheduleId <> 0 AndAlso cSPI.Is_x64 Then
+                If cAdoNet.IsSqlServer AndAlso cMELRADEX.MELRADEX_IsVista AndAlso ScheduleId <> 0 AndAlso cMELRADEX.Is_x64 Then
                     Dim Flags As Object = Nothing
                     ' This reads the schedule's Flags straight from the database, separately from
                     ' the Schedules table filled earlier. Flags stays Nothing when no row comes
@@ -135,7 +135,7 @@ Friend Class AppInitializePreview
                 pinfo.FileName = strProgram
                 pinfo.WindowStyle = ProcessWindowStyle.Normal
                 pinfo.WorkingDirectory = AppPath
-                cSPI.cSPILog.InsertMsg("Starting Process: " & strProgram & " " & m_OutputCmd.ToString, True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Starting Process: " & strProgram & " " & m_OutputCmd.ToString, True, True)
                 Process.Start(pinfo)
                 ' This is set only on the local launch path. The scheduler path never sets it.
                 g_StartJobSent = DateTime.UtcNow
@@ -143,10 +143,10 @@ Friend Class AppInitializePreview
             Return True
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify(, MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(pushStatus)
+            cMELRADEX.MELRADEX_RoutinePop(pushStatus)
         End Try
     End Function
 
@@ -180,7 +180,7 @@ Friend Class AppInitializePreview
             ' The loop stops only when strCmdOperands is empty, so it relies on each
             ' SPI_ParseDelimitedString call taking the next operand off the string.
             Do While Len(strCmdOperands) <> 0
-                strOperand = Trim(cSPI.SPI_ParseDelimitedString(strCmdOperands))
+                strOperand = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(strCmdOperands))
                 If Len(strOperand) = 0 Then Continue Do
 
                 ' The switch is the first two characters, upper-cased, and the rest of the operand
@@ -188,7 +188,7 @@ Friend Class AppInitializePreview
                 ' /5port gives /5 and port.
                 strCmndName = UCase(Left(strOperand, 2))
                 If Len(strOperand) > 2 Then
-                    strCmndValue = Trim(cSPI.SPI_ParseDelimitedString(Mid(strOperand, 3)))
+                    strCmndValue = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Mid(strOperand, 3)))
                 Else
                     strCmndValue = ""
                 End If
@@ -199,67 +199,67 @@ Friend Class AppInitializePreview
 
                     Case "/?"
                         With strMsg
-                            .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+                            .Append(String.Format(MELRADEX_Msg(2810), cMELRADEX.MELRADEX_ProgramName))
                             .Append(vbCrLf)
-                            .Append(SPI_Msg(2831)) 'Syntax is:
+                            .Append(MELRADEX_Msg(2831)) 'Syntax is:
                             ' ?SyncFilesX.exe [ [parameters]]
-                            .Append(SPI_Msg(2811)) 'Syntax is:
-                            .Append(SPI_Msg(2812))
+                            .Append(MELRADEX_Msg(2811)) 'Syntax is:
+                            .Append(MELRADEX_Msg(2812))
                             ' ?SyncFilesX.exe [ [parameters]]
-                            .Append(SPI_Msg(2813))
-                            .Append(SPI_Msg(2814))
+                            .Append(MELRADEX_Msg(2813))
+                            .Append(MELRADEX_Msg(2814))
                             .Append(vbCrLf)
                             .Append(vbCrLf)
                             .Append("/?")
                             .Append(ControlChars.Tab)
-                            .Append(SPI_Msg(2815)) 'Display command syntax and options
+                            .Append(MELRADEX_Msg(2815)) 'Display command syntax and options
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
-                            .Append(SPI_Msg(2816)) 'for this command
+                            .Append(MELRADEX_Msg(2816)) 'for this command
                             .Append(vbCrLf)
                             '====================================================================================================
                             .Append(vbCrLf)
-                            .Append(SPI_Msg(2829)) 'Parameters for restoring from an Access database:
+                            .Append(MELRADEX_Msg(2829)) 'Parameters for restoring from an Access database:
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
-                            .Append(SPI_Msg(3430)) 'Access Database syntax
+                            .Append(MELRADEX_Msg(3430)) 'Access Database syntax
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
-                            .Append(SPI_Msg(3431)) 'Enclosed Parameter
+                            .Append(MELRADEX_Msg(3431)) 'Enclosed Parameter
                             '====================================================================================================
                             .Append(vbCrLf)
-                            .Append(SPI_Msg(2830)) 'Parameters for restoring from an SQL database
+                            .Append(MELRADEX_Msg(2830)) 'Parameters for restoring from an SQL database
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
                             '    If Access database is enclosed in quotation marks if spaces are present in the SQL Server name.
-                            .Append(SPI_Msg(3431))
+                            .Append(MELRADEX_Msg(3431))
                             '====================================================================================================
                             .Append(vbCrLf)
-                            .Append(SPI_Msg(4445))
+                            .Append(MELRADEX_Msg(4445))
                             '====================================================================================================
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
                             ' /S SQL Server password
-                            .Append(SPI_Msg(2837))
+                            .Append(MELRADEX_Msg(2837))
                             .Append(vbCrLf)
                             '====================================================================================================
                             .Append(vbCrLf)
-                            .Append(SPI_Msg(4700))
+                            .Append(MELRADEX_Msg(4700))
                             .Append(vbCrLf)
                             '3,503  DB Operation Optional"
-                            .Append(SPI_Msg(3434))
+                            .Append(MELRADEX_Msg(3434))
                             '====================================================================================================
                             .Append(vbCrLf)
                             .Append(vbCrLf)
                             .Append("/L""Scheduler Service DNS Name or IP address"" to identify the Scheduler Service to use to launch the job. ")
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
-                            .Append(SPI_Msg(5410))
+                            .Append(MELRADEX_Msg(5410))
                             .Append(vbCrLf)
                             .Append("/5port" & ControlChars.Tab & "to override the default listening port used by the communications")
                             .Append(vbCrLf)
                             .Append(ControlChars.Tab)
-                            .Append(SPI_Msg(5411))
+                            .Append(MELRADEX_Msg(5411))
                             .Append(vbCrLf)
 
                         End With
@@ -278,7 +278,7 @@ Friend Class AppInitializePreview
                         ElseIf Len(strCmndValue) = 0 Then
                             paramTrace = True
                         Else
-                            strMsg.Append(String.Format(SPI_Msg(2825), strCmndName, strCmndValue))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2825), strCmndName, strCmndValue))
                             strMsg.Append(vbCrLf)
                         End If
 
@@ -288,12 +288,12 @@ Friend Class AppInitializePreview
                     Case "/L"
                         'Name of Scheduler service used to launch job
                         If Len(paramStatusAccessName) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             If Len(strCmndValue) = 0 Then
                                 'The /L parameter must be followed by the Scheduler service Access Name.
-                                strMsg.Append(String.Format(SPI_Msg(5412), strCmndName))
+                                strMsg.Append(String.Format(MELRADEX_Msg(5412), strCmndName))
                                 strMsg.Append(vbCrLf)
                             Else
                                 paramStatusAccessName = strCmndValue
@@ -303,12 +303,12 @@ Friend Class AppInitializePreview
                     Case "/5"
                         'Verify that that /5 parameter has not already been specified.
                         If Len(g_paramStatusConnection) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             'Verify that a connection is provided for the /5 parameter.
                             If Len(strCmndValue) = 0 Then
-                                strMsg.Append(String.Format(SPI_Msg(5413), strCmndName))
+                                strMsg.Append(String.Format(MELRADEX_Msg(5413), strCmndName))
                                 strMsg.Append(vbCrLf)
                             Else
                                 g_paramStatusConnection = strCmndValue
@@ -317,13 +317,13 @@ Friend Class AppInitializePreview
                     Case "/8"
                         'Verify that that /8 parameter has not already been specified.
                         If Len(g_paramStatusComputer) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             'Verify that a computer name is provided for the /8 parameter.
                             If Len(strCmndValue) = 0 Then
                                 'The /8 parameter must be followed by the computer name that holds the service you want this command to running on.
-                                strMsg.Append(String.Format(SPI_Msg(5413), strCmndName))
+                                strMsg.Append(String.Format(MELRADEX_Msg(5413), strCmndName))
                                 strMsg.Append(vbCrLf)
                             Else
                                 g_paramStatusComputer = strCmndValue
@@ -333,13 +333,13 @@ Friend Class AppInitializePreview
                     Case "/9"
                         'Verify that that /9 parameter has not already been specified.
                         If Len(g_paramStatusAccessName) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             'Verify that a service access name is provided for the /9 parameter.
                             If Len(strCmndValue) = 0 Then
                                 'The /9 parameter must be followed by the SPI Connection Agent service Access Name.
-                                strMsg.Append(String.Format(SPI_Msg(5413), strCmndName))
+                                strMsg.Append(String.Format(MELRADEX_Msg(5413), strCmndName))
                                 strMsg.Append(vbCrLf)
                             Else
                                 g_paramStatusAccessName = strCmndValue
@@ -350,12 +350,12 @@ Friend Class AppInitializePreview
 
                         'Verify that that /J parameter has not already been specified.
                         If Len(strParamJetDBPath) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             'Verify that a database path is provided for the /J parameter.
                             If Len(strParamServerName) > 0 Then
-                                strMsg.Append(SPI_Msg(2839)) 'Only one of the /J or /S parameters can be specified.
+                                strMsg.Append(MELRADEX_Msg(2839)) 'Only one of the /J or /S parameters can be specified.
                                 strMsg.Append(vbCrLf)
                             Else
                                 strParamJetDBPath = strCmndValue
@@ -364,17 +364,17 @@ Friend Class AppInitializePreview
 
                     Case "/D"
                         If Len(strParamServerName) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             If Len(strParamJetDBPath) > 0 Then
-                                strMsg.Append(SPI_Msg(2839)) 'Only one of the /D or /I parameters can be specified.
+                                strMsg.Append(MELRADEX_Msg(2839)) 'Only one of the /D or /I parameters can be specified.
                                 strMsg.Append(vbCrLf)
                             Else
                                 If Len(strCmndValue) = 0 Then
                                     'The /S parameter MUST be followed by the Sync Server name.
                                     'The /S parameter MUST be followed by the scan name. The name will be expanded with embedded parameters.
-                                    strMsg.Append(SPI_Msg(2840))
+                                    strMsg.Append(MELRADEX_Msg(2840))
                                     strMsg.Append(vbCrLf)
                                 Else
                                     strParamServerName = strCmndValue
@@ -388,7 +388,7 @@ Friend Class AppInitializePreview
 
                         'Verify that that /I parameter has not already been specified.
                         If Len(strParamSQLServer) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             strParamSQLServer = strCmndValue
@@ -396,7 +396,7 @@ Friend Class AppInitializePreview
                     Case "/H"
                         'Verify that that /H parameter has not already been specified.
                         If Len(strParamSQLFailoverServer) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             strParamSQLFailoverServer = strCmndValue
@@ -405,13 +405,13 @@ Friend Class AppInitializePreview
                     Case "/R"
                         'Verify that that /R parameter has not already been specified.
                         If Len(strParamRelationName) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             ' /R and /S are mutually exclusive, and one of them is required; see
                             ' the check after the loop.
                             If Len(strParamScheduleName) > 0 Then
-                                strMsg.Append(SPI_Msg(3595)) 'Only one of the relation name or the schedule name can be specified.
+                                strMsg.Append(MELRADEX_Msg(3595)) 'Only one of the relation name or the schedule name can be specified.
                                 strMsg.Append(vbCrLf)
                             Else
                                 strParamRelationName = strCmndValue
@@ -421,11 +421,11 @@ Friend Class AppInitializePreview
                     Case "/S"
                         'Verify that that /S parameter has not already been specified.
                         If Len(strParamScheduleName) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             If Len(strParamRelationName) > 0 Then
-                                strMsg.Append(SPI_Msg(3595)) 'Only one of the relation name or the schedule name can be specified.
+                                strMsg.Append(MELRADEX_Msg(3595)) 'Only one of the relation name or the schedule name can be specified.
                                 strMsg.Append(vbCrLf)
                             Else
                                 strParamScheduleName = strCmndValue
@@ -435,7 +435,7 @@ Friend Class AppInitializePreview
                     Case "/P"
                         'Verify that that /P parameter has not already been specified.
                         If strParamTraceFolder.Length > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             strParamTraceFolder = strCmndValue
@@ -444,7 +444,7 @@ Friend Class AppInitializePreview
                     Case "/U"
                         'Verify that that /U parameter has not already been specified.
                         If Len(strParamLicense1) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             strParamLicense1 = strCmndValue
@@ -453,7 +453,7 @@ Friend Class AppInitializePreview
                     Case "/C"
                         'Verify that that /C parameter has not already been specified.
                         If Len(paramLanguage) > 0 Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName))
                             strMsg.Append(vbCrLf)
                         Else
                             paramLanguage = strCmndValue
@@ -462,14 +462,14 @@ Friend Class AppInitializePreview
                     Case "/7" 'This is the database GUID
                         'Verify that that /7 parameter has not already been specified.
                         If Not g_DBGuid = Guid.Empty Then
-                            strMsg.Append(String.Format(SPI_Msg(2838), strCmndName) & vbCrLf)
+                            strMsg.Append(String.Format(MELRADEX_Msg(2838), strCmndName) & vbCrLf)
                         Else
                             ' A value that is not a valid GUID is reported and g_DBGuid stays
                             ' empty.
                             Try
                                 g_DBGuid = New Guid(strCmndValue)
                             Catch exg As Exception
-                                strMsg.Append(String.Format(SPI_Msg(5414), strCmndValue) & vbCrLf)
+                                strMsg.Append(String.Format(MELRADEX_Msg(5414), strCmndValue) & vbCrLf)
                             End Try
                         End If
 
@@ -478,8 +478,8 @@ Friend Class AppInitializePreview
                             Dim cultInfo As CultureInfo = New CultureInfo(strCmndValue)
                             Thread.CurrentThread.CurrentUICulture = cultInfo 'Set the translation language
                         Catch ex As Exception
-                            strMsg.Append(String.Format(SPI_Msg(2865), strCmndValue))
-                            strMsg.Append(SPIException.SPI_ExceptionMessage(ex))
+                            strMsg.Append(String.Format(MELRADEX_Msg(2865), strCmndValue))
+                            strMsg.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
                         End Try
 
                     Case "/$"
@@ -488,17 +488,17 @@ Friend Class AppInitializePreview
                         If strCmndValue.StartsWith("*") Then
                             strParamBinding = strCmndValue
                         Else
-                            strParamBinding = SPICrypto.Symmetric.TranslateTo(strCmndValue, 1)
+                            strParamBinding = MELRADEXCrypto.Symmetric.TranslateTo(strCmndValue, 1)
                         End If
 
                     Case "/#"
                         If strCmndValue.StartsWith("*") Then
                             strParamEncryption = strCmndValue
                         Else
-                            strParamEncryption = SPICrypto.Symmetric.TranslateTo(strCmndValue, 2)
+                            strParamEncryption = MELRADEXCrypto.Symmetric.TranslateTo(strCmndValue, 2)
                         End If
                     Case Else
-                        strMsg.Append(String.Format(SPI_Msg(2841), strOperand))
+                        strMsg.Append(String.Format(MELRADEX_Msg(2841), strOperand))
                         strMsg.Append(vbCrLf)
                 End Select
             Loop    'End Do While Len(strCmdOperands) <> 0
@@ -507,23 +507,23 @@ Friend Class AppInitializePreview
             ' SyncFiles locally.
             If Len(paramStatusAccessName) > 0 Then m_ViaScheduler = True
 
-            If Len(strParamTraceFolder) > 0 Then cSPI.cSPILog.LogFolder = cSPI.SPI_BackslashAtEnd(strParamTraceFolder, "\")
+            If Len(strParamTraceFolder) > 0 Then cMELRADEX.cMELRADEXLog.LogFolder = cMELRADEX.MELRADEX_BackslashAtEnd(strParamTraceFolder, "\")
 
             ' Full trace wins over wrapping trace when both were given. With neither, logging is
             ' stopped.
             If paramTrace Then
-                cSPI.cSPILog.LogStart(True, True)
+                cMELRADEX.cMELRADEXLog.LogStart(True, True)
                 ' The values of /$ and /# are masked before the command line is logged. For
                 ' example, /$"a b" /#xyz is logged as /$***** /#*****.
-                cSPI.cSPILog.InsertMsg("CmdOperands=" & System.Text.RegularExpressions.Regex.Replace(Command(), "(/[$#])(""[^""]*""|\S*)", "$1*****"), True, True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands=" & System.Text.RegularExpressions.Regex.Replace(Command(), "(/[$#])(""[^""]*""|\S*)", "$1*****"), True, True)
             ElseIf paramTraceWrap Then
-                cSPI.cSPILog.LogStart(True, True, 1000)
+                cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
             Else
-                cSPI.cSPILog.LogStop()
+                cMELRADEX.cMELRADEXLog.LogStop()
             End If
             If Len(strParamRelationName) = 0 AndAlso Len(strParamScheduleName) = 0 Then
-                strMsg.Append(SPI_Msg(3354))   'The relation or scheduled has not been specified.
-                strMsg.Append(SPI_Msg(3596))    'The relation or scheduled has not been specified.
+                strMsg.Append(MELRADEX_Msg(3354))   'The relation or scheduled has not been specified.
+                strMsg.Append(MELRADEX_Msg(3596))    'The relation or scheduled has not been specified.
                 strMsg.Append(vbCrLf)
             End If
 
@@ -534,7 +534,7 @@ Friend Class AppInitializePreview
                 Exit Function
             End If
 
-            ValriRiaLib.ServiceConfig.InitServiceConfig1(cSPI)
+            ValriRiaLib.ServiceConfig.InitServiceConfig1(cMELRADEX)
 
             ' When /D names a database but /I gives no SQL Server, the local computer name is used
             ' as the server.
@@ -544,7 +544,7 @@ Friend Class AppInitializePreview
 
             ' Register1 and Register2 must be set before SaveConnectionInfo and OpenDatabase so
             ' they take part in the connection.
-            cAdoNet = New SPIAdoNet(cSPI)
+            cAdoNet = New MELRADEXAdoNet(cMELRADEX)
 
             With cAdoNet
                 .Register1 = strParamBinding
@@ -552,13 +552,13 @@ Friend Class AppInitializePreview
                 .SaveConnectionInfo("", strParamSQLFailoverServer, strParamJetDBPath, strParamSQLServer, strParamServerName)
             End With
 
-            cSyncDBAccess = New SyncDBAccess(cSPI, cAdoNet)
-            cSyncCommon = New SyncCommon(cSPI, True, cSyncDBAccess)
+            cSyncDBAccess = New SyncDBAccess(cMELRADEX, cAdoNet)
+            cSyncCommon = New SyncCommon(cMELRADEX, True, cSyncDBAccess)
             Try
                 cAdoNet.OpenDatabase()
             Catch ex As Exception
                 ' A failed open is only reported; execution continues to the table loads below.
-                cSPI.SPI_DebugNotify(ex, String.Format(SPI_Msg(2827), cSPI.ProductName), MsgBoxStyle.Exclamation)
+                cMELRADEX.MELRADEX_DebugNotify(ex, String.Format(MELRADEX_Msg(2827), cMELRADEX.ProductName), MsgBoxStyle.Exclamation)
             End Try
 
             ' This is turned off before any fill. The tables below receive only the rows of one
@@ -623,7 +623,7 @@ Friend Class AppInitializePreview
                         ' Only sync schedules can be previewed. Any other schedule type is
                         ' rejected.
                         If .ScheduleType <> MFTEnums.ScheduleTypes.SyncSchedule Then
-                            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(3597) & SPI_Msg(5415), strParamScheduleName))
+                            g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(3597) & MELRADEX_Msg(5415), strParamScheduleName))
                             Exit Function
                         End If
 
@@ -638,7 +638,7 @@ Friend Class AppInitializePreview
                         Dim ScheduleFlags As ScheduleTypeFlags = .Flags
                     End With
                 Else
-                    g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(3497) & SPI_Msg(3466), strParamScheduleName))
+                    g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(3497) & MELRADEX_Msg(3466), strParamScheduleName))
                     Exit Function
                 End If
 
@@ -697,7 +697,7 @@ Friend Class AppInitializePreview
                         Dim RelationFlags As RelationTypesFlags = .Flags
                     End With
                 Else
-                    g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(4704), strParamRelationName) & SPI_Msg(3466))
+                    g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(4704), strParamRelationName) & MELRADEX_Msg(3466))
                     Exit Function
                 End If
 
@@ -745,7 +745,7 @@ Friend Class AppInitializePreview
 
             cAdoNet.CloseDB()
 
-            ServiceSet = New SPIAppLib.ComServiceSet(cSPI)
+            ServiceSet = New MELRADEXAppLib.ComServiceSet(cMELRADEX)
             With m_OutputCmd
                 .Append(" /XP")
                 .Append(ServiceSet.JobId.ToString)
@@ -798,7 +798,7 @@ Friend Class AppInitializePreview
                 ' Launching through the scheduler requires /5. Without it the run ends after a
                 ' warning.
                 If Len(g_paramStatusConnection) = 0 Then
-                    cSPI.SPI_DebugNotify(String.Format(SPI_Msg(5416), paramStatusAccessName) & SPI_Msg(5417), MsgBoxStyle.Exclamation)
+                    cMELRADEX.MELRADEX_DebugNotify(String.Format(MELRADEX_Msg(5416), paramStatusAccessName) & MELRADEX_Msg(5417), MsgBoxStyle.Exclamation)
                     Return False
                 End If
                 ' When /9 was not given, the /L name is also used as the access name for the
@@ -809,7 +809,7 @@ Friend Class AppInitializePreview
             End If
 
             'Now finish the JobId processing
-            Using server As New SPIServerSet(cSPI, ServiceSet, cAdoNet)
+            Using server As New MELRADEXServerSet(cMELRADEX, ServiceSet, cAdoNet)
                 server.InitializeFromDatabase()
             End Using
 
@@ -835,12 +835,12 @@ Friend Class AppInitializePreview
                     iPortNum = CInt(conparms(2))
                     strComputerName = conparms(3)
                 Catch ex As Exception
-                    SPI_AssertErrAttach(ex)
-                    strError = SPI_Msg(5418) & g_paramStatusConnection
+                    MELRADEX_AssertErrAttach(ex)
+                    strError = MELRADEX_Msg(5418) & g_paramStatusConnection
                 End Try
 
                 If Len(strError) > 0 Then
-                    cSPI.SPI_DebugNotify(strError & SPI_Msg(5417), MsgBoxStyle.Exclamation)
+                    cMELRADEX.MELRADEX_DebugNotify(strError & MELRADEX_Msg(5417), MsgBoxStyle.Exclamation)
                     Return False
                 End If
 
@@ -850,12 +850,12 @@ Friend Class AppInitializePreview
                 StatusServer = ServiceSet.FindOrCreateServiceItem(g_paramStatusComputer, , MFTEnums.AgentConfig_Flags.ForceExtSecHint)
             End If
 
-            Dim exStatus As SPIException = Nothing
+            Dim exStatus As MELRADEXException = Nothing
             ' When the status service cannot be reached, exStatus holds the reason and the run
             ' ends with False.
             If Not StatusServer.StatusConnectToService(exStatus) Then
                 Err.Clear()
-                cSPI.SPI_DebugNotify(exStatus.Message, MsgBoxStyle.Exclamation, True)
+                cMELRADEX.MELRADEX_DebugNotify(exStatus.Message, MsgBoxStyle.Exclamation, True)
                 Return False
             End If
             ' Agent tracing from /TA is requested only after the connection to the status service
@@ -866,8 +866,8 @@ Friend Class AppInitializePreview
             Return True
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex)
-            cSPI.SPI_DebugNotify(, MsgBoxStyle.Critical)
+            MELRADEX_AssertErrAttach(ex)
+            cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
         End Try
 
     End Function

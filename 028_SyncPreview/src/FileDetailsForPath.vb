@@ -112,7 +112,7 @@ Public Class FileDetailsForPath
         Get
             ' Formatted again on every read from the current m_FileSize, so no cached text can go
             ' stale.
-            Dim Str As String = cSPI.SPI_FormatByteCount(m_FileSize, False, False, False)
+            Dim Str As String = cMELRADEX.MELRADEX_FormatByteCount(m_FileSize, False, False, False)
             Return Str
         End Get
     End Property
@@ -171,7 +171,7 @@ Public Class FileDetailsForPath
             ' A source path always shows the Source text whatever FileAction holds. Clearing on
             ' False lets the next read fall back to the action code.
             If value Then
-                m_FileActionStr = SPI_Msg(5419) 'Source
+                m_FileActionStr = MELRADEX_Msg(5419) 'Source
             Else
                 m_FileActionStr = String.Empty
             End If
@@ -195,7 +195,7 @@ Public Class FileDetailsForPath
 
     Public ReadOnly Property IsOverridden As Boolean
         Get
-            Return (Flags And SPI_FILE_FLAGS_ENUM.SPI_FFLAGS_OVERRIDE) <> 0
+            Return (Flags And MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE) <> 0
         End Get
     End Property
 
@@ -226,30 +226,30 @@ Public Class FileDetailsForPath
     Private Sub SetFileActionString()
         ' Source state takes priority over every action code.
         If IsSourcePath Then
-            m_FileActionStr = SPI_Msg(5419) 'Source
+            m_FileActionStr = MELRADEX_Msg(5419) 'Source
             Exit Sub
         End If
 
         FileAction = m_FileAction
         Select Case FileAction
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_UNC 'include these codes in the unchanged array
-                m_FileActionStr = SPI_Msg(4203) 'Unchanged
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_UNC 'include these codes in the unchanged array
+                m_FileActionStr = MELRADEX_Msg(4203) 'Unchanged
                 ' An unchanged file whose override bit is set is labelled Overridden rather than
                 ' Unchanged.
-                If (Flags And SPI_FILE_FLAGS_ENUM.SPI_FFLAGS_OVERRIDE) <> 0 Then m_FileActionStr = SPI_Msg(1767) 'Overridden
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_NEW_ARC_VER : m_FileActionStr = SPI_Msg(6210)  'Regenerate Copy Version
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_RESTORE_ARC_COPY : m_FileActionStr = SPI_Msg(5421)  'Restore Archive Copy
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_SKIP_REPLACE : m_FileActionStr = SPI_Msg(5422) 'Skip file was replaced
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_SKIP_DEFERRED : m_FileActionStr = SPI_Msg(5423) 'Skip file was deferred
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_SKIP_IDENTICAL : m_FileActionStr = SPI_Msg(1961) 'Skip-file identical
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_ADD : m_FileActionStr = SPI_Msg(726)  'Add
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_ARC_COPY : m_FileActionStr = SPI_Msg(5424)  'Add Archive Copy
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_DELETE : m_FileActionStr = SPI_Msg(728)  'Delete
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_UPDATE : m_FileActionStr = SPI_Msg(1763)  'Update
-            Case SPI_FILE_ACTIONS_ENUM.SPI_FA_SKIP_ARC_COPY : m_FileActionStr = SPI_Msg(5425)  'Skip Archive Copy
+                If (Flags And MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE) <> 0 Then m_FileActionStr = MELRADEX_Msg(1767) 'Overridden
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_NEW_ARC_VER : m_FileActionStr = MELRADEX_Msg(6210)  'Regenerate Copy Version
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_RESTORE_ARC_COPY : m_FileActionStr = MELRADEX_Msg(5421)  'Restore Archive Copy
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_SKIP_REPLACE : m_FileActionStr = MELRADEX_Msg(5422) 'Skip file was replaced
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_SKIP_DEFERRED : m_FileActionStr = MELRADEX_Msg(5423) 'Skip file was deferred
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_SKIP_IDENTICAL : m_FileActionStr = MELRADEX_Msg(1961) 'Skip-file identical
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_ADD : m_FileActionStr = MELRADEX_Msg(726)  'Add
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_ARC_COPY : m_FileActionStr = MELRADEX_Msg(5424)  'Add Archive Copy
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_DELETE : m_FileActionStr = MELRADEX_Msg(728)  'Delete
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_UPDATE : m_FileActionStr = MELRADEX_Msg(1763)  'Update
+            Case MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_SKIP_ARC_COPY : m_FileActionStr = MELRADEX_Msg(5425)  'Skip Archive Copy
             ' Any code not listed above, including the default 0 unless it matches a listed
             ' action, gets message 1851.
-            Case Else : m_FileActionStr = SPI_Msg(1851)  '? (error)
+            Case Else : m_FileActionStr = MELRADEX_Msg(1851)  '? (error)
         End Select
     End Sub
 
@@ -261,30 +261,30 @@ Public Class FileDetailsForPath
         Try
             ' Each matching flag adds its label in this fixed order, whatever order the bits are
             ' in.
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.ARCHIVE) <> 0 Then m_AttrStr &= SPI_Msg(5426) 'Archive, ' File has been modified, or created and has not been backed up
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.COMPRESS) <> 0 Then m_AttrStr &= SPI_Msg(5427) 'Compress, '  File is compressed on disk
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.ENCRYPT) <> 0 Then m_AttrStr &= SPI_Msg(5428) 'Encrypted, ' File is encrypted on disk
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.DIRECTORY) <> 0 Then m_AttrStr &= SPI_Msg(5429) 'Directory, ' Item is directory 	file name not defined
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.EA) <> 0 Then m_AttrStr &= SPI_Msg(5430) 'Extended Attributes, ' File has extended attributes
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.HIDDEN) <> 0 Then m_AttrStr &= SPI_Msg(5431) 'Hidden, ' File is hidden
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NORMAL) <> 0 Then m_AttrStr &= SPI_Msg(5432) 'Normal, 	File has no other attributes set
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.OFFLINE) <> 0 Then m_AttrStr &= SPI_Msg(5433) 'Offline, ' File has been archived on storage
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.ARCHIVE) <> 0 Then m_AttrStr &= MELRADEX_Msg(5426) 'Archive, ' File has been modified, or created and has not been backed up
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.COMPRESS) <> 0 Then m_AttrStr &= MELRADEX_Msg(5427) 'Compress, '  File is compressed on disk
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.ENCRYPT) <> 0 Then m_AttrStr &= MELRADEX_Msg(5428) 'Encrypted, ' File is encrypted on disk
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.DIRECTORY) <> 0 Then m_AttrStr &= MELRADEX_Msg(5429) 'Directory, ' Item is directory 	file name not defined
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.EA) <> 0 Then m_AttrStr &= MELRADEX_Msg(5430) 'Extended Attributes, ' File has extended attributes
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.HIDDEN) <> 0 Then m_AttrStr &= MELRADEX_Msg(5431) 'Hidden, ' File is hidden
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NORMAL) <> 0 Then m_AttrStr &= MELRADEX_Msg(5432) 'Normal, 	File has no other attributes set
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.OFFLINE) <> 0 Then m_AttrStr &= MELRADEX_Msg(5433) 'Offline, ' File has been archived on storage
             ' These labels are literals, not messages, and each ends with ", " so the trim below
             ' works.
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_CI) <> 0 Then m_AttrStr &= "NW_CI, " 'Copy Inhibit, ' View only for the owner
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_DI) <> 0 Then m_AttrStr &= "NW_DI, " ' Delete Inhibit, ' Can't erase the file
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_DONT_CMPR) <> 0 Then m_AttrStr &= "NW_DONT_CMPR, " ' Do Not Compress, '	File cannot be compressed
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_IM_CMPR) <> 0 Then m_AttrStr &= "NW_IM_CMPR, " ' Immediate Compress, '	File/directory should be immediately compressed. And the directory is "dirty" if set.
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_IM_PURG) <> 0 Then m_AttrStr &= "NW_IM_PURG, " '	Immediate Purge, '	Files can not be salvaged. No copy exists in Deleted.sav
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_RI) <> 0 Then m_AttrStr &= "NW_RI, " '	Rename Inhibit, '	The file cannot be renamed (or moved).
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_SHAREABLE) <> 0 Then m_AttrStr &= "NW_SHAREABLE, " '	Shareable, ' Read/write Multi-user access is allowed. 
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.NW_TRANS) <> 0 Then m_AttrStr &= "NW_TRANS, " '	Transaction tracking, '	The file is part of a Transaction Tracking System (TTS) based group.
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.TEMP) <> 0 Then m_AttrStr &= SPI_Msg(5434) 'Temporary, ' File is temporary (for internal use only and not in MSG files)
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.READONLY) <> 0 Then m_AttrStr &= SPI_Msg(5435) 'Readonly, '	File is readonly
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.INVALID) <> 0 Then m_AttrStr &= SPI_Msg(5436) 'Invalid, '  source file can not be accessed and must be skipped. This must only be specified when calling SPI_AddFileToArchive() to add files.
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.SYSTEM) <> 0 Then m_AttrStr &= SPI_Msg(5437) 'System, File is a system file
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.MODIFIED) <> 0 Then m_AttrStr &= SPI_Msg(5438) 'File has been modified (DX2 uses this internally to indicate a file that changed during the sync to skip replacement on a queue file).
-            If (Attr And SPI_SYNC_FILE_ATTRIBUTES.SKIPREPLACE) <> 0 Then m_AttrStr &= SPI_Msg(5439) 'SkipReplace, ' SyncBakDX skip replace 
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_CI) <> 0 Then m_AttrStr &= "NW_CI, " 'Copy Inhibit, ' View only for the owner
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_DI) <> 0 Then m_AttrStr &= "NW_DI, " ' Delete Inhibit, ' Can't erase the file
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_DONT_CMPR) <> 0 Then m_AttrStr &= "NW_DONT_CMPR, " ' Do Not Compress, '	File cannot be compressed
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_IM_CMPR) <> 0 Then m_AttrStr &= "NW_IM_CMPR, " ' Immediate Compress, '	File/directory should be immediately compressed. And the directory is "dirty" if set.
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_IM_PURG) <> 0 Then m_AttrStr &= "NW_IM_PURG, " '	Immediate Purge, '	Files can not be salvaged. No copy exists in Deleted.sav
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_RI) <> 0 Then m_AttrStr &= "NW_RI, " '	Rename Inhibit, '	The file cannot be renamed (or moved).
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_SHAREABLE) <> 0 Then m_AttrStr &= "NW_SHAREABLE, " '	Shareable, ' Read/write Multi-user access is allowed. 
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.NW_TRANS) <> 0 Then m_AttrStr &= "NW_TRANS, " '	Transaction tracking, '	The file is part of a Transaction Tracking System (TTS) based group.
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.TEMP) <> 0 Then m_AttrStr &= MELRADEX_Msg(5434) 'Temporary, ' File is temporary (for internal use only and not in MSG files)
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.READONLY) <> 0 Then m_AttrStr &= MELRADEX_Msg(5435) 'Readonly, '	File is readonly
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.INVALID) <> 0 Then m_AttrStr &= MELRADEX_Msg(5436) 'Invalid, '  source file can not be accessed and must be skipped. This must only be specified when calling SPI_AddFileToArchive() to add files.
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.SYSTEM) <> 0 Then m_AttrStr &= MELRADEX_Msg(5437) 'System, File is a system file
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.MODIFIED) <> 0 Then m_AttrStr &= MELRADEX_Msg(5438) 'File has been modified (DX2 uses this internally to indicate a file that changed during the sync to skip replacement on a queue file).
+            If (Attr And MELRADEX_SYNC_FILE_ATTRIBUTES.SKIPREPLACE) <> 0 Then m_AttrStr &= MELRADEX_Msg(5439) 'SkipReplace, ' SyncBakDX skip replace 
 
             ' This drops the trailing ", " left by the last label. For example, "NW_CI, NW_RI, "
             ' becomes "NW_CI, NW_RI". With no bits set the text stays empty.
@@ -294,7 +294,7 @@ Public Class FileDetailsForPath
             ' before the failure.
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPI_RoutinePop(SaveRtn)
+            cMELRADEX.MELRADEX_RoutinePop(SaveRtn)
         End Try
     End Sub
 End Class

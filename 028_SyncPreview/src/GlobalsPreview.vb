@@ -9,11 +9,11 @@ Friend Module GlobalsPreview
     Const ModuleName = "Globals"
     Friend cSyncCommon As SyncCommon               'routines used for simple dialogs and other common routines
     Friend cSyncDBAccess As SyncDBAccess            'our database access and generated tables
-    Friend cAdoNet As SPIDBLib4.MELRADEXAdoNet          'database managment routines
+    Friend cAdoNet As MELRADEXDBLib4.MELRADEXAdoNet          'database managment routines
     Friend WithEvents ServiceSet As MELRADEXComServiceSetLib.ComServiceSet  'the set of connections between services and controls
     Friend StatusServer As MELRADEXComServiceSetLib.ComServiceItem           'status server communications object
     Friend g_JobIdForJob As Guid = Guid.NewGuid   'when leave preview asking to execute job, then specifies the JobId to be executed
-    Friend g_WPFThemes As SPIWPFLib.WPFTheme 'our themes functionality class
+    Friend g_WPFThemes As MELRADEXWPFLib.WPFTheme 'our themes functionality class
     Friend cSyncPreview As SyncPreview = Nothing   'reference to our preview window
     Friend g_paramStatusConnection As String = ""
     Friend g_paramStatusComputer As String = ""

@@ -8,7 +8,7 @@ Imports System.Windows.Controls
 Imports MELRADEXMsgManager4
 Imports GlobalsPreview
 Imports SyncDBLib.DBTables
-Imports SPIWPFLib.WPFScreen
+Imports MELRADEXWPFLib.WPFScreen
 
 
 Public Class OverrideForm : Implements INotifyPropertyChanged

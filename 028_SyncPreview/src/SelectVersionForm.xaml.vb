@@ -3,7 +3,7 @@ Imports System.Windows.Input
 Imports ZendaTec
 Imports System.Windows
 Imports Microsoft.VisualBasic
-Imports SPIWPFLib
+Imports MELRADEXWPFLib
 
 ''' <summary>
 ''' Interaction logic for SelectVersionForm.xaml
@@ -17,7 +17,7 @@ Partial Public Class SelectVersionForm
 
         ' This call is required by the designer.
         InitializeComponent()
-        txtFileName.Text = String.Format(SPI_Msg(5459), FileName)
+        txtFileName.Text = String.Format(MELRADEX_Msg(5459), FileName)
 
         ' Add any initialization after the InitializeComponent() call.
         VersionGrid.ItemsSource = Versions

@@ -6,7 +6,7 @@ Imports System.Windows.Threading
 Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Controls.GridView
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports ZendaTec
 Imports SyncCommonLib
 Imports SyncDBLib.DBTables
@@ -111,16 +111,16 @@ Partial Public Class SyncPreview
 
         ' cSPI must exist before InitializeComponent and before any handler runs, because every
         ' handler pushes a trace routine on it.
-        SPIMsgManager4.cSPI = New SPICommon("SureSync", CType(38, SPICommon.ProductIds), SPIMsgManager4.SPI_ProductVersion(), SPIMsgManager4.SPI_AssemblyFileVersion(), True, SPIProgramIds.PreviewForm)
+        MELRADEXMsgManager4.cMELRADEX = New MELRADEXCommon("SureSync", CType(38, MELRADEXCommon.ProductIds), MELRADEXMsgManager4.MELRADEX_ProductVersion(), MELRADEXMsgManager4.MELRADEX_AssemblyFileVersion(), True, MELRADEXProgramIds.PreviewForm)
         ' A MigratePro.exe beside the application switches the product name and id.
         ' SyncPreview_Initialized checks the same name to set the title and icon.
-        If System.IO.File.Exists(SPIMsgManager4.AppPath & "MigratePro.exe") Then
-            SPIMsgManager4.cSPI.ProductName = "MigratePro"
-            SPIMsgManager4.cSPI.SPI_ProductId = CType(43, SPICommon.ProductIds)
+        If System.IO.File.Exists(MELRADEXMsgManager4.AppPath & "MigratePro.exe") Then
+            MELRADEXMsgManager4.cMELRADEX.ProductName = "MigratePro"
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_ProductId = CType(43, MELRADEXCommon.ProductIds)
         End If
         ' Themes are created before InitializeComponent. FileGrid is themed after it because the
         ' control exists only then.
-        GlobalsPreview.g_WPFThemes = New SPIWPFLib.WPFTheme(SPIMsgManager4.cSPI, Application.Current, "")
+        GlobalsPreview.g_WPFThemes = New MELRADEXWPFLib.WPFTheme(MELRADEXMsgManager4.cMELRADEX, Application.Current, "")
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -159,7 +159,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush("PreviewForm.SyncPreview_Closed", -2)
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SyncPreview_Closed", -2)
 
             'Indicate that we are unloading this window.
             m_Unloading = True
@@ -169,7 +169,7 @@ Partial Public Class SyncPreview
             ' SendCancelJob does not call Close again.
             If Not m_SyncFired Then SendCancelJob()
 
-            SPIMsgManager4.cSPI.SPI_TerminateProgram = True
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_TerminateProgram = True
             If GlobalsPreview.ServiceSet IsNot Nothing Then
                 GlobalsPreview.ServiceSet.Dispose()
                 GlobalsPreview.ServiceSet = Nothing
@@ -185,13 +185,13 @@ Partial Public Class SyncPreview
         Catch Expt As Exception
 
             'Display error message
-            SPIMsgManager4.SPI_AssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
 
         Finally
             '   Terminate trace routine
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
             ' Logging stops last, after the final trace pop, even when cleanup threw.
-            SPIMsgManager4.cSPI.cSPILog.LogStop()
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
         End Try
 
     End Sub
@@ -202,27 +202,27 @@ Partial Public Class SyncPreview
         Try
             System.Threading.Thread.CurrentThread.Name = "Main Thread"
 
-            If SPIMsgManager4.cSPI.ProductName = "MigratePro" Then
-                Me.Title = SPIMsgManager4.SPI_Msg(5461)
+            If MELRADEXMsgManager4.cMELRADEX.ProductName = "MigratePro" Then
+                Me.Title = MELRADEXMsgManager4.MELRADEX_Msg(5461)
                 Me.Icon = System.Windows.Media.Imaging.BitmapFrame.Create(New Uri("pack://application:,,,/SyncStatusD;component/Graphics/MProSyncStatusD.ico", UriKind.RelativeOrAbsolute))
             End If
 
             ' Logging starts here, before the first trace push in this handler.
-            SPIMsgManager4.cSPI.cSPILog.StartFileNameWithDate = False
-            SPIMsgManager4.cSPI.cSPILog.LogFileNamePrefix = SPIMsgManager4.cSPI.ProductTracePrefix & "SyncPreview"
-            SPIMsgManager4.cSPI.cSPILog.LogStart(True, True, 1000)
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = MELRADEXMsgManager4.cMELRADEX.ProductTracePrefix & "SyncPreview"
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
 
             'Initialize trace routine
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush("PreviewForm.SyncPreview_Initialized", -2)
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SyncPreview_Initialized", -2)
 
         Catch Expt As Exception
 
             'Display error message
-            SPIMsgManager4.SPI_AssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
 
         Finally
             '   Terminate trace routine
-            If SPIMsgManager4.IsSPICommonInitialized Then SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            If MELRADEXMsgManager4.IsMELRADEXCommonInitialized Then MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -237,7 +237,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = SPIMsgManager4.cSPI.SPI_RoutinePush("PreviewForm.SyncPreview_Loaded", -2)
+            iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SyncPreview_Loaded", -2)
 
             ' _SetBusyIndicator reaches the window through GlobalsPreview.cSyncPreview, so this is
             ' set before anything can show the busy indicator.
@@ -257,9 +257,9 @@ Partial Public Class SyncPreview
             ' cStatusBarMsg exists only from here on. BuildFileList writes to it, so no file list
             ' can be built before Loaded gets this far.
             cStatusBarMsg = New StatusBarMsg With {
-                .StatusMsg = SPI_Msg(6213),
+                .StatusMsg = MELRADEX_Msg(6213),
                 .FileListStatusMsg = "",
-                .BusyIndicatorMessage = SPI_Msg(6211) & SPI_Msg(6212)
+                .BusyIndicatorMessage = MELRADEX_Msg(6211) & MELRADEX_Msg(6212)
             }
             StatusBar.DataContext = cStatusBarMsg
             BusyIndicator.DataContext = cStatusBarMsg
@@ -270,7 +270,7 @@ Partial Public Class SyncPreview
             GlobalsPreview.g_WPFThemes.SetPanelToTheme(panelFilterPaths, Nothing, Nothing, Nothing, True, True, False)
 
             SyncLock GlobalsPreview.g_LockCurrentStatus
-                GlobalsPreview.g_CurrentStatus.Messages = SPI_Msg(4386) ' Idle
+                GlobalsPreview.g_CurrentStatus.Messages = MELRADEX_Msg(4386) ' Idle
             End SyncLock
 
             Me.RegistryValuesGet()
@@ -279,12 +279,12 @@ Partial Public Class SyncPreview
 
             'Set the Title on the preview bar
             If Len(GlobalsPreview.ScheduleName) > 0 Then
-                Me.Title = cSPI.ProductName & " - " & GlobalsPreview.ScheduleName
+                Me.Title = cMELRADEX.ProductName & " - " & GlobalsPreview.ScheduleName
             Else
-                Me.Title = cSPI.ProductName & " - " & GlobalsPreview.RelationName
+                Me.Title = cMELRADEX.ProductName & " - " & GlobalsPreview.RelationName
             End If
 
-            SPIWPFLib.WPFScreen.FitOntoScreen(Me)
+            MELRADEXWPFLib.WPFScreen.FitOntoScreen(Me)
 
             ' Set last, so NodesCollection and the other window bindings resolve only after
             ' initialization.
@@ -293,11 +293,11 @@ Partial Public Class SyncPreview
         Catch Expt As Exception
 
             'Display error message
-            SPIMsgManager4.SPI_AssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
+            MELRADEXMsgManager4.MELRADEX_AssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
 
         Finally
             '   Terminate trace routine
-            SPIMsgManager4.cSPI.SPI_RoutinePop(iReturn)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -312,7 +312,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.menuExit_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.menuExit_Click", -2)
 
             Me.Close()
 
@@ -320,7 +320,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             '   Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -330,14 +330,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.btnHelp_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.btnHelp_Click", -2)
 
             HelpRequested("0")
 
         Catch Expt As System.Exception
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -347,40 +347,40 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.About_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.About_Click", -2)
 
             Dim strSoftwareName As String
-            If cSPI.ProductCategory = SPICommon.ProductCategories.ProductCategoryWanWinSyncPro Then
-                strSoftwareName = SPI_Msg(3994)       'WinSync Pro
+            If cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.ProductCategoryWanWinSyncPro Then
+                strSoftwareName = MELRADEX_Msg(3994)       'WinSync Pro
             Else
-                strSoftwareName = SPI_Msg(3415)       'SureSync
+                strSoftwareName = MELRADEX_Msg(3415)       'SureSync
             End If
 
-            Dim dlg As New About(cSPI)
+            Dim dlg As New About(cMELRADEX)
             dlg.Owner = Me
 
-            dlg.DisplayAbout(cSPI.ProductName, strSoftwareName, "1997-" + Year(Now).ToString, SPI_ProductVersion() & " (" & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart & ")", "", "", "")
+            dlg.DisplayAbout(cMELRADEX.ProductName, strSoftwareName, "1997-" + Year(Now).ToString, MELRADEX_ProductVersion() & " (" & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart & ")", "", "", "")
 
         Catch Expt As System.Exception
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         End Try
 
         '   Terminate trace routine
-        cSPI.SPI_RoutinePop(iReturn)
+        cMELRADEX.MELRADEX_RoutinePop(iReturn)
     End Sub
     Private Sub btnWebSite_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim iReturn As Integer
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.btnWebSite_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.btnWebSite_Click", -2)
 
-            Process.Start("http://" + cSPI.ProductName + ".com")
+            Process.Start("http://" + cMELRADEX.ProductName + ".com")
 
         Catch Expt As System.Exception
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -394,7 +394,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.NodesTree_LoadOnDemand", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.NodesTree_LoadOnDemand", -2)
 
             Dim node As RadTreeViewItem = DirectCast(e.OriginalSource, RadTreeViewItem)
 
@@ -408,7 +408,7 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -418,7 +418,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.NodesTree_SelectionChanged", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.NodesTree_SelectionChanged", -2)
 
             If NodesTree.SelectedItem Is Nothing Then
                 'Do nothing
@@ -451,7 +451,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -463,7 +463,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.btnFilterItemsClearAll_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.btnFilterItemsClearAll_Click", -2)
 
             chkDisplayAdds.IsChecked = False
             chkDisplayReplaces.IsChecked = False
@@ -478,7 +478,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -488,7 +488,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.btnFilterItemsSetAll_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.btnFilterItemsSetAll_Click", -2)
 
             chkDisplayAdds.IsChecked = True
             chkDisplayReplaces.IsChecked = True
@@ -503,7 +503,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -517,7 +517,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.Help_CanExecute", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.Help_CanExecute", -2)
 
             e.CanExecute = True
 
@@ -525,7 +525,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             '  Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -534,7 +534,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.Help_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.Help_Executed", -2)
 
             HelpRequested(m_HelpTopicId)
             e.Handled = True
@@ -543,7 +543,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             '   Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -552,7 +552,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.Actions_GotFocus", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.Actions_GotFocus", -2)
             m_HelpTopicId = "82"
 
         Catch Expt As System.Exception
@@ -560,7 +560,7 @@ Partial Public Class SyncPreview
 
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -574,7 +574,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.BuildTreeView", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.BuildTreeView", -2)
             m_HelpTopicId = "81"
 
             ' Each relation adds its top-level nodes (ParentNodeId 0), each shown under the
@@ -603,7 +603,7 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -630,14 +630,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.BuildFileList", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.BuildFileList", -2)
 
             SetBusyIndicator(True, False)
-            cStatusBarMsg.StatusMsg = SPI_Msg(5463)         'Reading files from file system
+            cStatusBarMsg.StatusMsg = MELRADEX_Msg(5463)         'Reading files from file system
             cStatusBarMsg.FileListStatusMsg = ""
-            cStatusBarMsg.BusyIndicatorMessage = SPI_Msg(5464)      'Reading files from file system
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("BuildFileList called for RelationId=" & RelationId & ", NodeId=" & NodeId, True, True)
+            cStatusBarMsg.BusyIndicatorMessage = MELRADEX_Msg(5464)      'Reading files from file system
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" & RelationId & ", NodeId=" & NodeId, True, True)
             End If
 
             'Refresh the RootPaths dataTable if changing relations
@@ -664,7 +664,7 @@ Partial Public Class SyncPreview
                     ' Busy text is refreshed every 100 rows. The 300th of 1250 rows shows 300 and
                     ' 1250 through message 5465.
                     If (CurrentIndex Mod 100 = 0) Then      'Update after every 100 files
-                        cStatusBarMsg.BusyIndicatorMessage = SPI_Msg(5464) & vbCrLf & String.Format(SPI_Msg(5465), CurrentIndex, GlobalsPreview.cSyncDBAccess.Tables.Preview.Count)
+                        cStatusBarMsg.BusyIndicatorMessage = MELRADEX_Msg(5464) & vbCrLf & String.Format(MELRADEX_Msg(5465), CurrentIndex, GlobalsPreview.cSyncDBAccess.Tables.Preview.Count)
                     End If
 
                     ' Rows whose SourceAttr has bit 16 set are dropped unless Folders was checked
@@ -715,7 +715,7 @@ Partial Public Class SyncPreview
                             Next
 
                             If PreviewItemInFilter = False Then     'No records will be listed for the current path
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("'" & PreviewRecord.FileName & "' skipped due to path filter", True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("'" & PreviewRecord.FileName & "' skipped due to path filter", True, True)
                                 Continue For
                             End If
                         End If
@@ -760,12 +760,12 @@ Partial Public Class SyncPreview
         Finally
             ' Status text and the busy indicator are reset even after an error, so a failed load
             ' never leaves the window locked.
-            cStatusBarMsg.StatusMsg = SPI_Msg(5442)         'Ready
+            cStatusBarMsg.StatusMsg = MELRADEX_Msg(5442)         'Ready
             cStatusBarMsg.FileListStatusMsg = ""
             SetBusyIndicator(False, False)
 
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -776,10 +776,10 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.BuildFilePreviewItem", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.BuildFilePreviewItem", -2)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("BuildFilePreviewItem called for '" & PreviewRow.FileName & "'", True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("BuildFilePreviewItem called for '" & PreviewRow.FileName & "'", True, True)
             End If
 
             ' The first row of a file creates the item and copies the file-level fields from it.
@@ -836,55 +836,55 @@ Partial Public Class SyncPreview
                         Select Case RuleRow.Method
 
                             Case ConflictIndexMethodEnums.PartnerWin
-                                .Method = SPI_Msg(1961)      'Partner Wins
+                                .Method = MELRADEX_Msg(1961)      'Partner Wins
 
                             Case ConflictIndexMethodEnums.MultiMirror
-                                .Method = SPI_Msg(728)       'Multi-Mirror
+                                .Method = MELRADEX_Msg(728)       'Multi-Mirror
 
                             Case ConflictIndexMethodEnums.LastAccess
-                                .Method = SPI_Msg(2071)      'Last Accessed
+                                .Method = MELRADEX_Msg(2071)      'Last Accessed
 
                             Case ConflictIndexMethodEnums.Archive
-                                .Method = SPI_Msg(2069)      'Archive
+                                .Method = MELRADEX_Msg(2069)      'Archive
 
                             Case ConflictIndexMethodEnums.LargerSize
-                                .Method = SPI_Msg(2072)      'Larger Size
+                                .Method = MELRADEX_Msg(2072)      'Larger Size
 
-                            Case ConflictIndexMethodEnums.SPISchedule
-                                .Method = SPI_Msg(5469)
+                            Case ConflictIndexMethodEnums.MELRADEXSchedule
+                                .Method = MELRADEX_Msg(5469)
 
                             Case ConflictIndexMethodEnums.SubFolderRelation
-                                .Method = SPI_Msg(4070)
+                                .Method = MELRADEX_Msg(4070)
 
                             Case ConflictIndexMethodEnums.CaptureChanges
-                                .Method = SPI_Msg(2067)      'Capture Changes
+                                .Method = MELRADEX_Msg(2067)      'Capture Changes
 
                             Case ConflictIndexMethodEnums.SourceOnly
-                                .Method = SPI_Msg(1763)      'Source Only
+                                .Method = MELRADEX_Msg(1763)      'Source Only
 
                             Case ConflictIndexMethodEnums.MultiMaster
                                 .Method = "Multi-Mirror"
 
                             Case ConflictIndexMethodEnums.MostRecent
-                                .Method = SPI_Msg(2070)      'Most Recent
+                                .Method = MELRADEX_Msg(2070)      'Most Recent
 
                             Case ConflictIndexMethodEnums.Migrate
-                                .Method = SPI_Msg(6451)
+                                .Method = MELRADEX_Msg(6451)
 
                             Case ConflictIndexMethodEnums.MigrateToDestExcept
-                                .Method = SPI_Msg(6452)
+                                .Method = MELRADEX_Msg(6452)
 
                             Case ConflictIndexMethodEnums.ChangeTracking
-                                .Method = SPI_Msg(6453)
+                                .Method = MELRADEX_Msg(6453)
 
                             Case ConflictIndexMethodEnums.NewerFile
-                                .Method = SPI_Msg(1767)
+                                .Method = MELRADEX_Msg(1767)
 
                             Case ConflictIndexMethodEnums.NotSelected
-                                .Method = SPI_Msg(1851)      'None
+                                .Method = MELRADEX_Msg(1851)      'None
 
                             Case Else
-                                .Method = SPI_Msg(1851)      'None
+                                .Method = MELRADEX_Msg(1851)      'None
 
                         End Select
                     End With
@@ -984,15 +984,15 @@ Partial Public Class SyncPreview
                 End With
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("FilePreviewItem built for " & FilePreviewItem.FileName, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("FilePreviewItem built for " & FilePreviewItem.FileName, True, True)
             End If
 
         Catch Expt As System.Exception
             GlobalsPreview.PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
         ' Returns Nothing when an exception struck before a new item was created.
@@ -1011,12 +1011,12 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.BuildFilterPathsColl", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.BuildFilterPathsColl", -2)
 
             ' A missing relation leaves the current filter list untouched.
             If CurRelation Is Nothing Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("********** RelationRootsRow not passed.", True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg("********** RelationRootsRow not passed.", True, True)
                 End If
                 Exit Sub
             End If
@@ -1057,7 +1057,7 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1089,7 +1089,7 @@ Partial Public Class SyncPreview
     Private Sub SendCancelJob()
         Dim iReturn As Integer
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.SendCancelJob", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SendCancelJob", -2)
 
             ' Returns early when there is no job, no status server, or a cancel already under way.
             ' The Finally below still runs, so the window closes anyway.
@@ -1114,11 +1114,11 @@ Partial Public Class SyncPreview
             StatusServer.StatusSendCommand(CmdRequest)
 
             If CmdRequest.ExData IsNot Nothing Then
-                Dim exData As SPIExceptionData = CmdRequest.ExData
+                Dim exData As MELRADEXExceptionData = CmdRequest.ExData
                 Dim DisplayInMe As System.Windows.Controls.ContentControl = Me
                 ' While the window is unloading, the alert is shown without an owner.
                 If m_Unloading Then DisplayInMe = Nothing
-                g_WPFThemes.DisplayAlert(SPI_Msg(4388) & vbCrLf & exData.Message, DisplayInMe, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(4388) & vbCrLf & exData.Message, DisplayInMe, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                 exData = Nothing
             End If
 
@@ -1135,7 +1135,7 @@ Partial Public Class SyncPreview
             ' Clears the busy state set by CancelJobCommand_Executed.
             Me.SetBusyIndicator(False, False)
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1147,7 +1147,7 @@ Partial Public Class SyncPreview
     Private Sub SendRunFromPreview()
         Dim iReturn As Integer
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.SendRunFromPreview", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SendRunFromPreview", -2)
 
             ' Without a job or a status server nothing happens, and the window stays open.
             If g_JobIdForJob = Guid.Empty OrElse
@@ -1169,8 +1169,8 @@ Partial Public Class SyncPreview
             ' If the server refuses, m_SyncFired stays False, so closing the window afterwards
             ' still cancels the job.
             If CmdRequest.ExData IsNot Nothing Then
-                Dim exData As SPIExceptionData = CmdRequest.ExData
-                g_WPFThemes.DisplayAlert(SPI_Msg(5476) & vbCrLf & exData.Message, Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                Dim exData As MELRADEXExceptionData = CmdRequest.ExData
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5476) & vbCrLf & exData.Message, Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                 exData = Nothing
                 Exit Sub
             End If
@@ -1203,9 +1203,9 @@ Partial Public Class SyncPreview
                 End If
 
                 'Pass the path for the log file; will be Nothing if the /P command was not specified on the command line
-                If Len(cSPI.cSPILog.LogFolder) > 0 Then
+                If Len(cMELRADEX.cMELRADEXLog.LogFolder) > 0 Then
                     .Append(" /P""")
-                    .Append(cSPI.cSPILog.LogFolder)
+                    .Append(cMELRADEX.cMELRADEXLog.LogFolder)
                     .Append("""")
                 End If
 
@@ -1228,7 +1228,7 @@ Partial Public Class SyncPreview
 
                 ' Schedule Flags are read only for SQL Server on a 64-bit system with a nonzero
                 ' schedule. A missing row leaves ret as Nothing, and then no /A is added.
-                If GlobalsPreview.cAdoNet.IsSqlServer AndAlso cSPI.SPI_IsVista AndAlso GlobalsPreview.ScheduleId <> 0 AndAlso cSPI.Is_x64 Then
+                If GlobalsPreview.cAdoNet.IsSqlServer AndAlso cMELRADEX.MELRADEX_IsVista AndAlso GlobalsPreview.ScheduleId <> 0 AndAlso cMELRADEX.Is_x64 Then
                     Dim ret As Object = Nothing
                     GlobalsPreview.cAdoNet.ExecuteCmd("Select Flags from Schedules where ScheduleId=" & GlobalsPreview.ScheduleId, CommandType.Text, 600, Nothing, Nothing, ret, True)
                     If ret IsNot Nothing AndAlso (CInt(ret) And ScheduleFlags.SF_32bitsched) <> 0 Then
@@ -1243,7 +1243,7 @@ Partial Public Class SyncPreview
             End With
 
             Dim FileSync As New System.Diagnostics.Process()
-            FileSync.StartInfo.WorkingDirectory = SPIMsgManager4.AppPath
+            FileSync.StartInfo.WorkingDirectory = MELRADEXMsgManager4.AppPath
             FileSync.StartInfo.FileName = "SyncStatusD.exe"
             FileSync.StartInfo.Arguments = RunCmd.ToString
             FileSync.StartInfo.ErrorDialog = False
@@ -1253,7 +1253,7 @@ Partial Public Class SyncPreview
             FileSync.StartInfo.Verb = "Open"
             FileSync.Start()
 
-            cSPI.cSPILog.InsertMsg("FileSyncArgs=" & RunCmd.ToString & vbCrLf &
+            cMELRADEX.cMELRADEXLog.InsertMsg("FileSyncArgs=" & RunCmd.ToString & vbCrLf &
                                    "WorkingDirectory=" & FileSync.StartInfo.WorkingDirectory, True, True)
             ' Reached only after Start succeeds. An exception from Start leaves the window open
             ' with m_SyncFired True, so closing it later sends no cancel.
@@ -1264,7 +1264,7 @@ Partial Public Class SyncPreview
 
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1278,7 +1278,7 @@ Partial Public Class SyncPreview
         Dim JobId As Integer
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.StartJobLog", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.StartJobLog", -2)
 
             ' Connection details are copied under g_LockCurrentStatus. A JobId of 0 means there is
             ' no job log yet.
@@ -1296,7 +1296,7 @@ Partial Public Class SyncPreview
                 End If
             End SyncLock
             If JobId = 0 OrElse g_CurrentStatus.DBConnectInfo Is Nothing Then
-                g_WPFThemes.DisplayAlert(SPI_Msg(5477), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400) '|  No current job log available.
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5477), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400) '|  No current job log available.
                 Exit Sub
             End If
 
@@ -1326,19 +1326,19 @@ Partial Public Class SyncPreview
                 ' ShowJobLog receives the execution id read above, not g_JobIdForJob.
                 cSyncCommon.ShowJobLog(" /X" & JobId.ToString)
             Else
-                g_WPFThemes.DisplayAlert(SPI_Msg(5478), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400) '|   Access to SureSync job logs is restricted.
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5478), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400) '|   Access to SureSync job logs is restricted.
             End If
 
-        Catch Expt As SPIException
+        Catch Expt As MELRADEXException
             'Display error message
-            g_WPFThemes.DisplayAlert(SPI_Msg(5479) & SPIException.SPI_ExceptionMessage(Expt), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)    '|   Error passing command to SyncStatus: 
+            g_WPFThemes.DisplayAlert(MELRADEX_Msg(5479) & MELRADEXException.MELRADEX_ExceptionMessage(Expt), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)    '|   Error passing command to SyncStatus: 
         Catch Expt As System.Exception
             'Display error message
-            PreviewAssertNotify(Expt, SPI_Msg(5479), "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)    '|   Error passing command to SyncStatus: 
+            PreviewAssertNotify(Expt, MELRADEX_Msg(5479), "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)    '|   Error passing command to SyncStatus: 
 
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1356,16 +1356,16 @@ Partial Public Class SyncPreview
         Dim iReturn As Integer
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.RegistryValuesGet", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.RegistryValuesGet", -2)
 
             'Get/Create the registry key
-            TraceReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\Preview", False)
+            TraceReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", False)
             ' A missing key is created, so the reads below return their defaults.
             If TraceReg Is Nothing Then
-                TraceReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Preview")
+                TraceReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Preview")
                 If TraceReg Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010, "Unable to open registry key: " & cSPI.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, CType(0, SPICommon.EventSeverity), CType(0, SPICommon.EventCategory), Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, CType(0, MELRADEXCommon.EventSeverity), CType(0, MELRADEXCommon.EventCategory), Nothing, "")
+                    cMELRADEX.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -1394,7 +1394,7 @@ Partial Public Class SyncPreview
                 Double.TryParse(CStr(TraceReg.GetValue("FormWidth")), Me.Width)
 
             End If
-            SPIWPFLib.WPFScreen.FitOntoScreen(Me)            'Make sure Form is on screen
+            MELRADEXWPFLib.WPFScreen.FitOntoScreen(Me)            'Make sure Form is on screen
 
             'Run maximized?
             iWidth = CInt(TraceReg.GetValue("FormMax", 0))
@@ -1413,7 +1413,7 @@ Partial Public Class SyncPreview
             End If
 
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1424,15 +1424,15 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.RegistryValuesSet", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.RegistryValuesSet", -2)
 
             'Get/Create the registry key
-            TraceReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\Preview", True)
+            TraceReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True)
             If TraceReg Is Nothing Then
-                TraceReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Preview")
+                TraceReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Preview")
                 If TraceReg Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010, "Unable to open registry key: " & cSPI.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, CType(0, SPICommon.EventSeverity), CType(0, SPICommon.EventCategory), Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, CType(0, MELRADEXCommon.EventSeverity), CType(0, MELRADEXCommon.EventCategory), Nothing, "")
+                    cMELRADEX.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -1461,7 +1461,7 @@ Partial Public Class SyncPreview
             End If
 
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1487,12 +1487,12 @@ Partial Public Class SyncPreview
         Dim iSelectedFileId As Integer = 0
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.ProcessOverrideRequest", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.ProcessOverrideRequest", -2)
 
-            cStatusBarMsg.StatusMsg = SPI_Msg(3570)         '|   Working...please wait
+            cStatusBarMsg.StatusMsg = MELRADEX_Msg(3570)         '|   Working...please wait
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("Action=" & Action.ToString &
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg("Action=" & Action.ToString &
                                        ", AlterAllPaths=" & AlterAllPaths.ToString &
                                        ", AskForPaths=" & AskForPaths.ToString, True, True)
             End If
@@ -1513,7 +1513,7 @@ Partial Public Class SyncPreview
                 iSelectedFileId = 0
             Else
                 'Both SelectedPreviewItems and SelectedTreeItems have no rows
-                g_WPFThemes.DisplayAlert(SPI_Msg(3571) & SPI_Msg(3572), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(MELRADEX_Msg(3571) & MELRADEX_Msg(3572), Me, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                 Exit Sub
             End If
 
@@ -1618,8 +1618,8 @@ Partial Public Class SyncPreview
         Catch Expt As System.Exception
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
-            cStatusBarMsg.StatusMsg = SPI_Msg(5442)         'Ready
-            cSPI.SPI_RoutinePop(iReturn)
+            cStatusBarMsg.StatusMsg = MELRADEX_Msg(5442)         'Ready
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -1655,7 +1655,7 @@ Partial Public Class SyncPreview
         Dim sReturnStr As String = ""
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.GetFileActionIconString", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.GetFileActionIconString", -2)
 
             ' Only Alter, Add, Replace, Delete, Move and the archive add, alter and delete actions
             ' get a style, and Move shares Replace's style. Every other listed value returns an
@@ -1768,7 +1768,7 @@ Partial Public Class SyncPreview
         Catch Expt As System.Exception
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
         Return sReturnStr
@@ -1791,7 +1791,7 @@ Partial Public Class SyncPreview
         Dim CloseFilter As Boolean = False
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.BuildFilterSQL", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.BuildFilterSQL", -2)
             ' Sentinel date formatted for the current database. Adds and Replaces tell their rows
             ' apart by comparing DestCreateDate with it.
             Dim OneMinuteAfterEpoch As String = GlobalsPreview.cAdoNet.SQLDateTime(#1/1/1900#, False)
@@ -1872,7 +1872,7 @@ Partial Public Class SyncPreview
                 End If
 
                 m_SQLFileFilter &= ")"
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Filter SQL = " & m_SQLFileFilter, True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Filter SQL = " & m_SQLFileFilter, True, True)
 
 
             End If
@@ -1882,7 +1882,7 @@ Partial Public Class SyncPreview
             ActionString = Nothing
 
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1892,7 +1892,7 @@ Partial Public Class SyncPreview
         Dim iReturn As Integer
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.HelpRequested", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.HelpRequested", -2)
 
             System.Windows.Forms.Help.ShowHelp(Nothing, cSyncCommon.HelpNamespace,
                System.Windows.Forms.HelpNavigator.TopicId, ContentId)
@@ -1900,7 +1900,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
 
@@ -1911,14 +1911,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.RunJobNowCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.RunJobNowCommand_Executed", -2)
             SendRunFromPreview()
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1932,9 +1932,9 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.CancelJobCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.CancelJobCommand_Executed", -2)
 
-            Me.cStatusBarMsg.BusyIndicatorMessage = SPI_Msg(6454)  'Please wait while Preview cancels running the job
+            Me.cStatusBarMsg.BusyIndicatorMessage = MELRADEX_Msg(6454)  'Please wait while Preview cancels running the job
             Me.SetBusyIndicator(True, False)
             SendCancelJob()
         Catch Expt As System.Exception
@@ -1942,7 +1942,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1956,14 +1956,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideCommand_Executed", -2)
             m_HelpTopicId = "84"
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -1988,7 +1988,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.FilterItemsCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.FilterItemsCommand_Executed", -2)
             ' When the drop-down is not open, the changed flag is cleared. Closing it then
             ' rebuilds the list only if a checkbox was toggled after this point.
             If btnFilterItemsDropDown.IsOpen Then
@@ -2001,7 +2001,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2019,7 +2019,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.FilterPathsCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.FilterPathsCommand_Executed", -2)
             If btnFilterPathsDropDown.IsOpen Then
                 m_HelpTopicId = "83"
             End If
@@ -2028,7 +2028,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2052,7 +2052,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideCopyCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideCopyCommand_Executed", -2)
             btnOverrideDropDown.KeepOpen = False
             ProcessOverrideRequest(OverrideMethods.Copy, False, True)
         Catch Expt As System.Exception
@@ -2060,7 +2060,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2082,14 +2082,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideMoveCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideMoveCommand_Executed", -2)
             ProcessOverrideRequest(OverrideMethods.Move, False, True)
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2111,14 +2111,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.btnOverrideSkipAll_Click", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.btnOverrideSkipAll_Click", -2)
             ProcessOverrideRequest(OverrideMethods.Skip, True, False)
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2140,14 +2140,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideSkipSomeCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideSkipSomeCommand_Executed", -2)
             ProcessOverrideRequest(OverrideMethods.Skip, False, True)
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2169,14 +2169,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideDeleteAllCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideDeleteAllCommand_Executed", -2)
             ProcessOverrideRequest(OverrideMethods.Delete, True, False)
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2198,14 +2198,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideDeleteSomeCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideDeleteSomeCommand_Executed", -2)
             ProcessOverrideRequest(OverrideMethods.Delete, False, True)
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2227,14 +2227,14 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.OverrideUndoCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.OverrideUndoCommand_Executed", -2)
             ProcessOverrideRequest(OverrideMethods.UndoOverride, False, False)
         Catch Expt As System.Exception
             'Display error message
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2259,12 +2259,12 @@ Partial Public Class SyncPreview
         Dim iReturn As Integer
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.SendBrowseCommand", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SendBrowseCommand", -2)
 
             Dim BrowseCommand As New ZendaTec.CommandRequest
             With BrowseCommand
                 .CommandType = CommandRequest.CommandTypes.ServerCommand_PreviewBrowseFolder
-                .ProgramType = SPIProgramIds.PreviewForm
+                .ProgramType = MELRADEXProgramIds.PreviewForm
                 .PermissionsGranted = 0
                 .RequestorGroups = GlobalsPreview.SecurityUserGroups
                 .DBGuid = New Guid(GlobalsPreview.cSyncCommon.GetDatabaseGUID(False))
@@ -2284,10 +2284,10 @@ Partial Public Class SyncPreview
 
                 If BrowseCommand.ExData IsNot Nothing Then
                     'Display error message
-                    Dim Ex As SPIException = BrowseCommand.ExData.CreateSPIException(cSPI)
-                    Ex.AddMessagePrefix(SPI_Msg(5480)) ' Error returned by status server:
-                    cSPI.SPI_LogEvent(SPIException.SPI_ExceptionMessage(Ex), System.Diagnostics.EventLogEntryType.Warning, 0)
-                    g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5481) & "{0}", Ex.ToString), Nothing, Nothing,
+                    Dim Ex As MELRADEXException = BrowseCommand.ExData.CreateMELRADEXException(cMELRADEX)
+                    Ex.AddMessagePrefix(MELRADEX_Msg(5480)) ' Error returned by status server:
+                    cMELRADEX.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(Ex), System.Diagnostics.EventLogEntryType.Warning, 0)
+                    g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(5481) & "{0}", Ex.ToString), Nothing, Nothing,
                                    System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                     ' An error stops the loop. The Finally still clears the busy indicator that
                     ' BrowseFolderCommand_Executed set.
@@ -2309,7 +2309,7 @@ Partial Public Class SyncPreview
         Finally
             'Turn off the busy indicator
             SetBusyIndicator(False, False)
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -2322,12 +2322,12 @@ Partial Public Class SyncPreview
         Dim Versions As New ObservableCollection(Of ZendaTec.FileVersion)
         Dim iReturn As Integer
         Try
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.GetFileVersions", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.GetFileVersions", -2)
 
             Dim CmdRequest As New CommandRequest
             With CmdRequest
                 .CommandType = CommandRequest.CommandTypes.ServerCommand_GetFileVersions
-                .ProgramType = SPIProgramIds.PreviewForm
+                .ProgramType = MELRADEXProgramIds.PreviewForm
                 .PermissionsGranted = ZendaTec.CommandRequest.SecurityFlags.SecurityCreate
                 .RequestorGroups = GlobalsPreview.SecurityUserGroups
                 .DBGuid = New Guid(GlobalsPreview.cSyncCommon.GetDatabaseGUID(False))
@@ -2346,10 +2346,10 @@ Partial Public Class SyncPreview
 
                 If CmdRequest.ExData IsNot Nothing Then
                     'Display error message
-                    Dim Ex As SPIException = CmdRequest.ExData.CreateSPIException(cSPI)
-                    Ex.AddMessagePrefix(SPI_Msg(5480)) ' Error returned by status server:
-                    cSPI.SPI_LogEvent(SPIException.SPI_ExceptionMessage(Ex), System.Diagnostics.EventLogEntryType.Warning, 0)
-                    g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5482) & "{0}", Ex.ToString), Nothing, Nothing,
+                    Dim Ex As MELRADEXException = CmdRequest.ExData.CreateMELRADEXException(cMELRADEX)
+                    Ex.AddMessagePrefix(MELRADEX_Msg(5480)) ' Error returned by status server:
+                    cMELRADEX.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(Ex), System.Diagnostics.EventLogEntryType.Warning, 0)
+                    g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(5482) & "{0}", Ex.ToString), Nothing, Nothing,
                                    System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                     ' Exit Try returns whatever versions earlier replies delivered, possibly none.
                     Exit Try
@@ -2368,7 +2368,7 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(Expt, "", "", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
         Return Versions
     End Function
@@ -2428,7 +2428,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.SelectArchiveVersionCommand_Executed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.SelectArchiveVersionCommand_Executed", -2)
 
             ProcessOverrideRequest(OverrideMethods.ArchiveVersion, False, False)
 
@@ -2437,7 +2437,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
     End Sub
 
@@ -2495,7 +2495,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.btnFilterItemsDropDown_Closed", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.btnFilterItemsDropDown_Closed", -2)
 
             ' The cached Preview rows are cleared on every close, even when no rebuild follows.
             If Not (cSyncDBAccess.Tables.Preview Is Nothing) Then
@@ -2517,7 +2517,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub
@@ -2534,7 +2534,7 @@ Partial Public Class SyncPreview
 
         Try
             'Initialize trace routine
-            iReturn = cSPI.SPI_RoutinePush("PreviewForm.gridPathDetails_SelectionChanged", -2)
+            iReturn = cMELRADEX.MELRADEX_RoutinePush("PreviewForm.gridPathDetails_SelectionChanged", -2)
 
             ' Picking a path row in the detail grid clears the file grid selection and selects its
             ' parent file, so the override commands act on that one file.
@@ -2548,7 +2548,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(Expt, Me, "", "")
         Finally
             'Terminate trace routine
-            cSPI.SPI_RoutinePop(iReturn)
+            cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
 
     End Sub

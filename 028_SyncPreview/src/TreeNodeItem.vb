@@ -46,7 +46,7 @@ Public Class TreeNodeItem
     End Property
     Public ReadOnly Property DisplayName As String
         Get
-            Return cSPI.SPI_NoBackslashAtEnd(m_NodeName, "")
+            Return cMELRADEX.MELRADEX_NoBackslashAtEnd(m_NodeName, "")
         End Get
     End Property
     Public Property RelationId As Integer

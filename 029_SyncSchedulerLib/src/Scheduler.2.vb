@@ -1,6 +1,6 @@
 Imports System.Security
 Imports System.ServiceProcess
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports ValriRiaLib
 Imports System.IO.Compression
 Imports Microsoft.Win32
@@ -8,7 +8,7 @@ Imports System.Data.OleDb
 Imports System.ComponentModel
 Imports SyncDBLib
 Imports SyncCommonLib
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports QuaroTo
 
 Partial Public Class Scheduler
@@ -30,7 +30,7 @@ Partial Public Class Scheduler
         ' a later call tries again from the start.
         If Not (m_SchedInitialized) AndAlso Not (bInitializingScheduler) Then
             Try
-                lInitRoutine = SPIMsgManager4.cSPI.SPI_RoutinePush("Scheduler.InitializeScheduler")
+                lInitRoutine = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("Scheduler.InitializeScheduler")
                 bInitializingScheduler = True
 
                 ' New Guid throws if the text is not a GUID. That exception ends initialization
@@ -44,15 +44,15 @@ Partial Public Class Scheduler
 
                 ' The user's groups are read once and cached in m_RequestorGroups. The security
                 ' object is disposed straight after.
-                Dim cGroups As New SyncObjSecurityLib.SyncObjSecurity(SPIMsgManager4.cSPI, cSyncCommon)
+                Dim cGroups As New SyncObjSecurityLib.SyncObjSecurity(MELRADEXMsgManager4.cMELRADEX, cSyncCommon)
                 m_RequestorGroups = cGroups.GetUserGroups
                 cGroups.Dispose()
                 cGroups = Nothing
 
                 ' An existing ServiceSet, for example from an earlier failed attempt, is reused.
                 ' ServerSet is always rebuilt against it.
-                If ServiceSet Is Nothing Then ServiceSet = New SPIComServiceSetLib.ComServiceSet(SPIMsgManager4.cSPI)
-                ServerSet = New SPIServerSet(SPIMsgManager4.cSPI, ServiceSet, cAdoNet)
+                If ServiceSet Is Nothing Then ServiceSet = New MELRADEXComServiceSetLib.ComServiceSet(MELRADEXMsgManager4.cMELRADEX)
+                ServerSet = New MELRADEXServerSet(MELRADEXMsgManager4.cMELRADEX, ServiceSet, cAdoNet)
                 ServerSet.InitializeFromDatabase()
 
                 ' The status connection is made before the scheduler check below, so it is already
@@ -63,7 +63,7 @@ Partial Public Class Scheduler
                 ' Initialization fails unless the local server is known and has the scheduler
                 ' role. The exception goes to the Catch below, not to the caller.
                 If ServerSet.LocalServer Is Nothing OrElse Not ServerSet.LocalServer.HasScheduler Then
-                    Throw New ApplicationException(SPIMsgManager4.SPI_Msg(5495))
+                    Throw New ApplicationException(MELRADEXMsgManager4.MELRADEX_Msg(5495))
                 End If
 
                 ' This adapter is built by hand. The "Table" to "Schedules" mapping makes Fill
@@ -172,7 +172,7 @@ Partial Public Class Scheduler
                 ' above completed.
                 m_SchedInitialized = True
             Catch ex As Exception
-                SPIMsgManager4.SPI_AssertErrAttach(ex)
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
 
                 ' The exception is kept for reporting later. The next call to InitializeScheduler
                 ' retries.
@@ -182,7 +182,7 @@ Partial Public Class Scheduler
                 ' Clearing the guard even after a failure is what allows a retry. lInitRoutine is
                 ' still 0 if the push itself threw.
                 bInitializingScheduler = False
-                SPIMsgManager4.cSPI.SPI_RoutinePop(lInitRoutine)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lInitRoutine)
             End Try
         End If
     End Sub
@@ -197,7 +197,7 @@ Partial Public Class Scheduler
         Dim sch As ServiceController
 
         Try
-            lTerminateRoutine = SPIMsgManager4.cSPI.SPI_RoutinePush("Scheduler.Terminate")
+            lTerminateRoutine = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("Scheduler.Terminate")
 
             ' The database is marked stopped while the connection is still open. cAdoNet is closed
             ' further down, so this must stay first.
@@ -207,13 +207,13 @@ Partial Public Class Scheduler
 
             ' SPI_TerminateProgram is False only while ServerSet is disposed. It is True for
             ' ServiceSet disposal and everything after.
-            SPIMsgManager4.cSPI.SPI_TerminateProgram = False
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_TerminateProgram = False
 
             If Not ServerSet Is Nothing Then
                 ServerSet.Dispose()
                 ServerSet = Nothing
             End If
-            SPIMsgManager4.cSPI.SPI_TerminateProgram = True
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_TerminateProgram = True
 
             If Not ServiceSet Is Nothing Then
                 ServiceSet.Dispose()
@@ -233,13 +233,13 @@ Partial Public Class Scheduler
                     sch = New ServiceController()
                     sch.MachineName = DorleTra.MachineName.LocalMachine.ComputerName
                     ' The service name is the product name followed by "Scheduler8".
-                    sch.ServiceName = SPIMsgManager4.cSPI.ProductName & "Scheduler8"
+                    sch.ServiceName = MELRADEXMsgManager4.cMELRADEX.ProductName & "Scheduler8"
                     ' Refresh makes Status reflect the service's current state rather than a
                     ' cached one.
                     sch.Refresh()
                     If ServiceControllerStatus.Running = sch.Status Then
-                        If SPIMsgManager4.cSPI.cSPILog.LogIsActive Then
-                            SPIMsgManager4.cSPI.cSPILog.InsertMsg("Attempting to stop the Scheduler service.", True, True)
+                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then
+                            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Attempting to stop the Scheduler service.", True, True)
                         End If
                         ' Stop is only called when the service reports it can be stopped, and only
                         ' while it is Running.
@@ -248,12 +248,12 @@ Partial Public Class Scheduler
                         End If
                     End If
                 Catch ex As Exception
-                    SPIMsgManager4.cSPI.SPI_ErrAttach(, , , , , , , , ex)
+                    MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(, , , , , , , , ex)
                 End Try
             End If
 
             ' The log is stopped last, so the messages from the steps above are still written.
-            SPIMsgManager4.cSPI.cSPILog.LogStop()
+            MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogStop()
         Catch ex As Exception
             ' An exception in any step above skips the steps after it. For example, a failed
             ' dispose leaves cAdoNet open.
@@ -262,7 +262,7 @@ Partial Public Class Scheduler
             ' Cleared whether or not the steps succeeded, so the next Terminate does not skip the
             ' service stop.
             m_TerminationPending = False
-            SPIMsgManager4.cSPI.SPI_RoutinePop(lTerminateRoutine)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lTerminateRoutine)
         End Try
     End Sub
 

@@ -2,15 +2,15 @@ Imports System.IO
 Imports System.Threading
 Imports System.Transactions
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports ZendaTec
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports ValriRiaLib
 Imports SyncCommonLib
 Imports SyncObjSecurityLib
 Imports SyncDBLib
 Imports SyncLicenseLib
-Imports SPILicenseLib4
+Imports MELRADEXLicenseLib4
 Imports QuaroTo
 
 Partial Public Class Scheduler
@@ -42,10 +42,10 @@ Partial Public Class Scheduler
 
   iCount = 0
   Try
-   intStartSpot = cSPI.SPI_RoutinePush("Scheduler.ComputeSchedulerBalancing", -2)
+   intStartSpot = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ComputeSchedulerBalancing", -2)
 
    'For each server in the ServerSet with a scheduler, make an entry for it.
-   For Each ServerItem As SPIServerItem In ServerSet.Servers
+   For Each ServerItem As MELRADEXServerItem In ServerSet.Servers
     If ServerItem.HasScheduler Then
      ' Counts every configured scheduler, running or not; this is the return value.
      iCount += 1
@@ -182,17 +182,17 @@ Partial Public Class Scheduler
   Catch ex As Exception
    ' On failure the allowances keep whatever values they had reached, and the count found so far
    ' is still returned.
-   SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+   MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
   Finally
-   If cSPI.cSPILog.LogIsActive Then
+   If cMELRADEX.cMELRADEXLog.LogIsActive Then
     For Each strServerName As String In colServers.Keys
      With colServers(strServerName)
-      cSPI.cSPILog.InsertMsg(String.Format("Scheduler '{0}', NumActiveJobs={1:n0}, NumActiveSchedules={2:n0}", strServerName, .NumActiveJobs, .NumActiveSchedules), True, True)
+      cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Scheduler '{0}', NumActiveJobs={1:n0}, NumActiveSchedules={2:n0}", strServerName, .NumActiveJobs, .NumActiveSchedules), True, True)
      End With
     Next
-    cSPI.cSPILog.InsertMsg(String.Format("{0:n0} schedules and {1:n0} monitors may be started on the current scheduler. ", m_AllowedSchedules, m_AllowedMonitors), True, True)
+    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} schedules and {1:n0} monitors may be started on the current scheduler. ", m_AllowedSchedules, m_AllowedMonitors), True, True)
    End If
-   cSPI.SPI_RoutinePop(intStartSpot)
+   cMELRADEX.MELRADEX_RoutinePop(intStartSpot)
   End Try
 
   Return iCount
@@ -230,7 +230,7 @@ Partial Public Class Scheduler
   Dim TimeCutoff1 As DateTime        'Compare with StartedSchedules values
 
   Try
-   intStartSpot = cSPI.SPI_RoutinePush("Scheduler.ScanScheduler", -2)
+   intStartSpot = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ScanScheduler", -2)
 
    'Look for licenses on shared folder that may have been added, updated, or deleted
    Try
@@ -276,7 +276,7 @@ Partial Public Class Scheduler
    Catch ex As Exception
     If (DateTime.UtcNow - LastDbConnectionCheck).TotalMinutes > 20 Then
      'If we can't reconnect after 20 minutes, terminate the scheduler.
-     cSPI.SPI_TerminateProgram = True
+     cMELRADEX.MELRADEX_TerminateProgram = True
     End If
     Throw
    End Try
@@ -285,15 +285,15 @@ Partial Public Class Scheduler
    ' Tracing started from the command line is never changed by option settings.
    If (Not paramTrace AndAlso Not paramTraceWrap) Then
     'Start or stop logging based on option settings.
-    cSPI.cSPILog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
+    cMELRADEX.cMELRADEXLog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
     Dim intTraceMode As Integer
     intTraceMode = cSyncDBAccess.ControlValueGet("SchedTrace", 0)
     If intTraceMode = 1 Then
-     cSPI.cSPILog.LogStart(True, True, 0)
+     cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
     ElseIf intTraceMode = 2 Then
-     cSPI.cSPILog.LogStart(True, True, 1000)
+     cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
     Else
-     cSPI.cSPILog.LogStop()
+     cMELRADEX.cMELRADEXLog.LogStop()
     End If
    End If
 
@@ -302,15 +302,15 @@ Partial Public Class Scheduler
 
    'Check that the folder exists
    If Not Directory.Exists(cAdoNet.LockPath) Then
-    cSPI.cSPILog.InsertMsg("Locking folder is not available. Waiting to retry. ", True, True)
+    cMELRADEX.cMELRADEXLog.InsertMsg("Locking folder is not available. Waiting to retry. ", True, True)
     SetNextScanTime(60000, #1/1/1900#)
     Exit Sub
    End If
 
    ' The lock is held until Finally, so all early exits below release it.
-   fsLock = cSPI.SPI_FileLockSet(strLockFilePath)
+   fsLock = cMELRADEX.MELRADEX_FileLockSet(strLockFilePath)
    If fsLock Is Nothing Then
-    cSPI.cSPILog.InsertMsg("Scheduler Services are locked. Waiting to retry. ", True, True)
+    cMELRADEX.cMELRADEXLog.InsertMsg("Scheduler Services are locked. Waiting to retry. ", True, True)
 
     'Wait a random amount of time so that different schedulers will not be retrying at the same time.
     Randomize()
@@ -356,7 +356,7 @@ Partial Public Class Scheduler
     If Not FillSchedulesTable() Then
      ' Lock and connection are released in Finally; the scan retries in 5 minutes.
      NextAlarm = DateTime.UtcNow.AddMinutes(5)
-     cSPI.SPI_LogEvent(SPI_Msg(3605) & String.Format(SPI_Msg(3606), NextAlarm),
+     cMELRADEX.MELRADEX_LogEvent(MELRADEX_Msg(3605) & String.Format(MELRADEX_Msg(3606), NextAlarm),
                        EventLogEntryType.Warning, 0)
      SetNextScanTime(-1, NextAlarm)
      Exit Sub
@@ -382,7 +382,7 @@ Partial Public Class Scheduler
     'Get the current due date and time in UTC internal format
     For Each dbrow As SyncDBLib.DBTables.SchedulesRow In cSyncDBAccess.Tables.Schedules.Rows
      ' Leaves without setting a next scan time; Finally still releases the lock and connection.
-     If cSPI.SPI_TerminateProgram Then
+     If cMELRADEX.MELRADEX_TerminateProgram Then
       Exit Sub
      End If
 
@@ -404,8 +404,8 @@ Partial Public Class Scheduler
        Dim dtDueTime As DateTime = dbrow.NextExecution
        Dim NextDue As DateTime = dtDueTime.ToUniversalTime
 
-       If cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg(String.Format("Processing Schedule Id={0}, Name={1}, NextExecution={2}, ScheduleStatus={3}, SchedServer={4}",
+       If cMELRADEX.cMELRADEXLog.LogIsActive Then
+        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Processing Schedule Id={0}, Name={1}, NextExecution={2}, ScheduleStatus={3}, SchedServer={4}",
                                              .ScheduleId, .ScheduleName, .NextExecution, .Status, .SchedServer) & vbCrLf &
                                String.Format("LastStarted.ToLocalTime={0}, SchedulerUsed={1}",
                                              .LastStarted.ToLocalTime, .SchedulerUsed), True, True)
@@ -415,11 +415,11 @@ Partial Public Class Scheduler
        Dim blnAssignToLocal As Boolean = False
        If .SchedServer.Length = 0 Then
         blnAssignToLocal = True
-       ElseIf String.Compare(.SchedServer, cSPI.SPI_GetComputerName, True) = 0 Then
+       ElseIf String.Compare(.SchedServer, cMELRADEX.MELRADEX_GetComputerName, True) = 0 Then
         blnAssignToLocal = True
        Else
         Dim blnFoundSchedServer As Boolean = False
-        For Each ServerItem As SPIServerItem In ServerSet.Servers
+        For Each ServerItem As MELRADEXServerItem In ServerSet.Servers
          If ServerItem.HasScheduler AndAlso ServerItem.ServerName.Equals(.SchedServer, StringComparison.InvariantCultureIgnoreCase) Then
           blnFoundSchedServer = True
           ' The named server keeps the schedule if its scheduler is running or PreferredServerReq
@@ -464,7 +464,7 @@ Partial Public Class Scheduler
              'Too many monitors active. Do not start this one just yet. This monitor will start next.
              'This is an optimization strategy. We could start more if we spread the load out better
              'in which case get rid of this count variable.
-             cSPI.cSPILog.InsertMsg("Too many Monitors active. Monitor will not start yet. Schedule=" & .ScheduleName, True, True)
+             cMELRADEX.cMELRADEXLog.InsertMsg("Too many Monitors active. Monitor will not start yet. Schedule=" & .ScheduleName, True, True)
              iNormalSchedulesDue += 1
              ' Only lowers a pending retry time, never raises it.
              If m_NextRun > DateTime.UtcNow.AddMinutes(1) Then
@@ -486,7 +486,7 @@ Partial Public Class Scheduler
              SetNextRunTime(NextDue, True, dbrow)
             End If
            Else
-            cSPI.cSPILog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & .ScheduleName, True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & .ScheduleName, True, True)
             iNormalSchedulesDue += 1
 
             'But if others are going, set the next due.  The least important scheduier should run this job later.
@@ -505,7 +505,7 @@ Partial Public Class Scheduler
            'Missed because already busy. If monitor missed(but still waiting), set next run time.
            'If stuck busy then reset busy.
 #Region "SyncBusy:Schedule"
-           Dim busyMissed As New SPISyncBusy(cSyncCommon)
+           Dim busyMissed As New MELRADEXSyncBusy(cSyncCommon)
 
            Dim hadError As Boolean = False
            ' Status is read again after the reset. A row now back in W goes to RunJob or the
@@ -539,7 +539,7 @@ Partial Public Class Scheduler
             blnDataChanged = blnDataChanged Or RunJob(dbrow)
            Else
             ' Too many schedules active. Start it up but don't bother scheduling jobs. It should be in the repository.
-            cSPI.cSPILog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & .ScheduleName, True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & .ScheduleName, True, True)
             iNormalSchedulesDue += 1
             'But if others are going, next due is no harm because nothing is due yet - we started it (or others did).
             If (iSchedulers > 1) Then
@@ -559,13 +559,13 @@ Partial Public Class Scheduler
          If .Status = "W" Then
           'Check missed time here
           If DateTime.UtcNow.Subtract(NextDue) > MaxAge AndAlso .ScheduleType = DBTables.SchedulesRow.ScheduleTypeEnum.Schedule Then
-           cSPI.SPI_ErrClear()
+           cMELRADEX.MELRADEX_ErrClear()
            If .Flags And DBTables.SchedulesRow.FlagsDef.PreferredServerReq Then
-            cSPI.SPI_LogEvent(String.Format(SPI_Msg(300), .ScheduleName, MachineName.LocalMachine.ComputerName, .SchedServer), EventLogEntryType.Information, 0)
+            cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(300), .ScheduleName, MachineName.LocalMachine.ComputerName, .SchedServer), EventLogEntryType.Information, 0)
             blnDataChanged = blnDataChanged Or RunJob(dbrow)
            Else
             'Count this as an error if it is way past due and no one is starting it.
-            cSPI.SPI_LogEvent(String.Format(SPI_Msg(3607) & SPI_Msg(3608), .ScheduleName, .SchedServer), EventLogEntryType.Warning, 0)
+            cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(3607) & MELRADEX_Msg(3608), .ScheduleName, .SchedServer), EventLogEntryType.Warning, 0)
            End If
           Else
            SetNextRunTime(NextDue, False, dbrow)
@@ -574,7 +574,7 @@ Partial Public Class Scheduler
 #Region "SyncBusy:Schedule:W"
 
           'missed start because busy.
-          Dim busyMissed As New SPISyncBusy(cSyncCommon)
+          Dim busyMissed As New MELRADEXSyncBusy(cSyncCommon)
 
           Dim hadError As Boolean = False
           If busyMissed.ScheduleResetBusy(dbrow, False, hadError) Then
@@ -657,8 +657,8 @@ Partial Public Class Scheduler
     NextAlarm = NextCoreLicCheck
    End If
 
-   If cSPI.cSPILog.LogIsActive Then
-    cSPI.cSPILog.InsertMsg(String.Format("NextRun.ToLocalTime={0}, NextAlarm.ToLocalTime={1}, NumPendingStarts={2:n0}", m_NextRun.ToLocalTime, NextAlarm.ToLocalTime, iNormalSchedulesDue), True, True)
+   If cMELRADEX.cMELRADEXLog.LogIsActive Then
+    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NextRun.ToLocalTime={0}, NextAlarm.ToLocalTime={1}, NumPendingStarts={2:n0}", m_NextRun.ToLocalTime, NextAlarm.ToLocalTime, iNormalSchedulesDue), True, True)
    End If
 
    SetNextScanTime(-1, NextAlarm)
@@ -676,7 +676,7 @@ Partial Public Class Scheduler
    End If
 
    cAdoNet.CloseDB(False)
-   cSPI.SPI_RoutinePop(intStartSpot)
+   cMELRADEX.MELRADEX_RoutinePop(intStartSpot)
   End Try
  End Sub
 

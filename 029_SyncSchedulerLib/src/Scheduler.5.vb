@@ -7,13 +7,13 @@ Imports ZendaTec.CommandRequest
 Imports ZendaTec.SubscribeRequest
 Imports ZendaTec.PublisherInfo
 Imports System.Diagnostics
-Imports DorleTra.SPICommon
-Imports SPIEnumLib.SPIEnums
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports SyncDBLib.SyncDBAccess
 Imports SyncCommonLib.SyncCommon
 Imports DorleTra
 Imports DorleTra.MachineName
-Imports SPIComServiceSetLib.ComServiceItem
+Imports MELRADEXComServiceSetLib.ComServiceItem
 Imports ZendaTec
 
 Partial Public Class Scheduler
@@ -37,17 +37,17 @@ Partial Public Class Scheduler
     Dim OrigCmdLine As String = CmdOperands
     Success = False
     Try
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.ProcessCommandLine", -2)
-      Dim SyncUtil As SyncUtilLib.SPISyncUtil
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessCommandLine", -2)
+      Dim SyncUtil As SyncUtilLib.MELRADEXSyncUtil
       Dim ValidateMsg As String
       Do While Len(CmdOperands) <> 0
-        Token = Trim(cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+        Token = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(CmdOperands, " "))
         If Len(Token) <> 0 Then
           Switch = UCase(Left(Token, 2))
           If Len(Token) > 2 Then
             ' The operand must touch the switch. "/Dmydb" gives switch "/D" and operand "mydb".
             ' "/D mydb" gives an empty "/D" and then the unknown switch "MY".
-            Operand = Trim(cSPI.SPI_ParseDelimitedString(Mid(Token, 3), " "))
+            Operand = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Mid(Token, 3), " "))
           Else
             Operand = ""
           End If
@@ -61,30 +61,30 @@ Partial Public Class Scheduler
               ElseIf Len(Operand) = 0 Then
                 paramTrace = True
               Else
-                ErrMsgs.Append(String.Format(SPI_Msg(2825), Switch, Operand))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(2825), Switch, Operand))
                 ErrMsgs.Append(vbCrLf)
               End If
             Case "/J"
               ' /J and /D name alternative databases, so either one excludes the other. Repeating
               ' either one is reported as a duplicate.
               If Len(JetPath) > 0 Then
-                ErrMsgs.Append(String.Format(SPI_Msg(2838), Switch))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(2838), Switch))
                 ErrMsgs.Append(vbCrLf)
               ElseIf Len(DBName) > 0 Then
-                ErrMsgs.Append(SPI_Msg(2839))
+                ErrMsgs.Append(MELRADEX_Msg(2839))
                 ErrMsgs.Append(vbCrLf)
               Else
-                JetPath = cSPI.SPI_UNCPath(Operand)
+                JetPath = cMELRADEX.MELRADEX_UNCPath(Operand)
               End If
             Case "/D"
               If Len(DBName) > 0 Then
-                ErrMsgs.Append(String.Format(SPI_Msg(2838), Switch))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(2838), Switch))
                 ErrMsgs.Append(vbCrLf)
               ElseIf Len(JetPath) > 0 Then
-                ErrMsgs.Append(SPI_Msg(2839))
+                ErrMsgs.Append(MELRADEX_Msg(2839))
                 ErrMsgs.Append(vbCrLf)
               ElseIf Len(Operand) = 0 Then
-                ErrMsgs.Append(SPI_Msg(2840))
+                ErrMsgs.Append(MELRADEX_Msg(2840))
                 ErrMsgs.Append(vbCrLf)
               Else
                 DBName = Operand
@@ -93,28 +93,28 @@ Partial Public Class Scheduler
               ' An empty operand is accepted here. A later /I is flagged as a duplicate only if
               ' the first one had a value. The same applies to /H and /P.
               If Len(ServerName) > 0 Then
-                ErrMsgs.Append(String.Format(SPI_Msg(2838), Switch))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(2838), Switch))
                 ErrMsgs.Append(vbCrLf)
               Else
                 ServerName = Operand
               End If
             Case "/H"
               If Len(PartnerName) > 0 Then
-                ErrMsgs.Append(String.Format(SPI_Msg(2838), Switch))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(2838), Switch))
                 ErrMsgs.Append(vbCrLf)
               Else
                 PartnerName = Operand
               End If
             Case "/P"
               If Len(LogFolder) > 0 Then
-                ErrMsgs.Append(String.Format(SPI_Msg(2838), Switch))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(2838), Switch))
                 ErrMsgs.Append(vbCrLf)
               Else
                 LogFolder = Operand
               End If
             Case "/W"
               If Len(Operand) = 0 OrElse Not IsNumeric(Operand) Then
-                ErrMsgs.Append(String.Format(SPI_Msg(3813), Switch))
+                ErrMsgs.Append(String.Format(MELRADEX_Msg(3813), Switch))
                 ErrMsgs.Append(vbCrLf)
               Else
                 ' IsNumeric accepts values that CInt can still fail on, such as ones too large for
@@ -127,37 +127,37 @@ Partial Public Class Scheduler
               If Operand.StartsWith("*") Then
                 Register1 = Operand
               Else
-                Register1 = SPILicenseLib4.SPICrypto.Symmetric.TranslateTo(Operand, 1)
+                Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Operand, 1)
               End If
             Case "/#"
               If Operand.StartsWith("*") Then
                 Register2 = Operand
               Else
-                Register2 = SPILicenseLib4.SPICrypto.Symmetric.TranslateTo(Operand, 2)
+                Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Operand, 2)
               End If
             Case Else
-              ErrMsgs.Append(String.Format(SPI_Msg(2841), Token))
+              ErrMsgs.Append(String.Format(MELRADEX_Msg(2841), Token))
               ErrMsgs.Append(vbCrLf)
           End Select
         End If
       Loop
       ' All switches are parsed before anything is reported, so every bad switch appears in one
       ' message.
-      cSPI.SPI_Sleep(paramInitialWait, False)
-      cSPI.cSPILog.LogFolder = LogFolder
+      cMELRADEX.MELRADEX_Sleep(paramInitialWait, False)
+      cMELRADEX.cMELRADEXLog.LogFolder = LogFolder
       ' /TW wins over plain /T: it starts a wrapping log of 1000, while /T starts an unlimited
       ' one.
       If paramTraceWrap Then
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
       ElseIf paramTrace Then
-        cSPI.cSPILog.LogStart(True, True, 0)
+        cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
       End If
       ' Logging is started before the errors are shown, so an invalid command line is still
       ' traced.
-      cSPI.cSPILog.InsertMsg("Command Line: " & OrigCmdLine, True, True)
+      cMELRADEX.cMELRADEXLog.InsertMsg("Command Line: " & OrigCmdLine, True, True)
       If ErrMsgs.Length > 0 Then
         Err.Clear()
-        cSPI.SPI_DebugNotify(ErrMsgs.ToString(), MsgBoxStyle.Exclamation, True)
+        cMELRADEX.MELRADEX_DebugNotify(ErrMsgs.ToString(), MsgBoxStyle.Exclamation, True)
         Exit Try
       End If
       ' The local machine is the default server only for the /D form. A /J path never gets one.
@@ -167,14 +167,14 @@ Partial Public Class Scheduler
       cAdoNet.Register1 = Register1
       cAdoNet.Register2 = Register2
       cAdoNet.SaveConnectionInfo("", PartnerName, JetPath, ServerName, DBName)
-      SyncUtil = New SyncUtilLib.SPISyncUtil(cSPI)
+      SyncUtil = New SyncUtilLib.MELRADEXSyncUtil(cMELRADEX)
       ValidateMsg = ""
-      Dim ValidateRtn As Integer = SyncUtil.ValidateDB(ValidateMsg, cAdoNet.JetPath, cAdoNet.SQLServerName, cAdoNet.SQLFailoverPartner, cAdoNet.SQLDBName, cAdoNet.Register1, cAdoNet.Register2, "", 0, SyncUtilLib.SPISyncUtil.PromptOptions.None)
+      Dim ValidateRtn As Integer = SyncUtil.ValidateDB(ValidateMsg, cAdoNet.JetPath, cAdoNet.SQLServerName, cAdoNet.SQLFailoverPartner, cAdoNet.SQLDBName, cAdoNet.Register1, cAdoNet.Register2, "", 0, SyncUtilLib.MELRADEXSyncUtil.PromptOptions.None)
       If ValidateRtn <> 0 Then
         ' Disposed here because the Throw skips the Dispose below.
         SyncUtil.Dispose()
         SyncUtil = Nothing
-        Throw New ApplicationException(SPI_Msg(5498) & ValidateMsg & vbCrLf & String.Format(SPI_Msg(5499), cAdoNet.JetPath, cAdoNet.SQLDBName, cAdoNet.SQLServerName))
+        Throw New ApplicationException(MELRADEX_Msg(5498) & ValidateMsg & vbCrLf & String.Format(MELRADEX_Msg(5499), cAdoNet.JetPath, cAdoNet.SQLDBName, cAdoNet.SQLServerName))
       End If
       SyncUtil.Dispose()
       SyncUtil = Nothing
@@ -186,7 +186,7 @@ Partial Public Class Scheduler
         Do
           Retry = False
           RetryCount += 1
-          cSPI.SPI_Sleep(10000, False)
+          cMELRADEX.MELRADEX_Sleep(10000, False)
           Try
             DBRtn = cAdoNet.OpenDatabase("", False, True)
             Exit Do
@@ -194,10 +194,10 @@ Partial Public Class Scheduler
             ' Login failure 18456 at severity 11 only adds a note to the error description. It is
             ' not a retry case, so it is rethrown by the Else below.
             If exRetry.Number = 18456 AndAlso exRetry.Class = 11 Then
-              If Not cSPI.SPIErr_Description.EndsWith(" ") Then
-                cSPI.SPIErr_Description &= " "
+              If Not cMELRADEX.MELRADEXErr_Description.EndsWith(" ") Then
+                cMELRADEX.MELRADEXErr_Description &= " "
               End If
-              cSPI.SPIErr_Description &= SPI_Msg(4128)
+              cMELRADEX.MELRADEXErr_Description &= MELRADEX_Msg(4128)
             End If
             ' Error number 2 at severity 20 or more is retried every 10 seconds with no deadline.
             ' Other severity-20+ errors, and 18456 at severity 14, are retried only until
@@ -215,39 +215,39 @@ Partial Public Class Scheduler
               Throw
             End If
           Catch exOther As Exception
-            cSPI.cSPILog.InsertMsg("DatabaseOpen retry failed with something other than a SQL exception. ex.gettype = " & exOther.GetType().ToString(), True, True)
+            cMELRADEX.cMELRADEXLog.InsertMsg("DatabaseOpen retry failed with something other than a SQL exception. ex.gettype = " & exOther.GetType().ToString(), True, True)
             Throw
           End Try
         Loop While Retry
       Catch ex As Exception
-        cSPI.cSPILog.InsertMsg("DatabaseOpen failed with something other than a SQL exception. ex.gettype = " & ex.GetType().ToString(), True, True)
+        cMELRADEX.cMELRADEXLog.InsertMsg("DatabaseOpen failed with something other than a SQL exception. ex.gettype = " & ex.GetType().ToString(), True, True)
         Throw
       End Try
       If DBRtn <> 0 Then
-        cSPI.SPI_ErrClear()
-        cSPI.SPI_DebugNotify(String.Format(SPI_Msg(2827), cSPI.ProductName), MsgBoxStyle.Exclamation, True)
+        cMELRADEX.MELRADEX_ErrClear()
+        cMELRADEX.MELRADEX_DebugNotify(String.Format(MELRADEX_Msg(2827), cMELRADEX.ProductName), MsgBoxStyle.Exclamation, True)
         Exit Try
       End If
       ' The trace folder stored in the database replaces the /P folder once the database is open.
-      cSPI.cSPILog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
+      cMELRADEX.cMELRADEXLog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
       ' The database SchedTrace setting applies only when no /T switch was given: 1 means
       ' unlimited, 2 means wrap at 1000, and anything else stops the log.
       If Not paramTrace AndAlso Not paramTraceWrap Then
         Dim TraceSetting As Integer = cSyncDBAccess.ControlValueGet("SchedTrace", 0)
         If TraceSetting = 1 Then
-          cSPI.cSPILog.LogStart(True, True, 0)
+          cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
         ElseIf TraceSetting = 2 Then
-          cSPI.cSPILog.LogStart(True, True, 1000)
+          cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
         Else
-          cSPI.cSPILog.LogStop()
+          cMELRADEX.cMELRADEXLog.LogStop()
         End If
       End If
       Success = True
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
-      cSPI.SPI_DebugNotify("", MsgBoxStyle.Critical, False)
+      MELRADEX_AssertErrAttach(ex, "", "")
+      cMELRADEX.MELRADEX_DebugNotify("", MsgBoxStyle.Critical, False)
     End Try
-    cSPI.SPI_RoutinePop(Rtn)
+    cMELRADEX.MELRADEX_RoutinePop(Rtn)
     Return Success
   End Function
 
@@ -259,11 +259,11 @@ Partial Public Class Scheduler
     Try
       Thread.CurrentThread.Name = "Main Thread"
       Thread.Sleep(1000)
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.ServiceThread", -2)
-      cSPI.SPI_Sleep(2000, False)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ServiceThread", -2)
+      cMELRADEX.MELRADEX_Sleep(2000, False)
       ' Return still passes through Finally, so Terminate runs even when the command line fails.
       If Not ProcessCommandLine(m_ArgString) Then
-        cSPI.SPI_LogEvent(SPI_Msg(3814), EventLogEntryType.Error, 0)
+        cMELRADEX.MELRADEX_LogEvent(MELRADEX_Msg(3814), EventLogEntryType.Error, 0)
         If cAdoNet IsNot Nothing Then
           cAdoNet.Dispose()
           cAdoNet = Nothing
@@ -282,8 +282,8 @@ Partial Public Class Scheduler
           ' The extra 15 ms makes the wake-up land after NextScan, so the check before
           ' ScanScheduler passes instead of waiting another round.
           WaitTime = NextScan.AddMilliseconds(15) - CurTime
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("Waiting duration=" & WaitTime.ToString(), True, True)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg("Waiting duration=" & WaitTime.ToString(), True, True)
           End If
           m_WakeServiceEvent.WaitOne(WaitTime)
         End If
@@ -304,7 +304,7 @@ Partial Public Class Scheduler
         Loop
         ' Termination is checked after queued commands are dispatched, so commands already queued
         ' at shutdown are still started.
-        If cSPI.SPI_TerminateProgram Then
+        If cMELRADEX.MELRADEX_TerminateProgram Then
           Exit Do
         End If
         If DateTime.UtcNow >= NextScan Then
@@ -315,7 +315,7 @@ Partial Public Class Scheduler
       cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
     Finally
       Terminate()
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
   End Sub
 
@@ -323,15 +323,15 @@ Partial Public Class Scheduler
     Dim Rtn As Integer
     Try
       Thread.CurrentThread.Name = "Service Thread"
-      If IsSPICommonInitialized Then   'Only true if the common program support ( cSPI ) class is Initialized.
-        Rtn = cSPI.SPI_RoutinePush("Scheduler.OnShutdown")
-        cSPI.SPI_TerminateProgram = True
+      If IsMELRADEXCommonInitialized Then   'Only true if the common program support ( cSPI ) class is Initialized.
+        Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.OnShutdown")
+        cMELRADEX.MELRADEX_TerminateProgram = True
       End If
       ' Set even before initialisation, so a scheduler still starting can see that shutdown was
       ' requested.
       m_TerminationPending = True
       If m_SchedInitialized Then
-        cSPI.SPI_TerminateProgram = True
+        cMELRADEX.MELRADEX_TerminateProgram = True
         ' Wakes the service thread from its timed wait so it notices SPI_TerminateProgram now.
         m_WakeServiceEvent.Set()
         If m_LogPurgeTask IsNot Nothing Then
@@ -345,36 +345,36 @@ Partial Public Class Scheduler
         m_threadService.Join(30000)
       End If
     Catch ex As Exception
-      If IsSPICommonInitialized Then 'Only true if the common program support ( cSPI ) class is Initialized.
-        SPI_AssertErrAttach(ex)
+      If IsMELRADEXCommonInitialized Then 'Only true if the common program support ( cSPI ) class is Initialized.
+        MELRADEX_AssertErrAttach(ex)
       End If
     Finally
-      If IsSPICommonInitialized Then
-        cSPI.SPI_RoutinePop(Rtn)
-        cSPI.Dispose()
-        cSPI = Nothing
+      If IsMELRADEXCommonInitialized Then
+        cMELRADEX.MELRADEX_RoutinePop(Rtn)
+        cMELRADEX.Dispose()
+        cMELRADEX = Nothing
       End If
     End Try
   End Sub
 
-  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As DorleTra.SPICommon.EventSeverity, ByVal EventCategory As DorleTra.SPICommon.EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal SPIException As DorleTra.SPIException) Handles ServerSet.ServerSet_LogEvent
-    If SPIException Is Nothing Then
-      SPIException = New DorleTra.SPIException(cSPI, SPIException, 0, EventDesc, EventSeverity, EventCategory, "")
+  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, ByVal EventCategory As DorleTra.MELRADEXCommon.EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal MELRADEXException As DorleTra.MELRADEXException) Handles ServerSet.ServerSet_LogEvent
+    If MELRADEXException Is Nothing Then
+      MELRADEXException = New DorleTra.MELRADEXException(cMELRADEX, MELRADEXException, 0, EventDesc, EventSeverity, EventCategory, "")
     Else
       ' Merges into an existing exception. Severity is raised, never lowered. Category is filled
       ' only when it is None. The description is appended only when it is not empty.
-      If SPIException.EventSeverity < EventSeverity Then
-        SPIException.EventSeverity = EventSeverity
+      If MELRADEXException.EventSeverity < EventSeverity Then
+        MELRADEXException.EventSeverity = EventSeverity
       End If
-      If SPIException.EventCategory = DorleTra.SPICommon.EventCategory.None Then
-        SPIException.EventCategory = EventCategory
+      If MELRADEXException.EventCategory = DorleTra.MELRADEXCommon.EventCategory.None Then
+        MELRADEXException.EventCategory = EventCategory
       End If
       If Len(EventDesc) > 0 Then
-        SPIException.AddMessage(EventDesc)
+        MELRADEXException.AddMessage(EventDesc)
       End If
     End If
     ' Always logged as Information, whatever the merged severity.
-    cSPI.SPI_LogEvent(String.Format("Error from {0}: ", AgentName) & DorleTra.SPIException.SPI_ExceptionMessage(SPIException), EventLogEntryType.Information, 0)
+    cMELRADEX.MELRADEX_LogEvent(String.Format("Error from {0}: ", AgentName) & DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(MELRADEXException), EventLogEntryType.Information, 0)
   End Sub
 
   Private Function ConnectToStatusService() As Boolean
@@ -388,15 +388,15 @@ Partial Public Class Scheduler
     Else
       Connected = False
       Try
-        Rtn = cSPI.SPI_RoutinePush("Scheduler.ConnectToStatusService", -2)
-        Dim exSPI As DorleTra.SPIException = Nothing
-        If Not StatusServer.StatusConnectToService(exSPI) Then
+        Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ConnectToStatusService", -2)
+        Dim exMELRADEX As DorleTra.MELRADEXException = Nothing
+        If Not StatusServer.StatusConnectToService(exMELRADEX) Then
           StatusWasConnected = False
-          exSPI.AddMessagePrefix(SPI_Msg(5500))
-          cSPI.SPI_LogEvent(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), EventLogEntryType.Warning, 0)
+          exMELRADEX.AddMessagePrefix(MELRADEX_Msg(5500))
+          cMELRADEX.MELRADEX_LogEvent(DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(exMELRADEX), EventLogEntryType.Warning, 0)
         Else
           If Not StatusWasConnected Then
-            cSPI.SPI_LogEvent(SPI_Msg(5501), EventLogEntryType.Information, 0)
+            cMELRADEX.MELRADEX_LogEvent(MELRADEX_Msg(5501), EventLogEntryType.Information, 0)
           End If
           StatusWasConnected = True
         End If
@@ -412,14 +412,14 @@ Partial Public Class Scheduler
           Try
             StatusServer.StatusSubscribe(Request)
           Catch ex As Exception
-            SPI_AssertNotify(ex, "Error attempting to communicate with the Status service. ", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "Error attempting to communicate with the Status service. ", "", MsgBoxStyle.Critical)
             StatusWasConnected = False
           End Try
         End If
       Catch ex As Exception
-        SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+        MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
       Finally
-        cSPI.SPI_RoutinePop(Rtn)
+        cMELRADEX.MELRADEX_RoutinePop(Rtn)
       End Try
     End If
     Return Connected
@@ -428,16 +428,16 @@ Partial Public Class Scheduler
   Private Sub MarkSchedulerAsBusyInDB()
     Dim Rtn As Integer
     Try
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.MarkSchedulerAsBusyInDB", -2)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.MarkSchedulerAsBusyInDB", -2)
       ServerSet.LocalServer.HasScheduler = True
       ' The database is updated before publishing, so if the update throws, nothing is published.
       ServerSet.LocalServer.SchedBusyProcessId = Process.GetCurrentProcess().Id
       ServerSet.UpdateDatabase()
       PublishSchedulerStatusChanged()
     Catch ex As Exception
-      cSyncCommon.DebugNotify(ex, SPI_Msg(2876), MsgBoxStyle.Critical)
+      cSyncCommon.DebugNotify(ex, MELRADEX_Msg(2876), MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
   End Sub
 
@@ -447,7 +447,7 @@ Partial Public Class Scheduler
       ' the increment throws.
       cSyncCommon.LockTables.WaitOne()
       GetNewControlNum = cSyncDBAccess.ControlNumIncrement(ItemName, Increment)
-      cSPI.cSPILog.InsertMsg("ItemName =" & ItemName & ", GetNewControlNum=" & GetNewControlNum)
+      cMELRADEX.cMELRADEXLog.InsertMsg("ItemName =" & ItemName & ", GetNewControlNum=" & GetNewControlNum)
     Catch ex As Exception
       Throw
     Finally
@@ -458,7 +458,7 @@ Partial Public Class Scheduler
   Private Sub PublishSchedulerStatusChanged()
     Dim Rtn As Integer
     Try
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.PublishSchedulerStatusChanged", -2)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.PublishSchedulerStatusChanged", -2)
       Dim JetToken As Integer = 0
       ' A token is drawn only for Jet databases. Otherwise JetToken stays 0.
       If cAdoNet.IsJet Then
@@ -489,46 +489,46 @@ Partial Public Class Scheduler
         StatusServer.StatusPublish(PubInfo)
       End If
     Catch ex As Exception
-      SPI_AssertErrAttach(ex, "", "")
+      MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
   End Sub
 
   Public Sub MarkSchedulerAsStoppedInDB()
     Dim Rtn As Integer
     Try
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.MarkSchedulerAsStoppedInDB", -2)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.MarkSchedulerAsStoppedInDB", -2)
       ' Only the process id is cleared. HasScheduler stays True.
       ServerSet.LocalServer.SchedBusyProcessId = 0
       ServerSet.UpdateDatabase()
       PublishSchedulerStatusChanged()
     Catch ex As Exception
-      cSyncCommon.DebugNotify(ex, SPI_Msg(2876), MsgBoxStyle.Critical)
+      cSyncCommon.DebugNotify(ex, MELRADEX_Msg(2876), MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
   End Sub
 
-  Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As DorleTra.SPIException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
+  Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As MELRADEXComServiceSetLib.ComServiceItem, ByVal exMELRADEX As DorleTra.MELRADEXException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
     Dim Rtn As Integer
     Try
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.ServiceSet_ConnectionLost", -2)
-      If exSPI IsNot Nothing Then
-        cSPI.cSPILog.InsertMsg(exSPI.ToString(), True, True)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ServiceSet_ConnectionLost", -2)
+      If exMELRADEX IsNot Nothing Then
+        cMELRADEX.cMELRADEXLog.InsertMsg(exMELRADEX.ToString(), True, True)
       End If
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
   End Sub
 
   Private Sub ServiceSet_StatusCommand(ByVal CommandRequest As ZendaTec.CommandRequest, ByVal ComServiceId As Guid) Handles ServiceSet.StatusCommand
     Dim Rtn As Integer
     Try
-      Rtn = cSPI.SPI_RoutinePush("Scheduler.ServiceSet_StatusCommand", -2)
+      Rtn = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ServiceSet_StatusCommand", -2)
       ' The queue is shared with the service thread, which drains it under the same lock. Set is
       ' called after the lock is released.
       SyncLock m_LockCommandQueue
@@ -536,9 +536,9 @@ Partial Public Class Scheduler
       End SyncLock
       m_WakeServiceEvent.Set()
     Catch ex As Exception
-      SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+      MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPI_RoutinePop(Rtn)
+      cMELRADEX.MELRADEX_RoutinePop(Rtn)
     End Try
   End Sub
 

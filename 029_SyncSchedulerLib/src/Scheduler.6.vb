@@ -2,18 +2,18 @@ Option Strict On
 Imports System.ServiceProcess
 Imports ValriRiaLib
 Imports SyncCommonLib
-Imports SPIWPFLib
-Imports SPILicenseLib4
-Imports SPILicenseLib4.SPILicense
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
+Imports MELRADEXWPFLib
+Imports MELRADEXLicenseLib4
+Imports MELRADEXLicenseLib4.MELRADEXLicense
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
 Imports ZendaTec
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports QuaroTo
-Imports SPIComServiceSetLib
-Imports SPIMsgManager4
+Imports MELRADEXComServiceSetLib
+Imports MELRADEXMsgManager4
 Imports SyncLicenseLib
 Imports System.Threading
 Imports SyncDBLib
@@ -28,7 +28,7 @@ Partial Public Class Scheduler
         Dim nRoutine As Integer
         Try
             m_LockLicenses.WaitOne()
-            nRoutine = cSPI.SPI_RoutinePush("Scheduler.ServiceSet_StatusLicenseUpdate", ProcIds.StatusComService)
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ServiceSet_StatusLicenseUpdate", ProcIds.StatusComService)
 
             'Note: .WorkstationsAvailable is re-used to keep track of the number of "unused" licenses
             SchedLicenses.WorkstationsAvailable = 0
@@ -39,14 +39,14 @@ Partial Public Class Scheduler
                 Exit Sub
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Concat("ServiceLicenses: ", ServiceLicenses.ToString()), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Concat("ServiceLicenses: ", ServiceLicenses.ToString()), True, True)
             End If
 
             Try
-                SPI_MsgToken(6801470203690309862L, True)
+                MELRADEX_MsgToken(6801470203690309862L, True)
             Catch sqlex As Exception
-                cSPI.SPI_ErrAttach(0, "", True, False, -1, False, Nothing, Nothing, sqlex, "")
+                cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, -1, False, Nothing, Nothing, sqlex, "")
                 Exit Sub
             End Try
 
@@ -59,16 +59,16 @@ Partial Public Class Scheduler
 
             Select Case ServiceLicenses.ProductIntId
                 Case ProductIds.SyncLock
-                    Dim SchedSummary As SPI_LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncLock)
+                    Dim SchedSummary As MELRADEX_LicenseSummary = m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncLock)
                     SchedLicenses.Flags = Nothing
                     SchedLicenses.ProductIntId = ProductIds.SyncLock
                     SchedLicenses.ServersAvailable = 0
                     SchedLicenses.WorkstationsAvailable = SchedSummary.Workstations - SchedSummary.UsedWrksta
-                    If SchedSummary.ActiveMachines Is Nothing Then SchedSummary.ActiveMachines = New Dictionary(Of String, SPI_ActiveMachine)
+                    If SchedSummary.ActiveMachines Is Nothing Then SchedSummary.ActiveMachines = New Dictionary(Of String, MELRADEX_ActiveMachine)
 
                     If ServiceLicenses.Activations IsNot Nothing Then
-                        For Each SPIMachine In ServiceLicenses.Activations
-                            Dim MachineKey As String = SPIMachine.ComputerName.ToUpperInvariant()
+                        For Each MELRADEXMachine In ServiceLicenses.Activations
+                            Dim MachineKey As String = MELRADEXMachine.ComputerName.ToUpperInvariant()
                             If Not Me.m_SyncLockStatusMachines.ContainsKey(MachineKey) AndAlso SchedLicenses.WorkstationsAvailable > 0 Then
                                 'This is a NoBlock (never use more than the licensed # of users) warning
                                 'If we are a normal blocking service, then ScheduleLicense will refuse to start jobs beyond license limit
@@ -76,26 +76,26 @@ Partial Public Class Scheduler
                                 SchedSummary.UsedWrksta += 1
                                 m_NeedLicenseSave = True
 
-                                Me.m_SyncLockStatusMachines.Add(MachineKey, SPIMachine)
+                                Me.m_SyncLockStatusMachines.Add(MachineKey, MELRADEXMachine)
                             End If
                         Next
                     End If
 
 
                     'Assign to the Sched Lic 
-                    SchedLicenses.Activations = New List(Of SPI_ActiveMachine)(Me.m_SyncLockStatusMachines.Values)
+                    SchedLicenses.Activations = New List(Of MELRADEX_ActiveMachine)(Me.m_SyncLockStatusMachines.Values)
                     SchedSummary = Nothing
 
                 Case ProductIds.SyncEndpoint
-                    Dim SchedSummary As SPI_LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncEndpoint)
+                    Dim SchedSummary As MELRADEX_LicenseSummary = m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncEndpoint)
                     SchedLicenses.Flags = Nothing
                     SchedLicenses.ProductIntId = ProductIds.SyncEndpoint
                     SchedLicenses.ServersAvailable = 0
                     SchedLicenses.WorkstationsAvailable = SchedSummary.Workstations - SchedSummary.UsedWrksta
-                    If SchedSummary.ActiveMachines Is Nothing Then SchedSummary.ActiveMachines = New Dictionary(Of String, SPI_ActiveMachine)
+                    If SchedSummary.ActiveMachines Is Nothing Then SchedSummary.ActiveMachines = New Dictionary(Of String, MELRADEX_ActiveMachine)
                     If ServiceLicenses.Activations IsNot Nothing Then
-                        For Each SPIMachine In ServiceLicenses.Activations
-                            Dim MachineKey As String = SPIMachine.ComputerName.ToUpperInvariant()
+                        For Each MELRADEXMachine In ServiceLicenses.Activations
+                            Dim MachineKey As String = MELRADEXMachine.ComputerName.ToUpperInvariant()
                             If Not Me.m_SyncEndpointStatusMachines.ContainsKey(MachineKey) AndAlso SchedLicenses.WorkstationsAvailable > 0 Then
                                 'This is a NoBlock (never use more than the licensed # of users) warning
                                 'If we are a normal blocking service, then ScheduleLicense will refuse to start jobs beyond license limit
@@ -103,13 +103,13 @@ Partial Public Class Scheduler
                                 SchedSummary.UsedWrksta += 1
                                 m_NeedLicenseSave = True
 
-                                Me.m_SyncEndpointStatusMachines.Add(MachineKey, SPIMachine)
+                                Me.m_SyncEndpointStatusMachines.Add(MachineKey, MELRADEXMachine)
                             End If
                         Next
                     End If
 
                     'Assign to the Sched Lic 
-                    SchedLicenses.Activations = New List(Of SPI_ActiveMachine)(Me.m_SyncEndpointStatusMachines.Values)
+                    SchedLicenses.Activations = New List(Of MELRADEX_ActiveMachine)(Me.m_SyncEndpointStatusMachines.Values)
                     SchedSummary = Nothing
 
             End Select
@@ -123,14 +123,14 @@ Partial Public Class Scheduler
                 m_WakeServiceEvent.Set()
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Concat("SchedLicenses: ", SchedLicenses.ToString()), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Concat("SchedLicenses: ", SchedLicenses.ToString()), True, True)
             End If
 
         Catch eOuter As Exception
-            SPI_AssertNotify(eOuter, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(eOuter, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(nRoutine)
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
             m_LockLicenses.ReleaseMutex()
         End Try
     End Sub
@@ -142,10 +142,10 @@ Partial Public Class Scheduler
         Try
 
             m_LockLicenses.WaitOne()
-            nRoutine = cSPI.SPI_RoutinePush("Scheduler.RefreshLicenses", ProcIds.StatusComService)
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.RefreshLicenses", ProcIds.StatusComService)
 
             If m_cSyncLicense Is Nothing Then
-                m_cSyncLicense = New SyncLicense(cSPI, cSyncCommon, Me.ServiceSet, Me.ServerSet, Nothing)
+                m_cSyncLicense = New SyncLicense(cMELRADEX, cSyncCommon, Me.ServiceSet, Me.ServerSet, Nothing)
             End If
 
             'Get the "Latest" local license from the Service...
@@ -154,38 +154,38 @@ Partial Public Class Scheduler
             m_cSyncLicense.GetLicenses(False, False, "", "", "", "", "", "", nError, False, Nothing, "", xError)
             If m_NeedLicenseSave Then
                 m_NeedLicenseSave = False
-                Dim SchedSummary As SPI_LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncLock)
-                For Each SPIMachine In Me.m_SyncLockStatusMachines.Values
-                    If SPIMachine.FromPrimaryLicense Then
+                Dim SchedSummary As MELRADEX_LicenseSummary = m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncLock)
+                For Each MELRADEXMachine In Me.m_SyncLockStatusMachines.Values
+                    If MELRADEXMachine.FromPrimaryLicense Then
                         'SPI Client Scheduler and GlobalSyncLock already reported this as a used workstation
                         'No need to hold onto it, and no need to display a license server occupied warning
                     Else
                         'This may be a license server machine from some other source
-                        If SchedSummary.ActiveMachines Is Nothing Then SchedSummary.ActiveMachines = New Dictionary(Of String, SPI_ActiveMachine)
-                        Dim NewMachineKey As String = SPIMachine.Key
+                        If SchedSummary.ActiveMachines Is Nothing Then SchedSummary.ActiveMachines = New Dictionary(Of String, MELRADEX_ActiveMachine)
+                        Dim NewMachineKey As String = MELRADEXMachine.Key
                         If Not SchedSummary.ActiveMachines.ContainsKey(NewMachineKey) AndAlso
                          ((SchedSummary.Workstations - SchedSummary.UsedWrksta) > 0) Then
                             SchedSummary.UsedWrksta += 1
                             SchedSummary.UpdatePending = True
-                            SPIMachine.FromTempLicense = True
-                            SchedSummary.ActiveMachines.Add(NewMachineKey, SPIMachine)
+                            MELRADEXMachine.FromTempLicense = True
+                            SchedSummary.ActiveMachines.Add(NewMachineKey, MELRADEXMachine)
                         End If
                     End If
                 Next
                 SchedSummary = Nothing
 
-                Dim LockSummary As SPI_LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncEndpoint)
-                For Each SPIMachine In Me.m_SyncEndpointStatusMachines.Values
-                    If SPIMachine.FromPrimaryLicense Then
+                Dim LockSummary As MELRADEX_LicenseSummary = m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncEndpoint)
+                For Each MELRADEXMachine In Me.m_SyncEndpointStatusMachines.Values
+                    If MELRADEXMachine.FromPrimaryLicense Then
                     Else
-                        If LockSummary.ActiveMachines Is Nothing Then LockSummary.ActiveMachines = New Dictionary(Of String, SPI_ActiveMachine)
-                        Dim NewMachineKey As String = SPIMachine.Key
+                        If LockSummary.ActiveMachines Is Nothing Then LockSummary.ActiveMachines = New Dictionary(Of String, MELRADEX_ActiveMachine)
+                        Dim NewMachineKey As String = MELRADEXMachine.Key
                         If Not LockSummary.ActiveMachines.ContainsKey(NewMachineKey) AndAlso
                          ((LockSummary.Workstations - LockSummary.UsedWrksta) > 0) Then
                             LockSummary.UsedWrksta += 1
                             LockSummary.UpdatePending = True
-                            SPIMachine.FromTempLicense = True
-                            LockSummary.ActiveMachines.Add(NewMachineKey, SPIMachine)
+                            MELRADEXMachine.FromTempLicense = True
+                            LockSummary.ActiveMachines.Add(NewMachineKey, MELRADEXMachine)
                         End If
                     End If
                 Next
@@ -194,35 +194,35 @@ Partial Public Class Scheduler
                 m_cSyncLicense.SaveLicenseChanges(0, 0, False, False)
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(m_cSyncLicense.DisplayLicenses, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(m_cSyncLicense.DisplayLicenses, True, True)
             End If
 
             'No matter why we are here, we MUST refresh both the synclock and syncendpoint status machines
-            Dim SNMachine As SPI_ActiveMachine
+            Dim SNMachine As MELRADEX_ActiveMachine
             Me.m_SyncLockStatusMachines.Clear()
-            If m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncLock).ActiveMachines IsNot Nothing Then
-                For Each SPIMachine In m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncLock).ActiveMachines.Values
-                    SNMachine = SPIMachine
-                    Me.m_SyncLockStatusMachines.Add(SNMachine.ComputerName.ToUpperInvariant, SPIMachine)
+            If m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncLock).ActiveMachines IsNot Nothing Then
+                For Each MELRADEXMachine In m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncLock).ActiveMachines.Values
+                    SNMachine = MELRADEXMachine
+                    Me.m_SyncLockStatusMachines.Add(SNMachine.ComputerName.ToUpperInvariant, MELRADEXMachine)
                     SNMachine = Nothing
                 Next
             End If
 
             Me.m_SyncEndpointStatusMachines.Clear()
-            If m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncEndpoint).ActiveMachines IsNot Nothing Then
-                For Each SPIMachine In m_cSyncLicense.cSPILicense.LicenseSummary(ProductIds.SyncEndpoint).ActiveMachines.Values
-                    SNMachine = SPIMachine
-                    Me.m_SyncEndpointStatusMachines.Add(SNMachine.ComputerName.ToUpperInvariant, SPIMachine)
+            If m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncEndpoint).ActiveMachines IsNot Nothing Then
+                For Each MELRADEXMachine In m_cSyncLicense.cMELRADEXLicense.LicenseSummary(ProductIds.SyncEndpoint).ActiveMachines.Values
+                    SNMachine = MELRADEXMachine
+                    Me.m_SyncEndpointStatusMachines.Add(SNMachine.ComputerName.ToUpperInvariant, MELRADEXMachine)
                     SNMachine = Nothing
                 Next
             End If
 
 
         Catch eInner As Exception
-            SPI_AssertNotify(eInner, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(eInner, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(nRoutine)
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
             m_LockLicenses.ReleaseMutex()
         End Try
     End Sub
@@ -230,10 +230,10 @@ Partial Public Class Scheduler
         Dim nRoutine As Integer
         Try
 
-            nRoutine = cSPI.SPI_RoutinePush("Scheduler.ServiceSet_StatusObjectChange", ProcIds.StatusComService)
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ServiceSet_StatusObjectChange", ProcIds.StatusComService)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(ObjectChange.ToString(), True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(ObjectChange.ToString(), True, True)
             End If
 
             With ObjectChange
@@ -257,9 +257,9 @@ Partial Public Class Scheduler
             End With
 
         Catch eOuter As Exception
-            SPI_AssertNotify(eOuter, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(eOuter, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(nRoutine)
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
         End Try
     End Sub
 #End Region
@@ -271,9 +271,9 @@ Partial Public Class Scheduler
         Dim SchedID As Integer
         Try
 
-            nRoutine = cSPI.SPI_RoutinePush("Scheduler.ProcessCommand", ProcIds.StatusComService)
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(Command.ToString(), True, True)
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessCommand", ProcIds.StatusComService)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(Command.ToString(), True, True)
             End If
 
             With Command
@@ -287,20 +287,20 @@ Partial Public Class Scheduler
                         End If
                         cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, False, False, "")
                         cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Security, False, 0)
-                        Dim cObjSecurity As New SyncObjSecurity(cSPI, cSyncCommon)
+                        Dim cObjSecurity As New SyncObjSecurity(cMELRADEX, cSyncCommon)
                         .PermissionsGranted = cObjSecurity.EffectiveRights(.FolderId, .ScheduleId, .RelationId, _
                          cSyncDBAccess.Tables.Security, True, .RequestorGroups)
                         cObjSecurity.Dispose()
                         cObjSecurity = Nothing
                         If CBool(.PermissionsGranted And (PermissionGrantedFlags.JobStart + PermissionGrantedFlags.JobStart_Script)) = False Then
-                            .ExData = New SPIExceptionData(0, SPI_Msg(5503), EventSeverity.SPIError, EventCategory.Security)
+                            .ExData = New MELRADEXExceptionData(0, MELRADEX_Msg(5503), EventSeverity.MELRADEXError, EventCategory.Security)
                         Else
                             Dim SyncFilesPathKey As String = AppPath
 
                             'NOTE: we will now check for a 64 bit file and submit that for execution on x64 database systems that support
                             'VIRTUAL::program files (x86) folder file based DSN. 
                             'This is the only Vista and up condition that we care about at this time.
-                            If cAdoNet.IsSqlServer AndAlso cSPI.SPI_IsVista() AndAlso cSPI.Is_x64 Then
+                            If cAdoNet.IsSqlServer AndAlso cMELRADEX.MELRADEX_IsVista() AndAlso cMELRADEX.Is_x64 Then
                                 Dim vFlags As Object = Nothing
                                 cAdoNet.ExecuteCmd(String.Concat("Select Flags from Schedules where ScheduleId=", .ScheduleId), _
                                     CommandType.Text, 600, Nothing, Nothing, vFlags, True)
@@ -334,25 +334,25 @@ Partial Public Class Scheduler
                     Case Is = CommandRequest.CommandTypes.TraceLog
                         With .RequestTrace
                             If CBool(.LogDetailLevel And LogDetailLevels.MemoryMon) Then
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                             Else
-                                cSPI.cSPILog.MemoryStatsStop()
+                                cMELRADEX.cMELRADEXLog.MemoryStatsStop()
                             End If
 
                             Select Case .RequestType
                                 Case Is = RequestTrace.RequestTypes.StartCurrent
-                                    cSPI.cSPILog.LogStart(True, True, 0)
+                                    cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                                 Case Is = RequestTrace.RequestTypes.StartRolling
-                                    cSPI.cSPILog.LogStart(True, True, 1000)
+                                    cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
                                 Case Is = RequestTrace.RequestTypes.Stop
-                                    cSPI.cSPILog.LogStop()
+                                    cMELRADEX.cMELRADEXLog.LogStop()
                                 Case Is = RequestTrace.RequestTypes.StartNew
-                                    cSPI.cSPILog.LogStop()
-                                    cSPI.cSPILog.LogStart(True, True, 0)
+                                    cMELRADEX.cMELRADEXLog.LogStop()
+                                    cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                                 Case Is = RequestTrace.RequestTypes.DumpCurrent
-                                    cSPI.cSPILog.DumpWrapTrace(False)
+                                    cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
                                 Case Is = RequestTrace.RequestTypes.DumpPrior
-                                    cSPI.cSPILog.DumpWrapTrace(True)
+                                    cMELRADEX.cMELRADEXLog.DumpWrapTrace(True)
                             End Select
                         End With
 
@@ -383,15 +383,15 @@ Partial Public Class Scheduler
                     Case CommandRequest.CommandTypes.JobAlertSatisfy
                         cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, False, False, "")
                         cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Security, False, 0)
-                        Dim cObjSecurity As New SyncObjSecurity(cSPI, cSyncCommon)
+                        Dim cObjSecurity As New SyncObjSecurity(cMELRADEX, cSyncCommon)
                         .PermissionsGranted = cObjSecurity.EffectiveRights(.FolderId, .ScheduleId, .RelationId, _
                          cSyncDBAccess.Tables.Security, True, .RequestorGroups)
                         cObjSecurity.Dispose()
                         cObjSecurity = Nothing
                         If CBool(.PermissionsGranted And (PermissionGrantedFlags.JobStop + PermissionGrantedFlags.JobStop_Script)) = False Then
-                            .ExData = New SPIExceptionData(0, _
+                            .ExData = New MELRADEXExceptionData(0, _
                                 String.Concat("You lack sufficient permissions to resolve Alerts for this job. ", _
-                                    "Job Stop permission is required. "), EventSeverity.SPIError, EventCategory.Security)
+                                    "Job Stop permission is required. "), EventSeverity.MELRADEXError, EventCategory.Security)
                         Else
                             ProcessSatisfyAlert(Command)
                             Published = True
@@ -411,7 +411,7 @@ Partial Public Class Scheduler
 
         Catch eOuter As Exception
             cSyncCommon.DebugNotify(eOuter, "", MsgBoxStyle.Critical)
-            Command.ExData = New SPIExceptionData(eOuter)
+            Command.ExData = New MELRADEXExceptionData(eOuter)
         Finally
             If Command.CommandType <> CommandRequest.CommandTypes.JobActivityQuery Then
                 'This happens not only in the destructor but after each command (except Query).
@@ -420,7 +420,7 @@ Partial Public Class Scheduler
             If Published Then
                 PublishScheduleStatus(SchedID, False)
             End If
-            cSPI.SPI_RoutinePop(nRoutine)
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
         End Try
     End Sub
 
@@ -428,7 +428,7 @@ Partial Public Class Scheduler
         Dim nRoutine As Integer
         Try
             Dim NewStatus As String
-            nRoutine = cSPI.SPI_RoutinePush("Scheduler.ProcessSyncEndpointEnableDisable", ProcIds.StatusComService)
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessSyncEndpointEnableDisable", ProcIds.StatusComService)
             NewStatus = "R"
             If Command.CommandType = CommandRequest.CommandTypes.SyncEndpointJobDisable Then
                 NewStatus = "H"
@@ -452,17 +452,17 @@ Partial Public Class Scheduler
             SendObjChange(cSyncDBAccess.Tables.Schedules.FindByScheduleId(Command.ScheduleId))
 
         Catch eInner As Exception
-            SPI_AssertErrAttach(eInner, "", "")
+            MELRADEX_AssertErrAttach(eInner, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(nRoutine)
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
         End Try
     End Sub
 
     Private Sub ProcessSyncEndpointJob(Command As CommandRequest)
         Dim nRoutine As Integer
         Try
-            nRoutine = cSPI.SPI_RoutinePush("Scheduler.ProcessSyncEndpointJob", ProcIds.StatusComService)
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessSyncEndpointJob", ProcIds.StatusComService)
 
             'SyncEndpoints now can submit a request from any SAN Reader server
             'Labor distribution is (1) source (2) target for each job step. This method is executed on #1, the source.
@@ -473,19 +473,19 @@ Partial Public Class Scheduler
              Select s).FirstOrDefault
 
             If SchedSerInfo Is Nothing Then
-                Command.ExData = New SPIExceptionData(0, _
-                    String.Format(SPI_Msg(6219) & SPI_Msg(6216), Command.RequestorMachine), _
+                Command.ExData = New MELRADEXExceptionData(0, _
+                    String.Format(MELRADEX_Msg(6219) & MELRADEX_Msg(6216), Command.RequestorMachine), _
                     EventSeverity.Warning, EventCategory.Communication)
                 Exit Sub
             ElseIf CBool(SchedSerInfo.Flags And ServerFlagValues.SyncEndpoint) = False AndAlso _
              CBool(SchedSerInfo.Flags And ServerFlagValues.SyncEndpointSource) = False Then
-                Command.ExData = New SPIExceptionData(0, _
-                    String.Format(SPI_Msg(6460) & SPI_Msg(6221), Command.RequestorMachine), _
+                Command.ExData = New MELRADEXExceptionData(0, _
+                    String.Format(MELRADEX_Msg(6460) & MELRADEX_Msg(6221), Command.RequestorMachine), _
                     EventSeverity.Warning, EventCategory.Communication)
                 Exit Sub
             ElseIf CBool(SchedSerInfo.Flags And ServerFlagValues.SyncEndpointSource) = False Then
-                Command.ExData = New SPIExceptionData(0, _
-                    String.Format(SPI_Msg(6461) & SPI_Msg(6221), Command.RequestorMachine), _
+                Command.ExData = New MELRADEXExceptionData(0, _
+                    String.Format(MELRADEX_Msg(6461) & MELRADEX_Msg(6221), Command.RequestorMachine), _
                     EventSeverity.Warning, EventCategory.Communication)
                 Exit Sub
             End If
@@ -494,10 +494,10 @@ Partial Public Class Scheduler
             IOU.ProcessSyncEndpointJobRequest(cAdoNet, Command, SchedSerInfo.ServerId, ServiceSet, ServerSet)
 
         Catch eInner As Exception
-            SPI_AssertErrAttach(eInner, "", "")
+            MELRADEX_AssertErrAttach(eInner, "", "")
             Throw
         Finally
-            cSPI.SPI_RoutinePop(nRoutine)
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
         End Try
     End Sub
 

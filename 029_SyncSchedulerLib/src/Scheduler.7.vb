@@ -3,22 +3,22 @@ Imports System.Diagnostics
 
 Imports ValriRiaLib.XMLMsgs
 Imports ValriRiaLib
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports SyncSchedulerLib.SyncScheduler
-Imports DorleTra.SPIException
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXException
+Imports DorleTra.MELRADEXCommon
 Imports SyncDBLib.SyncDBAccess
 Imports SyncDBLib
 Imports DorleTra
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
-Imports SPIEnumLib.MFTEnums
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXEnumLib.MFTEnums
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports ZendaTec
 Imports ZendaTec.CommandRequest
-Imports SPIComServiceSetLib
-Imports SPIComServiceSetLib.ComServiceItem
+Imports MELRADEXComServiceSetLib
+Imports MELRADEXComServiceSetLib.ComServiceItem
 Imports SyncUtilLib
 Imports SyncCommonLib
 Imports SyncCommonLib.AlertFilter
@@ -29,7 +29,7 @@ Partial Public Class Scheduler
 
     Private Sub UpdateEndpointClientVersion(ByVal StartMsg As String, ByVal MachineName As String)
         Dim EntryIndex As Integer
-        Dim Remote As QuaroTo.SPIServerItem
+        Dim Remote As QuaroTo.MELRADEXServerItem
         Dim VerInXML As String
         Dim IdxVer As Integer
         Dim VerMajor As Integer
@@ -41,7 +41,7 @@ Partial Public Class Scheduler
 
         Try
             ' Every push is matched by the pop in Finally, including on the early Exit Sub paths.
-            EntryIndex = cSPI.SPI_RoutinePush("Scheduler.UpdateEndpointClientVersion", -2)
+            EntryIndex = cMELRADEX.MELRADEX_RoutinePush("Scheduler.UpdateEndpointClientVersion", -2)
 
             Remote = ServerSet.FindServer(MachineName)
             If Remote Is Nothing Then Exit Sub
@@ -90,11 +90,11 @@ Partial Public Class Scheduler
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
 
         Finally
-            cSPI.SPI_RoutinePop(EntryIndex)
+            cMELRADEX.MELRADEX_RoutinePop(EntryIndex)
         End Try
     End Sub
     Private Sub ParseCommandText(ByVal Command As ZendaTec.CommandRequest)
@@ -105,7 +105,7 @@ Partial Public Class Scheduler
         Dim SwitchData As String = ""
 
         Try
-            EntryIndex = cSPI.SPI_RoutinePush("Scheduler.ParseCommandText", -2)
+            EntryIndex = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ParseCommandText", -2)
 
             XferLine = If(Command.CommandText, "")
             ' The loop ends only because SPI_ParseDelimitedString shortens XferLine on each call.
@@ -114,7 +114,7 @@ Partial Public Class Scheduler
                 Dim DisplayId As String
                 Dim SwitchValue As String
 
-                NextSwitch = Trim(cSPI.SPI_ParseDelimitedString(XferLine, " "))
+                NextSwitch = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(XferLine, " "))
                 If Len(NextSwitch) <> 0 Then
                     ' Switch ids are matched case-insensitively, and the value must follow the id
                     ' with no space. For example, "/SNightly /312" gives schedule "Nightly" and
@@ -122,7 +122,7 @@ Partial Public Class Scheduler
                     ' ignored.
                     DisplayId = UCase(Left(NextSwitch, 2))
                     If Len(NextSwitch) > 2 Then
-                        SwitchValue = Trim(cSPI.SPI_ParseDelimitedString(Mid(NextSwitch, 3), " "))
+                        SwitchValue = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Mid(NextSwitch, 3), " "))
                     Else
                         SwitchValue = ""
                     End If
@@ -196,11 +196,11 @@ Partial Public Class Scheduler
             End If
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
 
         Finally
-            cSPI.SPI_RoutinePop(EntryIndex)
+            cMELRADEX.MELRADEX_RoutinePop(EntryIndex)
         End Try
     End Sub
     Private Sub PublishScheduleStatus(ByVal ScheduleId As Integer,
@@ -208,10 +208,10 @@ Partial Public Class Scheduler
         Dim EntryIndex As Integer
 
         Try
-            EntryIndex = cSPI.SPI_RoutinePush("Scheduler.PublishScheduleStatus", -2)
+            EntryIndex = cMELRADEX.MELRADEX_RoutinePush("Scheduler.PublishScheduleStatus", -2)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(
                     String.Format("ScheduleId={0}, RefreshAlerts={1}", ScheduleId, RefreshAlerts), True, True)
             End If
 
@@ -397,11 +397,11 @@ Partial Public Class Scheduler
                                         With ServerSet(ServerId).ComService
                                             Dim RqstInfo As New ZendaTec.CommandRequest
                                             With RqstInfo
-                                                .CommandType = CommandTypes.SPI_GET_STATUS_PACKAGE
+                                                .CommandType = CommandTypes.MELRADEX_GET_STATUS_PACKAGE
                                                 .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
                                                 .JobId = BusyJobId
                                                 .PermissionsGranted = PermissionGrantedFlags.None
-                                                .ProgramType = cSPI.SPIProgramId
+                                                .ProgramType = cMELRADEX.MELRADEXProgramId
                                                 .RelationId = 0
                                                 .RequestorGroups = ""
                                                 .RequestorMachine = DorleTra.MachineName.LocalMachine.ComputerName
@@ -430,7 +430,7 @@ Partial Public Class Scheduler
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
 
         Finally
-            cSPI.SPI_RoutinePop(EntryIndex)
+            cMELRADEX.MELRADEX_RoutinePop(EntryIndex)
         End Try
     End Sub
     Private Sub ProcessAlertQuery(ByVal Command As ZendaTec.CommandRequest)
@@ -438,7 +438,7 @@ Partial Public Class Scheduler
         Dim DbOpened As Boolean
 
         Try
-            EntryIndex = cSPI.SPI_RoutinePush("Scheduler.ProcessAlertQuery", -2)
+            EntryIndex = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessAlertQuery", -2)
 
             ' DbOpened is set only if this call opened the connection, and only then is it closed
             ' in Finally, so a connection the caller already had stays open.
@@ -533,7 +533,7 @@ Partial Public Class Scheduler
             End With
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             Throw
 
         Finally
@@ -541,7 +541,7 @@ Partial Public Class Scheduler
                 cAdoNet.CloseDB(False)
             End If
 
-            cSPI.SPI_RoutinePop(EntryIndex)
+            cMELRADEX.MELRADEX_RoutinePop(EntryIndex)
         End Try
     End Sub
     Private Sub ProcessSatisfyAlert(ByVal Command As ZendaTec.CommandRequest)
@@ -551,7 +551,7 @@ Partial Public Class Scheduler
         Dim Result As String = ""
 
         Try
-            EntryIndex = cSPI.SPI_RoutinePush("Scheduler.ProcessSatisfyAlert", -2)
+            EntryIndex = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessSatisfyAlert", -2)
 
             cAdoNet.OpenDatabase("", dbOpened, True)
 
@@ -644,9 +644,9 @@ Partial Public Class Scheduler
             End With
 
         Catch ex As Exception
-            SPI_AssertErrAttach(ex, "", "")
+            MELRADEX_AssertErrAttach(ex, "", "")
             If Len(Result) > 0 Then Result = Result & ControlChars.NewLine
-            Result = Result & "Unexpected error while processing satisfy alert request. " & SPI_ExceptionMessage(ex)
+            Result = Result & "Unexpected error while processing satisfy alert request. " & MELRADEX_ExceptionMessage(ex)
 
         Finally
             If dbOpened Then
@@ -660,7 +660,7 @@ Partial Public Class Scheduler
                                             ResolveCount)
             Command.CommandText = Result
 
-            cSPI.SPI_RoutinePop(EntryIndex)
+            cMELRADEX.MELRADEX_RoutinePop(EntryIndex)
         End Try
     End Sub
 End Class

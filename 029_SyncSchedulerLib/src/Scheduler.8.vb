@@ -1,6 +1,6 @@
 Option Explicit On
 Option Strict On
-Imports SPSL.SDCS.Common.cSPITools
+Imports SPSL.SDCS.Common.cMELRADEXTools
 Imports SPSL.SDCS.Common
 Imports SPSL.SDCS.File_Utils
 Imports SPSL.FileIOWrapper
@@ -10,8 +10,8 @@ Imports System.ServiceProcess
 Imports SPSL.LogThis
 Imports SPSL.Enums
 Imports SPSL.Enums.FileSavingFlags
-Imports SPSL.SDCS.Common.SPITools
-Imports SPSL.SDCS.Common.SPITools.SPIException
+Imports SPSL.SDCS.Common.MELRADEXTools
+Imports SPSL.SDCS.Common.MELRADEXTools.MELRADEXException
 Imports System.Data.Common
 Imports SPSL.UsageDetect
 Imports System.Globalization
@@ -35,14 +35,14 @@ Imports SPSL.SDCS.SqlEve.cTypeDefsSqlEve
 Imports SPSL.SDCS.SqlEve.SqlEveHandler.SqlSchema
 Imports SyncDBLib
 Imports ZendaTec
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports QuaroTo
-Imports SPIEnumLib
-Imports SPIEnumLib.SPIEnums
-Imports SPIComCodeLib
-Imports SPIDBLib4
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.MELRADEXEnums
+Imports MELRADEXComCodeLib
+Imports MELRADEXDBLib4
 Imports DorleTra
-Imports SPIScheduleSetLib
+Imports MELRADEXScheduleSetLib
 Imports SyncUtilLib
 
 Partial Public Class Scheduler
@@ -104,7 +104,7 @@ Partial Public Class Scheduler
         Dim tbSchedules As SyncDBLib.DBTables.SchedulesDataTable
 
         Try
-            StartIdx = cSPI.SPI_RoutinePush("Scheduler.ProcessRetryAlert", -2)
+            StartIdx = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessRetryAlert", -2)
 
             ' Static mutex, so calls on the same instance run one at a time. It is released in the
             ' Finally, even on error.
@@ -202,7 +202,7 @@ Partial Public Class Scheduler
             CmdRequest.CommandType = CommandRequest.CommandTypes.SendMessage
             CmdRequest.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
             CmdRequest.PermissionsGranted = PermissionGrantedFlags.None
-            CmdRequest.ProgramType = cSPI.SPIProgramId
+            CmdRequest.ProgramType = cMELRADEX.MELRADEXProgramId
             CmdRequest.RelationId = 0
             Dim ChangeOccurred As Integer
 
@@ -257,7 +257,7 @@ Partial Public Class Scheduler
                                 .FolderId = Sched.DesktopFolderId
                                 .JobId = JobId
                                 .PermissionsGranted = PermissionGrantedFlags.None
-                                .ProgramType = cSPI.SPIProgramId
+                                .ProgramType = cMELRADEX.MELRADEXProgramId
                                 .RelationId = AlertRow.RelationId
                                 .RequestorGroups = Command.RequestorGroups
                                 .RequestorMachine = Command.RequestorMachine
@@ -307,8 +307,8 @@ Partial Public Class Scheduler
                             Dim Msg As String = $"Failed to find root path for RelationId={AlertRow.RelationId}, DestRootId={AlertRow.DestRootId}, SourceRootId={AlertRow.SourceRootId}"
                             If Len(Retval) > 0 Then Retval &= vbCrLf
                             Retval &= Msg
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(Msg, True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg(Msg, True, True)
                             End If
                             Continue For
                         End If
@@ -327,8 +327,8 @@ Partial Public Class Scheduler
                             If Len(Retval) > 0 Then Retval &= vbCrLf
                             Retval &= Msg
 
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(Msg, True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg(Msg, True, True)
                             End If
                             Continue For
                         End If
@@ -395,7 +395,7 @@ Partial Public Class Scheduler
 
                         'requeue a copy of this item.
                         If AlertRow.RelationId = 0 OrElse RootNumber <= 0 Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"No RelationId or DestRootId available for AlertId={AlertRow.AlertId}", True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"No RelationId or DestRootId available for AlertId={AlertRow.AlertId}", True, True)
                             Continue For
                         End If
                         Dim NewQRow As SyncDBLib.DBTables.QueueRow
@@ -465,9 +465,9 @@ Partial Public Class Scheduler
                 PublishScheduleStatus(Command.ScheduleId, True)
             End If
         Catch ex As Exception
-            SPIMsgManager4.SPI_AssertErrAttach(ex, "", "")
+            MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
             If Len(Retval) > 0 Then Retval &= vbCrLf
-            Retval &= "Unexpected error while processing retry request. " & SPIException.SPI_ExceptionMessage(ex)
+            Retval &= "Unexpected error while processing retry request. " & MELRADEXException.MELRADEX_ExceptionMessage(ex)
         Finally
             If WasOpen Then
                 cAdoNet.CloseDB(False)
@@ -477,7 +477,7 @@ Partial Public Class Scheduler
             If Len(Retval) > 0 Then Retval &= vbCrLf
             Retval &= $"{NumRetries:n0} retries queued. "
             Command.CommandText = Retval
-            cSPI.SPI_RoutinePop(StartIdx)
+            cMELRADEX.MELRADEX_RoutinePop(StartIdx)
             m_mtx.ReleaseMutex()
         End Try
 

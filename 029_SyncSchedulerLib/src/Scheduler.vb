@@ -1,18 +1,18 @@
-Imports SPIEnumLib
+Imports MELRADEXEnumLib
 Imports System.Threading
 Imports System.ServiceProcess
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 Imports QuaroTo
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports ValriRiaLib
 Imports SyncCommonLib
 Imports SyncLicenseLib
 Imports System.Data.SqlClient
 Imports ZendaTec
-Imports SPILicenseLib4
+Imports MELRADEXLicenseLib4
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.ServiceProcess.ServiceController
@@ -25,7 +25,7 @@ Partial Public Class Scheduler
     Const ModuleName As String = "Scheduler"
 
     ' The cAdoNet object accesses the SQL Server.
-    Friend cAdoNet As SPIAdoNet
+    Friend cAdoNet As MELRADEXAdoNet
 
     ' The cSyncDBAccess object is our database access object for sync.
     Friend cSyncDBAccess As SyncDBLib.SyncDBAccess
@@ -39,7 +39,7 @@ Partial Public Class Scheduler
     '-- The ServerSet object contains the list of platform servers and the routines for
     '-- detecting when the primary domain controller changes as well as communications with the
     '-- platform service running on each server.
-    Friend WithEvents ServerSet As SPIServerSet
+    Friend WithEvents ServerSet As MELRADEXServerSet
 
     '-- The ServiceSet object contains the list of service processes and the routines for
     '-- communications with the various Sure-Sync processes.
@@ -98,8 +98,8 @@ Partial Public Class Scheduler
     Private m_StartedSchedules As New Dictionary(Of Integer, DateTime)
 
     '-- Machines using a Sync Key or Sync Endpoint (key) license
-    Private m_SyncLockStatusMachines As New Dictionary(Of String, SPILicense.SPI_ActiveMachine)
-    Private m_SyncEndpointStatusMachines As New Dictionary(Of String, SPILicense.SPI_ActiveMachine)
+    Private m_SyncLockStatusMachines As New Dictionary(Of String, MELRADEXLicense.MELRADEX_ActiveMachine)
+    Private m_SyncEndpointStatusMachines As New Dictionary(Of String, MELRADEXLicense.MELRADEX_ActiveMachine)
 
 #End Region
 
@@ -132,38 +132,38 @@ Partial Public Class Scheduler
 
     End Sub
 
-    Public Sub New(ByVal clsSPI As DorleTra.SPICommon, ByVal cSyncCommon As SyncCommon, ByVal cSyncDBAccess As SyncDBLib.SyncDBAccess, ByVal ServiceSet As ComServiceSet, ByVal ArgString As String)
+    Public Sub New(ByVal clsMELRADEX As DorleTra.MELRADEXCommon, ByVal cSyncCommon As SyncCommon, ByVal cSyncDBAccess As SyncDBLib.SyncDBAccess, ByVal ServiceSet As ComServiceSet, ByVal ArgString As String)
         '-- Use this constructor for running debug/design
 
 
         '-- Load Sync Common Routines
-        cSPI = clsSPI
+        cMELRADEX = clsMELRADEX
         ' This runs before the Try, so a Nothing cSyncDBAccess fails without being attached or
         ' logged by the handler below.
         cAdoNet = cSyncDBAccess.cADONet
         Dim Enter_Time As Integer
         Const ErrorScope As String = "Scheduler.New"
         Try
-            Enter_Time = cSPI.SPI_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
+            Enter_Time = cMELRADEX.MELRADEX_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
             Me.cSyncCommon = cSyncCommon
             Me.cSyncDBAccess = cSyncDBAccess
             Me.ServiceSet = ServiceSet
             m_ArgString = ArgString
 
             '-- Post a message to allow us to finish register if we need to
-            SPI_MsgToken(SPIEnumLib.CurrentSyncModuleMsgs.Schedule_InitializationComplete, True)
+            MELRADEX_MsgToken(MELRADEXEnumLib.CurrentSyncModuleMsgs.Schedule_InitializationComplete, True)
 
             '-- Start our main processing thread
             m_threadService = New Thread(New ThreadStart(AddressOf ServiceThread))
             m_threadService.Start()
 
         Catch ex As Exception
-            Call SPI_AssertErrAttach(ex, "", "")
+            Call MELRADEX_AssertErrAttach(ex, "", "")
             ' Unlike OnStart, the constructor rethrows, so the caller sees the failure.
             Throw
         Finally
             ' The pop always runs, matching the push above, even when the body throws.
-            cSPI.SPI_RoutinePop(Enter_Time)
+            cMELRADEX.MELRADEX_RoutinePop(Enter_Time)
         End Try
 
     End Sub
@@ -172,28 +172,28 @@ Partial Public Class Scheduler
         '-- Our SPICommonLib class needs to be created and linked to our cSPICommonLib reference
         '   that we have in this class to provide error-handling, debug/trace, and other common
         '   services for this class and all other classes we may create.
-        cSPI = New DorleTra.SPICommon("SureSync", DorleTra.SPICommon.ProductIds.SureSync, SPI_ProductVersion, SPI_AssemblyFileVersion, False, DorleTra.SPICommon.SPIProgramIds.Scheduler)
+        cMELRADEX = New DorleTra.MELRADEXCommon("SureSync", DorleTra.MELRADEXCommon.ProductIds.SureSync, MELRADEX_ProductVersion, MELRADEX_AssemblyFileVersion, False, DorleTra.MELRADEXCommon.MELRADEXProgramIds.Scheduler)
         ' If MigratePro.exe sits beside the program, the product identity switches. This
         ' happens before the log file name prefix is set and logging starts.
         If File.Exists(AppPath & "MigratePro.exe") Then
-            cSPI.ProductName = "MigratePro"
-            cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.MigratePro
+            cMELRADEX.ProductName = "MigratePro"
+            cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.MigratePro
         End If
-        cSPI.cSPILog.StartFileNameWithDate = False      '-- SPI_InitSPILog can set this to true depending on our current settings. We need it off so Status Service and Scheduler log to the same file each day.
-        cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & ModuleName
+        cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False      '-- SPI_InitSPILog can set this to true depending on our current settings. We need it off so Status Service and Scheduler log to the same file each day.
+        cMELRADEX.cMELRADEXLog.LogFileNamePrefix = cMELRADEX.ProductTracePrefix & ModuleName
         '-- Start our logging. 
         '   This can enable full debug if needed and logging of startup info modules is active.
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
 
         Dim Enter_Time As Integer
         Const ErrorScope As String = "Scheduler.OnStart"
 
         Try
-            Enter_Time = cSPI.SPI_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
-            cAdoNet = New SPIAdoNet(cSPI)
+            Enter_Time = cMELRADEX.MELRADEX_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
+            cAdoNet = New MELRADEXAdoNet(cMELRADEX)
 
             '-- Load Sync Common Routines
-            If cSPI.SPIProgramId = DorleTra.SPICommon.SPIProgramIds.Scheduler Then
+            If cMELRADEX.MELRADEXProgramId = DorleTra.MELRADEXCommon.MELRADEXProgramIds.Scheduler Then
                 ' The Scheduler keeps its own database settings file. When it is missing, it
                 ' is seeded once from SPIAdoNet.xml, and later edits to either file are not
                 ' copied across.
@@ -208,23 +208,23 @@ Partial Public Class Scheduler
                     Else
                         ' Startup continues without a database definition; only an event log
                         ' entry is written.
-                        cSPI.SPI_LogEvent("No database definition was found for the Scheduler. ", EventLogEntryType.Error, 0)
+                        cMELRADEX.MELRADEX_LogEvent("No database definition was found for the Scheduler. ", EventLogEntryType.Error, 0)
                     End If
                 End If
             End If
             '-- Read our Global Config file so items that we may need (like Prohibited Folders) will be always available.
-            ServiceConfig.InitServiceConfig1(cSPI)
+            ServiceConfig.InitServiceConfig1(cMELRADEX)
 
             ' Order matters here: SyncDBAccess takes cAdoNet, and SyncCommon takes the
             ' SyncDBAccess just created.
-            cSyncDBAccess = New SyncDBLib.SyncDBAccess(cSPI, cAdoNet)
-            cSyncCommon = New SyncCommon(cSPI, True, cSyncDBAccess)
+            cSyncDBAccess = New SyncDBLib.SyncDBAccess(cMELRADEX, cAdoNet)
+            cSyncCommon = New SyncCommon(cMELRADEX, True, cSyncDBAccess)
 
             ' Arguments are joined with single spaces, and no arguments gives an empty string.
             m_ArgString = Join(args)
 
             '-- Post a message to allow us to finish register if we need to
-            SPI_MsgToken(SPIEnumLib.CurrentSyncModuleMsgs.Schedule_InitializationComplete, True)
+            MELRADEX_MsgToken(MELRADEXEnumLib.CurrentSyncModuleMsgs.Schedule_InitializationComplete, True)
 
             '-- Start our main processing thread
             m_threadService = New Thread(New ThreadStart(AddressOf ServiceThread))
@@ -233,9 +233,9 @@ Partial Public Class Scheduler
         Catch ex As Exception
             ' The exception is not rethrown here, so OnStart returns normally even when
             ' startup failed.
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(Enter_Time)
+            cMELRADEX.MELRADEX_RoutinePop(Enter_Time)
         End Try
 
     End Sub
@@ -246,13 +246,13 @@ Partial Public Class Scheduler
 
 
         Try
-            Enter_Time = cSPI.SPI_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
+            Enter_Time = cMELRADEX.MELRADEX_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
             If Not ServiceSet Is Nothing Then RemoveHandler ServiceSet.ConnectionLost, AddressOf ServiceSet_ConnectionLost
             m_TerminationPending = True
             If m_SchedInitialized Then
                 ' The terminate flag is set before the event is signalled, so the woken thread
                 ' already sees the request to stop.
-                cSPI.SPI_TerminateProgram = True
+                cMELRADEX.MELRADEX_TerminateProgram = True
                 m_WakeServiceEvent.Set()
                 '-- Signal our thread and wait
                 If Not m_LogPurgeTask Is Nothing Then
@@ -270,12 +270,12 @@ Partial Public Class Scheduler
             Else
                 ' No thread was signalled on this path; only the exception saved during
                 ' startup is logged.
-                cSPI.SPI_LogEvent(SPIException.SPI_ExceptionMessage(m_SchedInitException), EventLogEntryType.Error, 0)
+                cMELRADEX.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(m_SchedInitException), EventLogEntryType.Error, 0)
             End If
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(Enter_Time)
+            cMELRADEX.MELRADEX_RoutinePop(Enter_Time)
         End Try
     End Sub
 
@@ -286,15 +286,15 @@ Partial Public Class Scheduler
         Const ErrorScope As String = "Scheduler.OnPause"
 
         Try
-            Enter_Time = cSPI.SPI_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
+            Enter_Time = cMELRADEX.MELRADEX_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
             ' This only sets the flag. The event is not signalled, so the service thread sees
             ' the pause when it next wakes.
             m_Paused = True
             '-- Set to Paused State
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(Enter_Time)
+            cMELRADEX.MELRADEX_RoutinePop(Enter_Time)
         End Try
     End Sub
 
@@ -303,16 +303,16 @@ Partial Public Class Scheduler
         Const ErrorScope As String = "Scheduler.OnContinue"
 
         Try
-            Enter_Time = cSPI.SPI_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
+            Enter_Time = cMELRADEX.MELRADEX_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
             '-- Set to Running Status
             m_Paused = False
             ' Passing the current time pulls the alarm forward, so scanning resumes at once
             ' instead of waiting for whatever alarm was set before the pause.
             SetNextScanTime(-1, DateTime.UtcNow)
         Catch ex As Exception
-            SPI_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(Enter_Time)
+            cMELRADEX.MELRADEX_RoutinePop(Enter_Time)
         End Try
     End Sub
 
@@ -325,7 +325,7 @@ Partial Public Class Scheduler
         Const ErrorScope As String = "Scheduler.SetNextScanTime"
 
         Try
-            Enter_Time = cSPI.SPI_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
+            Enter_Time = cMELRADEX.MELRADEX_RoutinePush(ErrorScope, EnterExitOptions.DoDebug)
             SyncLock m_LockNextScanTime
                 ' A non-negative interval overrides NewAlarmTime and is counted in
                 ' milliseconds from now, in UTC. An interval of 0 means scan now.
@@ -338,8 +338,8 @@ Partial Public Class Scheduler
                 ' ignored.
                 If NewAlarmTime < m_NextScanTime OrElse m_NextScanTime = #1/1/1900# Then
                     m_NextScanTime = NewAlarmTime
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Next local scan time set to " & m_NextScanTime.ToLocalTime().ToString(), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Next local scan time set to " & m_NextScanTime.ToLocalTime().ToString(), True, True)
                     End If
                     '-- Wake the service thread so it picks up the new alarm
                     m_WakeServiceEvent.Set()
@@ -348,7 +348,7 @@ Partial Public Class Scheduler
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPI_RoutinePop(Enter_Time)
+            cMELRADEX.MELRADEX_RoutinePop(Enter_Time)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports DorleTra
-Imports SPIDBLib4
+Imports MELRADEXDBLib4
 Imports ZendaTec
 Imports QuaroTo
 Imports SyncDBLib
@@ -17,7 +17,7 @@ Friend Class SyncEndpointUtil
   ''' On success the XML goes in Command.CommandText and the schedules are marked busy. When nothing
   ''' is left to run, Command.ExData gets an error and the method returns before either step.
   ''' </summary>
-  Friend Sub ProcessSyncEndpointJobRequest(cAdoNet As SPIAdoNet, Command As CommandRequest, ServerId As Integer, ServiceSet As SPIComServiceSetLib.ComServiceSet, ServerSet As SPIServerSet)
+  Friend Sub ProcessSyncEndpointJobRequest(cAdoNet As MELRADEXAdoNet, Command As CommandRequest, ServerId As Integer, ServiceSet As MELRADEXComServiceSetLib.ComServiceSet, ServerSet As MELRADEXServerSet)
     Dim iTrapId As Integer
     ' Create a data table
     Dim cTbls As New DBTables
@@ -35,7 +35,7 @@ Friend Class SyncEndpointUtil
     Try
       ' The Finally block pops this with iTrapId, so the pop runs on every exit, including the
       ' early Exit Sub paths.
-      iTrapId = cSPI.SPI_RoutinePush(ModuleName & ".ProcessSyncEndpointJobRequest", -2)
+      iTrapId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessSyncEndpointJobRequest", -2)
 
       ' Here we don't want this table to do any referential integrity checks as SureSync Endpoint
       ' schedules and jobs are filtered here based upon the server they will go to which means
@@ -71,7 +71,7 @@ Friend Class SyncEndpointUtil
       If (cTbls.Schedules.Count = 0) Then
         ' The requestor's machine name fills the placeholder in the joined messages. CommandText
         ' is left unset and no schedule is marked busy.
-        Command.ExData = New SPIExceptionData(0, String.Format(SPI_Msg(6462) & SPI_Msg(6463) & SPI_Msg(6464), Command.RequestorMachine), SPICommon.EventSeverity.MsgError, CType(12, SPICommon.EventCategory))
+        Command.ExData = New MELRADEXExceptionData(0, String.Format(MELRADEX_Msg(6462) & MELRADEX_Msg(6463) & MELRADEX_Msg(6464), Command.RequestorMachine), MELRADEXCommon.EventSeverity.MsgError, CType(12, MELRADEXCommon.EventCategory))
         Exit Sub
       End If
 
@@ -132,7 +132,7 @@ Friend Class SyncEndpointUtil
                          Select s.ServerName).FirstOrDefault
       ' Now if the SyncEndpoint job acts upon the endpoint machine then we need to replace all occurences of %ClientComputer% with actual computer name.
       If Len(sClientComputer) > 0 Then
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Processing SureSync Endpoint request from ClientComputer={0}", sClientComputer), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Processing SureSync Endpoint request from ClientComputer={0}", sClientComputer), True, True)
         For Each RootPath As DBTables.RootPathsRow In cTbls.RootPaths
           ' This will actually replace any occurences of %ClientComputer% in the scripting values with the actually client machine's name.
           RootPath.RootPath = Replace(RootPath.RootPath, "%ClientComputer%", sClientComputer, 1, -1, CompareMethod.Text)
@@ -207,7 +207,7 @@ Friend Class SyncEndpointUtil
       cTbls.EnforceConstraints = True
       sErrorMsg = ""
       For Each Relation As DBTables.RelationRootsRow In NewRelations
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Job '{0}' is being skipped because it has no enabled client paths. ", Relation.RelationName), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Job '{0}' is being skipped because it has no enabled client paths. ", Relation.RelationName), True, True)
         ' In RelationRootsDeleteTrigger RootPaths are deleted.
         Dim Paths = (From r As DBTables.RootPathsRow In cTbls.RootPaths
                      Where r.RelationId = Relation.RelationId
@@ -229,7 +229,7 @@ Friend Class SyncEndpointUtil
                                                             Where NumJobs = 0
                                                             Select s).ToList
       For Each Schedule As DBTables.SchedulesRow In NewSchedules
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("SureSync Endpoint job '{0}' cannot be processed because it does not contain any valid jobs. ", Schedule.ScheduleName), True, True)
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SureSync Endpoint job '{0}' cannot be processed because it does not contain any valid jobs. ", Schedule.ScheduleName), True, True)
         ' Remove monitor intervals that won't be needed.
         Dim OldMonitorIntervals = (From i As DBTables.MonitorIntervalsRow In cTbls.MonitorIntervals
                                    Where i.ScheduleId = Schedule.ScheduleId
@@ -245,15 +245,15 @@ Friend Class SyncEndpointUtil
       ' It is possible all of the schedules were removed leaving nothing to process. If that's the case
       ' then quit at this point cancelling this request.
       If (cTbls.Schedules.Count = 0) Then
-        sErrorMsg = sErrorMsg & vbCrLf & SPI_Msg(6465)
-        Command.ExData = New SPIExceptionData(0, sErrorMsg, SPICommon.EventSeverity.MsgError, CType(12, SPICommon.EventCategory))
+        sErrorMsg = sErrorMsg & vbCrLf & MELRADEX_Msg(6465)
+        Command.ExData = New MELRADEXExceptionData(0, sErrorMsg, MELRADEXCommon.EventSeverity.MsgError, CType(12, MELRADEXCommon.EventCategory))
         Exit Sub
       End If
 
       ' Now if there were any orphan schedules or relationrootsa then we will need to report an error condition and add a new error record to
       ' the exception data which should get written as a log warning message.
       If Len(sErrorMsg) > 0 Then
-        Command.ExData = New SPIExceptionData(0, sErrorMsg, SPICommon.EventSeverity.MsgWarning, SPICommon.EventCategory.MsgSpecialHandling)
+        Command.ExData = New MELRADEXExceptionData(0, sErrorMsg, MELRADEXCommon.EventSeverity.MsgWarning, MELRADEXCommon.EventCategory.MsgSpecialHandling)
       End If
 
       ' Get my schedule list
@@ -357,11 +357,11 @@ Friend Class SyncEndpointUtil
       cAdoNet.FillDataTable("select * from PriorityDefinitions", , , , , , False, cTbls.PriorityDefinitions, , , , False)
 
       ' Also need to fill the parent table SPI_CONTROL.
-      cAdoNet.FillDataTable("select * from SPI_Control where ItemName in ('DatabaseGUID','1HrDifferential','AlertOnMissed','AlertThreshold','DefaultPriorityId','JobLogLevel','PurgeLogInterval','WinLogLevel') ", , , , , , False, cTbls.SPI_Control, , , , False)
+      cAdoNet.FillDataTable("select * from SPI_Control where ItemName in ('DatabaseGUID','1HrDifferential','AlertOnMissed','AlertThreshold','DefaultPriorityId','JobLogLevel','PurgeLogInterval','WinLogLevel') ", , , , , , False, cTbls.MELRADEX_Control, , , , False)
 
       cAdoNet.FillDataTable("select * from Licenses", , , , , , False, cTbls.Licenses, , , , False)
 
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Obtaining public certificates from destinations. ", True, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Obtaining public certificates from destinations. ", True, True)
 
       ' Applied to every server except the requester. Root paths are matched on AgentId, not
       ' ServerId.
@@ -369,7 +369,7 @@ Friend Class SyncEndpointUtil
         Dim SvrRow As DBTables.ServersRow = Server
         If SvrRow.ServerId <> ServerId Then
           ' First create a Service for the target SureSync they wish to connect to.
-          Dim JobServiceItem As SPIComServiceSetLib.ComServiceItem
+          Dim JobServiceItem As MELRADEXComServiceSetLib.ComServiceItem
           JobServiceItem = ServiceSet.FindOrCreateServiceItem(SvrRow.ServerName, "", 32)
           JobServiceItem.FileIOConnectToService()
           SvrRow.AgentReg1 = JobServiceItem.ProcessValue(SvrRow.AgentReg1)
@@ -392,7 +392,7 @@ Friend Class SyncEndpointUtil
       ' All of the UTC times must be force to UTC as NT changes them.
       Using XmlWriter As StringWriter = New StringWriter
         ' IgnoreSchema writes data only, so the reader must load it into the same DBTables schema.
-        SPIAdoNet.ForceAllUTCTimes(cTbls)
+        MELRADEXAdoNet.ForceAllUTCTimes(cTbls)
         cTbls.WriteXml(XmlWriter, System.Data.XmlWriteMode.IgnoreSchema)
         Command.CommandText = XmlWriter.ToString
       End Using
@@ -407,13 +407,13 @@ Friend Class SyncEndpointUtil
       Next
 
     Catch ex As Exception
-      SPI_AssertErrAttach(ex)
+      MELRADEX_AssertErrAttach(ex)
       ' A bare Throw keeps the original stack after the error details are attached.
       Throw
     Finally
       ' The table set is disposed on every exit, including the early returns.
       If cTbls IsNot Nothing Then cTbls.Dispose() : cTbls = Nothing
-      cSPI.SPI_RoutinePop(iTrapId)
+      cMELRADEX.MELRADEX_RoutinePop(iTrapId)
     End Try
   End Sub
 
