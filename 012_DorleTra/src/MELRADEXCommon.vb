@@ -1,0 +1,315 @@
+Option Explicit On
+
+
+''' <summary>The common object of a program: product identity, trace log, routine stack and last error.</summary>
+Public Class MELRADEXCommon
+    Implements IDisposable
+
+    Public Enum EventSeverity
+        None = 0
+        Event_None = 0
+        Notset = 0
+        Information = 1
+        Warning = 2
+        Event_Warning = 2
+        Major = 3
+        SysError = 4
+        Critical = 5
+        SystemFail = 6
+    End Enum
+
+    Public Enum EventCategory
+        None = 0
+        Notset = 0
+        Exception = 1
+        DiskIntensive = 2
+        UIError = 3
+    End Enum
+
+    Public Enum ProductIds
+        Undefined = 0
+        SureSync = 1
+        MigratePro = 2
+        SureSyncAddIn = 3
+        MELRADEXCK_Client = 4
+        MELRADEXCK_DeskTool = 5
+        MELRADEXCK_ScheduleService = 6
+        MELRADEXCK_Server = 7
+        MELRADEXCK_WinService = 8
+    End Enum
+
+    Public Enum ProductCategories
+        Undefined = 0
+    End Enum
+
+    Public Enum MELRADEXProgramIds
+        Unassigned = 0
+        SyncCmd = 1
+        MELRADEXClientAgent = 2
+        SureBackup = 3
+    End Enum
+
+    Private Class RoutineState
+        Public Routines As New List(Of String)
+        Public SessionId As String = ""
+        Public LogTaskId As String = ""
+    End Class
+
+    <ThreadStatic> Private Shared t_State As RoutineState
+    Private m_LastError As MELRADEXException
+    Private ReadOnly m_UserInterface As Boolean
+
+    ''' <param name="ProductName">Name of the product; it names the data folders and the trace.</param>
+    ''' <param name="UserInterface">True when the program may show messages to a user.</param>
+    Public Sub New(ProductName As String, ProductId As ProductIds, ProductVersion As String, AssemblyVersion As String,
+                   UserInterface As Boolean, ProgramId As MELRADEXProgramIds)
+        Me.ProductName = ProductName
+        Me.MELRADEX_ProductId = ProductId
+        Me.ProductVersion = ProductVersion
+        Me.AssemblyVersion = AssemblyVersion
+        Me.MELRADEXProgramId = ProgramId
+        m_UserInterface = UserInterface
+        cMELRADEXLog = New MELRADEXLog(Me, "", ProductTracePrefix & MELRADEX_ProgramName)
+    End Sub
+
+    Public Property ProductName As String
+    Public Property MELRADEX_ProductId As ProductIds
+    Public Property ProductVersion As String
+    Public Property AssemblyVersion As String
+    Public Property MELRADEXProgramId As MELRADEXProgramIds
+    Public Property cMELRADEXLog As MELRADEXLog
+    Public Property DebugMode As Boolean
+    ''' <summary>Set when the program is to end; long loops test it.</summary>
+    Public Property MELRADEX_TerminateProgram As Boolean
+
+    Public ReadOnly Property NoUserInterface As Boolean
+        Get
+            Return Not m_UserInterface OrElse Not Environment.UserInteractive
+        End Get
+    End Property
+
+    Public ReadOnly Property MELRADEX_ProgramName As String
+        Get
+            Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    Public ReadOnly Property ProductTracePrefix As String
+        Get
+            Return ProductName & " "
+        End Get
+    End Property
+
+    Public Function MELRADEX_ProductNameFromId(Id As ProductIds) As String
+        Return Id.ToString
+    End Function
+
+    Public Function MELRADEX_PublishedVersion() As String
+        Return ProductVersion
+    End Function
+
+    ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>
+    Public ReadOnly Property BaseFolderForProduct As String
+        Get
+            Return "\" & ProductName
+        End Get
+    End Property
+
+    ''' <summary>Folder of data shared by every user of this product version, ending with a backslash.</summary>
+    Public ReadOnly Property SharedDataFolderForProductVersion As String
+        Get
+            Dim Major As String = ProductVersion.Split("."c)(0)
+            Return MELRADEX_BackslashAtEnd(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & BaseFolderForProduct & Major)
+        End Get
+    End Property
+
+    Public ReadOnly Property OperatingSystemName As String
+        Get
+            Return Environment.OSVersion.VersionString
+        End Get
+    End Property
+
+    Public ReadOnly Property Is_x64Mode As Boolean
+        Get
+            Return Environment.Is64BitProcess
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property State As RoutineState
+        Get
+            If t_State Is Nothing Then t_State = New RoutineState
+            Return t_State
+        End Get
+    End Property
+
+    ''' <summary>Session of the calling thread, shown in the trace headers.</summary>
+    Public Property ThreadSessionId As String
+        Get
+            Return State.SessionId
+        End Get
+        Set(value As String)
+            State.SessionId = value
+        End Set
+    End Property
+
+    ''' <summary>Task of the calling thread, shown in the trace headers.</summary>
+    Public Property LogTaskId As String
+        Get
+            Return State.LogTaskId
+        End Get
+        Set(value As String)
+            State.LogTaskId = value
+        End Set
+    End Property
+
+    '===================== Routine stack =============================
+    ''' <summary>Enters a routine on the calling thread's stack.</summary>
+    ''' <returns>The stack depth before the push; give it to MELRADEX_RoutinePop.</returns>
+    Public Function MELRADEX_RoutinePush(RoutineName As String, Optional Level As Integer = -2) As Integer
+        Dim Depth As Integer = State.Routines.Count
+        State.Routines.Add(RoutineName)
+        Return Depth
+    End Function
+
+    ''' <summary>Leaves the routines entered since the push that returned Depth.</summary>
+    Public Sub MELRADEX_RoutinePop(Depth As Integer)
+        Dim Routines = State.Routines
+        If Depth >= 0 AndAlso Depth < Routines.Count Then Routines.RemoveRange(Depth, Routines.Count - Depth)
+    End Sub
+
+    Public ReadOnly Property MELRADEX_StackEntries As Integer
+        Get
+            Return State.Routines.Count
+        End Get
+    End Property
+
+    '===================== Last error =============================
+    ''' <summary>Records an error as the current one and traces it.</summary>
+    ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
+    ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
+    ''' <param name="ClearErr">True to record the error but leave no current error.</param>
+    Public Sub MELRADEX_ErrAttach(ErrNumber As Integer, Description As String,
+                                  Optional Trace As Boolean = True, Optional ShowMsg As Boolean = False,
+                                  Optional DllError As Integer = -1, Optional ClearErr As Boolean = False,
+                                  Optional Severity As EventSeverity = EventSeverity.None,
+                                  Optional Category As EventCategory = EventCategory.None,
+                                  Optional Exception As Exception = Nothing, Optional Suffix As String = "")
+        If ErrNumber = 0 AndAlso DllError > 0 Then ErrNumber = -DllError
+        If Severity = EventSeverity.None Then Severity = EventSeverity.Event_Warning
+        If Category = EventCategory.None Then Category = EventCategory.Exception
+        Dim Err As New MELRADEXException(Me, Trace, Exception, ErrNumber, Description, Severity, Category, Suffix)
+        m_LastError = If(ClearErr, Nothing, Err)
+        If ShowMsg Then MELRADEX_DebugNotify(Err.Message, MsgBoxStyle.Critical, True)
+    End Sub
+
+    Public Sub MELRADEX_ErrClear()
+        m_LastError = Nothing
+    End Sub
+
+    Public ReadOnly Property MELRADEXErr_LastException As MELRADEXException
+        Get
+            Return m_LastError
+        End Get
+    End Property
+
+    Public ReadOnly Property MELRADEXErr_Number As Integer
+        Get
+            Return If(m_LastError Is Nothing, 0, m_LastError.ErrNumber)
+        End Get
+    End Property
+
+    Public ReadOnly Property MELRADEXErr_Description As String
+        Get
+            Return If(m_LastError Is Nothing, "", m_LastError.Message)
+        End Get
+    End Property
+
+    ''' <summary>Tells the user of the current error, or of Msg; without a user interface, traces it.</summary>
+    Public Sub MELRADEX_DebugNotify(Optional Msg As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical, Optional Force As Boolean = False)
+        If Len(Msg) = 0 AndAlso m_LastError IsNot Nothing Then Msg = m_LastError.Message
+        If Len(Msg) = 0 Then Exit Sub
+        MELRADEXMsgBox(Msg, Style, ProductName, MsgBoxResult.Ok)
+    End Sub
+
+    ''' <summary>Shows a message box, or traces the prompt and returns DefaultResult without a user interface.</summary>
+    Public Function MELRADEXMsgBox(Prompt As String, Optional Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly,
+                                   Optional Title As String = "", Optional DefaultResult As MsgBoxResult = MsgBoxResult.Ok) As MsgBoxResult
+        If NoUserInterface Then
+            If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg("MsgBox: " & Prompt)
+            Return DefaultResult
+        End If
+        Return MsgBox(Prompt, Buttons, If(Len(Title) = 0, ProductName, Title))
+    End Function
+
+    ''' <summary>Writes an entry in the application event log and the trace.</summary>
+    Public Sub MELRADEX_LogEvent(Msg As String, EntryType As EventLogEntryType, Optional EventId As Integer = 0)
+        If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(EntryType.ToString & " event " & EventId & ": " & Msg)
+        Try
+            EventLog.WriteEntry(ProductName, Msg, EntryType, EventId)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    '===================== Strings, paths and time =============================
+    Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
+        If Path.EndsWith(Separator) Then Return Path
+        Return Path & Separator
+    End Function
+
+    Public Function ForceValidFileName(Name As String) As String
+        For Each c As Char In IO.Path.GetInvalidFileNameChars
+            Name = Name.Replace(c, "_"c)
+        Next
+        Return Name
+    End Function
+
+    ''' <summary>Takes the text before the first Delimiter out of Source and returns it; with no delimiter, all of Source.</summary>
+    Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Delimiter As String) As String
+        Dim At As Integer = Source.IndexOf(Delimiter, StringComparison.Ordinal)
+        If At < 0 Then
+            MELRADEX_ParseDelimitedString = Source
+            Source = ""
+        Else
+            MELRADEX_ParseDelimitedString = Source.Substring(0, At)
+            Source = Source.Substring(At + Delimiter.Length)
+        End If
+    End Function
+
+    Public Function MELRADEX_GetLogonId() As String
+        Return Environment.UserName
+    End Function
+
+    Public Sub MELRADEX_Sleep(Milliseconds As Integer, Optional DoEvents As Boolean = True)
+        Threading.Thread.Sleep(Milliseconds)
+    End Sub
+
+    Public Shared Function GetCurrentProcessId() As Integer
+        Return Process.GetCurrentProcess.Id
+    End Function
+
+    ''' <summary>Seconds from a high-resolution clock.</summary>
+    Public Shared Function HighResTimer() As Double
+        Return Stopwatch.GetTimestamp / Stopwatch.Frequency
+    End Function
+
+    ''' <summary>Text of a Windows error number.</summary>
+    Public Shared Function DecodeAPIError(ApiError As Integer) As String
+        Return New ComponentModel.Win32Exception(ApiError).Message
+    End Function
+
+    ''' <summary>Stack trace of the caller, less SkipFrames frames; with file and line numbers in debug mode.</summary>
+    Public Shared Function StackTrace(DebugMode As Boolean, Optional SkipFrames As Integer = 1) As String
+        Return MELRADEX_RemoveStringsInParens(New Diagnostics.StackTrace(SkipFrames, DebugMode).ToString)
+    End Function
+
+    ''' <summary>Drops the parameter lists "(...)" from each line of a stack trace.</summary>
+    Public Shared Function MELRADEX_RemoveStringsInParens(Text As String) As String
+        If Text Is Nothing Then Return ""
+        Return System.Text.RegularExpressions.Regex.Replace(Text, "\([^()]*\)", "")
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.Dispose()
+        cMELRADEXLog = Nothing
+    End Sub
+End Class

@@ -1,0 +1,5 @@
+Option Explicit On
+
+''' <summary>The product's shared enumerations.</summary>
+Public NotInheritable Class MELRADEXEnums
+End Class
