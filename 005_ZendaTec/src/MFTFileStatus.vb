@@ -265,7 +265,7 @@ Public Class MFTFileStatusPkg
     Private _Flags As MFTFileStatusPkg_Flags
     Private _FileItems As List(Of MFTFileStatus)
     Private _VolumeItems As List(Of MFTVolStats)
-    Private _Alerts As List(Of MFTAlert)
+    Private _Alerts As List(Of StatusAlert)
 
     ''' <summary>
     ''' Bits combine. SubscribedStatus rides along on every piece, but it is cleared from the
@@ -320,11 +320,11 @@ Public Class MFTFileStatusPkg
     End Property
 
     <DataMember(Order:=5)>
-    Public Property Alerts As List(Of MFTAlert)
+    Public Property Alerts As List(Of StatusAlert)
         Get
             Return _Alerts
         End Get
-        Set(value As List(Of MFTAlert))
+        Set(value As List(Of StatusAlert))
             _Alerts = value
         End Set
     End Property
@@ -353,7 +353,7 @@ Public Class MFTFileStatusPkg
         End If
         If Alerts IsNot Nothing Then
             TextX.Append(vbCrLf)
-            For Each Item As MFTAlert In Alerts
+            For Each Item As StatusAlert In Alerts
                 TextX.Append(vbCrLf)
                 TextX.Append(Item.ToString)
             Next
@@ -381,7 +381,7 @@ Public Class MFTFileStatusPkg
                 Next
             End If
             If Alerts IsNot Nothing Then
-                For Each Item As MFTAlert In Alerts
+                For Each Item As StatusAlert In Alerts
                     RetVal += Item.ClassSize
                 Next
             End If
@@ -468,10 +468,10 @@ Public Class MFTFileStatusPkg
                     End If
                 End If
                 If Alerts IsNot Nothing AndAlso Alerts.Count > 0 Then
-                    .Alerts = New List(Of MFTAlert)
+                    .Alerts = New List(Of StatusAlert)
                     Dim LastAdded As Integer = -1
                     For A As Integer = 0 To Alerts.Count - 1
-                        Dim Item As MFTAlert = Alerts(A)
+                        Dim Item As StatusAlert = Alerts(A)
                         Dim SizeNeeds As Integer = Item.ClassSize
                         If SizeNeeds < BytesAvail Then
                             .Alerts.Add(Item)

@@ -99,7 +99,7 @@ Public Class MFTRootStats
   Public Property DestCompletedCopyBytes As Int64
 
   <DataMember(Order:=24)> _
-  Public Property Alerts As List(Of MFTAlert)
+  Public Property Alerts As List(Of StatusAlert)
 
   <DataMember(Order:=25)> _
   Public Property Flags As MFTRootStats_Flags
