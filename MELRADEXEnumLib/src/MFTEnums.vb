@@ -2,4 +2,38 @@ Option Explicit On
 
 ''' <summary>Enumerations of the agents (file status, alerts, bindings and configuration flags).</summary>
 Public NotInheritable Class MFTEnums
+    ''' <summary>Transport of an agent's listen port.</summary>
+    Public Enum BindingTypes
+        [New] = 0
+        tcp = 1
+        namedpipe = 2
+        HTTP = 3
+        HttpsS = 4
+        Udp = 5
+    End Enum
+
+    ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
+    Public Enum EncryptionTypes
+        [Default] = 0
+        None = 1
+        Windows = 2
+        SSL = 3
+        MaxValue = 4
+    End Enum
+
+    ''' <summary>Role and options of an agent's listen port.</summary>
+    <Flags> Public Enum AgentConfig_Flags
+        SQM_Server = &H1
+        DiscoverableInterface = &H2
+    End Enum
+
+    ''' <summary>Options of an agent's service configuration.</summary>
+    <Flags> Public Enum Server_ServiceConfigsFlags
+        TraceSQMFileIOService = &H1
+        TraceSQMFileIOService_Verbose = &H2
+        TraceMELRADEXStatusService = &H4
+        TraceMELRADEXStatusService_Verbose = &H8
+        TraceMELRADEXFileJrnl = &H10
+        TraceMELRADEXFileJrnl_Verbose = &H20
+    End Enum
 End Class
