@@ -308,6 +308,30 @@ Public Class MELRADEXCommon
         Return System.Text.RegularExpressions.Regex.Replace(Text, "\([^()]*\)", "")
     End Function
 
+    ''' <summary>Text of a value; Nothing and DBNull give "".</summary>
+    Public Function MELRADEX_StringFromObj(Value As Object) As String
+        If Value Is Nothing OrElse IsDBNull(Value) Then Return ""
+        Return CStr(Value)
+    End Function
+
+    ''' <summary>True on Windows Vista and later, where each user keeps a data folder of his own.</summary>
+    Public ReadOnly Property MELRADEX_IsVista As Boolean
+        Get
+            Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6
+        End Get
+    End Property
+
+    ''' <summary>The 64-bit number whose upper half is High and lower half Low.</summary>
+    Public Shared Function MELRADEX_IntegersToLong(High As Integer, Low As Integer) As Long
+        Return (CLng(High) << 32) Or (CLng(Low) And &HFFFFFFFFL)
+    End Function
+
+    ''' <summary>Splits Value into its upper (High) and lower (Low) 32 bits.</summary>
+    Public Shared Sub MELRADEX_LongToIntegers(ByRef High As Integer, ByRef Low As Integer, Value As Long)
+        High = CInt(Value >> 32)
+        Low = BitConverter.ToInt32(BitConverter.GetBytes(Value), 0)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.Dispose()
         cMELRADEXLog = Nothing
