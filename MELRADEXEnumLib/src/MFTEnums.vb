@@ -8,6 +8,8 @@ Public NotInheritable Class MFTEnums
 
     <Flags> Public Enum AlertFilter_FilterTypes As Integer
         None = 0
+    End Enum
+
     ''' <summary>Transport of an agent's listen port.</summary>
     Public Enum BindingTypes
         [New] = 0
