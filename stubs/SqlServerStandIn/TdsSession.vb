@@ -339,7 +339,9 @@ Friend Class TdsSession
                 Case "S"c : W.Write(CByte(&HE7)) : W.Write(CUShort(If(C.Size = 0, &HFFFF, C.Size * 2))) : W.Write(Collation)
                 Case "X"c : W.Write(CByte(&HA5)) : W.Write(CUShort(&HFFFF))
             End Select
-            W.Write(CByte(C.Name.Length)) : W.Write(C.Name.ToCharArray)
+            ' A column without a name of its own (an expression) has none, as on SQL Server.
+            Dim Name As String = If(Regex.IsMatch(C.Name, "^\w+$"), C.Name, "")
+            W.Write(CByte(Name.Length)) : W.Write(Name.ToCharArray)
         Next
         For Each V As Object() In Rows
             W.Write(CByte(&HD1))
