@@ -5,7 +5,10 @@ Friend Module TSql
     Private ReadOnly DateForms As String() = {"yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF",
         "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd HH:mm", "yyyy-MM-dd", "yyyyMMdd HH:mm:ss.FFF", "yyyyMMdd HH:mm:ss", "M/d/yyyy H:mm:ss", "M/d/yyyy"}
 
+    ''' <summary>The stored form, in SQL Server's steps of 1/300 second, so that a time read back and
+    ''' compared again (as SqlCommandBuilder's commands do) is equal.</summary>
     Function DateText(D As Date) As String
+        D = D.Date.AddMilliseconds(Math.Round(Math.Round(D.TimeOfDay.TotalMilliseconds * 0.3) / 0.3))
         Return D.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
     End Function
 
@@ -36,8 +39,10 @@ Friend Module TSql
             End If
         Next
         Result.Add(Sql.Substring(Start))
-        Result.RemoveAll(Function(S) Regex.Replace(S, "--[^\n]*", "").Trim = "")
-        Return Result
+        ' SqlClient appends "SET option ON|OFF" to a statement without a semicolon between.
+        Dim Parts As List(Of String) = Result.SelectMany(Function(S) Regex.Split(S, "(?=\bSET\s+\w+\s+(?:ON|OFF)\b)", I)).ToList
+        Parts.RemoveAll(Function(S) Regex.Replace(S, "--[^\n]*", "").Trim = "")
+        Return Parts
     End Function
 
     ''' <summary>Translates one statement. IsText tells whether a name or parameter holds text.</summary>
@@ -52,8 +57,8 @@ Friend Module TSql
         S = Regex.Replace(S, "\{\s*(?:ts|d|t)\s+(§\d+§)\s*\}", "$1", I)
         S = Regex.Replace(S, "(\[dbo\]|\bdbo)\.", "", I)
         S = Regex.Replace(S, "\bISNULL\s*\(", "IFNULL(", I)
-        S = Regex.Replace(S, "\bGETDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f','now','localtime')", I)
-        S = Regex.Replace(S, "\bGETUTCDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f','now')", I)
+        S = Regex.Replace(S, "\bGETDATE\s*\(\s*\)", "'" & DateText(Date.Now) & "'", I)
+        S = Regex.Replace(S, "\bGETUTCDATE\s*\(\s*\)", "'" & DateText(Date.UtcNow) & "'", I)
         S = Regex.Replace(S, "\bLEN\s*\(", "LENGTH(", I)
         S = Regex.Replace(S, "\bSUBSTRING\s*\(", "SUBSTR(", I)
         S = Regex.Replace(S, "\bRIGHT\s*\(", "TSQL_RIGHT(", I)

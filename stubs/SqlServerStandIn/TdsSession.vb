@@ -7,7 +7,7 @@ Friend Class TdsSession
     Private Shared ReadOnly Epoch As New Date(1900, 1, 1)
     Private ReadOnly Server As StandInServer, Db As SqliteConnection, Net As Stream
     Private ReadOnly Out As New MemoryStream, W As BinaryWriter
-    Private PacketSize As Integer = 4096, InTran As Boolean, TranId As Long, FmtOnly As Boolean
+    Private PacketSize As Integer = 4096, InTran As Boolean, TranId As Long, FmtOnly As Boolean, Browse As Boolean
     Public LastError As String
 
     ''' <summary>A result column as sent: Kind I int, B bit, D datetime, F float, M money, N decimal,
@@ -237,8 +237,10 @@ Friend Class TdsSession
         Dim Control As Boolean = True
         Select Case Verb
             Case "SET"
-                Dim F As Match = Regex.Match(Stmt, "\bFMTONLY\s+(ON|OFF)", RegexOptions.IgnoreCase)
-                If F.Success Then FmtOnly = F.Groups(1).Value.ToUpperInvariant = "ON"
+                ' FMTONLY: columns without rows; NO_BROWSETABLE: base tables and keys of the columns too.
+                Dim F As Match = Regex.Match(Stmt, "\b(FMTONLY|NO_BROWSETABLE)\s+(ON|OFF)", RegexOptions.IgnoreCase)
+                If F.Success AndAlso F.Groups(1).Value.ToUpperInvariant = "FMTONLY" Then FmtOnly = F.Groups(2).Value.ToUpperInvariant = "ON"
+                If F.Success AndAlso F.Groups(1).Value.ToUpperInvariant = "NO_BROWSETABLE" Then Browse = F.Groups(2).Value.ToUpperInvariant = "ON"
             Case "USE"
             Case "BEGIN"
                 If Not InTran Then Exec("BEGIN")
@@ -326,9 +328,11 @@ Friend Class TdsSession
             Cols.Add(ColumnOf(R.GetName(i), Decl(i), Rows.Select(Function(V) V(k))))
         Next
 
+        Dim Schema As DataTable = If(Browse, R.GetSchemaTable, Nothing)
         W.Write(CByte(&H81)) : W.Write(CShort(Cols.Count))
         For Each C As Col In Cols
-            W.Write(0) : W.Write(CShort(9))
+            ' Flags: updatable unknown, and nullable unless the browse-mode schema says otherwise.
+            W.Write(0) : W.Write(CShort(If(Schema IsNot Nothing AndAlso Schema.Rows(Cols.IndexOf(C))("AllowDBNull").Equals(False), 8, 9)))
             Select Case C.Kind
                 Case "I"c : W.Write(New Byte() {&H26, CByte(C.Size)})
                 Case "B"c : W.Write(New Byte() {&H68, 1})
@@ -343,12 +347,29 @@ Friend Class TdsSession
             Dim Name As String = If(Regex.IsMatch(C.Name, "^\w+$"), C.Name, "")
             W.Write(CByte(Name.Length)) : W.Write(Name.ToCharArray)
         Next
+        If Browse Then SendBrowseInfo(Schema)
         For Each V As Object() In Rows
             W.Write(CByte(&HD1))
             For i As Integer = 0 To Cols.Count - 1 : WriteValue(Cols(i), V(i)) : Next
         Next
         Return Rows.Count
     End Function
+
+    ''' <summary>TABNAME and COLINFO: the base table of each column and whether it is a key, which
+    ''' SqlCommandBuilder needs to write the insert, update and delete commands.</summary>
+    Private Sub SendBrowseInfo(Schema As DataTable)
+        Dim Tables As New List(Of String), Names As New MemoryStream, Info As New MemoryStream
+        For Each Row As DataRow In Schema.Rows
+            Dim Table As String = If(IsDBNull(Row("BaseTableName")), "", CStr(Row("BaseTableName")))
+            If Table <> "" AndAlso Not Tables.Contains(Table) Then Tables.Add(Table) : Names.Write(Cat(CByte(1), CUShort(Table.Length), Table), 0, 3 + Table.Length * 2)
+            Dim Base As String = If(Table = "", "", CStr(Row("BaseColumnName")))
+            Dim Status As Integer = If(Table = "", 4, 0) Or If(Row("IsKey").Equals(True), 8, 0) Or If(Base <> "" AndAlso Base <> CStr(Row("ColumnName")), &H20, 0)
+            Dim Entry As Byte() = Cat(CByte(Info.Length \ 3 + 1), CByte(Tables.IndexOf(Table) + 1), CByte(Status), If((Status And &H20) <> 0, BV(Base), New Byte() {}))
+            Info.Write(Entry, 0, Entry.Length)
+        Next
+        Tok(&HA4, Names.ToArray)
+        Tok(&HA5, Info.ToArray)
+    End Sub
 
     ''' <summary>Mono.Data.Sqlite converts by the declared type; decimals are read as stored, since
     ''' it would pass them through Double.</summary>
