@@ -7,6 +7,7 @@ Public Class StandInServer
     Public Sub New(DbPath As String)
         Me.DbPath = DbPath
         SqliteFunction.RegisterFunction(GetType(RightFunction))
+        SqliteFunction.RegisterFunction(GetType(DatabasePropertyFunction))
         Using Db As SqliteConnection = Open(), Cmd As SqliteCommand = Db.CreateCommand
             Cmd.CommandText = "PRAGMA journal_mode=WAL; CREATE TABLE IF NOT EXISTS StandInProcedures (Name TEXT PRIMARY KEY COLLATE NOCASE, Params TEXT, Body TEXT); " &
                 "CREATE TABLE IF NOT EXISTS StandInSynonyms (Name TEXT PRIMARY KEY COLLATE NOCASE, Target TEXT)"
@@ -70,5 +71,16 @@ Public Class RightFunction
         If IsDBNull(Args(0)) OrElse IsDBNull(Args(1)) Then Return DBNull.Value
         Dim S As String = CStr(Args(0)), N As Integer = Math.Max(0, CInt(Args(1)))
         Return If(N >= S.Length, S, S.Substring(S.Length - N))
+    End Function
+End Class
+
+''' <summary>T-SQL's DATABASEPROPERTYEX; the collation is the case-insensitive Latin1 one that the
+''' login announces and COLLATE NOCASE gives.</summary>
+<SqliteFunction(Name:="DATABASEPROPERTYEX", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class DatabasePropertyFunction
+    Inherits SqliteFunction
+
+    Public Overrides Function Invoke(Args As Object()) As Object
+        Return If(String.Equals(Args(1).ToString, "Collation", StringComparison.OrdinalIgnoreCase), "SQL_Latin1_General_CP1_CI_AS", CObj(DBNull.Value))
     End Function
 End Class

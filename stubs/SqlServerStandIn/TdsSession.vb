@@ -5,7 +5,7 @@ Friend Class TdsSession
 
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
     Private Shared ReadOnly Epoch As New Date(1900, 1, 1)
-    Private ReadOnly Server As StandInServer, Db As SqliteConnection, Net As Stream
+    Private ReadOnly Db As SqliteConnection, Net As Stream
     Private ReadOnly Out As New MemoryStream, W As BinaryWriter
     Private PacketSize As Integer = 4096, InTran As Boolean, TranId As Long, FmtOnly As Boolean, Browse As Boolean
     Public LastError As String
@@ -17,7 +17,6 @@ Friend Class TdsSession
     End Class
 
     Public Sub New(Server As StandInServer, Client As TcpClient)
-        Me.Server = Server
         Db = Server.Open()
         W = New BinaryWriter(Out, Encoding.Unicode)
         If Client IsNot Nothing Then Net = Client.GetStream
@@ -46,7 +45,9 @@ Friend Class TdsSession
                 End Select
                 Flush()
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            ' The connection ends; the client sees it broken.
+            If Not TypeOf ex Is IOException Then Console.Error.WriteLine(ex)
         Finally
             Dispose()
         End Try
