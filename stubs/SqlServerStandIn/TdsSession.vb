@@ -141,11 +141,12 @@ Friend Class TdsSession
         Done(&HFD, 0, 0)
     End Sub
 
-    ''' <summary>Begin, commit and rollback from SqlTransaction; the descriptor is a counter.</summary>
+    ''' <summary>Begin, commit and rollback from SqlTransaction; the descriptor is a counter. A
+    ''' transaction takes SQLite's write lock at once, so that two writers wait rather than fail.</summary>
     Private Sub TransactionRequest(M As Byte())
         Dim Request As Integer = BitConverter.ToUInt16(M, SkipHeaders(M))
         If Request = 5 Then
-            If Not InTran Then Exec("BEGIN")
+            If Not InTran Then Exec("BEGIN IMMEDIATE")
             InTran = True : TranId += 1
             Tok(&HE3, Cat(CByte(8), CByte(8), TranId, CByte(0)))
         ElseIf Request = 7 OrElse Request = 8 Then
@@ -244,7 +245,7 @@ Friend Class TdsSession
                 If F.Success AndAlso F.Groups(1).Value.ToUpperInvariant = "NO_BROWSETABLE" Then Browse = F.Groups(2).Value.ToUpperInvariant = "ON"
             Case "USE"
             Case "BEGIN"
-                If Not InTran Then Exec("BEGIN")
+                If Not InTran Then Exec("BEGIN IMMEDIATE")
                 InTran = True
             Case "COMMIT", "ROLLBACK"
                 If InTran Then Exec(Verb)
