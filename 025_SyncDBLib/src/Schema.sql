@@ -1,6 +1,6 @@
 -- The database of the programs, for SQL Server: the tables of DBTables with their keys, the
--- second name SPI_Control that part of the code uses for MELRADEX_Control, and the stored
--- procedures that the code calls. Batches are separated by GO.
+-- second names that part of the code uses (SPI_Control for MELRADEX_Control, Relations for
+-- RelationRoots), and the stored procedures that the code calls. Batches are separated by GO.
 
 CREATE TABLE AgentAdapters (
     AgentAdapterId nvarchar(255) NOT NULL,
@@ -677,6 +677,9 @@ CREATE TABLE RootPaths (
 GO
 
 CREATE SYNONYM SPI_Control FOR MELRADEX_Control
+GO
+
+CREATE SYNONYM Relations FOR RelationRoots
 GO
 
 CREATE PROCEDURE SchedulesNext

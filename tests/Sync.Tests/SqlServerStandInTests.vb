@@ -62,7 +62,6 @@ Public Class SqlServerStandInTests
         Assert.Contains("PRIMARY KEY constraint 'PK_FileActions_Rel_NodeId_FileName'", Ex.Message)
         Assert.Contains("SQL=INSERT INTO FileActions", Common.MELRADEXErr_Description)
         Assert.Contains("PK_FileActions_Rel_NodeId_FileName", Common.MELRADEXErr_Description)
-        Assert.Equal(208, Assert.Throws(Of SqlException)(Sub() Fill("SELECT * FROM Relations")).Number)
     End Sub
 
     <Fact>
