@@ -1,6 +1,7 @@
 -- The database of the programs, for SQL Server: the tables of DBTables with their keys, the
 -- second names that part of the code uses (SPI_Control for MELRADEX_Control, Relations for
--- RelationRoots), and the stored procedures that the code calls. Batches are separated by GO.
+-- RelationRoots), the stored procedures that the code calls, and the database version that
+-- SyncUtilLib checks (81). Batches are separated by GO.
 
 CREATE TABLE AgentAdapters (
     AgentAdapterId nvarchar(255) NOT NULL,
@@ -695,4 +696,7 @@ GO
 CREATE PROCEDURE DelJobLogStartLines @paramDate datetime
 AS
 DELETE FROM JobLog WHERE EventTime < @paramDate AND EventSeverity = 20 AND EventCategory = 1
+GO
+
+INSERT INTO MELRADEX_Control (ItemName, IntegerValue) VALUES (N'DBVersion', 81)
 GO
