@@ -8,6 +8,7 @@ Friend Class TdsSession
     Private ReadOnly Db As SqliteConnection, Net As Stream
     Private ReadOnly Out As New MemoryStream, W As BinaryWriter
     Private PacketSize As Integer = 4096, InTran As Boolean, TranId As Long, FmtOnly As Boolean, Browse As Boolean
+    Private ReadOnly TextColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Public LastError As String
 
     ''' <summary>A result column as sent: Kind I int, B bit, D datetime, F float, M money, N decimal,
@@ -282,11 +283,14 @@ Friend Class TdsSession
         End Using
     End Sub
 
-    ''' <summary>Whether a token beside "+" is text, so that "+" means concatenation.</summary>
+    ''' <summary>Whether a token beside "+" is text, so that "+" means concatenation. The text
+    ''' columns of the database are read again when a name is not among them.</summary>
     Private Function IsText(Token As String, Args As Dictionary(Of String, Object)) As Boolean
         If Token.StartsWith("§") Then Return True
         If Token.StartsWith("@") Then Return Args IsNot Nothing AndAlso Args.ContainsKey(Token) AndAlso TypeOf Args(Token) Is String
-        Dim Name As String = Token.Split("."c).Last.Trim("["c, "]"c), Tables As New List(Of String)
+        Dim Name As String = Token.Split("."c).Last.Trim("["c, "]"c)
+        If TextColumns.Contains(Name) Then Return True
+        Dim Tables As New List(Of String)
         Using Cmd As SqliteCommand = Db.CreateCommand
             Cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table'"
             Using R As SqliteDataReader = Cmd.ExecuteReader
@@ -296,12 +300,12 @@ Friend Class TdsSession
                 Cmd.CommandText = $"PRAGMA table_info([{T}])"
                 Using R As SqliteDataReader = Cmd.ExecuteReader
                     While R.Read
-                        If R.GetString(1).Equals(Name, StringComparison.OrdinalIgnoreCase) AndAlso Regex.IsMatch(R.GetString(2), "char|text", RegexOptions.IgnoreCase) Then Return True
+                        If Regex.IsMatch(R.GetString(2), "char|text", RegexOptions.IgnoreCase) Then TextColumns.Add(R.GetString(1))
                     End While
                 End Using
             Next
         End Using
-        Return False
+        Return TextColumns.Contains(Name)
     End Function
 
     Private Shared Function ToSqlite(V As Object) As Object
