@@ -231,6 +231,23 @@ Public Class MELRADEXCommon
         MELRADEXMsgBox(Msg, Style, ProductName, MsgBoxResult.Ok)
     End Sub
 
+    ''' <summary>Records Ex as the current error and tells the user of it (or the trace, without a user interface).</summary>
+    Public Sub MELRADEX_DebugNotify(Ex As Exception, Desc As String, Optional Style As MsgBoxStyle = MsgBoxStyle.Critical)
+        MELRADEX_ErrAttach(0, Desc, True, False, -1, False, EventSeverity.None, EventCategory.None, Ex)
+        MELRADEX_DebugNotify("", Style, True)
+    End Sub
+
+    ''' <summary>Security identifier of this computer; "" with the error's number in LastError when it can't be had.</summary>
+    Public Function MELRADEX_GetLocalComputerSID(ByRef LastError As Integer) As String
+        Try
+            Dim Account As New Security.Principal.NTAccount(MachineName.LocalMachine.ComputerName)
+            Return Account.Translate(GetType(Security.Principal.SecurityIdentifier)).Value
+        Catch ex As Exception
+            LastError = ex.HResult
+            Return ""
+        End Try
+    End Function
+
     ''' <summary>Shows a message box, or traces the prompt and returns DefaultResult without a user interface.</summary>
     Public Function MELRADEXMsgBox(Prompt As String, Optional Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly,
                                    Optional Title As String = "", Optional DefaultResult As MsgBoxResult = MsgBoxResult.Ok) As MsgBoxResult

@@ -1,0 +1,23 @@
+<Collection("AgentConfig")>
+Public Class VelbeViaTests
+    ''' <summary>Mono's RoutingService takes only messages addressed to its endpoint itself (no prefix
+    ''' addresses, no ClientViaBehavior), so the forwarding isn't reached here: the router is seen to listen
+    ''' where its configuration says, and to refuse a message for which no route is configured.</summary>
+    <Fact>
+    Public Sub RouterListensOnItsConfiguredPortAndRefusesAnUnroutedMessage()
+        Dim Common = NewCommon()
+        Dim RouterPort = FreePort()
+        Dim Config = NewConfig(Common)
+        Dim Source = AddAgent(Config, MachineName.LocalMachine.ComputerName, RouterPort)
+        Dim Target = AddAgent(Config, "AgentTwo", FreePort())
+        CType(Source.Table.DataSet, DBAgentConfig).AgentRoutings.Rows.Add(Source.AgentConfigId, Target.AgentConfigId, Target.AgentConfigId, True)
+        ServiceConfig.WriteXMLDatabase()
+
+        Dim Binding = ServiceConfig.CreateBinding(Common, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, ServiceConfig.DefaultIOMaxBuffSize, True, 20)
+        Using Router As New VelbeVia.WCFRouting(NewCommon())
+            Using Factory As New ChannelFactory(Of IEcho)(Binding, String.Format("net.tcp://localhost:{0}/Router", RouterPort))
+                Assert.Throws(Of FaultException)(Function() Factory.CreateChannel().Echo("hello"))
+            End Using
+        End Using
+    End Sub
+End Class
