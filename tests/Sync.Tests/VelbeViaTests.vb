@@ -14,10 +14,24 @@ Public Class VelbeViaTests
         ServiceConfig.WriteXMLDatabase()
 
         Dim Binding = ServiceConfig.CreateBinding(Common, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, ServiceConfig.DefaultIOMaxBuffSize, True, 20)
-        Using Router As New VelbeVia.WCFRouting(NewCommon())
+        Dim Router As New Router(NewCommon())
+        Try
             Using Factory As New ChannelFactory(Of IEcho)(Binding, String.Format("net.tcp://localhost:{0}/Router", RouterPort))
                 Assert.Throws(Of FaultException)(Function() Factory.CreateChannel().Echo("hello"))
             End Using
-        End Using
+        Finally
+            Router.Abort()
+        End Try
     End Sub
+
+    ''' <summary>Stops the router without Dispose, which would leave the program (and the other tests) without cMELRADEX.</summary>
+    Private Class Router
+        Inherits VelbeVia.WCFRouting
+        Public Sub New(Common As MELRADEXCommon)
+            MyBase.New(Common)
+        End Sub
+        Public Sub Abort()
+            m_ServiceHost.Abort()
+        End Sub
+    End Class
 End Class
