@@ -1116,6 +1116,7 @@ Public Class MELRADEXServerItem
         Workstation = &H2
         DFS_Root = &H20
         FTP = &H40
+        UseFTPProfile = &H80
         LockingDriverInstalled = &H200
         SyncEndpointClient = &H400
         SyncEndpointClientEnabled = &H800
@@ -1154,8 +1155,10 @@ Public Class MELRADEXServerItem
         ArchiveSource = &H8
         Locking = &H10
         SQLProtect = &H20
+        SyncSlot = &H40             ' The computer holds one of the licensed server or workstation slots.
         SyncEndpoint = &H80
         ComAgentLicenseRequired = &H100
+        WorkStation = ServersFlags.Workstation  ' Tested against Flags, where it is the workstation bit.
     End Enum
     ''' <summary>
     ''' Controls access to the license for a computer.

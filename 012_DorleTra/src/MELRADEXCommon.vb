@@ -312,4 +312,35 @@ Public Class MELRADEXCommon
         If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.Dispose()
         cMELRADEXLog = Nothing
     End Sub
+
+    ''' <summary>Network provider types (the high word of a server's NetType).</summary>
+    Public Enum NetworkTypes
+        NETWARE = &H30000
+        BANYAN = &H80000
+        NETWORK_NFS10_SERVER = &H1A0000
+        NETWORK_NFS20_SERVER = &H1B0000
+        NETWORK_NFS30_SERVER = &H1C0000
+    End Enum
+
+    ''' <summary>"Domain\User on Machine": who made a change, for the AlterUser columns.</summary>
+    Public Shared ReadOnly Property UserAndMachineNames As String
+        Get
+            Return $"{Environment.UserDomainName}\{Environment.UserName} on {MachineName.LocalMachineName}"
+        End Get
+    End Property
+
+    ''' <summary>The Windows name of an operating system version, as a workstation or a server edition.</summary>
+    Public Function GetOperatingSystemName(VersionMajor As Integer, VersionMinor As Integer, IsWorkstation As Boolean) As String
+        Select Case VersionMajor * 10 + VersionMinor
+            Case 50 : Return "Windows 2000"
+            Case 51 : Return "Windows XP"
+            Case 52 : Return If(IsWorkstation, "Windows XP x64", "Windows Server 2003")
+            Case 60 : Return If(IsWorkstation, "Windows Vista", "Windows Server 2008")
+            Case 61 : Return If(IsWorkstation, "Windows 7", "Windows Server 2008 R2")
+            Case 62 : Return If(IsWorkstation, "Windows 8", "Windows Server 2012")
+            Case 63 : Return If(IsWorkstation, "Windows 8.1", "Windows Server 2012 R2")
+            Case 100 : Return If(IsWorkstation, "Windows 10", "Windows Server 2016")
+            Case Else : Return ""
+        End Select
+    End Function
 End Class
