@@ -2,9 +2,9 @@ Imports DorleTra
 Imports MELRADEXMsgManager4
 
 ''' <summary>
-''' The computers of the Servers table as MELRADEXServerItems, with their agent configs. A server
-''' row that reaches the table is placed in Servers by the table's RowChanged event, and a deleted
-''' one leaves it by the RowDeleting event. The process holds one set, in g_ServerSet.
+''' The computers of the Servers table as MELRADEXServerItems, with their agent configs. A stored
+''' server row that reaches the table is placed in Servers by the table's RowChanged event, and a
+''' deleted one leaves it by the RowDeleting event. The process holds one set, in g_ServerSet.
 ''' </summary>
 Public Class MELRADEXServerSet
     Private Const ModuleName As String = "MELRADEXServerSet"
@@ -96,7 +96,9 @@ Public Class MELRADEXServerSet
     End Function
 
     Private Sub ServersRowChanged(sender As Object, e As DBServers.ServersRowChangeEvent) Handles m_ServersTable.ServersRowChanged
-        If e.Action <> DataRowAction.Add OrElse Me.Item(e.Row.ServerId) IsNot Nothing Then Exit Sub
+        ' Only a stored row makes an item here: one filled or merged in, and so Unchanged. A row
+        ' still Added has never been saved, and its item is made by whoever adds it.
+        If e.Row.RowState <> DataRowState.Unchanged OrElse Me.Item(e.Row.ServerId) IsNot Nothing Then Exit Sub
         Dim Server As New MELRADEXServerItem(e.Row.ServerName, e.Row.ServerId, e.Row, False, Me, False)
         For Each Config As DBServers.AgentConfigsRow In g_ServersTables.AgentConfigs
             If Config.RowState <> DataRowState.Deleted AndAlso Config.AgentId = Server.ServerId Then Server.AgentConfigs.Add(New AgentConfig(Server, Config))

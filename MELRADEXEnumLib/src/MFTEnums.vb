@@ -23,8 +23,12 @@ Public NotInheritable Class MFTEnums
 
     ''' <summary>Role and options of an agent's listen port.</summary>
     <Flags> Public Enum AgentConfig_Flags
+        None = 0
         SQM_Server = &H1
         DiscoverableInterface = &H2
+        RPCUnsecured = &H20
+        RPCSecured = &H40
+        AllowLocalControl = &H80
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -35,5 +39,16 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXStatusService_Verbose = &H8
         TraceMELRADEXFileJrnl = &H10
         TraceMELRADEXFileJrnl_Verbose = &H20
+        NotSchedulerDisabled = &H100
+        DiscoverOtherServices = &H200
+        TraceIOService = &H1000
+        TraceIOServiceWrap = &H2000
+        TraceJrnlService = &H4000
+        TraceJrnlServiceWrap = &H8000
+        TraceStatusService = &H10000
+        TraceStatusServiceWrap = &H20000
+        TraceDriver = &H40000
+        TraceAllRunTasks = &H80000
+        TraceAllWRunTasks = &H100000
     End Enum
 End Class
