@@ -12,5 +12,7 @@ Public NotInheritable Class WinAPIs
 
     Public Enum SID_NAME_USE
         SidTypeInvalid = 7
+    <Flags> Public Enum FileAttributes As Integer
+        None = 0
     End Enum
 End Class
