@@ -6,6 +6,7 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum TokenPrivileges
         None = 0
     End Enum
+
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>
     Public Shared Function DisplayKeyWithHubId(Key As Long) As String
         Return String.Format("{0}:{1:n0}", Key >> 48, Key And &HFFFFFFFFFFFFL)

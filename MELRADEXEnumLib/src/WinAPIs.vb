@@ -12,6 +12,8 @@ Public NotInheritable Class WinAPIs
 
     Public Enum SID_NAME_USE
         SidTypeInvalid = 7
+    End Enum
+
     <Flags> Public Enum FileAttributes As Integer
         None = 0
     End Enum
