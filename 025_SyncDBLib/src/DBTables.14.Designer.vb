@@ -34,7 +34,7 @@ Partial Public Class DBTables
     '''<summary>
     '''Represents strongly named DataRow class.
     '''</summary>
-    Public Class AgentConnectionsRow
+    Partial Public Class AgentConnectionsRow
         Inherits Global.System.Data.DataRow
         
         Private tableAgentConnections As AgentConnectionsDataTable

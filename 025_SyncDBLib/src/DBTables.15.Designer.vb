@@ -91,7 +91,7 @@ Partial Public Class DBTables
     '''<summary>
     '''Represents strongly named DataRow class.
     '''</summary>
-    Public Class JobDefinitionsRow
+    Partial Public Class JobDefinitionsRow
         Inherits Global.System.Data.DataRow
         
         Private tableJobDefinitions As JobDefinitionsDataTable

@@ -215,7 +215,7 @@ Partial Public Class DBTables
     '''</summary>
     <Global.System.Serializable(),  _
      Global.System.Xml.Serialization.XmlSchemaProviderAttribute("GetTypedTableSchema")>  _
-    Public Class JobDefinitionsDataTable
+    Partial Public Class JobDefinitionsDataTable
         Inherits Global.System.Data.TypedTableBase(Of JobDefinitionsRow)
         
         Private columnScheduleId As Global.System.Data.DataColumn

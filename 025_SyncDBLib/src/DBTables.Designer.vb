@@ -11,8 +11,8 @@ Partial Public Class DBTables
             If (Not (ds.Tables("AgentAdapters")) Is Nothing) Then
                 MyBase.Tables.Add(New AgentAdaptersDataTable(ds.Tables("AgentAdapters")))
             End If
-            If (Not (ds.Tables("SPI_Control")) Is Nothing) Then
-                MyBase.Tables.Add(New MELRADEX_ControlDataTable(ds.Tables("SPI_Control")))
+            If (Not (ds.Tables("MELRADEX_Control")) Is Nothing) Then
+                MyBase.Tables.Add(New MELRADEX_ControlDataTable(ds.Tables("MELRADEX_Control")))
             End If
             If (Not (ds.Tables("AgentConfigs")) Is Nothing) Then
                 MyBase.Tables.Add(New AgentConfigsDataTable(ds.Tables("AgentConfigs")))
@@ -136,7 +136,7 @@ Partial Public Class DBTables
                 Me.tableAgentAdapters.InitVars
             End If
         End If
-        Me.tableMELRADEX_Control = CType(MyBase.Tables("SPI_Control"),MELRADEX_ControlDataTable)
+        Me.tableMELRADEX_Control = CType(MyBase.Tables("MELRADEX_Control"),MELRADEX_ControlDataTable)
         If (initTable = true) Then
             If (Not (Me.tableMELRADEX_Control) Is Nothing) Then
                 Me.tableMELRADEX_Control.InitVars
