@@ -47,6 +47,12 @@ Public Class MELRADEXCommon
         SyncCmd = 1
         MELRADEXClientAgent = 2
         SureBackup = 3
+        SJS2 = 4
+    End Enum
+
+    ''' <summary>Event ids of the application event log.</summary>
+    Public Enum EventCodes
+        GeneralEvent_OK = 0
     End Enum
 
     Private Class RoutineState
@@ -274,6 +280,33 @@ Public Class MELRADEXCommon
             Source = Source.Substring(At + Delimiter.Length)
         End If
     End Function
+
+    ''' <summary>The current user and this machine, as "domain\user on machine".</summary>
+    Public Shared ReadOnly Property UserAndMachineNames As String
+        Get
+            Return Environment.UserDomainName & "\" & Environment.UserName & " on " & MachineName.LocalMachineName
+        End Get
+    End Property
+
+    ''' <summary>Takes a lock file: opens (or creates) it with no sharing and keeps it open.</summary>
+    ''' <returns>The open stream, which holds the lock until closed; Nothing when another holder has it.</returns>
+    Public Function MELRADEX_FileLockSet(LockFilePath As String) As IO.FileStream
+        Try
+            Return New IO.FileStream(LockFilePath, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.None)
+        Catch ex As IO.IOException
+            If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg("Lock file is in use: " & LockFilePath)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>Allocates Size bytes of unmanaged memory; free it with MELRADEX_MemoryFree.</summary>
+    Public Function MELRADEX_MemoryAllocate(Size As Integer) As IntPtr
+        Return Runtime.InteropServices.Marshal.AllocHGlobal(Size)
+    End Function
+
+    Public Sub MELRADEX_MemoryFree(Memory As IntPtr)
+        Runtime.InteropServices.Marshal.FreeHGlobal(Memory)
+    End Sub
 
     Public Function MELRADEX_GetLogonId() As String
         Return Environment.UserName

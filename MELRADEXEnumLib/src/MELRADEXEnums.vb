@@ -2,4 +2,21 @@ Option Explicit On
 
 ''' <summary>The product's shared enumerations.</summary>
 Public NotInheritable Class MELRADEXEnums
+    ''' <summary>Rights a Security row grants: 1 full control, 2 to 32 single rights; 64 to 2048 knock the same rights out.</summary>
+    <Flags>
+    Public Enum PermissionGrantedFlags
+        None = 0
+    End Enum
+
+    ''' <summary>Bits of RelationRoots.Flags.</summary>
+    <Flags>
+    Public Enum RelationRootFlags
+        RR_MarkedForDeletion = &H40000000
+    End Enum
+
+    ''' <summary>Bits of Schedules.Flags.</summary>
+    <Flags>
+    Public Enum ScheduleFlags
+        SH_MarkedForDelete = &H40000000
+    End Enum
 End Class
