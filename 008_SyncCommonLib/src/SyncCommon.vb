@@ -1,0 +1,227 @@
+''' <summary>Common services of a sync program over one database: the job log, alerts, lock-file
+''' paths, the database GUID, rescheduling and the SQL text of the stored queries.</summary>
+Public Class SyncCommon
+    Implements IDisposable
+
+    Private Const ModuleName As String = "SyncCommon"
+    Private ReadOnly m_ShowMessages As Boolean
+    Private m_DatabaseGUID As String = ""
+    Private m_LockPathBase As String = ""
+    Private m_EventNum As Integer
+
+    ''' <summary>Status of the current run; the engine raises it as the run goes on.</summary>
+    Public Enum SyncStsTypes
+        syncAttemptCheating = 100
+    End Enum
+
+    ''' <summary>The stored queries that the database utility creates from <see cref="GetSQL"/>.</summary>
+    Public Enum SureSyncSQL
+        DelJobLogByExecId = 1
+        DelJobLog = 2
+        DelJobLogStartLines = 3
+        DelObsoleteJobStatistics_46 = 46
+        DelJobLogAndUnsched_47 = 47
+        DelJobLogForFilter_48 = 48
+        SchedulesNext_50 = 50
+        JobLogSummary_53 = 53
+    End Enum
+
+    Public ReadOnly Property cSyncDBAccess As SyncDBLib.SyncDBAccess
+    Public Property cAlertMessage As AlertMessage
+    Public Property SyncStatus As SyncStsTypes
+    ''' <summary>Schedule of the current run; 0 when none.</summary>
+    Public Property ScheduleId As Integer
+    ''' <summary>Execution id of the current run; it keys the job log entries.</summary>
+    Public Property ExecId As Integer
+    Public Property SchedLastStarted As Date
+    ''' <summary>The local agent's service item (ComServiceItem), which takes status commands; Nothing when not connected.</summary>
+    Public Property LocalAgent As Object
+    Public Property LocalSchedulerIsActive As Boolean
+
+    ''' <param name="ShowMessages">True to tell the user of the errors given to DebugNotify; False only records them.</param>
+    Public Sub New(clsMELRADEX As DorleTra.MELRADEXCommon, ShowMessages As Boolean, clsSyncDBAccess As SyncDBLib.SyncDBAccess)
+        cMELRADEX = clsMELRADEX
+        m_ShowMessages = ShowMessages
+        cSyncDBAccess = clsSyncDBAccess
+        cAlertMessage = New AlertMessage(Me)
+    End Sub
+
+    Public ReadOnly Property cADONet As MELRADEXDBLib4.MELRADEXAdoNet
+        Get
+            Return cSyncDBAccess.cADONet
+        End Get
+    End Property
+
+    ''' <summary>Records an exception as the current error and, when this object shows messages, tells the user.</summary>
+    Public Sub DebugNotify(ex As Exception, Optional Desc As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical)
+        MELRADEX_AssertErrAttach(ex, Desc, "")
+        If m_ShowMessages Then cMELRADEX.MELRADEX_DebugNotify(Desc, Style, True)
+    End Sub
+
+    ''' <summary>The GUID that names this database, from the control value DatabaseGUID; a database
+    ''' without one is given a new one.</summary>
+    ''' <param name="Refresh">True to read it again from the database.</param>
+    Public Function GetDatabaseGUID(Optional Refresh As Boolean = False) As String
+        If Refresh OrElse Len(m_DatabaseGUID) = 0 Then
+            m_DatabaseGUID = cSyncDBAccess.ControlValueGet("DatabaseGUID", "")
+            If Len(m_DatabaseGUID) = 0 Then
+                m_DatabaseGUID = Guid.NewGuid.ToString("B").ToUpperInvariant
+                cSyncDBAccess.ControlValueSet("DatabaseGUID", m_DatabaseGUID)
+            End If
+        End If
+        Return m_DatabaseGUID
+    End Function
+
+    ''' <summary>Folder and file-name start of this database's lock files: the control value
+    ''' LockFolder (by default the product's shared data folder) and the database name.</summary>
+    ''' <param name="Refresh">True to read the lock folder again from the database.</param>
+    Public Function LockPathBasePath(Refresh As Boolean) As String
+        If Refresh OrElse Len(m_LockPathBase) = 0 Then
+            Dim Folder As String = cSyncDBAccess.ControlValueGet("LockFolder", cMELRADEX.SharedDataFolderForProductVersion)
+            Dim DBName As String = If(cADONet.IsSqlServer, CStr(cADONet.SQLDBName), IO.Path.GetFileNameWithoutExtension(cADONet.JetPath))
+            m_LockPathBase = cMELRADEX.MELRADEX_BackslashAtEnd(Folder) & DBName
+        End If
+        Return m_LockPathBase
+    End Function
+
+    ''' <summary>Writes an event to the job log of the current run and, for an alert type other than
+    ''' 0, an alert through <see cref="cAlertMessage"/>.</summary>
+    ''' <param name="EventTime">Time of the event; 1/1/1900 or earlier means now.</param>
+    ''' <param name="SkipJobLog">True to leave the job log out (the trace and the alert still get it).</param>
+    Public Sub LogEvent(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, Message As String,
+                        Optional EventTime As Date = #1/1/1900#, Optional FileName As String = "", Optional IsFolder As Boolean = False,
+                        Optional AgentName As String = "", Optional IsDestination As Boolean = False, Optional BytesCopied As Long = 0,
+                        Optional Duration As Double = 0, Optional RelationId As Integer = -1, Optional SkipJobLog As Boolean = False,
+                        Optional AlwaysLog As Boolean = True, Optional SourceRootId As Integer = -1, Optional DestRootId As Integer = -1,
+                        Optional NodeId As Integer = 0, Optional DisplayPath As String = "",
+                        Optional AlertFilterId As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = 0)
+        Dim iLogIndent As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
+        Try
+            If EventTime <= #1/1/1900# Then EventTime = Date.UtcNow
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Severity={0}, Category={1}, RelationId={2}, FileName={3}", EventSeverity, EventCategory, RelationId, FileName) & vbCrLf & Message, True, True)
+            If Not SkipJobLog Then
+                Dim Desc2 As String = If(Len(Message) > 255, Message.Substring(255), "")
+                If Len(Desc2) > 255 Then Desc2 = Desc2.Substring(0, 255)
+                Dim Names = New String() {"@ExecId", "@EventNum", "@EventTime", "@EventSeverity", "@EventCategory", "@EventDesc", "@EventDesc2", "@AgentName", "@FileName", "@ScheduleId", "@RelationId", "@EventSource", "@UserId", "@BytesCopied", "@Duration"}
+                Dim Values = New Object() {ExecId, Threading.Interlocked.Increment(m_EventNum), EventTime, CShort(EventSeverity), CShort(EventCategory), Left(Message, 255), Desc2,
+                                           Left(AgentName, 254), Left(FileName, 255), ScheduleId, RelationId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(BytesCopied), Duration}
+                Dim Marks As String = If(cADONet.IsJet, String.Join(", ", Names.Select(Function(n) "?")), String.Join(", ", Names))
+                cADONet.ExecuteCmd("Insert Into JobLog (" & String.Join(", ", Names.Select(Function(n) n.Substring(1))) & ") Values (" & Marks & ")", CommandType.Text, 600, Values, Names, Nothing, False)
+            End If
+            If AlertFilterId <> 0 Then
+                Dim Alert As SyncDBLib.DBTables.AlertsRow = cSyncDBAccess.Tables.Alerts.NewAlertsRow
+                With Alert
+                    .AlertType = CShort(AlertFilterId) : .ScheduleId = ScheduleId : .RelationId = RelationId
+                    .SourceRootId = SourceRootId : .DestRootId = DestRootId : .NodeId = NodeId
+                    .FileName = FileName : .DisplayPath = DisplayPath : .Message = Message : .EventTime = EventTime
+                    .EventSeverity = CByte(EventSeverity) : .EventCategory = CShort(EventCategory) : .IsResolved = False : .Flags = 0 : .LastError = 0
+                End With
+                cAlertMessage.WriteAlert(Alert)
+            End If
+        Catch ex As Exception
+            MELRADEX_AssertErrAttach(ex, "", "")
+        Finally
+            cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
+        End Try
+    End Sub
+
+    ''' <summary>Sets the schedule's next run (NextExecution and NextSchedExec) from its run time,
+    ''' its day, week and month masks and its repeat window. A schedule past its Terminate date
+    ''' is put on hold, and EventMsg, Severity and Category tell of it.</summary>
+    ''' <param name="FromNow">True to search from now; False from the schedule's last NextExecution.</param>
+    Public Sub Reschedule(ByRef Severity As DorleTra.MELRADEXCommon.EventSeverity, ByRef Category As DorleTra.MELRADEXCommon.EventCategory, ByRef EventMsg As String,
+                          Schedule As SyncDBLib.DBTables.SchedulesRow, FromNow As Boolean)
+        Dim iLogIndent As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Reschedule", -2)
+        Try
+            With Schedule
+                Dim Start As Date = If(FromNow OrElse .NextExecution <= #1/1/1900#, Now, .NextExecution)
+                Dim Day As Date = Start.Date
+                Dim NextRun As Date
+                Do
+                    If DayIsScheduled(Schedule, Day) Then
+                        NextRun = Day.AddSeconds(.RunTime)
+                        If .Repeat > 0 AndAlso .RepeatInterval > 0 Then
+                            ' The repeat window ends at RepeatUntil, on the next day when it is not after RunTime.
+                            Dim WindowEnd As Date = Day.AddSeconds(.RepeatUntil)
+                            If .RepeatUntil <= .RunTime Then WindowEnd = WindowEnd.AddDays(1)
+                            Do While NextRun <= Start AndAlso NextRun < WindowEnd
+                                NextRun = NextRun.AddSeconds(.RepeatInterval)
+                            Loop
+                            If NextRun > Start AndAlso NextRun < WindowEnd Then Exit Do
+                        ElseIf NextRun > Start Then
+                            Exit Do
+                        End If
+                    End If
+                    Day = Day.AddDays(1)
+                Loop While Day < Start.Date.AddYears(5)
+                If .Terminate > #1/2/1900# AndAlso .Terminate <= NextRun.Date Then
+                    .Repeat = 0
+                    .SchedInterval = 0
+                    .Status = "H"
+                    .Terminate = #1/1/1900#
+                    Severity = DorleTra.MELRADEXCommon.EventSeverity.Information
+                    EventMsg = String.Format("Schedule '{0}' has reached its end date and is on hold. ", .ScheduleName)
+                End If
+                .NextExecution = New Date(NextRun.Year, NextRun.Month, NextRun.Day, NextRun.Hour, NextRun.Minute, 0)
+                .NextSchedExec = .NextExecution
+            End With
+        Finally
+            cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
+        End Try
+    End Sub
+
+    ''' <summary>True when Day passes the schedule's masks: Weekdays (Sunday first), Days (32 = last
+    ''' day of the month), Weeks (5 = last week) and Months. A mask of no 1s, or SchedInterval 0, passes every day.</summary>
+    Private Shared Function DayIsScheduled(Schedule As SyncDBLib.DBTables.SchedulesRow, Day As Date) As Boolean
+        Dim Set1 = Function(Mask As String, Index As Integer) Schedule.SchedInterval = 0 OrElse InStr(Mask, "1") = 0 OrElse Mid(Mask, Index, 1) = "1"
+        Dim LastDay As Boolean = Day.AddDays(1).Month <> Day.Month
+        Dim LastWeek As Boolean = Day.AddDays(7).Month <> Day.Month
+        Return Set1(Schedule.Weekdays, Weekday(Day)) AndAlso
+               (Set1(Schedule.Days, Day.Day) OrElse (LastDay AndAlso Mid(Schedule.Days, 32, 1) = "1")) AndAlso
+               (Set1(Schedule.Weeks, (Day.Day - 1) \ 7 + 1) OrElse (LastWeek AndAlso Mid(Schedule.Weeks, 5, 1) = "1")) AndAlso
+               Set1(Schedule.Months, Day.Month)
+    End Function
+
+    ''' <summary>The SQL text of a stored query, for SQL Server or for Jet as cAdoNet is.</summary>
+    ''' <param name="ParamNamesGiven">True: ParamVals hold the query's parameter names (@name for SQL
+    ''' Server, [name] for Jet), which are placed in the text in their order.</param>
+    ''' <param name="ParamVals">Parameter names, in the order the query declares them; Nothing for none.</param>
+    Public Function GetSQL(SqlStatement As SureSyncSQL, ParamNamesGiven As Boolean, ByRef ParamVals() As Object, cAdoNet As MELRADEXDBLib4.MELRADEXAdoNet) As String
+        Dim Jet As Boolean = cAdoNet.IsJet
+        Dim SQL As String
+        Select Case SqlStatement
+            Case SureSyncSQL.DelJobLogByExecId
+                SQL = "DELETE FROM JobLog WHERE ExecId = {0}"
+            Case SureSyncSQL.DelJobLog
+                SQL = "DELETE FROM JobLog WHERE EventTime < {0} AND EventSeverity < {1} AND NOT (EventSeverity = 20 AND EventCategory = 1)"
+            Case SureSyncSQL.DelJobLogStartLines
+                ' The job start markers that the log purge keeps until last.
+                SQL = "DELETE FROM JobLog WHERE EventTime < {0} AND EventSeverity = 20 AND EventCategory = 1"
+            Case SureSyncSQL.DelObsoleteJobStatistics_46
+                SQL = "DELETE FROM JobStatistics WHERE CompletionTime < {0}"
+            Case SureSyncSQL.DelJobLogAndUnsched_47
+                ' Also the entries of runs started outside a schedule, whatever their severity.
+                SQL = "DELETE FROM JobLog WHERE EventTime < {0} AND (EventSeverity < {1} OR ScheduleId = 0) AND NOT (EventSeverity = 20 AND EventCategory = 1)"
+            Case SureSyncSQL.DelJobLogForFilter_48
+                SQL = "DELETE FROM JobLog WHERE ExecId = {0} AND EventSeverity < {1}"
+            Case SureSyncSQL.SchedulesNext_50
+                SQL = "SELECT * FROM Schedules ORDER BY NextExecution"
+            Case SureSyncSQL.JobLogSummary_53
+                ' One row a run: its time span, worst severity and number of entries, for a
+                ' schedule and a relation (0 for all) between two dates.
+                SQL = "SELECT ExecId, MIN(ScheduleId) AS ScheduleId, MIN(RelationId) AS RelationId, MIN(EventTime) AS StartTime, MAX(EventTime) AS EndTime, " &
+                      "MAX(EventSeverity) AS MaxSeverity, COUNT(*) AS NumEvents FROM JobLog " &
+                      "WHERE ({0} = 0 OR ScheduleId = {0}) AND ({1} = 0 OR RelationId = {1}) AND EventTime >= {2} AND EventTime <= {3} GROUP BY ExecId"
+            Case Else
+                Throw New ArgumentOutOfRangeException("SqlStatement", SqlStatement, "")
+        End Select
+        If ParamNamesGiven AndAlso ParamVals IsNot Nothing Then SQL = String.Format(SQL, ParamVals)
+        If Jet Then SQL = SQL.Replace("DELETE FROM", "DELETE * FROM")
+        Return SQL
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        cAlertMessage = Nothing
+        LocalAgent = Nothing
+    End Sub
+End Class
