@@ -19,4 +19,8 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum ScheduleFlags
         SH_MarkedForDelete = &H40000000
     End Enum
+    ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>
+    Public Shared Function DisplayKeyWithHubId(Key As Long) As String
+        Return String.Format("{0}:{1:n0}", Key >> 48, Key And &HFFFFFFFFFFFFL)
+    End Function
 End Class

@@ -58,4 +58,7 @@ Public NotInheritable Class WinAPIs
     <DllImport("kernel32.dll")>
     Public Shared Function LocalFree(Memory As IntPtr) As IntPtr
     End Function
+    <Flags> Public Enum FileAttributes As Integer
+        None = 0
+    End Enum
 End Class
