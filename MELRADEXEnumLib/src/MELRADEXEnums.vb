@@ -7,6 +7,23 @@ Public NotInheritable Class MELRADEXEnums
         None = 0
     End Enum
 
+    ''' <summary>Rights a Security row grants: 1 full control, 2 to 32 single rights; 64 to 2048 knock the same rights out.</summary>
+    <Flags>
+    Public Enum PermissionGrantedFlags
+        None = 0
+    End Enum
+
+    ''' <summary>Bits of RelationRoots.Flags.</summary>
+    <Flags>
+    Public Enum RelationRootFlags
+        RR_MarkedForDeletion = &H40000000
+    End Enum
+
+    ''' <summary>Bits of Schedules.Flags.</summary>
+    <Flags>
+    Public Enum ScheduleFlags
+        SH_MarkedForDelete = &H40000000
+    End Enum
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>
     Public Shared Function DisplayKeyWithHubId(Key As Long) As String
         Return String.Format("{0}:{1:n0}", Key >> 48, Key And &HFFFFFFFFFFFFL)
