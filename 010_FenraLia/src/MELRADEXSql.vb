@@ -44,6 +44,10 @@ Public Class MELRADEXSql
         WithRecovery
         WithNoRecovery
         WithStandby
+        ''' <summary>The names the file I/O service's restore uses for the same three states.</summary>
+        Recovery = WithRecovery
+        NoRecovery = WithNoRecovery
+        Standby = WithStandby
     End Enum
 
     ''' <summary>
@@ -86,6 +90,8 @@ Public Class MELRADEXSql
     Private m_CurrentImpersonationContext As WindowsImpersonationContext = Nothing
     Private m_CurrentLogonHandle As IntPtr = IntPtr.Zero
     Private m_SQLServerInstanceName As String = Nothing
+    ''' <summary>Caller saved by SavePrivilegedCallMembers; Browse runs as this identity.</summary>
+    Private m_RequestorId As WindowsIdentity = Nothing
 
     Private m_DBBackupType As BackupTypes = BackupTypes.Full
     Private m_DBAuthType As DBAuthenticationCodes = DBAuthenticationCodes.None
@@ -326,6 +332,47 @@ Public Class MELRADEXSql
             ' argument.
             cMELRADEX.ThreadRelease()
         End Try
+    End Sub
+
+    ''' <summary>Keeps the identity of the service's caller so that Browse runs with the caller's rights; Nothing browses
+    ''' as the service itself.</summary>
+    Public Sub SavePrivilegedCallMembers(ByVal RequestorId As WindowsIdentity)
+        m_RequestorId = RequestorId
+    End Sub
+
+    ''' <summary>Browses in one pass for the file I/O service. An empty Path lists the SQL Server instances of this
+    ''' machine and answers InstancesCompleted; any other Path names an instance, whose databases are listed with
+    ''' Windows authentication and answered as RecordsCompleted. The whole list, or the error, goes back through the
+    ''' return delegate in one request carrying BrowseClassId.</summary>
+    Public Sub Browse(ByVal Path As String, ByVal BrowseClassId As Guid)
+        Dim ri As Integer
+        Dim Context As WindowsImpersonationContext = Nothing
+        Dim Request As New BrowseRequest With {.BrowseClassId = BrowseClassId, .NumberToReturn = Integer.MaxValue}
+
+        Try
+            ri = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSql.Browse", -2)
+            If Not m_RequestorId Is Nothing Then Context = m_RequestorId.Impersonate
+
+            If String.IsNullOrEmpty(Path) Then
+                Request.RequestType = BrowseRequest.RequestTypes.GetSQLSrvBlock
+                Request.Flags = BrowseRequest.BrowseFlags.LocalOnly
+                EnumerateSQLServers(Request)
+            Else
+                Request.RequestType = BrowseRequest.RequestTypes.GetSqlDbBlock
+                Request.SQLServer = Path
+                EnumerateServerDbs(Request)
+            End If
+
+        Catch ex As Exception
+            MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
+            Request.ExceptionData = New MELRADEXExceptionData(cMELRADEX, ex)
+        Finally
+            If Not Context Is Nothing Then Context.Undo()
+            Request.RequestType = If(String.IsNullOrEmpty(Path), BrowseRequest.RequestTypes.InstancesCompleted, BrowseRequest.RequestTypes.RecordsCompleted)
+            cMELRADEX.MELRADEX_RoutinePop(ri)
+        End Try
+
+        If Not m_ReturnDelegate Is Nothing Then m_ReturnDelegate(Request)
     End Sub
 
     ''' <summary>Get the database list from the indication SQL Server instance.</summary>
@@ -1134,7 +1181,7 @@ Public Class MELRADEXSql
             m_RestoreObj.Database = DBName
             ' An existing database with the same name is overwritten.
             m_RestoreObj.ReplaceDatabase = True
-            m_RestoreObj.NoRecovery = DirectCast(RestoreRecoveryState, Integer) = 0 OrElse RestoreRecoveryState = RecoveryState.WithStandby '0 = restore with recovery
+            m_RestoreObj.NoRecovery = DirectCast(RestoreRecoveryState, Integer) <> 0 OrElse RestoreRecoveryState = RecoveryState.WithStandby '0 = restore with recovery
 
             '--- Set standby file.  Needs to be on a per-database basis
             If RestoreRecoveryState = RecoveryState.WithStandby Then

@@ -308,6 +308,11 @@ Public Class MELRADEXCommon
         Return System.Text.RegularExpressions.Regex.Replace(Text, "\([^()]*\)", "")
     End Function
 
+    ''' <summary>Writes the trace lines this thread still holds back, and forgets the thread.</summary>
+    Public Sub ThreadRelease()
+        If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.ThreadRelease()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.Dispose()
         cMELRADEXLog = Nothing

@@ -1,0 +1,10 @@
+''' <summary>Search handle of WinAPIs.FindFirstFile; closing it ends the search with FindClose.</summary>
+Public Class MELRADEXSafeFindHandle : Inherits Microsoft.Win32.SafeHandles.SafeHandleZeroOrMinusOneIsInvalid
+    Public Sub New()
+        MyBase.New(True)
+    End Sub
+
+    Protected Overrides Function ReleaseHandle() As Boolean
+        Return WinAPIs.FindClose(handle)
+    End Function
+End Class
