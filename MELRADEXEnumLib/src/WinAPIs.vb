@@ -48,4 +48,7 @@ Public NotInheritable Class WinAPIs
     Public Shared Function LogonUser(lpszUsername As String, lpszDomain As String, lpszPassword As String, dwLogonType As LogonType,
                                      dwLogonProvider As LogonProvider, ByRef phToken As IntPtr) As Boolean
     End Function
+    <Flags> Public Enum FileAttributes As Integer
+        None = 0
+    End Enum
 End Class
