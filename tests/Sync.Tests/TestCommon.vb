@@ -1,3 +1,6 @@
+' NewCommon sets the program-wide common object cMELRADEX, so test classes take turns.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>A common object for tests, with a trace folder of its own.</summary>
 Module TestCommon
     Function NewCommon() As MELRADEXCommon
