@@ -347,6 +347,8 @@ Public Class MELRADEXCommon
     Public Shared Sub MELRADEX_LongToIntegers(ByRef High As Integer, ByRef Low As Integer, Value As Long)
         High = CInt(Value >> 32)
         Low = BitConverter.ToInt32(BitConverter.GetBytes(Value), 0)
+    End Sub
+
     ''' <summary>Writes the trace lines this thread still holds back, and forgets the thread.</summary>
     Public Sub ThreadRelease()
         If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.ThreadRelease()
