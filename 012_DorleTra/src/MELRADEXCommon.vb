@@ -382,6 +382,11 @@ Public Class MELRADEXCommon
         Low = BitConverter.ToInt32(BitConverter.GetBytes(Value), 0)
     End Sub
 
+    ''' <summary>Writes the trace lines this thread still holds back, and forgets the thread.</summary>
+    Public Sub ThreadRelease()
+        If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.ThreadRelease()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.Dispose()
         cMELRADEXLog = Nothing
