@@ -401,13 +401,6 @@ Public Class MELRADEXCommon
         NETWORK_NFS30_SERVER = &H1C0000
     End Enum
 
-    ''' <summary>"Domain\User on Machine": who made a change, for the AlterUser columns.</summary>
-    Public Shared ReadOnly Property UserAndMachineNames As String
-        Get
-            Return $"{Environment.UserDomainName}\{Environment.UserName} on {MachineName.LocalMachineName}"
-        End Get
-    End Property
-
     ''' <summary>The Windows name of an operating system version, as a workstation or a server edition.</summary>
     Public Function GetOperatingSystemName(VersionMajor As Integer, VersionMinor As Integer, IsWorkstation As Boolean) As String
         Select Case VersionMajor * 10 + VersionMinor

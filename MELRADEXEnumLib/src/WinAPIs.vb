@@ -8,6 +8,8 @@ Public NotInheritable Class WinAPIs
         SV_TYPE_WORKSTATION = &H1
         SV_TYPE_SERVER = &H2
         SV_TYPE_NT = &H1000
+    End Enum
+
     Public Enum WELL_KNOWN_SID_TYPE
         WinBuiltinAdministratorsSid = 26
         WinAccountDomainAdminsSid = 41
@@ -62,6 +64,8 @@ Public NotInheritable Class WinAPIs
 
     <DllImport("kernel32.dll")>
     Public Shared Function LocalFree(Memory As IntPtr) As IntPtr
+    End Function
+
     Public Enum LogonType
         LOGON32_LOGON_INTERACTIVE = 2
         LOGON32_LOGON_NETWORK = 3
