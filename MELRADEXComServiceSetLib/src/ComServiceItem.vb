@@ -5,8 +5,15 @@
 Public Class ComServiceItem
     Private Const ERROR_BAD_NETPATH As Integer = 53
 
-    Friend Sub New(ComputerName As String)
+    Private ReadOnly m_Set As ComServiceSet
+    Private ReadOnly m_AccessName As String
+    Private ReadOnly m_Flags As MFTEnums.AgentConfig_Flags
+
+    Friend Sub New(ServiceSet As ComServiceSet, ComputerName As String, AccessName As String, Flags As MFTEnums.AgentConfig_Flags)
+        Me.m_Set = ServiceSet
         Me.MachineName = New MachineName(ComputerName)
+        Me.m_AccessName = AccessName
+        Me.m_Flags = Flags
     End Sub
 
     Public ReadOnly Property MachineName As MachineName
@@ -14,6 +21,20 @@ Public Class ComServiceItem
     Public ReadOnly Property ComServerNameUpper As String
         Get
             Return Me.MachineName.ComputerNameUpper
+        End Get
+    End Property
+
+    ''' <summary>The computer's name as the user knows it.</summary>
+    Public ReadOnly Property DisplayName As String
+        Get
+            Return Me.MachineName.ComputerName
+        End Get
+    End Property
+
+    ''' <summary>The name or address the computer's agent is reached by.</summary>
+    Public ReadOnly Property AccessName As String
+        Get
+            Return If(Len(m_AccessName) > 0, m_AccessName, Me.MachineName.ComputerName)
         End Get
     End Property
 
@@ -47,4 +68,28 @@ Public Class ComServiceItem
     Public Function ProcessValue(Value As String) As String
         Return Value
     End Function
+
+    ''' <summary>
+    ''' Hands Command to the status service of the computer's agent, at the first listen port of the
+    ''' computer's agent configuration (its default port when it has none). The service's answer, or
+    ''' the error that kept the command from it, comes back in Command.ExData; Nothing when it was done.
+    ''' </summary>
+    Public Sub StatusSendCommand(Command As CommandRequest)
+        Dim Factory As ServiceModel.ChannelFactory(Of IMELRADEXStatus) = Nothing
+        Try
+            Dim Config As ValriRiaLib.ServiceConfig = m_Set.m_Config.FindOrCreateServiceConfig(Me.MachineName.ComputerName, "", m_Flags, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 0)
+            Dim Port As ValriRiaLib.ConnectionConfig = Config.ListenPorts.First(Function(p) p.BindingType <> MFTEnums.BindingTypes.Udp)
+            If Len(m_AccessName) > 0 Then Port = New ValriRiaLib.ConnectionConfig(Config, m_AccessName, Nothing, Port.AgentConfigsRow)
+            Dim Encryption As MFTEnums.EncryptionTypes = Port.EncryptionTypeResolved
+            Dim Binding = ValriRiaLib.ServiceConfig.CreateBinding(m_Set.m_Common, Port.BindingType, Encryption, ValriRiaLib.ServiceConfig.DefaultMaxBuffSize, True, Port.TimeoutSeconds)
+            Dim Address As String = Port.BaseUri & "/" & ValriRiaLib.ServiceConfig.ServiceName_StatusService & CInt(Encryption).ToString
+            If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg(String.Format("StatusSendCommand {0} {1} to {2}", Command.CommandType, Command.CommandText, Address), True, True)
+            Factory = New ServiceModel.ChannelFactory(Of IMELRADEXStatus)(Binding, Address)
+            Command.ExData = Factory.CreateChannel().SendCommand(Command)
+            Factory.Close()
+        Catch ex As Exception
+            If Factory IsNot Nothing Then Factory.Abort()
+            Command.ExData = New MELRADEXExceptionData(m_Set.m_Common, ex)
+        End Try
+    End Sub
 End Class

@@ -11,6 +11,15 @@ Public NotInheritable Class MELRADEXEnums
     <Flags>
     Public Enum PermissionGrantedFlags
         None = 0
+        ''' <summary>Stop a running job.</summary>
+        [Stop] = &H4
+    End Enum
+
+    ''' <summary>What a program's trace records besides its lines.</summary>
+    <Flags>
+    Public Enum LogDetailLevels
+        ''' <summary>The memory in use, once a minute.</summary>
+        EveryMinute = &H1
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

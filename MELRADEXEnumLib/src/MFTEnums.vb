@@ -34,6 +34,7 @@ Public NotInheritable Class MFTEnums
         None = 0
         SQM_Server = &H1
         DiscoverableInterface = &H2
+        Scheduler = &H8
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80

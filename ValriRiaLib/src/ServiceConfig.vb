@@ -6,6 +6,8 @@ Public Class ServiceConfig
     Public Const DefaultTCPPort As Integer = 9032
     Public Const DefaultMaxBuffSize As Integer = 4 * 1024 * 1024
     Public Const DefaultIOMaxBuffSize As Integer = 16 * 1024 * 1024
+    ''' <summary>The name an agent's status service is hosted under, before the number of its encryption.</summary>
+    Public Const ServiceName_StatusService As String = "MELRADEXStatus"
 
     Friend Shared ReadOnly s_DB As New DBAgentConfig
 

@@ -1,0 +1,5 @@
+''' <summary>
+''' A folder listing: the entries a find in one folder reports.
+''' </summary>
+Public Class MELRADEXFindData
+End Class
