@@ -265,6 +265,7 @@ Public Class MELRADEXCommon
 
     ''' <summary>Takes the text before the first Delimiter out of Source and returns it; with no delimiter, all of Source.</summary>
     Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Delimiter As String) As String
+        If Source Is Nothing Then Source = ""
         Dim At As Integer = Source.IndexOf(Delimiter, StringComparison.Ordinal)
         If At < 0 Then
             MELRADEX_ParseDelimitedString = Source

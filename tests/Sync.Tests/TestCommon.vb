@@ -1,3 +1,4 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 ''' <summary>A common object for tests, with a trace folder of its own.</summary>
 Module TestCommon
     Function NewCommon() As MELRADEXCommon
