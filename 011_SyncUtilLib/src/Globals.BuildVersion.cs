@@ -14,6 +14,8 @@ using System.Windows;
 
 namespace SyncUtilLib
 {
+    using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
     partial class MELRADEXSyncUtil
     {
         bool AskToUpgrade(int UpgradeFrom, bool NewDatabase = true)

@@ -29,6 +29,8 @@ using Window = System.Windows.Window;
 
 namespace SyncUtilLib
 {
+    using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
     public partial class MELRADEXSyncUtil : IDisposable
     {
         /// <summary>
@@ -661,6 +663,7 @@ namespace SyncUtilLib
         [Flags]
         public enum SyncUtilOptions
         {
+            None = 0,
             OpenExistingDB = 0x4,
             CopyIsSQL = 0x8,
             AskDBOpenType = 0x10,
@@ -705,7 +708,13 @@ namespace SyncUtilLib
             /// </summary>
             PromptAlways = 1,
             PromptNever,
-            PromptOnError
+            PromptOnError,
+            /// <summary>Services: no prompt, whatever the database's state.</summary>
+            None = PromptNever,
+            poInvalidDBNoPrompt = PromptNever,
+            /// <summary>Prompt for the sync database, or for the default one, only when the named one fails.</summary>
+            SyncDB = PromptOnError,
+            DefaultDB = PromptOnError
         }
 
         private enum OldTaskPriorities

@@ -17,6 +17,8 @@ using static DorleTra.MELRADEXCommon;
 
 namespace SyncUtilLib
 {
+	using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
 	public partial class MELRADEXSyncUtil : IDisposable
 	{
 		/// <summary>

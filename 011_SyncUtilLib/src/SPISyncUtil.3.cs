@@ -21,14 +21,13 @@ using MELRADEXWPFLib;
 using SyncCommonLib;
 using SyncDBLib;
 using SyncObjSecurityLib;
-using Telerik.Windows.Controls;
 using DataRow = System.Data.DataRow;
 
 #endregion
 
 namespace SyncUtilLib
 {
-    using static MELRADEXMsgManager4;
+    using static global::MELRADEXMsgManager4.MELRADEXMsgManager4;
 
     public partial class MELRADEXSyncUtil : IDisposable
     {

@@ -7,7 +7,6 @@ using System.Data.SqlClient;
 using System.Data.SqlTypes;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using Telerik.Windows.Controls;
 using DorleTra;
 using MELRADEXDBLib4;
 using MELRADEXEnumLib;
@@ -15,6 +14,8 @@ using System.Windows;
 using MELRADEXWPFLib;
 namespace SyncUtilLib
 {
+    using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
     public partial class MELRADEXSyncUtil : IDisposable
     {
         private const string ModuleName = "SPISyncUtil";

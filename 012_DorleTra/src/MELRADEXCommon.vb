@@ -57,7 +57,7 @@ Public Class MELRADEXCommon
 
     <ThreadStatic> Private Shared t_State As RoutineState
     Private m_LastError As MELRADEXException
-    Private ReadOnly m_UserInterface As Boolean
+    Private m_UserInterface As Boolean
 
     ''' <param name="ProductName">Name of the product; it names the data folders and the trace.</param>
     ''' <param name="UserInterface">True when the program may show messages to a user.</param>
@@ -82,10 +82,13 @@ Public Class MELRADEXCommon
     ''' <summary>Set when the program is to end; long loops test it.</summary>
     Public Property MELRADEX_TerminateProgram As Boolean
 
-    Public ReadOnly Property NoUserInterface As Boolean
+    Public Property NoUserInterface As Boolean
         Get
             Return Not m_UserInterface OrElse Not Environment.UserInteractive
         End Get
+        Set(value As Boolean)
+            m_UserInterface = Not value
+        End Set
     End Property
 
     Public ReadOnly Property MELRADEX_ProgramName As String
@@ -273,6 +276,20 @@ Public Class MELRADEXCommon
             MELRADEX_ParseDelimitedString = Source.Substring(0, At)
             Source = Source.Substring(At + Delimiter.Length)
         End If
+    End Function
+
+    ''' <summary>The folder part of Path (text up to its last backslash), with or without the backslash at its end.</summary>
+    Public Function MELRADEX_GetDirFromPath(Path As String, Optional BackslashAtEnd As Boolean = True) As String
+        Dim At As Integer = Path.LastIndexOf("\"c)
+        If At < 0 Then Return ""
+        Return If(BackslashAtEnd, Path.Substring(0, At + 1), Path.Substring(0, At))
+    End Function
+
+    ''' <summary>Path as other machines reach it: a path on a local drive letter becomes \\computer\X$\...; others stay.</summary>
+    Public Function MELRADEX_UNCPath(Path As String) As String
+        If Len(Path) < 2 OrElse Path(1) <> ":"c Then Return Path
+        If New IO.DriveInfo(Path.Substring(0, 1)).DriveType = IO.DriveType.Network Then Return Path
+        Return "\\" & Environment.MachineName & "\" & Path.Substring(0, 1) & "$" & Path.Substring(2)
     End Function
 
     Public Function MELRADEX_GetLogonId() As String

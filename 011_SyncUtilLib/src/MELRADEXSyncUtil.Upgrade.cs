@@ -1,0 +1,527 @@
+// Further members of MELRADEXSyncUtil: disposal, the making of a new database's tables from the
+// DBTables schema, the in-place conversions of older databases, and the table-by-table copy that
+// moves an older or a current database into a new one.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Data.OleDb;
+using System.IO;
+using System.Linq;
+using DorleTra;
+using MELRADEXDBLib4;
+using SyncObjSecurityLib;
+
+namespace SyncUtilLib
+{
+    using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
+    public partial class MELRADEXSyncUtil
+    {
+        /// <summary>The version from which the control values are kept in MELRADEX_Control; older
+        /// databases keep them in the table Control, keyed by ItemCode.</summary>
+        private const int m_ControlTableVersion = 74;
+
+        /// <summary>Set once the alert about an encrypted value that can't be converted was shown.</summary>
+        private bool n;
+
+        public void Dispose()
+        {
+            m_BackgroundCopy = null;
+            m_UpgradeDatabase = null;
+            if (Globals.cSyncCommon != null)
+            {
+                Globals.cSyncCommon.Dispose();
+                Globals.cSyncCommon = null;
+            }
+            if (Globals.cSyncDBAccess != null)
+            {
+                Globals.cSyncDBAccess.Dispose();
+                Globals.cSyncDBAccess = null;
+            }
+            if (Globals.cAdoNet != null)
+            {
+                Globals.cAdoNet.CloseDB();
+                Globals.cAdoNet.Dispose();
+                Globals.cAdoNet = null;
+            }
+        }
+
+        //===================== A new database =============================
+
+        /// <summary>Creates in the open, empty database every table of DBTables, the relationships and
+        /// the stored queries. A new database (NewDatabase) also gets its version; a copy target takes
+        /// its control values from the copy.</summary>
+        private bool InitializeNewDB(ref bool NewDatabase)
+        {
+            int lExecId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.InitializeNewDB");
+            try
+            {
+                string status = MELRADEXMsgManager4.MELRADEX_Msg(3241);
+                MELRADEX_CreateDBStatus(ref status);
+                DbConnection connection = TargetConnection();
+                HashSet<string> existing = TableNames(connection);
+                foreach (DataTable table in Globals.cSyncDBAccess.Tables.Tables)
+                {
+                    if (!existing.Contains(table.TableName))
+                    {
+                        CreateTable(connection, table);
+                    }
+                }
+                var clsADOX = new MELRADEXAdoXUtility(Globals.cAdoNet);
+                try
+                {
+                    MELRADEX_CreateDBRelationships(clsADOX);
+                    MELRADEX_CreateDBQueries(clsADOX);
+                }
+                finally
+                {
+                    ((ADODB.Connection)clsADOX.DBCatalog.ActiveConnection).Close();
+                    clsADOX.DBCatalog.ActiveConnection = null;
+                }
+                if (NewDatabase)
+                {
+                    SetDBVersion(m_CurrentDBVersion);
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
+                return false;
+            }
+            finally
+            {
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecId);
+            }
+        }
+
+        /// <summary>Creates the DesktopFolders table when the database lacks it.</summary>
+        private void CreateDesktopFoldersTable()
+        {
+            if (!TableNames(TargetConnection()).Contains("DesktopFolders"))
+            {
+                CreateTable(TargetConnection(), Globals.cSyncDBAccess.Tables.DesktopFolders);
+            }
+        }
+
+        /// <summary>Writes the default Security rows of a new or copied database.</summary>
+        private void CreateDefaultSecurity()
+        {
+            new SyncObjSecurity(MELRADEXMsgManager4.cMELRADEX, Globals.cSyncDBAccess).AddDefaultSecurity();
+        }
+
+        private void SetDBVersion(int Version)
+        {
+            int originalNumber = 0;
+            Globals.cSyncDBAccess.ControlValueSet("DBVersion", Version, ref originalNumber, "");
+        }
+
+        //===================== In-place conversions =============================
+
+        private bool ConvertDatabase71to74() => ConvertDatabase73to74();
+
+        private bool ConvertDatabase72to74() => ConvertDatabase73to74();
+
+        /// <summary>Moves the control values of the old table Control into MELRADEX_Control, which
+        /// is made when missing, and sets the version to 74.</summary>
+        private bool ConvertDatabase73to74()
+        {
+            int lExecId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase73to74");
+            try
+            {
+                DbConnection connection = TargetConnection();
+                DataTable controlSchema = Globals.cSyncDBAccess.Tables.MELRADEX_Control;
+                if (!TableNames(connection).Contains(controlSchema.TableName))
+                {
+                    CreateTable(connection, controlSchema);
+                }
+                CopyTable(connection, "Control", controlSchema.TableName, m_ControlTableVersion - 1);
+                SetDBVersion(m_ControlTableVersion);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
+                return false;
+            }
+            finally
+            {
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecId);
+            }
+        }
+
+        /// <summary>Moves the root paths of old local-agent jobs onto a server and sets the version to 81.</summary>
+        private bool ConvertDatabase80to81()
+        {
+            try
+            {
+                RemoveLocalAgentReferences();
+                SetDBVersion(81);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
+                return false;
+            }
+        }
+
+        /// <summary>The copy from 3.2 reads a 3.1 database as it is.</summary>
+        private bool ConvertDatabase31to32() => true;
+
+        private bool ConvertDatabase32ToCurrent() => UpgradeByCopy(32);
+
+        private bool ConvertDatabase4xToCurrent(ref int DatabaseVersion) => UpgradeByCopy(DatabaseVersion);
+
+        private bool ConvertDatabase5xToCurrent(ref int DatabaseVersion) => UpgradeByCopy(DatabaseVersion);
+
+        private bool ConvertDatabase6x7xtoCurrent(int DatabaseVersion) => UpgradeByCopy(DatabaseVersion);
+
+        /// <summary>Upgrades the open database by copying it, table by table, into the target chosen in
+        /// AskToUpgrade; when the user chose not to keep the old data the target starts empty.</summary>
+        private bool UpgradeByCopy(int DatabaseVersion)
+        {
+            CopyDatabasePrepare(m_NewSQLDatabase, m_NewSQLServer, m_NewSQLFailServer, m_NewDataSource, m_NewRegister1, m_NewRegister2);
+            if (m_CopyFromExistingDB)
+            {
+                CopyControlTable(DatabaseVersion);
+                CopyDesktopFoldersTable(DatabaseVersion);
+                CopyServersTable(DatabaseVersion);
+                CopyAgentConfigsTable(DatabaseVersion);
+                CopyAgentAdaptersTable(DatabaseVersion);
+                CopyAgentConnectionsTable(DatabaseVersion);
+                CopyLicensesTable(DatabaseVersion);
+                CopyRelationRootsTable(DatabaseVersion);
+                CopyRootPathsTable(DatabaseVersion);
+                CopySecurityTable(DatabaseVersion);
+                CopySchedulesTable(DatabaseVersion);
+                CopyJobDefinitionsTable(DatabaseVersion);
+                CopyQueueTable(DatabaseVersion);
+                CopyArchiveRulesTable(DatabaseVersion);
+                CopyArchiveRuleIntervalsTable(DatabaseVersion);
+                CopyRelationRulesTable(DatabaseVersion);
+                CopyJobLogTable(DatabaseVersion);
+                CopySmtpProfilesTable(DatabaseVersion);
+                CopyAlertDefnsTable(DatabaseVersion);
+                CopyFtpProfilesTable(DatabaseVersion);
+                CopyPriorityDefinitionsTable(DatabaseVersion);
+                CopyMonitorIntervalsTable(DatabaseVersion);
+                CopyJobStatisticsTable(DatabaseVersion);
+                CopyJobTables(false, DatabaseVersion);
+                CopyAlertFiltersTable(DatabaseVersion);
+                CopyAlertsTable(DatabaseVersion);
+            }
+            CreateDefaultSecurity();
+            return CopyDatabaseFinish();
+        }
+
+        //===================== The copy =============================
+
+        private void Copy_ResetCounter()
+        {
+            m_RecCount = 0;
+        }
+
+        /// <summary>Every Interval rows, shows the count copied so far and stops the copy when the
+        /// user asked to cancel.</summary>
+        private void Copy_TestCancel(int Interval)
+        {
+            if (m_RecCount % Interval != 0)
+            {
+                return;
+            }
+            string status = $"{m_RecCount} ({DateTime.UtcNow - Globals.g_DBCopyStart:hh\\:mm\\:ss})";
+            MELRADEX_CreateDBStatus(ref status);
+            if (Globals.CancelRequested)
+            {
+                throw new OperationCanceledException(MELRADEXMsgManager4.MELRADEX_Msg(963));
+            }
+        }
+
+        private DbConnection OldConnection() => Globals.OldDB_SQLConnection != null ? (DbConnection)Globals.OldDB_SQLConnection : Globals.OldDB_OleConnection;
+
+        private static DbConnection TargetConnection() => Globals.cAdoNet.IsSqlServer ? (DbConnection)Globals.cAdoNet.SQLDBConnection : Globals.cAdoNet.OleDBConnection;
+
+        private void CopyControlTable(int Version)
+        {
+            CopyTable(OldConnection(), Version < m_ControlTableVersion ? "Control" : "MELRADEX_Control", "MELRADEX_Control", Version);
+        }
+
+        private void CopyDesktopFoldersTable(int Version) => CopyTable(OldConnection(), "DesktopFolders", "DesktopFolders", Version);
+        private void CopyAgentConfigsTable(int Version) => CopyTable(OldConnection(), "AgentConfigs", "AgentConfigs", Version);
+        private void CopyAgentAdaptersTable(int Version) => CopyTable(OldConnection(), "AgentAdapters", "AgentAdapters", Version);
+        private void CopyAgentConnectionsTable(int Version) => CopyTable(OldConnection(), "AgentConnections", "AgentConnections", Version);
+        private void CopyLicensesTable(int Version) => CopyTable(OldConnection(), "Licenses", "Licenses", Version);
+        private void CopyRelationRootsTable(int Version) => CopyTable(OldConnection(), "RelationRoots", "RelationRoots", Version);
+        private void CopyRootPathsTable(int Version) => CopyTable(OldConnection(), "RootPaths", "RootPaths", Version);
+        private void CopySecurityTable(int Version) => CopyTable(OldConnection(), "Security", "Security", Version);
+        private void CopySchedulesTable(int Version) => CopyTable(OldConnection(), "Schedules", "Schedules", Version);
+        private void CopyJobDefinitionsTable(int Version) => CopyTable(OldConnection(), "JobDefinitions", "JobDefinitions", Version);
+        private void CopyQueueTable(int Version) => CopyTable(OldConnection(), "Queue", "Queue", Version);
+        private void CopyArchiveRulesTable(int Version) => CopyTable(OldConnection(), "ArchiveRules", "ArchiveRules", Version);
+        private void CopyArchiveRuleIntervalsTable(int Version) => CopyTable(OldConnection(), "ArchiveRuleIntervals", "ArchiveRuleIntervals", Version);
+        private void CopyJobLogTable(int Version) => CopyTable(OldConnection(), "JobLog", "JobLog", Version);
+        private void CopyAlertDefnsTable(int Version) => CopyTable(OldConnection(), "AlertDefns", "AlertDefns", Version);
+        private void CopyPriorityDefinitionsTable(int Version) => CopyTable(OldConnection(), "PriorityDefinitions", "PriorityDefinitions", Version);
+        private void CopyMonitorIntervalsTable(int Version) => CopyTable(OldConnection(), "MonitorIntervals", "MonitorIntervals", Version);
+        private void CopyJobStatisticsTable(int Version) => CopyTable(OldConnection(), "JobStatistics", "JobStatistics", Version);
+        private void CopyAlertFiltersTable(int Version) => CopyTable(OldConnection(), "AlertFilters", "AlertFilters", Version);
+        private void CopyAlertsTable(int Version) => CopyTable(OldConnection(), "Alerts", "Alerts", Version);
+
+        private void CopyRelationRulesTable(int Version)
+        {
+            CopyTable(OldConnection(), "RelationRules", "RelationRules", Version);
+            CopyTable(OldConnection(), "RelationRulePaths", "RelationRulePaths", Version);
+        }
+
+        /// <summary>The tables of the jobs' files: nodes, history and pending actions; the previews
+        /// too when CopyPreview.</summary>
+        private void CopyJobTables(bool CopyPreview, int Version)
+        {
+            CopyTable(OldConnection(), "Nodes", "Nodes", Version);
+            CopyTable(OldConnection(), "FileHistory", "FileHistory", Version);
+            CopyTable(OldConnection(), "FileActions", "FileActions", Version);
+            if (CopyPreview)
+            {
+                CopyTable(OldConnection(), "Preview", "Preview", Version);
+            }
+        }
+
+        /// <summary>Servers: the flag bits of a database before 7.1 are moved to their current
+        /// places, and the agent login is brought to the current encryption.</summary>
+        private void CopyServersTable(int Version)
+        {
+            CopyTable(OldConnection(), "Servers", "Servers", Version);
+        }
+
+        private void CopySmtpProfilesTable(int Version) => CopyTable(OldConnection(), "SmtpProfiles", "SmtpProfiles", Version);
+        private void CopyFtpProfilesTable(int Version) => CopyTable(OldConnection(), "FtpProfiles", "FtpProfiles", Version);
+
+        /// <summary>Converts one old row, in place, to the current format of its table.</summary>
+        private void ConvertRow(string TableName, DataRow Row, int Version)
+        {
+            switch (TableName)
+            {
+                case "Control":
+                    // The old control table keys its rows by ItemCode and keeps the version as a decimal.
+                    Row["ItemName"] = Row["ItemCode"];
+                    if (string.Equals(Convert.ToString(Row["ItemCode"]), "DBVersion", StringComparison.Ordinal) && !(Row["CurrencyValue"] is DBNull))
+                    {
+                        Row["IntegerValue"] = (int)Math.Round(Convert.ToDouble(Row["CurrencyValue"]) * 10.0);
+                    }
+                    break;
+                case "Servers":
+                    if (Version < 71)
+                    {
+                        var old = (ServersFlags_Before71)Convert.ToInt32(Row["Flags"]);
+                        const ServersFlags_Before71 kept = ServersFlags_Before71.Workstation | ServersFlags_Before71.DFS_Root | ServersFlags_Before71.FTP |
+                                                           ServersFlags_Before71.LockingDriverInstalled | ServersFlags_Before71.RequiresActivation;
+                        Row["Flags"] = (int)(old & kept);
+                    }
+                    Row["AgentReg1"] = UpgradeTranslations(Convert.ToString(Row["AgentReg1"]), 1);
+                    Row["AgentReg2"] = UpgradeTranslations(Convert.ToString(Row["AgentReg2"]), 2);
+                    break;
+            }
+        }
+
+        /// <summary>Copies every row of FromTable, read through From, into ToTable of the target
+        /// database, keeping the columns both have; a table the source lacks is skipped.</summary>
+        private void CopyTable(DbConnection From, string FromTable, string ToTable, int Version)
+        {
+            if (!TableNames(From).Contains(FromTable))
+            {
+                return;
+            }
+            string status = MELRADEXMsgManager4.MELRADEX_Msg(3237) + ToTable;
+            MELRADEX_CreateDBStatus(ref status);
+            var source = new DataTable(FromTable);
+            using (DbCommand command = From.CreateCommand())
+            {
+                command.CommandText = "select * from [" + FromTable + "]";
+                using (DbDataReader reader = command.ExecuteReader())
+                {
+                    source.Load(reader);
+                }
+            }
+            foreach (DataColumn column in source.Columns)
+            {
+                column.ReadOnly = false;
+            }
+            if (FromTable == "Control")
+            {
+                source.Columns.Add("ItemName", typeof(string));
+                if (!source.Columns.Contains("IntegerValue"))
+                {
+                    source.Columns.Add("IntegerValue", typeof(int));
+                }
+            }
+            foreach (DataRow row in source.Rows)
+            {
+                ConvertRow(FromTable, row, Version);
+            }
+            InsertRows(TargetConnection(), ToTable, source.Rows.Cast<DataRow>());
+        }
+
+        /// <summary>Inserts Rows into Table, with parameters, for the columns the table has. On SQL
+        /// Server an identity column takes the copied values.</summary>
+        private void InsertRows(DbConnection Target, string Table, IEnumerable<DataRow> Rows)
+        {
+            var columns = new List<string>();
+            bool hasIdentity = false;
+            using (DbCommand command = Target.CreateCommand())
+            {
+                command.CommandText = "select * from [" + Table + "] where 1=0";
+                using (DbDataReader reader = command.ExecuteReader(CommandBehavior.KeyInfo))
+                {
+                    foreach (DataRow column in reader.GetSchemaTable().Rows)
+                    {
+                        columns.Add(Convert.ToString(column["ColumnName"]));
+                        hasIdentity |= column.Table.Columns.Contains("IsIdentity") && column["IsIdentity"] is bool identity && identity;
+                    }
+                }
+            }
+            bool identityInsert = hasIdentity && Target is System.Data.SqlClient.SqlConnection;
+            foreach (DataRow row in Rows)
+            {
+                List<string> names = columns.Where(name => row.Table.Columns.Contains(name) && !(row[name] is DBNull)).ToList();
+                if (names.Count == 0)
+                {
+                    continue;
+                }
+                using (DbCommand command = Target.CreateCommand())
+                {
+                    command.CommandText = (identityInsert ? "SET IDENTITY_INSERT [" + Table + "] ON; " : "") +
+                        "insert into [" + Table + "] (" + string.Join(", ", names.Select(name => "[" + name + "]")) + ") values (" +
+                        string.Join(", ", names.Select((name, i) => Target is OleDbConnection ? "?" : "@p" + i)) + ")" +
+                        (identityInsert ? "; SET IDENTITY_INSERT [" + Table + "] OFF" : "");
+                    for (int i = 0; i < names.Count; i++)
+                    {
+                        DbParameter parameter = command.CreateParameter();
+                        parameter.ParameterName = "@p" + i;
+                        parameter.Value = row[names[i]];
+                        command.Parameters.Add(parameter);
+                    }
+                    command.ExecuteNonQuery();
+                }
+                m_RecCount++;
+                Copy_TestCancel(100);
+            }
+        }
+
+        private static HashSet<string> TableNames(DbConnection Connection)
+        {
+            var names = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            foreach (DataRow row in Connection.GetSchema("Tables").Rows)
+            {
+                names.Add(Convert.ToString(row["TABLE_NAME"]));
+            }
+            return names;
+        }
+
+        /// <summary>Creates Table with the columns, types and primary key of its DBTables schema.</summary>
+        private static void CreateTable(DbConnection Connection, DataTable Schema)
+        {
+            bool isSql = Connection is System.Data.SqlClient.SqlConnection;
+            var columns = Schema.Columns.Cast<DataColumn>().Select(column =>
+                $"[{column.ColumnName}] {ColumnType(column, isSql)}{(column.AllowDBNull ? "" : " NOT NULL")}").ToList();
+            if (Schema.PrimaryKey.Length > 0)
+            {
+                columns.Add($"CONSTRAINT [PK_{Schema.TableName}] PRIMARY KEY ({string.Join(", ", Schema.PrimaryKey.Select(key => "[" + key.ColumnName + "]"))})");
+            }
+            using (DbCommand command = Connection.CreateCommand())
+            {
+                command.CommandText = $"CREATE TABLE [{Schema.TableName}] ({string.Join(", ", columns)})";
+                command.ExecuteNonQuery();
+            }
+        }
+
+        /// <summary>The SQL Server or Jet type of a DBTables column.</summary>
+        private static string ColumnType(DataColumn Column, bool IsSql)
+        {
+            Type type = Column.DataType;
+            if (Column.AutoIncrement)
+                return IsSql ? "INT IDENTITY(1,1)" : "COUNTER";
+            if (type == typeof(string))
+            {
+                if (Column.MaxLength > 0 && Column.MaxLength <= (IsSql ? 4000 : 255))
+                    return (IsSql ? "NVARCHAR(" : "TEXT(") + Column.MaxLength + ")";
+                return IsSql ? "NVARCHAR(MAX)" : "MEMO";
+            }
+            if (type == typeof(int)) return IsSql ? "INT" : "LONG";
+            if (type == typeof(short)) return IsSql ? "SMALLINT" : "SHORT";
+            if (type == typeof(byte)) return IsSql ? "TINYINT" : "BYTE";
+            if (type == typeof(long)) return IsSql ? "BIGINT" : "DECIMAL(19,0)";
+            if (type == typeof(decimal)) return IsSql ? "MONEY" : "CURRENCY";
+            if (type == typeof(double)) return IsSql ? "FLOAT" : "DOUBLE";
+            if (type == typeof(float)) return IsSql ? "REAL" : "SINGLE";
+            if (type == typeof(DateTime)) return "DATETIME";
+            if (type == typeof(bool)) return "BIT";
+            if (type == typeof(Guid)) return IsSql ? "UNIQUEIDENTIFIER" : "GUID";
+            return IsSql ? "VARBINARY(MAX)" : "LONGBINARY";
+        }
+
+        //===================== Preparing the target =============================
+
+        private void CopyPrepJetToSQL(string DBFilePath, string DBSuffix, string DBName, string DBServer, string DBFailServer, string Register1, string Register2)
+        {
+            CopyPrepTarget(false, DBFilePath, DBName, DBServer, DBFailServer, Register1, Register2);
+        }
+
+        private void CopyPrepSQLToSQL(string DBFilePath, string DBSuffix, string DBName, string DBServer, string DBFailServer, string Register1, string Register2)
+        {
+            CopyPrepTarget(false, DBFilePath, DBName, DBServer, DBFailServer, Register1, Register2);
+        }
+
+        private void CopyPrepSQLToJet(string DBFilePath)
+        {
+            CopyPrepTarget(true, DBFilePath, "", "", "", "", "");
+        }
+
+        /// <summary>Points Globals.cAdoNet at the copy's target, creates it unless it is an existing
+        /// empty database the user chose, and opens it.</summary>
+        private void CopyPrepTarget(bool IsJet, string DBFilePath, string DBName, string DBServer, string DBFailServer, string Register1, string Register2)
+        {
+            m_NewDataSource = DBFilePath;
+            Globals.cAdoNet.Register1 = IsJet ? "" : Register1;
+            Globals.cAdoNet.Register2 = IsJet ? "" : Register2;
+            Globals.cAdoNet.SaveConnectionInfo("", DBFailServer, IsJet ? DBFilePath : "", DBServer, DBName);
+            if (!m_CopyToExistingDB)
+            {
+                if (IsJet && File.Exists(DBFilePath))
+                {
+                    Globals.DeleteFileWithRetry(DBFilePath);
+                }
+                string status = MELRADEXMsgManager4.MELRADEX_Msg(3241);
+                MELRADEX_CreateDBStatus(ref status);
+                var catalog = new ADOX.Catalog();
+                catalog.Create(MELRADEXAdoXUtility.ConnectString(Globals.cAdoNet));
+                ((ADODB.Connection)catalog.ActiveConnection).Close();
+            }
+            bool isOpen = false;
+            Globals.cAdoNet.OpenDatabase("", ref isOpen, true);
+        }
+
+        /// <summary>Ends a copy: the target gets the current version and loses its local-agent
+        /// references; a Jet database upgraded beside itself then takes the old file's place, which
+        /// is kept as a .bak file.</summary>
+        private bool CopyDatabaseFinish()
+        {
+            SetDBVersion(m_CurrentDBVersion);
+            RemoveLocalAgentReferences();
+            if (Globals.cOldAdoNet.IsJet && Globals.cAdoNet.IsJet && !m_CopyToExistingDB && m_NewDataSource.EndsWith("~~New.mdb", StringComparison.OrdinalIgnoreCase))
+            {
+                Globals.cSyncDBAccess.DataAdapterFreeAll();
+                Globals.cAdoNet.CloseDB(true);
+                Globals.OldDB_OleConnection?.Close();
+                Globals.cOldAdoNet.CloseDB(true);
+                if (!RenameJetDatabase())
+                {
+                    return false;
+                }
+                Globals.cAdoNet.SaveConnectionInfo("", "", m_OldDataSource, "", "");
+            }
+            return true;
+        }
+    }
+}
