@@ -60,10 +60,9 @@ namespace SyncUtilLib
                 string status = MELRADEXMsgManager4.MELRADEX_Msg(3241);
                 MELRADEX_CreateDBStatus(ref status);
                 DbConnection connection = TargetConnection();
-                HashSet<string> existing = TableNames(connection);
                 foreach (DataTable table in Globals.cSyncDBAccess.Tables.Tables)
                 {
-                    if (!existing.Contains(table.TableName))
+                    if (!TableExists(connection, table.TableName))
                     {
                         CreateTable(connection, table);
                     }
@@ -99,7 +98,7 @@ namespace SyncUtilLib
         /// <summary>Creates the DesktopFolders table when the database lacks it.</summary>
         private void CreateDesktopFoldersTable()
         {
-            if (!TableNames(TargetConnection()).Contains("DesktopFolders"))
+            if (!TableExists(TargetConnection(), "DesktopFolders"))
             {
                 CreateTable(TargetConnection(), Globals.cSyncDBAccess.Tables.DesktopFolders);
             }
@@ -132,7 +131,7 @@ namespace SyncUtilLib
             {
                 DbConnection connection = TargetConnection();
                 DataTable controlSchema = Globals.cSyncDBAccess.Tables.MELRADEX_Control;
-                if (!TableNames(connection).Contains(controlSchema.TableName))
+                if (!TableExists(connection, controlSchema.TableName))
                 {
                     CreateTable(connection, controlSchema);
                 }
@@ -329,7 +328,7 @@ namespace SyncUtilLib
         /// database, keeping the columns both have; a table the source lacks is skipped.</summary>
         private void CopyTable(DbConnection From, string FromTable, string ToTable, int Version)
         {
-            if (!TableNames(From).Contains(FromTable))
+            if (!TableExists(From, FromTable))
             {
                 return;
             }
@@ -409,14 +408,21 @@ namespace SyncUtilLib
             }
         }
 
-        private static HashSet<string> TableNames(DbConnection Connection)
+        private static bool TableExists(DbConnection Connection, string Table)
         {
-            var names = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
-            foreach (DataRow row in Connection.GetSchema("Tables").Rows)
+            try
             {
-                names.Add(Convert.ToString(row["TABLE_NAME"]));
+                using (DbCommand command = Connection.CreateCommand())
+                {
+                    command.CommandText = "select * from [" + Table + "] where 1=0";
+                    command.ExecuteReader().Dispose();
+                }
+                return true;
             }
-            return names;
+            catch (DbException)
+            {
+                return false;
+            }
         }
 
         /// <summary>Creates Table with the columns, types and primary key of its DBTables schema.</summary>
