@@ -8,6 +8,7 @@ using System.Data.Common;
 using System.Data.OleDb;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using DorleTra;
 using MELRADEXDBLib4;
 using SyncObjSecurityLib;
@@ -49,7 +50,7 @@ namespace SyncUtilLib
 
         //===================== A new database =============================
 
-        /// <summary>Creates in the open, empty database every table of DBTables, the relationships and
+        /// <summary>Creates in the open, empty database the tables of the schema, the relationships and
         /// the stored queries. A new database (NewDatabase) also gets its version; a copy target takes
         /// its control values from the copy.</summary>
         private bool InitializeNewDB(ref bool NewDatabase)
@@ -59,14 +60,7 @@ namespace SyncUtilLib
             {
                 string status = MELRADEXMsgManager4.MELRADEX_Msg(3241);
                 MELRADEX_CreateDBStatus(ref status);
-                DbConnection connection = TargetConnection();
-                foreach (DataTable table in Globals.cSyncDBAccess.Tables.Tables)
-                {
-                    if (!TableExists(connection, table.TableName))
-                    {
-                        CreateTable(connection, table);
-                    }
-                }
+                CreateTables(TargetConnection(), table => true);
                 var clsADOX = new MELRADEXAdoXUtility(Globals.cAdoNet);
                 try
                 {
@@ -98,10 +92,7 @@ namespace SyncUtilLib
         /// <summary>Creates the DesktopFolders table when the database lacks it.</summary>
         private void CreateDesktopFoldersTable()
         {
-            if (!TableExists(TargetConnection(), "DesktopFolders"))
-            {
-                CreateTable(TargetConnection(), Globals.cSyncDBAccess.Tables.DesktopFolders);
-            }
+            CreateTables(TargetConnection(), table => table == "DesktopFolders");
         }
 
         /// <summary>Writes the default Security rows of a new or copied database.</summary>
@@ -130,12 +121,8 @@ namespace SyncUtilLib
             try
             {
                 DbConnection connection = TargetConnection();
-                DataTable controlSchema = Globals.cSyncDBAccess.Tables.MELRADEX_Control;
-                if (!TableExists(connection, controlSchema.TableName))
-                {
-                    CreateTable(connection, controlSchema);
-                }
-                CopyTable(connection, "Control", controlSchema.TableName, m_ControlTableVersion - 1);
+                CreateTables(connection, table => table == "MELRADEX_Control" || table == "");
+                CopyTable(connection, "Control", "MELRADEX_Control", m_ControlTableVersion - 1);
                 SetDBVersion(m_ControlTableVersion);
                 return true;
             }
@@ -362,25 +349,21 @@ namespace SyncUtilLib
             InsertRows(TargetConnection(), ToTable, source.Rows.Cast<DataRow>());
         }
 
-        /// <summary>Inserts Rows into Table, with parameters, for the columns the table has. On SQL
-        /// Server an identity column takes the copied values.</summary>
+        /// <summary>Inserts Rows into Table, with parameters, for the columns the table has.</summary>
         private void InsertRows(DbConnection Target, string Table, IEnumerable<DataRow> Rows)
         {
             var columns = new List<string>();
-            bool hasIdentity = false;
             using (DbCommand command = Target.CreateCommand())
             {
                 command.CommandText = "select * from [" + Table + "] where 1=0";
-                using (DbDataReader reader = command.ExecuteReader(CommandBehavior.KeyInfo))
+                using (DbDataReader reader = command.ExecuteReader())
                 {
-                    foreach (DataRow column in reader.GetSchemaTable().Rows)
+                    for (int i = 0; i < reader.FieldCount; i++)
                     {
-                        columns.Add(Convert.ToString(column["ColumnName"]));
-                        hasIdentity |= column.Table.Columns.Contains("IsIdentity") && column["IsIdentity"] is bool identity && identity;
+                        columns.Add(reader.GetName(i));
                     }
                 }
             }
-            bool identityInsert = hasIdentity && Target is System.Data.SqlClient.SqlConnection;
             foreach (DataRow row in Rows)
             {
                 List<string> names = columns.Where(name => row.Table.Columns.Contains(name) && !(row[name] is DBNull)).ToList();
@@ -390,10 +373,8 @@ namespace SyncUtilLib
                 }
                 using (DbCommand command = Target.CreateCommand())
                 {
-                    command.CommandText = (identityInsert ? "SET IDENTITY_INSERT [" + Table + "] ON; " : "") +
-                        "insert into [" + Table + "] (" + string.Join(", ", names.Select(name => "[" + name + "]")) + ") values (" +
-                        string.Join(", ", names.Select((name, i) => Target is OleDbConnection ? "?" : "@p" + i)) + ")" +
-                        (identityInsert ? "; SET IDENTITY_INSERT [" + Table + "] OFF" : "");
+                    command.CommandText = "insert into [" + Table + "] (" + string.Join(", ", names.Select(name => "[" + name + "]")) + ") values (" +
+                        string.Join(", ", names.Select((name, i) => Target is OleDbConnection ? "?" : "@p" + i)) + ")";
                     for (int i = 0; i < names.Count; i++)
                     {
                         DbParameter parameter = command.CreateParameter();
@@ -425,46 +406,28 @@ namespace SyncUtilLib
             }
         }
 
-        /// <summary>Creates Table with the columns, types and primary key of its DBTables schema.</summary>
-        private static void CreateTable(DbConnection Connection, DataTable Schema)
+        /// <summary>Runs the CREATE TABLE statements of the schema (Schema.sql of SyncDBLib) for the
+        /// tables Wanted names that the database lacks; on SQL Server the schema's synonyms too.</summary>
+        private static void CreateTables(DbConnection Connection, Func<string, bool> Wanted)
         {
-            bool isSql = Connection is System.Data.SqlClient.SqlConnection;
-            var columns = Schema.Columns.Cast<DataColumn>().Select(column =>
-                $"[{column.ColumnName}] {ColumnType(column, isSql)}{(column.AllowDBNull ? "" : " NOT NULL")}").ToList();
-            if (Schema.PrimaryKey.Length > 0)
+            string script;
+            using (var reader = new StreamReader(typeof(MELRADEXSyncUtil).Assembly.GetManifestResourceStream("Schema.sql")))
             {
-                columns.Add($"CONSTRAINT [PK_{Schema.TableName}] PRIMARY KEY ({string.Join(", ", Schema.PrimaryKey.Select(key => "[" + key.ColumnName + "]"))})");
+                script = reader.ReadToEnd();
             }
-            using (DbCommand command = Connection.CreateCommand())
+            foreach (string batch in Regex.Split(script, @"^\s*GO\s*$", RegexOptions.Multiline))
             {
-                command.CommandText = $"CREATE TABLE [{Schema.TableName}] ({string.Join(", ", columns)})";
-                command.ExecuteNonQuery();
+                Match table = Regex.Match(batch, @"^\s*CREATE\s+TABLE\s+\[?(\w+)", RegexOptions.Multiline | RegexOptions.IgnoreCase);
+                bool synonym = Regex.IsMatch(batch, @"^\s*CREATE\s+SYNONYM\s", RegexOptions.Multiline | RegexOptions.IgnoreCase);
+                if (table.Success ? Wanted(table.Groups[1].Value) && !TableExists(Connection, table.Groups[1].Value) : synonym && Wanted("") && Connection is System.Data.SqlClient.SqlConnection)
+                {
+                    using (DbCommand command = Connection.CreateCommand())
+                    {
+                        command.CommandText = batch;
+                        command.ExecuteNonQuery();
+                    }
+                }
             }
-        }
-
-        /// <summary>The SQL Server or Jet type of a DBTables column.</summary>
-        private static string ColumnType(DataColumn Column, bool IsSql)
-        {
-            Type type = Column.DataType;
-            if (Column.AutoIncrement)
-                return IsSql ? "INT IDENTITY(1,1)" : "COUNTER";
-            if (type == typeof(string))
-            {
-                if (Column.MaxLength > 0 && Column.MaxLength <= (IsSql ? 4000 : 255))
-                    return (IsSql ? "NVARCHAR(" : "TEXT(") + Column.MaxLength + ")";
-                return IsSql ? "NVARCHAR(MAX)" : "MEMO";
-            }
-            if (type == typeof(int)) return IsSql ? "INT" : "LONG";
-            if (type == typeof(short)) return IsSql ? "SMALLINT" : "SHORT";
-            if (type == typeof(byte)) return IsSql ? "TINYINT" : "BYTE";
-            if (type == typeof(long)) return IsSql ? "BIGINT" : "DECIMAL(19,0)";
-            if (type == typeof(decimal)) return IsSql ? "MONEY" : "CURRENCY";
-            if (type == typeof(double)) return IsSql ? "FLOAT" : "DOUBLE";
-            if (type == typeof(float)) return IsSql ? "REAL" : "SINGLE";
-            if (type == typeof(DateTime)) return "DATETIME";
-            if (type == typeof(bool)) return "BIT";
-            if (type == typeof(Guid)) return IsSql ? "UNIQUEIDENTIFIER" : "GUID";
-            return IsSql ? "VARBINARY(MAX)" : "LONGBINARY";
         }
 
         //===================== Preparing the target =============================
