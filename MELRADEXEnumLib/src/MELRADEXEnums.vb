@@ -19,4 +19,8 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum ScheduleFlags
         SH_MarkedForDelete = &H40000000
     End Enum
+    <Flags>
+    Public Enum TokenPrivileges
+        None = 0
+    End Enum
 End Class

@@ -2,4 +2,53 @@ Option Explicit On
 
 ''' <summary>Enumerations of the agents (file status, alerts, bindings and configuration flags).</summary>
 Public NotInheritable Class MFTEnums
+    ''' <summary>Transport of an agent's listen port.</summary>
+    Public Enum BindingTypes
+        [New] = 0
+        tcp = 1
+        namedpipe = 2
+        HTTP = 3
+        HttpsS = 4
+        Udp = 5
+    End Enum
+
+    ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
+    Public Enum EncryptionTypes
+        [Default] = 0
+        None = 1
+        Windows = 2
+        SSL = 3
+        MaxValue = 4
+    End Enum
+
+    ''' <summary>Role and options of an agent's listen port.</summary>
+    <Flags> Public Enum AgentConfig_Flags
+        None = 0
+        SQM_Server = &H1
+        DiscoverableInterface = &H2
+        RPCUnsecured = &H20
+        RPCSecured = &H40
+        AllowLocalControl = &H80
+    End Enum
+
+    ''' <summary>Options of an agent's service configuration.</summary>
+    <Flags> Public Enum Server_ServiceConfigsFlags
+        TraceSQMFileIOService = &H1
+        TraceSQMFileIOService_Verbose = &H2
+        TraceMELRADEXStatusService = &H4
+        TraceMELRADEXStatusService_Verbose = &H8
+        TraceMELRADEXFileJrnl = &H10
+        TraceMELRADEXFileJrnl_Verbose = &H20
+        NotSchedulerDisabled = &H100
+        DiscoverOtherServices = &H200
+        TraceIOService = &H1000
+        TraceIOServiceWrap = &H2000
+        TraceJrnlService = &H4000
+        TraceJrnlServiceWrap = &H8000
+        TraceStatusService = &H10000
+        TraceStatusServiceWrap = &H20000
+        TraceDriver = &H40000
+        TraceAllRunTasks = &H80000
+        TraceAllWRunTasks = &H100000
+    End Enum
 End Class

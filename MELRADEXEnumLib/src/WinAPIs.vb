@@ -6,6 +6,11 @@ Public NotInheritable Class WinAPIs
     Public Enum WELL_KNOWN_SID_TYPE
         WinBuiltinAdministratorsSid = 26
         WinAccountDomainAdminsSid = 41
+    <Flags>
+    Public Enum SV_101_TYPES
+        SV_TYPE_WORKSTATION = &H1
+        SV_TYPE_SERVER = &H2
+        SV_TYPE_NT = &H1000
     End Enum
 
     Public Enum SID_NAME_USE
