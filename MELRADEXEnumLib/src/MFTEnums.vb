@@ -50,5 +50,11 @@ Public NotInheritable Class MFTEnums
         TraceDriver = &H40000
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
+    <Flags> Public Enum Alert_Flags As Integer
+        None = 0
+    End Enum
+
+    <Flags> Public Enum AlertFilter_FilterTypes As Integer
+        None = 0
     End Enum
 End Class
