@@ -50,6 +50,8 @@ Public NotInheritable Class MFTEnums
         TraceDriver = &H40000
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
+    End Enum
+
     <Flags> Public Enum Alert_Flags As Integer
         None = 0
     End Enum

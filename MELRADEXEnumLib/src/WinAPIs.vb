@@ -6,6 +6,8 @@ Public NotInheritable Class WinAPIs
     Public Enum WELL_KNOWN_SID_TYPE
         WinBuiltinAdministratorsSid = 26
         WinAccountDomainAdminsSid = 41
+    End Enum
+
     <Flags>
     Public Enum SV_101_TYPES
         SV_TYPE_WORKSTATION = &H1
