@@ -2,6 +2,14 @@ Option Explicit On
 
 ''' <summary>Enumerations of the agents (file status, alerts, bindings and configuration flags).</summary>
 Public NotInheritable Class MFTEnums
+    <Flags> Public Enum Alert_Flags As Integer
+        None = 0
+    End Enum
+
+    <Flags> Public Enum AlertFilter_FilterTypes As Integer
+        None = 0
+    End Enum
+
     ''' <summary>Transport of an agent's listen port.</summary>
     Public Enum BindingTypes
         [New] = 0

@@ -5,9 +5,10 @@ Friend Class TdsSession
 
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
     Private Shared ReadOnly Epoch As New Date(1900, 1, 1)
-    Private ReadOnly Server As StandInServer, Db As SqliteConnection, Net As Stream
+    Private ReadOnly Db As SqliteConnection, Net As Stream
     Private ReadOnly Out As New MemoryStream, W As BinaryWriter
     Private PacketSize As Integer = 4096, InTran As Boolean, TranId As Long, FmtOnly As Boolean, Browse As Boolean
+    Private ReadOnly TextColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Public LastError As String
 
     ''' <summary>A result column as sent: Kind I int, B bit, D datetime, F float, M money, N decimal,
@@ -17,7 +18,6 @@ Friend Class TdsSession
     End Class
 
     Public Sub New(Server As StandInServer, Client As TcpClient)
-        Me.Server = Server
         Db = Server.Open()
         W = New BinaryWriter(Out, Encoding.Unicode)
         If Client IsNot Nothing Then Net = Client.GetStream
@@ -46,7 +46,9 @@ Friend Class TdsSession
                 End Select
                 Flush()
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            ' The connection ends; the client sees it broken.
+            If Not TypeOf ex Is IOException Then Console.Error.WriteLine(ex)
         Finally
             Dispose()
         End Try
@@ -140,11 +142,12 @@ Friend Class TdsSession
         Done(&HFD, 0, 0)
     End Sub
 
-    ''' <summary>Begin, commit and rollback from SqlTransaction; the descriptor is a counter.</summary>
+    ''' <summary>Begin, commit and rollback from SqlTransaction; the descriptor is a counter. A
+    ''' transaction takes SQLite's write lock at once, so that two writers wait rather than fail.</summary>
     Private Sub TransactionRequest(M As Byte())
         Dim Request As Integer = BitConverter.ToUInt16(M, SkipHeaders(M))
         If Request = 5 Then
-            If Not InTran Then Exec("BEGIN")
+            If Not InTran Then Exec("BEGIN IMMEDIATE")
             InTran = True : TranId += 1
             Tok(&HE3, Cat(CByte(8), CByte(8), TranId, CByte(0)))
         ElseIf Request = 7 OrElse Request = 8 Then
@@ -243,7 +246,7 @@ Friend Class TdsSession
                 If F.Success AndAlso F.Groups(1).Value.ToUpperInvariant = "NO_BROWSETABLE" Then Browse = F.Groups(2).Value.ToUpperInvariant = "ON"
             Case "USE"
             Case "BEGIN"
-                If Not InTran Then Exec("BEGIN")
+                If Not InTran Then Exec("BEGIN IMMEDIATE")
                 InTran = True
             Case "COMMIT", "ROLLBACK"
                 If InTran Then Exec(Verb)
@@ -280,11 +283,14 @@ Friend Class TdsSession
         End Using
     End Sub
 
-    ''' <summary>Whether a token beside "+" is text, so that "+" means concatenation.</summary>
+    ''' <summary>Whether a token beside "+" is text, so that "+" means concatenation. The text
+    ''' columns of the database are read again when a name is not among them.</summary>
     Private Function IsText(Token As String, Args As Dictionary(Of String, Object)) As Boolean
         If Token.StartsWith("§") Then Return True
         If Token.StartsWith("@") Then Return Args IsNot Nothing AndAlso Args.ContainsKey(Token) AndAlso TypeOf Args(Token) Is String
-        Dim Name As String = Token.Split("."c).Last.Trim("["c, "]"c), Tables As New List(Of String)
+        Dim Name As String = Token.Split("."c).Last.Trim("["c, "]"c)
+        If TextColumns.Contains(Name) Then Return True
+        Dim Tables As New List(Of String)
         Using Cmd As SqliteCommand = Db.CreateCommand
             Cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table'"
             Using R As SqliteDataReader = Cmd.ExecuteReader
@@ -294,12 +300,12 @@ Friend Class TdsSession
                 Cmd.CommandText = $"PRAGMA table_info([{T}])"
                 Using R As SqliteDataReader = Cmd.ExecuteReader
                     While R.Read
-                        If R.GetString(1).Equals(Name, StringComparison.OrdinalIgnoreCase) AndAlso Regex.IsMatch(R.GetString(2), "char|text", RegexOptions.IgnoreCase) Then Return True
+                        If Regex.IsMatch(R.GetString(2), "char|text", RegexOptions.IgnoreCase) Then TextColumns.Add(R.GetString(1))
                     End While
                 End Using
             Next
         End Using
-        Return False
+        Return TextColumns.Contains(Name)
     End Function
 
     Private Shared Function ToSqlite(V As Object) As Object
