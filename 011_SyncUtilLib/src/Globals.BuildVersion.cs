@@ -7,7 +7,6 @@ using MELRADEXLicenseLib4;
 using DorleTra;
 using System.IO;
 using MELRADEXEnumLib;
-using MELRADEXLicenseLib4.Interfaces;
 using MELRADEXDBLib4;
 using System.Windows.Forms;
 using System.Windows;

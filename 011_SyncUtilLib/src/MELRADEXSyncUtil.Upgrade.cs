@@ -98,7 +98,7 @@ namespace SyncUtilLib
         /// <summary>Writes the default Security rows of a new or copied database.</summary>
         private void CreateDefaultSecurity()
         {
-            new SyncObjSecurity(MELRADEXMsgManager4.cMELRADEX, Globals.cSyncDBAccess).AddDefaultSecurity();
+            new SyncObjSecurity(MELRADEXMsgManager4.cMELRADEX, Globals.cSyncCommon).AddDefaultSecurity();
         }
 
         private void SetDBVersion(int Version)

@@ -5,7 +5,7 @@ using MELRADEXDBLib4;
 using MELRADEXEnumLib;
 using MELRADEXLicenseLib4;
 using SyncDBLib;
-using SyncDBLib.DBTables;
+using static SyncDBLib.DBTables;
 using SyncObjSecurityLib;
 using System;
 using System.Collections.Generic;
@@ -30,6 +30,7 @@ using Window = System.Windows.Window;
 namespace SyncUtilLib
 {
     using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+    using MELRADEXCrypto = MELRADEXLicenseLib4.MELRADEXCrypto;
 
     public partial class MELRADEXSyncUtil : IDisposable
     {

@@ -64,6 +64,8 @@ Public NotInheritable Class WinAPIs
 
     <DllImport("kernel32.dll")>
     Public Shared Function LocalFree(Memory As IntPtr) As IntPtr
+    End Function
+
     Public Enum LogonType
         LOGON32_LOGON_INTERACTIVE = 2
         LOGON32_LOGON_NETWORK = 3
@@ -112,4 +114,24 @@ Public NotInheritable Class WinAPIs
     <Flags> Public Enum FileAttributes As Integer
         None = 0
     End Enum
+    ''' <summary>CryptoAPI (advapi32): a provider context, an MD5 hash, an RC4 key derived from it, decryption.</summary>
+    <DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function CryptAcquireContext(ByRef hProv As IntPtr, pszContainer As String, pszProvider As String, dwProvType As Integer, dwFlags As Integer) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function CryptCreateHash(hProv As IntPtr, Algid As Integer, hKey As IntPtr, dwFlags As Integer, ByRef phHash As IntPtr) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function CryptDeriveKey(hProv As IntPtr, Algid As Integer, hBaseData As IntPtr, dwFlags As Integer, ByRef phKey As IntPtr) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
+    Public Shared Function CryptDecrypt(hKey As IntPtr, hHash As IntPtr, Final As Boolean, dwFlags As Integer, pbData As Text.StringBuilder, ByRef pdwDataLen As Integer) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function CryptDestroyKey(hKey As IntPtr) As Boolean
+    End Function
 End Class
