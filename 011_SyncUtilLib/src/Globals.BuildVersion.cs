@@ -7,13 +7,14 @@ using MELRADEXLicenseLib4;
 using DorleTra;
 using System.IO;
 using MELRADEXEnumLib;
-using MELRADEXLicenseLib4.Interfaces;
 using MELRADEXDBLib4;
 using System.Windows.Forms;
 using System.Windows;
 
 namespace SyncUtilLib
 {
+    using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
     partial class MELRADEXSyncUtil
     {
         bool AskToUpgrade(int UpgradeFrom, bool NewDatabase = true)

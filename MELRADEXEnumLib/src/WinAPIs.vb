@@ -3,6 +3,11 @@ Option Explicit On
 ''' <summary>Declarations of the Windows functions the project calls (kernel32, advapi32, netapi32),
 ''' with their structures and constants, written as on Windows.</summary>
 Public NotInheritable Class WinAPIs
+    Public Enum WELL_KNOWN_SID_TYPE
+        WinBuiltinAdministratorsSid = 26
+        WinAccountDomainAdminsSid = 41
+    End Enum
+
     <Flags>
     Public Enum SV_101_TYPES
         SV_TYPE_WORKSTATION = &H1
@@ -114,4 +119,24 @@ Public NotInheritable Class WinAPIs
     <Flags> Public Enum FileAttributes As Integer
         None = 0
     End Enum
+    ''' <summary>CryptoAPI (advapi32): a provider context, an MD5 hash, an RC4 key derived from it, decryption.</summary>
+    <DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function CryptAcquireContext(ByRef hProv As IntPtr, pszContainer As String, pszProvider As String, dwProvType As Integer, dwFlags As Integer) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function CryptCreateHash(hProv As IntPtr, Algid As Integer, hKey As IntPtr, dwFlags As Integer, ByRef phHash As IntPtr) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function CryptDeriveKey(hProv As IntPtr, Algid As Integer, hBaseData As IntPtr, dwFlags As Integer, ByRef phKey As IntPtr) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
+    Public Shared Function CryptDecrypt(hKey As IntPtr, hHash As IntPtr, Final As Boolean, dwFlags As Integer, pbData As Text.StringBuilder, ByRef pdwDataLen As Integer) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function CryptDestroyKey(hKey As IntPtr) As Boolean
+    End Function
 End Class
