@@ -316,6 +316,13 @@ Public Class MELRADEXCommon
         Return "\\" & Environment.MachineName & "\" & Path.Substring(0, 1) & "$" & Path.Substring(2)
     End Function
 
+    ''' <summary>The current user and this machine, as "domain\user on machine".</summary>
+    Public Shared ReadOnly Property UserAndMachineNames As String
+        Get
+            Return Environment.UserDomainName & "\" & Environment.UserName & " on " & MachineName.LocalMachineName
+        End Get
+    End Property
+
     ''' <summary>Takes a lock file: opens (or creates) it with no sharing and keeps it open.</summary>
     ''' <returns>The open stream, which holds the lock until closed; Nothing when another holder has it.</returns>
     Public Function MELRADEX_FileLockSet(LockFilePath As String) As IO.FileStream

@@ -15,11 +15,6 @@ Public NotInheritable Class WinAPIs
         SV_TYPE_NT = &H1000
     End Enum
 
-    Public Enum WELL_KNOWN_SID_TYPE
-        WinBuiltinAdministratorsSid = 26
-        WinAccountDomainAdminsSid = 41
-    End Enum
-
     Public Enum SID_NAME_USE
         SidTypeInvalid = 7
     End Enum
