@@ -187,23 +187,22 @@ Public Class SyncCommon
     ''' Server, [name] for Jet), which are placed in the text in their order.</param>
     ''' <param name="ParamVals">Parameter names, in the order the query declares them; Nothing for none.</param>
     Public Function GetSQL(SqlStatement As SureSyncSQL, ParamNamesGiven As Boolean, ByRef ParamVals() As Object, cAdoNet As MELRADEXDBLib4.MELRADEXAdoNet) As String
-        Dim Jet As Boolean = cAdoNet.IsJet
         Dim SQL As String
         Select Case SqlStatement
             Case SureSyncSQL.DelJobLogByExecId
-                SQL = "DELETE FROM JobLog WHERE ExecId = {0}"
+                SQL = "<DELETE *> FROM JobLog WHERE ExecId = {0}"
             Case SureSyncSQL.DelJobLog
-                SQL = "DELETE FROM JobLog WHERE EventTime < {0} AND EventSeverity < {1} AND NOT (EventSeverity = 20 AND EventCategory = 1)"
+                SQL = "<DELETE *> FROM JobLog WHERE EventTime < {0} AND EventSeverity < {1} AND NOT (EventSeverity = 20 AND EventCategory = 1)"
             Case SureSyncSQL.DelJobLogStartLines
                 ' The job start markers that the log purge keeps until last.
-                SQL = "DELETE FROM JobLog WHERE EventTime < {0} AND EventSeverity = 20 AND EventCategory = 1"
+                SQL = "<DELETE *> FROM JobLog WHERE EventTime < {0} AND EventSeverity = 20 AND EventCategory = 1"
             Case SureSyncSQL.DelObsoleteJobStatistics_46
-                SQL = "DELETE FROM JobStatistics WHERE CompletionTime < {0}"
+                SQL = "<DELETE *> FROM JobStatistics WHERE CompletionTime < {0}"
             Case SureSyncSQL.DelJobLogAndUnsched_47
                 ' Also the entries of runs started outside a schedule, whatever their severity.
-                SQL = "DELETE FROM JobLog WHERE EventTime < {0} AND (EventSeverity < {1} OR ScheduleId = 0) AND NOT (EventSeverity = 20 AND EventCategory = 1)"
+                SQL = "<DELETE *> FROM JobLog WHERE EventTime < {0} AND (EventSeverity < {1} OR ScheduleId = 0) AND NOT (EventSeverity = 20 AND EventCategory = 1)"
             Case SureSyncSQL.DelJobLogForFilter_48
-                SQL = "DELETE FROM JobLog WHERE ExecId = {0} AND EventSeverity < {1}"
+                SQL = "<DELETE *> FROM JobLog WHERE ExecId = {0} AND EventSeverity < {1}"
             Case SureSyncSQL.SchedulesNext_50
                 SQL = "SELECT * FROM Schedules ORDER BY NextExecution"
             Case SureSyncSQL.JobLogSummary_53
@@ -216,8 +215,7 @@ Public Class SyncCommon
                 Throw New ArgumentOutOfRangeException("SqlStatement", SqlStatement, "")
         End Select
         If ParamNamesGiven AndAlso ParamVals IsNot Nothing Then SQL = String.Format(SQL, ParamVals)
-        If Jet Then SQL = SQL.Replace("DELETE FROM", "DELETE * FROM")
-        Return SQL
+        Return cAdoNet.FormatSQLCommands(SQL)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -8,5 +8,7 @@ Public NotInheritable Class MFTEnums
 
     <Flags> Public Enum AlertFilter_FilterTypes As Integer
         None = 0
+        ''' <summary>A root could not be reached; VerifiedRootOnline resolves these alerts.</summary>
+        RootOffline = 2
     End Enum
 End Class
