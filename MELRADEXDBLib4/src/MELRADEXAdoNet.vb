@@ -79,6 +79,9 @@ Public Class MELRADEXAdoNet
                 sb.InitialCatalog = SQLDBName
                 If Len(Register1) = 0 Then
                     sb.IntegratedSecurity = True
+                Else
+                    sb.UserID = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(Register1, 1)
+                    sb.Password = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(Register2, 2)
                 End If
                 ' Kept, so that a second connection can be made from SQLDBConnection.ConnectionString.
                 sb.PersistSecurityInfo = True
