@@ -255,19 +255,26 @@ Public Class MELRADEXAdoNet
     End Function
 
     ''' <summary>
-    ''' Runs SQL. With Scalar, Result gets the first column of the first row (Nothing when no row
-    ''' comes back) and 1 or 0 is returned; else the number of rows the command affected.
+    ''' Runs SQL. Result gets the first column of the first row it returns (Nothing when no row comes
+    ''' back). Returns the number of rows the command changed; with Scalar, 1 or 0 for a row read.
     ''' </summary>
     Public Function ExecuteCmd(SQL As String, Optional CmdType As CommandType = CommandType.Text, Optional Timeout As Integer = 600,
                                Optional Values As Object() = Nothing, Optional Names As String() = Nothing,
-                               Optional ByRef Result As Object = Nothing, Optional Scalar As Boolean = True) As Integer
+                               Optional ByRef Result As Object = Nothing, Optional Scalar As Boolean = False) As Integer
         Dim RtnLevel As Integer = m_cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ExecuteCmd", -2)
         Try
             ClassLock.WaitOne()
             Using Cmd As DbCommand = NewCommand(SQL, CmdType, Timeout, Values, Names)
-                If Not Scalar Then Return Cmd.ExecuteNonQuery()
-                Result = Cmd.ExecuteScalar()
-                Return If(Result Is Nothing, 0, 1)
+                If Scalar Then
+                    Result = Cmd.ExecuteScalar()
+                    Return If(Result Is Nothing, 0, 1)
+                End If
+                Result = Nothing
+                Using Reader As DbDataReader = Cmd.ExecuteReader()
+                    If Reader.FieldCount > 0 AndAlso Reader.Read() Then Result = Reader.GetValue(0)
+                    Reader.Close()
+                    Return Reader.RecordsAffected
+                End Using
             End Using
         Catch ex As Exception
             m_cMELRADEX.MELRADEX_ErrAttach(0, "SQL=" & SQL, True, False, -1, False, MELRADEXCommon.EventSeverity.None, MELRADEXCommon.EventCategory.None, ex)
