@@ -57,6 +57,8 @@ Public NotInheritable Class WinAPIs
 
     <DllImport("kernel32.dll")>
     Public Shared Function LocalFree(Memory As IntPtr) As IntPtr
+    End Function
+
     Public Enum LogonType
         LOGON32_LOGON_INTERACTIVE = 2
         LOGON32_LOGON_NETWORK = 3
