@@ -11,7 +11,7 @@ CREATE TABLE AgentAdapters (
     NetworkInterfaceType int NULL,
     Flags int NULL,
     AlterDate datetime NULL,
-    AlterUser nvarchar(254) NULL,
+    AlterUser nvarchar(255) NULL,
     CONSTRAINT PK_AgentAdapters PRIMARY KEY (AgentAdapterId)
 )
 GO
@@ -70,12 +70,12 @@ GO
 
 CREATE TABLE AlertDefns (
     AlertDefnId nvarchar(255) NOT NULL,
-    AlertName nvarchar(254) NULL,
-    AlertAddress ntext NULL,
-    SMTPProfileId nvarchar(254) NULL,
+    AlertName nvarchar(255) NULL,
+    AlertAddress nvarchar(255) NULL,
+    SMTPProfileId nvarchar(255) NULL,
     Flags int NULL,
     AlterDate datetime NULL,
-    AlterUser nvarchar(254) NULL,
+    AlterUser nvarchar(255) NULL,
     CONSTRAINT PK_AlertDefns PRIMARY KEY (AlertDefnId)
 )
 GO
@@ -106,14 +106,14 @@ GO
 
 CREATE TABLE DesktopFolders (
     DesktopFolderId int NOT NULL,
-    FolderName nvarchar(254) NULL,
-    FolderDescription ntext NULL,
+    FolderName nvarchar(255) NULL,
+    FolderDescription nvarchar(255) NULL,
     Flags int NULL,
     NextSecurityId int NULL,
     AlterDate datetime NULL,
-    AlterUser nvarchar(254) NULL,
+    AlterUser nvarchar(255) NULL,
     LastAlterDate datetime NULL,
-    LastAlterUser nvarchar(254) NULL,
+    LastAlterUser nvarchar(255) NULL,
     CONSTRAINT PK_DesktopFolders PRIMARY KEY (DesktopFolderId)
 )
 GO
@@ -205,9 +205,6 @@ GO
 
 CREATE TABLE Licenses (
     LicenseId nvarchar(255) NOT NULL,
-    Flags int NULL,
-    AlterDate datetime NULL,
-    AlterUser nvarchar(254) NULL,
     CONSTRAINT PK_Licenses PRIMARY KEY (LicenseId)
 )
 GO
@@ -279,7 +276,7 @@ GO
 
 CREATE TABLE PriorityDefinitions (
     PriorityId int NOT NULL,
-    PriorityName nvarchar(254) NULL,
+    PriorityName nvarchar(255) NULL,
     MaxNetLoad tinyint NULL,
     EventDelay float NULL,
     TaskPriority int NULL,
@@ -295,7 +292,7 @@ CREATE TABLE PriorityDefinitions (
     Flags int NULL,
     NumThreads int NULL,
     AlterDate datetime NULL,
-    AlterUser nvarchar(254) NULL,
+    AlterUser nvarchar(255) NULL,
     CONSTRAINT PK_PriorityDefinitions PRIMARY KEY (PriorityId)
 )
 GO
@@ -312,8 +309,8 @@ CREATE TABLE Queue (
     QItemSubPath2 nvarchar(255) NULL,
     QItemSubPath3 nvarchar(255) NULL,
     QItemSubPath4 nvarchar(255) NULL,
-    FileRetries smallint NULL,
-    OpenRetries smallint NULL,
+    FileRetries int NULL,
+    OpenRetries int NULL,
     CONSTRAINT PK_Queue PRIMARY KEY (QID)
 )
 GO
