@@ -10,8 +10,9 @@ Public Class SqlServerStandInTests
     Public Sub New()
         Server = New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
         Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Server.Start(0), DBName:="SyncTest")
-        ' A SQL login, since Windows authentication can't be had under Mono; the stand-in takes any.
-        Ado.Register1 = "sync" : Ado.Register2 = "sync"
+        ' A SQL login, stored encoded, since Windows authentication can't be had under Mono; the stand-in takes any.
+        Ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 1)
+        Ado.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 2)
         Dim SchemaFile As String = IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "025_SyncDBLib", "src", "Schema.sql")
         For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(SchemaFile), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
             If Batch.Trim <> "" Then Ado.ExecuteCmd(Batch, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
@@ -52,6 +53,22 @@ Public Class SqlServerStandInTests
         Dim ReadBack As DataRow = Fill("SELECT * FROM Schedules WHERE ScheduleName = N'NIGHTLY'").Rows(0)
         Assert.Equal(Values.Values, Values.Keys.Select(Function(Name) ReadBack(Name)))
         Assert.Equal(DBNull.Value, ReadBack("Terminate"))
+    End Sub
+
+    <Fact>
+    Sub EveryTableOfDBTablesIsWrittenAndReadBackThroughSyncDBAccess()
+        Dim Sample As Func(Of DataColumn, Object) = Function(C) If(C.DataType Is GetType(String), "7", If(C.DataType Is GetType(Date), CObj(#1/2/2020 3:04:05 AM#),
+            If(C.DataType Is GetType(Boolean), True, Convert.ChangeType(7, C.DataType))))
+        Using Access As New SyncDBLib.SyncDBAccess(Common, Ado)
+            For Each T As DataTable In Access.Tables.Tables
+                Access.DataAdapterInit(T, True)
+                Access.DataAdapterFill(T)
+                T.Rows.Add(T.Columns.Cast(Of DataColumn).Select(Sample).ToArray)
+                Assert.Equal(1, Access.DataAdapterUpdate(T))
+                Access.DataAdapterFill(T)
+                Assert.True(T.Rows.Cast(Of DataRow).Any(Function(R) T.Columns.Cast(Of DataColumn).All(Function(C) Sample(C).Equals(R(C)))), T.TableName)
+            Next
+        End Using
     End Sub
 
     <Fact>
