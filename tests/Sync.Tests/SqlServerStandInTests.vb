@@ -13,8 +13,8 @@ Public Class SqlServerStandInTests
         ' A SQL login, stored encoded, since Windows authentication can't be had under Mono; the stand-in takes any.
         Ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 1)
         Ado.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 2)
-        Dim SchemaFile As String = IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "025_SyncDBLib", "src", "Schema.sql")
-        For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(SchemaFile), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
+        ' The schema ships with SyncDBLib beside its assembly.
+        For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql")), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
             If Batch.Trim <> "" Then Ado.ExecuteCmd(Batch, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
         Next
     End Sub
