@@ -8,6 +8,8 @@ Public NotInheritable Class MFTEnums
 
     <Flags> Public Enum AlertFilter_FilterTypes As Integer
         None = 0
+        ''' <summary>A root could not be reached; VerifiedRootOnline resolves these alerts.</summary>
+        RootOffline = 2
     End Enum
 
     ''' <summary>Transport of an agent's listen port.</summary>
