@@ -7,6 +7,7 @@ Imports MELRADEXMsgManager4
 ''' deleted one leaves it by the RowDeleting event. The process holds one set, in g_ServerSet.
 ''' </summary>
 Public Class MELRADEXServerSet
+    Implements IDisposable
     Private Const ModuleName As String = "MELRADEXServerSet"
 
     Friend Shared cAdoNet As MELRADEXDBLib4.MELRADEXAdoNet
@@ -26,6 +27,10 @@ Public Class MELRADEXServerSet
         Me.Dispatcher = Windows.Threading.Dispatcher.FromThread(Threading.Thread.CurrentThread)
         g_ServerSet = Me
     End Sub
+
+    ''' <summary>An event of the set for the program's log; the set itself raises none.</summary>
+    Public Event ServerSet_LogEvent(EventSeverity As MELRADEXCommon.EventSeverity, EventCategory As MELRADEXCommon.EventCategory, EventDesc As String,
+                                    FileName As String, ForceEntry As Boolean, AgentName As String, MELRADEXException As MELRADEXException)
 
     Public ReadOnly Property Servers As New ObjectModel.ObservableCollection(Of MELRADEXServerItem)
 
@@ -90,6 +95,17 @@ Public Class MELRADEXServerSet
             cMELRADEX.MELRADEX_RoutinePop(PushCount)
         End Try
     End Function
+
+    ''' <summary>Disposes of the items and the data adapters; the process is left without a server set.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each Server As MELRADEXServerItem In Me.Servers
+            Server.Dispose()
+        Next
+        For Each Adapter As IDisposable In Me.m_daSQL.Values.Cast(Of IDisposable).Concat(Me.m_daOle.Values)
+            If Adapter IsNot Nothing Then Adapter.Dispose()
+        Next
+        If g_ServerSet Is Me Then g_ServerSet = Nothing
+    End Sub
 
     Private Shared Function ServerTables() As DataTable()
         Return New DataTable() {g_ServersTables.AgentConfigs, g_ServersTables.AgentConnections, g_ServersTables.Servers}

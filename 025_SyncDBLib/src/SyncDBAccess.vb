@@ -245,7 +245,7 @@ Public Class SyncDBAccess
     ''' pair between the read and the write-back. Any failure clears AllowDBUse before rethrowing,
     ''' and nothing in this class sets it back to True.
     ''' </summary>
-    Public Sub DataAdapterInit(Tbl As DataTable, BuildCmds As Boolean, Optional LoadSchema As Boolean = False, Optional SelectStmt As String = "")
+    Public Sub DataAdapterInit(Tbl As DataTable, Optional BuildCmds As Boolean = True, Optional LoadSchema As Boolean = False, Optional SelectStmt As String = "")
         Dim daSQL As SqlDataAdapter = Nothing
         Dim daOle As OleDbDataAdapter = Nothing
         Dim RtnLevel As Integer
