@@ -257,11 +257,12 @@ Public Class MELRADEXCommon
         End Try
     End Function
 
-    ''' <summary>Shows a message box, or traces the prompt and returns DefaultResult without a user interface.</summary>
+    ''' <summary>Shows a message box, or traces and writes the prompt to the console and returns DefaultResult without a user interface.</summary>
     Public Function MELRADEXMsgBox(Prompt As String, Optional Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly,
                                    Optional Title As String = "", Optional DefaultResult As MsgBoxResult = MsgBoxResult.Ok) As MsgBoxResult
         If NoUserInterface Then
             If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg("MsgBox: " & Prompt)
+            Console.WriteLine(Prompt)
             Return DefaultResult
         End If
         Return MsgBox(Prompt, Buttons, If(Len(Title) = 0, ProductName, Title))

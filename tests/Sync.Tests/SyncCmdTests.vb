@@ -1,0 +1,123 @@
+''' <summary>The status service of the tests: it keeps each command it is handed.</summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)>
+Public Class StatusServiceStandIn
+    Implements ZendaTec.IMELRADEXStatus
+    Public ReadOnly Commands As New Concurrent.ConcurrentQueue(Of ZendaTec.CommandRequest)
+
+    Public Function SendCommand(Command As ZendaTec.CommandRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendCommand
+        Commands.Enqueue(Command)
+        Return Nothing
+    End Function
+End Class
+
+''' <summary>SyncCmd run as the program, under Mono without a display, on a database of the SQL Server
+''' stand-in; its console output and its trace (/T) are what it reports.</summary>
+Public Class SyncCmdTests
+    Implements IDisposable
+
+    Private ReadOnly Server As New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
+    Private ReadOnly DBSwitches As String
+    Private ReadOnly Ado As New MELRADEXDBLib4.MELRADEXAdoNet(NewCommon())
+    Private ReadOnly TraceFolder As String = NewFolder()
+
+    Public Sub New()
+        Server.LoadScript(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql")))
+        Dim SqlServer As String = "127.0.0.1," & Server.Start(0)
+        DBSwitches = "/I" & SqlServer & " /DSyncTest /$sync /#sync"
+        Ado.SaveConnectionInfo(ServerName:=SqlServer, DBName:="SyncTest")
+        Ado.Register1 = "sync" : Ado.Register2 = "sync"
+        Store("Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", 7}, {"ScheduleName", "Nightly"}, {"ScheduleType", CByte(2)}, {"Status", "W"}})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Ado.CloseDB(True)
+        Server.Stop()
+    End Sub
+
+    ''' <summary>Stores a row of Table as the program would: every column has a value, plain unless Values gives it.</summary>
+    Private Sub Store(Table As String, Values As Dictionary(Of String, Object))
+        Dim Tbl As New DataTable(Table), daSQL As SqlDataAdapter = Nothing, daOle As OleDb.OleDbDataAdapter = Nothing
+        Ado.DataAdapterInit(Tbl, True, daSQL, daOle, True)
+        Dim Row As DataRow = Tbl.NewRow
+        For Each Col As DataColumn In Tbl.Columns
+            Row(Col) = If(Values.ContainsKey(Col.ColumnName), Values(Col.ColumnName),
+                          If(Col.DataType Is GetType(String), "", If(Col.DataType Is GetType(Date), #1/1/2020#, Activator.CreateInstance(Col.DataType))))
+        Next
+        Tbl.Rows.Add(Row)
+        Ado.DataAdapterUpdate(Tbl, daSQL, daOle)
+    End Sub
+
+    ''' <summary>Runs SyncCmd.exe with Args and its trace on; returns what it wrote to the console, then its trace.</summary>
+    Private Function Run(Args As String) As String
+        Dim Info As New Diagnostics.ProcessStartInfo(Diagnostics.Process.GetCurrentProcess.MainModule.FileName,
+                                                     $"""{IO.Path.Combine(AppContext.BaseDirectory, "SyncCmd.exe")}"" {Args} /T /P{TraceFolder}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        Info.EnvironmentVariables.Remove("DISPLAY")
+        Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using Program As Diagnostics.Process = Diagnostics.Process.Start(Info)
+            Dim Output As String = Program.StandardOutput.ReadToEnd
+            Program.WaitForExit()
+            Return Output & String.Concat(IO.Directory.GetFiles(TraceFolder).Select(AddressOf IO.File.ReadAllText))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub HelpListsTheSwitchesAndEndsTheRun()
+        Dim Output = Run("/?")
+        Assert.Contains("/XStartAll" & vbTab & "To request that all monitors start on the specified database.", Output)
+        Assert.Contains("/Licenses" & vbTab & "Message 3374", Output)
+        Assert.DoesNotContain("Command Line:", Output)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownSwitchIsReportedAndNothingRuns()
+        Dim Output = Run(DBSwitches & " /XStop /SNightly /Zq")
+        Assert.Contains("Command Line: " & DBSwitches & " /XStop /SNightly /Zq", Output)
+        ' The message box of the switch errors can't be shown without a display, and that is reported.
+        Assert.Contains("MsgBox: ", Output)
+        Assert.DoesNotContain("Message 5036", Output)
+    End Sub
+
+    <Fact>
+    Public Sub StartRequestReachesTheSchedulerAsLaunchScheduler()
+        Store("Servers", New Dictionary(Of String, Object) From {{"ServerId", 3}, {"ServerName", "localhost"}, {"HasScheduler", True}, {"SchedBusyProcessId", 1}})
+        Dim DBGuid As Guid = Guid.NewGuid
+        Store("MELRADEX_Control", New Dictionary(Of String, Object) From {{"ItemName", "DatabaseGUID"}, {"StringValue", DBGuid.ToString("B")}})
+        ' localhost has no agent configuration, so it is reached at the default port and security of a listen port.
+        Dim StandIn As New StatusServiceStandIn
+        Dim Host As New ServiceHost(StandIn)
+        Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 65536, True, 0),
+                                $"net.tcp://localhost:{ServiceConfig.DefaultTCPPort}/{ServiceConfig.ServiceName_StatusService}{CInt(ConnectionConfig.DefaultEncryptionType)}")
+        Host.Open()
+        Try
+            Run(DBSwitches & " /XStart /SNightly")
+        Finally
+            Host.Abort()
+        End Try
+        Dim Command As ZendaTec.CommandRequest = Assert.Single(StandIn.Commands)
+        Assert.Equal(ZendaTec.CommandRequest.CommandTypes.LaunchScheduler, Command.CommandType)
+        Assert.StartsWith(" /S""Nightly"" /C""" & MachineName.LocalMachine.ComputerName & """", Command.CommandText)
+        Assert.Equal(DBGuid, Command.DBGuid)
+    End Sub
+
+    <Fact>
+    Public Sub StopOfAJobThatIsNotRunningIsRefused()
+        Dim Output = Run(DBSwitches & " /XStop /SNightly")
+        Assert.Contains("Warning event 0: Message 5036Message 3364", Output)
+    End Sub
+
+    <Fact>
+    Public Sub StoredLicenseIsRefusedWhenTheCountersAreCleared()
+        Store("Licenses", New Dictionary(Of String, Object) From {{"LicenseId", "SS-1234"}})
+        Dim SyncCommon As New SyncCommonLib.SyncCommon(cMELRADEX, True, New SyncDBLib.SyncDBAccess(cMELRADEX, Ado))
+        Dim Shown As New IO.StringWriter, Console As IO.TextWriter = System.Console.Out
+        System.Console.SetOut(Shown)
+        Try
+            Call New SyncLicenseLib.SyncLicense(cMELRADEX, SyncCommon, Nothing, Nothing, Nothing).DisplayActive()
+        Finally
+            System.Console.SetOut(Console)
+        End Try
+        Assert.Contains("0 licenses in force", Shown.ToString)
+        Assert.Contains("License SS-1234 refused", Shown.ToString)
+    End Sub
+End Class
