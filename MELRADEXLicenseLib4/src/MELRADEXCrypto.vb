@@ -1,5 +1,6 @@
-''' <summary>Reversible encryption of stored credentials (registers, passwords, server names): the value is kept as "*6" and Base64 of IV and AES cipher text.</summary>
-Namespace MELRADEXCrypto
+''' <summary>The product's cryptography helpers.</summary>
+Partial Public Class MELRADEXCrypto
+    ''' <summary>Reversible encryption of stored credentials (registers, passwords, server names): the value is kept as "*6" and Base64 of IV and AES cipher text.</summary>
     Public Class Symmetric
         ''' <summary>Key numbers callers name: 1 for a login, 2 for a password, 3 for a server name.</summary>
         Public Enum MidKey As Integer
@@ -37,4 +38,4 @@ Namespace MELRADEXCrypto
             End Using
         End Function
     End Class
-End Namespace
+End Class
