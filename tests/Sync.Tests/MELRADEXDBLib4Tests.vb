@@ -3,7 +3,7 @@ Imports MELRADEXDBLib4
 Public Class MELRADEXDBLib4Tests
     ''' <summary>A common object of a product of its own, so its data folder holds only this test's files.</summary>
     Private Shared Function OwnCommon() As MELRADEXCommon
-        Dim Common As New MELRADEXCommon("SyncTest" & Guid.NewGuid.ToString("N"), MELRADEXCommon.ProductIds.SureSync, "1.0.0", "1.0.0.0", False, MELRADEXCommon.MELRADEXProgramIds.SyncCmd)
+        Dim Common As New MELRADEXCommon("SyncTest" & Guid.NewGuid.ToString("N"), MELRADEXCommon.ProductIds.Undefined, "1.0.0", "1.0.0.0", False, MELRADEXCommon.MELRADEXProgramIds.SyncCmd)
         MELRADEXMsgManager4.cMELRADEX = Common
         Return Common
     End Function

@@ -4,7 +4,7 @@
 ''' <summary>A common object for tests, with a trace folder of its own.</summary>
 Module TestCommon
     Function NewCommon() As MELRADEXCommon
-        Dim Common As New MELRADEXCommon("SyncTest", MELRADEXCommon.ProductIds.SureSync, "1.0.0", "1.0.0.0", False, MELRADEXCommon.MELRADEXProgramIds.SyncCmd)
+        Dim Common As New MELRADEXCommon("SyncTest", MELRADEXCommon.ProductIds.Undefined, "1.0.0", "1.0.0.0", False, MELRADEXCommon.MELRADEXProgramIds.SyncCmd)
         MELRADEXMsgManager4.cMELRADEX = Common
         Return Common
     End Function
