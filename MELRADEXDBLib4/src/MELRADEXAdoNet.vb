@@ -86,6 +86,9 @@ Public Class MELRADEXAdoNet
                 ' Kept, so that a second connection can be made from SQLDBConnection.ConnectionString.
                 sb.PersistSecurityInfo = True
                 sb.Pooling = ConnectionPooling
+                ' The program uses no ambient transactions: one that a service call leaves on the thread
+                ' is not joined.
+                sb.Enlist = False
                 Return sb.ConnectionString
             End If
             Dim ob As New OleDbConnectionStringBuilder

@@ -82,3 +82,71 @@ Public Class SyncDBLibTests
         End Using
     End Sub
 End Class
+
+''' <summary>SyncDBAccess's control values and history deletes on the SQL Server stand-in, with the schema of Schema.sql.</summary>
+Public Class SyncDBAccessOnStandInTests
+    Implements IDisposable
+
+    Private ReadOnly Server As New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
+    Private ReadOnly Common As MELRADEXCommon = NewCommon()
+    Private ReadOnly Ado As New MELRADEXAdoNet(Common)
+    Private ReadOnly Access As SyncDBAccess
+
+    Public Sub New()
+        Ado.Register1 = "sync" : Ado.Register2 = "sync"
+        Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Server.Start(0), DBName:="SyncTest")
+        Dim SchemaFile As String = IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "025_SyncDBLib", "src", "Schema.sql")
+        For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(SchemaFile), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
+            If Batch.Trim <> "" Then Ado.ExecuteCmd(Batch)
+        Next
+        Access = New SyncDBAccess(Common, Ado)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Access.Dispose()
+        Ado.Dispose()
+        Server.Stop()
+    End Sub
+
+    <Fact>
+    Sub ControlNumIncrementHandsOutBlocksOfNumbers()
+        Dim NextNum As Integer = 0, EndOfRange As Integer = 0
+        Assert.Equal(1, Access.ControlNumIncrement("OrderNum", 50, False, NextNum, EndOfRange))
+        Assert.Equal(50, EndOfRange)
+        NextNum = 50
+        Assert.Equal(51, Access.ControlNumIncrement("OrderNum", 50, False, NextNum, EndOfRange))
+        Assert.Equal(100, EndOfRange)
+        Assert.Equal(100, Access.ControlValueGet("OrderNum", 0))
+        Assert.Equal(1D, Access.ControlNumIncrementDec("Batch"))
+        Assert.Equal(2D, Access.ControlNumIncrementDec("Batch"))
+    End Sub
+
+    <Fact>
+    Sub ControlValuesAreWrittenAndReadBackAndGuardedByTheirOriginal()
+        Assert.True(Access.ControlValueSet("LockFolder", "C:\Locks"))
+        Assert.Equal("C:\Locks", Access.ControlValueGet("LockFolder", ""))
+        Dim Original As String = "C:\Other"
+        Assert.False(Access.ControlValueSet("LockFolder", "D:\Locks", Original))
+        Assert.Equal("C:\Locks", Original)
+        Assert.True(Access.ControlValueSet("LockFolder", "D:\Locks", Original))
+        Assert.Equal("D:\Locks", Access.ControlValueGet("LockFolder", ""))
+
+        Dim Big As Long = 5000000000L
+        Assert.True(Access.ControlValueSet("USN.1.C", Big))
+        Assert.Equal(Big, Access.ControlValueGet("USN.1.C", 0L))
+        Assert.Equal("missing", Access.ControlValueGet("NoSuchItem", "missing"))
+    End Sub
+
+    <Fact>
+    Sub DeleteHistoryRemovesOneRelationsRows()
+        For Relation As Integer = 1 To 2
+            Ado.ExecuteCmd("INSERT INTO FileHistory (RelationId, FileId, RootNumber) VALUES (@R, 1, 0)", CommandType.Text, 600, {Relation}, {"@R"})
+            Ado.ExecuteCmd("INSERT INTO FileActions (RelationId, NodeId, FileName, FileId) VALUES (@R, 1, N'a.txt', 1)", CommandType.Text, 600, {Relation}, {"@R"})
+            Ado.ExecuteCmd("INSERT INTO Nodes (RelationId, NodeId) VALUES (@R, 1)", CommandType.Text, 600, {Relation}, {"@R"})
+        Next
+        Assert.Equal(3, Access.DeleteHistory(1))
+        Dim Left As Object = Nothing
+        Ado.ExecuteCmd("SELECT count(*) FROM FileHistory WHERE RelationId = 2", CommandType.Text, 600, Nothing, Nothing, Left)
+        Assert.Equal(1, CInt(Left))
+    End Sub
+End Class
