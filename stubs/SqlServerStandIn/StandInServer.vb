@@ -16,7 +16,7 @@ Public Class StandInServer
     End Sub
 
     Friend Function Open() As SqliteConnection
-        Dim Db As New SqliteConnection("Data Source=" & DbPath)
+        Dim Db As New SqliteConnection("Data Source=" & DbPath & ";Enlist=N")
         Db.Open()
         Using Cmd As SqliteCommand = Db.CreateCommand
             Cmd.CommandText = "PRAGMA busy_timeout=30000"
