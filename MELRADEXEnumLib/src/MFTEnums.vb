@@ -59,12 +59,4 @@ Public NotInheritable Class MFTEnums
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
     End Enum
-
-    <Flags> Public Enum Alert_Flags As Integer
-        None = 0
-    End Enum
-
-    <Flags> Public Enum AlertFilter_FilterTypes As Integer
-        None = 0
-    End Enum
 End Class

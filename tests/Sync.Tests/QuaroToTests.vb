@@ -47,27 +47,37 @@ Public Class QuaroToTests
     End Sub
 
     <Fact>
-    Public Sub SetPlacesStoredServersWithTheirConfigs()
-        Dim Tables As New DBTables
-        StoredServer(Tables, 1, "FS1")
-        StoredServer(Tables, 2, "FS2")
-        Dim Config = Tables.AgentConfigs.NewAgentConfigsRow
-        For Each Col As DataColumn In Tables.AgentConfigs.Columns
-            Config(Col) = If(Col.DataType Is GetType(String), "", If(Col.DataType Is GetType(Date), #1/1/2020#, Activator.CreateInstance(Col.DataType)))
-        Next
-        Config.AgentConfigId = "C1"
-        Config.AgentId = 2
-        Config.PortNumber = 9100
-        Tables.AgentConfigs.AddAgentConfigsRow(Config)
-        Load(Tables)
+    Public Sub SetReadsItsServersFromTheDatabaseAndWritesTheirChangesBack()
+        Dim Db As New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
+        Assert.Empty(Db.LoadScript(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql"))))
+        Dim Ado As New MELRADEXDBLib4.MELRADEXAdoNet(cMELRADEX)
+        Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Db.Start(0), DBName:="SyncTest")
+        Ado.Register1 = MELRADEXCrypto.Symmetric.TranslateTo("sync", 1)
+        Ado.Register2 = MELRADEXCrypto.Symmetric.TranslateTo("sync", 2)
+        Try
+            Dim Tables As New DBTables, daSQL As SqlClient.SqlDataAdapter = Nothing, daOle As OleDb.OleDbDataAdapter = Nothing
+            StoredServer(Tables, 1, "FS1")
+            StoredServer(Tables, 2, "FS2")
+            Ado.DataAdapterInit(Tables.Servers, True, daSQL, daOle)
+            Ado.DataAdapterUpdate(Tables.Servers, daSQL, daOle)
 
-        Assert.Equal(2, m_ServerSet.Servers.Count)
-        Dim FS2 = m_ServerSet.FindServer("fs2")
-        Assert.False(FS2.ServerVoid)
-        Assert.Equal("6.1", FS2.NICMAC)
-        Assert.True(FS2.IsWin2008R2)
-        Assert.Equal(9100, Assert.Single(FS2.AgentConfigs).PortNumber)
-        Assert.Empty(m_ServerSet.Item(1).AgentConfigs)
+            Dim ServerSet As New MELRADEXServerSet(cMELRADEX, New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX), Ado)
+            ServerSet.InitializeFromDatabase()
+            ServerSet.Item(1).AgentRunning = True
+            Assert.True(ServerSet.UpdateDatabase())
+
+            Dim Reloaded As New MELRADEXServerSet(cMELRADEX, New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX), Ado)
+            Reloaded.InitializeFromDatabase()
+            Dim Server = Reloaded.Item(1)
+            Assert.False(Server.ServerVoid)
+            Assert.True(Server.AgentRunning)
+            Assert.Equal(2, Server.AgentConfigs.Count)
+            Assert.Empty(Reloaded.FindServer("fs2").AgentConfigs)
+        Finally
+            Ado.CloseDB(True)
+            Ado.Dispose()
+            Db.Stop()
+        End Try
     End Sub
 
     <Fact>
