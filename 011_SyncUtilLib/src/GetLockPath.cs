@@ -5,11 +5,20 @@ using System.Windows.Controls;
 
 namespace SyncUtilLib
 {
-    internal class GetLockPath : Window
+    internal class GetLockPath : UtilDialog
+    {
+        public GetLockPath() : base(new GetLockPathWindow())
+        {
+        }
+
+        public void GetLockFolder(SyncDBLib.SyncDBAccess DBAccess) => ((GetLockPathWindow)Window).GetLockFolder(DBAccess);
+    }
+
+    internal class GetLockPathWindow : Window
     {
         private readonly TextBox m_Folder = new TextBox { Margin = new Thickness(12, 0, 12, 0) };
 
-        public GetLockPath()
+        public GetLockPathWindow()
         {
             Title = "LockFolder";
             Width = 480;

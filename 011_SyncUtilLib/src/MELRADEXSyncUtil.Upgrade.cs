@@ -26,6 +26,12 @@ namespace SyncUtilLib
         /// <summary>Set once the alert about an encrypted value that can't be converted was shown.</summary>
         private bool n;
 
+        /// <summary>Sets the owner of one of this library's dialogs.</summary>
+        private void SetWinOwner(UtilDialog Dialog)
+        {
+            SetWinOwner((System.Windows.Window)Dialog.Window);
+        }
+
         public void Dispose()
         {
             m_BackgroundCopy = null;
@@ -103,8 +109,8 @@ namespace SyncUtilLib
 
         private void SetDBVersion(int Version)
         {
-            int originalNumber = 0;
-            Globals.cSyncDBAccess.ControlValueSet("DBVersion", Version, ref originalNumber, "");
+            int anyValue = int.MinValue;
+            Globals.cSyncDBAccess.ControlValueSet("DBVersion", Version, ref anyValue, "");
         }
 
         //===================== In-place conversions =============================

@@ -7,7 +7,21 @@ using MELRADEXLicenseLib4.MELRADEXCrypto;
 
 namespace SyncUtilLib
 {
-    internal class OpenDatabase : Window
+    internal class OpenDatabase : UtilDialog
+    {
+        public OpenDatabase() : base(new OpenDatabaseWindow())
+        {
+        }
+
+        public void OpenExistingDB() => ((OpenDatabaseWindow)Window).OpenExistingDB();
+
+        public void CreateNewDB() => ((OpenDatabaseWindow)Window).CreateNewDB();
+
+        public void ChooseType(ref string Format, ref string SQLDBName, ref string SQLServer, ref string DataSource, ref string UserName, ref string Password, ref string SQLFailServer) =>
+            ((OpenDatabaseWindow)Window).ChooseType(ref Format, ref SQLDBName, ref SQLServer, ref DataSource, ref UserName, ref Password, ref SQLFailServer);
+    }
+
+    internal class OpenDatabaseWindow : Window
     {
         private readonly RadioButton m_IsJet = new RadioButton { Content = "Jet", Margin = new Thickness(8) };
         private readonly RadioButton m_IsSQL = new RadioButton { Content = "SQL Server", Margin = new Thickness(8) };
@@ -18,7 +32,7 @@ namespace SyncUtilLib
         private readonly TextBox m_UserName = new TextBox();
         private readonly PasswordBox m_Password = new PasswordBox();
 
-        public OpenDatabase()
+        public OpenDatabaseWindow()
         {
             Title = MELRADEXMsgManager4.MELRADEXMsgManager4.cMELRADEX.ProductName;
             Width = 480;

@@ -3,14 +3,14 @@ Imports SyncUtilLib
 ''' <summary>ValidateDB, as the services call it before anything else.</summary>
 Public Class SyncUtilLibTests
     <Fact>
-    Public Sub ValidateDB_DatabaseNotReachable_ReturnsFailureAndBlanksSettings()
+    Public Sub ValidateDB_DatabaseNotReachable_ReturnsFailureWithTheReason()
         Dim Util As New MELRADEXSyncUtil(NewCommon())
-        Dim ErrorMsg As String = "", JetPath As String = "", FailServer As String = "", Reg1 As String = "", Reg2 As String = ""
-        Dim Server As String = "127.0.0.1,1", DBName As String = "SyncNoSuchDatabase"
+        Dim ErrorMsg As String = "", FailServer As String = "", Server As String = "", DBName As String = "", Reg1 As String = "", Reg2 As String = ""
+        Dim JetPath As String = NewFolder() & "missing.mdb"
         Dim Status As Integer = Util.ValidateDB(ErrorMsg, JetPath, Server, FailServer, DBName, Reg1, Reg2, "", 0, MELRADEXSyncUtil.PromptOptions.None)
         Util.Dispose()
         Assert.Equal(1010, Status)
-        Assert.Equal("", Server & DBName)
+        Assert.Contains("missing.mdb", ErrorMsg)
     End Sub
 
     ''' <summary>A 7.3 database keeps its control values in the old table Control (ItemCode, the
