@@ -30,7 +30,6 @@ using Window = System.Windows.Window;
 namespace SyncUtilLib
 {
     using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
-    using MELRADEXCrypto = MELRADEXLicenseLib4.MELRADEXCrypto;
 
     public partial class MELRADEXSyncUtil : IDisposable
     {

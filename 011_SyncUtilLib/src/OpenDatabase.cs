@@ -3,7 +3,7 @@
 using System;
 using System.Windows;
 using System.Windows.Controls;
-using MELRADEXLicenseLib4.MELRADEXCrypto;
+using MELRADEXLicenseLib4;
 
 namespace SyncUtilLib
 {
@@ -128,8 +128,8 @@ namespace SyncUtilLib
         {
             bool isJet = m_IsJet.IsChecked == true;
             bool hasLogin = !isJet && m_UserName.Text.Trim().Length > 0;
-            Globals.cAdoNet.Register1 = hasLogin ? Symmetric.TranslateTo(m_UserName.Text.Trim(), 1) : "";
-            Globals.cAdoNet.Register2 = hasLogin ? Symmetric.TranslateTo(m_Password.Password, 2) : "";
+            Globals.cAdoNet.Register1 = hasLogin ? MELRADEXCrypto.Symmetric.TranslateTo(m_UserName.Text.Trim(), 1) : "";
+            Globals.cAdoNet.Register2 = hasLogin ? MELRADEXCrypto.Symmetric.TranslateTo(m_Password.Password, 2) : "";
             Globals.cAdoNet.SaveConnectionInfo("", isJet ? "" : m_SQLFailServer.Text.Trim(), isJet ? m_JetPath.Text.Trim() : "",
                 isJet ? "" : m_SQLServer.Text.Trim(), isJet ? "" : m_SQLDBName.Text.Trim());
         }
