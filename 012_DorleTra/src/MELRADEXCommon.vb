@@ -47,6 +47,12 @@ Public Class MELRADEXCommon
         SyncCmd = 1
         MELRADEXClientAgent = 2
         SureBackup = 3
+        SJS2 = 4
+    End Enum
+
+    ''' <summary>Event ids of the application event log.</summary>
+    Public Enum EventCodes
+        GeneralEvent_OK = 0
     End Enum
 
     Private Class RoutineState
@@ -57,7 +63,7 @@ Public Class MELRADEXCommon
 
     <ThreadStatic> Private Shared t_State As RoutineState
     Private m_LastError As MELRADEXException
-    Private ReadOnly m_UserInterface As Boolean
+    Private m_UserInterface As Boolean
 
     ''' <param name="ProductName">Name of the product; it names the data folders and the trace.</param>
     ''' <param name="UserInterface">True when the program may show messages to a user.</param>
@@ -82,10 +88,13 @@ Public Class MELRADEXCommon
     ''' <summary>Set when the program is to end; long loops test it.</summary>
     Public Property MELRADEX_TerminateProgram As Boolean
 
-    Public ReadOnly Property NoUserInterface As Boolean
+    Public Property NoUserInterface As Boolean
         Get
             Return Not m_UserInterface OrElse Not Environment.UserInteractive
         End Get
+        Set(value As Boolean)
+            m_UserInterface = Not value
+        End Set
     End Property
 
     Public ReadOnly Property MELRADEX_ProgramName As String
@@ -292,6 +301,40 @@ Public Class MELRADEXCommon
             Source = Source.Substring(At + Delimiter.Length)
         End If
     End Function
+
+    ''' <summary>The folder part of Path (text up to its last backslash), with or without the backslash at its end.</summary>
+    Public Function MELRADEX_GetDirFromPath(Path As String, Optional BackslashAtEnd As Boolean = True) As String
+        Dim At As Integer = Path.LastIndexOf("\"c)
+        If At < 0 Then Return ""
+        Return If(BackslashAtEnd, Path.Substring(0, At + 1), Path.Substring(0, At))
+    End Function
+
+    ''' <summary>Path as other machines reach it: a path on a local drive letter becomes \\computer\X$\...; others stay.</summary>
+    Public Function MELRADEX_UNCPath(Path As String) As String
+        If Len(Path) < 2 OrElse Path(1) <> ":"c Then Return Path
+        If New IO.DriveInfo(Path.Substring(0, 1)).DriveType = IO.DriveType.Network Then Return Path
+        Return "\\" & Environment.MachineName & "\" & Path.Substring(0, 1) & "$" & Path.Substring(2)
+    End Function
+
+    ''' <summary>Takes a lock file: opens (or creates) it with no sharing and keeps it open.</summary>
+    ''' <returns>The open stream, which holds the lock until closed; Nothing when another holder has it.</returns>
+    Public Function MELRADEX_FileLockSet(LockFilePath As String) As IO.FileStream
+        Try
+            Return New IO.FileStream(LockFilePath, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.None)
+        Catch ex As IO.IOException
+            If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg("Lock file is in use: " & LockFilePath)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>Allocates Size bytes of unmanaged memory; free it with MELRADEX_MemoryFree.</summary>
+    Public Function MELRADEX_MemoryAllocate(Size As Integer) As IntPtr
+        Return Runtime.InteropServices.Marshal.AllocHGlobal(Size)
+    End Function
+
+    Public Sub MELRADEX_MemoryFree(Memory As IntPtr)
+        Runtime.InteropServices.Marshal.FreeHGlobal(Memory)
+    End Sub
 
     Public Function MELRADEX_GetLogonId() As String
         Return Environment.UserName
