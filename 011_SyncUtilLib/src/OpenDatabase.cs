@@ -3,11 +3,25 @@
 using System;
 using System.Windows;
 using System.Windows.Controls;
-using MELRADEXLicenseLib4.MELRADEXCrypto;
+using MELRADEXLicenseLib4;
 
 namespace SyncUtilLib
 {
-    internal class OpenDatabase : Window
+    internal class OpenDatabase : UtilDialog
+    {
+        public OpenDatabase() : base(new OpenDatabaseWindow())
+        {
+        }
+
+        public void OpenExistingDB() => ((OpenDatabaseWindow)Window).OpenExistingDB();
+
+        public void CreateNewDB() => ((OpenDatabaseWindow)Window).CreateNewDB();
+
+        public void ChooseType(ref string Format, ref string SQLDBName, ref string SQLServer, ref string DataSource, ref string UserName, ref string Password, ref string SQLFailServer) =>
+            ((OpenDatabaseWindow)Window).ChooseType(ref Format, ref SQLDBName, ref SQLServer, ref DataSource, ref UserName, ref Password, ref SQLFailServer);
+    }
+
+    internal class OpenDatabaseWindow : Window
     {
         private readonly RadioButton m_IsJet = new RadioButton { Content = "Jet", Margin = new Thickness(8) };
         private readonly RadioButton m_IsSQL = new RadioButton { Content = "SQL Server", Margin = new Thickness(8) };
@@ -18,7 +32,7 @@ namespace SyncUtilLib
         private readonly TextBox m_UserName = new TextBox();
         private readonly PasswordBox m_Password = new PasswordBox();
 
-        public OpenDatabase()
+        public OpenDatabaseWindow()
         {
             Title = MELRADEXMsgManager4.MELRADEXMsgManager4.cMELRADEX.ProductName;
             Width = 480;
@@ -114,8 +128,8 @@ namespace SyncUtilLib
         {
             bool isJet = m_IsJet.IsChecked == true;
             bool hasLogin = !isJet && m_UserName.Text.Trim().Length > 0;
-            Globals.cAdoNet.Register1 = hasLogin ? Symmetric.TranslateTo(m_UserName.Text.Trim(), 1) : "";
-            Globals.cAdoNet.Register2 = hasLogin ? Symmetric.TranslateTo(m_Password.Password, 2) : "";
+            Globals.cAdoNet.Register1 = hasLogin ? MELRADEXCrypto.Symmetric.TranslateTo(m_UserName.Text.Trim(), 1) : "";
+            Globals.cAdoNet.Register2 = hasLogin ? MELRADEXCrypto.Symmetric.TranslateTo(m_Password.Password, 2) : "";
             Globals.cAdoNet.SaveConnectionInfo("", isJet ? "" : m_SQLFailServer.Text.Trim(), isJet ? m_JetPath.Text.Trim() : "",
                 isJet ? "" : m_SQLServer.Text.Trim(), isJet ? "" : m_SQLDBName.Text.Trim());
         }
