@@ -317,13 +317,6 @@ Public Class MELRADEXCommon
         Return "\\" & Environment.MachineName & "\" & Path.Substring(0, 1) & "$" & Path.Substring(2)
     End Function
 
-    ''' <summary>The current user and this machine, as "domain\user on machine".</summary>
-    Public Shared ReadOnly Property UserAndMachineNames As String
-        Get
-            Return Environment.UserDomainName & "\" & Environment.UserName & " on " & MachineName.LocalMachineName
-        End Get
-    End Property
-
     ''' <summary>Takes a lock file: opens (or creates) it with no sharing and keeps it open.</summary>
     ''' <returns>The open stream, which holds the lock until closed; Nothing when another holder has it.</returns>
     Public Function MELRADEX_FileLockSet(LockFilePath As String) As IO.FileStream
@@ -419,6 +412,13 @@ Public Class MELRADEXCommon
         NETWORK_NFS20_SERVER = &H1B0000
         NETWORK_NFS30_SERVER = &H1C0000
     End Enum
+
+    ''' <summary>"Domain\User on Machine": who made a change, for the AlterUser columns.</summary>
+    Public Shared ReadOnly Property UserAndMachineNames As String
+        Get
+            Return $"{Environment.UserDomainName}\{Environment.UserName} on {MachineName.LocalMachineName}"
+        End Get
+    End Property
 
     ''' <summary>The Windows name of an operating system version, as a workstation or a server edition.</summary>
     Public Function GetOperatingSystemName(VersionMajor As Integer, VersionMinor As Integer, IsWorkstation As Boolean) As String

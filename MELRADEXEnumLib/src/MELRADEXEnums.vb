@@ -2,11 +2,6 @@ Option Explicit On
 
 ''' <summary>The product's shared enumerations.</summary>
 Public NotInheritable Class MELRADEXEnums
-    <Flags>
-    Public Enum TokenPrivileges
-        None = 0
-    End Enum
-
     ''' <summary>Rights a Security row grants: 1 full control, 2 to 32 single rights; 64 to 2048 knock the same rights out.</summary>
     <Flags>
     Public Enum PermissionGrantedFlags
@@ -33,6 +28,11 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum ScheduleFlags
         SH_MarkedForDelete = &H40000000
     End Enum
+    <Flags>
+    Public Enum TokenPrivileges
+        None = 0
+    End Enum
+
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>
     Public Shared Function DisplayKeyWithHubId(Key As Long) As String
         Return String.Format("{0}:{1:n0}", Key >> 48, Key And &HFFFFFFFFFFFFL)
