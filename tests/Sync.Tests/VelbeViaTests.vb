@@ -15,13 +15,25 @@ Public Class VelbeViaTests
 
         Dim Binding = ServiceConfig.CreateBinding(Common, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, ServiceConfig.DefaultIOMaxBuffSize, True, 20)
         Dim Router As New Router(NewCommon())
+        ' Mono's RoutingService leaves a completed TransactionScope on the calling thread, so the call runs on a thread of its own.
+        Dim Fault As Exception = Nothing
+        Dim Caller As New Threading.Thread(
+            Sub()
+                Using Factory As New ChannelFactory(Of IEcho)(Binding, String.Format("net.tcp://localhost:{0}/Router", RouterPort))
+                    Try
+                        Factory.CreateChannel().Echo("hello")
+                    Catch ex As Exception
+                        Fault = ex
+                    End Try
+                End Using
+            End Sub)
         Try
-            Using Factory As New ChannelFactory(Of IEcho)(Binding, String.Format("net.tcp://localhost:{0}/Router", RouterPort))
-                Assert.Throws(Of FaultException)(Function() Factory.CreateChannel().Echo("hello"))
-            End Using
+            Caller.Start()
+            Caller.Join()
         Finally
             Router.Abort()
         End Try
+        Assert.IsType(Of FaultException)(Fault)
     End Sub
 
     ''' <summary>Stops the router without Dispose, which would leave the program (and the other tests) without cMELRADEX.</summary>
