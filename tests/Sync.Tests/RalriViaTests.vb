@@ -4,7 +4,7 @@ Imports MELRADEXLicenseLib4
 
 Public Class RalriViaTests
     ''' <summary>A small SMTP receiver on 127.0.0.1 that accepts every session and keeps each line the client sends.</summary>
-    Private Class SmtpReceiver
+    Friend Class SmtpReceiver
         Implements IDisposable
         Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
         Public ReadOnly Lines As New Concurrent.ConcurrentQueue(Of String)

@@ -1,0 +1,46 @@
+''' <summary>SyncObjSecurity over Security rows that the tests write into the program's tables.</summary>
+Public Class SyncObjSecurityLibTests
+    Private ReadOnly Common As MELRADEXCommon = NewCommon()
+    Private ReadOnly Access As New SyncDBLib.SyncDBAccess(Common)
+    Private ReadOnly Security As New SyncObjSecurityLib.SyncObjSecurity(Common, New SyncCommonLib.SyncCommon(Common, True, Access))
+
+    Private Function AddRow(RelationId As Integer, SecurityId As Integer, GroupName As String, SID As String, Permissions As Integer) As SyncDBLib.DBTables.SecurityRow
+        Dim Row = Access.Tables.Security.NewSecurityRow
+        With Row
+            .DesktopFolderId = 0 : .ScheduleId = 0 : .RelationId = RelationId : .SecurityId = SecurityId : .Flags = 0
+            .GroupName = GroupName : .SID = SID : .Permissions = Permissions
+            .AlterDate = New Date(2024, 3, 4) : .AlterUser = "dom\admin"
+        End With
+        Access.Tables.Security.AddSecurityRow(Row)
+        Return Row
+    End Function
+
+    <Fact>
+    Public Sub EffectiveRightsGrantAndRefuseByTheSecurityRowsOfAJob()
+        AddRow(7, 1, "dom/ops", "", 2 Or 4)
+        AddRow(7, 2, "dom/night", "", 8 Or 256)                         ' grants 8, knocks 4 out
+        AddRow(7, 3, "dom/Admins Renamed", "S-1-5-32-544|seal", 1)      ' full control, found by its SID
+        AddRow(8, 4, "dom/guests", "", 2)
+        Dim Rights = Function(Groups As String) CInt(Security.EffectiveRights(0, 0, 7, Access.Tables.Security, False, Groups))
+
+        Assert.Equal(6, Rights("dom/alice,dom/ops"))
+        Assert.Equal(2 Or 8, Rights("dom/alice,dom/ops,dom/night"))
+        Assert.Equal(63, Rights("dom/alice,dom/{S-1-5-32-544}"))
+        Assert.Equal(0, Rights("dom/bob,dom/guests"))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityRowWhoseSealNoLongerMatchesIsDropped()
+        Dim Kept = AddRow(7, 1, "dom/ops", "", 4)
+        Kept.SID = Security.EncryptSID("S-1-5-21-1", Kept)
+        Dim Altered = AddRow(7, 2, "dom/guests", "", 2)
+        Altered.SID = Security.EncryptSID("S-1-5-21-2", Altered)
+        Access.Tables.Security.AcceptChanges()
+        Altered.Permissions = 63
+
+        Security.VerifySecurityRecords()
+
+        Assert.Equal(DataRowState.Unchanged, Kept.RowState)
+        Assert.Equal(DataRowState.Deleted, Altered.RowState)
+    End Sub
+End Class
