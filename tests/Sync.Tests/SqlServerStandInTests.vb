@@ -8,15 +8,7 @@ Public Class SqlServerStandInTests
     Private ReadOnly Ado As New MELRADEXDBLib4.MELRADEXAdoNet(Common)
 
     Public Sub New()
-        Server = New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
-        Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Server.Start(0), DBName:="SyncTest")
-        ' A SQL login, stored encoded, since Windows authentication can't be had under Mono; the stand-in takes any.
-        Ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 1)
-        Ado.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 2)
-        ' The schema ships with SyncDBLib beside its assembly.
-        For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql")), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If Batch.Trim <> "" Then Ado.ExecuteCmd(Batch, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
-        Next
+        Server = StartStandInDatabase(Ado)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

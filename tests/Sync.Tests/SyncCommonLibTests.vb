@@ -9,13 +9,7 @@ Public Class SyncCommonLibTests
     Private ReadOnly Sync As SyncCommonLib.SyncCommon
 
     Public Sub New()
-        Server = New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
-        Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Server.Start(0), DBName:="SyncTest")
-        Ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 1)
-        Ado.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("sync", 2)
-        For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql")), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If Batch.Trim <> "" Then Ado.ExecuteCmd(Batch, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
-        Next
+        Server = StartStandInDatabase(Ado)
         Sync = New SyncCommonLib.SyncCommon(Common, True, New SyncDBLib.SyncDBAccess(Common, Ado))
     End Sub
 
