@@ -43,4 +43,32 @@ Public Class SyncObjSecurityLibTests
         Assert.Equal(DataRowState.Unchanged, Kept.RowState)
         Assert.Equal(DataRowState.Deleted, Altered.RowState)
     End Sub
+
+    <Fact>
+    Public Sub DefaultSecurityGivesTheCurrentUserFullControlOfEachFolderScheduleAndJob()
+        Dim Ado As New MELRADEXDBLib4.MELRADEXAdoNet(Common)
+        Dim Server = StartStandInDatabase(Ado)
+        Try
+            Access.SetAdoNet(Ado)
+            For Each Insert In {"INSERT INTO DesktopFolders (DesktopFolderId, FolderName, Flags, NextSecurityId) VALUES (1, N'Jobs', 0, 1)",
+                             "INSERT INTO Schedules (ScheduleId, DesktopFolderId, ScheduleName, Flags) VALUES (5, 1, N'Nightly', 0)",
+                             "INSERT INTO RelationRoots (RelationId, DesktopFolderId, RelationName, Flags) VALUES (7, 1, N'Job Seven', 0)"}
+                Ado.ExecuteCmd(Insert, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
+            Next
+
+            Security.AddDefaultSecurity()
+
+            With Access
+                .DataAdapterInit(.Tables.Security, True)
+                .DataAdapterFill(.Tables.Security)
+            End With
+            Dim User As String = Security.GetUserGroups().Split(","c)(0)
+            Assert.Equal({"-9/0/0", "1/0/0", "1/0/7", "1/5/0"}, Access.Tables.Security.Where(Function(r) String.Equals(r.GroupName, User, StringComparison.OrdinalIgnoreCase) AndAlso r.Permissions = 63 AndAlso r.SID.Contains("|")).
+                         Select(Function(r) $"{r.DesktopFolderId}/{r.ScheduleId}/{r.RelationId}").OrderBy(Function(k) k, StringComparer.Ordinal))
+            Assert.Equal(63, CInt(Security.EffectiveRights(1, 0, 7, Access.Tables.Security, True)))
+        Finally
+            Ado.CloseDB(True)
+            Server.Stop()
+        End Try
+    End Sub
 End Class
