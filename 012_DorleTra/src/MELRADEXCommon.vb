@@ -63,7 +63,7 @@ Public Class MELRADEXCommon
 
     <ThreadStatic> Private Shared t_State As RoutineState
     Private m_LastError As MELRADEXException
-    Private ReadOnly m_UserInterface As Boolean
+    Private m_UserInterface As Boolean
 
     ''' <param name="ProductName">Name of the product; it names the data folders and the trace.</param>
     ''' <param name="UserInterface">True when the program may show messages to a user.</param>
@@ -88,10 +88,13 @@ Public Class MELRADEXCommon
     ''' <summary>Set when the program is to end; long loops test it.</summary>
     Public Property MELRADEX_TerminateProgram As Boolean
 
-    Public ReadOnly Property NoUserInterface As Boolean
+    Public Property NoUserInterface As Boolean
         Get
             Return Not m_UserInterface OrElse Not Environment.UserInteractive
         End Get
+        Set(value As Boolean)
+            m_UserInterface = Not value
+        End Set
     End Property
 
     Public ReadOnly Property MELRADEX_ProgramName As String
@@ -254,11 +257,12 @@ Public Class MELRADEXCommon
         End Try
     End Function
 
-    ''' <summary>Shows a message box, or traces the prompt and returns DefaultResult without a user interface.</summary>
+    ''' <summary>Shows a message box, or traces and writes the prompt to the console and returns DefaultResult without a user interface.</summary>
     Public Function MELRADEXMsgBox(Prompt As String, Optional Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly,
                                    Optional Title As String = "", Optional DefaultResult As MsgBoxResult = MsgBoxResult.Ok) As MsgBoxResult
         If NoUserInterface Then
             If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg("MsgBox: " & Prompt)
+            Console.WriteLine(Prompt)
             Return DefaultResult
         End If
         Return MsgBox(Prompt, Buttons, If(Len(Title) = 0, ProductName, Title))
@@ -299,12 +303,19 @@ Public Class MELRADEXCommon
         End If
     End Function
 
-    ''' <summary>The current user and this machine, as "domain\user on machine".</summary>
-    Public Shared ReadOnly Property UserAndMachineNames As String
-        Get
-            Return Environment.UserDomainName & "\" & Environment.UserName & " on " & MachineName.LocalMachineName
-        End Get
-    End Property
+    ''' <summary>The folder part of Path (text up to its last backslash), with or without the backslash at its end.</summary>
+    Public Function MELRADEX_GetDirFromPath(Path As String, Optional BackslashAtEnd As Boolean = True) As String
+        Dim At As Integer = Path.LastIndexOf("\"c)
+        If At < 0 Then Return ""
+        Return If(BackslashAtEnd, Path.Substring(0, At + 1), Path.Substring(0, At))
+    End Function
+
+    ''' <summary>Path as other machines reach it: a path on a local drive letter becomes \\computer\X$\...; others stay.</summary>
+    Public Function MELRADEX_UNCPath(Path As String) As String
+        If Len(Path) < 2 OrElse Path(1) <> ":"c Then Return Path
+        If New IO.DriveInfo(Path.Substring(0, 1)).DriveType = IO.DriveType.Network Then Return Path
+        Return "\\" & Environment.MachineName & "\" & Path.Substring(0, 1) & "$" & Path.Substring(2)
+    End Function
 
     ''' <summary>Takes a lock file: opens (or creates) it with no sharing and keeps it open.</summary>
     ''' <returns>The open stream, which holds the lock until closed; Nothing when another holder has it.</returns>
@@ -392,4 +403,35 @@ Public Class MELRADEXCommon
         If cMELRADEXLog IsNot Nothing Then cMELRADEXLog.Dispose()
         cMELRADEXLog = Nothing
     End Sub
+
+    ''' <summary>Network provider types (the high word of a server's NetType).</summary>
+    Public Enum NetworkTypes
+        NETWARE = &H30000
+        BANYAN = &H80000
+        NETWORK_NFS10_SERVER = &H1A0000
+        NETWORK_NFS20_SERVER = &H1B0000
+        NETWORK_NFS30_SERVER = &H1C0000
+    End Enum
+
+    ''' <summary>"Domain\User on Machine": who made a change, for the AlterUser columns.</summary>
+    Public Shared ReadOnly Property UserAndMachineNames As String
+        Get
+            Return $"{Environment.UserDomainName}\{Environment.UserName} on {MachineName.LocalMachineName}"
+        End Get
+    End Property
+
+    ''' <summary>The Windows name of an operating system version, as a workstation or a server edition.</summary>
+    Public Function GetOperatingSystemName(VersionMajor As Integer, VersionMinor As Integer, IsWorkstation As Boolean) As String
+        Select Case VersionMajor * 10 + VersionMinor
+            Case 50 : Return "Windows 2000"
+            Case 51 : Return "Windows XP"
+            Case 52 : Return If(IsWorkstation, "Windows XP x64", "Windows Server 2003")
+            Case 60 : Return If(IsWorkstation, "Windows Vista", "Windows Server 2008")
+            Case 61 : Return If(IsWorkstation, "Windows 7", "Windows Server 2008 R2")
+            Case 62 : Return If(IsWorkstation, "Windows 8", "Windows Server 2012")
+            Case 63 : Return If(IsWorkstation, "Windows 8.1", "Windows Server 2012 R2")
+            Case 100 : Return If(IsWorkstation, "Windows 10", "Windows Server 2016")
+            Case Else : Return ""
+        End Select
+    End Function
 End Class

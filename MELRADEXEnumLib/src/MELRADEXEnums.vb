@@ -6,6 +6,15 @@ Public NotInheritable Class MELRADEXEnums
     <Flags>
     Public Enum PermissionGrantedFlags
         None = 0
+        ''' <summary>Stop a running job.</summary>
+        [Stop] = &H4
+    End Enum
+
+    ''' <summary>What a program's trace records besides its lines.</summary>
+    <Flags>
+    Public Enum LogDetailLevels
+        ''' <summary>The memory in use, once a minute.</summary>
+        EveryMinute = &H1
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>
@@ -19,6 +28,11 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum ScheduleFlags
         SH_MarkedForDelete = &H40000000
     End Enum
+    <Flags>
+    Public Enum TokenPrivileges
+        None = 0
+    End Enum
+
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>
     Public Shared Function DisplayKeyWithHubId(Key As Long) As String
         Return String.Format("{0}:{1:n0}", Key >> 48, Key And &HFFFFFFFFFFFFL)

@@ -1,0 +1,95 @@
+''' <summary>
+''' The services of one computer's agent, as this program reaches them. Until the file I/O service of
+''' the agent is connected, FileIOConnected is False and its requests are answered as failed.
+''' </summary>
+Public Class ComServiceItem
+    Private Const ERROR_BAD_NETPATH As Integer = 53
+
+    Private ReadOnly m_Set As ComServiceSet
+    Private ReadOnly m_AccessName As String
+    Private ReadOnly m_Flags As MFTEnums.AgentConfig_Flags
+
+    Friend Sub New(ServiceSet As ComServiceSet, ComputerName As String, AccessName As String, Flags As MFTEnums.AgentConfig_Flags)
+        Me.m_Set = ServiceSet
+        Me.MachineName = New MachineName(ComputerName)
+        Me.m_AccessName = AccessName
+        Me.m_Flags = Flags
+    End Sub
+
+    Public ReadOnly Property MachineName As MachineName
+
+    Public ReadOnly Property ComServerNameUpper As String
+        Get
+            Return Me.MachineName.ComputerNameUpper
+        End Get
+    End Property
+
+    ''' <summary>The computer's name as the user knows it.</summary>
+    Public ReadOnly Property DisplayName As String
+        Get
+            Return Me.MachineName.ComputerName
+        End Get
+    End Property
+
+    ''' <summary>The name or address the computer's agent is reached by.</summary>
+    Public ReadOnly Property AccessName As String
+        Get
+            Return If(Len(m_AccessName) > 0, m_AccessName, Me.MachineName.ComputerName)
+        End Get
+    End Property
+
+    Public ReadOnly Property FileIOConnected As Boolean
+
+    ''' <summary>The remote differential compression version of the agent; 0 while unknown.</summary>
+    Public ReadOnly Property RDCVersion As Integer
+
+    ''' <summary>The version of the agent's file I/O service; empty while unknown.</summary>
+    Public ReadOnly Property FileSvcDLLVersion As String = ""
+
+    ''' <summary>
+    ''' Asks the agent for the details of ServerName. Without a file I/O connection the reply carries
+    ''' the error of a computer that cannot be reached, and ServerVoidException says so.
+    ''' </summary>
+    Public Function GetServerInfo(ServerName As String, AgentReg1 As String, AgentReg2 As String, Privileges As MELRADEXEnums.TokenPrivileges,
+                                  ByRef ServerVoidException As MELRADEXException) As ServerInfo
+        Dim Info As New ServerInfo With {.ServerName = ServerName}
+        If Not Me.FileIOConnected Then
+            Info.ErrorCode = ERROR_BAD_NETPATH
+            ServerVoidException = New MELRADEXException(cMELRADEX, Nothing, ERROR_BAD_NETPATH, $"{MELRADEXCommon.DecodeAPIError(ERROR_BAD_NETPATH)} {ServerName}",
+                                                        MELRADEXCommon.EventSeverity.SysError, MELRADEXCommon.EventCategory.Exception, "")
+        End If
+        Return Info
+    End Function
+
+    ''' <summary>
+    ''' A stored credential made ready for this agent. The agent reads the stored form while this
+    ''' item holds no certificate of its own for it, so the value goes as it is.
+    ''' </summary>
+    Public Function ProcessValue(Value As String) As String
+        Return Value
+    End Function
+
+    ''' <summary>
+    ''' Hands Command to the status service of the computer's agent, at the first listen port of the
+    ''' computer's agent configuration (its default port when it has none). The service's answer, or
+    ''' the error that kept the command from it, comes back in Command.ExData; Nothing when it was done.
+    ''' </summary>
+    Public Sub StatusSendCommand(Command As CommandRequest)
+        Dim Factory As ServiceModel.ChannelFactory(Of IMELRADEXStatus) = Nothing
+        Try
+            Dim Config As ValriRiaLib.ServiceConfig = m_Set.m_Config.FindOrCreateServiceConfig(Me.MachineName.ComputerName, "", m_Flags, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 0)
+            Dim Port As ValriRiaLib.ConnectionConfig = Config.ListenPorts.First(Function(p) p.BindingType <> MFTEnums.BindingTypes.Udp)
+            If Len(m_AccessName) > 0 Then Port = New ValriRiaLib.ConnectionConfig(Config, m_AccessName, Nothing, Port.AgentConfigsRow)
+            Dim Encryption As MFTEnums.EncryptionTypes = Port.EncryptionTypeResolved
+            Dim Binding = ValriRiaLib.ServiceConfig.CreateBinding(m_Set.m_Common, Port.BindingType, Encryption, ValriRiaLib.ServiceConfig.DefaultMaxBuffSize, True, Port.TimeoutSeconds)
+            Dim Address As String = Port.BaseUri & "/" & ValriRiaLib.ServiceConfig.ServiceName_StatusService & CInt(Encryption).ToString
+            If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg(String.Format("StatusSendCommand {0} {1} to {2}", Command.CommandType, Command.CommandText, Address), True, True)
+            Factory = New ServiceModel.ChannelFactory(Of IMELRADEXStatus)(Binding, Address)
+            Command.ExData = Factory.CreateChannel().SendCommand(Command)
+            Factory.Close()
+        Catch ex As Exception
+            If Factory IsNot Nothing Then Factory.Abort()
+            Command.ExData = New MELRADEXExceptionData(m_Set.m_Common, ex)
+        End Try
+    End Sub
+End Class
