@@ -17,7 +17,10 @@ Public Class StandInServer
 
     Friend Function Open() As SqliteConnection
         Dim Db As New SqliteConnection("Data Source=" & DbPath & ";Enlist=N")
-        Db.Open()
+        ' Mono's WCF can leave a transaction scope on a thread; the stand-in's work is never part of one.
+        Using NoAmbient As New Transactions.TransactionScope(Transactions.TransactionScopeOption.Suppress)
+            Db.Open()
+        End Using
         Using Cmd As SqliteCommand = Db.CreateCommand
             Cmd.CommandText = "PRAGMA busy_timeout=30000"
             Cmd.ExecuteNonQuery()
