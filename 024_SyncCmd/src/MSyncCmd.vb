@@ -1299,7 +1299,7 @@ Module MSyncCmd
           ' The pattern ends with a dot, so RelationId 12 matches "USN.12.x" but not "USN.123.x".
           ' The summed count of changed rows decides which message is logged below.
           iRowsSet += _
-              cAdoNet.ExecuteCmd("Update SPI_Control Set IntegerValue=0, CurrencyValue=0 " & _
+              cAdoNet.ExecuteCmd("Update MELRADEX_Control Set IntegerValue=0, CurrencyValue=0 " & _
                                  "Where ItemName like '" & String.Format("USN.{0}.", aRows(iCount).RelationId) & "%' ")
         Next
         sMsg = String.Format("Schedule {0} ", m_ScheduleName)
@@ -1315,7 +1315,7 @@ Module MSyncCmd
           cMELRADEX.MELRADEX_LogEvent(String.Format("{0} was already marked to be re-scanned on its next execution. ", sMsg), EventLogEntryType.Information)
         End If
       ElseIf iRelationId Then
-        If cAdoNet.ExecuteCmd("Update SPI_Control Set IntegerValue=0, CurrencyValue=0 " & _
+        If cAdoNet.ExecuteCmd("Update MELRADEX_Control Set IntegerValue=0, CurrencyValue=0 " & _
                               "Where ItemName like '" & String.Format("USN.{0}.", iRelationId) & "%' ") > 0 Then
           cMELRADEX.MELRADEX_LogEvent(String.Format("Job {0} has been marked to be re-scanned on its next execution. ", m_RelationName), EventLogEntryType.Information)
         Else

@@ -1,7 +1,6 @@
 -- The database of the programs, for SQL Server: the tables of DBTables with their keys, the
--- second names that part of the code uses (SPI_Control for MELRADEX_Control, Relations for
--- RelationRoots), the stored procedures that the code calls, and the database version that
--- SyncUtilLib checks (81). Batches are separated by GO.
+-- second name that part of the code uses (Relations for RelationRoots), the stored procedures
+-- that the code calls, and the database version that SyncUtilLib checks (81). Batches are separated by GO.
 
 CREATE TABLE AgentAdapters (
     AgentAdapterId nvarchar(255) NOT NULL,
@@ -672,9 +671,6 @@ CREATE TABLE RootPaths (
     AltRootPath nvarchar(255) NULL,
     CONSTRAINT PK_RootPaths PRIMARY KEY (RelationId, RootNumber)
 )
-GO
-
-CREATE SYNONYM SPI_Control FOR MELRADEX_Control
 GO
 
 CREATE SYNONYM Relations FOR RelationRoots

@@ -357,7 +357,7 @@ Friend Class SyncEndpointUtil
       cAdoNet.FillDataTable("select * from PriorityDefinitions", , , , , , False, cTbls.PriorityDefinitions, , , , False)
 
       ' Also need to fill the parent table SPI_CONTROL.
-      cAdoNet.FillDataTable("select * from SPI_Control where ItemName in ('DatabaseGUID','1HrDifferential','AlertOnMissed','AlertThreshold','DefaultPriorityId','JobLogLevel','PurgeLogInterval','WinLogLevel') ", , , , , , False, cTbls.MELRADEX_Control, , , , False)
+      cAdoNet.FillDataTable("select * from MELRADEX_Control where ItemName in ('DatabaseGUID','1HrDifferential','AlertOnMissed','AlertThreshold','DefaultPriorityId','JobLogLevel','PurgeLogInterval','WinLogLevel') ", , , , , , False, cTbls.MELRADEX_Control, , , , False)
 
       cAdoNet.FillDataTable("select * from Licenses", , , , , , False, cTbls.Licenses, , , , False)
 
