@@ -48,12 +48,8 @@ Public Class QuaroToTests
 
     <Fact>
     Public Sub SetReadsItsServersFromTheDatabaseAndWritesTheirChangesBack()
-        Dim Db As New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
-        Assert.Empty(Db.LoadScript(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql"))))
         Dim Ado As New MELRADEXDBLib4.MELRADEXAdoNet(cMELRADEX)
-        Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Db.Start(0), DBName:="SyncTest")
-        Ado.Register1 = MELRADEXCrypto.Symmetric.TranslateTo("sync", 1)
-        Ado.Register2 = MELRADEXCrypto.Symmetric.TranslateTo("sync", 2)
+        Dim Db = StartStandInDatabase(Ado)
         Try
             Dim Tables As New DBTables, daSQL As SqlClient.SqlDataAdapter = Nothing, daOle As OleDb.OleDbDataAdapter = Nothing
             StoredServer(Tables, 1, "FS1")

@@ -87,18 +87,13 @@ End Class
 Public Class SyncDBAccessOnStandInTests
     Implements IDisposable
 
-    Private ReadOnly Server As New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
+    Private ReadOnly Server As SqlServerStandIn.StandInServer
     Private ReadOnly Common As MELRADEXCommon = NewCommon()
     Private ReadOnly Ado As New MELRADEXAdoNet(Common)
     Private ReadOnly Access As SyncDBAccess
 
     Public Sub New()
-        Ado.Register1 = "sync" : Ado.Register2 = "sync"
-        Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Server.Start(0), DBName:="SyncTest")
-        Dim SchemaFile As String = IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "025_SyncDBLib", "src", "Schema.sql")
-        For Each Batch As String In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(SchemaFile), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If Batch.Trim <> "" Then Ado.ExecuteCmd(Batch)
-        Next
+        Server = StartStandInDatabase(Ado)
         Access = New SyncDBAccess(Common, Ado)
     End Sub
 
