@@ -9,9 +9,79 @@ Public Class SyncCommon
     Private m_LockPathBase As String = ""
     Private m_EventNum As Integer
 
-    ''' <summary>Status of the current run; the engine raises it as the run goes on.</summary>
+    ''' <summary>Status of the current run; the engine raises it as the run goes on. The values are
+    ''' ordered: running states, then completion, then stops and cancels, then errors, then aborts,
+    ''' so that a comparison such as SyncStatus &gt;= Canceling tests for that state or a later one.</summary>
     Public Enum SyncStsTypes
         syncAttemptCheating = 100
+        None = 0
+        NotSet = None
+        NotSpecified = None
+        Undefined = None
+        Initializing = 1
+        SyncRunning
+        eRunning = SyncRunning
+        Executing
+        Processing
+        Monitoring
+        Watch
+        SchedStarted
+        SchedIdle
+        SchedWaiting
+        StatusIdle
+        StatusPause
+        CheckServices
+        Backup
+        Info
+        jsWarn
+        Complete = 20
+        Completed = Complete
+        CloseComplete
+        WaitForCompletion
+        SyncStoppingWaitForCompletion
+        WaitForServiceStart = 30
+        Stopping
+        StopReceived
+        StopNotAtCheckpoint
+        SyncStoppingJob
+        CancelioRequested
+        Canceling
+        StatusCanceling = Canceling
+        Cancel
+        ssCancel = Cancel
+        CancelioSoft
+        PartialSync
+        Intact
+        eJobDone
+        CanceledByOperator
+        CanceledByScheduleExpiration
+        CancelJob
+        JobCanceled
+        Canceled
+        StatusCanceled = Canceled
+        SyncCanceled
+        CancelioHard
+        CancelAll
+        [Error] = 60
+        StatusError = [Error]
+        Errors = [Error]
+        ssError1 = [Error]
+        SyncStsType_Error = [Error]
+        ErrorComplete
+        jsCrit
+        Failed
+        JobFailed
+        eFailDone
+        SyncStoppingError
+        REQUIREMENT_FAILED
+        SyncMissDepedency
+        NotInitial_Error
+        SyncErrSevereFailure
+        NoJobSet
+        Aborting = 80
+        stAbortJob
+        AbortingRttf
+        StatusAborted
     End Enum
 
     ''' <summary>The stored queries that the database utility creates from <see cref="GetSQL"/>.</summary>

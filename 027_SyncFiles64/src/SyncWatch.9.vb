@@ -25,12 +25,6 @@ Partial Friend Class SyncWatch
 #Region "Private Variables"
 
     ''' <summary>
-    ''' #1/1/1900# means no journal work time is pending; NewJournalItemAdded then accepts any
-    ''' earlier-than-2078 time.
-    ''' </summary>
-    Private Property m_TimeForNextJrnlWork As Date
-
-    ''' <summary>
     ''' An alarm time set to this date never passes the "&lt;= Date.UtcNow" checks, so that alarm
     ''' stays idle.
     ''' </summary>

@@ -27,6 +27,31 @@ Public NotInheritable Class MELRADEXEnums
     <Flags>
     Public Enum ScheduleFlags
         SH_MarkedForDelete = &H40000000
+        TraceJob = &H1
+        TraceRotate = &H2
+        TraceIOData = &H4
+        TraceDriver = &H8
+        LogDetailReqJobInitialization = &H10
+        LogDETimers = &H20
+        LogDESql = &H40
+        LogRTStarts = &H80
+        LogDetLockDriv = &H100
+        WriteFileStats = &H200
+        RunScriptRemote = &H400
+        RunScriptRemote2 = &H800
+        UseDailyTermTime = &H1000
+        CancelCopiesAtEndOfInterval = &H2000
+        WasOnHold = &H4000
+        Delete = &H8000
+        DoInitialize = &H10000
+        InitializeOnService = &H20000
+        IsInitialSync = &H40000
+        IsVersioningJob = &H80000
+        IsCloudSync = &H100000
+        IsCloudGroup = &H200000
+        ExclusiveFTPLock = &H400000
+        CustomCalled = &H800000
+        SchedNeverDisable = &H8000000
     End Enum
     <Flags>
     Public Enum TokenPrivileges
