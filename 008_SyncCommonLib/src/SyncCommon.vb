@@ -108,6 +108,11 @@ Public Class SyncCommon
     Public Property LocalAgent As Object
     Public Property LocalSchedulerIsActive As Boolean
 
+    ''' <summary>Raised after LogEvent has logged an event.</summary>
+    Public Event EventLogged(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, CallingProgram As String)
+    ''' <summary>Raised after LogEvent has logged a system failure, which fails the job.</summary>
+    Public Event JobFailed(Sender As SyncCommon, Severity As DorleTra.MELRADEXCommon.EventSeverity)
+
     ''' <param name="ShowMessages">True to tell the user of the errors given to DebugNotify; False only records them.</param>
     Public Sub New(clsMELRADEX As DorleTra.MELRADEXCommon, ShowMessages As Boolean, clsSyncDBAccess As SyncDBLib.SyncDBAccess)
         cMELRADEX = clsMELRADEX
@@ -188,6 +193,8 @@ Public Class SyncCommon
                 End With
                 cAlertMessage.WriteAlert(Alert)
             End If
+            RaiseEvent EventLogged(EventSeverity, EventCategory, cMELRADEX.MELRADEX_ProgramName)
+            If EventSeverity >= DorleTra.MELRADEXCommon.EventSeverity.SystemFail Then RaiseEvent JobFailed(Me, EventSeverity)
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
         Finally

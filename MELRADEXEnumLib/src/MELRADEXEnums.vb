@@ -33,25 +33,25 @@ Public NotInheritable Class MELRADEXEnums
         TraceDriver = &H8
         LogDetailReqJobInitialization = &H10
         LogDETimers = &H20
-        LogDESql = &H40
-        LogRTStarts = &H80
-        LogDetLockDriv = &H100
-        WriteFileStats = &H200
-        RunScriptRemote = &H400
-        RunScriptRemote2 = &H800
-        UseDailyTermTime = &H1000
-        CancelCopiesAtEndOfInterval = &H2000
-        WasOnHold = &H4000
-        Delete = &H8000
-        DoInitialize = &H10000
-        InitializeOnService = &H20000
-        IsInitialSync = &H40000
-        IsVersioningJob = &H80000
-        IsCloudSync = &H100000
-        IsCloudGroup = &H200000
-        ExclusiveFTPLock = &H400000
-        CustomCalled = &H800000
-        SchedNeverDisable = &H8000000
+        LogDESql = &H80
+        LogRTStarts = &H100
+        LogDetLockDriv = &H200
+        WriteFileStats = &H400
+        RunScriptRemote = &H800
+        RunScriptRemote2 = &H1000
+        UseDailyTermTime = &H2000
+        CancelCopiesAtEndOfInterval = &H4000
+        WasOnHold = &H10000
+        Delete = SH_MarkedForDelete
+        DoInitialize = &H20000
+        InitializeOnService = &H80000
+        IsInitialSync = &H100000
+        IsVersioningJob = &H200000
+        IsCloudSync = &H400000
+        IsCloudGroup = &H800000
+        ExclusiveFTPLock = &H8000000
+        CustomCalled = &H40000
+        SchedNeverDisable = &H40
     End Enum
     <Flags>
     Public Enum TokenPrivileges
