@@ -1,4 +1,7 @@
 Partial Public Class SyncCommon
+    ''' <summary>Seconds in one day, the unit of archive retention.</summary>
+    Public Const SecondsPerDay As Double = 86400
+
     ''' <summary>Bits of ArchiveRuleIntervals.Flags: the unit of a retention interval.</summary>
     <Flags>
     Public Enum ArchiveRuleIntervalsFlags

@@ -4,7 +4,7 @@ Partial Public Class SyncCommon
     Public Enum Nodes_Flags
         ScanPending = &H1
         ScanSubfolders = &H2
-        SubTree = &H4
+        SubTree = ScanSubfolders
         Modified_ScanPending = &H8
         Modified_ScanComplete = &H10
         BackupPending = &H20
