@@ -5,6 +5,8 @@ Partial Public Class SyncCommon
         ScanPending = &H1
         ScanSubfolders = &H2
         SubTree = ScanSubfolders
+        ''' <summary>The backup thinning also looks for the subfolders of the folder.</summary>
+        ScanBackup = &H4
         Modified_ScanPending = &H8
         Modified_ScanComplete = &H10
         BackupPending = &H20

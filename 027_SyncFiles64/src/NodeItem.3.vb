@@ -724,6 +724,211 @@ NextCache:
     End Function
 #End Region
 
+#Region "Folder contents"
 
+    ''' <summary>
+    ''' Reads the folder for NextFile: the entries that match FileSpec and the rules on each valid
+    ''' root (the roots are read at the same time), each with its FileActions and FileHistory rows,
+    ''' and, for each root, the entries that only the history still knows, with no create date, so
+    ''' that their deletion is processed. Folders also go to the list of the folder pass. The first
+    ''' error of a root's read is thrown once every read has ended.
+    ''' </summary>
+    Friend Sub ReadFileHistory(ByVal FileSpec As String, ByVal TriggerRequest As FileTaskRequest)
+        Dim Proc As Integer
+        Try
+            Proc = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReadFileHistory " & FileSpec, -2)
+            m_FileListLock.WaitOne()
+            m_FileList = New SortedList(Of String, CacheEntry)(256)
+            m_FolderList = Nothing
+            m_IdxFile = 0
+            m_IdxFolder = 0
+            m_FileListLock.ReleaseMutex()
+
+            'The FileActions rows of the folder by file name, with their FileHistory rows loaded.
+            Dim ActionRows As New Dictionary(Of String, DBTables.FileActionsRow)(StringComparer.OrdinalIgnoreCase)
+            If Me(False, False) > 0 Then
+                Dim Names As String() = {"@RelationId", "@NodeId"}
+                Dim Values As Object() = {m_Relation.Id, m_NodeId}
+                If cAdoNet.IsJet Then
+                    cAdoNet.FillDataTable("Select * from FileActions Where RelationId=? And NodeId=?", Nothing, CommandType.Text, 600, Values, Names, True, cSyncDBAccess.Tables.FileActions, 0, Nothing, Nothing, False)
+                    cAdoNet.FillDataTable("Select * from FileHistory Where RelationId=? And NodeId=?", Nothing, CommandType.Text, 600, Values, Names, True, cSyncDBAccess.Tables.FileHistory, 0, Nothing, Nothing, False)
+                Else
+                    cAdoNet.FillDataTable("Select * from FileActions Where RelationId=@RelationId And NodeId=@NodeId", Nothing, CommandType.Text, 600, Values, Names, True, cSyncDBAccess.Tables.FileActions, 0, Nothing, Nothing, False)
+                    cAdoNet.FillDataTable("Select * from FileHistory Where RelationId=@RelationId And NodeId=@NodeId", Nothing, CommandType.Text, 600, Values, Names, True, cSyncDBAccess.Tables.FileHistory, 0, Nothing, Nothing, False)
+                End If
+                For Each Row As DBTables.FileActionsRow In cSyncDBAccess.Tables.FileActions.Rows
+                    If Row.RowState <> DataRowState.Deleted AndAlso Row.RelationId = m_Relation.Id AndAlso Row.NodeId = m_NodeId AndAlso
+                            (FileSpec = "*" OrElse String.Equals(Row.FileName, FileSpec, StringComparison.OrdinalIgnoreCase)) Then
+                        ActionRows(Row.FileName) = Row
+                    End If
+                Next
+            End If
+
+            'One reader a valid root; the last one to end sets m_ReadFolderContentsComplete.
+            Dim SeenNames As New Concurrent.ConcurrentDictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+            m_ReadFolderContentResults = New List(Of ReadFolderReq)
+            m_ReadFolderContentsComplete.Reset()
+            m_ReadFolderNumBusy = 1
+            For IdxRoot As Integer = 1 To m_Relation.Roots.Count
+                If Not m_Relation.Roots(IdxRoot).IsValid Then Continue For
+                Dim Idx As Integer = IdxRoot
+                Dim Req As New ReadFolderReq With {.Root = m_Relation.Roots(IdxRoot)}
+                Req.AsyncObj = New RootPathItem.AsyncReadFolderContents(Sub() ReadRootFolder(Idx, FileSpec, ActionRows, SeenNames))
+                Req.Root.ReadFolderException = Nothing
+                m_ReadFolderContentResults.Add(Req)
+                Threading.Interlocked.Increment(m_ReadFolderNumBusy)
+                Req.ASyncResult = Req.AsyncObj.BeginInvoke(AddressOf CompleteReadFolderContents, Req)
+            Next
+            If Threading.Interlocked.Decrement(m_ReadFolderNumBusy) = 0 Then m_ReadFolderContentsComplete.Set()
+            m_ReadFolderContentsComplete.WaitOne()
+            For Each Req As ReadFolderReq In m_ReadFolderContentResults
+                If Req.Root.ReadFolderException IsNot Nothing Then Throw Req.Root.ReadFolderException
+            Next
+
+            'Entries the history knows on a root where they were not found.
+            For Each Row As DBTables.FileActionsRow In ActionRows.Values
+                For IdxRoot As Integer = 1 To m_Relation.Roots.Count
+                    If Not m_Relation.Roots(IdxRoot).IsValid OrElse SeenNames.ContainsKey(IdxRoot & "|" & Row.FileName) Then Continue For
+                    Dim HistRow As DBTables.FileHistoryRow = GetHistoryRow(m_Relation.Id, Row.FileId, m_Relation.Roots(IdxRoot).PathNum)
+                    If HistRow Is Nothing Then Continue For
+                    Dim CE As New CacheEntry With {.FileName = Row.FileName, .HistoricalFileName = "", .IdxRoot = IdxRoot, .Attr = CType(HistRow.Attributes, FileAttributes),
+                        .RuleNumber = Row.RuleNumber, .NextRelDate = #1/1/1900#, .EntryCreateTime = Date.UtcNow, .ActnFlags = CType(Row.Flags, FileTaskRequest.FileActionsFlags)}
+                    SetHistory(CE, Row, HistRow)
+                    AddListItem(CE, False)
+                Next
+            Next
+            If FileSpec = "*" Then
+                ReadNodesForFolderContents()
+                AddMissingFolders()
+            End If
+            UpdateNodeCount()
+        Catch ex As Exception
+            MELRADEX_AssertErrAttach(ex, "", "")
+            Throw
+        Finally
+            m_LastAccess = Date.UtcNow
+            cMELRADEX.MELRADEX_RoutinePop(Proc)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Lists the entries of this folder that match FileSpec on the root IdxRoot through the root's
+    ''' file service, and adds each one that the rules take to the lists, with its rows of the
+    ''' history. An archive copy on an archive root is listed under its file's name, with its version
+    ''' and type. A folder or file that is not there lists nothing; another error is thrown.
+    ''' </summary>
+    Private Sub ReadRootFolder(ByVal IdxRoot As Integer, ByVal FileSpec As String, ByVal ActionRows As Dictionary(Of String, DBTables.FileActionsRow), ByVal SeenNames As Concurrent.ConcurrentDictionary(Of String, Boolean))
+        Dim Root As RootPathItem = m_Relation.Roots(IdxRoot)
+        Dim FolderPath As String = Root.Path & m_FullSubFolder
+        Dim FindData As New MELRADEXFindData
+        With FindData
+            .SearchPath = New MELRADEXPathInfo(FolderPath & FileSpec, False, False, 0, False, 0, "")
+            .RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_INIT
+            .NetType = Root.Server.NetType
+            .SecurityToReturn = 0
+            .FilesToReturn = 70
+            .IsFTPPath = Root.IsFtp
+            .FtpProperties = Root.FTPInfo
+            .Flags = MELRADEXFindData.MELRADEXFindData_Flags.Empty
+            .RequiredPrivileges = Root.Server.PrivilegesNeeded
+            .IsArchivePath = Root.IsArchiveRoot
+            .ServerName = Root.Server.ServerName
+            .PathUserName = Root.PathUserId
+            .PathPassword = Root.PathPassword
+        End With
+        Do
+            Dim FindEx As MELRADEXException = Nothing
+            FindData = Root.ComService.FindDataRequest(FindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, FindEx)
+            If FindEx IsNot Nothing Then Throw FindEx
+            Select Case FindData.ErrorCode
+                Case 0
+                Case 2, 3, 18
+                    Exit Do
+                Case Else
+                    Throw New MELRADEXException(cMELRADEX, FolderPath & FileSpec, -FindData.ErrorCode)
+            End Select
+            If FindData.FindDataMembers Is Nothing OrElse FindData.FindDataMembers.Length = 0 Then Exit Do
+            For Each Member As MELRADEXFindDataMember In FindData.FindDataMembers
+                If Member.FileName = "." OrElse Member.FileName = ".." Then Continue For
+                Dim CE As New CacheEntry With {.FileName = Member.FileName, .HistoricalFileName = "", .IdxRoot = IdxRoot, .Attr = Member.dwFileAttributes,
+                    .AlterDate = Member.ftLastWriteTime, .CreateDate = Member.ftCreationTime, .AccessDate = Member.ftLastAccessTime, .FileSize = Member.FileSize,
+                    .EntryCreateTime = Date.UtcNow, .ArchiveType = ArchInternalTypes.NotArchived}
+                If Root.IsArchiveRoot AndAlso IsArchiveFile(CE.FileName) Then
+                    CE.ArchiveType = ArchiveExtractType(CE.FileName)
+                    CE.ArchVersion = ArchiveExtractVersion(CE.FileName)
+                    CE.FileName = ArchiveExtractName(CE.FileName)
+                End If
+                SeenNames(IdxRoot & "|" & CE.FileName) = True
+                Dim IsParentDir As Boolean, UnNestDir As Boolean, RuleNumber As Integer
+                If Not m_Relation.Rules.ProcessFile(Member, CE.FileName, IsParentDir, UnNestDir, RuleNumber, CE.ArchiveType, m_FullSubFolder, CE.NextRelDate) Then Continue For
+                CE.RuleNumber = CShort(RuleNumber)
+                If IsParentDir Then CE.ActnFlags = CE.ActnFlags Or FileTaskRequest.FileActionsFlags.RuleParent
+                If UnNestDir Then CE.ActnFlags = CE.ActnFlags Or FileTaskRequest.FileActionsFlags.UnNestDir
+                If Member.Security IsNot Nothing Then
+                    CE.SecurityDescriptor = New CommonSecurityDescriptor((CE.Attr And FileAttributes.Directory) <> 0, False, Member.Security, 0)
+                End If
+                Dim Row As DBTables.FileActionsRow = Nothing
+                If ActionRows.TryGetValue(CE.FileName, Row) Then SetHistory(CE, Row, GetHistoryRow(m_Relation.Id, Row.FileId, Root.PathNum))
+                AddListItem(CE, False)
+            Next
+            FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_NEXT
+            FindData.FindDataMembers = Nothing
+        Loop
+        If FindData.FileIOGuid <> Guid.Empty Then
+            FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_CLOSEHANDLE
+            FindData.FindDataMembers = Nothing
+            Root.ComService.FindDataRequest(FindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, Nothing)
+        End If
+    End Sub
+
+    ''' <summary>Gives the entry its rows of the history and what they recorded at the last sync.</summary>
+    Private Sub SetHistory(ByVal CE As CacheEntry, ByVal ActionsRow As DBTables.FileActionsRow, ByVal HistoryRow As DBTables.FileHistoryRow)
+        CE.FileActionsRow = ActionsRow
+        CE.FileHistoryRow = HistoryRow
+        If HistoryRow Is Nothing Then Return
+        CE.OrigDate = CLng(HistoryRow.OrigDate)
+        CE.OrigAttr = CType(HistoryRow.OrigAttr, FileAttributes)
+        CE.HistFlags = CType(HistoryRow.Flags, ActionPath.FileHistoryFlags)
+        CE.FileAction = CType(HistoryRow.FileAction, SyncActions)
+        CE.DirAction = CType(HistoryRow.DirAction, SyncActions)
+        CE.OrigFileAction = CType(HistoryRow.OrigFileAction, SyncActions)
+        CE.OrigDirAction = CType(HistoryRow.OrigDirAction, SyncActions)
+    End Sub
+
+    ''' <summary>
+    ''' The key of an entry in the file and folder lists: its name in upper case, ChrW(1), its root
+    ''' index in six digits and ChrW(1), so that the entries of one name on every root sort
+    ''' together; an archive version adds its version and type after the current copy.
+    ''' </summary>
+    Private Function CacheSortKey(ByVal CE As CacheEntry) As String
+        Dim Key As String = CE.FileName.ToUpperInvariant & ChrW(1) & CE.IdxRoot.ToString("000000") & ChrW(1)
+        If CE.ArchiveType <> ArchInternalTypes.NotArchived Then Key &= CE.ArchVersion.ToString("0000") & ChrW(1) & CInt(CE.ArchiveType).ToString("000")
+        Return Key
+    End Function
+
+    ''' <summary>
+    ''' Adds the entry to the file list unless an entry of the same key is there, and a folder also
+    ''' to the list of the folder pass. UpdateCount refreshes the count of queued items shown.
+    ''' </summary>
+    Private Sub AddListItem(ByVal CE As CacheEntry, ByVal UpdateCount As Boolean)
+        Dim Key As String = CacheSortKey(CE)
+        Try
+            m_FileListLock.WaitOne()
+            If m_FileList Is Nothing Then m_FileList = New SortedList(Of String, CacheEntry)(256)
+            If m_FileList.ContainsKey(Key) Then Return
+            m_FileList.Add(Key, CE)
+            If (CE.Attr And FileAttributes.Directory) <> 0 AndAlso CE.ArchiveType = ArchInternalTypes.NotArchived Then
+                m_FolderListLock.WaitOne()
+                If m_FolderList Is Nothing Then m_FolderList = New SortedList(Of String, CacheEntry)(256)
+                If Not m_FolderList.ContainsKey(Key) Then m_FolderList.Add(Key, CE)
+                m_FolderListLock.ReleaseMutex()
+            End If
+        Finally
+            m_FileListLock.ReleaseMutex()
+        End Try
+        If UpdateCount Then UpdateNodeCount()
+    End Sub
+
+#End Region
 
 End Class

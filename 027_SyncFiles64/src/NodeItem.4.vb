@@ -387,6 +387,49 @@ Partial Friend Class NodeItem
     End SyncLock
   End Sub
   ''' <summary>
+  ''' The node of the subfolder FolderName: the one this node already holds, else a new one with
+  ''' NodesRow, or with the folder's Nodes row found in the database.
+  ''' </summary>
+  Public Function AddSubfolder(ByVal FolderName As String, Optional ByVal NodesRow As DBTables.NodesRow = Nothing) As NodeItem
+    Dim SubNode As NodeItem = FindSubNode(FolderName)
+    If SubNode Is Nothing Then
+      SubNode = New NodeItem(m_Relation, Me, FolderName, NodesRow)
+      SyncLock m_LockSubNodes
+        If m_SubNodes Is Nothing Then m_SubNodes = New SortedDictionary(Of String, NodeItem)(StringComparer.OrdinalIgnoreCase)
+        m_SubNodes(SubNode.NodeName) = SubNode
+      End SyncLock
+    End If
+    m_LastAccess = Date.UtcNow
+    Return SubNode
+  End Function
+  ''' <summary>The node of the subfolder FolderName if this node holds it, else Nothing; case is ignored.</summary>
+  Public Function FindSubNode(ByVal FolderName As String) As NodeItem
+    Dim SubNode As NodeItem = Nothing
+    SyncLock m_LockSubNodes
+      If m_SubNodes IsNot Nothing Then m_SubNodes.TryGetValue(NormalizeNodeName(FolderName), SubNode)
+    End SyncLock
+    Return SubNode
+  End Function
+  ''' <summary>
+  ''' Stores in the folder's Nodes row (added if missing) when its backup copies are next thinned.
+  ''' ScanBackup marks the folder so that thinning also looks for its subfolders in the backup
+  ''' folder; ScanBackupDone clears the mark once they were looked for.
+  ''' </summary>
+  Public Sub SetNextBackupThin(ByVal NextThin As Date, Optional ByVal ScanBackupDone As Boolean = False, Optional ByVal ScanBackup As Boolean = False)
+    If Me(False, True) < 0 Then Return
+    Try
+      s_LockNodesTable.WaitOne()
+      With NodesRow
+        .NextBackupThin = NextThin
+        If ScanBackup Then .Flags = .Flags Or Nodes_Flags.ScanBackup
+        If ScanBackupDone Then .Flags = .Flags And Not Nodes_Flags.ScanBackup
+      End With
+      cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
+    Finally
+      s_LockNodesTable.ReleaseMutex()
+    End Try
+  End Sub
+  ''' <summary>
   ''' Errors are reported but not rethrown, unlike the other removal routines.
   ''' </summary>
   Protected Sub RemoveSubNode(ByVal Key As String)

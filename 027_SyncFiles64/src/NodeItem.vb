@@ -25,7 +25,7 @@ Partial Friend Class NodeItem
     Private Shared s_LockNodes As Object = New Object
     Private Shared s_LockNodesTable As New System.Threading.Mutex
     Private m_SubNodes As SortedDictionary(Of String, NodeItem)
-    Private m_LockSubNodes As Object
+    Private m_LockSubNodes As New Object
 
     Private Shared s_NodesToScan As New Dictionary(Of Long, Date)
     Friend Shared s_NodesReturnedForScan As New Dictionary(Of Long, Date)
@@ -40,11 +40,11 @@ Partial Friend Class NodeItem
 
     Private m_LastAccess As Date
     Private m_ParentNodeItem As NodeItem
-    Private m_FileListLock As Threading.Mutex
+    Private m_FileListLock As New Threading.Mutex
     Private m_FileList As SortedList(Of String, CacheEntry)
     Private m_FolderList As SortedList(Of String, CacheEntry)
     Private m_IdxFile As Integer
-    Private m_FolderListLock As Threading.Mutex
+    Private m_FolderListLock As New Threading.Mutex
     Private m_IdxFolder As Integer
 
     Private Shared s_PreviewCompletedScans As New List(Of CompletedPreviewScan)
@@ -54,11 +54,11 @@ Partial Friend Class NodeItem
     Private m_CacheByPath() As CacheEntryForRoot
     Private m_ChildNodesLoaded As Boolean
     Private m_ReadFolderContentResults As List(Of ReadFolderReq)
-    Private m_ReadFolderContentsComplete As Threading.ManualResetEvent
+    Private m_ReadFolderContentsComplete As New Threading.ManualResetEvent(False)
     Private m_ReadFolderNumBusy As Integer
 
     Private m_FolderContents As Concurrent.ConcurrentQueue(Of ZendaTec.FileVersion)
-    Private m_NodeRowsForName As Generic.Dictionary(Of String, SyncDBLib.DBTables.NodesRow)
+    Private m_NodeRowsForName As New Generic.Dictionary(Of String, SyncDBLib.DBTables.NodesRow)(StringComparer.OrdinalIgnoreCase)
 
     Private Shared s_CompletedScans As New Dictionary(Of String, SavedCompletedScan)(StringComparer.OrdinalIgnoreCase)
     Private Shared _s_ActiveScanKey As Long
@@ -88,6 +88,119 @@ Partial Friend Class NodeItem
     End Sub
 
 #Region "Node Properties"
+
+    Public ReadOnly Property NodeName As String
+        Get
+            Return m_NodeName
+        End Get
+    End Property
+
+    Public ReadOnly Property ParentNodeItem As NodeItem
+        Get
+            Return m_ParentNodeItem
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The folder from the root of the job, starting and ending in "\": "\" for the root node,
+    ''' "\Docs\Sub\" below it.
+    ''' </summary>
+    Public ReadOnly Property FullSubFolder As String
+        Get
+            Return m_FullSubFolder
+        End Get
+    End Property
+
+    ''' <summary>The id of the job (relation) the node belongs to.</summary>
+    Friend ReadOnly Property RelActId As Integer
+        Get
+            Return m_Relation.Id
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The id of the folder's Nodes row: -1 while it has none, or 0 then when RecNoZeroOK is set.
+    ''' With AddIfMissing a missing row is added first, under the row of the parent folder.
+    ''' </summary>
+    Public ReadOnly Property NodeId(Optional ByVal RecNoZeroOK As Boolean = False, Optional ByVal AddIfMissing As Boolean = False) As Integer
+        Get
+            If m_NodeId < 0 AndAlso AddIfMissing Then AddNodesRow()
+            If m_NodeId < 0 AndAlso RecNoZeroOK Then Return 0
+            Return m_NodeId
+        End Get
+    End Property
+
+    ''' <summary>The node id as <see cref="NodeId"/> gives it.</summary>
+    Default Friend ReadOnly Property Item(ByVal RecNoZeroOK As Boolean, Optional ByVal AddIfMissing As Boolean = False) As Integer
+        Get
+            Return NodeId(RecNoZeroOK, AddIfMissing)
+        End Get
+    End Property
+
+    ''' <summary>The node id of the parent folder, 0 for the root node; the parent's row is added if missing.</summary>
+    Friend ReadOnly Property ParentNodeId As Integer
+        Get
+            If m_ParentNodeItem Is Nothing Then Return 0
+            Return m_ParentNodeItem.NodeId(False, True)
+        End Get
+    End Property
+
+    ''' <summary>When the folder is next scanned for its archive versions; 1/1/2100 until a Nodes row gives it.</summary>
+    Public Property NextArchiveThin As Date
+
+    ''' <summary>When the backup copies of the folder are next thinned; 12/31/2099 for never.</summary>
+    Public ReadOnly Property NextBackupThin As Date
+        Get
+            If NodesRow Is Nothing OrElse NodesRow.IsNextBackupThinNull Then Return #12/31/2099#
+            Return NodesRow.NextBackupThin
+        End Get
+    End Property
+
+    ''' <summary>True when the last read of the folder found subfolders for the folder pass.</summary>
+    Public ReadOnly Property HasSubfolders As Boolean
+        Get
+            Return m_FolderList IsNot Nothing AndAlso m_FolderList.Count > 0
+        End Get
+    End Property
+
+    ''' <summary>True when the folder of this node was found on the root IdxRoot.</summary>
+    Public ReadOnly Property ParentFolderExists(ByVal IdxRoot As Integer) As Boolean
+        Get
+            Return FolderInfoByPath(IdxRoot).FolderTested AndAlso FolderInfoByPath(IdxRoot).FolderExists
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Adds the Nodes row of the folder with a new node id of the job, under its parent's row, and
+    ''' writes it to the database.
+    ''' </summary>
+    Private Sub AddNodesRow()
+        Dim ParentId As Integer = ParentNodeId
+        Try
+            s_LockNodesTable.WaitOne()
+            Dim Row As SyncDBLib.DBTables.NodesRow = cSyncDBAccess.Tables.Nodes.NewNodesRow
+            With Row
+                .RelationId = m_Relation.Id
+                .NodeId = m_Relation.GetNewNodeId()
+                .NodeName = m_NodeName
+                .ParentNodeId = ParentId
+                .Flags = 0
+                .NextArchiveThin = NextArchiveThin
+                .NextBackupThin = #12/31/2099#
+            End With
+            cSyncDBAccess.Tables.Nodes.AddNodesRow(Row)
+            cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
+            m_NodesRow = Row
+            m_NodeId = Row.NodeId
+            SyncLock s_LockNodes
+                s_NodesByNodeId.Add((CLng(m_Relation.Id) << 32) + m_NodeId, Me)
+            End SyncLock
+            ModuleName = String.Format("SPINodeItem[{0}][{1}]", Me.NodeItemId, m_NodeId)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("NodeId=" & CStr(m_NodeId) & " assigned to folder node from a new Nodes record. ", True, True)
+        Finally
+            s_LockNodesTable.ReleaseMutex()
+        End Try
+    End Sub
 
     Private ReadOnly Property m_ScanSubfolders As Boolean
         Get

@@ -15,6 +15,28 @@ Friend Class RuleItem
         ''' </summary>
         RuleCopyAllSecurityObj = 7 'Copy all objects, basic owner/rights and primary object owner and SACL
     End Enum
+    ''' <summary>Bits of the rule's Flags beyond its qualifiers (SyncCommon.RulesFlags).</summary>
+    <Flags()>
+    Public Enum RuleFlags As Int32
+        DeleteExtraPaths = &H100 'The journal monitor removes paths the rule does not hold
+    End Enum
+    ''' <summary>Bits of the rule's Flags2 beyond its naming qualifiers (SyncCommon.RulesFlags2) for migration.</summary>
+    <Flags()>
+    Public Enum Flags2Enum As Int32
+        MigrateSameStation = &H40 'Migrate the share of the source to the destination computer
+        MigrateEnableRule = &H80 'The migrated share enables the rule
+    End Enum
+    ''' <summary>Bits of the rule's Flags2 for the copy of a file.</summary>
+    <Flags()>
+    Public Enum RuleFlagsEnum As Int32
+        LockCopy = &H100 'Lock the file while it is copied
+        AddSecurity = &H200 'Let the copy take the security of its destination folder
+    End Enum
+    ''' <summary>Bits of a file's actions (FileActions.Flags) that a rule's processing sets.</summary>
+    <Flags()>
+    Public Enum ActnFlagsEnum As Int32
+        CleanStorage = &H2000 'Delete the archive copies of a file no rule holds
+    End Enum
     Const ModuleName = "RuleItem"
     ''' <summary>
     ''' Both the initial upper bound of the destination index array and the amount it grows by each
