@@ -4,7 +4,9 @@ Partial Public Class SyncCommon
     Public Enum Nodes_Flags
         ScanPending = &H1
         ScanSubfolders = &H2
-        SubTree = &H4
+        SubTree = ScanSubfolders
+        ''' <summary>The backup thinning also looks for the subfolders of the folder.</summary>
+        ScanBackup = &H4
         Modified_ScanPending = &H8
         Modified_ScanComplete = &H10
         BackupPending = &H20
