@@ -745,7 +745,7 @@ NextCache:
             m_FileListLock.ReleaseMutex()
 
             'The FileActions rows of the folder by file name, with their FileHistory rows loaded.
-            Dim ActionRows As New Dictionary(Of String, DBTables.FileActionsRow)(StringComparer.OrdinalIgnoreCase)
+            Dim ActionRows As New Dictionary(Of String, SyncDBLib.DBTables.FileActionsRow)(StringComparer.OrdinalIgnoreCase)
             If Me(False, False) > 0 Then
                 Dim Names As String() = {"@RelationId", "@NodeId"}
                 Dim Values As Object() = {m_Relation.Id, m_NodeId}
@@ -756,7 +756,7 @@ NextCache:
                     cAdoNet.FillDataTable("Select * from FileActions Where RelationId=@RelationId And NodeId=@NodeId", Nothing, CommandType.Text, 600, Values, Names, True, cSyncDBAccess.Tables.FileActions, 0, Nothing, Nothing, False)
                     cAdoNet.FillDataTable("Select * from FileHistory Where RelationId=@RelationId And NodeId=@NodeId", Nothing, CommandType.Text, 600, Values, Names, True, cSyncDBAccess.Tables.FileHistory, 0, Nothing, Nothing, False)
                 End If
-                For Each Row As DBTables.FileActionsRow In cSyncDBAccess.Tables.FileActions.Rows
+                For Each Row As SyncDBLib.DBTables.FileActionsRow In cSyncDBAccess.Tables.FileActions.Rows
                     If Row.RowState <> DataRowState.Deleted AndAlso Row.RelationId = m_Relation.Id AndAlso Row.NodeId = m_NodeId AndAlso
                             (FileSpec = "*" OrElse String.Equals(Row.FileName, FileSpec, StringComparison.OrdinalIgnoreCase)) Then
                         ActionRows(Row.FileName) = Row
@@ -786,10 +786,10 @@ NextCache:
             Next
 
             'Entries the history knows on a root where they were not found.
-            For Each Row As DBTables.FileActionsRow In ActionRows.Values
+            For Each Row As SyncDBLib.DBTables.FileActionsRow In ActionRows.Values
                 For IdxRoot As Integer = 1 To m_Relation.Roots.Count
                     If Not m_Relation.Roots(IdxRoot).IsValid OrElse SeenNames.ContainsKey(IdxRoot & "|" & Row.FileName) Then Continue For
-                    Dim HistRow As DBTables.FileHistoryRow = GetHistoryRow(m_Relation.Id, Row.FileId, m_Relation.Roots(IdxRoot).PathNum)
+                    Dim HistRow As SyncDBLib.DBTables.FileHistoryRow = GetHistoryRow(m_Relation.Id, Row.FileId, m_Relation.Roots(IdxRoot).PathNum)
                     If HistRow Is Nothing Then Continue For
                     Dim CE As New CacheEntry With {.FileName = Row.FileName, .HistoricalFileName = "", .IdxRoot = IdxRoot, .Attr = CType(HistRow.Attributes, FileAttributes),
                         .RuleNumber = Row.RuleNumber, .NextRelDate = #1/1/1900#, .EntryCreateTime = Date.UtcNow, .ActnFlags = CType(Row.Flags, FileTaskRequest.FileActionsFlags)}
@@ -817,7 +817,7 @@ NextCache:
     ''' history. An archive copy on an archive root is listed under its file's name, with its version
     ''' and type. A folder or file that is not there lists nothing; another error is thrown.
     ''' </summary>
-    Private Sub ReadRootFolder(ByVal IdxRoot As Integer, ByVal FileSpec As String, ByVal ActionRows As Dictionary(Of String, DBTables.FileActionsRow), ByVal SeenNames As Concurrent.ConcurrentDictionary(Of String, Boolean))
+    Private Sub ReadRootFolder(ByVal IdxRoot As Integer, ByVal FileSpec As String, ByVal ActionRows As Dictionary(Of String, SyncDBLib.DBTables.FileActionsRow), ByVal SeenNames As Concurrent.ConcurrentDictionary(Of String, Boolean))
         Dim Root As RootPathItem = m_Relation.Roots(IdxRoot)
         Dim FolderPath As String = Root.Path & m_FullSubFolder
         Dim FindData As New MELRADEXFindData
@@ -867,7 +867,7 @@ NextCache:
                 If Member.Security IsNot Nothing Then
                     CE.SecurityDescriptor = New CommonSecurityDescriptor((CE.Attr And FileAttributes.Directory) <> 0, False, Member.Security, 0)
                 End If
-                Dim Row As DBTables.FileActionsRow = Nothing
+                Dim Row As SyncDBLib.DBTables.FileActionsRow = Nothing
                 If ActionRows.TryGetValue(CE.FileName, Row) Then SetHistory(CE, Row, GetHistoryRow(m_Relation.Id, Row.FileId, Root.PathNum))
                 AddListItem(CE, False)
             Next
@@ -882,7 +882,7 @@ NextCache:
     End Sub
 
     ''' <summary>Gives the entry its rows of the history and what they recorded at the last sync.</summary>
-    Private Sub SetHistory(ByVal CE As CacheEntry, ByVal ActionsRow As DBTables.FileActionsRow, ByVal HistoryRow As DBTables.FileHistoryRow)
+    Private Sub SetHistory(ByVal CE As CacheEntry, ByVal ActionsRow As SyncDBLib.DBTables.FileActionsRow, ByVal HistoryRow As SyncDBLib.DBTables.FileHistoryRow)
         CE.FileActionsRow = ActionsRow
         CE.FileHistoryRow = HistoryRow
         If HistoryRow Is Nothing Then Return
