@@ -16,6 +16,7 @@ Public Class MELRADEXCommon
         SysError = 4
         Critical = 5
         SystemFail = 6
+        [Error] = 7
     End Enum
 
     Public Enum EventCategory
@@ -24,6 +25,12 @@ Public Class MELRADEXCommon
         Exception = 1
         DiskIntensive = 2
         UIError = 3
+        ComService = 4
+        QueueWork = 5
+        OpeningObject = 6
+        Synchronization = 7
+        DirectoryNoExist = 8
+        DirCreationFailed = 9
     End Enum
 
     Public Enum ProductIds

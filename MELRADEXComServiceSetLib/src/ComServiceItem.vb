@@ -2,7 +2,7 @@
 ''' The services of one computer's agent, as this program reaches them. Until the file I/O service of
 ''' the agent is connected, FileIOConnected is False and its requests are answered as failed.
 ''' </summary>
-Public Class ComServiceItem
+Partial Public Class ComServiceItem
     Private Const ERROR_BAD_NETPATH As Integer = 53
 
     Private ReadOnly m_Set As ComServiceSet
@@ -24,10 +24,10 @@ Public Class ComServiceItem
         End Get
     End Property
 
-    ''' <summary>The computer's name as the user knows it.</summary>
-    Public ReadOnly Property DisplayName As String
+    ''' <summary>The computer's name as the user knows it; in brackets, to stand before a path, when Bracketed.</summary>
+    Public ReadOnly Property DisplayName(Optional Bracketed As Boolean = False) As String
         Get
-            Return Me.MachineName.ComputerName
+            Return If(Bracketed, "[" & Me.MachineName.ComputerName & "]", Me.MachineName.ComputerName)
         End Get
     End Property
 

@@ -3,7 +3,7 @@
 ''' upper case. The item of this computer is made with the set. The agents' listen ports come from
 ''' the agent configuration, which the set reads when it is made.
 ''' </summary>
-Public Class ComServiceSet
+Partial Public Class ComServiceSet
     Implements IDisposable
 
     Private ReadOnly m_Items As New Dictionary(Of String, ComServiceItem)

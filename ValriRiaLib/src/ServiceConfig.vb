@@ -8,6 +8,8 @@ Public Class ServiceConfig
     Public Const DefaultIOMaxBuffSize As Integer = 16 * 1024 * 1024
     ''' <summary>The name an agent's status service is hosted under, before the number of its encryption.</summary>
     Public Const ServiceName_StatusService As String = "MELRADEXStatus"
+    ''' <summary>The name an agent's file I/O service is hosted under, before the number of its encryption.</summary>
+    Public Const ServiceName_FileIOService As String = "FileIOService"
 
     Friend Shared ReadOnly s_DB As New DBAgentConfig
 

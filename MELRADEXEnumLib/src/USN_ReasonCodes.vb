@@ -1,0 +1,37 @@
+Partial Public NotInheritable Class MELRADEXEnums
+    ''' <summary>
+    ''' The reasons of a change journal record (the USN_REASON bits of Windows, some under a second,
+    ''' shorter name), and the product's own reasons in bits Windows leaves unused.
+    ''' </summary>
+    <Flags>
+    Public Enum USN_ReasonCodes As UInteger
+        None = 0
+        USN_REASON_FILE_CREATE = &H100UI
+        USN_REASON_FILE_DELETE = &H200UI
+        USN_REASON_SECURITY_CHANGE = &H800UI
+        USN_REASON_RENAME_OLD_NAME = &H1000UI
+        USN_REASON_RENAME_NEW_NAME = &H2000UI
+        USN_REASON_BASIC_INFO_CHANGE = &H8000UI
+        USN_REASON_CLOSE = &H80000000UI
+        SECURITY = USN_REASON_SECURITY_CHANGE
+        RENAME_OLD_NAME = USN_REASON_RENAME_OLD_NAME
+        RENAME_NEW_NAME = USN_REASON_RENAME_NEW_NAME
+        RenameOldName = USN_REASON_RENAME_OLD_NAME
+        RenameNewName = USN_REASON_RENAME_NEW_NAME
+        ''' <summary>Either half of a rename.</summary>
+        RenameEvent = USN_REASON_RENAME_OLD_NAME Or USN_REASON_RENAME_NEW_NAME
+        BASIC_INFO_CHANGE = USN_REASON_BASIC_INFO_CHANGE
+        BasicInfoChange = USN_REASON_BASIC_INFO_CHANGE
+        CLOSE = USN_REASON_CLOSE
+        FileClosed = USN_REASON_CLOSE
+        ''' <summary>The reasons that make a name new on the volume.</summary>
+        NewFileMask = USN_REASON_FILE_CREATE Or USN_REASON_RENAME_NEW_NAME
+        ''' <summary>A folder changed because a file in it did.</summary>
+        FolderModify = &H1000000UI
+        DirectorySubFileChange = FolderModify
+        ''' <summary>The record was made when the monitor started.</summary>
+        RcdMonitorStartup = &H2000000UI
+        ''' <summary>The record asks for a scan after the program restarted.</summary>
+        USN_AutoScanAppRestart = &H4000000UI
+    End Enum
+End Class
