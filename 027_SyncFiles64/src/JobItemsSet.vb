@@ -859,7 +859,7 @@ PostLogging:
     ''' 1-based and maps to m_RelationIds(Index - 1). A failed load leaves the slot empty and
     ''' returns Nothing.
     ''' </summary>
-    Default Public ReadOnly Property Relation(ByVal Index As Integer, Optional ByVal InitNewRel As Boolean = False) As JobItem
+    Default Public ReadOnly Property Item(ByVal Index As Integer, Optional ByVal InitNewRel As Boolean = False) As JobItem
         Get
             If m_RelItems(Index) Is Nothing AndAlso m_Initialized = True Then
                 If InitNewRel Then
@@ -878,7 +878,7 @@ PostLogging:
                 End If
             End If
 
-            Relation = m_RelItems(Index)
+            Item = m_RelItems(Index)
 
         End Get
     End Property

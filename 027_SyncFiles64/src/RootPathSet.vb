@@ -619,7 +619,7 @@ Friend Class RootPathSet : Implements IDisposable
    '        But if you delete B and C then the Root Index and array index will not
    '        match. This allows us to convert a Root Index to an array index.
    ' ********************************************************************************
-   Default Public ReadOnly Property RootMap(ByVal Index As Integer) As Integer
+   Public ReadOnly Property RootMap(ByVal Index As Integer) As Integer
       Get
          ' A root number outside Map returns 0. That is also the value of every unmapped entry,
          ' and it is never a filled RootArray slot.
@@ -629,7 +629,7 @@ Friend Class RootPathSet : Implements IDisposable
       End Get
    End Property
 
-   Public ReadOnly Property Item(Index As Integer) As RootPathItem
+   Default Public ReadOnly Property Item(Index As Integer) As RootPathItem
       Get
          ' There is no bounds check; index 0 returns Nothing.
          Item = RootArray(Index)

@@ -366,19 +366,19 @@ Friend Class RuleSet
                             cAdoNet.ExecuteCmd("Update RelationRulePaths Set [Action]=" & CByte(5) & ", Flags=" & (rrp.Flags Or SyncCommon.RuleIncludeRootFlags.ReplicaOfSource) & " Where RelationId=" & m_RelItem.Id & " And RuleNumber=" & iRules &
                                                " And [Action]=" & CByte(4), CommandType.Text, 600, Nothing, Nothing, Nothing, False)  'Target Replica
                             m_Rules(iRules).NumDestRoots += 1
-                            m_Rules(iRules)(m_Rules(iRules).NumDestRoots) = m_RelItem.Roots(rrp.RootNumber)
+                            m_Rules(iRules)(m_Rules(iRules).NumDestRoots) = m_RelItem.Roots.RootMap(rrp.RootNumber)
                             GoTo NextRootRow
                         End If
                     End If
                     If ((rrp.Flags And SyncCommon.RuleIncludeRootFlags.IncludeAsDestination) <> 0) Then
                         m_Rules(iRules).NumDestRoots += 1
-                        m_Rules(iRules)(m_Rules(iRules).NumDestRoots) = m_RelItem.Roots(rrp.RootNumber)
+                        m_Rules(iRules)(m_Rules(iRules).NumDestRoots) = m_RelItem.Roots.RootMap(rrp.RootNumber)
                         'Insure the source <Source ID> is available for all calls to RuleItem.TestOptionForIDs
                         If ((m_Rules(iRules).Method = SyncCommon.RuleMethods.Refresh OrElse m_Rules(iRules).Method = SyncCommon.RuleMethods.Journal) AndAlso rrp.Action = 4) Then
-                            m_Rules(iRules).iSourceRoot = m_RelItem.Roots(rrp.RootNumber)
+                            m_Rules(iRules).iSourceRoot = m_RelItem.Roots.RootMap(rrp.RootNumber)
                         End If
                     ElseIf (rrp.Action = 4 OrElse rrp.Action = 17) Then
-                        m_Rules(iRules).iSourceRoot = m_RelItem.Roots(rrp.RootNumber)
+                        m_Rules(iRules).iSourceRoot = m_RelItem.Roots.RootMap(rrp.RootNumber)
                     End If
 NextRootRow:
                 Next drvPath
