@@ -16,6 +16,32 @@ Public Class MELRADEXCommon
         SysError = 4
         Critical = 5
         SystemFail = 6
+        Unknown = 0
+        Message = 1
+        Audit = 1
+        Detail = 1
+        Diag = 1
+        Diagnostic = 1
+        FileInfo = 1
+        FullLogging = 1
+        InfoLowImportance = 1
+        Info_Detail = 1
+        InformationAlert = 1
+        SeverityInfo = 1
+        ErrorWarning = 2
+        Stopped = 2
+        SyncErrFilesOnRetry = 2
+        esrError = 3
+        eNormalErr = 3
+        ErrorWithoutWarning = 3
+        Exception = 3
+        ActionException = 3
+        FailCommand = 3
+        SyncErrResults = 3
+        SyncErrRootPath = 3
+        STRC = 5
+        Shutdown = 5
+        AssertError = 7
     End Enum
 
     Public Enum EventCategory
@@ -24,6 +50,115 @@ Public Class MELRADEXCommon
         Exception = 1
         DiskIntensive = 2
         UIError = 3
+        Archived = 200
+        Backups_BackupThinning = 201
+        Backups_DeleteFileOrFolder = 202
+        Backups_FolderCreateFailure = 203
+        BaselineCurReqItemFSStart = 204
+        BaselineCurReqItemFolderStart = 205
+        CategoryCustomScanRetryWaitingForTargets = 206
+        CategoryFldClean = 207
+        CheckForDeletes = 208
+        Configuration = 209
+        ConnectionLost = 210
+        CopyLockedDB_10 = 211
+        DateFilterRetry = 212
+        [Delete] = 213
+        DirtreeSyncLib_DitorHeavy = 214
+        ErrorReadingFileDir = 215
+        EventCategoryINFO = 216
+        Events_34 = 217
+        FailureToPerformLockAction = 218
+        FailureToScanFolder = 219
+        FailureToSyncFolderScan = 220
+        File = 221
+        FileActionAborted = 222
+        FileExcluded = 223
+        FileFilterExcluded = 224
+        FileFiltered = 225
+        FileIOAlternateStreamRetry = 226
+        FileIODiskFull = 227
+        FileIOErrAccessDenied = 228
+        FileIOErrDisconnect = 229
+        FileIOErrEncryption = 230
+        FileIONameNotAllowed = 231
+        FileIOPathNotFound = 232
+        FileInUseRetriesExhausted = 234
+        FileLockRetryWaiting = 235
+        FileLocked = 236
+        FileLockedRetry = 237
+        FileRetryUnlock = 238
+        FileSizeFilter = 239
+        FileSizeFilterDeferred = 240
+        FileSkipped = 241
+        FileSystemInterface = 242
+        FolderPathAccessDenied = 244
+        FolderScanLost = 245
+        FolderScans = 246
+        FrameworkDatabase = 247
+        GeneralIO = 249
+        [Imports] = 250
+        Interval_Begins = 251
+        Interval_Ends = 252
+        JobCanceled = 253
+        JobCompleted = 254
+        JobRestartWaiting = 255
+        JobRun = 256
+        JobStart = 257
+        Jobs = 258
+        License = 259
+        Licensing = 260
+        MELRADEXServices = 261
+        MELRADEX_ProgressCatastrophicError = 262
+        MELRADEX_ProgressFileInUse = 263
+        MELRADEX_ProgressJobError = 264
+        MELRADEX_ProgressPathRecovered = 265
+        MELRADEX_ProgressRootScanPending = 266
+        MELRADEX_ProgressScheduled = 267
+        ManualTriggers = 268
+        MigratingSharesRetentionPolicies = 269
+        NewFolder = 270
+        NoActionNeeded = 271
+        NodeCreatedFromHistory = 272
+        NodeOperationsInProgress = 273
+        Operations = 274
+        Other = 275
+        ParentScan_19 = 276
+        PriorityScan = 277
+        ProgramIds = 279
+        QueueMgr_SubfolderInvalid = 280
+        QueuedFileCopyLocked = 281
+        QueuedFileNotFound = 282
+        RescanFolder = 283
+        RescanRequest = 284
+        RescanRoot = 285
+        RootPathLocked = 286
+        Rules = 287
+        SchedTimeFiltersNotAffectingAll = 288
+        ServiceError = 291
+        ShutdownSuspend = 292
+        SpiSyncObjectRules = 293
+        Status = 294
+        StepStart = 295
+        Summary = 296
+        SyncCancel = 297
+        SyncCanceled = 298
+        SyncErrCopyRetry = 299
+        SyncException = 300
+        SyncFilesSystemEvent = 301
+        SyncProcessHeld = 302
+        SyncProcessing = 303
+        SyncSecurity = 304
+        [System] = 305
+        SystemError = 306
+        System_Event_125 = 307
+        UnknownError = 308
+        VerAddLongName = 309
+        VolumeNotConnected = 310
+        VolumeProp = 311
+        VssFailure = 312
+        eActionAlert = 313
+        eFolderAlert = 314
     End Enum
 
     Public Enum ProductIds
@@ -36,10 +171,27 @@ Public Class MELRADEXCommon
         MELRADEXCK_ScheduleService = 6
         MELRADEXCK_Server = 7
         MELRADEXCK_WinService = 8
+        Sync = SureSync
+        SureSync70 = 20
+        DirSync = 21
+        FileSystemWatcher = 22
     End Enum
 
     Public Enum ProductCategories
         Undefined = 0
+        CloudP = 100
+        DRsync = 101
+        DataSync = 102
+        OEMServer = 103
+        ObjectMover = 104
+        SQLsync = 105
+        Services = 106
+        SureSyncCdp = 107
+        SureSyncStation = 108
+        Sync = 109
+        WebApp = 110
+        eBranenex = 111
+        LetUsers = 112
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -48,6 +200,7 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
+        SyncFiles = 20
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>

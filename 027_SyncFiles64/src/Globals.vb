@@ -668,7 +668,7 @@ Friend Module Globals
     Try
       ProcEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.ProcessTraceRequest")
       With Command.RequestTrace
-        If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnFileIO) <> 0 Then
+        If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnFileIO) <> 0 Then
           ' A Stop request does not remove detail bits. It only sets the trace mode to Stop.
           If .RequestType <> RequestTrace.RequestTypes.Stop Then
             ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or .LogDetailLevel
@@ -677,9 +677,9 @@ Friend Module Globals
         End If
         ' The locking-driver flag takes precedence. Journal I/O tracing is applied only when that
         ' flag is absent.
-        If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnLockingDriver) <> 0 Then
+        If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnLockingDriver) <> 0 Then
           ServiceSet.TraceLockDriver = True
-        ElseIf (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.JrnlIOLogging) <> 0 Then
+        ElseIf (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.JrnlIOLogging) <> 0 Then
           If .RequestType <> RequestTrace.RequestTypes.Stop Then
             ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or .LogDetailLevel
           End If
@@ -688,13 +688,13 @@ Friend Module Globals
         cMELRADEX.cMELRADEXLog.DetailLevel = ServiceSet.LogDetailLevel
         ' The log starts or stops only when DeferStartStop is set. Otherwise only the detail level
         ' changes.
-        If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.DeferStartStop) <> 0 Then
+        If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.DeferStartStop) <> 0 Then
           If .RequestType = RequestTrace.RequestTypes.StartDefault Then
             cMELRADEX.cMELRADEXLog.LogStart(True, True)
-            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
+            If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
           ElseIf .RequestType = RequestTrace.RequestTypes.StartProgOnly Then
             cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
-            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
+            If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
           ElseIf .RequestType = RequestTrace.RequestTypes.Stop Then
             cMELRADEX.cMELRADEXLog.LogStop()
             cMELRADEX.cMELRADEXLog.MemoryStatsStop()
