@@ -9,7 +9,6 @@ Imports DorleTra.MELRADEXCommon
 Imports DorleTra
 Imports ZendaTec
 Imports SyncObjSecurityLib
-Imports DorleTra.MELRADEXException
 Imports DorleTra.MELRADEXException.MELRADEXExceptionTypes
 Imports SyncUtilLib
 Imports MELRADEXWPFLib
