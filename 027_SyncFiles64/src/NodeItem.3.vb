@@ -493,7 +493,7 @@ NextCache:
                                                             .SuperOpenParams = SFR2
                                                             .FileName = sFile
                                                             If m_Relation.Roots(iRoot).UseChangeJournal Then .Flags = .Flags Or ActionPath.ActionPathFlags.FromChangeJournal
-                                                            If CInt(m_Relation.Roots(iRoot).Flags) And RootFlags.DirectoryHardLinks Then .Flags = .Flags Or ActionPath.ActionPathFlags.DirectoryHardLinks
+                                                            If CInt(m_Relation.Roots(iRoot).Flags) And MELRADEXEnumLib.MFTEnums.RootPathFlags.DirectoryHardLinks Then .Flags = .Flags Or ActionPath.ActionPathFlags.DirectoryHardLinks
                                                             .IsFTP = m_Relation.Roots(iRoot).IsFtp
                                                             .FtpProperties = m_Relation.Roots(iRoot).FTPInfo
                                                             .RequiredPrivileges = m_Relation.Roots(iRoot).Server.PrivilegesNeeded

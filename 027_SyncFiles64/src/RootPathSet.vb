@@ -116,7 +116,7 @@ Friend Class RootPathSet : Implements IDisposable
 
                   ' Any other rule qualifies the root only when it is flagged DestPath; a root
                   ' with neither kind is deleted.
-                  If (DBRecord.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
+                  If (DBRecord.Flags And CInt(RuleIncludeRootFlags.IncludeAsDestination)) <> 0 Then
                      HasValidRule = True
                   End If
                Next
@@ -243,7 +243,7 @@ Friend Class RootPathSet : Implements IDisposable
                   .FtpProfileId = ThisRootPath.FtpProfileID
 
                   If ThisRootPath.EnableMonitoring = False Then
-                     If (JobSet.SchedFlags And ScheduleFlagNames.MultiWaySync) <> 0 OrElse m_RelItem.HasMultiWayRule Then
+                     If (JobSet.SchedFlags And SchedulesFlags.MultiWaySync) <> 0 OrElse m_RelItem.HasMultiWayRule Then
                         ' This changes the database row itself; it is written only if a later
                         ' DataAdapterUpdate on RootPaths runs.
                         ThisRootPath.EnableMonitoring = True
@@ -307,7 +307,7 @@ Friend Class RootPathSet : Implements IDisposable
                      ' A locally run destination root cannot be combined with another root on a
                      ' remote agent; that also soft-cancels the job.
                      For Each rp As DBTables.RelationRulePathsRow In ValidRelationRulePaths
-                        If (rp.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
+                        If (rp.Flags And CInt(RuleIncludeRootFlags.IncludeAsDestination)) <> 0 Then
                            For Each toRoot In ThisRootPaths
                               If toRoot.RootNumber <> RootArray(ValidRootCount).PathNum AndAlso toRoot.AgentId <> 0 Then
                                  cMELRADEX.MELRADEX_ErrClear()

@@ -173,7 +173,7 @@ RuleDoIfExit:
 
       cRuleSet = CurJobItem.Rules
 
-      RootIdx = CurJobItem.Roots.Item(RootNumber)
+      RootIdx = CurJobItem.Roots.RootMap(RootNumber)
       '***************************************************
       ' Exit if this is NOT an archive root
       '***************************************************

@@ -86,7 +86,7 @@ Partial Friend Class SyncWatch
                     #1/1/1900#, RootPath.Path, True,
                     RootPath.ComServiceName, False,
                     0, 0, RootPath.RelItem.Id, False, True, -1, RootPath.PathNum, 0,
-                    RootPath.IOM_IsFolder(False))
+                    RootPath(False))
                   RootPath.ReportedAsOffline = False
 
                   RecoveredAPath = True
@@ -141,7 +141,7 @@ Partial Friend Class SyncWatch
                     #1/1/1900#, RootPath.Path, True,
                     RootPath.ComServiceName, False,
                     0, 0, RootPath.RelItem.Id, False, True, -1, RootPath.PathNum, 0,
-                    RootPath.IOM_IsFolder(False))
+                    RootPath(False))
                   RootPath.ReportedAsOffline = False
                   'Now create a work item to detect any offline change in this relation.
                   If Not JobSet.Item(I).UseChangeJournal Then

@@ -52,6 +52,7 @@ Public NotInheritable Class MELRADEXEnums
         ExclusiveFTPLock = &H8000000
         CustomCalled = &H40000
         SchedNeverDisable = &H40
+        MultiWaySync = &H2000000
     End Enum
     <Flags>
     Public Enum TokenPrivileges
