@@ -42,6 +42,7 @@ Public Class MELRADEXCommon
         STRC = 5
         Shutdown = 5
         AssertError = 7
+        [Error] = 7
     End Enum
 
     Public Enum EventCategory
@@ -159,6 +160,12 @@ Public Class MELRADEXCommon
         VssFailure = 312
         eActionAlert = 313
         eFolderAlert = 314
+        ComService = 4
+        QueueWork = 5
+        OpeningObject = 6
+        Synchronization = 7
+        DirectoryNoExist = 8
+        DirCreationFailed = 9
     End Enum
 
     Public Enum ProductIds
