@@ -116,7 +116,7 @@ Friend Class RootPathSet : Implements IDisposable
 
                   ' Any other rule qualifies the root only when it is flagged DestPath; a root
                   ' with neither kind is deleted.
-                  If (DBRecord.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
+                  If (DBRecord.Flags And CInt(RuleIncludeRootFlags.IncludeAsDestination)) <> 0 Then
                      HasValidRule = True
                   End If
                Next
@@ -243,7 +243,7 @@ Friend Class RootPathSet : Implements IDisposable
                   .FtpProfileId = ThisRootPath.FtpProfileID
 
                   If ThisRootPath.EnableMonitoring = False Then
-                     If (JobSet.SchedFlags And ScheduleFlagNames.MultiWaySync) <> 0 OrElse m_RelItem.HasMultiWayRule Then
+                     If (JobSet.SchedFlags And SchedulesFlags.MultiWaySync) <> 0 OrElse m_RelItem.HasMultiWayRule Then
                         ' This changes the database row itself; it is written only if a later
                         ' DataAdapterUpdate on RootPaths runs.
                         ThisRootPath.EnableMonitoring = True
@@ -307,7 +307,7 @@ Friend Class RootPathSet : Implements IDisposable
                      ' A locally run destination root cannot be combined with another root on a
                      ' remote agent; that also soft-cancels the job.
                      For Each rp As DBTables.RelationRulePathsRow In ValidRelationRulePaths
-                        If (rp.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
+                        If (rp.Flags And CInt(RuleIncludeRootFlags.IncludeAsDestination)) <> 0 Then
                            For Each toRoot In ThisRootPaths
                               If toRoot.RootNumber <> RootArray(ValidRootCount).PathNum AndAlso toRoot.AgentId <> 0 Then
                                  cMELRADEX.MELRADEX_ErrClear()
@@ -619,7 +619,7 @@ Friend Class RootPathSet : Implements IDisposable
    '        But if you delete B and C then the Root Index and array index will not
    '        match. This allows us to convert a Root Index to an array index.
    ' ********************************************************************************
-   Default Public ReadOnly Property RootMap(ByVal Index As Integer) As Integer
+   Public ReadOnly Property RootMap(ByVal Index As Integer) As Integer
       Get
          ' A root number outside Map returns 0. That is also the value of every unmapped entry,
          ' and it is never a filled RootArray slot.
@@ -629,7 +629,7 @@ Friend Class RootPathSet : Implements IDisposable
       End Get
    End Property
 
-   Public ReadOnly Property Item(Index As Integer) As RootPathItem
+   Default Public ReadOnly Property Item(Index As Integer) As RootPathItem
       Get
          ' There is no bounds check; index 0 returns Nothing.
          Item = RootArray(Index)
