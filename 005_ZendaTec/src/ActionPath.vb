@@ -125,6 +125,17 @@ Public Class ActionPath
         PlaceholderError = &H800000
         pProcessed = &H1000000
         ProcessAbortedError = &H2000000
+        eMergeFiles = &H4000000
+        eSupNoBackup = &H8000000
+        RestoredFromBackup = &H10000000
+        BackupPriorToTransfer = &H20000000
+        Copy1to1DestPath = &H40000000
+        eNoScanSubDir = &H80000000L
+        eNotSelected = &H100000000L
+        ''' <summary>The user marked the file not to be synchronized, transferred or deleted.</summary>
+        DontSync = &H200000000L
+        DontTransfer = &H400000000L
+        DontDelete = &H800000000L
     End Enum
 
     ''' <summary>The bits of Flags that tell how the path is handled; above the bits of FileHistoryFlags.</summary>

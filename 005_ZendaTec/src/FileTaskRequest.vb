@@ -178,6 +178,9 @@ Public Class FileTaskRequest
         UpdatePathOnly = &H9E
         Write = &H9F
         WriteFileBlock = &HA0
+        FileRetention = &HA1
+        MoveFolder = &HA2
+        SetMELRADEXFileInfo = &HA3
         ReqeustResend = RequestResend
     End Enum
 
@@ -265,6 +268,10 @@ Public Class FileTaskRequest
         HoldsFileLock = FileLockHeld
         UseSha1HashAlgorithm = UseHash_SHA1
         UseSHA256Hash = &H8000000000000000L
+        SourceRootInvalid = PathDroppedDuringProcessing
+        Requeued = QueuedAction
+        ServiceTask = JobMgrProcess
+        AllChildren = DelEmptySubs
     End Enum
 
     ''' <summary>The bits of a FileActions row's Flags, carried by FileActnFlags.</summary>

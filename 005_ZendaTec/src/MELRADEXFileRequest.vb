@@ -70,6 +70,21 @@ Public Class MELRADEXFileRequest
         MELRADEX_File_Make_Nested_Dirs = &H1000000000000000L
         MELRADEX_File_Open_Attempt_NT_Backup_Privilege = &H2000000000000000L
         MELRADEX_File_Open_Overwrite = &H4000000000000000L
+        MELRADEX_File_Request_Write_SetSparseFile = IsSparseFileCopy
+        MELRADEX_File_Request_Force_ReCreate = MustCreateFile
+        MELRADEX_File_Request_CloseDelAfterOpen = FileOpen_DeleteOnClose
+        UseExistingSnapshot = MELRADEX_File_Request_UseVss
+        ''' <summary>Options the engine asks for that the file service does not act on: they carry no bit.</summary>
+        MELRADEX_File_Request_AlwaysZeroLengthFile = NotSet
+        MELRADEX_File_Request_Eof_Zero_Last_Write_Time = NotSet
+        MELRADEX_File_Request_ExcludeSpecialFiles = NotSet
+        MELRADEX_File_Request_FILE_WRITE_ATTRIBUTES = NotSet
+        MELRADEX_File_Request_Preserve_Create_Time = NotSet
+        MELRADEX_File_Request_Write_CopyAttributesFromSrcPath = NotSet
+        MELRADEX_File_Request_CloseStopForceExclusiveAfterOpen = NotSet
+        MELRADEX_File_Request_CloseStopSharingAfterOpen = NotSet
+        MELRADEX_File_Request_OpenDestSecurityReadWrite = NotSet
+        UseBackupFolder = NotSet
     End Enum
 
     ''' <summary>Where a path keeps its files.</summary>

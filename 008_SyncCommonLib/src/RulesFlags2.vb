@@ -8,5 +8,20 @@ Partial Public Class SyncCommon
         RuleQual_UseGroupSuffix = &H8
         RuleQual_UseSharePrefix = &H10
         RuleQual_UseShareSuffix = &H20
+        'Bits &H40 to &H200 are RuleItem.Flags2Enum's and RuleItem.RuleFlagsEnum's.
+        MigrateSharesRuleFlag = &H400
+        EncryptDestFlag = &H800
+        DecryptDestFlag = &H1000
+        EncryptDestFlagUseVolSetting = &H2000
+        MigrateSharesDeleteRuleFlag = &H4000
+        eIgnoreHiddenSystemOnFolders = &H8000
+        eExcludeAttr = &H10000
+        eIgnoreCompressedAttr = &H20000
     End Enum
+
+    'Further bits of RelationRules.Flags2 that the copy request of a file tests.
+    Public Const RuleFlags2BackupRead As Integer = &H40000
+    Public Const SecurityIncludeACL As Integer = &H80000
+    Public Const SecurityExcludeDACL As Integer = &H100000
+    Public Const SecurityIncludeAtts As Integer = &H200000
 End Class

@@ -3,6 +3,9 @@ Namespace Global.MELRADEXMsgManager4
         ''' <summary>Trace levels of a routine entered with MELRADEX_RoutinePush.</summary>
         Public Enum MELRADEXRoutinePriorities
             MinPriority = -2
+            ProfileLevel12 = MinPriority
+            EnteringExitingSubroutine = MinPriority
+            GroupId_cMELRADEX = MinPriority
         End Enum
 
         ''' <summary>What the trace records of a routine entered with MELRADEX_RoutinePush.</summary>

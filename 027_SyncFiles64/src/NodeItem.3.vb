@@ -837,7 +837,7 @@ NextCache:
             .PathPassword = Root.PathPassword
         End With
         Do
-            Dim FindEx As MELRADEXException = Nothing
+            Dim FindEx As DorleTra.MELRADEXException = Nothing
             FindData = Root.ComService.FindDataRequest(FindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, FindEx)
             If FindEx IsNot Nothing Then Throw FindEx
             Select Case FindData.ErrorCode
@@ -845,7 +845,7 @@ NextCache:
                 Case 2, 3, 18
                     Exit Do
                 Case Else
-                    Throw New MELRADEXException(cMELRADEX, FolderPath & FileSpec, -FindData.ErrorCode)
+                    Throw New DorleTra.MELRADEXException(cMELRADEX, FolderPath & FileSpec, -FindData.ErrorCode)
             End Select
             If FindData.FindDataMembers Is Nothing OrElse FindData.FindDataMembers.Length = 0 Then Exit Do
             For Each Member As MELRADEXFindDataMember In FindData.FindDataMembers

@@ -72,7 +72,7 @@ Partial Friend Class NodeItem
         '---
         '--- If this is a re-invoke because of a forced
         '--- UI change scan, don't count it.
-        If (ftRequest.MonReason And (RequestFlags.RequestProcessingFromUI Or RequestFlags.RequestVerifyCloudUI)) <> 0 _
+        If (ftRequest.MonReason And (USN_ReasonCodes.RequestProcessingFromUI Or USN_ReasonCodes.RequestVerifyCloudUI)) <> 0 _
         OrElse ftRequest.IsFolderScan Then
             ' UI-forced and folder-scan requests clear the count, so after the increment below
             ' they count as a single event.

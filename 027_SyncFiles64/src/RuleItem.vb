@@ -17,8 +17,8 @@ Friend Class RuleItem
     End Enum
     ''' <summary>Bits of the rule's Flags beyond its qualifiers (SyncCommon.RulesFlags).</summary>
     <Flags()>
-    Public Enum RuleFlags As Int32
-        DeleteExtraPaths = &H100 'The journal monitor removes paths the rule does not hold
+    Public Enum RuleFlags As Int64
+        DeleteExtraPaths = &H200000000L 'The journal monitor removes paths the rule does not hold
     End Enum
     ''' <summary>Bits of the rule's Flags2 beyond its naming qualifiers (SyncCommon.RulesFlags2) for migration.</summary>
     <Flags()>

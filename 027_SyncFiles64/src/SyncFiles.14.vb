@@ -506,7 +506,7 @@ GetAttrDiff:
             ' A single-file trigger on a multi-way rule without saved history gets eMultChanges
             ' from any time, attribute or security difference. No count of changed paths is
             ' required here.
-            If TriggerRequest.TriggerPathIdx >= 0 AndAlso Not TriggerRequest.IsFolderScan AndAlso CurJobItem.Rules(ActnRuleNum).MultiWayRule AndAlso CBool(TriggerRequest.Flags And FileTaskRequest.FileActionRequestFlags.eHistoryCheckSubDir) AndAlso Not CurJobItem.SavesHistory Then
+            If TriggerRequest.TriggerPathIdx >= 0 AndAlso Not TriggerRequest.IsFolderScan AndAlso CurJobItem.Rules(ActnRuleNum).MultiWayRule AndAlso CBool(TriggerRequest.Flags And FileTaskRequest.RequestFlags.eHistoryCheckSubDir) AndAlso Not CurJobItem.SavesHistory Then
                 If DifferMask And (FileDifferences.eNewer Or FileDifferences.eOlder Or FileDifferences.eAttr Or FileDifferences.eSecurity) Then
                     DifferMask = DifferMask Or FileDifferences.eMultChanges
                 End If

@@ -344,7 +344,7 @@ Partial Module SyncFiles
           If cQueueMgr.RequestQueueCount < 50 AndAlso Not DelayRequest _
           AndAlso ((cQueueMgr.DelayedRequestCountForNonTemp < 30 OrElse cQueueMgr.RequestQueueCount < 20) AndAlso Not cQueueMgr.IsFolderDeleteQueued(request, False) _
               AndAlso (Not request.IsCopyAction OrElse Date.UtcNow >= dtDelayCopiesUntil)) _
-          OrElse CBool(request.Flags And FileTaskRequest.FileTaskRequestFlags.FTrbExternalEvent) _
+          OrElse CBool(request.Flags And FileTaskRequest.RequestFlags.FTrbExternalEvent) _
           OrElse (g_TriggerRequest IsNot Nothing AndAlso g_TriggerRequest.IsFolder AndAlso g_TriggerRequest.ChangeEvent = MELRADEXEnums.MonitorChangeEvents.FullQueue) Then
             Exit While
           Else
@@ -469,7 +469,7 @@ Partial Module SyncFiles
                 cSyncCommon.LockTables.WaitOne()
                 Dim DBQueueRow As DBTables.QueueRow = cSyncDBAccess.Tables.Queue.FindByQID(CJItem.QID.ToString)
 
-                If (.Flags And FileTaskRequest.FileTaskRequestFlags.Requeued) _
+                If (.Flags And FileTaskRequest.RequestFlags.Requeued) _
                 OrElse JobSet(CJItem.IdxRel, False).Roots.Count <> JobSet(CJItem.IdxRel, False).Roots.NumValidPaths Then
                   cMELRADEX.cMELRADEXLog.InsertMsg("Preserving request in database. ", True)
                   If Not DBQueueRow Is Nothing Then

@@ -519,7 +519,7 @@ SkipInvalidate:
                                             ' later attempts use FileRetryDelay again.
                                             If IsVCoreLocal AndAlso ftRequest.FileRetriesAttempted = 20 Then 'May be repeating encrypted files with deleted certificates
                                                 RetryTime = Date.UtcNow.AddMinutes(30)
-                                                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(ex:= .ResultEx)
+                                                MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(Exception:= .ResultEx)
                                                 Globals.cSyncCommon.LogEvent(EventSeverity.SyncErrRootPath, EventCategory.FileIOErrEncryption, MELRADEXMsgManager4.MELRADEX_Msg(6709), cDateNull, ftRequest.FullPath(ap.IdxPath), False,
                                                     ap.ComServerName, False, 0, TaskDuration, Globals.JobSet(ftRequest.IdxRel).Id, False, True, -1,
                                                     Globals.JobSet(ftRequest.IdxRel).Roots(.RootIndex).PathNum,

@@ -337,7 +337,7 @@ Partial Module SyncFiles
 								If Not (CopySrcToDest) AndAlso (DirFound) AndAlso
 										((CurJobItem.Rules(ActnRuleNum).Method = RuleMethods.eMigrateCopy) OrElse
 										 (CurJobItem.Rules(ActnRuleNum).Method = RuleMethods.eMigrateMove)) AndAlso
-										 (Not CompareShare(CurJobItem.Roots.Item(iSrc).Server, CurJobItem.Roots.Item(iSrc).ComService(),
+										 (Not MigratePro.CompareShare(CurJobItem.Roots.Item(iSrc).Server, CurJobItem.Roots.Item(iSrc).ComService(),
 														  CurJobItem.Roots.Item(CurDestRoot).Server, CurJobItem.Roots.Item(CurDestRoot).ComService,
 														  CurJobItem.Roots.Item(iSrc).PathFromRoot(True, True, False, False, 0, 0), CurJobItem.Roots.Item(CurDestRoot).PathFromRoot(True, True, False, False, 0, 0),
 														  CurJobItem.Rules(ActnRuleNum))) Then

@@ -158,7 +158,7 @@ Partial Module SyncFiles
                 If TriggerRequest.IsFolderScan AndAlso TriggerRequest.Subfolder = "\" Then
                     CurJobItem.MigrateRuleIdx = -1
                     ActnFileName = ""
-                    For RuleNum = 1 To CurJobItem.Rules.Count
+                    For RuleNum As Integer = 1 To CurJobItem.Rules.Count
                         If CurJobItem.Rules(RuleNum).Method = RuleMethods.MigrateAlways OrElse
                             CurJobItem.Rules(RuleNum).Method = RuleMethods.MigrateOnReadOnly Then
 
@@ -226,7 +226,7 @@ TryAgain_From_CloudCleanJob:
             End If
 
             'set thread priority
-            Static PriorThreadPriority As ThreadPriority
+            Static PriorThreadPriority As Threading.ThreadPriority
             Static PriorPriorityClass As Boolean
             ' PriorPriorityClass is False on the first call, which forces the priority to be
             ' applied once. After that it is reapplied only when the task priority changes. The
@@ -238,21 +238,21 @@ TryAgain_From_CloudCleanJob:
                     PriorPriorityClass = True
                     PriorThreadPriority = .TaskPriority(PriorityIdx)
                     Select Case PriorThreadPriority
-                        Case ThreadPriority.Lowest
+                        Case Threading.ThreadPriority.Lowest
                             System.Diagnostics.Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.Idle
                             System.Threading.Thread.CurrentThread.Priority = PriorThreadPriority
-                        Case ThreadPriority.BelowNormal
+                        Case Threading.ThreadPriority.BelowNormal
                             System.Diagnostics.Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.BelowNormal
-                            System.Threading.Thread.CurrentThread.Priority = ThreadPriority.Lowest
-                        Case ThreadPriority.Normal
+                            System.Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.Lowest
+                        Case Threading.ThreadPriority.Normal
                             System.Diagnostics.Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.Normal
-                            System.Threading.Thread.CurrentThread.Priority = ThreadPriority.BelowNormal
-                        Case ThreadPriority.AboveNormal
+                            System.Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.BelowNormal
+                        Case Threading.ThreadPriority.AboveNormal
                             System.Diagnostics.Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.AboveNormal
-                            System.Threading.Thread.CurrentThread.Priority = ThreadPriority.Normal
-                        Case ThreadPriority.Highest
+                            System.Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.Normal
+                        Case Threading.ThreadPriority.Highest
                             System.Diagnostics.Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.High
-                            System.Threading.Thread.CurrentThread.Priority = ThreadPriority.AboveNormal
+                            System.Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.AboveNormal
                     End Select
 
 

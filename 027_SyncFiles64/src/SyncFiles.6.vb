@@ -391,7 +391,7 @@ Partial Friend Module SyncFiles
         ' ItemSkipped, then DestRequestedButDisabled, then an informational catch-all. Only the
         ' first match is logged.
         If .FileAction = SyncActions.cChangeLogged Then
-          MELRADEX_ErrClear()
+          cMELRADEX.MELRADEX_ErrClear()
           If Not ((CInt(.Flags)) And FileHistoryFlags.PlaceholderError) = 0 Then
             cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileInUseRetriesExhausted, MELRADEX_Msg(428), ZeroDate, _
                          CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
@@ -416,7 +416,7 @@ Partial Friend Module SyncFiles
         ElseIf .FileAction = SyncActions.PlaceholderWithNoChange Then
           'AS OF build 7.0.18.217 - need to not log or count actions with errors or exceptions, if no action is requested on the other need to know
           If ActnRuleNum <> 0 Then
-            MELRADEX_ErrClear()
+            cMELRADEX.MELRADEX_ErrClear()
             cSyncCommon.LogEvent(EventSeverity.Err, EventCategory.FileActionAborted, MELRADEX_Msg(430), ZeroDate, _
                              CurJobItem.Roots(1).PathFromRoot(True, True, False, False, 0, ArchInternalTypes.None), False, CurJobItem.Roots(1).ComServiceName, False, 0, _
                              0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(1).PathNum, CurJobItem.CurrentNodeItem(True, True), _

@@ -260,7 +260,7 @@ Partial Module SyncFiles
                                         ' not set and the rule allows truncate delete. When the
                                         ' folder was not found, the delete request is still
                                         ' created, but without the single-instance flag.
-                                        If Not DirFound OrElse CurJobItem.HasArchiveRoots OrElse ((CurJobItem.Flags And cCommon.Flag.SecCopyChanges) = cCommon.Flag.SecCopyChanges) Then
+                                        If Not DirFound OrElse CurJobItem.HasArchiveRoots OrElse ((CurJobItem.Flags And MELRADEXEnumLib.MFTEnums.RelationFlags.SecCopyChanges) = MELRADEXEnumLib.MFTEnums.RelationFlags.SecCopyChanges) Then
                                             DeleteAllowed = False
                                         End If
                                         ' DeleteAllowed is never set back to True. Once one root
@@ -693,7 +693,7 @@ Partial Module SyncFiles
 
                             If CurJobItem.Roots(curRoot).IsValid AndAlso .AlterDate <> 0 Then
                                 'Active version of folder may or may not be present depending on what that location is
-                                If .DirAction <> SyncActions.DeleteObject OrElse ((CurJobItem.Flags And cCommon.Flag.SecCopyChanges) = cCommon.Flag.SecCopyChanges) Then
+                                If .DirAction <> SyncActions.DeleteObject OrElse ((CurJobItem.Flags And MELRADEXEnumLib.MFTEnums.RelationFlags.SecCopyChanges) = MELRADEXEnumLib.MFTEnums.RelationFlags.SecCopyChanges) Then
                                     'copy operation
                                     updateFolderList = True
                                     Exit For

@@ -325,7 +325,7 @@ skip1:
                 Path.Flags = 0
                 Path.OpenFlags = 0
                 If (CurJobItem.Roots(idx).UseChangeJournal) Then Path.Flags = Path.Flags Or ActionPath.ActionPathFlags.UseJournal
-                If ((CurJobItem.Roots(idx).Flags And LookupItem.lkiFlags.BackupPath) <> 0) Then Path.Flags = Path.Flags Or ActionPath.ActionPathFlags.IsBackupPath
+                If ((CurJobItem.Roots(idx).Flags And MELRADEXEnumLib.MFTEnums.RootPathFlags.BackupPath) <> 0) Then Path.Flags = Path.Flags Or ActionPath.ActionPathFlags.IsBackupPath
                 If (CurJobItem.Roots(idx).IsValid AndAlso Not CurJobItem.Roots(idx).Server.IsNetwareNet) Then
                     ' This is an exact, case-sensitive match on the file system name. Invalid
                     ' roots and NetWare roots never get backup APIs.

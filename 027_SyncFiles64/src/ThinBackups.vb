@@ -298,7 +298,7 @@ Friend Class ThinBackups
                         ' The one request object is reused for every deletion. Each pass sets a
                         ' new RequestId and new file details so each deletion is a separate
                         ' request.
-                        For Each Item In BackupFoldersAndFilesFound
+                        For Each Item As MELRADEXFindDataMember In BackupFoldersAndFilesFound
                             ftr.PrimaryFileName = Item.FileName
                             ftr.ActionPaths(0).FileName = Item.FileName
                             ftr.RequestId = Guid.NewGuid

@@ -41,5 +41,7 @@ Partial Public NotInheritable Class WinAPIs
         ErrorNetworkUnreachable = ERROR_NETWORK_UNREACHABLE
         ERROR_PRIVILEGE_NOT_HELD = 1314
         ERROR_JOURNAL_ENTRY_DELETED = 1181
+        FILE_NOTFOUND = ERROR_FILE_NOT_FOUND
+        FILE_PATHNOTFOUND = ERROR_PATH_NOT_FOUND
     End Enum
 End Class

@@ -15,6 +15,7 @@ Partial Public NotInheritable Class MELRADEXEnums
     Public Enum LogDetailLevels
         ''' <summary>The memory in use, once a minute.</summary>
         EveryMinute = &H1
+        LogLevelDebug = &H2
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

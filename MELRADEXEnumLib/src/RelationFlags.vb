@@ -11,5 +11,12 @@ Partial Public NotInheritable Class MFTEnums
         SQLDBProtectionJob = &H20
         ForceForRescan = &H40
         LPJobPending = &H80
+        ArchiveFileVersions = &H100
+        AllowDeltaAcrossServers = &H200
+        ReplicateACLs = &H400
+        ForceDeleteOfFiles = &H800
+        eAllowSubDirs = &H1000
+        ArchiveOption = &H2000
+        SecCopyChanges = &H4000
     End Enum
 End Class

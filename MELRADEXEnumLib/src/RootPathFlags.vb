@@ -26,5 +26,6 @@ Partial Public NotInheritable Class MFTEnums
         Encrypt = &H200000
         Master = &H400000
         DirectoryHardLinks = &H800000
+        BackupPath = &H1000000
     End Enum
 End Class

@@ -33,5 +33,13 @@ Partial Public NotInheritable Class MELRADEXEnums
         RcdMonitorStartup = &H2000000UI
         ''' <summary>The record asks for a scan after the program restarted.</summary>
         USN_AutoScanAppRestart = &H4000000UI
+        ''' <summary>The record comes from a command that cancels the event's processing.</summary>
+        CommandCancel = &H8000000UI
+        ''' <summary>The user interface asked for the folder's processing or for a check of its cloud copy.</summary>
+        RequestProcessingFromUI = &H10000000UI
+        RequestVerifyCloudUI = &H20000000UI
+        ''' <summary>Every reason above but CommandCancel.</summary>
+        AllKnownEventsExcludingErrors = USN_REASON_FILE_CREATE Or USN_REASON_FILE_DELETE Or USN_REASON_SECURITY_CHANGE Or RenameEvent Or USN_REASON_BASIC_INFO_CHANGE Or
+            USN_REASON_CLOSE Or FolderModify Or RcdMonitorStartup Or USN_AutoScanAppRestart
     End Enum
 End Class
