@@ -31,6 +31,7 @@ Partial Public Class SyncCommon
         eInvalidSrc
         eInvalid
         eUnprocessObjects
+        UpdateDates
         actErrors
         actNoneExist
         actProcessChildrenOnly

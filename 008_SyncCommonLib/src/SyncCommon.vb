@@ -107,6 +107,15 @@ Public Class SyncCommon
     ''' <summary>The local agent's service item (ComServiceItem), which takes status commands; Nothing when not connected.</summary>
     Public Property LocalAgent As Object
     Public Property LocalSchedulerIsActive As Boolean
+    ''' <summary>The agent that logs the events of an OEM server (a ComServiceItem); Nothing when there is none.</summary>
+    Public Property ServerLogAgent As Object
+    ''' <summary>The highest error level the run's scripts returned; the end script runs only up to the schedule's limit.</summary>
+    Public Property MaxScriptErrorLevel As Integer
+    ''' <summary>The job log level of the run (control value JobLogLevel, or the schedule's LoggingLevel).</summary>
+    Public Property LogEventFilter As Integer
+    ''' <summary>The warnings and the severe errors counted in the run.</summary>
+    Public Property WarnErrors As Integer
+    Public Property SevereErrors As Integer
 
     ''' <summary>Raised after LogEvent has logged an event.</summary>
     Public Event EventLogged(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, CallingProgram As String)
@@ -160,35 +169,41 @@ Public Class SyncCommon
     End Function
 
     ''' <summary>Writes an event to the job log of the current run and, for an alert type other than
-    ''' 0, an alert through <see cref="cAlertMessage"/>.</summary>
+    ''' 0, an alert through <see cref="cAlertMessage"/>. A call without a message logs nothing.</summary>
     ''' <param name="EventTime">Time of the event; 1/1/1900 or earlier means now.</param>
+    ''' <param name="NameSpace">The file or folder the event is about.</param>
+    ''' <param name="ComService">The agent the event is about.</param>
+    ''' <param name="JobId">The relation of the event; -1 for none.</param>
     ''' <param name="SkipJobLog">True to leave the job log out (the trace and the alert still get it).</param>
-    Public Sub LogEvent(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, Message As String,
-                        Optional EventTime As Date = #1/1/1900#, Optional FileName As String = "", Optional IsFolder As Boolean = False,
-                        Optional AgentName As String = "", Optional IsDestination As Boolean = False, Optional BytesCopied As Long = 0,
-                        Optional Duration As Double = 0, Optional RelationId As Integer = -1, Optional SkipJobLog As Boolean = False,
-                        Optional AlwaysLog As Boolean = True, Optional SourceRootId As Integer = -1, Optional DestRootId As Integer = -1,
-                        Optional NodeId As Integer = 0, Optional DisplayPath As String = "",
+    ''' <param name="PathNum">The root of the event (the alert's destination root).</param>
+    ''' <param name="PathName">The path of the event as shown.</param>
+    Public Sub LogEvent(Optional EventSeverity As DorleTra.MELRADEXCommon.EventSeverity = 0, Optional EventCategory As DorleTra.MELRADEXCommon.EventCategory = 0, Optional Message As String = "",
+                        Optional EventTime As Date = #1/1/1900#, Optional [NameSpace] As String = "", Optional IsFolder As Boolean = False,
+                        Optional ComService As String = "", Optional IsDestination As Boolean = False, Optional BytesCopied As Long = 0,
+                        Optional Duration As Double = 0, Optional JobId As Integer = -1, Optional SkipJobLog As Boolean = False,
+                        Optional AlwaysLog As Boolean = True, Optional SourceRootId As Integer = -1, Optional PathNum As Integer = -1,
+                        Optional NodeId As Integer = 0, Optional PathName As String = "",
                         Optional AlertFilterId As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = 0)
+        If Len(Message) = 0 Then Return
         Dim iLogIndent As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
         Try
             If EventTime <= #1/1/1900# Then EventTime = Date.UtcNow
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Severity={0}, Category={1}, RelationId={2}, FileName={3}", EventSeverity, EventCategory, RelationId, FileName) & vbCrLf & Message, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Severity={0}, Category={1}, RelationId={2}, FileName={3}", EventSeverity, EventCategory, JobId, [NameSpace]) & vbCrLf & Message, True, True)
             If Not SkipJobLog Then
                 Dim Desc2 As String = If(Len(Message) > 255, Message.Substring(255), "")
                 If Len(Desc2) > 255 Then Desc2 = Desc2.Substring(0, 255)
                 Dim Names = New String() {"@ExecId", "@EventNum", "@EventTime", "@EventSeverity", "@EventCategory", "@EventDesc", "@EventDesc2", "@AgentName", "@FileName", "@ScheduleId", "@RelationId", "@EventSource", "@UserId", "@BytesCopied", "@Duration"}
                 Dim Values = New Object() {ExecId, Threading.Interlocked.Increment(m_EventNum), EventTime, CShort(EventSeverity), CShort(EventCategory), Left(Message, 255), Desc2,
-                                           Left(AgentName, 254), Left(FileName, 255), ScheduleId, RelationId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(BytesCopied), Duration}
+                                           Left(ComService, 254), Left([NameSpace], 255), ScheduleId, JobId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(BytesCopied), Duration}
                 Dim Marks As String = If(cADONet.IsJet, String.Join(", ", Names.Select(Function(n) "?")), String.Join(", ", Names))
                 cADONet.ExecuteCmd("Insert Into JobLog (" & String.Join(", ", Names.Select(Function(n) n.Substring(1))) & ") Values (" & Marks & ")", CommandType.Text, 600, Values, Names, Nothing, False)
             End If
             If AlertFilterId <> 0 Then
                 Dim Alert As SyncDBLib.DBTables.AlertsRow = cSyncDBAccess.Tables.Alerts.NewAlertsRow
                 With Alert
-                    .AlertType = CShort(AlertFilterId) : .ScheduleId = ScheduleId : .RelationId = RelationId
-                    .SourceRootId = SourceRootId : .DestRootId = DestRootId : .NodeId = NodeId
-                    .FileName = FileName : .DisplayPath = DisplayPath : .Message = Message : .EventTime = EventTime
+                    .AlertType = CShort(AlertFilterId) : .ScheduleId = ScheduleId : .RelationId = JobId
+                    .SourceRootId = SourceRootId : .DestRootId = PathNum : .NodeId = NodeId
+                    .FileName = [NameSpace] : .DisplayPath = PathName : .Message = Message : .EventTime = EventTime
                     .EventSeverity = CByte(EventSeverity) : .EventCategory = CShort(EventCategory) : .IsResolved = False : .Flags = 0 : .LastError = 0
                 End With
                 cAlertMessage.WriteAlert(Alert)
@@ -201,6 +216,24 @@ Public Class SyncCommon
             cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
         End Try
     End Sub
+
+    ''' <summary>Writes an error as an event, with its severity, category and message.</summary>
+    Public Sub LogEvent(Ex As DorleTra.MELRADEXException, Optional ComService As String = "", Optional [NameSpace] As String = "", Optional AlwaysLog As Boolean = True,
+                        Optional BytesCopied As Long = 0, Optional Duration As Double = 0, Optional JobId As Integer = -1, Optional SourceRootId As Integer = -1,
+                        Optional PathNum As Integer = -1, Optional NodeId As Integer = 0, Optional PathName As String = "")
+        LogEvent(Ex.EventSeverity, Ex.EventCategory, DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(Ex), #1/1/1900#, [NameSpace], False, ComService, False,
+                 BytesCopied, Duration, JobId, False, AlwaysLog, SourceRootId, PathNum, NodeId, PathName)
+    End Sub
+
+    ''' <summary>The name of a rule method (RuleMethods) as shown.</summary>
+    Public Function MethodName(Method As Integer, HasArchiveRoots As Boolean) As String
+        Return CType(Method, RuleMethods).ToString
+    End Function
+
+    ''' <summary>The number of root paths of a relation whose changes are monitored.</summary>
+    Public Function NumPathsMonitoredByRelation(RelationId As Integer) As Integer
+        Return cSyncDBAccess.Tables.RootPaths.Where(Function(r) r.RelationId = RelationId AndAlso Not r.IsEnableMonitoringNull AndAlso r.EnableMonitoring).Count
+    End Function
 
     ''' <summary>Sets the schedule's next run (NextExecution and NextSchedExec) from its run time,
     ''' its day, week and month masks and its repeat window. A schedule past its Terminate date

@@ -21,6 +21,8 @@ Partial Public Class MELRADEXCommon
     Public Enum ErrorCodes
         eInsufficientRights = -5
         ePathError = -3
+        ''' <summary>A source path was found where none was expected.</summary>
+        eSourcePathFound = -80
     End Enum
 
     ''' <summary>The current error, or an empty one (number 0) when there is none; set to make it current.</summary>

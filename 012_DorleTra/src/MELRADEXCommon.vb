@@ -166,6 +166,7 @@ Public Class MELRADEXCommon
         Synchronization = 7
         DirectoryNoExist = 8
         DirCreationFailed = 9
+        Job_136 = 400
     End Enum
 
     Public Enum ProductIds

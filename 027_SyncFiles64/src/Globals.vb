@@ -302,6 +302,19 @@ Friend Module Globals
   Friend Const ProcessTime_OldFolderRename As Date = #1/1/2010#
   Friend Const ProcessTime_DroppedPath As Date = #1/1/2100#
 
+  ''' <summary>
+  ''' The date that stands for no date (a log event at this time is logged at the current time),
+  ''' under the names the files use.
+  ''' </summary>
+  Friend Const cDateNull As Date = #1/1/1900#
+  Friend Const ZeroDate As Date = cDateNull
+  Friend Const s_DateZero As Date = cDateNull
+  Friend Const DteMM0 As Date = cDateNull
+  ''' <summary>An I/O time earlier than this was never set.</summary>
+  Friend Const MinIODate As Date = #1/2/1900#
+  ''' <summary>A time that never comes.</summary>
+  Friend Const cDateMaxValue As Date = #12/31/9999 11:59:59 PM#
+
   Friend g_NodeIdsToDelete As New Queue(Of Long)
 
   ''' <summary>

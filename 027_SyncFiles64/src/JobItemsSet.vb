@@ -896,8 +896,8 @@ PostLogging:
             .AlertType = SyncDBLib.AlertTypes.SyncCompletion
             .DestRootId = 0
             .DisplayPath = ""
-            .EventCategory = SyncCommonLib.SyncCommon.EventCategory.Job_136
-            .EventSeverity = MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Information
+            .EventCategory = DorleTra.MELRADEXCommon.EventCategory.Job_136
+            .EventSeverity = DorleTra.MELRADEXCommon.EventSeverity.Information
             .EventTime = Date.UtcNow
             .FileName = ""
             .Flags = 0
@@ -1470,13 +1470,13 @@ PostLogging:
             rl_ProcessClosingLogEntries = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.ProcessClosingLogEntries", -2)
 
             Dim ClosingMessageSeverity As DorleTra.MELRADEXCommon.EventSeverity =
-                MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Information
+                DorleTra.MELRADEXCommon.EventSeverity.Information
 
             ' A non-monitor job with an aborted relation closes at Warning severity instead of
             ' Information.
             If SyncObjType <> SyncObjectTypes.RealtimeMonitor AndAlso
               JobSet.RelationAborted Then
-                ClosingMessageSeverity = MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Warning
+                ClosingMessageSeverity = DorleTra.MELRADEXCommon.EventSeverity.Warning
             End If
 
             Dim jobStats As ZendaTec.JobStatistics = cProgress.CurrentJobStatistics

@@ -296,7 +296,7 @@ Friend Class RootPathSet : Implements IDisposable
                         cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.Operations,
                                              MELRADEX_Msg(4783) &
                                              String.Format(MELRADEX_Msg(4784), ThisRootPath.RootPath, RootArray(ValidRootCount).RelItem.Name),
-                                             #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.Configuration)
+                                             #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.Configuration)
                         cSyncCommon.SyncStatus = SyncStsTypes.CancelioSoft : Return
                      End If
 
@@ -516,7 +516,7 @@ Friend Class RootPathSet : Implements IDisposable
                   If Not cSyncLicense.VerifyLicense(ChangesMade, cAdoNet.JetPath, cAdoNet.SQLServerName, cAdoNet.SQLFailoverPartner, cAdoNet.SQLDBName, cAdoNet.Register1, cAdoNet.Register2, True) Then
                      cMELRADEX.MELRADEX_ErrClear()
                      cSyncCommon.LogEvent(EventSeverity.Shutdown, EventCategory.License,
-                                          MELRADEX_Msg(4363) & String.Format(MELRADEX_Msg(6159), SyncObjTypeName), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                          MELRADEX_Msg(4363) & String.Format(MELRADEX_Msg(6159), SyncObjTypeName), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                      cSyncWatch.CancelJob(SyncStsTypes.CancelioSoft) : Return
                   End If
                Catch ex As Exception
@@ -778,7 +778,7 @@ Friend Class RootPathSet : Implements IDisposable
                                        MELRADEX_Msg(6698) &
                                        MELRADEX_Msg(6699) &
                                        MELRADEX_Msg(4789),
-                                       #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                   cSyncWatch.CancelJob(SyncStsTypes.CancelioHard) : Return False
 
                End If
@@ -791,12 +791,12 @@ Friend Class RootPathSet : Implements IDisposable
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
                                        MELRADEX_Msg(6700) &
                                        MELRADEX_Msg(6701) &
-                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                Else
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
                                        MELRADEX_Msg(6702) &
                                        MELRADEX_Msg(6703) &
-                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                End If
                cSyncWatch.CancelJob(SyncStsTypes.CancelioHard) : Return False
             End If

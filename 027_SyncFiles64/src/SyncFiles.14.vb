@@ -620,7 +620,7 @@ GetAttrDiff:
                     cProgress.SendStatus()
                 Else
                     cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.eError, DorleTra.MELRADEXCommon.EventCategory.eFolderAlert, ErrMsg & " " & MELRADEX_Msg(MELRADEXEnumLib.ErrorCodes.eMsgHasBeenAutoCorrected4), #1/1/1900#, CurJobItem.Roots(ErrRootIdx).Path & CurJobItem.SubDir, False, CurJobItem.Roots(ErrRootIdx).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(ErrRootIdx).PathNum, CurJobItem.CurrentNodeItem(True, True), CurJobItem.Roots(ErrRootIdx)(False) & CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eSubDirAcessed)
-                    If cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eInsufficientRights OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.ePathError OrElse cMELRADEX.MELRADEXErr_Number = SyncCommonLib.SyncCommon.ErrorCodes.eSourcePathFound Then
+                    If cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eInsufficientRights OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.ePathError OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eSourcePathFound Then
                         If cSyncCommon.SyncStatus < SyncStsTypes.eJobDone Then cSyncCommon.SyncStatus = SyncStsTypes.eFailDone
                         bRetry = False
                     Else

@@ -184,7 +184,7 @@ Partial Module SyncFiles
             Dim NumPathsDeleted As Integer
             Dim ResetFileActionsTable As Boolean = False
             Dim ResetFileHistoryTable As Boolean
-            Dim FileActnFlags As SyncCommon.SyncFileActionsFlags = ftRequest.FileActnFlags
+            Dim FileActnFlags As FileTaskRequest.FileActionsFlags = ftRequest.FileActnFlags
 
             ' Parameters from the source SuperOpen params and all attributes of individual 
             ' ActionPaths will be used here to support the more intuitive processing below
@@ -451,8 +451,8 @@ Partial Module SyncFiles
                     ' with a date never has a zero creation date.
                     If UpdFHRow.CreateDate = 0 AndAlso
                                 UpdFHRow.AlterDate <> 0 Then UpdFHRow.CreateDate = UpdFHRow.AlterDate
-                    UpdFHRow.DirAction = CByte(SyncCommon.SyncDirActions.UpdateDates)
-                    UpdFHRow.FileAction = CByte(SyncCommon.SyncFileActions.UpdateDates)
+                    UpdFHRow.DirAction = CByte(SyncCommon.SyncActions.UpdateDates)
+                    UpdFHRow.FileAction = CByte(SyncCommon.SyncActions.UpdateDates)
                     UpdFHRow.FileName = FileName
                     UpdFHRow.FileSize = ActionPath.SuperOpenParams.CurFileSize
                     UpdFHRow.Flags = CInt(ActionPath.FileHistFlags)
@@ -473,8 +473,8 @@ Partial Module SyncFiles
                         If ftRequest.IsFolder Then UpdFHRow.OrigAttr = WinAPIs.FileAttributes.Directory
                     End If
 
-                    UpdFHRow.OrigDirAction = CByte(SyncCommon.SyncDirActions.None)
-                    UpdFHRow.OrigFileAction = CByte(SyncCommon.SyncFileActions.None)
+                    UpdFHRow.OrigDirAction = CByte(SyncCommon.SyncActions.eNone)
+                    UpdFHRow.OrigFileAction = CByte(SyncCommon.SyncActions.eNone)
 
                     VerifyFileHistoryRowChanged(FHRow)
 

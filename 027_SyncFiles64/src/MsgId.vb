@@ -1,0 +1,31 @@
+''' <summary>The catalogue numbers of the messages the status of a running job shows (MELRADEX_Msg).</summary>
+Friend Enum MsgId
+    cMsgCompOfStep = 7001
+    cMsgDetectedLocking = 7002
+    cMsgEndJob = 7003
+    cMsgExcConectingToAgent = 7004
+    cMsgExcPingingPreview = 7005
+    cMsgExcSendingStatus = 7006
+    cMsgFinished = 7007
+    cMsgFolderScaniCompletion = 7008
+    cMsgLoopStatus = 7009
+    cMsgOfflineRootPaths = 7010
+    cMsgPreviewModeLabel = 7011
+    cMsgRetryNoScheduledTime = 7012
+    cMsgRetryScheduledInN = 7013
+    cMsgRetrytingFolderScan = 7014
+    cMsgRetyIn1File = 7015
+    cMsgRetyIn1Open = 7016
+    cMsgRetyInNN = 7017
+    cMsgRetyInNOpen = 7018
+    cMsgRetyingRootAccess = 7019
+    cMsgScanTypeIs = 7020
+    cMsgScanningFolder = 7021
+    cMsgScanningFolderTree = 7022
+    cMsgWaitingAccess = 7023
+    cMsgWaitingForFileCreation = 7024
+    cMsgWaitingForFolderAccess = 7025
+    cMsgWaitingForLockRelease = 7026
+    cMsgWaitingForRescan = 7027
+    cMsgWaitingJobRestrart = 7028
+End Enum
