@@ -749,4 +749,67 @@ Partial Module SyncFiles
 
 #End Region
 
+    ''' <summary>
+    ''' Keeps what the preview would do for Request as rows of the Preview table: one for each
+    ''' path that needs an action other than the source's (or one for the source alone), with the
+    ''' state of the file on its source and destination roots, numbered in the order found. The
+    ''' preview console lists them and a run from the preview queues them; they are written with the
+    ''' table's next update.
+    ''' </summary>
+    Private Sub WritePreviewRecord(ByVal Request As FileTaskRequest, ByVal NumVersions As Integer)
+        Static EventId As Integer
+        Dim DestRoots As New List(Of Integer)
+        For IdxPath As Integer = 0 To Request.ActionPaths.Length - 1
+            If IdxPath <> Request.SourcePathIdx AndAlso Request.ActionPaths(IdxPath) IsNot Nothing AndAlso
+                    Request.ActionPaths(IdxPath).ActionResult = ActionPath.ActionResults.ActionRequired Then DestRoots.Add(IdxPath + 1)
+        Next
+        If DestRoots.Count = 0 Then DestRoots.Add(0)
+        For Each iDst As Integer In DestRoots
+            Dim Row As SyncDBLib.DBTables.PreviewRow = cSyncDBAccess.Tables.Preview.NewPreviewRow
+            EventId += 1
+            With Row
+                .ScheduleId = cSyncCommon.ScheduleId
+                .RelationId = CurJobItem.Id
+                .EventId = EventId
+                .SourceRootIdx = CShort(iSrc)
+                .OrigSourceRootIdx = CShort(iSrc)
+                .DestRootIdx = CShort(iDst)
+                .OrigDestRootIdx = CShort(iDst)
+                .TriggerRootIdx = CShort(Request.TriggerPathIdx + 1)
+                .NodeId = CurJobItem.CurrentNodeItem(True, True)
+                .FileName = ActnFileName
+                .FileAction = CByte(Request.FileAction)
+                .OrigFileAction = .FileAction
+                .Flags = ActnFlags
+                .RuleNum = CShort(ActnRuleNum)
+                .FileId = If(ActnFileActionsRow Is Nothing, 0, ActnFileActionsRow.FileId)
+                .QID = If(Request.QID = Guid.Empty, "", Request.QID.ToString)
+                .USN = If(Request.TriggerPathIdx >= 0, Request.ActionPaths(Request.TriggerPathIdx).USN.ToString, "")
+                .NumVersions = CShort(NumVersions)
+                .SourceModDate = PreviewDate(Hist(iSrc).AlterDate)
+                .SourceCreateDate = PreviewDate(Hist(iSrc).CreateDate)
+                .SourceAttr = Hist(iSrc).Attr
+                .SourceFileSize = Hist(iSrc).FileSize
+                .DestModDate = PreviewDate(Hist(iDst).AlterDate)
+                .DestCreateDate = PreviewDate(Hist(iDst).CreateDate)
+                .DestAttr = Hist(iDst).Attr
+                .DestFileSize = Hist(iDst).FileSize
+                .ArchiveFileVerNum = Hist(iDst).ArchiveFileVer
+                .ArchiveSelVerNum = Hist(iDst).ArchiveSelVer
+                .ArchiveType = CByte(Hist(iDst).ArchiveType)
+                .FileHistoryFlags = CInt(Hist(iDst).Flags)
+                .NewFileName = If(iDst > 0 AndAlso Len(Request.ActionPaths(iDst - 1).NewFileName) > 0, cMELRADEX.MELRADEX_GetFileFromPath(Request.ActionPaths(iDst - 1).NewFileName), "")
+                .NewNodeId = .NodeId
+                .ArchiveVerPrior = If(iDst > 0, Request.ActionPaths(iDst - 1).ArchiveVersionPrior, 0)
+            End With
+            cSyncDBAccess.Tables.Preview.AddPreviewRow(Row)
+        Next
+    End Sub
+
+    ''' <summary>A file time as the Preview table keeps it: local time, 1/1/1900 for none.</summary>
+    Private Function PreviewDate(ByVal FileTime As Long) As Date
+        If FileTime = 0 Then Return #1/1/1900#
+        Return Date.FromFileTime(FileTime)
+    End Function
+
 End Module
