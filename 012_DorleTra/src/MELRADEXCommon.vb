@@ -383,6 +383,11 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
+    ''' <summary>The four parts of a version, most significant first, as one comparable Integer: 7, 2, 10, 21 gives &amp;H07020A15.</summary>
+    Public Function BytesToInt(ParamArray Bytes() As Byte) As Integer
+        Return (CInt(Bytes(0)) << 24) Or (CInt(Bytes(1)) << 16) Or (CInt(Bytes(2)) << 8) Or Bytes(3)
+    End Function
+
     ''' <summary>The 64-bit number whose upper half is High and lower half Low.</summary>
     Public Shared Function MELRADEX_IntegersToLong(High As Integer, Low As Integer) As Long
         Return (CLng(High) << 32) Or (CLng(Low) And &HFFFFFFFFL)

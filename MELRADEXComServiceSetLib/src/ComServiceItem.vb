@@ -71,24 +71,23 @@ Public Class ComServiceItem
 
     ''' <summary>
     ''' Hands Command to the status service of the computer's agent, at the first listen port of the
-    ''' computer's agent configuration (its default port when it has none). The service's answer, or
-    ''' the error that kept the command from it, comes back in Command.ExData; Nothing when it was done.
+    ''' computer's agent configuration (its default port when it has none), and takes back the command
+    ''' as the subscriber it names completed it. The service's answer, or the error that kept the
+    ''' command from it, comes back in Command.ExData; Nothing when it was done.
     ''' </summary>
-    Public Sub StatusSendCommand(Command As CommandRequest)
-        Dim Factory As ServiceModel.ChannelFactory(Of IMELRADEXStatus) = Nothing
+    Public Sub StatusSendCommand(ByRef Command As CommandRequest)
         Try
-            Dim Config As ValriRiaLib.ServiceConfig = m_Set.m_Config.FindOrCreateServiceConfig(Me.MachineName.ComputerName, "", m_Flags, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 0)
-            Dim Port As ValriRiaLib.ConnectionConfig = Config.ListenPorts.First(Function(p) p.BindingType <> MFTEnums.BindingTypes.Udp)
-            If Len(m_AccessName) > 0 Then Port = New ValriRiaLib.ConnectionConfig(Config, m_AccessName, Nothing, Port.AgentConfigsRow)
-            Dim Encryption As MFTEnums.EncryptionTypes = Port.EncryptionTypeResolved
-            Dim Binding = ValriRiaLib.ServiceConfig.CreateBinding(m_Set.m_Common, Port.BindingType, Encryption, ValriRiaLib.ServiceConfig.DefaultMaxBuffSize, True, Port.TimeoutSeconds)
-            Dim Address As String = Port.BaseUri & "/" & ValriRiaLib.ServiceConfig.ServiceName_StatusService & CInt(Encryption).ToString
-            If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg(String.Format("StatusSendCommand {0} {1} to {2}", Command.CommandType, Command.CommandText, Address), True, True)
-            Factory = New ServiceModel.ChannelFactory(Of IMELRADEXStatus)(Binding, Address)
-            Command.ExData = Factory.CreateChannel().SendCommand(Command)
-            Factory.Close()
+            Dim ex As MELRADEXException = Nothing
+            If Not StatusConnectToService(ex) Then
+                Command.ExData = New MELRADEXExceptionData(ex)
+                Exit Sub
+            End If
+            If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg(String.Format("StatusSendCommand {0} {1} to {2}", Command.CommandType, Command.CommandText, DisplayName), True, True)
+            Dim Sent As CommandRequest = Command
+            Dim ExData As MELRADEXExceptionData = StatusCall(Function(c) c.SendCommand(Sent))
+            Command = Sent
+            Command.ExData = ExData
         Catch ex As Exception
-            If Factory IsNot Nothing Then Factory.Abort()
             Command.ExData = New MELRADEXExceptionData(m_Set.m_Common, ex)
         End Try
     End Sub

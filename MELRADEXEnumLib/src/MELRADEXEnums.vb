@@ -15,6 +15,13 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum LogDetailLevels
         ''' <summary>The memory in use, once a minute.</summary>
         EveryMinute = &H1
+        None = 0
+        ''' <summary>The status service's trace in full detail.</summary>
+        MaxDetail = &H100
+        ''' <summary>The change journal service's trace in full detail.</summary>
+        Journal_MaxDetail = &H200
+        ''' <summary>The change journal service traces the journal records it reads.</summary>
+        JournalTrace = &H400
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

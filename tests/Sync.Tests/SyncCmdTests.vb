@@ -4,9 +4,39 @@ Public Class StatusServiceStandIn
     Implements ZendaTec.IMELRADEXStatus
     Public ReadOnly Commands As New Concurrent.ConcurrentQueue(Of ZendaTec.CommandRequest)
 
-    Public Function SendCommand(Command As ZendaTec.CommandRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendCommand
+    Public Function SendCommand(ByRef Command As ZendaTec.CommandRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendCommand
         Commands.Enqueue(Command)
         Return Nothing
+    End Function
+    Public Function Subscribe(Request As ZendaTec.SubscribeRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.Subscribe
+        Return Nothing
+    End Function
+    Public Function Publish(Info As ZendaTec.PublisherInfo) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.Publish
+        Throw New NotImplementedException
+    End Function
+    Public Function SendCommandCompletion(Command As ZendaTec.CommandRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendCommandCompletion
+        Throw New NotImplementedException
+    End Function
+    Public Function TraceRequest(Request As ZendaTec.RequestTrace) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.TraceRequest
+        Throw New NotImplementedException
+    End Function
+    Public Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.MergeConfig
+        Throw New NotImplementedException
+    End Function
+    Public Function GetConfiguration(Options As Integer) As String Implements ZendaTec.IMELRADEXStatus.GetConfiguration
+        Throw New NotImplementedException
+    End Function
+    Public Function SendConfiguration(Config As String) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendConfiguration
+        Throw New NotImplementedException
+    End Function
+    Public Function GetCurrentUserSecurityGroups(ByRef Groups As String) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.GetCurrentUserSecurityGroups
+        Throw New NotImplementedException
+    End Function
+    Public Sub RestartService(AuthKey As String) Implements ZendaTec.IMELRADEXStatus.RestartService
+        Throw New NotImplementedException
+    End Sub
+    Public Function GetServiceStatus() As ZendaTec.StatusServiceStatus Implements ZendaTec.IMELRADEXStatus.GetServiceStatus
+        Throw New NotImplementedException
     End Function
 End Class
 
