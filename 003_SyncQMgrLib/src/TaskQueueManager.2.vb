@@ -187,8 +187,8 @@ Partial Public Class TaskQueueManager : Implements IDisposable
                 End If
 
                 For APIdx As Integer = 0 To RequestsToSend.Item(RTS).ActionPaths.Count - 1
-                    If RequestsToSend.Item(RTS).ActionPaths.Item(APIdx).ActionResult <> ActionPath.ActionResults.Undefined Then
-                        Request.ActionPaths.Item(APIdx) = RequestsToSend.Item(RTS).ActionPaths.Item(APIdx)
+                    If RequestsToSend.Item(RTS).ActionPaths(APIdx).ActionResult <> ActionPath.ActionResults.Undefined Then
+                        Request.ActionPaths(APIdx) = RequestsToSend.Item(RTS).ActionPaths(APIdx)
                     End If
                 Next
 
@@ -320,18 +320,18 @@ AllDone:
                 Dim PathIndex As String = .NodeItemId & .PrimaryFileName.ToUpperInvariant
                 '
                 '   Index by trigger path frn
-                If .ActionPaths.Item(.TriggerPathIdx).FRN.FRN1 = 0 AndAlso .ActionPaths.Item(.TriggerPathIdx).FRN.FRN2 = 0 Then GoTo MatchOldName
+                If .ActionPaths(.TriggerPathIdx).FRN.FRN1 = 0 AndAlso .ActionPaths(.TriggerPathIdx).FRN.FRN2 = 0 Then GoTo MatchOldName
 
-                If (.MonReason And MonitorReasonItems.RenameEvent) <> 0 Then
+                If (.MonReason And MELRADEXEnums.USN_ReasonCodes.RenameEvent) <> 0 Then
 
                     ' The FRN key has the form IdxRel~VolumeKey~FRN, and only rename events
                     ' get one.
                     NameChgPathIndex = New StringBuilder(256)
                     NameChgPathIndex.Append(.IdxRel.ToString)
                     NameChgPathIndex.Append("~"c)
-                    NameChgPathIndex.Append(.ActionPaths.Item(.TriggerPathIdx).VolumeKey)
+                    NameChgPathIndex.Append(.ActionPaths(.TriggerPathIdx).VolumeKey)
                     NameChgPathIndex.Append("~"c)
-                    NameChgPathIndex.Append(.ActionPaths.Item(.TriggerPathIdx).FRN.ToString)
+                    NameChgPathIndex.Append(.ActionPaths(.TriggerPathIdx).FRN.ToString)
 
 
                     m_JrnlWorkQueueIndexes.TryGetValue(NameChgPathIndex.ToString, ExistingQueueItem)
@@ -341,12 +341,12 @@ AllDone:
                         cMELRADEX.cMELRADEXLog.InsertMsg("Matched on FRN Key=" & NameChgPathIndex.ToString, True, True)
                         '
                         '   Determine type of rename and replace path information.
-                        If (.MonReason And MonitorReasonItems.RenameNewName) = 0 Then
+                        If (.MonReason And MELRADEXEnums.USN_ReasonCodes.RenameNewName) = 0 Then
 
                             '
                             'Prevent the merge of a RenameOldName into an existing Rename
 
-                            .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN
+                            .ActionPaths(.TriggerPathIdx).FRN = New FRN
                             NameChgPathIndex = Nothing
                             ExistingQueueItem = Nothing
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -358,12 +358,12 @@ AllDone:
 
                         ' A second new-name event merges only when its full name equals the
                         ' recorded new name exactly, letter case included.
-                        If (ExistingQueueItem.MonReason And MonitorReasonItems.RenameNewName) <> 0 AndAlso (.Subfolder & .PrimaryFileName) <> ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).NewFileName Then
+                        If (ExistingQueueItem.MonReason And MELRADEXEnums.USN_ReasonCodes.RenameNewName) <> 0 AndAlso (.Subfolder & .PrimaryFileName) <> ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).NewFileName Then
                             '
                             ' If it is a rename new name following a rename new name which does not match the full path of the first rename
                             ' then prevent the merge
                             '
-                            .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN
+                            .ActionPaths(.TriggerPathIdx).FRN = New FRN
                             NameChgPathIndex = Nothing
                             ExistingQueueItem = Nothing
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -393,7 +393,7 @@ AllDone:
                         '
                         '   Re-Assign path
                         For PathIdx = 0 To UBound(.ActionPaths)
-                            ExistingQueueItem.ActionPaths.Item(PathIdx).NewFileName = .Subfolder & .PrimaryFileName
+                            ExistingQueueItem.ActionPaths(PathIdx).NewFileName = .Subfolder & .PrimaryFileName
                         Next
 
 
@@ -428,8 +428,8 @@ AllDone:
                         ' An unmatched old-name event keeps its FRN key, so the matching
                         ' new-name event can find this item. Other unmatched rename events
                         ' drop the key.
-                        If (.MonReason And MonitorReasonItems.RenameOldName) = 0 Then
-                            .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN
+                        If (.MonReason And MELRADEXEnums.USN_ReasonCodes.RenameOldName) = 0 Then
+                            .ActionPaths(.TriggerPathIdx).FRN = New FRN
                             NameChgPathIndex = Nothing
                             ExistingQueueItem = Nothing
                         End If
@@ -439,7 +439,7 @@ AllDone:
 
                 Else
 
-                    .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN
+                    .ActionPaths(.TriggerPathIdx).FRN = New FRN
 
                 End If
 
@@ -487,9 +487,9 @@ NextPath:
                     '   If the trigger frn path changed, remove the old path
                     '   from the index, but leave the trigger path in place.
                     If .TriggerPathIdx <> ExistingQueueItem.TriggerPathIdx Then
-                        .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN
+                        .ActionPaths(.TriggerPathIdx).FRN = New FRN
                         NameChgPathIndex = Nothing
-                        If .ActionPaths.Item(.TriggerPathIdx).USN <> 0 AndAlso ExistingQueueItem.ActionPaths.Item(ExistingQueueItem.TriggerPathIdx).USN <> 0 Then
+                        If .ActionPaths(.TriggerPathIdx).USN <> 0 AndAlso ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).USN <> 0 Then
                             ExistingQueueItem.Flags = ExistingQueueItem.Flags Or FileTaskRequest.RequestFlags.USNMismatchCheck
                         End If
                     End If
@@ -498,7 +498,7 @@ NextPath:
                     ' While the queued item is retrying for a missing or failed directory, any
                     ' event other than a subfolder change takes the queued time. This stops
                     ' the earlier-time rule below from pulling the retry forward.
-                    If (.MonReason And MonitorReasonItems.DirectorySubFileChange) = 0 Then
+                    If (.MonReason And MELRADEXEnums.USN_ReasonCodes.DirectorySubFileChange) = 0 Then
                         If ExistingQueueItem.RetryReason = MELRADEXCommon.EventCategory.DirectoryNoExist OrElse _
                             ExistingQueueItem.RetryReason = MELRADEXCommon.EventCategory.DirCreationFailed Then
 
@@ -551,21 +551,21 @@ NextPath:
 
 
                         ' A zero FRN means the item has no old FRN key to remove.
-                        If ExistingQueueItem.ActionPaths.Item(.TriggerPathIdx).FRN.FRN1 = 0 AndAlso ExistingQueueItem.ActionPaths.Item(.TriggerPathIdx).FRN.FRN2 = 0 Then GoTo NewPath
+                        If ExistingQueueItem.ActionPaths(.TriggerPathIdx).FRN.FRN1 = 0 AndAlso ExistingQueueItem.ActionPaths(.TriggerPathIdx).FRN.FRN2 = 0 Then GoTo NewPath
 
 
                         Dim RWPathIndex As New StringBuilder(256)
                         RWPathIndex.Append(ExistingQueueItem.IdxRel.ToString)
                         RWPathIndex.Append("~"c)
-                        RWPathIndex.Append(ExistingQueueItem.ActionPaths.Item(.TriggerPathIdx).VolumeKey)
+                        RWPathIndex.Append(ExistingQueueItem.ActionPaths(.TriggerPathIdx).VolumeKey)
                         RWPathIndex.Append("~"c)
-                        RWPathIndex.Append(ExistingQueueItem.ActionPaths.Item(.TriggerPathIdx).FRN.ToString)
+                        RWPathIndex.Append(ExistingQueueItem.ActionPaths(.TriggerPathIdx).FRN.ToString)
                         m_JrnlWorkQueueIndexes.Remove(RWPathIndex.ToString)
 
 
 NewPath:
 
-                        ExistingQueueItem.ActionPaths.Item(.TriggerPathIdx).FRN = Request.ActionPaths.Item(.TriggerPathIdx).FRN
+                        ExistingQueueItem.ActionPaths(.TriggerPathIdx).FRN = Request.ActionPaths(.TriggerPathIdx).FRN
                         ' This is reached only after a path match, because an FRN match either
                         ' ended at the rename merge or cleared NameChgPathIndex.
                         ' Dictionary.Add throws if the key is already present, which is why

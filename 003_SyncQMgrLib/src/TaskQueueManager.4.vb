@@ -474,7 +474,7 @@ Partial Public Class TaskQueueManager
                         If ap.IsSourcePath Then
                             With ap
                                 If .SuperOpenParams Is Nothing OrElse
-                                   (.SuperOpenParams.Flags And SuperGlobal.Enums.SuperOpenFlags.UseOplockRequest) = 0 Then
+                                   (.SuperOpenParams.Flags And MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.UseOplockRequest) = 0 Then
                                 Else
                                     ' With the strict rules for when an oplock is released or broken.
                                     ' SourcePaths, which must acquire oplock before any actions, do not block later actions by driving change events.
@@ -482,7 +482,7 @@ Partial Public Class TaskQueueManager
 
                             End With
 
-                        ElseIf (ap.Flags And ActionPath.PathFlags.ChangeEventFiltered) <> 0 Then
+                        ElseIf (ap.Flags And ActionPath.FileHistoryFlags.ChangeEventFiltered) <> 0 Then
                             Dim AllowAddFilter As Boolean = True
                             If ForCompletion Then
                                 Select Case ap.ActionResult
@@ -532,7 +532,7 @@ Partial Public Class TaskQueueManager
                             ' SuperOpenParams from being read for other actions.
                             UpdateFilterItem(SelfGenEventRoot, Subpath, ExpireTime, AllowAddFilter, ftRequest.IsFolder AndAlso
                                              ftRequest.FileAction = FileTaskRequest.ActionRequests.DeleteRealFolder AndAlso
-                                             (ap.Flags And ActionPath.PathFlags.DstObjExisted) <> 0 AndAlso
+                                             (ap.Flags And ActionPath.FileHistoryFlags.DstObjExisted) <> 0 AndAlso
                                              (ap.SuperOpenParams.CurAttributes And FileAttributes.Directory) <> 0,
                                              ftRequest.IsFolder AndAlso
                                              ftRequest.FileAction = FileTaskRequest.ActionRequests.CreateRealFolder AndAlso

@@ -27,8 +27,6 @@ Partial Public Class TaskQueueManager
 
 #End Region
 
-    Public Property TestDelayedRequestQueue As Boolean
-    Public ReadOnly Property JrnlWorkQueued As EventWaitHandle
 
     ''' <summary>
     ''' Returns True at the first request found under the request's path. The request queue and busy

@@ -339,7 +339,7 @@ Partial Public Class TaskQueueManager
 
                     Else
                         ' Requests flagged rfNoProgress are left out of the report.
-                        If (ftBusy.Flags And FileTaskRequest.ActionRequestFlags.rfNoProgress) = 0 Then
+                        If (ftBusy.Flags And FileTaskRequest.RequestFlags.rfNoProgress) = 0 Then
                             If StatusList Is Nothing Then
                                 StatusList = New List(Of FileActionStatus)
                                 StatusList.Capacity = 16

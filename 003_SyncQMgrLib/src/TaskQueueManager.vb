@@ -141,7 +141,7 @@ Partial Public Class TaskQueueManager
                     ' A successful merge returns before any counter is incremented, so a merged
                     ' request adds nothing to m_QueueIndexes. Finally still releases the lock. The
                     ' NoMerge flag forces a separate queue entry.
-                    If (.Flags And FileTaskRequest.TaskFlags.NoMerge) = 0 AndAlso MergeRequestActions(Request) Then
+                    If (.Flags And FileTaskRequest.RequestFlags.NoMerge) = 0 AndAlso MergeRequestActions(Request) Then
                         Return
                     End If
                     m_QueueIndexes(FileKey) += 1
@@ -168,7 +168,7 @@ Partial Public Class TaskQueueManager
             If Request.FileAction = FileTaskRequest.ActionRequests.Delete AndAlso Request.IsFolder Then
                 If Request.FileAction = FileTaskRequest.ActionRequests.Delete Then
                     For Each Path As ActionPath In Request.ActionPaths
-                        If (Path.Flags And ActionPath.PathFlags.DeleteFolder) <> 0 Then
+                        If (Path.Flags And ActionPath.FileHistoryFlags.DeleteFolder) <> 0 Then
                             HasFolderDelete = True
                             Exit For
                         End If

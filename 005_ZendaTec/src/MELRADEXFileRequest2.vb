@@ -43,6 +43,7 @@ Public Class MELRADEXFileRequest2
         UseDirectIO = &H40000000
         UseEFSAPI = &H80000000L
         UseHardLink = &H100000000L
+        UseOplockRequest = &H200000000L
     End Enum
 
     <DataMember(Order:=1)> Public Property Flags As MELRADEX_File_Request_Flags2

@@ -204,7 +204,7 @@ Public Class MELRADEXCommon
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
-    Public Sub MELRADEX_ErrAttach(ErrNumber As Integer, Description As String,
+    Public Sub MELRADEX_ErrAttach(Optional ErrNumber As Integer = 0, Optional Description As String = "",
                                   Optional Trace As Boolean = True, Optional ShowMsg As Boolean = False,
                                   Optional DllError As Integer = -1, Optional ClearErr As Boolean = False,
                                   Optional Severity As EventSeverity = EventSeverity.None,
@@ -288,6 +288,21 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
+    End Function
+
+    ''' <summary>Path without its trailing backslashes; IfEmpty when nothing else is left.</summary>
+    Public Function MELRADEX_NoBackslashAtEnd(Path As String, Optional IfEmpty As String = "") As String
+        Dim Result As String = If(Path, "").TrimEnd("\"c)
+        Return If(Result.Length = 0, IfEmpty, Result)
+    End Function
+
+    ''' <summary>Text made literal for the Like operator: its wildcards ? * # and [ each stand in brackets.</summary>
+    Public Function MELRADEX_RemoveLikeCharacters(Text As String) As String
+        Dim Result As New Text.StringBuilder(Len(Text) + 8)
+        For Each c As Char In If(Text, "")
+            If c = "?"c OrElse c = "*"c OrElse c = "#"c OrElse c = "["c Then Result.Append("["c).Append(c).Append("]"c) Else Result.Append(c)
+        Next
+        Return Result.ToString
     End Function
 
     Public Function ForceValidFileName(Name As String) As String

@@ -1,0 +1,122 @@
+Imports ZendaTec
+Imports SyncQMgrLib
+
+''' <summary>The test's own file I/O service: each request it is handed is done and sent back through the callback.</summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)>
+Public Class FileIOServiceStandIn
+    Implements IFileIOService
+    Public ReadOnly Requests As New Concurrent.ConcurrentBag(Of FileTaskRequest)
+
+    Public Function ConnectToService(Type As Integer, AccessName As String, JobId As Guid, JobDisplayId As String, ClientData As FileIOConnectData) As FileIOConnectData Implements IFileIOService.ConnectToService
+        Return New FileIOConnectData With {.ComputerName = "FILESRV"}
+    End Function
+
+    Public Sub QueueReceivedRequest(Request As FileTaskRequest) Implements IFileIOService.QueueReceivedRequest
+        Requests.Add(Request)
+        For Each Path In Request.ActionPaths
+            Path.ActionResult = ActionPath.ActionResults.Completed
+        Next
+        OperationContext.Current.GetCallbackChannel(Of IFileIOCallback).FileIOResponse(Request)
+    End Sub
+
+    Public Function SetCredentials(Credentials As MELRADEXCredentials) As MELRADEXExceptionData Implements IFileIOService.SetCredentials
+        Throw New NotSupportedException
+    End Function
+    Public Function GetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String) As IOServiceStatus Implements IFileIOService.GetServiceStatus
+        Throw New NotSupportedException
+    End Function
+    Public Sub FileIOResponseViaService(Request As FileTaskRequest) Implements IFileIOService.FileIOResponseViaService
+    End Sub
+    Public Function FileIOResponseViaServiceWithReply(Request As FileTaskRequest) As FileTaskRequestReply Implements IFileIOService.FileIOResponseViaServiceWithReply
+        Throw New NotSupportedException
+    End Function
+    Public Sub SendConnectionStatus(ConnectionStatus As ConnectionStatus) Implements IFileIOService.SendConnectionStatus
+    End Sub
+    Public Function SendConnectionStatusWithReply(ConnectionStatus As ConnectionStatus) As ConnectionStatus Implements IFileIOService.SendConnectionStatusWithReply
+        Throw New NotSupportedException
+    End Function
+    Public Sub PingCopyBlockTask(TaskId As Guid) Implements IFileIOService.PingCopyBlockTask
+    End Sub
+    Public Function GetCopyProgress(CopyProgressRequest As CopyProgressRequest) As FileActionStatus() Implements IFileIOService.GetCopyProgress
+        Throw New NotSupportedException
+    End Function
+    Public Function BrowseWithReply(BrowseRequest As BrowseRequest) As FileTaskRequestReply Implements IFileIOService.BrowseWithReply
+        Throw New NotSupportedException
+    End Function
+End Class
+
+<Collection("AgentConfig")>
+Public Class SyncQMgrLibTests
+    ''' <summary>A delete of \docs\a.txt on the computer FILESRV, whose change events are to be filtered.</summary>
+    Private Shared Function NewDelete(WhenToProcess As Date) As FileTaskRequest
+        Dim Target As New ActionPath With {.ComServerName = "FILESRV", .RootIndex = 1, .FileName = "a.txt", .ActionResult = ActionPath.ActionResults.Pending,
+                                           .Flags = ActionPath.FileHistoryFlags.ChangeEventFiltered}
+        Return New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.Delete, .ComServerName = "FILESRV", .IdxRel = 2, .NodeItemId = "2|\DOCS\",
+                                         .Subfolder = "\docs\", .PrimaryFileName = "a.txt", .WhenToProcess = WhenToProcess, .ActionPaths = {Target}}
+    End Function
+
+    ''' <summary>Queues a delete for FILESRV, whose file I/O service is the stand-in, and returns the request that comes back.</summary>
+    Private Shared Function RunDelete(ByRef Queue As TaskQueueManager, StandIn As FileIOServiceStandIn) As FileTaskRequest
+        Dim Common = NewCommon()
+        Dim Port As Integer = FreePort()
+        AddAgent(NewConfig(Common), "FILESRV", Port)
+        ServiceConfig.WriteXMLDatabase()
+        Dim Host As New ServiceHost(StandIn)
+        Host.AddServiceEndpoint(GetType(IFileIOService), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 65536, True, 0),
+                                $"net.tcp://localhost:{Port}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
+        Host.Open()
+        Try
+            Dim ServiceSet As New MELRADEXComServiceSetLib.ComServiceSet(Common)
+            ServiceSet.FindOrCreateServiceItem("FILESRV", "", MFTEnums.AgentConfig_Flags.SQM_Server)
+            Queue = New TaskQueueManager(Common, ServiceSet)
+            Queue.QueueFileTaskRequest(NewDelete(Date.UtcNow))
+            Dim Until As Date = Date.UtcNow.AddSeconds(30)
+            Do
+                Dim Completed As FileTaskRequest = Queue.GetCompletedFileTskReq()
+                If Completed IsNot Nothing OrElse Date.UtcNow > Until Then Return Completed
+                Threading.Thread.Sleep(100)
+            Loop
+        Finally
+            Host.Abort()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub QueuedRequestIsDoneByItsComputersServiceAndComesBackCompleted()
+        Dim Queue As TaskQueueManager = Nothing
+        Dim StandIn As New FileIOServiceStandIn
+        Dim Completed = RunDelete(Queue, StandIn)
+        Queue.Dispose()
+        Assert.NotNull(Completed)
+        Assert.Equal(FileTaskRequest.ActionRequests.Delete, Assert.Single(StandIn.Requests).FileAction)
+        Assert.Equal(ActionPath.ActionResults.Completed, Completed.ActionPaths(0).ActionResult)
+    End Sub
+
+    <Fact>
+    Public Sub ChangeEventTheProgramCausedIsFilteredAndAnUnrelatedOneIsNot()
+        Dim Queue As TaskQueueManager = Nothing
+        Dim Before As Date = Date.UtcNow
+        RunDelete(Queue, New FileIOServiceStandIn)
+        Try
+            Assert.True(Queue.SearchEventFilter(2, 1, "\docs\a.txt", Before, MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_DELETE))
+            Assert.False(Queue.SearchEventFilter(2, 1, "\other\b.txt", Before, MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_DELETE))
+        Finally
+            Queue.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub QueuedRequestsOfACancelledJobAreDropped()
+        Dim Common = NewCommon()
+        NewConfig(Common)
+        Dim Queue As New TaskQueueManager(Common, New MELRADEXComServiceSetLib.ComServiceSet(Common))
+        Try
+            Queue.QueueFileTaskRequest(NewDelete(Date.UtcNow.AddHours(1)))
+            Assert.Equal(1, Queue.RequestQueueCount)
+            Queue.CancelJob(False)
+            Assert.Equal(0, Queue.RequestQueueCount)
+        Finally
+            Queue.Dispose()
+        End Try
+    End Sub
+End Class
