@@ -373,17 +373,23 @@ Public Class FileTaskRequest
         End Get
     End Property
 
-    ''' <summary>True for the actions that copy file data.</summary>
+    ''' <summary>True for the actions that copy file data (a new version included).</summary>
     Public ReadOnly Property IsCopyAction As Boolean
         Get
+            Select Case FileAction
+                Case ActionRequests.Copy, ActionRequests.CopyFile, ActionRequests.CopyAFile, ActionRequests.CopyLocal, ActionRequests.SyncCopy, ActionRequests.MigrateCopy,
+                     ActionRequests.SourceTargetCopyFile, ActionRequests.TargetOnlyCopyFile, ActionRequests.SourceTargetNewVer, ActionRequests.TargetOnlyNewVer,
+                     ActionRequests.UpdateOf, ActionRequests.DeltaCopyAction, ActionRequests.MELRADEX_Copy_Files
+                    Return True
+            End Select
             Return False
         End Get
     End Property
 
-    ''' <summary>True for a request that scans a whole folder.</summary>
+    ''' <summary>True for a folder request that carries a scan type (ScanTypeFlags).</summary>
     Public ReadOnly Property IsFolderScan As Boolean
         Get
-            Return False
+            Return IsFolder AndAlso (Flags And RequestFlags.ScanTypeFlags) <> 0
         End Get
     End Property
 

@@ -109,6 +109,19 @@ Partial Public Class ComServiceItem
         End Try
     End Function
 
+    ''' <summary>The progress of the copies the service runs for the job JobId (with none, for the jobs started from it); Nothing when it can't be reached.</summary>
+    Public Function GetCopyProgress(Optional JobId As Guid = Nothing) As FileActionStatus()
+        If Not FileIOConnectToService() Then Return Nothing
+        Try
+            SyncLock m_FileIOLock
+                Return m_FileIOChannel.GetCopyProgress(New CopyProgressRequest With {.JobId = JobId})
+            End SyncLock
+        Catch ex As Exception
+            MELRADEX_AssertErrAttach(ex, "", "")
+            Return Nothing
+        End Try
+    End Function
+
     ''' <summary>The callback of the file I/O service: completed requests go to the set's waiters.</summary>
     <CallbackBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, UseSynchronizationContext:=False)>
     Private Class FileIOCallback
