@@ -46,6 +46,13 @@ Public Class MELRADEXServerSet
         End Get
     End Property
 
+    ''' <summary>The item of this computer; Nothing when there is none.</summary>
+    Public ReadOnly Property LocalServer As MELRADEXServerItem
+        Get
+            Return FindServer(DorleTra.MachineName.LocalMachineName)
+        End Get
+    End Property
+
     ''' <summary>The item named ComputerName, ignoring case; Nothing when there is none.</summary>
     Public Function FindServer(ComputerName As String) As MELRADEXServerItem
         Return Me.Servers.FirstOrDefault(Function(s) s.ServerName.Equals(ComputerName, StringComparison.InvariantCultureIgnoreCase))

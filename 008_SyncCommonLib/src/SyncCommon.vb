@@ -218,6 +218,17 @@ Public Class SyncCommon
         Return cAdoNet.FormatSQLCommands(SQL)
     End Function
 
+    ''' <summary>The help file of the programs, set by SetHelpNamespace.</summary>
+    Public Property HelpNamespace As String = ""
+
+    ''' <summary>Sets HelpNamespace to the help file of the user's language in the program folder
+    ''' (AppPath &amp; "de\" &amp; ProductName &amp; ".de.chm"), or without it to the language-neutral one.</summary>
+    Public Sub SetHelpNamespace()
+        Dim CurrentCulture As String = Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower
+        HelpNamespace = AppPath & CurrentCulture & "\" & cMELRADEX.ProductName & "." & CurrentCulture & ".chm"
+        If Not IO.File.Exists(HelpNamespace) Then HelpNamespace = AppPath & cMELRADEX.ProductName & ".chm"
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         cAlertMessage = Nothing
         LocalAgent = Nothing

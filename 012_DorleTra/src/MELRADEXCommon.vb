@@ -40,6 +40,7 @@ Public Class MELRADEXCommon
 
     Public Enum ProductCategories
         Undefined = 0
+        MigratePro = 1
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -48,6 +49,7 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
+        SchedMgr = 5
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -100,6 +102,13 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MELRADEX_ProgramName As String
         Get
             Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    Public ReadOnly Property ProductCategory As ProductCategories
+        Get
+            Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
         End Get
     End Property
 
@@ -221,17 +230,36 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Number As Integer
+    ''' <summary>Number of the current error, 0 for none; setting 0 leaves no current error.</summary>
+    Public Property MELRADEXErr_Number As Integer
         Get
             Return If(m_LastError Is Nothing, 0, m_LastError.ErrNumber)
         End Get
+        Set(value As Integer)
+            If value = 0 Then
+                m_LastError = Nothing
+            ElseIf m_LastError Is Nothing Then
+                m_LastError = New MELRADEXException(Me, "", False, value)
+            Else
+                m_LastError.ErrNumber = value
+            End If
+        End Set
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Description As String
+    Public Property MELRADEXErr_Description As String
         Get
             Return If(m_LastError Is Nothing, "", m_LastError.Message)
         End Get
+        Set(value As String)
+            If m_LastError Is Nothing Then m_LastError = New MELRADEXException(Me, "", False)
+            m_LastError.SetMessage(value)
+        End Set
     End Property
+
+    ''' <summary>Name of this computer.</summary>
+    Public Function MELRADEX_GetComputerName() As String
+        Return MachineName.LocalMachineName
+    End Function
 
     ''' <summary>Tells the user of the current error, or of Msg; without a user interface, traces it.</summary>
     Public Sub MELRADEX_DebugNotify(Optional Msg As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical, Optional Force As Boolean = False)

@@ -331,14 +331,14 @@ Friend Class AppInitializeSchedMgr
             '   tracing to use least resources until the command line was processed.
             '
             If WrapTrace Then
-                ' The log is cleared here, so the masked command line is written again to keep it
-                ' in the new log.
-                cMELRADEX.cMELRADEXLog.LogStart(bClearLog:=True, bWrapTrace:=True)  'wrap tracing
+                ' The trace file starts here, so the masked command line is written again to keep
+                ' it in the file.
+                cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)  'file tracing
                 cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands = " + MaskRegisterValues(OriginalCmdOperands), True)
             ElseIf WrapTracingOn Then
-                ' /TW caps the wrap trace with lMaxTraceSize 1000, while the bare /T call uses the
-                ' LogStart default. If both are given, the bare /T branch runs.
-                cMELRADEX.cMELRADEXLog.LogStart(bClearLog:=True, bWrapTrace:=True, lMaxTraceSize:=1000)  'wrap tracing
+                ' /TW keeps a wrap trace of the last 1000 lines, while the bare /T call traces to a
+                ' file. If both are given, the bare /T branch runs.
+                cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)  'wrap tracing
             End If
 
             '   The following logic will set the global database configuration variables.
