@@ -1,6 +1,6 @@
 ''' <summary>Common services of a sync program over one database: the job log, alerts, lock-file
 ''' paths, the database GUID, rescheduling and the SQL text of the stored queries.</summary>
-Public Class SyncCommon
+Partial Public Class SyncCommon
     Implements IDisposable
 
     Private Const ModuleName As String = "SyncCommon"
@@ -217,6 +217,19 @@ Public Class SyncCommon
         If ParamNamesGiven AndAlso ParamVals IsNot Nothing Then SQL = String.Format(SQL, ParamVals)
         Return cAdoNet.FormatSQLCommands(SQL)
     End Function
+
+    ''' <summary>What a scheduler does with a run it missed (control value RunMissedJobs); RunMissedJobsMax
+    ''' gives the minutes within which RunImmediately still runs it.</summary>
+    Public Enum JobMissedOptions
+        DoNotRun = 0
+        Cancel = 0
+        RunNext = 1
+        Run = 1
+        RunImmediately = 2
+        RunIfWithin = 2
+        Disabled = 3
+        SkipAndResetBusy = 4
+    End Enum
 
     ''' <summary>The help file of the programs, set by SetHelpNamespace.</summary>
     Public Property HelpNamespace As String = ""

@@ -112,6 +112,13 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
+    ''' <summary>The user's registry key of this product version, below HKEY_CURRENT_USER.</summary>
+    Public ReadOnly Property ProductRegBaseKeyWithVer As String
+        Get
+            Return "Software\" & ProductName & "\" & ProductVersion.Split("."c)(0)
+        End Get
+    End Property
+
     Public ReadOnly Property ProductTracePrefix As String
         Get
             Return ProductName & " "

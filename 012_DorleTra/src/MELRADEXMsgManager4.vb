@@ -60,9 +60,9 @@ Namespace Global.MELRADEXMsgManager4
         End Sub
 
         ''' <summary>Records an unexpected exception and tells the user (or the trace, without a user interface).</summary>
-        Public Sub MELRADEX_AssertNotify(ex As Exception, Optional Desc As String = "", Optional Suffix As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical)
+        Public Sub MELRADEX_AssertNotify(ex As Exception, Optional Desc As String = "", Optional Suffix As String = "", Optional MsgBoxStyle As MsgBoxStyle = MsgBoxStyle.Critical)
             MELRADEX_AssertErrAttach(ex, Desc, Suffix)
-            If IsMELRADEXCommonInitialized Then cMELRADEX.MELRADEX_DebugNotify(Desc, Style, True)
+            If IsMELRADEXCommonInitialized Then cMELRADEX.MELRADEX_DebugNotify(Desc, MsgBoxStyle, True)
         End Sub
     End Module
 End Namespace

@@ -238,7 +238,7 @@ Public Class AlertOptions
       Try
         ' This waits with no timeout until the utility exits, so the list below is reloaded only
         ' after it closes. A launch failure is logged and the reload still runs.
-        Shell(ExeFilePath & CmdLineConfig, AppWinStyle.NormalFocus, True, -1)
+        Interaction.Shell(ExeFilePath & CmdLineConfig, AppWinStyle.NormalFocus, True, -1)
       Catch ex As Exception
         MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, "")
 

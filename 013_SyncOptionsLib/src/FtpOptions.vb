@@ -161,7 +161,7 @@ Public Class FtpOptions
             With FTPProfile
                 ' The ID must be set first, because the profile name is built from it; with ID 7
                 ' the name is message 1684 followed by "7".
-                .FtpProfileID = cAdoNet.ControlNumIncrement("FTPProfileId", 1, False, 0, 0)
+                .FtpProfileID = cSyncDBAccess.ControlNumIncrement("FTPProfileId", 1, False, 0, 0)
                 .ProfileName = MELRADEX_Msg(1684) & FTPProfile.FtpProfileID.ToString
                 .ConnectionType = 1
                 .HostName = "127.0.0.1"
@@ -174,8 +174,8 @@ Public Class FtpOptions
                 .SSHFingerPrint = ""
                 .Passive = False
                 .Flags = 0
-                .LastAlterUser = Environment.UserDomainName & "\" & Environment.UserName
-                .LastAlterDate = Date.UtcNow
+                .AlterUser = Environment.UserDomainName & "\" & Environment.UserName
+                .AlterDate = Date.UtcNow
                 .TlsProtocols = 3
                 .TlsCipherSuites = 1071703616
                 .FtpSecurity = 0

@@ -192,8 +192,8 @@ Public Class PriorityOptions
                 ' PrioritiesHasChanges again.
                 RemoveHandler Me.m_PriorityDefinitionsTable.RowChanged, AddressOf m_PriorityDefinitionsTable_RowChanged
                 For Each row As DataRowView In view
-                    row.Item("LastAlterUser") = Environment.UserDomainName & "\" & Environment.UserName
-                    row.Item("LastAlterDate") = DateTime.UtcNow
+                    row.Item("AlterUser") = Environment.UserDomainName & "\" & Environment.UserName
+                    row.Item("AlterDate") = DateTime.UtcNow
                 Next
                 AddHandler Me.m_PriorityDefinitionsTable.RowChanged, AddressOf m_PriorityDefinitionsTable_RowChanged
             End If
@@ -279,7 +279,7 @@ Public Class PriorityOptions
                 ' loop keeps drawing until FindByPriorityId finds no row, so PriorityId is always
                 ' unused.
                 Do
-                    nextID = cAdoNet.ControlNumIncrement("PriorityId", 1, False, 0, 0)
+                    nextID = cSyncDBAccess.ControlNumIncrement("PriorityId", 1, False, 0, 0)
                     findrow = cSyncDBAccess.Tables.PriorityDefinitions.FindByPriorityId(nextID)
                     If Not findrow Is Nothing Then
                         If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -294,8 +294,8 @@ Public Class PriorityOptions
                 .PriorityName = MELRADEX_Msg(MELRADEXMSG_E.IDS_SCHED_NEW_PRIORITY_NAME_PREFIX) & .PriorityId.ToString
                 .EventDelay = 5D
                 .Flags = 0
-                .LastAlterDate = DateTime.UtcNow
-                .LastAlterUser = Environment.UserDomainName & "\" & Environment.UserName
+                .AlterDate = DateTime.UtcNow
+                .AlterUser = Environment.UserDomainName & "\" & Environment.UserName
 
                 .MaxNetLoad = 100
                 .NumThreads = 0

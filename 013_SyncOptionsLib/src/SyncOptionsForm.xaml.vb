@@ -440,7 +440,7 @@ Public Class SyncOptionsForm
       End If
 
       If cSyncDBAccess.Tables.HasChanges() Then
-        cADONet.OpenDatabase(,, bUseMode:=True)
+        cADONet.OpenDatabase(,, ThrowOnError:=True)
 
         cADONet.BeginTransaction()
 

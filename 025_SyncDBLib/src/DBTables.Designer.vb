@@ -23,6 +23,9 @@ Partial Public Class DBTables
             If (Not (ds.Tables("AlertDefns")) Is Nothing) Then
                 MyBase.Tables.Add(New AlertDefnsDataTable(ds.Tables("AlertDefns")))
             End If
+            If (Not (ds.Tables("AlertData")) Is Nothing) Then
+                MyBase.Tables.Add(New AlertDataDataTable(ds.Tables("AlertData")))
+            End If
             If (Not (ds.Tables("ArchiveRuleIntervals")) Is Nothing) Then
                 MyBase.Tables.Add(New ArchiveRuleIntervalsDataTable(ds.Tables("ArchiveRuleIntervals")))
             End If
@@ -154,6 +157,7 @@ Partial Public Class DBTables
                 Me.tableAgentConnections.InitVars
             End If
         End If
+        Me.tableAlertData = CType(MyBase.Tables("AlertData"),AlertDataDataTable)
         Me.tableAlertDefns = CType(MyBase.Tables("AlertDefns"),AlertDefnsDataTable)
         If (initTable = true) Then
             If (Not (Me.tableAlertDefns) Is Nothing) Then
@@ -336,6 +340,8 @@ Partial Public Class DBTables
         MyBase.Tables.Add(Me.tableAgentConnections)
         Me.tableAlertDefns = New AlertDefnsDataTable()
         MyBase.Tables.Add(Me.tableAlertDefns)
+        Me.tableAlertData = New AlertDataDataTable()
+        MyBase.Tables.Add(Me.tableAlertData)
         Me.tableArchiveRuleIntervals = New ArchiveRuleIntervalsDataTable()
         MyBase.Tables.Add(Me.tableArchiveRuleIntervals)
         Me.tableArchiveRules = New ArchiveRulesDataTable()

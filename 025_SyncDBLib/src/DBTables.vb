@@ -157,6 +157,9 @@ Partial Public Class DBTables
             If (Not (ds.Tables("AlertDefns")) Is Nothing) Then
                 MyBase.Tables.Add(New AlertDefnsDataTable(ds.Tables("AlertDefns")))
             End If
+            If (Not (ds.Tables("AlertData")) Is Nothing) Then
+                MyBase.Tables.Add(New AlertDataDataTable(ds.Tables("AlertData")))
+            End If
             If (Not (ds.Tables("ArchiveRuleIntervals")) Is Nothing) Then
                 MyBase.Tables.Add(New ArchiveRuleIntervalsDataTable(ds.Tables("ArchiveRuleIntervals")))
             End If

@@ -67,6 +67,17 @@ CREATE TABLE AgentConnections (
 )
 GO
 
+CREATE TABLE AlertData (
+    AlertName nvarchar(255) NOT NULL,
+    AlertAddress nvarchar(255) NULL,
+    AlertProfile nvarchar(255) NULL,
+    Flags int NULL,
+    LastAlterDate datetime NULL,
+    LastAlterUser nvarchar(255) NULL,
+    CONSTRAINT PK_AlertData PRIMARY KEY (AlertName)
+)
+GO
+
 CREATE TABLE AlertDefns (
     AlertDefnId nvarchar(255) NOT NULL,
     AlertName nvarchar(255) NULL,

@@ -31,6 +31,8 @@ Public Class SyncDBAccess
     Property daOleAgentConfigs As OleDbDataAdapter
     Property daSQLAgentConnections As SqlDataAdapter
     Property daOleAgentConnections As OleDbDataAdapter
+    Property daSQLAlertData As SqlDataAdapter
+    Property daOleAlertData As OleDbDataAdapter
     Property daSQLAlertDefns As SqlDataAdapter
     Property daOleAlertDefns As OleDbDataAdapter
     Property daSQLAlertFilters As SqlDataAdapter
@@ -112,6 +114,7 @@ Public Class SyncDBAccess
             DataAdapterFree(Tables.AgentAdapters)
             DataAdapterFree(Tables.AgentConfigs)
             DataAdapterFree(Tables.AgentConnections)
+            DataAdapterFree(Tables.AlertData)
             DataAdapterFree(Tables.AlertDefns)
             DataAdapterFree(Tables.AlertFilters)
             DataAdapterFree(Tables.Alerts)
@@ -167,6 +170,7 @@ Public Class SyncDBAccess
             Case "AgentAdapters" : daSQL = daSQLAgentAdapters : daOle = daOleAgentAdapters
             Case "AgentConfigs" : daSQL = daSQLAgentConfigs : daOle = daOleAgentConfigs
             Case "AgentConnections" : daSQL = daSQLAgentConnections : daOle = daOleAgentConnections
+            Case "AlertData" : daSQL = daSQLAlertData : daOle = daOleAlertData
             Case "AlertDefns" : daSQL = daSQLAlertDefns : daOle = daOleAlertDefns
             Case "AlertFilters" : daSQL = daSQLAlertFilters : daOle = daOleAlertFilters
             Case "Alerts" : daSQL = daSQLAlerts : daOle = daOleAlerts
@@ -208,6 +212,7 @@ Public Class SyncDBAccess
             Case "AgentAdapters" : daSQLAgentAdapters = daSQL : daOleAgentAdapters = daOle
             Case "AgentConfigs" : daSQLAgentConfigs = daSQL : daOleAgentConfigs = daOle
             Case "AgentConnections" : daSQLAgentConnections = daSQL : daOleAgentConnections = daOle
+            Case "AlertData" : daSQLAlertData = daSQL : daOleAlertData = daOle
             Case "AlertDefns" : daSQLAlertDefns = daSQL : daOleAlertDefns = daOle
             Case "AlertFilters" : daSQLAlertFilters = daSQL : daOleAlertFilters = daOle
             Case "Alerts" : daSQLAlerts = daSQL : daOleAlerts = daOle

@@ -12,6 +12,7 @@ Public Class MELRADEXAdoNet
     Private m_ConnString As String = ""
     Private m_SQLConnection As SqlConnection
     Private m_OleConnection As OleDbConnection
+    Private m_Transaction As DbTransaction
 
     Public Sub New(clsMELRADEX As MELRADEXCommon)
         m_cMELRADEX = clsMELRADEX
@@ -241,6 +242,7 @@ Public Class MELRADEXAdoNet
     Private Function NewCommand(SQL As String, CmdType As CommandType, Timeout As Integer, Values As Object(), Names As String()) As DbCommand
         If Not IsOpen Then OpenDatabase("", Nothing, True)
         Dim Cmd As DbCommand = Connection().CreateCommand()
+        Cmd.Transaction = m_Transaction
         Cmd.CommandText = SQL
         Cmd.CommandType = CmdType
         Cmd.CommandTimeout = Timeout
@@ -385,6 +387,7 @@ Public Class MELRADEXAdoNet
         Try
             ClassLock.WaitOne()
             If Not Append Then Tbl.Clear()
+            Enlist(If(IsSqlServer, CType(daSQL, DbDataAdapter), daOle))
             RecordsLoaded = If(IsSqlServer, daSQL.Fill(Tbl), daOle.Fill(Tbl))
         Finally
             ClassLock.ReleaseMutex()
@@ -395,6 +398,7 @@ Public Class MELRADEXAdoNet
     Public Function DataAdapterUpdate(Tbl As DataTable, daSQL As SqlDataAdapter, daOle As OleDbDataAdapter) As Integer
         Try
             ClassLock.WaitOne()
+            Enlist(If(IsSqlServer, CType(daSQL, DbDataAdapter), daOle))
             Return If(IsSqlServer, daSQL.Update(Tbl), daOle.Update(Tbl))
         Finally
             ClassLock.ReleaseMutex()
@@ -402,9 +406,68 @@ Public Class MELRADEXAdoNet
     End Function
 #End Region
 
+#Region " Transactions"
+    ''' <summary>Starts a transaction on the open database (opening it when closed); the commands and adapters of
+    ''' this object take part in it until CommitTransaction or RollbackTransaction. Timeout is the seconds each
+    ''' adapter command of the transaction may take.</summary>
+    Public Sub BeginTransaction(Optional IsolationLevel As Transactions.IsolationLevel = Transactions.IsolationLevel.Unspecified,
+                                Optional Timeout As Integer = 600)
+        Try
+            ClassLock.WaitOne()
+            If Not IsOpen Then OpenDatabase("", Nothing, True)
+            m_Transaction = Connection().BeginTransaction(CType([Enum].Parse(GetType(Data.IsolationLevel), IsolationLevel.ToString), Data.IsolationLevel))
+            m_TransactionTimeout = Timeout
+        Finally
+            ClassLock.ReleaseMutex()
+        End Try
+    End Sub
+    Private m_TransactionTimeout As Integer
+
+    ''' <summary>Makes what the transaction wrote lasting; a transaction the database has ended already (after a
+    ''' failure) is only let go. CloseDatabase closes the database afterwards.</summary>
+    Public Sub CommitTransaction(Optional CloseDatabase As Boolean = False)
+        EndTransaction(True, CloseDatabase)
+    End Sub
+
+    ''' <summary>Undoes what the transaction wrote. CloseDatabase closes the database afterwards.</summary>
+    Public Sub RollbackTransaction(Optional CloseDatabase As Boolean = False)
+        EndTransaction(False, CloseDatabase)
+    End Sub
+
+    Private Sub EndTransaction(Commit As Boolean, CloseDatabase As Boolean)
+        Try
+            ClassLock.WaitOne()
+            If m_Transaction IsNot Nothing Then
+                If m_Transaction.Connection IsNot Nothing Then
+                    If Commit Then m_Transaction.Commit() Else m_Transaction.Rollback()
+                End If
+                m_Transaction.Dispose()
+                m_Transaction = Nothing
+            End If
+            If CloseDatabase Then CloseDB()
+        Finally
+            ClassLock.ReleaseMutex()
+        End Try
+    End Sub
+
+    ''' <summary>Gives the commands of an adapter the current transaction (Nothing when there is none).</summary>
+    Private Sub Enlist(da As DbDataAdapter)
+        For Each Cmd As DbCommand In {da.SelectCommand, da.InsertCommand, da.UpdateCommand, da.DeleteCommand}
+            If Cmd Is Nothing Then Continue For
+            Cmd.Transaction = m_Transaction
+            If m_Transaction IsNot Nothing Then Cmd.CommandTimeout = m_TransactionTimeout
+        Next
+    End Sub
+#End Region
+
 #Region " Rows and values"
     ''' <summary>A modified row whose every column holds its original value again is marked unchanged.</summary>
     Public Sub VerifyRowChanged(Tbl As DataTable, Row As DataRow)
+        VerifyRowChanged(m_cMELRADEX, Tbl, Row)
+    End Sub
+
+    ''' <summary>A modified row whose every column holds its original value again is marked unchanged.</summary>
+    Public Shared Sub VerifyRowChanged(clsMELRADEX As MELRADEXCommon, Tbl As DataTable, Row As DataRow)
         If Row.RowState <> DataRowState.Modified Then Return
         For Each Col As DataColumn In Tbl.Columns
             If Not Object.Equals(Row(Col, DataRowVersion.Original), Row(Col, DataRowVersion.Current)) Then Return
