@@ -13,10 +13,7 @@ Public Class AddSchedulerForm
 
     Private Sub Add_Click(sender As Object, e As RoutedEventArgs)
         If listServers.SelectedItems.Count = 0 Then Return
-        For Each Server As QuaroTo.MELRADEXServerItem In listServers.SelectedItems
-            Server.HasScheduler = True
-        Next
-        SchedulersSaveUpdates()
+        SchedulersAdd(listServers.SelectedItems)
         DialogResult = True
     End Sub
 End Class

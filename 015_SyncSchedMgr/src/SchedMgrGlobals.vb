@@ -76,6 +76,14 @@ Module SchedMgrGlobals
     End Sub
 
 
+    ''' <summary>Marks the Servers given as having a scheduler and saves the server set.</summary>
+    Public Sub SchedulersAdd(Servers As IEnumerable)
+        For Each Server As MELRADEXServerItem In Servers
+            Server.HasScheduler = True
+        Next
+        SchedulersSaveUpdates()
+    End Sub
+
     ''' <summary>
     ''' The controller is passed by reference so the caller can reuse it. When Nothing is passed, a
     ''' new one is created and handed back.

@@ -23,7 +23,7 @@ Public Class QuaroToTests
     End Sub
 
     ''' <summary>A Servers row as the program stores it for a Windows server, with its check value.</summary>
-    Private Shared Function StoredServer(Tables As DBTables, ServerId As Integer, Name As String, Optional Flags As Integer = 0) As DBTables.ServersRow
+    Friend Shared Function StoredServer(Tables As DBTables, ServerId As Integer, Name As String, Optional Flags As Integer = 0) As DBTables.ServersRow
         Dim Row = Tables.Servers.NewServersRow
         For Each Col As DataColumn In Tables.Servers.Columns
             Row(Col) = If(Col.DataType Is GetType(String), "", If(Col.DataType Is GetType(Date), #1/1/2020#, Activator.CreateInstance(Col.DataType)))
