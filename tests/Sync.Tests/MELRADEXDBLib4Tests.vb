@@ -63,4 +63,27 @@ Public Class MELRADEXDBLib4Tests
             Assert.NotEmpty(Common.MELRADEXErr_Description)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ATransactionRolledBackLeavesNothingAndOneCommittedAfterAFailedStatementKeepsWhatWasWritten()
+        Using Ado As New MELRADEXAdoNet(OwnCommon())
+            Dim Server = StartStandInDatabase(Ado)
+            Try
+                Dim Insert As String = "INSERT INTO PriorityDefinitions (PriorityId, PriorityName) VALUES (@Id, @Name)"
+                Ado.BeginTransaction()
+                Ado.ExecuteCmd(Insert, CommandType.Text, 600, {1, "one"}, {"@Id", "@Name"})
+                Ado.RollbackTransaction()
+                Ado.BeginTransaction()
+                Ado.ExecuteCmd(Insert, CommandType.Text, 600, {2, "two"}, {"@Id", "@Name"})
+                Assert.ThrowsAny(Of Exception)(Function() Ado.ExecuteCmd(Insert, CommandType.Text, 600, {2, "again"}, {"@Id", "@Name"}))
+                Ado.CommitTransaction()
+                Dim Names As DataTable = Nothing
+                Ado.FillDataTable("SELECT PriorityName FROM PriorityDefinitions", Names)
+                Assert.Equal({"two"}, Names.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+            Finally
+                Ado.CloseDB(True)
+                Server.Stop()
+            End Try
+        End Using
+    End Sub
 End Class
