@@ -77,11 +77,6 @@ Partial Public Class MELRADEXCommon
         Return String.Format("Managed memory={0}, working set={1}", MELRADEX_ByteCountToString(GC.GetTotalMemory(False)), MELRADEX_ByteCountToString(Environment.WorkingSet))
     End Function
 
-    ''' <summary>Text with the wildcard characters of a SQL LIKE pattern (%, _ and [) escaped, so it matches itself.</summary>
-    Public Function MELRADEX_RemoveLikeCharacters(Text As String) As String
-        Return Text.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]")
-    End Function
-
     ''' <summary>A file time (FILETIME) within the range a file may carry; one outside it becomes 0,
     ''' or the nearest bound when Clamp is True.</summary>
     Public Function ValidFileTime(FileTime As Long, Clamp As Boolean) As Long
