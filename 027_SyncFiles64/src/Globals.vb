@@ -47,6 +47,7 @@ Friend Module Globals
     Dim SelAttr As Integer
   End Structure
   <Flags()> Friend Enum FileDifferences
+    None0 = 0
     eMismatch = &H1
     eMultChanges = &H2
     eSize = &H4

@@ -15,7 +15,7 @@ Partial Friend Class NodeItem
 #End Region
 
 #Region " Schedule next cache scan. "
-  Public Sub ScanRequest(ByVal ScanReason As FileTaskRequest.RequestFlags, ByVal ScanSubfolders As Boolean, ByVal ForceScan As Boolean)
+  Public Sub ScanRequest(ByVal ScanReason As FileTaskRequest.RequestFlags, ByVal ScanSubfolders As Boolean, Optional ByVal ForceScan As Boolean = False)
     Dim FnVi As Int32
     Dim NewNodeFlags As Int32
     Try

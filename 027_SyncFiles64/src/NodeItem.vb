@@ -629,7 +629,7 @@ Partial Friend Class NodeItem
                 TraceChangeToScan(ScanKey, ScanDate, "Added to s_NodesReturnedForScan")
 
                 Dim ftq As ZendaTec.FileTaskRequest = Globals.cSyncWatch.CreateJrnlWorkItem(oNode.m_Relation,
-                                                                 ZendaTec.Enums.TaskType.DiskFolderScan,
+                                                                 1,
                                                                  oNode.FullSubFolder,
                                                                  If(oNode.m_ScanSubfolders, "*", "."),
                                                                  False, ScanDate, Date.UtcNow,

@@ -34,7 +34,7 @@ Imports QuaroTo.MELRADEXServerSet
 
 Partial Module SyncFiles
     Private Sub GenerateRenameNewJrnl(ByVal NewFileName As String, ByVal ftRequest As FileTaskRequest,
-                                      ByVal ForceOldFolderScan As Boolean)
+                                      Optional ByVal ForceOldFolderScan As Boolean = False)
         ' An empty new name queues nothing.
         If Len(NewFileName) > 0 Then
             Dim ftNewRequest As FileTaskRequest
