@@ -58,5 +58,9 @@ Partial Public Class SyncCommon
         UserReconcile
         VerifyArchive
         eInformation
+        SyncTestMode
+        SyncDebugToolTestMode
+        SyncFileCompTestMode
+        DBUpgradePrepRunMode
     End Enum
 End Class

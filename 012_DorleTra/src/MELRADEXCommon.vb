@@ -43,6 +43,9 @@ Public Class MELRADEXCommon
         Shutdown = 5
         AssertError = 7
         [Error] = 7
+        Failure = 5
+        ActionFailure = 3
+        SyncErrJobCanceled = 2
     End Enum
 
     Public Enum EventCategory
@@ -167,6 +170,23 @@ Public Class MELRADEXCommon
         DirectoryNoExist = 8
         DirCreationFailed = 9
         Job_136 = 400
+        Alerts_13 = 402
+        Backup_66 = 403
+        Cancel_47 = 404
+        Job_12 = 405
+        Monitoring_Change_Journals = 406
+        Processing_Change_Journals = 407
+        Processing_File_Locks = 408
+        Queue_1 = 409
+        Queue_11 = 410
+        Request_47 = 411
+        Schedule_0 = 412
+        Script_23 = 413
+        SyncFailure = 414
+        SyncTextWarning = 415
+        System_64 = 416
+        System_67 = 417
+        System_69 = 418
     End Enum
 
     Public Enum ProductIds
@@ -183,6 +203,8 @@ Public Class MELRADEXCommon
         SureSync70 = 20
         DirSync = 21
         FileSystemWatcher = 22
+        MELRADEXProduct_AFP = 23
+        CloudSync = 24
     End Enum
 
     Public Enum ProductCategories

@@ -373,7 +373,7 @@ Friend Module Globals
   Friend Sub ValidateSuccess(ByVal ReturnCode As Boolean, ByVal ErrSource As String, Optional ByVal ErrDesc As String = "")
     ' Err.LastDllError must be read right after the API call, so this must be called before any
     ' other API call.
-    If Not ReturnCode Then cMELRADEX.MELRADEX_ApiRaise(Err.LastDllError, ErrSource, ErrDesc)
+    If Not ReturnCode Then cMELRADEX.MELRADEX_ApiRaise(Microsoft.VisualBasic.Err.LastDllError, ErrSource, ErrDesc)
   End Sub
   ''' <summary>
   ''' In count mode, counts the elements equal to Value. In set mode, sets the elements that differ

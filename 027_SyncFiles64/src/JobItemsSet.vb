@@ -76,9 +76,9 @@ Class JobItemsSet
         Set(ByVal value As SchedulesFlags)
             _SchedFlags = value
             If (_SchedFlags And SchedulesFlags.IsVersioningJob) <> 0 Then
-                cMELRADEX.MELRADEX_ProductId = MELRADEXEnumLib.MFTEnums.ProductIds.MELRADEXProduct_AFP
+                cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.MELRADEXProduct_AFP
             ElseIf (_SchedFlags And SchedulesFlags.IsCloudSync) <> 0 Then
-                cMELRADEX.MELRADEX_ProductId = MELRADEXEnumLib.MFTEnums.ProductIds.CloudSync
+                cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.CloudSync
             End If
         End Set
     End Property
@@ -2051,7 +2051,7 @@ PostLogging:
                 ' History and Interrupt runs reschedule here. For the other modes, rescheduling
                 ' happens in the block below, and only for repeating or interval schedules.
                 If SyncRunMode = SyncRunModes.History OrElse SyncRunMode = SyncRunModes.Interrupt Then
-                    SyncScheduling.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
+                    cSyncCommon.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
                 End If
 
                 If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
@@ -2127,9 +2127,9 @@ PostLogging:
                     If .Repeat <> 0 OrElse .SchedInterval <> 0 Then
                         If SyncObjType <> SyncObjectTypes.RealtimeMonitor Then
                             If cMELRADEX.ProductCategory = ProductCategories.Cloud Then
-                                SyncScheduling.RescheduleSQL(SevInf, FmtId, ErrMsg, DbSchedRecord, SchGroup, toDelete, ForceFullSQLBackup, False)
+                                cSyncCommon.RescheduleSQL(SevInf, FmtId, ErrMsg, DbSchedRecord, SchGroup, toDelete, ForceFullSQLBackup, False)
                             Else
-                                SyncScheduling.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
+                                cSyncCommon.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
                             End If
                         End If
                     End If

@@ -220,9 +220,9 @@ Friend Class RootPathSet : Implements IDisposable
 
                   If .IsSQLProtectionPath Then
                      If (ThisRootPath.Flags And CInt(RootPathFlags.SqlIntegratedSecurity)) <> 0 Then
-                        .SqlAuthorizationType = DBAuthenticationCodes.SQLIntegratedSecurity
+                        .SqlAuthorizationType = DBAuthenticationCodes.WindowsAuth
                      ElseIf (ThisRootPath.Flags And CInt(RootPathFlags.SqlUserNamePassword)) <> 0 Then
-                        .SqlAuthorizationType = DBAuthenticationCodes.SQLUserNamePassword
+                        .SqlAuthorizationType = DBAuthenticationCodes.SQLAuth
                      End If
                   End If
 

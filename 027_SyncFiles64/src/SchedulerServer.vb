@@ -4,4 +4,8 @@ Friend Class SchedulerServer
     Friend ServiceItem As MELRADEXComServiceSetLib.ComServiceItem
     Friend StatusNeeds As New ZendaTec.PublisherRequest
     Friend StatusChanges As ZendaTec.PublisherInfo.StatusChangeFlags
+    ''' <summary>No new connection is tried before this time.</summary>
+    Friend NextConnectAttempt As Date
+    ''' <summary>How far the lock status has been sent in pieces (MoveStatus).</summary>
+    Friend LockStatusSent As Integer
 End Class

@@ -50,6 +50,7 @@ Partial Friend Class SyncWatch
         ''' alarm means raising this count too.
         ''' </summary>
         AlarmEnumCount = 3
+        AlarmPropChangeNotifyMax = AlarmEnumCount
     End Enum
 
 #End Region

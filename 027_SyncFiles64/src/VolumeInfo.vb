@@ -695,7 +695,7 @@ Friend Class VolumeInfo
                             m_JrnlRoot.PathNum, 0, String.Format("{0}{1}", m_JrnlRoot.ComService.DisplayName(True), m_JrnlRoot.Path), SEF_LASTERR)
                 End Try
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
                 .MELRADEX_RoutinePop(PrevModule)
@@ -737,7 +737,7 @@ Friend Class VolumeInfo
                     Next
                 End SyncLock
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
                 .MELRADEX_RoutinePop(PrevModule)
@@ -792,7 +792,7 @@ Friend Class VolumeInfo
                         End If
                     End With
                 Catch ex As Exception
-                    cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                    MELRADEX_AssertErrAttach(ex)
                     Throw
                 Finally
                     .MELRADEX_RoutinePop(PrevModule)
@@ -842,7 +842,7 @@ Friend Class VolumeInfo
                     End If
                 End With
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
                 .MELRADEX_RoutinePop(PrevModule)
@@ -924,7 +924,7 @@ Friend Class VolumeInfo
 
                 Result = True
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
             Finally
                 ' Initialized always ends equal to Result. After a failure, only the path,
                 ' credentials and server fields of a blank data object are filled.
@@ -1158,7 +1158,7 @@ Friend Class VolumeInfo
     Private Sub Validate()
         If Not Initialized Then
             ' Every Validate-guarded property raises error 1010 until Attach succeeds.
-            Err.Raise(1010, ModuleName & ".Validate", MELRADEX_Msg(SYNC_ERR_VOLNOTINITIALIZED), Nothing, Nothing)
+            Microsoft.VisualBasic.Err.Raise(1010, ModuleName & ".Validate", MELRADEX_Msg(SYNC_ERR_VOLNOTINITIALIZED), Nothing, Nothing)
         End If
     End Sub
 
@@ -1259,7 +1259,7 @@ Friend Class VolumeInfo
                         Next
                     End SyncLock
                 Catch ex As Exception
-                    cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                    MELRADEX_AssertErrAttach(ex)
                     Throw
                 Finally
                     .MELRADEX_RoutinePop(PrevModule)
@@ -1318,7 +1318,7 @@ Friend Class VolumeInfo
                     Next
                 End SyncLock
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
                 .MELRADEX_RoutinePop(PrevModule)
@@ -1341,7 +1341,7 @@ Friend Class VolumeInfo
                     m_JournalId = 0L
                 End SyncLock
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
                 .MELRADEX_RoutinePop(PrevModule)
@@ -1471,7 +1471,7 @@ Friend Class VolumeInfo
                     Next
                 End SyncLock
             Catch ex As Exception
-                cMELRADEX.MELRADEX_AssertErrAttach(ex)
+                MELRADEX_AssertErrAttach(ex)
                 Throw
             Finally
                 .MELRADEX_RoutinePop(PrevModule)

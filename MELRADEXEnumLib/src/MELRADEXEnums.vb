@@ -8,6 +8,23 @@ Partial Public NotInheritable Class MELRADEXEnums
         None = 0
         ''' <summary>Stop a running job.</summary>
         [Stop] = &H4
+        FullControl = &H1
+        AllPermissions = FullControl
+        Administrator = FullControl
+        AbortJob = [Stop]
+        ViewJobs = &H8
+        NoFullControl = &H40
+        DefineRelations = &H1000
+        ModifyObjects = &H2000
+        ClearQ = &H4000
+        RescanFiles = &H8000
+        AllowTestRun = &H10000
+        NoRelationChange = &H20000
+        NoObjectChange = &H40000
+        NoClearQ = &H80000
+        NoTestOption = &H100000
+        NoData = &H200000
+        NoAccessGranted = &H400000
     End Enum
 
     ''' <summary>What a program's trace records besides its lines.</summary>
@@ -15,6 +32,23 @@ Partial Public NotInheritable Class MELRADEXEnums
     Public Enum LogDetailLevels
         ''' <summary>The memory in use, once a minute.</summary>
         EveryMinute = &H1
+        TraceNull = 0
+        TraceMemory = EveryMinute
+        TurnOnMemoryStats = EveryMinute
+        TraceServicesJournal = &H800
+        TraceSvcTransReqRep = &H1000
+        TraceSvcRequestTypes = &H2000
+        TraceSvcProgressMessages = &H4000
+        TurnOnFileIO = &H8000
+        TurnOnLockingDriver = &H10000
+        JrnlIOLogging = &H20000
+        DeferStartStop = &H40000
+        DEBUG_FLAG_DB_TIMERS = &H80000
+        DEBUG_FLAG_ENUMERATION = &H100000
+        DEBUG_FLAG_EXPLORER_TIMERS = &H200000
+        DEBUG_FLAG_INITINFO = &H400000
+        DEBUG_FLAG_JOBDEBUG = &H800000
+        DEBUG_FLAG_UPDATE_QUEUE = &H1000000
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>
@@ -57,6 +91,9 @@ Partial Public NotInheritable Class MELRADEXEnums
     <Flags>
     Public Enum TokenPrivileges
         None = 0
+        Default_Required = &H6
+        PersistentSecurity_Anyone = &H8
+        Streams_Anyone = &H10
     End Enum
 
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>

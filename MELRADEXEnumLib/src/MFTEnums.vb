@@ -10,6 +10,36 @@ Public NotInheritable Class MFTEnums
         None = 0
         ''' <summary>A root could not be reached; VerifiedRootOnline resolves these alerts.</summary>
         RootOffline = 2
+        AlertFilterNone = None
+        eNone = None
+        eNotSet = None
+        Errors = 3
+        eErrors = Errors
+        AlertFilterErrors = Errors
+        Warnings = 4
+        Abort = 5
+        eLogs = 6
+        Server = 7
+        UserLicense = 8
+        Licensing = UserLicense
+        eLicense = UserLicense
+        Path = 9
+        Jrnl = 10
+        FileInUse = 11
+        Configuration = 12
+        eSubDirAcessed = 13
+        SynchronizeReported = 14
+        SyncQueued = 15
+        Preview = 16
+        PathErrors = 17
+        MustHandlePathOff = 18
+        JobErrors = 19
+        HandledExceptions = 20
+        FileCopy = 21
+        ConnectionLost = 22
+        AgentConnectFailure = 23
+        Security = 24
+        [Default] = Errors
     End Enum
 
     ''' <summary>Transport of an agent's listen port.</summary>
@@ -20,6 +50,7 @@ Public NotInheritable Class MFTEnums
         HTTP = 3
         HttpsS = 4
         Udp = 5
+        NetPipe = namedpipe
     End Enum
 
     ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
@@ -29,6 +60,7 @@ Public NotInheritable Class MFTEnums
         Windows = 2
         SSL = 3
         MaxValue = 4
+        Unspecified = [Default]
     End Enum
 
     ''' <summary>Role and options of an agent's listen port.</summary>
@@ -40,6 +72,7 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ConfigServerRecord = &H4
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>

@@ -30,28 +30,7 @@ Public Class ValriRia
     ''' <param name="Program">Not used; every program of a computer shares its configuration.</param>
     Public Function FindOrCreateServiceConfig(MachineName As String, Program As String, Flags As MFTEnums.AgentConfig_Flags,
                                               Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer) As ServiceConfig
-        Dim DB As DBAgentConfig = ServiceConfig.s_DB
-        SyncLock DB
-            Dim Row As DBAgentConfig.ServiceConfigsRow = ServiceConfig.FindRow(MachineName)
-            If Row Is Nothing Then
-                Row = DB.ServiceConfigs.NewServiceConfigsRow
-                Row.ServiceConfigId = Guid.NewGuid
-                Row.ComputerName = MachineName
-                DB.ServiceConfigs.AddServiceConfigsRow(Row)
-            End If
-            Dim RowId As Guid = Row.ServiceConfigId
-            If Not DB.AgentConfigs.Any(Function(a) a.ServiceConfigId = RowId) Then
-                Dim Port As DBAgentConfig.AgentConfigsRow = DB.AgentConfigs.NewAgentConfigsRow
-                Port.AgentConfigId = Guid.NewGuid
-                Port.ServiceConfigId = RowId
-                Port.BindingType = Binding
-                Port.EncryptionType = Encryption
-                Port.PortNumber = PortNo
-                Port.Flags = Flags
-                DB.AgentConfigs.AddAgentConfigsRow(Port)
-            End If
-            Return New ServiceConfig(m_Common, Row)
-        End SyncLock
+        Return ServiceConfig.FindOrCreateServiceConfig(MachineName, Program, Flags, Binding, Encryption, PortNo)
     End Function
 
     ''' <summary>ServiceConfig.CreateBinding for this program.</summary>
