@@ -222,6 +222,7 @@ Public Class MELRADEXCommon
         WebApp = 110
         eBranenex = 111
         LetUsers = 112
+        MigratePro = 1
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -231,6 +232,7 @@ Public Class MELRADEXCommon
         SureBackup = 3
         SJS2 = 4
         SyncFiles = 20
+        SchedMgr = 5
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -283,6 +285,20 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MELRADEX_ProgramName As String
         Get
             Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    Public ReadOnly Property ProductCategory As ProductCategories
+        Get
+            Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
+        End Get
+    End Property
+
+    ''' <summary>The user's registry key of this product version, below HKEY_CURRENT_USER.</summary>
+    Public ReadOnly Property ProductRegBaseKeyWithVer As String
+        Get
+            Return "Software\" & ProductName & "\" & ProductVersion.Split("."c)(0)
         End Get
     End Property
 
@@ -380,7 +396,7 @@ Public Class MELRADEXCommon
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
-    Public Sub MELRADEX_ErrAttach(ErrNumber As Integer, Description As String,
+    Public Sub MELRADEX_ErrAttach(Optional ErrNumber As Integer = 0, Optional Description As String = "",
                                   Optional Trace As Boolean = True, Optional ShowMsg As Boolean = False,
                                   Optional DllError As Integer = -1, Optional ClearErr As Boolean = False,
                                   Optional Severity As EventSeverity = EventSeverity.None,
@@ -404,17 +420,36 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Number As Integer
+    ''' <summary>Number of the current error, 0 for none; setting 0 leaves no current error.</summary>
+    Public Property MELRADEXErr_Number As Integer
         Get
             Return If(m_LastError Is Nothing, 0, m_LastError.ErrNumber)
         End Get
+        Set(value As Integer)
+            If value = 0 Then
+                m_LastError = Nothing
+            ElseIf m_LastError Is Nothing Then
+                m_LastError = New MELRADEXException(Me, "", False, value)
+            Else
+                m_LastError.ErrNumber = value
+            End If
+        End Set
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Description As String
+    Public Property MELRADEXErr_Description As String
         Get
             Return If(m_LastError Is Nothing, "", m_LastError.Message)
         End Get
+        Set(value As String)
+            If m_LastError Is Nothing Then m_LastError = New MELRADEXException(Me, "", False)
+            m_LastError.SetMessage(value)
+        End Set
     End Property
+
+    ''' <summary>Name of this computer.</summary>
+    Public Function MELRADEX_GetComputerName() As String
+        Return MachineName.LocalMachineName
+    End Function
 
     ''' <summary>Tells the user of the current error, or of Msg; without a user interface, traces it.</summary>
     Public Sub MELRADEX_DebugNotify(Optional Msg As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical, Optional Force As Boolean = False)
@@ -464,6 +499,21 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
+    End Function
+
+    ''' <summary>Path without its trailing backslashes; IfEmpty when nothing else is left.</summary>
+    Public Function MELRADEX_NoBackslashAtEnd(Path As String, Optional IfEmpty As String = "") As String
+        Dim Result As String = If(Path, "").TrimEnd("\"c)
+        Return If(Result.Length = 0, IfEmpty, Result)
+    End Function
+
+    ''' <summary>Text made literal for the Like operator: its wildcards ? * # and [ each stand in brackets.</summary>
+    Public Function MELRADEX_RemoveLikeCharacters(Text As String) As String
+        Dim Result As New Text.StringBuilder(Len(Text) + 8)
+        For Each c As Char In If(Text, "")
+            If c = "?"c OrElse c = "*"c OrElse c = "#"c OrElse c = "["c Then Result.Append("["c).Append(c).Append("]"c) Else Result.Append(c)
+        Next
+        Return Result.ToString
     End Function
 
     Public Function ForceValidFileName(Name As String) As String
@@ -565,6 +615,11 @@ Public Class MELRADEXCommon
             Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6
         End Get
     End Property
+
+    ''' <summary>The four parts of a version, most significant first, as one comparable Integer: 7, 2, 10, 21 gives &amp;H07020A15.</summary>
+    Public Function BytesToInt(ParamArray Bytes() As Byte) As Integer
+        Return (CInt(Bytes(0)) << 24) Or (CInt(Bytes(1)) << 16) Or (CInt(Bytes(2)) << 8) Or Bytes(3)
+    End Function
 
     ''' <summary>The 64-bit number whose upper half is High and lower half Low.</summary>
     Public Shared Function MELRADEX_IntegersToLong(High As Integer, Low As Integer) As Long

@@ -49,6 +49,13 @@ Partial Public NotInheritable Class MELRADEXEnums
         DEBUG_FLAG_INITINFO = &H400000
         DEBUG_FLAG_JOBDEBUG = &H800000
         DEBUG_FLAG_UPDATE_QUEUE = &H1000000
+        None = 0
+        ''' <summary>The status service's trace in full detail.</summary>
+        MaxDetail = &H100
+        ''' <summary>The change journal service's trace in full detail.</summary>
+        Journal_MaxDetail = &H200
+        ''' <summary>The change journal service traces the journal records it reads.</summary>
+        JournalTrace = &H400
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>
