@@ -823,7 +823,7 @@ NextCache:
         Dim FindData As New MELRADEXFindData
         With FindData
             .SearchPath = New MELRADEXPathInfo(FolderPath & FileSpec, False, False, 0, False, 0, "")
-            .RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_INIT
+            .RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst
             .NetType = Root.Server.NetType
             .SecurityToReturn = 0
             .FilesToReturn = 70
@@ -871,11 +871,11 @@ NextCache:
                 If ActionRows.TryGetValue(CE.FileName, Row) Then SetHistory(CE, Row, GetHistoryRow(m_Relation.Id, Row.FileId, Root.PathNum))
                 AddListItem(CE, False)
             Next
-            FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_NEXT
+            FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindNext
             FindData.FindDataMembers = Nothing
         Loop
         If FindData.FileIOGuid <> Guid.Empty Then
-            FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.Request_CLOSEHANDLE
+            FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindClose
             FindData.FindDataMembers = Nothing
             Root.ComService.FindDataRequest(FindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, Nothing)
         End If
