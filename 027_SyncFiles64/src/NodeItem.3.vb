@@ -764,26 +764,8 @@ NextCache:
                 Next
             End If
 
-            'One reader a valid root; the last one to end sets m_ReadFolderContentsComplete.
             Dim SeenNames As New Concurrent.ConcurrentDictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
-            m_ReadFolderContentResults = New List(Of ReadFolderReq)
-            m_ReadFolderContentsComplete.Reset()
-            m_ReadFolderNumBusy = 1
-            For IdxRoot As Integer = 1 To m_Relation.Roots.Count
-                If Not m_Relation.Roots(IdxRoot).IsValid Then Continue For
-                Dim Idx As Integer = IdxRoot
-                Dim Req As New ReadFolderReq With {.Root = m_Relation.Roots(IdxRoot)}
-                Req.AsyncObj = New RootPathItem.AsyncReadFolderContents(Sub() ReadRootFolder(Idx, FileSpec, ActionRows, SeenNames))
-                Req.Root.ReadFolderException = Nothing
-                m_ReadFolderContentResults.Add(Req)
-                Threading.Interlocked.Increment(m_ReadFolderNumBusy)
-                Req.ASyncResult = Req.AsyncObj.BeginInvoke(AddressOf CompleteReadFolderContents, Req)
-            Next
-            If Threading.Interlocked.Decrement(m_ReadFolderNumBusy) = 0 Then m_ReadFolderContentsComplete.Set()
-            m_ReadFolderContentsComplete.WaitOne()
-            For Each Req As ReadFolderReq In m_ReadFolderContentResults
-                If Req.Root.ReadFolderException IsNot Nothing Then Throw Req.Root.ReadFolderException
-            Next
+            ReadAllRoots(Sub(IdxRoot) ReadRootFolder(IdxRoot, FileSpec, ActionRows, SeenNames), False)
 
             'Entries the history knows on a root where they were not found.
             For Each Row As SyncDBLib.DBTables.FileActionsRow In ActionRows.Values
@@ -812,12 +794,61 @@ NextCache:
     End Sub
 
     ''' <summary>
-    ''' Lists the entries of this folder that match FileSpec on the root IdxRoot through the root's
-    ''' file service, and adds each one that the rules take to the lists, with its rows of the
-    ''' history. An archive copy on an archive root is listed under its file's name, with its version
-    ''' and type. A folder or file that is not there lists nothing; another error is thrown.
+    ''' Runs Reader for each valid root of the job at the same time (one reader a root, as a browse
+    ''' when Browse) and waits for all of them; the first error of a root's read is thrown then.
+    ''' </summary>
+    Private Sub ReadAllRoots(ByVal Reader As Action(Of Integer), ByVal Browse As Boolean)
+        m_ReadFolderContentResults = New List(Of ReadFolderReq)
+        m_ReadFolderContentsComplete.Reset()
+        m_ReadFolderNumBusy = 1
+        For IdxRoot As Integer = 1 To m_Relation.Roots.Count
+            If Not m_Relation.Roots(IdxRoot).IsValid Then Continue For
+            Dim Idx As Integer = IdxRoot
+            Dim Req As New ReadFolderReq With {.Root = m_Relation.Roots(IdxRoot)}
+            Req.Root.ReadFolderException = Nothing
+            m_ReadFolderContentResults.Add(Req)
+            Threading.Interlocked.Increment(m_ReadFolderNumBusy)
+            If Browse Then
+                Req.AsyncBrowseObj = New RootPathItem.AsyncBrowseFolderContents(Sub() Reader(Idx))
+                Req.ASyncResult = Req.AsyncBrowseObj.BeginInvoke(AddressOf CompleteBrowseFolderContents, Req)
+            Else
+                Req.AsyncObj = New RootPathItem.AsyncReadFolderContents(Sub() Reader(Idx))
+                Req.ASyncResult = Req.AsyncObj.BeginInvoke(AddressOf CompleteReadFolderContents, Req)
+            End If
+        Next
+        If Threading.Interlocked.Decrement(m_ReadFolderNumBusy) = 0 Then m_ReadFolderContentsComplete.Set()
+        m_ReadFolderContentsComplete.WaitOne()
+        For Each Req As ReadFolderReq In m_ReadFolderContentResults
+            If Req.Root.ReadFolderException IsNot Nothing Then Throw Req.Root.ReadFolderException
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Adds each entry of this folder on the root IdxRoot that matches FileSpec and the rules to
+    ''' the lists, with its rows of the history.
     ''' </summary>
     Private Sub ReadRootFolder(ByVal IdxRoot As Integer, ByVal FileSpec As String, ByVal ActionRows As Dictionary(Of String, SyncDBLib.DBTables.FileActionsRow), ByVal SeenNames As Concurrent.ConcurrentDictionary(Of String, Boolean))
+        ListRootFolder(IdxRoot, FileSpec,
+            Sub(Member As MELRADEXFindDataMember, CE As CacheEntry)
+                SeenNames(IdxRoot & "|" & CE.FileName) = True
+                Dim IsParentDir As Boolean, UnNestDir As Boolean, RuleNumber As Integer
+                If Not m_Relation.Rules.ProcessFile(Member, CE.FileName, IsParentDir, UnNestDir, RuleNumber, CE.ArchiveType, m_FullSubFolder, CE.NextRelDate) Then Return
+                CE.RuleNumber = CShort(RuleNumber)
+                If IsParentDir Then CE.ActnFlags = CE.ActnFlags Or FileTaskRequest.FileActionsFlags.RuleParent
+                If UnNestDir Then CE.ActnFlags = CE.ActnFlags Or FileTaskRequest.FileActionsFlags.UnNestDir
+                Dim Row As SyncDBLib.DBTables.FileActionsRow = Nothing
+                If ActionRows.TryGetValue(CE.FileName, Row) Then SetHistory(CE, Row, GetHistoryRow(m_Relation.Id, Row.FileId, m_Relation.Roots(IdxRoot).PathNum))
+                AddListItem(CE, False)
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Lists the entries of this folder that match FileSpec on the root IdxRoot through the root's
+    ''' file service and hands each to Found with its cache entry; an archive copy on an archive
+    ''' root is entered under its file's name, with its version and type. A folder or file that is
+    ''' not there lists nothing; another error is thrown.
+    ''' </summary>
+    Private Sub ListRootFolder(ByVal IdxRoot As Integer, ByVal FileSpec As String, ByVal Found As Action(Of MELRADEXFindDataMember, CacheEntry))
         Dim Root As RootPathItem = m_Relation.Roots(IdxRoot)
         Dim FolderPath As String = Root.Path & m_FullSubFolder
         Dim FindData As New MELRADEXFindData
@@ -858,18 +889,10 @@ NextCache:
                     CE.ArchVersion = ArchiveExtractVersion(CE.FileName)
                     CE.FileName = ArchiveExtractName(CE.FileName)
                 End If
-                SeenNames(IdxRoot & "|" & CE.FileName) = True
-                Dim IsParentDir As Boolean, UnNestDir As Boolean, RuleNumber As Integer
-                If Not m_Relation.Rules.ProcessFile(Member, CE.FileName, IsParentDir, UnNestDir, RuleNumber, CE.ArchiveType, m_FullSubFolder, CE.NextRelDate) Then Continue For
-                CE.RuleNumber = CShort(RuleNumber)
-                If IsParentDir Then CE.ActnFlags = CE.ActnFlags Or FileTaskRequest.FileActionsFlags.RuleParent
-                If UnNestDir Then CE.ActnFlags = CE.ActnFlags Or FileTaskRequest.FileActionsFlags.UnNestDir
                 If Member.Security IsNot Nothing Then
                     CE.SecurityDescriptor = New CommonSecurityDescriptor((CE.Attr And FileAttributes.Directory) <> 0, False, Member.Security, 0)
                 End If
-                Dim Row As SyncDBLib.DBTables.FileActionsRow = Nothing
-                If ActionRows.TryGetValue(CE.FileName, Row) Then SetHistory(CE, Row, GetHistoryRow(m_Relation.Id, Row.FileId, Root.PathNum))
-                AddListItem(CE, False)
+                Found(Member, CE)
             Next
             FindData.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindNext
             FindData.FindDataMembers = Nothing
@@ -880,6 +903,24 @@ NextCache:
             Root.ComService.FindDataRequest(FindData, Root.AgentServer.AgentReg1S, Root.AgentServer.AgentReg2S, Nothing)
         End If
     End Sub
+
+    ''' <summary>
+    ''' The entries of this folder on every valid root, or the copies and archive versions of the
+    ''' file that Command names when it asks for a file's versions, as the browse and version
+    ''' commands return them.
+    ''' </summary>
+    Friend Function BrowseFolderContents(ByVal Command As CommandRequest) As Concurrent.ConcurrentQueue(Of ZendaTec.FileVersion)
+        Dim FileName As String = ""
+        If Command.CommandType = CommandRequest.CommandTypes.ServerCommand_GetFileVersions Then FileName = cMELRADEX.MELRADEX_GetFileFromPath(Command.FileName)
+        m_FolderContents = New Concurrent.ConcurrentQueue(Of ZendaTec.FileVersion)
+        ReadAllRoots(Sub(IdxRoot) ListRootFolder(IdxRoot, If(Len(FileName) > 0, FileName & "*", "*"),
+            Sub(Member As MELRADEXFindDataMember, CE As CacheEntry)
+                If Len(FileName) > 0 AndAlso Not String.Equals(CE.FileName, FileName, StringComparison.OrdinalIgnoreCase) Then Return
+                m_FolderContents.Enqueue(New ZendaTec.FileVersion With {.FileName = CE.FileName, .RootIndex = IdxRoot, .Version = CE.ArchVersion, .ArchiveType = CE.ArchiveType,
+                    .LastWriteTime = Date.FromFileTimeUtc(CE.AlterDate), .FileSize = CE.FileSize, .Attributes = CE.Attr})
+            End Sub), True)
+        Return m_FolderContents
+    End Function
 
     ''' <summary>Gives the entry its rows of the history and what they recorded at the last sync.</summary>
     Private Sub SetHistory(ByVal CE As CacheEntry, ByVal ActionsRow As SyncDBLib.DBTables.FileActionsRow, ByVal HistoryRow As SyncDBLib.DBTables.FileHistoryRow)
