@@ -231,10 +231,15 @@ Public Class ActionPath
         End Get
     End Property
 
-    Public ReadOnly Property IsFTP As Boolean
+    Private m_IsFTP As Boolean
+    ''' <summary>True for a path on an FTP server: one with FTP properties, or one set so.</summary>
+    Public Property IsFTP As Boolean
         Get
-            Return FtpProperties IsNot Nothing
+            Return m_IsFTP OrElse FtpProperties IsNot Nothing
         End Get
+        Set(value As Boolean)
+            m_IsFTP = value
+        End Set
     End Property
 
     ''' <summary>A copy with its own open parameters and statistics.</summary>

@@ -179,6 +179,7 @@ Public Class FileTaskRequest
         Write = &H9F
         WriteFileBlock = &HA0
         ReqeustResend = RequestResend
+        SetMELRADEXFileInfo = &HA1
     End Enum
 
     <Flags>
@@ -200,6 +201,9 @@ Public Class FileTaskRequest
         RescanNextOnly = &HE
         Baseline = &HF
         UseOldTransitionScan = &H10
+        SessionChange = &H11
+        RestartLoading = &H12
+        SchedulerReinitialize = &H13
         ScanTypeFlags = &H1F
         ImportJrnlUSNStart = &H20
         ImportJrnlUSNStartInitial = &H40

@@ -203,15 +203,18 @@ Friend Class RootPathItem : Implements IDisposable
     ''' the Windows error of the read, 0 when it succeeded.</summary>
     Public Function GetFindData(FilePath As String, ByRef Data As ZendaTec.MELRADEXFindDataMember, IncludeSecurity As Boolean,
                                 Optional SecurityFlags As MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION = 0) As Integer
-        Dim Request = NewRequest(ZendaTec.FileTaskRequest.ActionRequests.FindData, FilePath, False)
-        Request.FindData = New ZendaTec.MELRADEXFindData With {.SearchPath = FilePath, .FilesToReturn = 1, .SecurityToReturn = If(IncludeSecurity, SecurityFlags, 0),
-            .ServerName = Request.ActionPaths(0).ServerName, .PathUserName = PathUserId, .PathPassword = PathPassword, .IsFTPPath = IsFtp, .FtpProperties = FTPInfo,
-            .IsArchivePath = IsArchiveRoot, .RequiredPrivileges = Request.ActionPaths(0).RequiredPrivileges}
-        Send(Request)
-        Data = Nothing
-        If Request Is Nothing OrElse Request.FindData Is Nothing Then Return MELRADEXEnumLib.WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND
-        If Request.FindData.FindDataMembers IsNot Nothing AndAlso Request.FindData.FindDataMembers.Count > 0 Then Data = Request.FindData.FindDataMembers(0)
-        Return Request.FindData.ErrorCode
+        Dim Ex As DorleTra.MELRADEXException = Nothing
+        Dim Found As ZendaTec.MELRADEXFindData = ComService.FindDataRequest(NewFindData(FilePath, 1, If(IncludeSecurity, SecurityFlags, 0)), AgentServer.AgentReg1S, AgentServer.AgentReg2S, Ex)
+        Data = If(Found.FindDataMembers IsNot Nothing AndAlso Found.FindDataMembers.Count > 0, Found.FindDataMembers(0), Nothing)
+        If Ex IsNot Nothing Then Return MELRADEXEnumLib.WinAPIs.APIErrors.ERROR_BAD_NETPATH
+        Return Found.ErrorCode
+    End Function
+
+    ''' <summary>A listing request of SearchPath on this root, for up to FilesToReturn entries.</summary>
+    Private Function NewFindData(SearchPath As String, FilesToReturn As Integer, SecurityToReturn As MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION) As ZendaTec.MELRADEXFindData
+        Return New ZendaTec.MELRADEXFindData With {.SearchPath = SearchPath, .FilesToReturn = FilesToReturn, .SecurityToReturn = SecurityToReturn,
+            .ServerName = If(Server Is Nothing, "", Server.ServerName), .PathUserName = PathUserId, .PathPassword = PathPassword, .IsFTPPath = IsFtp,
+            .FtpProperties = FTPInfo, .IsArchivePath = IsArchiveRoot, .RequiredPrivileges = If(Server Is Nothing, 0, Server.PrivilegesNeeded)}
     End Function
 
     ''' <summary>Sets the attributes of FilePath; True when it was done.</summary>
@@ -354,11 +357,10 @@ Friend Class RootPathItem : Implements IDisposable
     ''' folder that are older than the backup retention (days); a retention of 0 keeps them all.</summary>
     Public Sub TrimSQLBackupFiles()
         If BackupRetention <= 0 Then Exit Sub
-        Dim Request = NewRequest(ZendaTec.FileTaskRequest.ActionRequests.FindData, Path, True)
-        Request.FindData = New ZendaTec.MELRADEXFindData With {.SearchPath = Path & "* " & SqlDbName & ".bak", .FilesToReturn = Integer.MaxValue,
-            .ServerName = Request.ActionPaths(0).ServerName, .PathUserName = PathUserId, .PathPassword = PathPassword}
-        If Not Send(Request) OrElse Request.FindData.FindDataMembers Is Nothing Then Exit Sub
-        For Each Entry In Request.FindData.FindDataMembers
+        Dim Ex As DorleTra.MELRADEXException = Nothing
+        Dim Found As ZendaTec.MELRADEXFindData = ComService.FindDataRequest(NewFindData(Path & "* " & SqlDbName & ".bak", Integer.MaxValue, 0), AgentServer.AgentReg1S, AgentServer.AgentReg2S, Ex)
+        If Ex IsNot Nothing OrElse Found.FindDataMembers Is Nothing Then Exit Sub
+        For Each Entry In Found.FindDataMembers
             If (Date.UtcNow - Date.FromFileTimeUtc(Entry.ftLastWriteTime)).TotalDays > BackupRetention Then
                 Send(NewRequest(ZendaTec.FileTaskRequest.ActionRequests.DeleteFile, Path & Entry.FileName, False))
             End If

@@ -38,6 +38,7 @@ Partial Public Class ComServiceItem
                 Dim Reply As FileIOConnectData = m_FileIOChannel.ConnectToService(m_Set.m_Common.MELRADEXProgramId, Me.AccessName, Guid.Empty, m_Set.m_Common.LogTaskId, ClientData)
                 If Reply.ExData IsNot Nothing Then Throw Reply.ExData.CreateMELRADEXException(m_Set.m_Common)
                 If Len(Reply.VersionString) > 0 Then _FileSvcDLLVersion = Reply.VersionString
+                _AgentVersion = Reply.VersionInt
                 _FileIOConnected = True
             Catch ex As Exception
                 If m_FileIOFactory IsNot Nothing Then m_FileIOFactory.Abort()
@@ -80,6 +81,7 @@ Partial Public Class ComServiceItem
         End Try
         If Not WaitForReply Then Return Request
         If Not Waiter.Done.WaitOne(TimeoutMs) Then m_Set.FileIORequestAborted(Request.RequestId)
+        If Waiter.Reply IsNot Nothing Then FileIOLastMsgTime = Date.UtcNow
         If Waiter.Reply Is Nothing Then
             Request.ex = New MELRADEXException(m_Set.m_Common, Nothing, 0, String.Format(MELRADEX_Msg(6214), Me.DisplayName), MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.QueueWork)
             Return Request
