@@ -182,6 +182,7 @@ Public Class FileTaskRequest
         MoveFolder = &HA2
         SetMELRADEXFileInfo = &HA3
         ReqeustResend = RequestResend
+        SetMELRADEXFileInfo = &HA1
     End Enum
 
     <Flags>
@@ -203,6 +204,9 @@ Public Class FileTaskRequest
         RescanNextOnly = &HE
         Baseline = &HF
         UseOldTransitionScan = &H10
+        SessionChange = &H11
+        RestartLoading = &H12
+        SchedulerReinitialize = &H13
         ScanTypeFlags = &H1F
         ImportJrnlUSNStart = &H20
         ImportJrnlUSNStartInitial = &H40
