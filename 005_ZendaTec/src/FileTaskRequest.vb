@@ -182,7 +182,6 @@ Public Class FileTaskRequest
         MoveFolder = &HA2
         SetMELRADEXFileInfo = &HA3
         ReqeustResend = RequestResend
-        SetMELRADEXFileInfo = &HA1
     End Enum
 
     <Flags>

@@ -84,7 +84,6 @@ Partial Public Class ComServiceItem
         End Try
         If Not WaitForReply Then Return Request
         If Not Waiter.Done.WaitOne(TimeoutMs) Then m_Set.FileIORequestAborted(Request.RequestId)
-        If Waiter.Reply IsNot Nothing Then FileIOLastMsgTime = Date.UtcNow
         If Waiter.Reply Is Nothing Then
             Request.ex = New MELRADEXException(m_Set.m_Common, Nothing, 0, String.Format(MELRADEX_Msg(6214), Me.DisplayName), MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.QueueWork)
             Return Request

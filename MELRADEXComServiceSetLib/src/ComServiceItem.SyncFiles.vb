@@ -1,5 +1,5 @@
 ''' <summary>What the sync engine asks of an agent besides its file tasks: its names and version, its
-''' credentials, folder listings and volume details, and the lock status the engine owes it.</summary>
+''' credentials and volume details, and the lock status the engine owes it.</summary>
 Partial Public Class ComServiceItem
     Public ReadOnly Property ComServerName As String
         Get
@@ -34,9 +34,6 @@ Partial Public Class ComServiceItem
     ''' <summary>How far the agent's clock is ahead of this computer's.</summary>
     Public Property ServerTimeDiff As TimeSpan
 
-    ''' <summary>When the agent's file I/O service last answered.</summary>
-    Public Property FileIOLastMsgTime As Date = #1/1/1900#
-
     ''' <summary>The lock status not yet sent to the agent, and whether it needs the full list.</summary>
     Public Property PendingLockStatus As New List(Of LockStatus)
     Public Property NeedFullLockList As Boolean
@@ -55,15 +52,6 @@ Partial Public Class ComServiceItem
             MELRADEX_AssertErrAttach(ex, "", "")
             Return False
         End Try
-    End Function
-
-    ''' <summary>Lists the entries of FindData.SearchPath on the agent, with its login; the error of the request comes back in Ex.</summary>
-    Public Function FindDataRequest(FindData As MELRADEXFindData, AgentReg1 As String, AgentReg2 As String, ByRef Ex As MELRADEXException) As MELRADEXFindData
-        Dim Request As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.FindData, .FindData = FindData,
-                                                 .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2, .ComServiceAccessName = AccessName}
-        Request = FileIOFileTaskRequest(Request, True)
-        Ex = Request.ex
-        Return If(Request.FindData, FindData)
     End Function
 
     ''' <summary>The details of the volume of Data.Path on the agent, with its login; the error of the request comes back in Ex.</summary>
