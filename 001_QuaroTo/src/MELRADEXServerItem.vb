@@ -1121,6 +1121,7 @@ Public Class MELRADEXServerItem
         SyncEndpointClient = &H400
         SyncEndpointClientEnabled = &H800
         CompressTransmissions = &H4000
+        ForceCompression = CompressTransmissions
         RequiresActivation = &H800000
     End Enum
 

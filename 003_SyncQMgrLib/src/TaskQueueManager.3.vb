@@ -356,7 +356,7 @@ Partial Public Class TaskQueueManager
 
     End Function
 
-    Public Function JrnlWorkQueueCount(ByRef LowJrnlDate As DateTime) As Integer
+    Public Function JrnlWorkQueueCount(Optional ByRef LowJrnlDate As DateTime = Nothing) As Integer
         LockQueues()
         JrnlWorkQueueCount = m_JrnlWorkQueue.Count
         ' 1/1/2100 is returned for an empty queue; otherwise this is the WhenToProcess of the

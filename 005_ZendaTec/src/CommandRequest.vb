@@ -90,6 +90,7 @@ Public Class CommandRequest
         RescanEventSuspect = &H40
         RescanTestSuspect = &H80
         RescanChildIsSourceFocus = &H100
+        LeaveLocksInPlace = &H200
     End Enum
 
     ''' <summary>Rights a command's requestor claims or is granted (PermissionsGranted).</summary>

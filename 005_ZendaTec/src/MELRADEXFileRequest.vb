@@ -85,6 +85,7 @@ Public Class MELRADEXFileRequest
         MELRADEX_File_Request_CloseStopSharingAfterOpen = NotSet
         MELRADEX_File_Request_OpenDestSecurityReadWrite = NotSet
         UseBackupFolder = NotSet
+        None = NotSet
     End Enum
 
     ''' <summary>Where a path keeps its files.</summary>

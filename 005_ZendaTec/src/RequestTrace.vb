@@ -27,6 +27,9 @@ Public Class RequestTrace
         RequestTypeClear = 16
         RequestTypeSet = 17
         RequestTypeDisable = 18
+        [Stop] = LogTraceStop
+        TraceToSingleFile = LogTraceStartLine
+        TraceToRotatingFile = LogTraceWrap
     End Enum
 
     <DataMember(Order:=1)> Public Property RequestType As RequestTypes

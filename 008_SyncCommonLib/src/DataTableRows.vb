@@ -1,5 +1,5 @@
 ''' <summary>Row access by position on an untyped DataTable, as the purge reads its batches.</summary>
-Public Module DataTableRows
+Friend Module DataTableRows
     <Runtime.CompilerServices.Extension>
     Public Function Item(Table As DataTable, Index As Integer) As DataRow
         Return Table.Rows(Index)

@@ -179,8 +179,8 @@ Partial Public Class SyncCommon
     ''' <param name="PathName">The path of the event as shown.</param>
     Public Sub LogEvent(Optional EventSeverity As DorleTra.MELRADEXCommon.EventSeverity = 0, Optional EventCategory As DorleTra.MELRADEXCommon.EventCategory = 0, Optional Message As String = "",
                         Optional EventTime As Date = #1/1/1900#, Optional [NameSpace] As String = "", Optional IsFolder As Boolean = False,
-                        Optional ComService As String = "", Optional IsDestination As Boolean = False, Optional BytesCopied As Long = 0,
-                        Optional Duration As Double = 0, Optional JobId As Integer = -1, Optional SkipJobLog As Boolean = False,
+                        Optional ComService As String = "", Optional IsDestination As Boolean = False, Optional Bytes As Long = 0,
+                        Optional Seconds As Double = 0, Optional JobId As Integer = -1, Optional SkipJobLog As Boolean = False,
                         Optional AlwaysLog As Boolean = True, Optional SourceRootId As Integer = -1, Optional PathNum As Integer = -1,
                         Optional NodeId As Integer = 0, Optional PathName As String = "",
                         Optional AlertFilterId As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = 0)
@@ -194,7 +194,7 @@ Partial Public Class SyncCommon
                 If Len(Desc2) > 255 Then Desc2 = Desc2.Substring(0, 255)
                 Dim Names = New String() {"@ExecId", "@EventNum", "@EventTime", "@EventSeverity", "@EventCategory", "@EventDesc", "@EventDesc2", "@AgentName", "@FileName", "@ScheduleId", "@RelationId", "@EventSource", "@UserId", "@BytesCopied", "@Duration"}
                 Dim Values = New Object() {ExecId, Threading.Interlocked.Increment(m_EventNum), EventTime, CShort(EventSeverity), CShort(EventCategory), Left(Message, 255), Desc2,
-                                           Left(ComService, 254), Left([NameSpace], 255), ScheduleId, JobId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(BytesCopied), Duration}
+                                           Left(ComService, 254), Left([NameSpace], 255), ScheduleId, JobId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(Bytes), Seconds}
                 Dim Marks As String = If(cADONet.IsJet, String.Join(", ", Names.Select(Function(n) "?")), String.Join(", ", Names))
                 cADONet.ExecuteCmd("Insert Into JobLog (" & String.Join(", ", Names.Select(Function(n) n.Substring(1))) & ") Values (" & Marks & ")", CommandType.Text, 600, Values, Names, Nothing, False)
             End If
@@ -220,9 +220,10 @@ Partial Public Class SyncCommon
     ''' <summary>Writes an error as an event, with its severity, category and message.</summary>
     Public Sub LogEvent(Ex As DorleTra.MELRADEXException, Optional ComService As String = "", Optional [NameSpace] As String = "", Optional AlwaysLog As Boolean = True,
                         Optional BytesCopied As Long = 0, Optional Duration As Double = 0, Optional JobId As Integer = -1, Optional SourceRootId As Integer = -1,
-                        Optional PathNum As Integer = -1, Optional NodeId As Integer = 0, Optional PathName As String = "")
+                        Optional PathNum As Integer = -1, Optional NodeId As Integer = 0, Optional PathName As String = "",
+                        Optional AlertFilterId As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = 0)
         LogEvent(Ex.EventSeverity, Ex.EventCategory, DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(Ex), #1/1/1900#, [NameSpace], False, ComService, False,
-                 BytesCopied, Duration, JobId, False, AlwaysLog, SourceRootId, PathNum, NodeId, PathName)
+                 BytesCopied, Duration, JobId, False, AlwaysLog, SourceRootId, PathNum, NodeId, PathName, AlertFilterId)
     End Sub
 
     ''' <summary>The name of a rule method (RuleMethods) as shown.</summary>

@@ -79,7 +79,7 @@ Partial Public Class MELRADEXCommon
 
     ''' <summary>A file time (FILETIME) within the range a file may carry; one outside it becomes 0,
     ''' or the nearest bound when Clamp is True.</summary>
-    Public Function ValidFileTime(FileTime As Long, Clamp As Boolean) As Long
+    Public Function ValidFileTime(FileTime As Long, Optional Clamp As Boolean = False) As Long
         Dim Min As Long = New Date(1980, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToFileTimeUtc, Max As Long = Date.MaxValue.ToFileTimeUtc
         If FileTime >= Min AndAlso FileTime <= Max Then Return FileTime
         Return If(Clamp, If(FileTime < Min, Min, Max), 0)

@@ -223,6 +223,7 @@ Public Class MELRADEXCommon
         eBranenex = 111
         LetUsers = 112
         MigratePro = 1
+        Cloud = 113
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -487,7 +488,7 @@ Public Class MELRADEXCommon
     End Function
 
     ''' <summary>Writes an entry in the application event log and the trace.</summary>
-    Public Sub MELRADEX_LogEvent(Msg As String, EntryType As EventLogEntryType, Optional EventId As Integer = 0)
+    Public Sub MELRADEX_LogEvent(Msg As String, Optional EntryType As EventLogEntryType = EventLogEntryType.Error, Optional EventId As Integer = 0)
         If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(EntryType.ToString & " event " & EventId & ": " & Msg)
         Try
             EventLog.WriteEntry(ProductName, Msg, EntryType, EventId)

@@ -3,6 +3,8 @@ Namespace Global.MELRADEXMsgManager4
         ''' <summary>Trace levels of a routine entered with MELRADEX_RoutinePush.</summary>
         Public Enum MELRADEXRoutinePriorities
             MinPriority = -2
+            Assert = -2
+            Internal = -2
             ProfileLevel12 = MinPriority
             EnteringExitingSubroutine = MinPriority
             GroupId_cMELRADEX = MinPriority

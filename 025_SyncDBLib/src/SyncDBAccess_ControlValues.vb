@@ -703,10 +703,10 @@ Partial Public Class SyncDBAccess
     ''' <summary>
     ''' Writes a Long split into NewInt and NewCurr by MELRADEX_LongToIntegers. The UPDATE matches
     ''' both old halves, so a concurrent change to either column causes another pass. Long.MinValue
-    ''' in OriginalValue means no check, and DateValue is written along with the number.
+    ''' in OriginalValue means no check, and pDte is written along with the number.
     ''' </summary>
     Public Function ControlValueSet(ItemName As String, NewValue As Long, Optional ByRef OriginalValue As Long = Long.MinValue, _
-                Optional ByVal NetUserId As String = "", Optional ByVal DateValue As Date = #1/1/1900#) As Boolean
+                Optional ByVal NetUserId As String = "", Optional ByVal pDte As Date = #1/1/1900#) As Boolean
         Dim dt As New DataTable
         Dim Recs As Integer
         Dim RtnLevel As Integer
@@ -719,9 +719,9 @@ Partial Public Class SyncDBAccess
             RtnLevel = cMELRADEX.MELRADEX_RoutinePush("SyncDBAccess.ControlValueSet", -2)
             'Make sure we are setup to write control values
             If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
-            ' DateValue at or before 1/1/1900, including the default, is replaced by the current
+            ' pDte at or before 1/1/1900, including the default, is replaced by the current
             ' UTC time.
-            If DateValue <= #1/1/1900# Then DateValue = Date.UtcNow
+            If pDte <= #1/1/1900# Then pDte = Date.UtcNow
             MELRADEXCommon.MELRADEX_LongToIntegers(NewInt, NewCurr, NewValue)
 
             ' Recs stays 0 until an insert, an unchanged value or a one-row update ends the loop.
@@ -734,7 +734,7 @@ Partial Public Class SyncDBAccess
                         'Control doesn't exist so we try to insert it
                         Recs = m_cADONet.ExecuteCmd(m_SQLInsertCtl, _
                                 CommandType.Text, 600, _
-                                       New Object() {NewCurr, DateValue, 0.0R, NewInt, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""}, _
+                                       New Object() {NewCurr, pDte, 0.0R, NewInt, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""}, _
                                        New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", _
                                                      "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                         Recs = 1
@@ -755,7 +755,7 @@ Partial Public Class SyncDBAccess
                                         "DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser " & _
                                         "WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue and CurrencyValue = @Original_CurrencyValue", CommandType.Text, 600, _
                                         New Object() {NewInt, CDec(NewCurr), _
-                                        DateValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), _
+                                        pDte, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), _
                                               ItemName, CInt(.Rows(0).Item("IntegerValue")), CDec(.Rows(0).Item("CurrencyValue"))}, _
                                         New String() {"@IntegerValue", "@CurrencyValue", _
                                         "@DateValue", "@AlterDate", "@AlterUser", _

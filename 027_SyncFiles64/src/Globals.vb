@@ -559,7 +559,7 @@ Friend Module Globals
               If cSyncCommon.SyncStatus >= SyncStsTypes.StatusAborted Then
                 .PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.ViewJobs
               Else
-                .PermissionsGranted = SyncObjSecurity.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId,, cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups)
+                .PermissionsGranted = SyncObjSecurity.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId, 0, cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups)
               End If
               SyncObjSecurity = Nothing
             Case CommandRequest.CommandTypes.CheckScanOnJob
@@ -585,7 +585,7 @@ Friend Module Globals
                       Subfolder = cMELRADEX.MELRADEX_GetDirFromPath(Subfolder, True)
                     End If
                     Subfolder = ValidateSubfolder(Subfolder)
-                    Dim NewRequest As FileTaskRequest = cSyncWatch.CreateJrnlWorkItem(JobSet.Item(JobIdx, False), 1, Subfolder, FileName, False, QueueTime, DateTime.UtcNow,, EventCategory.ProgramIds, New FRN() With {.FRN1 = 0, .FRN2 = 0}, 0, Guid.NewGuid, False,, FileTaskRequest.RequestFlags.FocusIsSubfolder Or FileTaskRequest.RequestFlags.UserRequestedAction)
+                    Dim NewRequest As FileTaskRequest = cSyncWatch.CreateJrnlWorkItem(JobSet.Item(JobIdx, False), 1, Subfolder, FileName, False, QueueTime, DateTime.UtcNow, 0, EventCategory.ProgramIds, New FRN() With {.FRN1 = 0, .FRN2 = 0}, 0, Guid.NewGuid, False,, FileTaskRequest.RequestFlags.FocusIsSubfolder Or FileTaskRequest.RequestFlags.UserRequestedAction)
                     cSyncWatch.QueueRequestToDBQueue(NewRequest, EventCategory.ProgramIds)
                   End If
                 End If

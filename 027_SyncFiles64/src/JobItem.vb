@@ -1539,7 +1539,7 @@ Friend Class JobItem : Implements IDisposable
                         If m_Roots(Rules(RuleIdx).iSourceRoot).IsValid = False Then
                             ' A forced differential or log backup whose source is unavailable
                             ' requests a full backup next time.
-                            If ((Globals.JobSet.SchedFlags And (SchedFlags.ForceDifferentialBackup Or SchedFlags.ForceLogBackup)) <> 0) Then
+                            If ((Globals.JobSet.SchedFlags And (SchedulesFlags.ForceDifferentialBackup Or SchedulesFlags.ForceLogBackup)) <> 0) Then
                                 Globals.JobSet.ForceFullSQLBackup = True
                             End If
                             If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
@@ -2309,10 +2309,10 @@ Friend Class JobItem : Implements IDisposable
                                         BackupType = "LOG"
                                     End If
                                 Else
-                                    If Globals.JobSet.SchedFlags And SchedFlags.ForceDifferentialBackup Then
+                                    If Globals.JobSet.SchedFlags And SchedulesFlags.ForceDifferentialBackup Then
                                         .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Differential
                                         BackupType = "DIFF"
-                                    ElseIf Globals.JobSet.SchedFlags And SchedFlags.ForceLogBackup Then
+                                    ElseIf Globals.JobSet.SchedFlags And SchedulesFlags.ForceLogBackup Then
                                         .SQLBackupFileType = MELRADEXSqlBackupFileTaskTypes.Log
                                         BackupType = "LOG"
                                     End If

@@ -893,7 +893,7 @@ PostLogging:
 
         EOJAlertRecord = cSyncDBAccess.Tables.Alerts.NewAlertsRow
         With EOJAlertRecord
-            .AlertType = SyncDBLib.AlertTypes.SyncCompletion
+            .AlertType = MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.SyncCompletion
             .DestRootId = 0
             .DisplayPath = ""
             .EventCategory = DorleTra.MELRADEXCommon.EventCategory.Job_136
@@ -954,7 +954,7 @@ PostLogging:
                     'Set the next relation to process.
                     m_ActiveRelIdx += 1
 
-                    CurJobItem = Relation(m_ActiveRelIdx, True)
+                    CurJobItem = Item(m_ActiveRelIdx, True)
 
                     Call SaveHistoryTables(False, True, 0)
 
@@ -1063,7 +1063,7 @@ PostLogging:
             PriorityDefs = Nothing
 
             ' A monitor stopped mid-interval still runs its end script.
-            If SyncObjType = SyncObjectTypes.RealtimeMonitor AndAlso cSyncWatch.ActiveInterval() <> 0 Then
+            If SyncObjType = SyncObjectTypes.RealtimeMonitor AndAlso cSyncWatch.ActiveInterval <> 0 Then
                 RunEndScript()
             End If
 
@@ -2306,7 +2306,7 @@ PostEval:
             Dim agents As List(Of MELRADEXComServiceSetLib.ComServiceItem) = ServiceSet.CloneAgentList()
 
             ' Find the journaling entry for each server
-            If (CancelFlags And SyncCommon.SyncStartFlags.LeaveLocksInPlace) <> 0 Then
+            If (CancelFlags And CommandRequest.CommandFlags.LeaveLocksInPlace) <> 0 Then
                 'Skip attempt to release locks if we are preserving them for next job execution.
                 cMELRADEX.cMELRADEXLog.InsertMsg("Preserving Locks - No EndJob will be sent. ", True, True)
                 Exit Sub

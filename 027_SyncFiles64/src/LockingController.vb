@@ -529,7 +529,7 @@ Friend Class LockingController
                                 If Len(UpdatedLock.ComputerName) = 0 Then
                                     ' A deletion removes every entry on this PathKey from both
                                     ' dictionaries, not just this LockId.
-                                    For Each Lock In m_LockedFiles(.PathKey)
+                                    For Each Lock As LockedFile In m_LockedFiles(.PathKey)
                                         m_LockedFilesById.Remove(Lock.LockId)
                                     Next Lock
 

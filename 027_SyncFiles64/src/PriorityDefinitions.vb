@@ -60,7 +60,7 @@ Friend Class PriorityDefinitions
 
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.PriorityDefinitions, False)
             cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.PriorityDefinitions)
-            DefaultId = cSyncDBAccess.ControlValueGet("DefaultPriorityId")
+            DefaultId = cSyncDBAccess.ControlValueGet("DefaultPriorityId", 0)
 
             ' The array has Rows.Count + 1 slots. Slot 0 holds the default entry and rows fill
             ' slots 1 to Count, so 3 rows give UBound 3. An empty table leaves only slot 0.

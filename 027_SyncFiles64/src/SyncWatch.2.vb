@@ -317,7 +317,7 @@ Partial Friend Class SyncWatch
                         ScanReason = &H20000
                     ElseIf .FirstUse Then
                         ScanReason = &H90000
-                    ElseIf (.Flags And JobItem.ProfileJobFlags.DisableChangeJournal) Then
+                    ElseIf (.Flags And RelationFlags.DisableChangeJournal) Then
                         ScanReason = &HA0000
                     ElseIf .Rules.MustScanRelation Then
                         ScanReason = &H70000

@@ -120,7 +120,7 @@ Partial Friend Class SyncWatch
                         ' they are allowed only when the job's schedule flags permit it.
                         If g_LockingController IsNot Nothing Then  'Do we need to track locks for only active situations?
                             .Flags = .Flags Or RequestMonitor.RequestFlags.AdvancedLocking
-                            If JobSet.SchedFlags And JobClass.SchedFlagOptions.AllowInSyncLocks Then
+                            If JobSet.SchedFlags And SchedulesFlags.AllowInSyncLocks Then
                                 .Flags = .Flags Or RequestMonitor.RequestFlags.AllowInSyncLocks
                             End If
                         Else

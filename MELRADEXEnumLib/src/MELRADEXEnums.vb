@@ -95,6 +95,9 @@ Partial Public NotInheritable Class MELRADEXEnums
         CustomCalled = &H40000
         SchedNeverDisable = &H40
         MultiWaySync = &H2000000
+        ForceDifferentialBackup = &H1000000
+        ForceLogBackup = &H4000000
+        AllowInSyncLocks = &H8000
     End Enum
     <Flags>
     Public Enum TokenPrivileges

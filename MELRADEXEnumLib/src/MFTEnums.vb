@@ -40,6 +40,7 @@ Public NotInheritable Class MFTEnums
         AgentConnectFailure = 23
         Security = 24
         [Default] = Errors
+        SyncCompletion = 25
     End Enum
 
     ''' <summary>Transport of an agent's listen port.</summary>

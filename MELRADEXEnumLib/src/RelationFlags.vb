@@ -18,5 +18,8 @@ Partial Public NotInheritable Class MFTEnums
         eAllowSubDirs = &H1000
         ArchiveOption = &H2000
         SecCopyChanges = &H4000
+        DisableChangeJournal = &H8000
+        UseNewFileIdForCompare = &H10000
+        ForceFirstRootScan = &H20000
     End Enum
 End Class
