@@ -142,6 +142,13 @@ Partial Public Class SyncCommon
         If m_ShowMessages Then cMELRADEX.MELRADEX_DebugNotify(Desc, Style, True)
     End Sub
 
+    ''' <summary>Records an error as DebugNotify does, with the message, agent and file it is about;
+    ''' CallErrAttach False leaves the current error as it is.</summary>
+    Public Sub DebugNotify(OptMsg As String, Style As MsgBoxStyle, CallErrAttach As Boolean, AgentName As String, FileName As String, Optional ex As Exception = Nothing)
+        If CallErrAttach Then MELRADEX_AssertErrAttach(ex, OptMsg, If(Len(AgentName) > 0 OrElse Len(FileName) > 0, "[" & AgentName & "]" & FileName, ""))
+        If m_ShowMessages Then cMELRADEX.MELRADEX_DebugNotify(OptMsg, Style, True)
+    End Sub
+
     ''' <summary>The GUID that names this database, from the control value DatabaseGUID; a database
     ''' without one is given a new one.</summary>
     ''' <param name="Refresh">True to read it again from the database.</param>

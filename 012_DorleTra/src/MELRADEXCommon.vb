@@ -187,6 +187,7 @@ Public Class MELRADEXCommon
         System_64 = 416
         System_67 = 417
         System_69 = 418
+        Synchronize = 420
     End Enum
 
     Public Enum ProductIds

@@ -2306,7 +2306,7 @@ PostEval:
             Dim agents As List(Of MELRADEXComServiceSetLib.ComServiceItem) = ServiceSet.CloneAgentList()
 
             ' Find the journaling entry for each server
-            If (CancelFlags And CommandRequest.CommandFlags.LeaveLocksInPlace) <> 0 Then
+            If (CancelFlags And ZendaTec.CommandRequest.CommandFlags.LeaveLocksInPlace) <> 0 Then
                 'Skip attempt to release locks if we are preserving them for next job execution.
                 cMELRADEX.cMELRADEXLog.InsertMsg("Preserving Locks - No EndJob will be sent. ", True, True)
                 Exit Sub

@@ -6,6 +6,6 @@ Friend Class SchedulerServer
     Friend StatusChanges As ZendaTec.PublisherInfo.StatusChangeFlags
     ''' <summary>No new connection is tried before this time.</summary>
     Friend NextConnectAttempt As Date
-    ''' <summary>How far the lock status has been sent in pieces (MoveStatus).</summary>
-    Friend LockStatusSent As Integer
+    ''' <summary>The lock status already sent to it, by lock (MoveStatus sends the rest).</summary>
+    Friend LockStatusSent As New Dictionary(Of Guid, ZendaTec.LockStatus)
 End Class

@@ -199,7 +199,7 @@ Partial Friend Class SyncWatch
                     'Start up the run from history:
                     Dim oRequest As New ZendaTec.CommandRequest
 
-                    oRequest.CommandType = FileCommand
+                    oRequest.CommandType = ZendaTec.CommandRequest.CommandTypes.CreatePreview
                     oRequest.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID())
                     oRequest.JobId = g_PreviewJobId
                     ' Each run from the preview gets a new token as its RelationId.

@@ -465,5 +465,16 @@ Partial Friend Class SyncWatch
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The next journal work item that is due. With none due it returns Nothing and keeps the time
+    ''' the next one falls due, so the watcher waits until then.
+    ''' </summary>
+    Private Function GetNextEvent() As ZendaTec.FileTaskRequest
+        Dim NextTime As Date
+        Dim NextRequest As ZendaTec.FileTaskRequest = cQueueMgr.GetJrnlWork(NextTime, False)
+        If NextRequest Is Nothing AndAlso NextTime > #1/1/1900# Then m_TimeForNextJrnlWork = NextTime
+        Return NextRequest
+    End Function
+
 #End Region
 End Class

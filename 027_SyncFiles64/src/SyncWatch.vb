@@ -355,7 +355,7 @@ Partial Friend Class SyncWatch
                         ' behind the marker again.
                         sCmd = String.Format("UPDATE Queue SET QRunTime={0}, OrigQRunTime={0} WHERE EventType={1} AND RelationId={2} ", _
                            cAdoNet.SQLDateTime(DtNow, False), _
-                           CInt(EventFlags.Synchronize), JobSet(Relation_index, False).Id)
+                           CInt(EventCategory.Synchronize), JobSet(Relation_index, False).Id)
 
                         cAdoNet.ExecuteCmd(sCmd)
 

@@ -63,15 +63,16 @@ Partial Public Class ComServiceItem
         Return If(Request.VolumeInfo, Data)
     End Function
 
-    ''' <summary>Closes the connection to the agent's file I/O service, so that the next request connects again.</summary>
-    Public Sub DropConnections(ByRef Ex As MELRADEXException, Optional Abort As Boolean = False)
+    ''' <summary>Closes the connection to the agent's file I/O service, so that the next request connects
+    ''' again; WasConnected tells whether it was connected.</summary>
+    Public Sub DropConnections(ByRef WasConnected As Boolean, Optional Abort As Boolean = False)
         SyncLock m_FileIOLock
+            WasConnected = _FileIOConnected
             _FileIOConnected = False
             If m_FileIOFactory IsNot Nothing Then
                 Try
                     If Abort Then m_FileIOFactory.Abort() Else m_FileIOFactory.Close()
                 Catch Failed As Exception
-                    Ex = New MELRADEXException(m_Set.m_Common, Failed, 0, Failed.Message, MELRADEXCommon.EventSeverity.Warning, MELRADEXCommon.EventCategory.ComService)
                     m_FileIOFactory.Abort()
                 End Try
                 m_FileIOFactory = Nothing

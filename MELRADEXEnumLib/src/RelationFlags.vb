@@ -21,5 +21,6 @@ Partial Public NotInheritable Class MFTEnums
         DisableChangeJournal = &H8000
         UseNewFileIdForCompare = &H10000
         ForceFirstRootScan = &H20000
+        DelFromSource = &H40000
     End Enum
 End Class
