@@ -46,7 +46,7 @@ Partial Friend Class SyncWatch
       iRtn = cMELRADEX.MELRADEX_RoutinePush("SyncWatch.QueueWorkFromPreview", MsgReporting.Assert)
       cProgress.ClearRelationStatistics()
 
-      cDB = New MELRADEXAdoNet(cMELRADEX)
+      cDB = New MELRADEXDBLib4.MELRADEXAdoNet(cMELRADEX)
       cDB.DBConnString = cAdoNet.DBConnString
       cDB.OpenDatabase("", False, True)
       ' Rows with FileAction 0 are left out here. The eReqs = 0 check below guards the same case
