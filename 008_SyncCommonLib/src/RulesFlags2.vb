@@ -8,6 +8,9 @@ Partial Public Class SyncCommon
         RuleQual_UseGroupSuffix = &H8
         RuleQual_UseSharePrefix = &H10
         RuleQual_UseShareSuffix = &H20
+        ShareRuleFlag_RetainMigratedFiles = &H40
+        ShareRuleFlag_UpdateExisting = &H80
+        ShareRuleFlag_ForceChangePwdAtNextLogin = &H100
         'Bits &H40 to &H200 are RuleItem.Flags2Enum's and RuleItem.RuleFlagsEnum's.
         MigrateSharesRuleFlag = &H400
         EncryptDestFlag = &H800
