@@ -17,6 +17,7 @@ Public Class MELRADEXCommon
         Critical = 5
         SystemFail = 6
         [Error] = 7
+        SevError = SysError
     End Enum
 
     Public Enum EventCategory
@@ -31,6 +32,7 @@ Public Class MELRADEXCommon
         Synchronization = 7
         DirectoryNoExist = 8
         DirCreationFailed = 9
+        CatComService = ComService
     End Enum
 
     Public Enum ProductIds
@@ -48,6 +50,9 @@ Public Class MELRADEXCommon
     Public Enum ProductCategories
         Undefined = 0
         MigratePro = 1
+        Engine = 2
+        MFTHub = 3
+        MFTHubConsole = 4
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -57,6 +62,8 @@ Public Class MELRADEXCommon
         SureBackup = 3
         SJS2 = 4
         SchedMgr = 5
+        ProgID_FastSync = 6
+        ProgID_FastScan = 7
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -138,6 +145,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>

@@ -87,6 +87,9 @@ Partial Public Class ComServiceItem
         Return Waiter.Reply
     End Function
 
+    ''' <summary>How far the computer's clock is ahead of this one's, as its file I/O service last told.</summary>
+    Public ReadOnly Property ServerTimeDiff As TimeSpan
+
     ''' <summary>The state of the computer's file I/O service; Nothing when it can't be reached.</summary>
     Public Function GetIOServiceStatus() As IOServiceStatus
         If Not FileIOConnectToService() Then Return Nothing
@@ -96,6 +99,7 @@ Partial Public Class ComServiceItem
                 Status = m_FileIOChannel.GetServiceStatus(Guid.Empty, m_Set.m_Common.MELRADEXProgramId, MachineName.LocalMachineName)
             End SyncLock
             _RDCVersion = Status.RDCVersion
+            _ServerTimeDiff = Status.CurrentUTCTime - Date.UtcNow
             If Len(Status.ServiceVersionString) > 0 Then _FileSvcDLLVersion = Status.ServiceVersionString
             Dim Delay As Boolean = (Status.SystemFeatureFlags And IOServiceStatus.SystemFeatures.ServiceThrottleDisabled) <> 0
             If Delay <> DelayFileCopies Then

@@ -24,6 +24,20 @@ Partial Public Class ComServiceItem
         End Get
     End Property
 
+    Public ReadOnly Property ComServerName As String
+        Get
+            Return Me.MachineName.ComputerName
+        End Get
+    End Property
+
+    ''' <summary>The options of the computer's service configuration; none without one.</summary>
+    Public ReadOnly Property ServiceConfigsFlags As MFTEnums.Server_ServiceConfigsFlags
+        Get
+            Dim Config = ValriRiaLib.ServiceConfig.ServiceConfigList().FirstOrDefault(Function(c) c.ComputerName.ToUpperInvariant = ComServerNameUpper)
+            Return If(Config Is Nothing, Nothing, Config.Flags)
+        End Get
+    End Property
+
     ''' <summary>The computer's name as the user knows it; in brackets, to stand before a path, when Bracketed.</summary>
     Public ReadOnly Property DisplayName(Optional Bracketed As Boolean = False) As String
         Get

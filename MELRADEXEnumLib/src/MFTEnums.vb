@@ -40,6 +40,10 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ''' <summary>Server_ServiceConfigsFlags.Scheduler: the computer runs a scheduler.</summary>
+        ConfigFlag_HasScheduler = &H400
+        ''' <summary>The schedulers, whose job status the consoles gather.</summary>
+        ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -52,6 +56,8 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXFileJrnl_Verbose = &H20
         NotSchedulerDisabled = &H100
         DiscoverOtherServices = &H200
+        ''' <summary>The computer runs a scheduler.</summary>
+        Scheduler = &H400
         TraceIOService = &H1000
         TraceIOServiceWrap = &H2000
         TraceJrnlService = &H4000

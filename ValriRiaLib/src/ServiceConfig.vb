@@ -43,6 +43,22 @@ Public Class ServiceConfig
         End SyncLock
     End Sub
 
+    ''' <summary>True in the local configuration utility.</summary>
+    Public Shared Property ForLocalConfigUtility As Boolean
+
+    ''' <summary>Reads the agent configuration file for the program of cMELRADEX when ReadConfigFile.</summary>
+    ''' <param name="ForService">Not used; a service and a program read the same file.</param>
+    Public Shared Sub InitServiceConfig2(ForService As Boolean, ReadConfigFile As Boolean)
+        If ReadConfigFile Then InitServiceConfig1(MELRADEXMsgManager4.cMELRADEX)
+    End Sub
+
+    ''' <summary>The service configuration of every computer of the agent configuration.</summary>
+    Public Shared Function ServiceConfigList() As List(Of ServiceConfig)
+        SyncLock s_DB
+            Return s_DB.ServiceConfigs.Select(Function(r) New ServiceConfig(MELRADEXMsgManager4.cMELRADEX, r)).ToList
+        End SyncLock
+    End Function
+
     ''' <summary>Writes the agent configuration to its file.</summary>
     Public Shared Sub WriteXMLDatabase()
         SyncLock s_DB
@@ -103,6 +119,22 @@ Public Class ServiceConfig
     Public ReadOnly Property ConfigFlags As MFTEnums.Server_ServiceConfigsFlags
         Get
             Return If(m_Row Is Nothing, 0, CType(m_Row.AgentOptions, MFTEnums.Server_ServiceConfigsFlags))
+        End Get
+    End Property
+
+    ''' <summary>ConfigFlags, to be changed.</summary>
+    Public Property Flags As MFTEnums.Server_ServiceConfigsFlags
+        Get
+            Return ConfigFlags
+        End Get
+        Set(value As MFTEnums.Server_ServiceConfigsFlags)
+            m_Row.AgentOptions = value
+        End Set
+    End Property
+
+    Public ReadOnly Property HasScheduler As Boolean
+        Get
+            Return (ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.Scheduler) <> 0
         End Get
     End Property
 
