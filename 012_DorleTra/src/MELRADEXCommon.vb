@@ -46,6 +46,7 @@ Public Class MELRADEXCommon
         Failure = 5
         ActionFailure = 3
         SyncErrJobCanceled = 2
+        SevError = SysError
     End Enum
 
     Public Enum EventCategory
@@ -188,6 +189,7 @@ Public Class MELRADEXCommon
         System_67 = 417
         System_69 = 418
         Synchronize = 420
+        CatComService = ComService
     End Enum
 
     Public Enum ProductIds
@@ -225,6 +227,9 @@ Public Class MELRADEXCommon
         LetUsers = 112
         MigratePro = 1
         Cloud = 113
+        Engine = 2
+        MFTHub = 3
+        MFTHubConsole = 4
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -235,6 +240,8 @@ Public Class MELRADEXCommon
         SJS2 = 4
         SyncFiles = 20
         SchedMgr = 5
+        ProgID_FastSync = 6
+        ProgID_FastScan = 7
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -316,6 +323,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>
