@@ -1,12 +1,6 @@
 ''' <summary>What the sync engine asks of an agent besides its file tasks: its names and version, its
 ''' credentials and volume details, and the lock status the engine owes it.</summary>
 Partial Public Class ComServiceItem
-    Public ReadOnly Property ComServerName As String
-        Get
-            Return Me.MachineName.ComputerName
-        End Get
-    End Property
-
     ''' <summary>The computer's name as the trace shows it.</summary>
     Public ReadOnly Property DisplayTraceName As String
         Get
@@ -30,9 +24,6 @@ Partial Public Class ComServiceItem
             Return RDCVersion
         End Get
     End Property
-
-    ''' <summary>How far the agent's clock is ahead of this computer's.</summary>
-    Public Property ServerTimeDiff As TimeSpan
 
     ''' <summary>The lock status not yet sent to the agent, and whether it needs the full list.</summary>
     Public Property PendingLockStatus As New List(Of LockStatus)
