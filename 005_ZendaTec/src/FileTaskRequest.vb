@@ -178,9 +178,8 @@ Public Class FileTaskRequest
         UpdatePathOnly = &H9E
         Write = &H9F
         WriteFileBlock = &HA0
-        FileRetention = &HA1
-        MoveFolder = &HA2
-        SetMELRADEXFileInfo = &HA3
+        FileRetention = &HA2
+        MoveFolder = &HA3
         ReqeustResend = RequestResend
         SetMELRADEXFileInfo = &HA1
     End Enum
