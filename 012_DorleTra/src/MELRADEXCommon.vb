@@ -46,6 +46,7 @@ Public Class MELRADEXCommon
         Failure = 5
         ActionFailure = 3
         SyncErrJobCanceled = 2
+        SevError = SysError
     End Enum
 
     Public Enum EventCategory
@@ -187,6 +188,7 @@ Public Class MELRADEXCommon
         System_64 = 416
         System_67 = 417
         System_69 = 418
+        CatComService = ComService
     End Enum
 
     Public Enum ProductIds
@@ -223,6 +225,9 @@ Public Class MELRADEXCommon
         eBranenex = 111
         LetUsers = 112
         MigratePro = 1
+        Engine = 2
+        MFTHub = 3
+        MFTHubConsole = 4
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -233,6 +238,8 @@ Public Class MELRADEXCommon
         SJS2 = 4
         SyncFiles = 20
         SchedMgr = 5
+        ProgID_FastSync = 6
+        ProgID_FastScan = 7
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -314,6 +321,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>
