@@ -181,7 +181,6 @@ Public Class FileTaskRequest
         FileRetention = &HA2
         MoveFolder = &HA3
         ReqeustResend = RequestResend
-        SetMELRADEXFileInfo = &HA1
     End Enum
 
     <Flags>

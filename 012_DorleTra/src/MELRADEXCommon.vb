@@ -189,6 +189,7 @@ Public Class MELRADEXCommon
         System_67 = 417
         System_69 = 418
         CatComService = ComService
+        Synchronize = 420
     End Enum
 
     Public Enum ProductIds
@@ -228,6 +229,7 @@ Public Class MELRADEXCommon
         Engine = 2
         MFTHub = 3
         MFTHubConsole = 4
+        Cloud = 113
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -382,8 +384,7 @@ Public Class MELRADEXCommon
         End Set
     End Property
 
-    '===================== Routine stack =============================
-    ''' <summary>Enters a routine on the calling thread's stack.</summary>
+    '===================== Routine stack ======================    ''' <summary>Enters a routine on the calling thread's stack.</summary>
     ''' <returns>The stack depth before the push; give it to MELRADEX_RoutinePop.</returns>
     Public Function MELRADEX_RoutinePush(RoutineName As String, Optional Level As Integer = -2) As Integer
         Dim Depth As Integer = State.Routines.Count
@@ -403,8 +404,7 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    '===================== Last error =============================
-    ''' <summary>Records an error as the current one and traces it.</summary>
+    '===================== Last error ======================    ''' <summary>Records an error as the current one and traces it.</summary>
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
@@ -499,7 +499,7 @@ Public Class MELRADEXCommon
     End Function
 
     ''' <summary>Writes an entry in the application event log and the trace.</summary>
-    Public Sub MELRADEX_LogEvent(Msg As String, EntryType As EventLogEntryType, Optional EventId As Integer = 0)
+    Public Sub MELRADEX_LogEvent(Msg As String, Optional EntryType As EventLogEntryType = EventLogEntryType.Error, Optional EventId As Integer = 0)
         If cMELRADEXLog IsNot Nothing AndAlso cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(EntryType.ToString & " event " & EventId & ": " & Msg)
         Try
             EventLog.WriteEntry(ProductName, Msg, EntryType, EventId)
@@ -507,8 +507,7 @@ Public Class MELRADEXCommon
         End Try
     End Sub
 
-    '===================== Strings, paths and time =============================
-    Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
+    '===================== Strings, paths and time ======================    Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
     End Function
