@@ -507,7 +507,8 @@ Public Class MELRADEXCommon
         End Try
     End Sub
 
-    '===================== Strings, paths and time ======================    Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
+    '===================== Strings, paths and time =======================
+    Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
     End Function
