@@ -16,6 +16,9 @@ Partial Public Class ComServiceItem
     ''' <summary>True while the service is too busy with copies to take another.</summary>
     Public Property DelayFileCopies As Boolean
 
+    ''' <summary>When the file I/O service last answered (UTC); 12/31/2078 until it has.</summary>
+    Public Property FileIOLastMsgTime As Date = #12/31/2078#
+
     ''' <summary>
     ''' Connects to the file I/O service of the computer's agent, at the first listen port of the
     ''' computer's agent configuration. False, with the error in ConnectException, when it fails.
@@ -85,11 +88,25 @@ Partial Public Class ComServiceItem
             Request.ex = New MELRADEXException(m_Set.m_Common, Nothing, 0, String.Format(MELRADEX_Msg(6214), Me.DisplayName), MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.QueueWork)
             Return Request
         End If
+        FileIOLastMsgTime = Date.UtcNow
         Return Waiter.Reply
     End Function
 
     ''' <summary>How far the computer's clock is ahead of this one's, as its file I/O service last told.</summary>
     Public ReadOnly Property ServerTimeDiff As TimeSpan
+
+    ''' <summary>
+    ''' Hands a step of a folder listing (FindData's RequestType) to the computer's file I/O
+    ''' service with the agent's login, waits for it and returns the listing the service sends
+    ''' back; the error of the request, if any, comes back in ex.
+    ''' </summary>
+    Public Function FindDataRequest(FindData As MELRADEXFindData, AgentReg1 As String, AgentReg2 As String, ByRef ex As MELRADEXException) As MELRADEXFindData
+        Dim Request As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.FindData, .FindData = FindData,
+            .ActionPaths = {New ActionPath With {.ActionResult = ActionPath.ActionResults.Pending, .ServerName = FindData.ServerName, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2}}}
+        Request = FileIOFileTaskRequest(Request, True)
+        ex = Request.ex
+        Return If(Request.FindData, FindData)
+    End Function
 
     ''' <summary>The state of the computer's file I/O service; Nothing when it can't be reached.</summary>
     Public Function GetIOServiceStatus() As IOServiceStatus
