@@ -178,8 +178,9 @@ Public Class FileTaskRequest
         UpdatePathOnly = &H9E
         Write = &H9F
         WriteFileBlock = &HA0
-        FileRetention = &HA2
-        MoveFolder = &HA3
+        FileRetention = &HA1
+        MoveFolder = &HA2
+        SetMELRADEXFileInfo = &HA3
         ReqeustResend = RequestResend
     End Enum
 
