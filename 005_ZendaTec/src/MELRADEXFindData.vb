@@ -53,6 +53,10 @@ Public Class MELRADEXFindData
     <DataMember(Order:=13)> Public Property NetType As Integer
     <DataMember(Order:=14)> Public Property StorageType As MELRADEXFileRequest.MELRADEX_FILE_Storage_Type
     <DataMember(Order:=15)> Public Property RequiredPrivileges As MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges
+    ''' <summary>The parts of each entry's security descriptor to return with it; 0 returns none.</summary>
+    <DataMember(Order:=16)> Public Property SecurityToReturn As MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION
+    ''' <summary>The folder is in an archive root, whose entries carry their version in their names.</summary>
+    <DataMember(Order:=17)> Public Property IsArchivePath As Boolean
 
     ''' <summary>The folder and file mask searched ("C:\Data\*.doc").</summary>
     Public Property SearchPath As MELRADEXPathInfo

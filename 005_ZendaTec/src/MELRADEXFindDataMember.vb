@@ -11,6 +11,10 @@ Public Class MELRADEXFindDataMember
     <DataMember(Order:=4)> Public Property ftLastAccessTime As Long
     <DataMember(Order:=5)> Public Property ftLastWriteTime As Long
     <DataMember(Order:=6)> Public Property FileSize As Long
+    ''' <summary>The entry's security descriptor (binary form), when the listing asked for it.</summary>
+    <DataMember(Order:=7)> Public Property Security As Byte()
+    ''' <summary>The Windows error of reading the descriptor; 0 when it was read.</summary>
+    <DataMember(Order:=8)> Public Property SecurityError As Integer
 
     ''' <summary>The creation time (UTC), as the recovery checks compare it.</summary>
     Public ReadOnly Property Created As Date
