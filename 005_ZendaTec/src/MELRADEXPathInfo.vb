@@ -83,6 +83,15 @@ Public Class MELRADEXPathInfo
         End Get
     End Property
 
+    ''' <summary>A path of a domain's DFS namespace (\\domain\root): a share path whose server is this computer's domain.</summary>
+    Public ReadOnly Property IsDFS As Boolean
+        Get
+            If Not IsUNC Then Return False
+            Dim Domain As String = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().DomainName
+            Return Domain <> "" AndAlso {Domain, Domain.Split("."c)(0)}.Contains(ServerName(), StringComparer.OrdinalIgnoreCase)
+        End Get
+    End Property
+
     ''' <summary>The job's root folder the path starts with (its length was given), else its drive or share.</summary>
     Public ReadOnly Property RootPath As String
         Get

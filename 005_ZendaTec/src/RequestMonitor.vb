@@ -24,6 +24,9 @@ Public Class RequestMonitor
         MonitorStart = StartMonitor
         Mount = StartMonitor
         Unmount = JobAbort
+        ReadJournalChanges = ReadJournal
+        CreateChangeJournal = ResizeJournal
+        StopJournaling = JobAbort
     End Enum
 
     <Flags> Public Enum RequestFlags As Int32
@@ -48,6 +51,10 @@ Public Class RequestMonitor
         WantsGotAccess = &H400
         RemoveExtraneous = &H800
         AdvancedLocking = KernelMode
+        ''' <summary>The reply to a query tells the age of the journal's oldest record.</summary>
+        ReturnAgeLimit = &H1000
+        ''' <summary>The service keeps the files it reads in a table of file ids rather than a list.</summary>
+        UseFileIdTable = &H2000
     End Enum
 
     <DataMember(Order:=1)> Public Property RequestId As Guid

@@ -4,6 +4,7 @@ Option Explicit On
 ''' message sizes and bindings.</summary>
 Public Class ValriRia
     Public Const ServiceName_UdpFileIOService As String = "UdpFileIOService"
+    Public Const ServiceName_JrnlService As String = "MELRADEXFileJrnl"
 
     Private ReadOnly m_Common As MELRADEXCommon
 
