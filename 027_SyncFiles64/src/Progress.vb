@@ -661,7 +661,7 @@ Friend Class Progress
             CurJobItem.FullScanNumFiles += 1
         End SyncLock
     End Sub
-    Public Sub IncrementAdded(ByVal IsDir As Boolean, ByVal Count As Integer)
+    Public Sub IncrementAdded(ByVal IsDir As Boolean, Optional ByVal Count As Integer = 1)
         SyncLock m_LockStatus
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
             If IsDir Then
@@ -683,7 +683,7 @@ Friend Class Progress
             End If
         End SyncLock
     End Sub
-    Public Sub IncrementDeleted(ByVal IsDir As Boolean, ByVal Count As Integer)
+    Public Sub IncrementDeleted(ByVal IsDir As Boolean, Optional ByVal Count As Integer = 1)
         SyncLock m_LockStatus
             m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
             If IsDir Then

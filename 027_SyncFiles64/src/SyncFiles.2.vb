@@ -322,7 +322,7 @@ Partial Module SyncFiles
 									' use rule flag &H1000 for directories and &H2000 for files.
 									If CurJobItem.Roots.Item(iSrc).IsArchiveRoot OrElse CurJobItem.Roots.Item(CurDestRoot).IsArchiveRoot Then
 										fCheckAttrs = True
-									ElseIf (Hist(CurDestRoot).Attr And WinAPIs.FileAttributes.Directory) Then
+									ElseIf (Hist(CurDestRoot).Attr And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) Then
 										fCheckAttrs = CBool(CurJobItem.Rules(ActnRuleNum).Flags And &H1000)
 									Else
 										fCheckAttrs = CBool(CurJobItem.Rules(ActnRuleNum).Flags And &H2000)
@@ -378,7 +378,7 @@ Partial Module SyncFiles
 								' version instead of applying the NoSrc rule.
 								If (CurJobItem.Roots.Item(CurDestRoot).IsArchiveRoot) AndAlso
 								   (CurJobItem.Roots.Item(CurDestRoot).ArchiveSelVersionNum <> 0) Then
-									If (Hist(CurDestRoot).Attr And WinAPIs.FileAttributes.Directory) Then
+									If (Hist(CurDestRoot).Attr And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) Then
 										Hist(CurDestRoot).FileAction = SyncActions.eRestoreDir
 									Else
 										Hist(CurDestRoot).FileAction = SyncActions.eRestoreFile
@@ -454,7 +454,7 @@ CopyFile_RulesDone:
 					' Archive roots store versions, so copies, stamps and deletes are turned into
 					' archive-specific actions here.
 					If CurJobItem.Roots.Item(CurDestRoot).IsArchiveRoot Then
-						If (Hist(CurDestRoot).Attr And WinAPIs.FileAttributes.Directory) Then
+						If (Hist(CurDestRoot).Attr And MELRADEXEnumLib.WinAPIs.FileAttributes.Directory) Then
 							Select Case Hist(CurDestRoot).FileAction
 								Case SyncActions.eCopyToDestNl, SyncActions.eCopyToDestGt, SyncActions.eChgAttributes
 									Hist(CurDestRoot).FileName = Hist(iSrc).FileName

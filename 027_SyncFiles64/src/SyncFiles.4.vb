@@ -48,7 +48,7 @@ Partial Module SyncFiles
                 ' passed to ProcessFolderPass.
                 LastActnTime = DateTime.UtcNow.AddMinutes(60) 'set this a long time in the future initially, before any actions. 
 
-                CurJobItem = JobSet.JobItem(.IdxRel, False)
+                CurJobItem = JobSet(.IdxRel, False)
 
                 cRuleSet = CurJobItem.Rules
                 CurJobItem.RootScanPending = False

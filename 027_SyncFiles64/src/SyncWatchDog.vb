@@ -270,7 +270,7 @@ Partial Friend Class SyncWatch
     ''' updates the database whenever WatchFiles is idle.
     ''' </summary>
     ''' <param name="ftRequest">The request object with the checkpoint information.</param>
-    Public Sub CheckpointRequest(ByVal ftRequest As FileTaskRequest, ByVal PurgeFromQueueTable As Boolean)
+    Public Sub CheckpointRequest(ByVal ftRequest As FileTaskRequest, Optional ByVal PurgeFromQueueTable As Boolean = False)
 
         Dim RB As Integer
 
