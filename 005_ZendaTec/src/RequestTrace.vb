@@ -47,8 +47,8 @@ Public Class RequestTrace
         LogTraceDumpToEndOfError = TraceWrapDumpStop
         DumpPrior = TraceWrapDumpStop
         WrapTrace = TraceWrapDumpStop
-        TraceToSingleFile = LogTraceStartLine
-        TraceToRotatingFile = LogTraceWrap
+        TraceToSingleFile = TraceBasic
+        TraceToRotatingFile = TraceFull
     End Enum
 
     <DataMember(Order:=1)> Public Property RequestType As RequestTypes

@@ -188,8 +188,8 @@ Public Class MELRADEXCommon
         System_64 = 416
         System_67 = 417
         System_69 = 418
-        CatComService = ComService
         Synchronize = 420
+        CatComService = ComService
     End Enum
 
     Public Enum ProductIds
@@ -226,10 +226,10 @@ Public Class MELRADEXCommon
         eBranenex = 111
         LetUsers = 112
         MigratePro = 1
+        Cloud = 113
         Engine = 2
         MFTHub = 3
         MFTHubConsole = 4
-        Cloud = 113
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -384,7 +384,8 @@ Public Class MELRADEXCommon
         End Set
     End Property
 
-    '===================== Routine stack ======================    ''' <summary>Enters a routine on the calling thread's stack.</summary>
+    '===================== Routine stack =============================
+    ''' <summary>Enters a routine on the calling thread's stack.</summary>
     ''' <returns>The stack depth before the push; give it to MELRADEX_RoutinePop.</returns>
     Public Function MELRADEX_RoutinePush(RoutineName As String, Optional Level As Integer = -2) As Integer
         Dim Depth As Integer = State.Routines.Count
@@ -404,7 +405,8 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    '===================== Last error ======================    ''' <summary>Records an error as the current one and traces it.</summary>
+    '===================== Last error =============================
+    ''' <summary>Records an error as the current one and traces it.</summary>
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
@@ -507,7 +509,7 @@ Public Class MELRADEXCommon
         End Try
     End Sub
 
-    '===================== Strings, paths and time =======================
+    '===================== Strings, paths and time =============================
     Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
