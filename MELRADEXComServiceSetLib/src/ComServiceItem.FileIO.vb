@@ -104,21 +104,9 @@ Partial Public Class ComServiceItem
         ex = Request.ex
         Return If(Request.FindData, FindData)
     End Function
+
     ''' <summary>How far the computer's clock is ahead of this one's, as its file I/O service last told.</summary>
     Public ReadOnly Property ServerTimeDiff As TimeSpan
-
-    ''' <summary>
-    ''' Hands a step of a folder listing (FindData's RequestType) to the computer's file I/O
-    ''' service with the agent's login, waits for it and returns the listing the service sends
-    ''' back; the error of the request, if any, comes back in ex.
-    ''' </summary>
-    Public Function FindDataRequest(FindData As MELRADEXFindData, AgentReg1 As String, AgentReg2 As String, ByRef ex As MELRADEXException) As MELRADEXFindData
-        Dim Request As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.FindData, .FindData = FindData,
-            .ActionPaths = {New ActionPath With {.ActionResult = ActionPath.ActionResults.Pending, .ServerName = FindData.ServerName, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2}}}
-        Request = FileIOFileTaskRequest(Request, True)
-        ex = Request.ex
-        Return If(Request.FindData, FindData)
-    End Function
 
     ''' <summary>The state of the computer's file I/O service; Nothing when it can't be reached.</summary>
     Public Function GetIOServiceStatus() As IOServiceStatus
