@@ -92,9 +92,6 @@ Partial Public Class ComServiceItem
         Return Waiter.Reply
     End Function
 
-    ''' <summary>How far the computer's clock is ahead of this one's, as its file I/O service last told.</summary>
-    Public ReadOnly Property ServerTimeDiff As TimeSpan
-
     ''' <summary>
     ''' Hands a step of a folder listing (FindData's RequestType) to the computer's file I/O
     ''' service with the agent's login, waits for it and returns the listing the service sends
@@ -107,6 +104,9 @@ Partial Public Class ComServiceItem
         ex = Request.ex
         Return If(Request.FindData, FindData)
     End Function
+
+    ''' <summary>How far the computer's clock is ahead of this one's, as its file I/O service last told.</summary>
+    Public ReadOnly Property ServerTimeDiff As TimeSpan
 
     ''' <summary>The state of the computer's file I/O service; Nothing when it can't be reached.</summary>
     Public Function GetIOServiceStatus() As IOServiceStatus
