@@ -40,7 +40,7 @@ Public Class MELRADEXServerSet
     ''' <summary>How many times an item has queried its computer again.</summary>
     Public Property ServerRecReChecks As Integer
 
-    Public ReadOnly Property Item(ServerId As Integer) As MELRADEXServerItem
+    Default Public ReadOnly Property Item(ServerId As Integer) As MELRADEXServerItem
         Get
             Return Me.Servers.FirstOrDefault(Function(s) s.ServerId = ServerId)
         End Get

@@ -83,8 +83,9 @@ Public Class CommandRequest
         ''' <summary>The reply has more data; the command is to be sent again for the rest.</summary>
         MoreData = &H1
         KeepStatusNotReady = &H2
-        CheckpointPresent = &H4
-        CheckpointStop = &H8
+        ''' <summary>A journal event's checkpoint and end-of-journal marks, as the journal service sets them.</summary>
+        CheckpointPresent = MonitorEvent.EventFlags.Checkpoint
+        CheckpointStop = MonitorEvent.EventFlags.EndOfJournal
         RescanSubfolder = &H10
         RescanSuspect = &H20
         RescanEventSuspect = &H40

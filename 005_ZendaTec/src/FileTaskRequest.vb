@@ -275,6 +275,10 @@ Public Class FileTaskRequest
         Requeued = QueuedAction
         ServiceTask = JobMgrProcess
         AllChildren = DelEmptySubs
+        ''' <summary>The scan reasons of a journal event: none given (the engine finds the reason), an event's own scan, a rescan of a suspect file.</summary>
+        NormalReason = None
+        EventScan = FTrbExternalEvent
+        RescanFileSuspect = USNMismatchCheck
     End Enum
 
     ''' <summary>The bits of a FileActions row's Flags, carried by FileActnFlags.</summary>

@@ -212,7 +212,7 @@ Friend Class RootPathItem : Implements IDisposable
 
     ''' <summary>A listing request of SearchPath on this root, for up to FilesToReturn entries.</summary>
     Private Function NewFindData(SearchPath As String, FilesToReturn As Integer, SecurityToReturn As MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION) As ZendaTec.MELRADEXFindData
-        Return New ZendaTec.MELRADEXFindData With {.SearchPath = SearchPath, .FilesToReturn = FilesToReturn, .SecurityToReturn = SecurityToReturn,
+        Return New ZendaTec.MELRADEXFindData With {.SearchPath = New ZendaTec.MELRADEXPathInfo(SearchPath), .FilesToReturn = FilesToReturn, .SecurityToReturn = SecurityToReturn,
             .ServerName = If(Server Is Nothing, "", Server.ServerName), .PathUserName = PathUserId, .PathPassword = PathPassword, .IsFTPPath = IsFtp,
             .FtpProperties = FTPInfo, .IsArchivePath = IsArchiveRoot, .RequiredPrivileges = If(Server Is Nothing, 0, Server.PrivilegesNeeded)}
     End Function

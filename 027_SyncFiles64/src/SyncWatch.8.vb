@@ -101,7 +101,7 @@ Partial Friend Class SyncWatch
 		Next IdxRel
 	End Sub
 
-	Friend Function CreateJrnlWorkItem(ByVal Job As JobItem, ByVal IdxRoot As Integer, ByVal Subfolder As String, ByVal FileName As String, ByVal IsFolder As Boolean, ByVal WhenToProcess As Date, ByVal EventTime As Date, ByVal MonReason As MELRADEXEnums.USN_ReasonCodes, ByVal RetryReason As MELRADEXCommon.EventCategory, ByVal FRN As ZendaTec.FRN, ByVal USN As Long, ByVal QID As Guid, ByVal FileLockHeld As Boolean, Optional ByVal RuleNumber As Integer = 0, Optional ByVal ScanReasonFlags As FileTaskRequest.RequestFlags = FileTaskRequest.RequestFlags.None) As FileTaskRequest
+	Friend Function CreateJrnlWorkItem(ByVal Job As JobItem, ByVal IdxRoot As Integer, ByVal Subfolder As String, ByVal FileName As String, ByVal IsFolder As Boolean, ByVal WhenToProcess As Date, ByVal EventTime As Date, ByVal MonReason As MELRADEXEnums.USN_ReasonCodes, Optional ByVal RetryReason As MELRADEXCommon.EventCategory = 0, Optional ByVal FRN As ZendaTec.FRN = Nothing, Optional ByVal USN As Long = 0, Optional ByVal QID As Guid = Nothing, Optional ByVal FileLockHeld As Boolean = False, Optional ByVal RuleNumber As Integer = 0, Optional ByVal ScanReasonFlags As FileTaskRequest.RequestFlags = FileTaskRequest.RequestFlags.None) As FileTaskRequest
 		Dim RoutineId As Integer
 		Dim WorkItem As FileTaskRequest
 		Try
