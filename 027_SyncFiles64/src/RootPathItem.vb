@@ -14,7 +14,7 @@ Friend Class RootPathItem : Implements IDisposable
     Public Property Server As QuaroTo.MELRADEXServerItem
     Public Property ComService As MELRADEXComServiceSetLib.ComServiceItem
     Public Property Volume As VolumeInfo
-    Public Property RootPathInfo As ZendaTec.MELRADEXPathInfo
+    Public Property RootPathInfo As New ZendaTec.MELRADEXPathInfo("")
     ''' <summary>The root number (RootPaths.RootNumber).</summary>
     Public Property PathNum As Short
     ''' <summary>The index of the root in its job's root set.</summary>

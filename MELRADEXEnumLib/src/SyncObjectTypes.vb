@@ -1,5 +1,5 @@
 Partial Public Class MELRADEXEnums
-    ''' <summary>The kind of object a run or a status is about.</summary>
+    ''' <summary>The kind of object a run or a status is about; the several names the programs give one kind share its value.</summary>
     Public Enum SyncObjectTypes
         Unknown = 0
         Relation = 1
@@ -10,28 +10,28 @@ Partial Public Class MELRADEXEnums
         FileCopy = 6
         Files = 7
         OtherFiles = 8
-        Job = 9
+        Job = Relation
         Jobs = 10
-        JobPackage = 11
+        JobPackage = Schedule
         JobforType = 12
-        LiveSyncMonitor = 13
+        LiveSyncMonitor = RealtimeMonitor
         ObjType_Datatype = 14
         Profile = 15
         Queue = 16
-        RelationProcess = 17
+        RelationProcess = Relation
         SQLDB = 18
-        StandaloneMonitorMgr = 19
+        StandaloneMonitorMgr = RealtimeMonitor
         Standard = 20
         SyncJob = 21
         SyncLibJob = 22
-        SyncMonitor = 23
+        SyncMonitor = RealtimeMonitor
         SyncObjTypeUsers = 24
-        SyncTypeJob = 25
+        SyncTypeJob = Relation
         Syncfiles = 26
         otRestore = 27
         otSchedule = 28
-        stMonitor = 29
-        stRelation = 30
-        stSchedule = 31
+        stMonitor = RealtimeMonitor
+        stRelation = Relation
+        stSchedule = Schedule
     End Enum
 End Class

@@ -1,6 +1,6 @@
 Partial Public NotInheritable Class WinAPIs
-    <DllImport("kernel32.dll")>
     Public Shared Function GetCurrentProcessId() As Integer
+        Return Diagnostics.Process.GetCurrentProcess.Id
     End Function
 
     ''' <summary>File attributes as letters: R read-only, H hidden, S system, D directory, A archive,

@@ -13,7 +13,7 @@ Public Class FileIOServiceStandIn
 
     Public Sub QueueReceivedRequest(Request As FileTaskRequest) Implements IFileIOService.QueueReceivedRequest
         Requests.Add(Request)
-        For Each Path In Request.ActionPaths
+        For Each Path In If(Request.ActionPaths, {})
             Path.ActionResult = ActionPath.ActionResults.Completed
         Next
         OperationContext.Current.GetCallbackChannel(Of IFileIOCallback).FileIOResponse(Request)
