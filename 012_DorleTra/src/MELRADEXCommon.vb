@@ -16,6 +16,7 @@ Public Class MELRADEXCommon
         SysError = 4
         Critical = 5
         SystemFail = 6
+        [Error] = 7
     End Enum
 
     Public Enum EventCategory
@@ -24,6 +25,10 @@ Public Class MELRADEXCommon
         Exception = 1
         DiskIntensive = 2
         UIError = 3
+        License = 10
+        Validation = 11
+        Communication = 12
+        Configuration = 13
     End Enum
 
     Public Enum ProductIds
@@ -36,10 +41,19 @@ Public Class MELRADEXCommon
         MELRADEXCK_ScheduleService = 6
         MELRADEXCK_Server = 7
         MELRADEXCK_WinService = 8
+        PROD_CLIENT_EM = 9
+        PROD_COMSVC_EM_STATUS = 10
+        PROD_COMSVC_EM_SYNC = 11
+        PROD_COMSVC_SS = 12
+        PROD_SYNC_SERVER = 13
     End Enum
 
     Public Enum ProductCategories
         Undefined = 0
+        QuickAccess = 1
+        MELRADEXConfigOnline = 2
+        Backup = 3
+        SyncOnline = 4
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -48,6 +62,15 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
+        SureSyncClient = 5
+        QuickAccessClient = 6
+        ProductLicense = 7
+        MELRADEXLocking = 8
+        MELRADEXLockManager = 9
+        MELRADEXStatusControl = 10
+        ProgId_Client = 11
+        ProgId_Service = 12
+        ProgId_Comservice = 13
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -83,6 +106,8 @@ Public Class MELRADEXCommon
     Public Property ProductVersion As String
     Public Property AssemblyVersion As String
     Public Property MELRADEXProgramId As MELRADEXProgramIds
+    ''' <summary>The family of products this program belongs to; what its services pass on depends on it.</summary>
+    Public Property ProductCategory As ProductCategories
     Public Property cMELRADEXLog As MELRADEXLog
     Public Property DebugMode As Boolean
     ''' <summary>Set when the program is to end; long loops test it.</summary>
@@ -100,6 +125,19 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MELRADEX_ProgramName As String
         Get
             Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    ''' <summary>True for version 7 of the product, whose agent services read the agent configuration file themselves.</summary>
+    Public ReadOnly Property IsSureSync7 As Boolean
+        Get
+            Return ProductVersion.Split("."c)(0) = "7"
+        End Get
+    End Property
+
+    Public ReadOnly Property MachineNameUpper As String
+        Get
+            Return MachineName.LocalMachine.ComputerNameUpper
         End Get
     End Property
 
@@ -197,7 +235,7 @@ Public Class MELRADEXCommon
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
-    Public Sub MELRADEX_ErrAttach(ErrNumber As Integer, Description As String,
+    Public Sub MELRADEX_ErrAttach(Optional ErrNumber As Integer = 0, Optional Description As String = "",
                                   Optional Trace As Boolean = True, Optional ShowMsg As Boolean = False,
                                   Optional DllError As Integer = -1, Optional ClearErr As Boolean = False,
                                   Optional Severity As EventSeverity = EventSeverity.None,
@@ -209,6 +247,11 @@ Public Class MELRADEXCommon
         Dim Err As New MELRADEXException(Me, Trace, Exception, ErrNumber, Description, Severity, Category, Suffix)
         m_LastError = If(ClearErr, Nothing, Err)
         If ShowMsg Then MELRADEX_DebugNotify(Err.Message, MsgBoxStyle.Critical, True)
+    End Sub
+
+    ''' <summary>Records source as the current error (none with ClearErr) and traces it.</summary>
+    Public Sub MELRADEX_ErrAttach(source As Exception, Optional ClearErr As Boolean = False)
+        MELRADEX_ErrAttach(0, "", True, False, -1, ClearErr, EventSeverity.None, EventCategory.None, source)
     End Sub
 
     Public Sub MELRADEX_ErrClear()

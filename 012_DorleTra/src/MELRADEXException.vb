@@ -741,11 +741,11 @@ End Class
             If .InnerException IsNot Nothing Then InnerExceptionText = MELRADEXException.MELRADEX_ExceptionMessage(.InnerException)
         End With
     End Sub
-    Public Sub New(ex As Exception)
+    Public Sub New(sourceException As Exception)
         ' Casting Nothing to MELRADEXCommon picks the overload that maps the exception through
         ' AddNew rather than the (Message, InnerException) overload. With no MELRADEXCommon
         ' instance that overload writes nothing to the log.
-        With New MELRADEXException(CType(Nothing, MELRADEXCommon), ex)
+        With New MELRADEXException(CType(Nothing, MELRADEXCommon), sourceException)
             ErrNumber = .ErrNumber
             Message = .Message
             StackTrace = .StackTrace

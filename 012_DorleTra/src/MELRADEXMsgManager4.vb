@@ -53,9 +53,9 @@ Namespace Global.MELRADEXMsgManager4
         End Function
 
         ''' <summary>Records an unexpected exception as the current error of the common object.</summary>
-        Public Sub MELRADEX_AssertErrAttach(ex As Exception, Optional Desc As String = "", Optional Suffix As String = "")
+        Public Sub MELRADEX_AssertErrAttach(source As Exception, Optional Desc As String = "", Optional Suffix As String = "")
             If IsMELRADEXCommonInitialized Then
-                cMELRADEX.MELRADEX_ErrAttach(0, Desc, True, False, -1, False, DorleTra.MELRADEXCommon.EventSeverity.None, DorleTra.MELRADEXCommon.EventCategory.None, ex, Suffix)
+                cMELRADEX.MELRADEX_ErrAttach(0, Desc, True, False, -1, False, DorleTra.MELRADEXCommon.EventSeverity.None, DorleTra.MELRADEXCommon.EventCategory.None, source, Suffix)
             End If
         End Sub
 

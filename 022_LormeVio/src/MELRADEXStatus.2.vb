@@ -103,7 +103,7 @@ Partial Public Class MELRADEXStatus
 
 			For Each cAgentConfRowU As DBAgentConfig.AgentConfigsRow In cSvcConfigUnMerge.AgentConfigs.Rows
 				Dim cAgentConfRowO As DBAgentConfig.AgentConfigsRow = cSvcConfigPrevious.AgentConfigs.NewAgentConfigsRow
-				cAgentConfRowO.AccessName = cAgentConfRowU.AccessName
+				cAgentConfRowO.ListenAccessName = cAgentConfRowU.ListenAccessName
 				cAgentConfRowO.AgentConfigId = cAgentConfRowU.AgentConfigId
 				cAgentConfRowO.AlterDate = cAgentConfRowU.AlterDate
 				cAgentConfRowO.AlterUser = cAgentConfRowU.AlterUser

@@ -47,7 +47,7 @@ Partial Public Class MELRADEXStatus : Inherits MELRADEXCOMBaseLib : Implements I
     Dim m_ServiceStatusCallback As Dictionary(Of String, IMELRADEXStatusCallback)
     Private disposedValue As Boolean
 
-    Public Function Subscribe(ByVal Request As SubscribeRequest) As MELRADEXExceptionData
+    Public Function Subscribe(ByVal Request As SubscribeRequest) As MELRADEXExceptionData Implements IMELRADEXStatus.Subscribe
 
         Dim lRoutineId As Integer
         Dim retObj As MELRADEXExceptionData = Nothing
@@ -399,7 +399,7 @@ Partial Public Class MELRADEXStatus : Inherits MELRADEXCOMBaseLib : Implements I
 
     End Sub
 
-    Public Function Publish(ByVal PublisherInfo As PublisherInfo) As MELRADEXExceptionData
+    Public Function Publish(ByVal PublisherInfo As PublisherInfo) As MELRADEXExceptionData Implements IMELRADEXStatus.Publish
         ' Publisher interface for status updates.
 
         Dim lRoutineId As Integer

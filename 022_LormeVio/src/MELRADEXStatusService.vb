@@ -60,7 +60,7 @@ Partial Public Class MELRADEXStatus
 
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     If cMELRADEX.DebugMode OrElse (cMELRADEX.cMELRADEXLog.DetailLevel And FileLogFunctions.TraceEvents.ServiceDetail) Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"From CloneConfigDataset: {Environment.NewLine}{SPIDBLib4.MELRADEXAdoNet.DisplayDatasetRows(sourceDBAgentConfig, True)}", True, True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"From CloneConfigDataset: {Environment.NewLine}{MELRADEXDBLib4.MELRADEXAdoNet.DisplayDatasetRows(sourceDBAgentConfig, True)}", True, True)
                     End If
                 End If
 
@@ -292,7 +292,7 @@ Partial Public Class MELRADEXStatus
             End If
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 If cMELRADEX.DebugMode OrElse (cMELRADEX.cMELRADEXLog.DetailLevel And FileLogFunctions.TraceEvents.ServiceDetail) Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"GetConfiguration: {Environment.NewLine}{SPIDBLib4.MELRADEXAdoNet.DisplayDatasetRows(targetDBAgentConfig, True)}", True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg($"GetConfiguration: {Environment.NewLine}{MELRADEXDBLib4.MELRADEXAdoNet.DisplayDatasetRows(targetDBAgentConfig, True)}", True, True)
                 End If
             End If
 

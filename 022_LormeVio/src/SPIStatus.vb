@@ -21,7 +21,6 @@ Partial Public Class MELRADEXStatus
 #Region "Service Start Section - Deprecated Code"
     'this is the remnant of the moved service code
 
-    Private m_ServiceLogTaskId As String
 
 #End Region
 

@@ -425,6 +425,28 @@ Public Class MELRADEXAdoNet
         Next
     End Sub
 
+    ''' <summary>Copies the value of each column of Table from FromRow into ToRow, a row of a table with the same columns.</summary>
+    Public Shared Sub CopyDataRow(Table As DataTable, FromRow As DataRow, ToRow As DataRow)
+        For Each Col As DataColumn In Table.Columns
+            ToRow(Col.ColumnName) = FromRow(Col)
+        Next
+    End Sub
+
+    ''' <summary>The rows of Tbl as text, a line each; WithNames puts each column's name before its value.</summary>
+    Public Shared Function DisplayTableRows(Tbl As DataTable, WithNames As Boolean) As String
+        Dim Text As New System.Text.StringBuilder(Tbl.TableName & ": " & Tbl.Rows.Count & " rows")
+        For Each Row As DataRow In Tbl.Rows
+            Text.AppendLine()
+            If Row.RowState = DataRowState.Deleted Then Text.Append("(deleted)") : Continue For
+            Text.Append(String.Join(", ", Tbl.Columns.Cast(Of DataColumn).Select(Function(c) If(WithNames, c.ColumnName & "=", "") & Convert.ToString(Row(c)))))
+        Next
+        Return Text.ToString
+    End Function
+
+    Public Shared Function DisplayDatasetRows(Tables As DataSet, WithNames As Boolean) As String
+        Return String.Join(Environment.NewLine, Tables.Tables.Cast(Of DataTable).Select(Function(t) DisplayTableRows(t, WithNames)))
+    End Function
+
     ''' <summary>The next number above Number whose last digit is the modulus 11 check digit of the others.</summary>
     Public Function CheckDigitMod11Next(Number As Integer) As Integer
         Dim Base As Integer = Number \ 10

@@ -20,6 +20,8 @@ Public NotInheritable Class MFTEnums
         HTTP = 3
         HttpsS = 4
         Udp = 5
+        ''' <summary>Any binding: a search that matches each.</summary>
+        Both = 9
     End Enum
 
     ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
@@ -29,6 +31,8 @@ Public NotInheritable Class MFTEnums
         Windows = 2
         SSL = 3
         MaxValue = 4
+        ''' <summary>Any security: a search that matches each.</summary>
+        Unknown = 5
     End Enum
 
     ''' <summary>Role and options of an agent's listen port.</summary>
@@ -40,6 +44,8 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ''' <summary>The service configuration of the agent's services (not of a listen port), whose options set their trace.</summary>
+        ServiceBaseControlsTrace = &H100
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -61,5 +67,18 @@ Public NotInheritable Class MFTEnums
         TraceDriver = &H40000
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
+        None = 0
+        ''' <summary>The status service traces from its start; ...ViaMsgBuffer into its wrapping buffer.</summary>
+        TraceComServiceStart = &H200000
+        TraceComServiceViaMsgBuffer = &H400000
+        ''' <summary>The file I/O service traces (...Flow in full detail, ...Clear from an empty trace).</summary>
+        TraceComService = &H800000
+        TraceComServiceFlow = &H1000000
+        TraceComServiceClear = &H2000000
+        ''' <summary>The change journal service traces (...Flow in full detail, ...Trace its records, ...Clear from an empty trace).</summary>
+        TraceComServiceJournal = &H4000000
+        TraceComServiceJournalFlow = &H8000000
+        TraceComServiceJournalTrace = &H10000000
+        TraceComServiceJournalClear = &H20000000
     End Enum
 End Class
