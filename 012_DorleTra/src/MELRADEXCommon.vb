@@ -25,6 +25,12 @@ Public Class MELRADEXCommon
         Exception = 1
         DiskIntensive = 2
         UIError = 3
+        ComService = 4
+        QueueWork = 5
+        OpeningObject = 6
+        Synchronization = 7
+        DirectoryNoExist = 8
+        DirCreationFailed = 9
         License = 10
         Validation = 11
         Communication = 12
