@@ -56,10 +56,11 @@ Public Class MELRADEXCommon
 
     Public Enum ProductCategories
         Undefined = 0
-        QuickAccess = 1
-        MELRADEXConfigOnline = 2
-        Backup = 3
-        SyncOnline = 4
+        MigratePro = 1
+        QuickAccess = 2
+        MELRADEXConfigOnline = 3
+        Backup = 4
+        SyncOnline = 5
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -68,15 +69,16 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
-        SureSyncClient = 5
-        QuickAccessClient = 6
-        ProductLicense = 7
-        MELRADEXLocking = 8
-        MELRADEXLockManager = 9
-        MELRADEXStatusControl = 10
-        ProgId_Client = 11
-        ProgId_Service = 12
-        ProgId_Comservice = 13
+        SchedMgr = 5
+        SureSyncClient = 6
+        QuickAccessClient = 7
+        ProductLicense = 8
+        MELRADEXLocking = 9
+        MELRADEXLockManager = 10
+        MELRADEXStatusControl = 11
+        ProgId_Client = 12
+        ProgId_Service = 13
+        ProgId_Comservice = 14
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -112,8 +114,6 @@ Public Class MELRADEXCommon
     Public Property ProductVersion As String
     Public Property AssemblyVersion As String
     Public Property MELRADEXProgramId As MELRADEXProgramIds
-    ''' <summary>The family of products this program belongs to; what its services pass on depends on it.</summary>
-    Public Property ProductCategory As ProductCategories
     Public Property cMELRADEXLog As MELRADEXLog
     Public Property DebugMode As Boolean
     ''' <summary>Set when the program is to end; long loops test it.</summary>
@@ -144,6 +144,20 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MachineNameUpper As String
         Get
             Return MachineName.LocalMachine.ComputerNameUpper
+        End Get
+    End Property
+
+    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    Public ReadOnly Property ProductCategory As ProductCategories
+        Get
+            Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
+        End Get
+    End Property
+
+    ''' <summary>The user's registry key of this product version, below HKEY_CURRENT_USER.</summary>
+    Public ReadOnly Property ProductRegBaseKeyWithVer As String
+        Get
+            Return "Software\" & ProductName & "\" & ProductVersion.Split("."c)(0)
         End Get
     End Property
 
@@ -270,17 +284,36 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Number As Integer
+    ''' <summary>Number of the current error, 0 for none; setting 0 leaves no current error.</summary>
+    Public Property MELRADEXErr_Number As Integer
         Get
             Return If(m_LastError Is Nothing, 0, m_LastError.ErrNumber)
         End Get
+        Set(value As Integer)
+            If value = 0 Then
+                m_LastError = Nothing
+            ElseIf m_LastError Is Nothing Then
+                m_LastError = New MELRADEXException(Me, "", False, value)
+            Else
+                m_LastError.ErrNumber = value
+            End If
+        End Set
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Description As String
+    Public Property MELRADEXErr_Description As String
         Get
             Return If(m_LastError Is Nothing, "", m_LastError.Message)
         End Get
+        Set(value As String)
+            If m_LastError Is Nothing Then m_LastError = New MELRADEXException(Me, "", False)
+            m_LastError.SetMessage(value)
+        End Set
     End Property
+
+    ''' <summary>Name of this computer.</summary>
+    Public Function MELRADEX_GetComputerName() As String
+        Return MachineName.LocalMachineName
+    End Function
 
     ''' <summary>Tells the user of the current error, or of Msg; without a user interface, traces it.</summary>
     Public Sub MELRADEX_DebugNotify(Optional Msg As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical, Optional Force As Boolean = False)
@@ -330,6 +363,21 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
+    End Function
+
+    ''' <summary>Path without its trailing backslashes; IfEmpty when nothing else is left.</summary>
+    Public Function MELRADEX_NoBackslashAtEnd(Path As String, Optional IfEmpty As String = "") As String
+        Dim Result As String = If(Path, "").TrimEnd("\"c)
+        Return If(Result.Length = 0, IfEmpty, Result)
+    End Function
+
+    ''' <summary>Text made literal for the Like operator: its wildcards ? * # and [ each stand in brackets.</summary>
+    Public Function MELRADEX_RemoveLikeCharacters(Text As String) As String
+        Dim Result As New Text.StringBuilder(Len(Text) + 8)
+        For Each c As Char In If(Text, "")
+            If c = "?"c OrElse c = "*"c OrElse c = "#"c OrElse c = "["c Then Result.Append("["c).Append(c).Append("]"c) Else Result.Append(c)
+        Next
+        Return Result.ToString
     End Function
 
     Public Function ForceValidFileName(Name As String) As String

@@ -1,10 +1,12 @@
-Namespace Global.MELRADEXMsgManager4
-    ''' <summary>Numbers of the messages of the catalogue that the code names (MELRADEX_Msg).</summary>
-    Public Enum MELRADEXMsg
-        License_ExpirationQuickAccess = 7001
-        LockedClientsWithoutProgram_Error = 7002
-        TrialExpiredPurchaseFull_Error = 7003
-        InstallFullLicense_Request = 7004
-        TraceRequestFailed = 7005
-    End Enum
+Namespace Global.MELRADEXCommonLib
+    ''' <summary>Markup extension that gives the text of catalogue message MsgID: {MELRADEX:MELRADEXMsg MsgID=n}.</summary>
+    Public Class MELRADEXMsg
+        Inherits System.Windows.Markup.MarkupExtension
+
+        Public Property MsgID As Integer
+
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return MELRADEXMsgManager4.MELRADEX_Msg(MsgID)
+        End Function
+    End Class
 End Namespace
