@@ -17,6 +17,7 @@ Public Class MELRADEXCommon
         Critical = 5
         SystemFail = 6
         [Error] = 7
+        SevError = SysError
     End Enum
 
     Public Enum EventCategory
@@ -31,6 +32,7 @@ Public Class MELRADEXCommon
         Synchronization = 7
         DirectoryNoExist = 8
         DirCreationFailed = 9
+        CatComService = ComService
         License = 10
         Validation = 11
         Communication = 12
@@ -57,10 +59,13 @@ Public Class MELRADEXCommon
     Public Enum ProductCategories
         Undefined = 0
         MigratePro = 1
-        QuickAccess = 2
-        MELRADEXConfigOnline = 3
-        Backup = 4
-        SyncOnline = 5
+        Engine = 2
+        MFTHub = 3
+        MFTHubConsole = 4
+        QuickAccess = 5
+        MELRADEXConfigOnline = 6
+        Backup = 7
+        SyncOnline = 8
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -70,15 +75,17 @@ Public Class MELRADEXCommon
         SureBackup = 3
         SJS2 = 4
         SchedMgr = 5
-        SureSyncClient = 6
-        QuickAccessClient = 7
-        ProductLicense = 8
-        MELRADEXLocking = 9
-        MELRADEXLockManager = 10
-        MELRADEXStatusControl = 11
-        ProgId_Client = 12
-        ProgId_Service = 13
-        ProgId_Comservice = 14
+        ProgID_FastSync = 6
+        ProgID_FastScan = 7
+        SureSyncClient = 8
+        QuickAccessClient = 9
+        ProductLicense = 10
+        MELRADEXLocking = 11
+        MELRADEXLockManager = 12
+        MELRADEXStatusControl = 13
+        ProgId_Client = 14
+        ProgId_Service = 15
+        ProgId_Comservice = 16
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -173,6 +180,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>

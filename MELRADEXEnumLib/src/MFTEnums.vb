@@ -44,6 +44,10 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ''' <summary>Server_ServiceConfigsFlags.Scheduler: the computer runs a scheduler.</summary>
+        ConfigFlag_HasScheduler = &H400
+        ''' <summary>The schedulers, whose job status the consoles gather.</summary>
+        ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
         ''' <summary>The service configuration of the agent's services (not of a listen port), whose options set their trace.</summary>
         ServiceBaseControlsTrace = &H100
     End Enum
@@ -58,6 +62,8 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXFileJrnl_Verbose = &H20
         NotSchedulerDisabled = &H100
         DiscoverOtherServices = &H200
+        ''' <summary>The computer runs a scheduler.</summary>
+        Scheduler = &H400
         TraceIOService = &H1000
         TraceIOServiceWrap = &H2000
         TraceJrnlService = &H4000
