@@ -87,8 +87,6 @@ Partial Public Class ComServiceItem
 
     ''' <summary>Subscribes for what Request asks; throws when the service refuses.</summary>
     Public Sub StatusSubscribe(ByVal Request As SubscribeRequest)
-        Dim ex As MELRADEXException = Nothing
-        If Not StatusConnectToService(ex) Then Throw ex
         StatusCall(Function(c)
                        Subscribe(c, Request)
                        Return True
@@ -109,8 +107,6 @@ Partial Public Class ComServiceItem
 
     ''' <summary>Publishes Status as this program's job; throws the service's error.</summary>
     Public Sub StatusPublish(ByVal Status As PublisherInfo)
-        Dim ex As MELRADEXException = Nothing
-        If Not StatusConnectToService(ex) Then Throw ex
         Status.ComServiceId = ComServerGuid
         Status.ClientVersion = ClientVersion()
         If Len(Status.PublisherMachine) = 0 Then Status.PublisherMachine = DorleTra.MachineName.LocalMachine.ComputerName
@@ -123,9 +119,15 @@ Partial Public Class ComServiceItem
         ThrowOnError(StatusCall(Function(c) c.SendCommandCompletion(Command)))
     End Sub
 
-    ''' <summary>Merges Config, an agent configuration in XML, into the agent's.</summary>
+    ''' <summary>Merges Config, an agent configuration in XML, into the agent's, as this computer's.</summary>
     Public Sub StatusMergeConfig(ByVal Config As String)
-        ThrowOnError(StatusCall(Function(c) c.MergeConfig(Config, m_Set.JobDisplayId, 0)))
+        ThrowOnError(StatusCall(Function(c)
+                                    Using New OperationContextScope(CType(c, IContextChannel))
+                                        MELRADEXMsgHeader(Of String).Current("SourceMachine") = DorleTra.MachineName.LocalMachine.ComputerName
+                                        MELRADEXMsgHeader(Of Guid).Current("SourceId") = ComServerGuid
+                                        Return c.MergeConfig(Config, m_Set.JobDisplayId, 0)
+                                    End Using
+                                End Function))
     End Sub
 
     Public Function StatusGetServiceStatus() As StatusServiceStatus
@@ -153,10 +155,11 @@ Partial Public Class ComServiceItem
         ThrowOnError(StatusCall(Function(c) c.TraceRequest(Request)))
     End Sub
 
-    ''' <summary>Makes a call on the status channel; a failure of the connection closes it, raises ConnectionLost and comes back as a MELRADEXException.</summary>
+    ''' <summary>Makes a call on the status channel, connecting first; a failure of the connection closes it, raises ConnectionLost and comes back as a MELRADEXException.</summary>
     Private Function StatusCall(Of T)(ByVal Operation As Func(Of IMELRADEXStatus, T)) As T
+        Dim NotConnected As MELRADEXException = Nothing
+        If Not StatusConnectToService(NotConnected) Then Throw NotConnected
         Dim Channel As IMELRADEXStatus = m_StatusChannel
-        If Channel Is Nothing Then Throw New MELRADEXException(m_Set.m_Common, Nothing, 0, "Not connected to the status service on " & DisplayName & ". ", MELRADEXCommon.EventSeverity.SysError)
         Try
             Return Operation(Channel)
         Catch ex As Exception When (TypeOf ex Is CommunicationException AndAlso Not TypeOf ex Is FaultException) OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is ObjectDisposedException

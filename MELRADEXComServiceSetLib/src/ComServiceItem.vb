@@ -91,11 +91,6 @@ Partial Public Class ComServiceItem
     ''' </summary>
     Public Sub StatusSendCommand(ByRef Command As CommandRequest)
         Try
-            Dim ex As MELRADEXException = Nothing
-            If Not StatusConnectToService(ex) Then
-                Command.ExData = New MELRADEXExceptionData(ex)
-                Exit Sub
-            End If
             If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg(String.Format("StatusSendCommand {0} {1} to {2}", Command.CommandType, Command.CommandText, DisplayName), True, True)
             Dim Sent As CommandRequest = Command
             Dim ExData As MELRADEXExceptionData = StatusCall(Function(c) c.SendCommand(Sent))
