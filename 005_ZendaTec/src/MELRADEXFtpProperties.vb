@@ -11,6 +11,11 @@ Public Class MELRADEXFtpProperties
         Sftp = 1
     End Enum
 
+    ''' <summary>The Flags of an FTP profile.</summary>
+    <Flags> Public Enum MELRADEXFtpFlags As Integer
+        IgnoreCertificateErrors = 1
+    End Enum
+
     <DataMember(Order:=1)> Public Property FtpConnectionType As Integer
     <DataMember(Order:=2)> Public Property IsSftp As Boolean
     <DataMember(Order:=3)> Public Property HostName As String = ""
