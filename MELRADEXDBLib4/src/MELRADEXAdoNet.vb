@@ -394,8 +394,10 @@ Public Class MELRADEXAdoNet
         End Try
     End Sub
 
-    ''' <summary>Writes the changed rows of Tbl through the adapter; returns the rows written.</summary>
+    ''' <summary>Writes the changed rows of Tbl through the adapter; returns the rows written. A table that
+    ''' was never loaded (no adapter) and holds no change has none to write.</summary>
     Public Function DataAdapterUpdate(Tbl As DataTable, daSQL As SqlDataAdapter, daOle As OleDbDataAdapter) As Integer
+        If daSQL Is Nothing AndAlso daOle Is Nothing AndAlso Tbl.GetChanges() Is Nothing Then Return 0
         Try
             ClassLock.WaitOne()
             Enlist(If(IsSqlServer, CType(daSQL, DbDataAdapter), daOle))
