@@ -160,6 +160,8 @@ Partial Public Class DBTables
             Me.columnAlterUser.MaxLength = 255
             Me.columnStorageAccessName.MaxLength = 255
             Me.columnSendIPAddress.MaxLength = 255
+            MyBase.Columns.Add("ClientCert", GetType(String))
+            MyBase.Columns.Add("EventLogLevel", GetType(Short))
         End Sub
         
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

@@ -63,6 +63,8 @@ Partial Public Class DBTables
             Me.columnSenderAddress.MaxLength = 254
             Me.columnReplyAddress.MaxLength = 254
             Me.columnAlterUser.MaxLength = 254
+            MyBase.Columns.Add("ConnectionName", GetType(String))
+            MyBase.Columns.Add("ConnectionName2", GetType(String))
         End Sub
         
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

@@ -182,6 +182,8 @@ Partial Public Class DBTables
             Me.columnBusyAgentId.MaxLength = 254
             Me.columnLogPath.MaxLength = 255
             Me.columnJobKey.MaxLength = 255
+            MyBase.Columns.Add("AlertThreshold", GetType(Short))
+            MyBase.Columns.Add("AlertUserId", GetType(String))
         End Sub
         
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

@@ -207,6 +207,7 @@ Partial Public Class DBTables
             Me.columnAlterUser.MaxLength = 254
             Me.columnAlertDefnId.MaxLength = 255
             Me.columnAltRootPath.MaxLength = 255
+            MyBase.Columns.Add("RootSetId", GetType(Integer))
         End Sub
         
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

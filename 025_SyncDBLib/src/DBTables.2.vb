@@ -568,6 +568,9 @@ Partial Public Class DBTables
             Me.columnAgentConfigId.MaxLength = 255
             Me.columnListenAccessName.MaxLength = 255
             Me.columnAlterUser.MaxLength = 254
+            MyBase.Columns.Add("LimitBytesPerMS", GetType(Single))
+            MyBase.Columns.Add("LimitPercentOfNet", GetType(Single))
+            MyBase.Columns.Add("TimeoutSeconds", GetType(Short))
         End Sub
         
         <System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

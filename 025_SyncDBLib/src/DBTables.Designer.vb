@@ -26,6 +26,9 @@ Partial Public Class DBTables
             If (Not (ds.Tables("AlertData")) Is Nothing) Then
                 MyBase.Tables.Add(New AlertDataDataTable(ds.Tables("AlertData")))
             End If
+            If (Not (ds.Tables("RelationAgents")) Is Nothing) Then
+                MyBase.Tables.Add(New RelationAgentsDataTable(ds.Tables("RelationAgents")))
+            End If
             If (Not (ds.Tables("ArchiveRuleIntervals")) Is Nothing) Then
                 MyBase.Tables.Add(New ArchiveRuleIntervalsDataTable(ds.Tables("ArchiveRuleIntervals")))
             End If
@@ -158,6 +161,7 @@ Partial Public Class DBTables
             End If
         End If
         Me.tableAlertData = CType(MyBase.Tables("AlertData"),AlertDataDataTable)
+        Me.tableRelationAgents = CType(MyBase.Tables("RelationAgents"),RelationAgentsDataTable)
         Me.tableAlertDefns = CType(MyBase.Tables("AlertDefns"),AlertDefnsDataTable)
         If (initTable = true) Then
             If (Not (Me.tableAlertDefns) Is Nothing) Then
@@ -342,6 +346,8 @@ Partial Public Class DBTables
         MyBase.Tables.Add(Me.tableAlertDefns)
         Me.tableAlertData = New AlertDataDataTable()
         MyBase.Tables.Add(Me.tableAlertData)
+        Me.tableRelationAgents = New RelationAgentsDataTable()
+        MyBase.Tables.Add(Me.tableRelationAgents)
         Me.tableArchiveRuleIntervals = New ArchiveRuleIntervalsDataTable()
         MyBase.Tables.Add(Me.tableArchiveRuleIntervals)
         Me.tableArchiveRules = New ArchiveRulesDataTable()

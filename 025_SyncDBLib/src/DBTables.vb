@@ -160,6 +160,9 @@ Partial Public Class DBTables
             If (Not (ds.Tables("AlertData")) Is Nothing) Then
                 MyBase.Tables.Add(New AlertDataDataTable(ds.Tables("AlertData")))
             End If
+            If (Not (ds.Tables("RelationAgents")) Is Nothing) Then
+                MyBase.Tables.Add(New RelationAgentsDataTable(ds.Tables("RelationAgents")))
+            End If
             If (Not (ds.Tables("ArchiveRuleIntervals")) Is Nothing) Then
                 MyBase.Tables.Add(New ArchiveRuleIntervalsDataTable(ds.Tables("ArchiveRuleIntervals")))
             End If

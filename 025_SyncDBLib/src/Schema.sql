@@ -40,6 +40,9 @@ CREATE TABLE AgentConfigs (
     ListenAccessName nvarchar(255) NULL,
     AlterDate datetime NULL,
     AlterUser nvarchar(254) NULL,
+    LimitBytesPerMS real NULL,
+    LimitPercentOfNet real NULL,
+    TimeoutSeconds smallint NULL,
     CONSTRAINT PK_AgentConfigs PRIMARY KEY (AgentConfigId)
 )
 GO
@@ -325,6 +328,18 @@ CREATE TABLE Queue (
 )
 GO
 
+CREATE TABLE RelationAgents (
+    RelationId int NOT NULL,
+    AgentId int NOT NULL,
+    AgentReg1 ntext NULL,
+    AgentReg2 ntext NULL,
+    Flags int NULL,
+    LastAlterDate datetime NULL,
+    LastAlterUser nvarchar(255) NULL,
+    CONSTRAINT PK_RelationAgents PRIMARY KEY (RelationId, AgentId)
+)
+GO
+
 CREATE TABLE RelationRoots (
     RelationId int NOT NULL,
     DesktopFolderId int NULL,
@@ -475,6 +490,8 @@ CREATE TABLE Servers (
     HasScheduler bit NULL,
     SchedBusyProcessId int NULL,
     MonitorId int NULL,
+    ClientCert ntext NULL,
+    EventLogLevel smallint NULL,
     CONSTRAINT PK_Servers PRIMARY KEY (ServerId)
 )
 GO
@@ -492,6 +509,8 @@ CREATE TABLE SmtpProfiles (
     Flags int NULL,
     AlterDate datetime NULL,
     AlterUser nvarchar(254) NULL,
+    ConnectionName nvarchar(254) NULL,
+    ConnectionName2 nvarchar(254) NULL,
     CONSTRAINT PK_SmtpProfiles PRIMARY KEY (SMTPProfileId)
 )
 GO
@@ -680,6 +699,7 @@ CREATE TABLE RootPaths (
     LastBackupPurgeDate datetime NULL,
     StorageType smallint NULL,
     AltRootPath nvarchar(255) NULL,
+    RootSetId int NULL,
     CONSTRAINT PK_RootPaths PRIMARY KEY (RelationId, RootNumber)
 )
 GO
