@@ -64,7 +64,8 @@ Partial Public Class DBTables
         Private Sub InitClass()
             Dim Relation As New Global.System.Data.DataColumn("RelationId", GetType(Integer)) With {.AllowDBNull = False}
             Dim Agent As New Global.System.Data.DataColumn("AgentId", GetType(Integer)) With {.AllowDBNull = False}
-            Me.Columns.AddRange({Relation, Agent})
+            Me.Columns.Add(Relation)
+            Me.Columns.Add(Agent)
             Me.Columns.Add("AgentReg1", GetType(String))
             Me.Columns.Add("AgentReg2", GetType(String))
             Me.Columns.Add("Flags", GetType(Integer))

@@ -65,6 +65,8 @@ Public Class SyncDBAccess
     Property daOleQueue As OleDbDataAdapter
     Property daSQLRelationRoots As SqlDataAdapter
     Property daOleRelationRoots As OleDbDataAdapter
+    Property daSQLRelationAgents As SqlDataAdapter
+    Property daOleRelationAgents As OleDbDataAdapter
     Property daSQLRelationRulePaths As SqlDataAdapter
     Property daOleRelationRulePaths As OleDbDataAdapter
     Property daSQLRelationRules As SqlDataAdapter
@@ -190,6 +192,7 @@ Public Class SyncDBAccess
             Case "PriorityDefinitions" : daSQL = daSQLPriorityDefinitions : daOle = daOlePriorityDefinitions
             Case "Queue" : daSQL = daSQLQueue : daOle = daOleQueue
             Case "RelationRoots" : daSQL = daSQLRelationRoots : daOle = daOleRelationRoots
+            Case "RelationAgents" : daSQL = daSQLRelationAgents : daOle = daOleRelationAgents
             Case "RelationRulePaths" : daSQL = daSQLRelationRulePaths : daOle = daOleRelationRulePaths
             Case "RelationRules" : daSQL = daSQLRelationRules : daOle = daOleRelationRules
             Case "RootPaths" : daSQL = daSQLRootPaths : daOle = daOleRootPaths
@@ -232,6 +235,7 @@ Public Class SyncDBAccess
             Case "PriorityDefinitions" : daSQLPriorityDefinitions = daSQL : daOlePriorityDefinitions = daOle
             Case "Queue" : daSQLQueue = daSQL : daOleQueue = daOle
             Case "RelationRoots" : daSQLRelationRoots = daSQL : daOleRelationRoots = daOle
+            Case "RelationAgents" : daSQLRelationAgents = daSQL : daOleRelationAgents = daOle
             Case "RelationRulePaths" : daSQLRelationRulePaths = daSQL : daOleRelationRulePaths = daOle
             Case "RelationRules" : daSQLRelationRules = daSQL : daOleRelationRules = daOle
             Case "RootPaths" : daSQLRootPaths = daSQL : daOleRootPaths = daOle

@@ -140,7 +140,7 @@ Public Class SyncEndpointAppInitialize
 
       ' The adapters are set up only after the database has been opened and prepared.
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConfigs, True)
-      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentRoutings, True)
+      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConnections, True)
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AlertData, True)
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRuleIntervals, True)
       cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRules, True)
@@ -224,7 +224,7 @@ Public Class SyncEndpointAppInitialize
       Dim ProfilePath As String = "", DSN As String = "", Password As String = "", UserName As String = ""
       Dim Template As String = "", Register1 As String = "", Register2 As String = ""
       ' A True result from ValidateDB is handled as the failure path here.
-      If cMELRADEXSyncUtil.ValidateDB(ProfilePath, UserName, Password, DSN, Template, Register1, Register2, cAdoNet.DBInfoFileName, GetOptions:=PromptOptions) Then
+      If cMELRADEXSyncUtil.ValidateDB(ProfilePath, UserName, Password, DSN, Template, Register1, Register2, cAdoNet.DBInfoFileName, Prompt:=PromptOptions) Then
         cMELRADEX.MELRADEX_ErrClear()
         'no caption provided here because we use our new routine
         cMELRADEX.MELRADEX_DebugNotify(String.Format(MELRADEX_Msg(2827), cMELRADEX.ProductName), MsgBoxStyle.Exclamation, True)
@@ -237,7 +237,7 @@ Public Class SyncEndpointAppInitialize
       cAdoNet.SaveConnectionInfo("", DSN, UserName, Password, Template)
 
       'open the Database
-      Dim OpenResult As Integer = cAdoNet.OpenDatabase(AllowNoDatabase:=False)
+      Dim OpenResult As Integer = cAdoNet.OpenDatabase()
       ' The access object is given this cAdoNet even when the open fails, so both always refer to
       ' the same connection.
       cSyncDBAccess.SetAdoNet(cAdoNet)
@@ -251,16 +251,16 @@ Public Class SyncEndpointAppInitialize
 
       ' The variable is passed as its own default, and it is 0 at that point, so a missing value
       ' reads as 0 and is seeded to 1. Token below follows the same rule.
-      Dim ExecId As Integer = cAdoNet.ControlValueGet("ExecId", ExecId)
+      Dim ExecId As Integer = cSyncDBAccess.ControlValueGet("ExecId", ExecId)
       If ExecId = 0 Then
         ExecId = 1
-        cAdoNet.ControlValueSet("ExecId", ExecId)
+        cSyncDBAccess.ControlValueSet("ExecId", ExecId)
       End If
 
-      Dim Token As Integer = cAdoNet.ControlValueGet("Token", Token)
+      Dim Token As Integer = cSyncDBAccess.ControlValueGet("Token", Token)
       If Token = 0 Then
         Token = 1
-        cAdoNet.ControlValueSet("Token", Token)
+        cSyncDBAccess.ControlValueSet("Token", Token)
       End If
 
       'set all schedules to not active
@@ -268,7 +268,7 @@ Public Class SyncEndpointAppInitialize
 
       If cAdoNet.IsJet Then
         Dim LastCompact As Date = #1/1/1900#
-        LastCompact = cAdoNet.ControlValueGet("LastCompact", LastCompact)
+        LastCompact = cSyncDBAccess.ControlValueGet("LastCompact", LastCompact)
         ' Compacts only when the last recorded compaction is more than 30 days old, so a value 31
         ' days old compacts and one 29 days old does not. The 1900 default makes a database with
         ' no stored value compact on its first start.
@@ -308,7 +308,7 @@ Public Class SyncEndpointAppInitialize
             Rename(TempPath, cAdoNet.JetPath)
 
             ' The time is stored in UTC so the 30-day comparison above uses the same clock.
-            cAdoNet.ControlValueSet("LastCompact", Date.UtcNow)
+            cSyncDBAccess.ControlValueSet("LastCompact", Date.UtcNow)
           Catch Ex As Exception
             MELRADEX_AssertErrAttach(Ex)
             g_WPFThemes.DisplayAlert(MELRADEX_Msg(3183) & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(Ex),

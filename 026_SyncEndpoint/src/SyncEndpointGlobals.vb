@@ -712,7 +712,7 @@ Module SyncEndpointGlobals
                 ' data at once and throws if any row breaks a constraint.
                 .Tables.EnforceConstraints = False
                 .DataAdapterFill(.Tables.AgentConfigs)
-                .DataAdapterFill(.Tables.AgentRoutings)
+                .DataAdapterFill(.Tables.AgentConnections)
                 .DataAdapterFill(.Tables.AlertData)
                 .DataAdapterFill(.Tables.ArchiveRuleIntervals)
                 .DataAdapterFill(.Tables.ArchiveRules)
@@ -799,8 +799,8 @@ Module SyncEndpointGlobals
                     CurrentRow.FloatValue = ImportRow.FloatValue
                     CurrentRow.IntegerValue = ImportRow.IntegerValue
                     CurrentRow.ItemDescription = ImportRow.ItemDescription
-                    CurrentRow.LastAltered = ImportRow.LastAltered
-                    CurrentRow.LastUser = ImportRow.LastUser
+                    CurrentRow.AlterDate = ImportRow.AlterDate
+                    CurrentRow.AlterUser = ImportRow.AlterUser
                     CurrentRow.StringValue = ImportRow.StringValue
                     If CurrentRow.RowState = DataRowState.Detached Then cSyncDBAccess.Tables.MELRADEX_Control.AddMELRADEX_ControlRow(CurrentRow)
                 Next
@@ -816,17 +816,17 @@ Module SyncEndpointGlobals
             g_RemoteDBGuid = g_LocalDBGuid 'Flag that the database has been updated
 
             Dim OldScheduleIdList As List(Of Integer) = (From s In ImportDB.Schedules Select s.ScheduleId).ToList 'New list of all schedules from the master
-            Dim OldSmtpProfilesList As List(Of String) = (From s In ImportDB.SmtpProfiles Select s.ProfileId).ToList
+            Dim OldSmtpProfilesList As List(Of String) = (From s In ImportDB.SmtpProfiles Select s.SMTPProfileId).ToList
             ' The first half of the Where is true for every row when the import changed the
             ' database GUID, so all local profiles are dropped. Otherwise only profiles missing
             ' from the import are dropped. The list is built with ToList so rows can be deleted
             ' while walking it.
-            Dim OldSmtpProfilesDropList As List(Of SyncDBLib.DBTables.SmtpProfilesRow) = (From s In cSyncDBAccess.Tables.SmtpProfiles Where FromDBGuid <> g_RemoteDBGuid OrElse Not OldSmtpProfilesList.Contains(s.ProfileId) Select s).ToList
+            Dim OldSmtpProfilesDropList As List(Of SyncDBLib.DBTables.SmtpProfilesRow) = (From s In cSyncDBAccess.Tables.SmtpProfiles Where FromDBGuid <> g_RemoteDBGuid OrElse Not OldSmtpProfilesList.Contains(s.SMTPProfileId) Select s).ToList
 
             'We don't get deletes from the master
             If OldSmtpProfilesDropList.Count > 0 Then
                 For Each OldSmtpProfile In OldSmtpProfilesDropList
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped SmtpProfile for ProfileId={0}", OldSmtpProfile.ProfileId), True, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped SmtpProfile for ProfileId={0}", OldSmtpProfile.SMTPProfileId), True, True)
                     OldSmtpProfile.Delete()
                 Next
                 cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.SmtpProfiles)
@@ -835,17 +835,17 @@ Module SyncEndpointGlobals
             'Smtp profiles - updates
             With cSyncDBAccess.Tables
                 For Each ImportRow In ImportDB.SmtpProfiles
-                    Dim CurrentRow = .SmtpProfiles.FindByProfileId(ImportRow.ProfileId)
+                    Dim CurrentRow = .SmtpProfiles.FindBySMTPProfileId(ImportRow.SMTPProfileId)
                     If CurrentRow Is Nothing Then
                         CurrentRow = .SmtpProfiles.NewSmtpProfilesRow
-                        CurrentRow.ProfileId = ImportRow.ProfileId
+                        CurrentRow.SMTPProfileId = ImportRow.SMTPProfileId
                     End If
                     'Update matching records
                     CurrentRow.ConnectionName = ImportRow.ConnectionName
                     CurrentRow.ConnectionName2 = ImportRow.ConnectionName2
                     CurrentRow.Flags = ImportRow.Flags
-                    CurrentRow.LastAlterDate = ImportRow.LastAlterDate
-                    CurrentRow.LastAlterUser = ImportRow.LastAlterUser
+                    CurrentRow.AlterDate = ImportRow.AlterDate
+                    CurrentRow.AlterUser = ImportRow.AlterUser
                     CurrentRow.ReplyAddress = ImportRow.ReplyAddress
                     CurrentRow.SenderAddress = ImportRow.SenderAddress
                     CurrentRow.SenderName = ImportRow.SenderName
@@ -925,8 +925,8 @@ Module SyncEndpointGlobals
                     CurrentRow.Flags = ImportRow.Flags
                     With CurrentRow
                         .JobKey = ImportRow.JobKey
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .LastBytesPerSecond = ImportRow.LastBytesPerSecond
                         .LastCompleted = ImportRow.LastCompleted
                         .LastDuration = ImportRow.LastDuration
@@ -1017,8 +1017,8 @@ Module SyncEndpointGlobals
                         .DesktopFolderId = ImportRow.DesktopFolderId
                         .Encryption = ImportRow.Encryption
                         .IsLPJob = ImportRow.IsLPJob
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .MaxDeletesCancel = ImportRow.MaxDeletesCancel
                         .MaxDeletesWarning = ImportRow.MaxDeletesWarning
                         .PriorityId = ImportRow.PriorityId
@@ -1103,7 +1103,7 @@ Module SyncEndpointGlobals
                         .SV_Type = ImportRow.SV_Type
                         ' TracePath is never taken from the master; every imported server row ends
                         ' up with an empty path.
-                        .TracePath = ""
+                        .AgentTracePath = ""
                         .VersionMajor = ImportRow.VersionMajor
                         .VersionMinor = ImportRow.VersionMinor
                         If .RowState = DataRowState.Detached Then
@@ -1124,7 +1124,7 @@ Module SyncEndpointGlobals
             Dim dbRowNumber As Integer
             For dbRowNumber = cSyncDBAccess.Tables.RootPaths.Count - 1 To 0 Step -1 'We will remove them all so reverse the search to prevent searching from going past the end of the list
                 Dim CurrentRow As SyncDBLib.DBTables.RootPathsRow = cSyncDBAccess.Tables.RootPaths.Item(dbRowNumber)
-                Dim ImportRow = ImportDB.RootPaths.FindByRelationIdRootNumberRootSetId(CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootSetId)
+                Dim ImportRow = ImportDB.RootPaths.FindByRelationIdRootNumber(CurrentRow.RelationId, CurrentRow.RootNumber)
                 If ImportRow Is Nothing Then
                     '1=>Missing action rules cause record to be dropped
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removing dropped RootPath for RelationId={0}, RootNumber={1}, RootPath={2}", CurrentRow.RelationId, CurrentRow.RootNumber, CurrentRow.RootPath), True, True)
@@ -1149,7 +1149,7 @@ Module SyncEndpointGlobals
             'Root Paths - update records or add new records
             With cSyncDBAccess
                 For Each ImportRow In ImportDB.RootPaths
-                    Dim CurrentRow = .Tables.RootPaths.FindByRelationIdRootNumberRootSetId(ImportRow.RelationId, ImportRow.RootNumber, ImportRow.RootSetId)
+                    Dim CurrentRow = .Tables.RootPaths.FindByRelationIdRootNumber(ImportRow.RelationId, ImportRow.RootNumber)
                     If CurrentRow Is Nothing Then
                         CurrentRow = .Tables.RootPaths.NewRootPathsRow
                         CurrentRow.RelationId = ImportRow.RelationId
@@ -1189,8 +1189,8 @@ Module SyncEndpointGlobals
                         .FtpRegister1 = ImportRow.FtpRegister1
                         .FtpRegister2 = ImportRow.FtpRegister2
                         .IsSource = ImportRow.IsSource
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .RootPath = ImportRow.RootPath
                         .Security = ImportRow.Security
                         .ServerId = ImportRow.ServerId
@@ -1254,8 +1254,8 @@ Module SyncEndpointGlobals
                     'Import updated data
                     With CurrentRow
                         .Flags = ImportRow.Flags
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .RelationId = ImportRow.RelationId
                         If .RowState = DataRowState.Detached Then
                             ' A new job step always queues its relation for a rescan.
@@ -1341,8 +1341,8 @@ Module SyncEndpointGlobals
                         ' StartTime changed on the master is therefore dropped and re-added rather
                         ' than updated.
                         .IntervalId = ImportRow.IntervalId
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .PriorityId = ImportRow.PriorityId
                         .StartTime = ImportRow.StartTime
                         .Weekdays = ImportRow.Weekdays
@@ -1407,8 +1407,8 @@ Module SyncEndpointGlobals
                         .ForceAttrOff = ImportRow.ForceAttrOff
                         .ForceAttrOn = ImportRow.ForceAttrOn
                         .IncludeAttr = ImportRow.IncludeAttr
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .Method = ImportRow.Method
                         .MigratedUserPassword = ImportRow.MigratedUserPassword
                         .NewGroupName = ImportRow.NewGroupName
@@ -1468,8 +1468,8 @@ Module SyncEndpointGlobals
                     With CurrentRow
                         .Action = ImportRow.Action
                         .Flags = ImportRow.Flags
-                        .LastAlterDate = ImportRow.LastAlterDate
-                        .LastAlterUser = ImportRow.LastAlterUser
+                        .AlterDate = ImportRow.AlterDate
+                        .AlterUser = ImportRow.AlterUser
                         .RelationId = ImportRow.RelationId
                         If .RowState = DataRowState.Detached Then
                             ' A new rule path always queues its relation for a rescan.
@@ -1502,7 +1502,7 @@ Module SyncEndpointGlobals
                         CurrentRow.AgentConfigId = ImportRow.AgentConfigId
                     End If
                     'Update matching records
-                    CurrentRow.AccessName = ImportRow.AccessName
+                    CurrentRow.ListenAccessName = ImportRow.ListenAccessName
                     CurrentRow.AgentId = ImportRow.AgentId
                     CurrentRow.AlterDate = ImportRow.AlterDate
                     CurrentRow.AlterUser = ImportRow.AlterUser
@@ -1542,8 +1542,8 @@ Module SyncEndpointGlobals
                     CurrentRow.ArchiveRetention = ImportRow.ArchiveRetention
                     CurrentRow.ArchiveRuleName = ImportRow.ArchiveRuleName
                     CurrentRow.Flags = ImportRow.Flags
-                    CurrentRow.LastAlterDate = ImportRow.LastAlterDate
-                    CurrentRow.LastAlterUser = ImportRow.LastAlterUser
+                    CurrentRow.AlterDate = ImportRow.AlterDate
+                    CurrentRow.AlterUser = ImportRow.AlterUser
                     CurrentRow.RecentVersions = ImportRow.RecentVersions
                     If CurrentRow.RowState = DataRowState.Detached Then cSyncDBAccess.Tables.ArchiveRules.AddArchiveRulesRow(CurrentRow)
                 Next
@@ -1575,8 +1575,8 @@ Module SyncEndpointGlobals
                     CurrentRow.ArchiveRuleId = ImportRow.ArchiveRuleId
                     CurrentRow.Flags = ImportRow.Flags
                     CurrentRow.IntervalEnd = ImportRow.IntervalEnd
-                    CurrentRow.LastAlterDate = ImportRow.LastAlterDate
-                    CurrentRow.LastAlterUser = ImportRow.LastAlterUser
+                    CurrentRow.AlterDate = ImportRow.AlterDate
+                    CurrentRow.AlterUser = ImportRow.AlterUser
                     CurrentRow.MaxVersions = ImportRow.MaxVersions
                     If CurrentRow.RowState = DataRowState.Detached Then cSyncDBAccess.Tables.ArchiveRuleIntervals.AddArchiveRuleIntervalsRow(CurrentRow)
                 Next
@@ -1607,8 +1607,8 @@ Module SyncEndpointGlobals
                     CurrentRow.DelayVariation = ImportRow.DelayVariation
                     CurrentRow.EventDelay = ImportRow.EventDelay
                     CurrentRow.Flags = ImportRow.Flags
-                    CurrentRow.LastAlterDate = ImportRow.LastAlterDate
-                    CurrentRow.LastAlterUser = ImportRow.LastAlterUser
+                    CurrentRow.AlterDate = ImportRow.AlterDate
+                    CurrentRow.AlterUser = ImportRow.AlterUser
                     CurrentRow.Latency = ImportRow.Latency
                     CurrentRow.MaxNetLoad = ImportRow.MaxNetLoad
                     CurrentRow.MaxSduSize = ImportRow.MaxSduSize
@@ -1716,7 +1716,7 @@ Module SyncEndpointGlobals
                             ' master's values.
                             If agt IsNot Nothing Then
                                 'Update existing records
-                                agt.AccessName = DCRec.AccessName
+                                agt.ListenAccessName = DCRec.AccessName
                                 agt.PortNumber = DCRec.Port
                                 agt.EncryptionType = DCRec.EncryptionType
                             Else
@@ -1725,7 +1725,7 @@ Module SyncEndpointGlobals
                                 agtr.AgentConfigId = Guid.NewGuid.ToString
                                 'Insert new record
                                 With agtr
-                                    .AccessName = DCRec.AccessName
+                                    .ListenAccessName = DCRec.AccessName
                                     .AgentId = ServerID
                                     .AlterDate = Date.UtcNow
                                     .AlterUser = ""
@@ -1850,7 +1850,7 @@ Module SyncEndpointGlobals
                 .DataAdapterUpdate(.Tables.ArchiveRuleIntervals)
                 .DataAdapterUpdate(.Tables.ArchiveRules)
                 .DataAdapterUpdate(.Tables.Security)
-                .DataAdapterUpdate(.Tables.AgentRoutings)
+                .DataAdapterUpdate(.Tables.AgentConnections)
                 .DataAdapterUpdate(.Tables.AgentConfigs)
                 .DataAdapterUpdate(.Tables.FtpProfiles)
                 .DataAdapterUpdate(.Tables.Licenses)

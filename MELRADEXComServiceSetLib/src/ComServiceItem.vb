@@ -30,6 +30,16 @@ Partial Public Class ComServiceItem
         End Get
     End Property
 
+    ''' <summary>The computer's name as traces show it.</summary>
+    Public ReadOnly Property DisplayTraceName As String
+        Get
+            Return DisplayName(True)
+        End Get
+    End Property
+
+    ''' <summary>True for an agent found on the network rather than in the configuration (the set's AgentDiscovered).</summary>
+    Public Property AutoDiscovered As Boolean
+
     ''' <summary>The options of the computer's service configuration; none without one.</summary>
     Public ReadOnly Property ServiceConfigsFlags As MFTEnums.Server_ServiceConfigsFlags
         Get

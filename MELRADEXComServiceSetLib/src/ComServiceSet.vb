@@ -18,6 +18,13 @@ Partial Public Class ComServiceSet
 
     Public ReadOnly Property LocalServiceItem As ComServiceItem
 
+    ''' <summary>The agent configuration the set reads.</summary>
+    Public ReadOnly Property clsValriRia As ValriRiaLib.ValriRia
+        Get
+            Return m_Config
+        End Get
+    End Property
+
     ''' <summary>How the agents' status services that this program reaches are to trace.</summary>
     Public Property TraceStatusServices As RequestTrace.RequestTypes
 

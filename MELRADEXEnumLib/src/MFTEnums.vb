@@ -56,6 +56,8 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXFileJrnl_Verbose = &H20
         NotSchedulerDisabled = &H100
         DiscoverOtherServices = &H200
+        ''' <summary>The endpoint program of the computer traces (AppInitUtil).</summary>
+        TraceTrayApp = &H80
         ''' <summary>The computer runs a scheduler.</summary>
         Scheduler = &H400
         TraceIOService = &H1000
@@ -67,5 +69,6 @@ Public NotInheritable Class MFTEnums
         TraceDriver = &H40000
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
+        None = 0
     End Enum
 End Class

@@ -91,8 +91,29 @@ Public Class ConnectionConfig
         End Get
     End Property
 
+    ''' <summary>The port number as configured; 0 for the binding's default port (PortResolved).</summary>
+    Public ReadOnly Property Port As Integer
+        Get
+            Return If(m_PortNumber, AgentConfigsRow.PortNumber)
+        End Get
+    End Property
+
+    ''' <summary>The most bytes a millisecond the copies through the port may send; 0 for no limit.</summary>
+    Public ReadOnly Property LimitBytesPerMS As Double
+        Get
+            Return AgentConfigsRow.LimitBytesPerMS
+        End Get
+    End Property
+
+    ''' <summary>The share of the network the copies through the port may take.</summary>
+    Public ReadOnly Property LimitPercentOfNet As Double
+        Get
+            Return AgentConfigsRow.LimitPercentOfNet
+        End Get
+    End Property
+
     ''' <summary>The host the port is reached by: the row's access name, else its agent's computer name.</summary>
-    Private ReadOnly Property AccessName As String
+    Public ReadOnly Property AccessName As String
         Get
             If Len(m_AccessName) > 0 Then Return m_AccessName
             If Len(AgentConfigsRow.ListenAccessName) > 0 Then Return AgentConfigsRow.ListenAccessName

@@ -14,7 +14,7 @@ Public Class DBAgentConfig
         ServiceConfigs = New ServiceConfigsDataTable
         AgentConfigs = New AgentConfigsDataTable
         AgentRoutings = New AgentRoutingsDataTable
-        Tables.AddRange({ServiceConfigs, AgentConfigs, AgentRoutings})
+        Tables.AddRange({ServiceConfigs, AgentConfigs, AgentRoutings, SourceDatabases, AgentConnections})
     End Sub
 
     ''' <summary>Adds the columns Names with the types Types to Table; the first is the key when Keyed.</summary>
@@ -24,6 +24,9 @@ Public Class DBAgentConfig
             If Types(i) Is GetType(String) Then Col.DefaultValue = ""
             If Types(i) Is GetType(Integer) Then Col.DefaultValue = 0
             If Types(i) Is GetType(Boolean) Then Col.DefaultValue = False
+            If Types(i) Is GetType(Double) Then Col.DefaultValue = 0.0
+            If Types(i) Is GetType(Guid) AndAlso (i > 0 OrElse Not Keyed) Then Col.DefaultValue = Guid.Empty
+            If Types(i) Is GetType(Date) Then Col.DefaultValue = #1/1/1900#
         Next
         If Keyed Then Table.PrimaryKey = {Table.Columns(0)}
     End Sub
@@ -32,8 +35,8 @@ Public Class DBAgentConfig
         Inherits TypedTableBase(Of ServiceConfigsRow)
         Public Sub New()
             TableName = "ServiceConfigs"
-            AddColumns(Me, True, {"ServiceConfigId", "ComputerName", "AgentOptions", "TracePath"},
-                       {GetType(Guid), GetType(String), GetType(Integer), GetType(String)})
+            AddColumns(Me, True, {"ServiceConfigId", "ComputerName", "AgentOptions", "TracePath", "Flags", "DBGUID", "AlterDate", "AlterUser", "MaxDiskBusy", "MaxFileCopies", "SystemLimitBytesPerMS", "SystemLimitPercentOfNet", "ServerId", "SID", "CertFindType", "CertMatchValue", "SendIPAddress", "VersionMajor", "VersionMinor"},
+                       {GetType(Guid), GetType(String), GetType(Integer), GetType(String), GetType(Integer), GetType(Guid), GetType(Date), GetType(String), GetType(Integer), GetType(Integer), GetType(Double), GetType(Double), GetType(Integer), GetType(String), GetType(Integer), GetType(String), GetType(String), GetType(Integer), GetType(Integer)})
         End Sub
         Protected Overrides Function GetRowType() As Type
             Return GetType(ServiceConfigsRow)
@@ -93,8 +96,8 @@ Public Class DBAgentConfig
         Inherits TypedTableBase(Of AgentConfigsRow)
         Public Sub New()
             TableName = "AgentConfigs"
-            AddColumns(Me, True, {"AgentConfigId", "ServiceConfigId", "ListenAccessName", "BindingType", "PortNumber", "EncryptionType", "Flags", "TimeoutSeconds"},
-                       {GetType(Guid), GetType(Guid), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer)})
+            AddColumns(Me, True, {"AgentConfigId", "ServiceConfigId", "ListenAccessName", "BindingType", "PortNumber", "EncryptionType", "Flags", "TimeoutSeconds", "AlterDate", "AlterUser", "LimitBytesPerMS", "LimitPercentOfNet"},
+                       {GetType(Guid), GetType(Guid), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Date), GetType(String), GetType(Double), GetType(Double)})
         End Sub
         Protected Overrides Function GetRowType() As Type
             Return GetType(AgentConfigsRow)

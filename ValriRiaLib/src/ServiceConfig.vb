@@ -104,6 +104,13 @@ Public Class ServiceConfig
         End Get
     End Property
 
+    ''' <summary>ListenPorts: the ports the computer's services are reached at.</summary>
+    Public ReadOnly Property DestinationConfigs As List(Of ConnectionConfig)
+        Get
+            Return m_ListenPorts
+        End Get
+    End Property
+
     Public ReadOnly Property ComputerName As String
         Get
             Return If(m_Row Is Nothing, MachineName.LocalMachine.ComputerName, m_Row.ComputerName)
@@ -135,6 +142,12 @@ Public Class ServiceConfig
     Public ReadOnly Property HasScheduler As Boolean
         Get
             Return (ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.Scheduler) <> 0
+        End Get
+    End Property
+
+    Public ReadOnly Property TraceTrayApp As Boolean
+        Get
+            Return (ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.TraceTrayApp) <> 0
         End Get
     End Property
 

@@ -28,8 +28,10 @@ Public Class ValriRia
     ''' <summary>The service configuration of MachineName. A computer without one gets one, and a
     ''' configuration without listen ports gets one of Binding, Encryption and PortNo, with Flags.</summary>
     ''' <param name="Program">Not used; every program of a computer shares its configuration.</param>
+    ''' <param name="ConfigFlags">The options of a service configuration made here.</param>
     Public Function FindOrCreateServiceConfig(MachineName As String, Program As String, Flags As MFTEnums.AgentConfig_Flags,
-                                              Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer) As ServiceConfig
+                                              Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer,
+                                              Optional ConfigFlags As MFTEnums.Server_ServiceConfigsFlags = MFTEnums.Server_ServiceConfigsFlags.None) As ServiceConfig
         Dim DB As DBAgentConfig = ServiceConfig.s_DB
         SyncLock DB
             Dim Row As DBAgentConfig.ServiceConfigsRow = ServiceConfig.FindRow(MachineName)
@@ -37,6 +39,7 @@ Public Class ValriRia
                 Row = DB.ServiceConfigs.NewServiceConfigsRow
                 Row.ServiceConfigId = Guid.NewGuid
                 Row.ComputerName = MachineName
+                Row.AgentOptions = ConfigFlags
                 DB.ServiceConfigs.AddServiceConfigsRow(Row)
             End If
             Dim RowId As Guid = Row.ServiceConfigId
