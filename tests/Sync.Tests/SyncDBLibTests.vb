@@ -35,7 +35,7 @@ Public Class SyncDBLibTests
             Plain.WriteXml(Xml, XmlWriteMode.IgnoreSchema)
             Tables.ReadXml(New IO.StringReader(Xml.ToString), XmlReadMode.IgnoreSchema)
 
-            Assert.Equal(31, Tables.Tables.Count)
+            Assert.Equal(32, Tables.Tables.Count)
             For Each T As DataTable In Tables.Tables
                 Assert.Equal(1, T.Rows.Count)
                 Dim Row As DataRow = T.Rows(0)

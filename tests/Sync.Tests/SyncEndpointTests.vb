@@ -16,9 +16,12 @@ Public Class SyncEndpointTests
     Private ReadOnly Server As SqlServerStandIn.StandInServer = StartStandInDatabase(Ado)
     Private ReadOnly SchedulerPort As Integer = FreePort()
 
-    ''' <summary>A database with schedules 1 and 2, and an agent configuration with the scheduler SCHED1 on localhost.</summary>
+    ''' <summary>A database with schedules 1 and 2, and an agent configuration with the scheduler SCHED1 on
+    ''' localhost and this computer's agent at a port where none answers.</summary>
     Public Sub New()
-        AddAgent(NewConfig(Common), "SCHED1", SchedulerPort).Table.DataSet.Tables("ServiceConfigs").Rows(0)("AgentOptions") = MFTEnums.Server_ServiceConfigsFlags.Scheduler
+        Dim Config As ValriRia = NewConfig(Common)
+        AddAgent(Config, "SCHED1", SchedulerPort).Table.DataSet.Tables("ServiceConfigs").Rows(0)("AgentOptions") = MFTEnums.Server_ServiceConfigsFlags.Scheduler
+        AddAgent(Config, MachineName.LocalMachine.ComputerName, FreePort())
         ServiceConfig.WriteXMLDatabase()
         Ado.ExecuteCmd("INSERT INTO Schedules (ScheduleId, ScheduleName, Status) VALUES (1, 'Old', 'W')", CommandType.Text, 600, Nothing, Nothing, Nothing, False)
         Ado.ExecuteCmd("INSERT INTO Schedules (ScheduleId, ScheduleName, Status) VALUES (2, 'Dropped', 'H')", CommandType.Text, 600, Nothing, Nothing, Nothing, False)
