@@ -2063,7 +2063,7 @@ Module SyncEndpointGlobals
                 If g_LocalConnected = False Then
                     'Log connection recover message
                     cMELRADEX.MELRADEX_ErrClear()
-                    cSyncCommon.LogEvent(50, 107, MELRADEX_Msg(5501), "", False, ServiceSet.LocalServiceItem.DisplayName)
+                    cSyncCommon.LogEvent(50, 107, MELRADEX_Msg(5501), , "", False, ServiceSet.LocalServiceItem.DisplayName)
                 End If
                 g_LocalConnected = True
             End If
@@ -2083,7 +2083,7 @@ Module SyncEndpointGlobals
                 Catch Exception As Exception
                     MELRADEX_AssertErrAttach(Exception)
                     g_LocalConnected = False
-                    cSyncCommon.LogEvent(50, 122, MELRADEX_Msg(5502), "", False, ServiceSet.LocalServiceItem.DisplayName)
+                    cSyncCommon.LogEvent(50, 122, MELRADEX_Msg(5502), , "", False, ServiceSet.LocalServiceItem.DisplayName)
                 End Try
             End If
 
