@@ -38,6 +38,15 @@ Public Class StatusServiceStandIn
     Public Function GetServiceStatus() As ZendaTec.StatusServiceStatus Implements ZendaTec.IMELRADEXStatus.GetServiceStatus
         Throw New NotImplementedException
     End Function
+
+    ''' <summary>Opens the stand-in as the status service of an agent listening on localhost at Port with Encryption.</summary>
+    Public Function Open(Port As Integer, Encryption As MFTEnums.EncryptionTypes) As ServiceHost
+        Dim Host As New ServiceHost(Me)
+        Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, Encryption, 65536, True, 0),
+                                $"net.tcp://localhost:{Port}/{ServiceConfig.ServiceName_StatusService}{CInt(If(Encryption = MFTEnums.EncryptionTypes.Default, ConnectionConfig.DefaultEncryptionType, Encryption))}")
+        Host.Open()
+        Return Host
+    End Function
 End Class
 
 ''' <summary>SyncCmd run as the program, under Mono without a display, on a database of the SQL Server
@@ -115,10 +124,7 @@ Public Class SyncCmdTests
         Store("MELRADEX_Control", New Dictionary(Of String, Object) From {{"ItemName", "DatabaseGUID"}, {"StringValue", DBGuid.ToString("B")}})
         ' localhost has no agent configuration, so it is reached at the default port and security of a listen port.
         Dim StandIn As New StatusServiceStandIn
-        Dim Host As New ServiceHost(StandIn)
-        Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 65536, True, 0),
-                                $"net.tcp://localhost:{ServiceConfig.DefaultTCPPort}/{ServiceConfig.ServiceName_StatusService}{CInt(ConnectionConfig.DefaultEncryptionType)}")
-        Host.Open()
+        Dim Host As ServiceHost = StandIn.Open(ServiceConfig.DefaultTCPPort, MFTEnums.EncryptionTypes.Default)
         Try
             Run(DBSwitches & " /XStart /SNightly")
         Finally

@@ -43,11 +43,7 @@ Public Class SyncEndpointTests
 
     <Fact>
     Public Sub SchedulersOfTheConfigurationAreListedAndSubscribedTo()
-        Dim StandIn As New StatusServiceStandIn
-        Dim Host As New ServiceHost(StandIn)
-        Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 65536, True, 0),
-                                $"net.tcp://localhost:{SchedulerPort}/{ServiceConfig.ServiceName_StatusService}{CInt(MFTEnums.EncryptionTypes.None)}")
-        Host.Open()
+        Dim Host As ServiceHost = New StatusServiceStandIn().Open(SchedulerPort, MFTEnums.EncryptionTypes.None)
         Try
             Globals.GetMethod("LoadServersList", Shared_).Invoke(Nothing, Nothing)
             Dim Scheduler = Assert.Single(CType(Globals.GetProperty("g_Servers", Shared_).GetValue(Nothing), IEnumerable(Of SelriTo.SchedulerServiceItem)))
