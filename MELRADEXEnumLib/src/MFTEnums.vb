@@ -62,6 +62,8 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXFileJrnl_Verbose = &H20
         NotSchedulerDisabled = &H100
         DiscoverOtherServices = &H200
+        ''' <summary>The endpoint program of the computer traces (AppInitUtil).</summary>
+        TraceTrayApp = &H80
         ''' <summary>The computer runs a scheduler.</summary>
         Scheduler = &H400
         TraceIOService = &H1000
