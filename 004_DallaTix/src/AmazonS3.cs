@@ -8,6 +8,8 @@ using static MELRADEXEnumLib.MELRADEXEnums;
 
 namespace DallaTix
 {
+	using MELRADEXMsgManager4 = global::MELRADEXMsgManager4.MELRADEXMsgManager4;
+
 	public class AmazonS3
 	{
 

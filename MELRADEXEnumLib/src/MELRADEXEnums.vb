@@ -1,7 +1,7 @@
 Option Explicit On
 
 ''' <summary>The product's shared enumerations.</summary>
-Public NotInheritable Class MELRADEXEnums
+Partial Public NotInheritable Class MELRADEXEnums
     ''' <summary>Rights a Security row grants: 1 full control, 2 to 32 single rights; 64 to 2048 knock the same rights out.</summary>
     <Flags>
     Public Enum PermissionGrantedFlags
