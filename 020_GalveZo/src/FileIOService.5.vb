@@ -34,7 +34,7 @@ Partial Public Class FileIOService
     ''' The caller's operation context is saved only for two-way calls, keyed by the SourceId taken
     ''' from the message headers.
     ''' </summary>
-    Private Sub SendConnectionStatus(ConnectionStatus As ConnectionStatus, IsOneWay As Boolean) Implements IFileIOService.SendConnectionStatus
+    Private Sub SendConnectionStatus(ConnectionStatus As ConnectionStatus, IsOneWay As Boolean)
         Dim ThisMethod As String
         Dim item As ComServiceItem
         Dim ActionId As Integer

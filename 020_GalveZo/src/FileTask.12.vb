@@ -14,7 +14,6 @@ Imports MELRADEXEnumLib.WinAPIs
 Partial Class FileTask
     Implements IDisposable
 
-    Private Const m_MinDataBlksize As Integer = 8 * 1024  'The minimum block size we will set on GetFileDataUC or CacheFileDataUC
 
     Private m_NumberOfDestinations As Integer
 

@@ -14,7 +14,6 @@ Partial Friend Class FileTask
 #Region "Private Declarations"
 
     ' a local fileIO item is created for each Local Copy as they can run on a different thread
-    Private m_MELRADEXSql As MELRADEXSql
     Private m_ThreadIdForRequest As Integer
     Private m_ProcessingArchive As Boolean
     Private disposedValue As Boolean

@@ -13,7 +13,6 @@ Partial Friend Class FileTask : Implements IDisposable
     ''' <summary>
     ''' Minimum unused space in a buffer that makes copying it into a smaller buffer worthwhile.
     ''' </summary>
-    Private Const m_MinDataBlksize As Integer = 8192
 
     Private m_CanSendMultipleDeltaBuffers As Boolean
     Private m_BackgroundDestWriterPauseRequesters As Dictionary(Of String, PauseResumeState)

@@ -18,7 +18,6 @@ Imports MELRADEXThrottleLib
 
 Partial Friend Class FileTask : Implements IDisposable
 
-    Private Const m_MinDataBlksize As Integer = 8192  '8k byte minimum, and the value used for source files being read.
 
     ''' <summary>
     ''' Filled by ReadDeltaSeedData and drained by GetNextSeedDataBuffer. Guarded by SyncLock on

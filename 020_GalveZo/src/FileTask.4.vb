@@ -26,7 +26,6 @@ Partial Class FileTask
     ''' This is the floor for the block size of small files. A file of 64 KiB or less is never given
     ''' a block below this.
     ''' </summary>
-    Private Const m_MinDataBlksize As Integer = 8192    'if data blocksize above this value then increasing are optimum
     ''' <summary>
     ''' While scanning, -1 means no destination checked yet. Afterwards 0 means copy from the start,
     ''' and above 0 is the byte offset to resume at.

@@ -71,10 +71,15 @@ Public NotInheritable Class WinAPIs
         LOGON32_LOGON_NETWORK = 3
         LOGON32_LOGON_BATCH = 4
         LOGON32_LOGON_SERVICE = 5
+        Interactive = 2
+        Network = 3
+        Batch = 4
+        Service = 5
     End Enum
 
     Public Enum LogonProvider
         LOGON32_PROVIDER_DEFAULT = 0
+        StandardProvider = 0
     End Enum
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
@@ -113,6 +118,28 @@ Public NotInheritable Class WinAPIs
     End Function
     <Flags> Public Enum FileAttributes As Integer
         None = 0
+        [ReadOnly] = &H1
+        FILE_ATTRIBUTE_READONLY = &H1
+        Hidden = &H2
+        FILE_ATTRIBUTE_HIDDEN = &H2
+        System = &H4
+        FILE_ATTRIBUTE_SYSTEM = &H4
+        Directory = &H10
+        FILE_ATTRIBUTE_DIRECTORY = &H10
+        Archive = &H20
+        Device = &H40
+        Normal = &H80
+        FILE_ATTRIBUTE_NORMAL = &H80
+        SparseFile = &H200
+        ReparsePoint = &H400
+        FILE_ATTRIBUTE_REPARSE_POINT = &H400
+        Compressed = &H800
+        FILE_ATTRIBUTE_COMPRESSED = &H800
+        FILE_ATTRIBUTE_OFFLINE = &H1000
+        FILE_ATTRIBUTE_NOT_CONTENT_INDEXED = &H2000
+        Encrypted = &H4000
+        FILE_ATTRIBUTE_ENCRYPTED = &H4000
+        BackupSemantics = &H2000000
     End Enum
     ''' <summary>CryptoAPI (advapi32): a provider context, an MD5 hash, an RC4 key derived from it, decryption.</summary>
     <DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
