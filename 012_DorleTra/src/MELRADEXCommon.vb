@@ -16,6 +16,24 @@ Public Class MELRADEXCommon
         SysError = 4
         Critical = 5
         SystemFail = 6
+        Info = 1
+        Informational = 1
+        Notification = 1
+        [Event] = 1
+        Alert = 2
+        Mixed = 2
+        [Error] = 3
+        Err = 3
+        Errors = 3
+        esError = 3
+        eError = 3
+        MELRADEX_EVENT_SEVERITY_ERROR = 3
+        DebugError = 3
+        Severe = 4
+        ErrorSevere = 4
+        ErrorImmediate = 4
+        ErrorAbort = 4
+        sevCritical = 5
     End Enum
 
     Public Enum EventCategory
@@ -24,6 +42,72 @@ Public Class MELRADEXCommon
         Exception = 1
         DiskIntensive = 2
         UIError = 3
+        ActionCancelled = 4
+        ActionErr = 5
+        AgentConnect = 6
+        AgentVersion = 7
+        ArchiveCopy = 8
+        ArchiveErr = 9
+        BackupErr = 10
+        BUG = 11
+        Cancelled = 12
+        catLogon = 13
+        CommunicationFailed = 14
+        Compare = 15
+        Connecting = 16
+        CopyDelta = 17
+        CopyWrite = 18
+        CorruptFile = 19
+        CreateDir = 20
+        DATA = 21
+        DataTransmissionError = 22
+        DeleteErr = 23
+        DestErr = 24
+        Destination = 25
+        eConnection = 26
+        Errors = 27
+        eScripts = 28
+        FileCreate = 29
+        FileEncrypted = 30
+        FileInUse = 31
+        FileIOError = 32
+        FileOperations = 33
+        Files = 34
+        FileSpace = 35
+        FileSpaceAborted = 36
+        FileSystem = 37
+        ecFileSystem = 37
+        FileUpdate = 38
+        FtpError = 39
+        General = 40
+        IntegrityViolation = 41
+        IOError = 42
+        ManageFilesystemObjects = 43
+        MELRADEX_EVENT_CATEGORY_REDIR_TARGET = 44
+        NETWORK = 45
+        ParameterError = 46
+        PartialSuccess = 47
+        Rename = 48
+        RequestCopy = 49
+        RequestFileIOConnection = 50
+        ROBOCOPY = 51
+        Security = 52
+        SecurityChanges = 53
+        SecurityErr = 54
+        Service = 55
+        SourceCollision = 56
+        SourceErr = 57
+        SourceFileContainedChanges = 58
+        Success = 59
+        TASK = 60
+        Timeout = 61
+        Transmissions = 62
+        Unexpected_Exceptions = 63
+        UnexpectedError = 64
+        UnexpectedFailure = 65
+        Unrecover = 66
+        WriteEncryptedFile = 67
+        WriteFails = 68
     End Enum
 
     Public Enum ProductIds
@@ -36,10 +120,31 @@ Public Class MELRADEXCommon
         MELRADEXCK_ScheduleService = 6
         MELRADEXCK_Server = 7
         MELRADEXCK_WinService = 8
+        SurePathSync = 9
+        VirtualSource = 10
+        VirtualTarget = 11
     End Enum
 
     Public Enum ProductCategories
         Undefined = 0
+        SureSync = 1
+        SqlServerBackup = 2
+        SPInfinity = 3
+        SPExecute = 4
+        SPBridge = 5
+        Plain = 6
+        MELRADEX_ProductCat_2011_Ult = 7
+        MELRADEX_ProductCat_2011_Pro = 8
+        MELRADEX_ProductCat_2011_Peer = 9
+        MELRADEX_PRO = 10
+        MELRADEX_EDGE = 11
+        MELRADEX_BPRO = 12
+        MELRADEXEnterprise = 13
+        MELRADEXDiscover = 14
+        GlobalControl = 15
+        FileIO = 16
+        FileCmd = 17
+        ControlCenter = 18
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -48,6 +153,13 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
+        SureSync = 5
+        VirtualSource = 6
+        MelradexCloud = 7
+        MELRADEXFileIOFederator = 8
+        MELRADEXFileCopyConsoleExe = 9
+        MELRADEXDiscoveryExe = 10
+        MELRADEXFileIOAuditor = 11
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>

@@ -72,6 +72,13 @@ Public Class MELRADEXLog
     ''' </summary>
     Public Shared Property LogHandleCount() As Boolean
 
+    ''' <summary>Bits of DetailLevel.</summary>
+    <Flags>
+    Public Enum MELRADEXLogDetailLevel
+        ''' <summary>Trace what routines read and write in full.</summary>
+        TraceRoutine = &H100
+    End Enum
+
     Private _DetailLevel As Integer
     Public Property DetailLevel() As Integer
         Get

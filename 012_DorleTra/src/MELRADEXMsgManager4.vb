@@ -4,6 +4,11 @@ Option Explicit On
 Namespace Global.MELRADEXMsgManager4
     ''' <summary>Program-wide common object, message catalogue and assertion helpers.</summary>
     Public Module MELRADEXMsgManager4
+        ''' <summary>The trace level of a routine traced only at full detail.</summary>
+        Public Enum DebugLvls
+            VerboseDebugging = 1
+        End Enum
+
         ''' <summary>The common object of this program; set once at start-up.</summary>
         Public cMELRADEX As DorleTra.MELRADEXCommon
 

@@ -970,6 +970,14 @@ Partial Friend Class FileIOItem
 
 #Region "Sub-Classes"
 
+	''' <summary>One read or write in progress: the buffer, where its data starts, how many bytes and whether it is the file's last block.</summary>
+	Private Class StreamState
+		Public Property Buffer As Byte()
+		Public Property Offset As Integer
+		Public Property BytesToProcess As Integer
+		Public Property LastBlock As Boolean
+	End Class
+
 #Region "Procedures"
 
 #End Region

@@ -665,6 +665,32 @@ Partial Friend Class FileIOItem
 
 #Region "IDisposable Support"
 
+    ''' <summary>Closes what the item still holds open: its stream and handle, its FTP connection, its delta class and hash.</summary>
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+        If Not disposedValue Then
+            If disposing Then
+                Try
+                    If m_FileStream IsNot Nothing Then m_FileStream.Dispose()
+                    If m_FileHandle IsNot Nothing AndAlso Not m_FileHandle.IsClosed Then m_FileHandle.Dispose()
+                    If m_FtpClass IsNot Nothing Then MELRADEXFtp.ReleaseFTPConnection(m_FtpClass)
+                    If m_clsHash IsNot Nothing Then m_clsHash.Dispose()
+                Catch ex As Exception
+                    MELRADEX_AssertErrAttach(ex)
+                End Try
+                m_FileStream = Nothing
+                m_FileHandle = Nothing
+                m_FtpClass = Nothing
+                m_clsHash = Nothing
+            End If
+        End If
+        disposedValue = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dispose(True)
+        GC.SuppressFinalize(Me)
+    End Sub
+
 #End Region
 
 End Class

@@ -262,7 +262,7 @@ ExitPoint:
                 Dim ex As MELRADEXException
                 'always show smb or local FS open errors
                 If SuperOpenParams.Flags And ZendaTec.MELRADEXFileRequest.MELRADEX_File_Request_Flags.MELRADEX_File_Open_Allow_Overwrite Then
-                    ex = New MELRADEXException(cMELRADEX, Nothing, 0, GalveZo.MELRADEX_Msg(5819), DorleTra.MELRADEXCommon.EventSeverity.Errors, DorleTra.MELRADEXCommon.EventCategory.Files, "")
+                    ex = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(5819), DorleTra.MELRADEXCommon.EventSeverity.Errors, DorleTra.MELRADEXCommon.EventCategory.Files, "")
                 Else
                     ex = New MELRADEXException(cMELRADEX, Nothing, -SuperOpenParams.ErrorCode, "", DorleTra.MELRADEXCommon.EventSeverity.Critical, DorleTra.MELRADEXCommon.EventCategory.CopyWrite, "")
                 End If

@@ -19,7 +19,6 @@ Imports ZendaTec.FileTaskRequest
 Imports ZendaTec.PowerShellParameters
 Imports ZendaTec
 Imports DorleTra
-Imports MELRADEX = MELRADEXMsgManager4.cMELRADEX
 
 Partial Class FileTask
   Implements IDisposable
@@ -36,8 +35,8 @@ Partial Class FileTask
   Private Sub ReleaseUdpBuffers(ToSeqNumber As Int32)
 
     Try
-      If MELRADEX.cMELRADEXLog.LogIsActive Then
-        MELRADEX.cMELRADEXLog.InsertMsg(String.Format("Releasing Udp blocks through sequence={0}", ToSeqNumber), True, True)
+      If cMELRADEX.cMELRADEXLog.LogIsActive Then
+        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Releasing Udp blocks through sequence={0}", ToSeqNumber), True, True)
       End If
       SyncLock m_UdpCopyBlocks
         ' The keys are copied into a list first because removing entries from a SortedList while
@@ -66,7 +65,7 @@ Partial Class FileTask
     Dim FileIO As FileIOItem = Nothing
 
     Try
-      RoutineId = MELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessDeleteTempFiles", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessDeleteTempFiles", -2)
       Dim FindData As New MELRADEXFindData With {.FileIOGuid = Guid.NewGuid, .FilesToReturn = 1000}
 
       FileIO = FileIOItem.GetFileIOClass(FindData.FileIOGuid, ThreadPoolClass)
@@ -175,7 +174,7 @@ NextItem:
       End If
       ' This clears the reference so no stale path stays on the task after the routine ends.
       m_CurActionPath = Nothing
-      MELRADEX.MELRADEX_RoutinePop(RoutineId)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
   End Sub

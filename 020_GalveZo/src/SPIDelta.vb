@@ -168,7 +168,7 @@ Friend Class MELRADEXDelta
                 ' throwing. The GoTo leaves the Try, so the Finally still pops the routine
                 ' stack.
                 FileIOItem.DisposeFileIOClass(m_SeedFile)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Seed file open failed. OpenRequest.ErrorCode={CType(FileRequest.ErrorCode, WinAPIs.APIErrors).ToString} {SPICommon.DecodeAPIError(FileRequest.ErrorCode)}", True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Seed file open failed. OpenRequest.ErrorCode={CType(FileRequest.ErrorCode, WinAPIs.APIErrors).ToString} {MELRADEXCommon.DecodeAPIError(FileRequest.ErrorCode)}", True)
                 GoTo ExitRoutine
             End If
 

@@ -1,0 +1,74 @@
+Option Explicit On
+
+Partial Public Class MELRADEXCommon
+    ''' <summary>The oldest and newest file times (FILETIME, UTC) a file may carry; others are out of range.</summary>
+    Public Shared ReadOnly Property MinFileTime As Long = New Date(1980, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToFileTimeUtc
+    Public Shared ReadOnly Property MaxFileTime As Long = Date.MaxValue.ToFileTimeUtc
+
+    ''' <summary>The category of the running product; Undefined unless the program sets it.</summary>
+    Public Property ProductCategory As ProductCategories
+
+    ''' <summary>True when this is version 7 of the product.</summary>
+    Public ReadOnly Property IsSureSync7 As Boolean
+        Get
+            Return ProductVersion IsNot Nothing AndAlso ProductVersion.StartsWith("7.")
+        End Get
+    End Property
+
+    ''' <summary>True on Windows XP or later.</summary>
+    Public ReadOnly Property MELRADEX_IsWinXP As Boolean
+        Get
+            Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version >= New Version(5, 1)
+        End Get
+    End Property
+
+    Public Function MELRADEX_GetComputerName() As String
+        Return Environment.MachineName
+    End Function
+
+    ''' <summary>Milliseconds of a high-resolution clock.</summary>
+    Public Function MELRADEX_TimerValue() As Double
+        Return HighResTimer() * 1000
+    End Function
+
+    ''' <summary>A product's name, with this program's version when it is this product.</summary>
+    Public Function MELRADEX_ProductNameAndVersionFromId(Id As ProductIds) As String
+        If Id = MELRADEX_ProductId Then Return MELRADEX_ProductNameFromId(Id) & " " & ProductVersion
+        Return MELRADEX_ProductNameFromId(Id)
+    End Function
+
+    ''' <summary>The parts of a version such as "8.0.1.1", one byte each.</summary>
+    Public Function ParseVersionString(Version As String) As Byte()
+        Return (From Part In If(Version, "").Split("."c).Take(4) Select CByte(Val(Part))).ToArray()
+    End Function
+
+    ''' <summary>A version's parts as one number that orders as the versions do: 7.1.13.0 is &amp;H07010D00.</summary>
+    Public Function BytesToInt(ParamArray Parts() As Byte) As Integer
+        Dim Result As Integer
+        For i As Integer = 0 To 3
+            Result = (Result << 8) Or If(i < Parts.Length, CInt(Parts(i)), 0)
+        Next
+        Return Result
+    End Function
+
+    ''' <summary>The path without the separators at its end ("\", "/" or Separator).</summary>
+    Public Function MELRADEX_NoBackslashAtEnd(Path As String, Optional Separator As String = "\") As String
+        Return If(Path, "").TrimEnd(("\/" & Separator).ToCharArray())
+    End Function
+
+    ''' <summary>The file name part of a path.</summary>
+    Public Function MELRADEX_GetFileFromPath(Path As String) As String
+        Dim Last As Integer = If(Path, "").LastIndexOfAny({"\"c, "/"c})
+        Return If(Path, "").Substring(Last + 1)
+    End Function
+
+    ''' <summary>Throws the error last attached.</summary>
+    Public Sub MELRADEX_ErrRaise()
+        Throw If(MELRADEXErr_LastException, New MELRADEXException(Me, "Unknown error."))
+    End Sub
+
+    ''' <summary>Ends the trace's task id TaskId on this thread (the current one when empty).</summary>
+    Public Sub LogTaskIdClose(Optional TaskId As String = "")
+        If String.IsNullOrEmpty(TaskId) OrElse TaskId = LogTaskId Then LogTaskId = ""
+    End Sub
+End Class
