@@ -3,13 +3,30 @@
 ''' "Sales.mdf"; "\\srv\share\a\b.bak" has DriveOrShare "\\srv\share". Forward slashes separate as backslashes do.
 ''' </summary>
 Public Class MELRADEXPathInfo
-    Private ReadOnly m_Path As String
-    Private ReadOnly m_Root As String
-    Private ReadOnly m_Directory As String
-    Private ReadOnly m_FileName As String
+    Private m_Path As String
+    Private m_Root As String
+    Private m_Directory As String
+    Private m_FileName As String
+    Private ReadOnly m_RootPathLength As Integer
 
-    ''' <param name="Options">Further settings some callers pass; the members here read only the path.</param>
+    ''' <param name="Options">Further settings some callers pass; the third, when a number, is the length of the
+    ''' job's root folder at the start of the path (RootPath).</param>
     Public Sub New(Path As String, ParamArray Options() As Object)
+        If Options IsNot Nothing AndAlso Options.Length >= 3 AndAlso TypeOf Options(2) Is Integer Then m_RootPathLength = CInt(Options(2))
+        FullPath = Path
+    End Sub
+
+    ''' <summary>The whole path; setting it parses the new path.</summary>
+    Public Property FullPath As String
+        Get
+            Return m_Path
+        End Get
+        Set(value As String)
+            Parse(value)
+        End Set
+    End Property
+
+    Private Sub Parse(Path As String)
         m_Path = If(Path, "")
         Dim Rest As String = m_Path
         If Rest.StartsWith("\\") Then
@@ -53,4 +70,59 @@ Public Class MELRADEXPathInfo
             Return m_FileName
         End Get
     End Property
+
+    Public ReadOnly Property IsUNC As Boolean
+        Get
+            Return m_Path.StartsWith("\\")
+        End Get
+    End Property
+
+    Public ReadOnly Property IsURL As Boolean
+        Get
+            Return m_Path.Contains("://")
+        End Get
+    End Property
+
+    ''' <summary>The job's root folder the path starts with (its length was given), else its drive or share.</summary>
+    Public ReadOnly Property RootPath As String
+        Get
+            If m_RootPathLength > 0 AndAlso m_RootPathLength <= m_Path.Length Then Return m_Path.Substring(0, m_RootPathLength).TrimEnd("\"c, "/"c)
+            Return m_Root
+        End Get
+    End Property
+
+    ''' <summary>The computer the path is on: the server of a share, else this computer.</summary>
+    Public Function ServerName(Optional Prefixed As Boolean = False) As String
+        If Not IsUNC Then Return Environment.MachineName
+        Dim Server As String = m_Root.Substring(2).Split("\"c)(0)
+        Return If(Prefixed, "\\" & Server, Server)
+    End Function
+
+    ''' <summary>The path as seen on its own computer: an administrative share "\\srv\E$\a" is "E:\a".</summary>
+    Public ReadOnly Property LocalPath As String
+        Get
+            If IsUNC AndAlso m_Root.EndsWith("$") AndAlso m_Root.Length >= 3 AndAlso m_Root(m_Root.Length - 3) = "\"c Then
+                Return m_Root(m_Root.Length - 2) & ":" & m_Directory & m_FileName
+            End If
+            Return m_Path
+        End Get
+    End Property
+
+    ''' <summary>How many parts the path has between its separators: "C:\a\b" has 3 ("C:", "a", "b"), "\\srv\share\a" has 3
+    ''' ("srv", "share", "a"), "/tmp/a" has 3 (an empty drive, "tmp", "a").</summary>
+    Public ReadOnly Property Segments As Integer
+        Get
+            Return SegmentList.Length
+        End Get
+    End Property
+
+    ''' <summary>Part Index of the path, counted from 1.</summary>
+    Public Function Segment(Index As Integer) As String
+        Return SegmentList(Index - 1)
+    End Function
+
+    Private Function SegmentList() As String()
+        Dim Path As String = If(IsUNC, m_Path.Substring(2), m_Path).TrimEnd("\"c, "/"c)
+        Return Path.Split("\"c, "/"c)
+    End Function
 End Class
