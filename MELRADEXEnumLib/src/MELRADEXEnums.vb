@@ -15,6 +15,8 @@ Partial Public NotInheritable Class MELRADEXEnums
     Public Enum LogDetailLevels
         ''' <summary>The memory in use, once a minute.</summary>
         EveryMinute = &H1
+        ''' <summary>Trace the details of each request.</summary>
+        LogDetailTrace = &H2
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>
@@ -31,6 +33,17 @@ Partial Public NotInheritable Class MELRADEXEnums
     <Flags>
     Public Enum TokenPrivileges
         None = 0
+        ''' <summary>Take ownership of files (SeTakeOwnershipPrivilege).</summary>
+        TakeOwnership = &H1
+        ''' <summary>Write files and security as a restore does (SeRestorePrivilege).</summary>
+        Restore = &H2
+        ''' <summary>Read files as a backup does (SeBackupPrivilege).</summary>
+        Backup = &H4
+        ''' <summary>The privileges each kind of file action may use.</summary>
+        QueryServerFiles = Backup
+        OpenServerFiles = Backup
+        AlterServerFiles = Backup Or Restore Or TakeOwnership
+        DeleteServerFiles = Backup Or Restore
     End Enum
 
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>
