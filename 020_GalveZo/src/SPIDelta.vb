@@ -796,7 +796,7 @@ ExitRoutine:
             Dim CurrentNeed As NeedCopyState = DeltaRequestStateToProcess.CurrentNeed
             Dim RecursionLevel As Integer = DeltaRequestStateToProcess.DeltaRequestNowProcessing.SignatureLevel
             Dim FileOffset As Long = CurrentNeed.FileOffset
-            Dim ForceEof As Boolean = (DeltaRequestStateToProcess.DeltaRequestNowProcessing.Flags And DeltaRequest.RequestFlags.ForceEofFlag)
+            Dim ForceEof As Boolean = (DeltaRequestStateToProcess.DeltaRequestNowProcessing.Flags And DeltaRequest.DeltaRequestFlags.ForceEofFlag)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Returning DestComServerName={DeltaRequestStateToProcess.DestComServerName}, RecursionLevel={RecursionLevel:n0}, ForceEofFlag={ForceEof}, CompressData={CompressData}{Environment.NewLine}m_InputBufferSize={m_InputBufferSize:n0}, FileOffset={FileOffset:n0}, BytesRemaining={CurrentNeed.BytesRemaining:n0}", True)
 
