@@ -21,6 +21,10 @@ Public Class BrowseRequest
         InstancesCompleted
         ''' <summary>A one-pass browse of databases has ended; its results are in this reply.</summary>
         RecordsCompleted
+        ''' <summary>A file browse: list the folder Path (or the drives, with no Path).</summary>
+        FileStarted
+        ''' <summary>A file browse has ended; its results are in this reply.</summary>
+        FileCompleted
     End Enum
 
     <Flags>
@@ -54,6 +58,16 @@ Public Class BrowseRequest
     <DataMember(Order:=11)> Public Property NumberToReturn As Integer
     <DataMember(Order:=12)> Public Property EnumeratedObjects As Object()
     <DataMember(Order:=13)> Public Property ExceptionData As DorleTra.MELRADEXExceptionData
+    ''' <summary>The service set and computer that asked; the reply goes back to them.</summary>
+    <DataMember(Order:=14)> Public Property SourceId As Guid
+    <DataMember(Order:=15)> Public Property SourceMachine As String
+    ''' <summary>A computer whose shares a file browse lists, with the account to list them as (encoded stored form); Nothing browses Path here.</summary>
+    <DataMember(Order:=16)> Public Property BrowseComputerName As String
+    <DataMember(Order:=17)> Public Property BrowseShared As Boolean
+    <DataMember(Order:=18)> Public Property BrowseDomainName As String
+    <DataMember(Order:=19)> Public Property BrowseUserName As String
+    <DataMember(Order:=20)> Public Property BrowsePassword As String
+    <DataMember(Order:=21)> Public Property BrowseDecryptionKeyId As Integer
 
     Public Overrides Function ToString() As String
         Return String.Format("BrowseRequest RequestType={0}, Flags={1}, BrowseClassId={2}, SQLServer={3}, SQLDb={4}, Path={5}, NumberToReturn={6}",

@@ -19,9 +19,9 @@ Public Class PriorityQueue(Of T As IComparable(Of T))
         End While
     End Sub
 
-    ''' <summary>Removes and returns the smallest item; throws InvalidOperationException when empty.</summary>
+    ''' <summary>Removes and returns the smallest item; Nothing (the default) when the queue is empty.</summary>
     Public Function Dequeue() As T
-        If m_Items.Count = 0 Then Throw New InvalidOperationException("The queue is empty.")
+        If m_Items.Count = 0 Then Return Nothing
         Dim First As T = m_Items(0)
         Dim Last As Integer = m_Items.Count - 1
         m_Items(0) = m_Items(Last)

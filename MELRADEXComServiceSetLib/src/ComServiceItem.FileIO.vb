@@ -35,7 +35,11 @@ Partial Public Class ComServiceItem
                 m_FileIOChannel = m_FileIOFactory.CreateChannel()
                 Dim ClientData As New FileIOConnectData With {.ProductId = m_Set.m_Common.MELRADEX_ProductId, .VersionString = m_Set.m_Common.AssemblyVersion,
                                                               .ComputerName = MachineName.LocalMachineName}
-                Dim Reply As FileIOConnectData = m_FileIOChannel.ConnectToService(m_Set.m_Common.MELRADEXProgramId, Me.AccessName, Guid.Empty, m_Set.m_Common.LogTaskId, ClientData)
+                Dim Reply As FileIOConnectData
+                Using New OperationContextScope(CType(m_FileIOChannel, IContextChannel))
+                    AddSourceHeaders()
+                    Reply = m_FileIOChannel.ConnectToService(m_Set.m_Common.MELRADEXProgramId, Me.AccessName, Guid.Empty, m_Set.m_Common.LogTaskId, ClientData)
+                End Using
                 If Reply.ExData IsNot Nothing Then Throw Reply.ExData.CreateMELRADEXException(m_Set.m_Common)
                 If Len(Reply.VersionString) > 0 Then _FileSvcDLLVersion = Reply.VersionString
                 _FileIOConnected = True
@@ -67,7 +71,10 @@ Partial Public Class ComServiceItem
         If WaitForReply Then Waiter = m_Set.AddPendingFileIORequest(Request.RequestId)
         Try
             SyncLock m_FileIOLock
-                m_FileIOChannel.QueueReceivedRequest(Request)
+                Using New OperationContextScope(CType(m_FileIOChannel, IContextChannel))
+                    AddSourceHeaders()
+                    m_FileIOChannel.QueueReceivedRequest(Request)
+                End Using
             End SyncLock
         Catch ex As Exception
             SyncLock m_FileIOLock
@@ -86,6 +93,12 @@ Partial Public Class ComServiceItem
         End If
         Return Waiter.Reply
     End Function
+
+    ''' <summary>Names this program's service set and computer in the outgoing message, so the service answers them.</summary>
+    Private Sub AddSourceHeaders()
+        MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_Set.SourceId
+        MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachineName
+    End Sub
 
     ''' <summary>The state of the computer's file I/O service; Nothing when it can't be reached.</summary>
     Public Function GetIOServiceStatus() As IOServiceStatus
