@@ -37,18 +37,9 @@ Partial Public Class MELRADEXCommon
         Return MELRADEX_ProductNameFromId(Id)
     End Function
 
-    ''' <summary>The parts of a version such as "8.0.1.1", one byte each.</summary>
+    ''' <summary>The four parts of a version such as "8.0.1.1", one byte each; missing parts are 0.</summary>
     Public Function ParseVersionString(Version As String) As Byte()
-        Return (From Part In If(Version, "").Split("."c).Take(4) Select CByte(Val(Part))).ToArray()
-    End Function
-
-    ''' <summary>A version's parts as one number that orders as the versions do: 7.1.13.0 is &amp;H07010D00.</summary>
-    Public Function BytesToInt(ParamArray Parts() As Byte) As Integer
-        Dim Result As Integer
-        For i As Integer = 0 To 3
-            Result = (Result << 8) Or If(i < Parts.Length, CInt(Parts(i)), 0)
-        Next
-        Return Result
+        Return (From Part In (If(Version, "") & ".0.0.0.0").Split("."c).Take(4) Select CByte(Val(Part))).ToArray()
     End Function
 
     ''' <summary>The path without the separators at its end ("\", "/" or Separator).</summary>
