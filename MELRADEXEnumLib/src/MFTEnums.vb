@@ -17,6 +17,7 @@ Public NotInheritable Class MFTEnums
         [New] = 0
         tcp = 1
         namedpipe = 2
+        NamedPipes = namedpipe
         HTTP = 3
         HttpsS = 4
         Udp = 5
@@ -40,6 +41,15 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ''' <summary>A program connected to this agent, answered through its callback.</summary>
+        ActiveCallback = &H100
+        AllowFileIO = &H200
+        FileIOService = &H400
+        ''' <summary>A console (user interface).</summary>
+        GUI = &H800
+        ''' <summary>An agent already contacted, whose version is known.</summary>
+        PingContacted = &H1000
+        SkipStatusListInEventLog = &H2000
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>

@@ -92,7 +92,7 @@ Public Class ConnectionConfig
     End Property
 
     ''' <summary>The host the port is reached by: the row's access name, else its agent's computer name.</summary>
-    Private ReadOnly Property AccessName As String
+    Public ReadOnly Property AccessName As String
         Get
             If Len(m_AccessName) > 0 Then Return m_AccessName
             If Len(AgentConfigsRow.ListenAccessName) > 0 Then Return AgentConfigsRow.ListenAccessName
@@ -116,6 +116,13 @@ Public Class ConnectionConfig
                     Return String.Format("soap.udp://{0}:{1}", AccessName, PortResolved)
             End Select
             Return String.Format("net.tcp://{0}:{1}", AccessName, PortResolved)
+        End Get
+    End Property
+
+    ''' <summary>The short name of the port's transport, as traces and connection tests show it.</summary>
+    Public ReadOnly Property BindingTypeShortName As String
+        Get
+            Return BindingType.ToString()
         End Get
     End Property
 
