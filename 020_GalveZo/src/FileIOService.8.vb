@@ -183,4 +183,42 @@ Partial Public Class FileIOService
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Sends a request to the agent it names (IsServiceConnected picks the connection: this program's own,
+    ''' or back through the caller's callback) and waits for it to come back completed, in Request. False, with
+    ''' the reason in MELRADEXEx, when it could not be sent or did not come back.
+    ''' </summary>
+    Friend Function SendRequestToRemotes(ByRef Request As FileTaskRequest, ByRef MELRADEXEx As MELRADEXException, ByVal ParentSourceId As Guid,
+                                         ByVal ParentSourceAgent As ComServiceItem, ByVal ForwardingRequest As Boolean) As Boolean
+        Dim ServiceForSending As ComServiceItem = Nothing
+        Dim DestServerName As String = ""
+        Try
+            If Not IsServiceConnected(Request, ParentSourceId, ParentSourceAgent, ServiceForSending, ForwardingRequest, DestServerName) Then
+                ServiceForSending = If(ServiceForSending, m_ServiceSet.FindOrCreateServiceItem(DestServerName, Request.ComServiceAccessName, MELRADEXEnumLib.MFTEnums.AgentConfig_Flags.GUI))
+                If Not ServiceForSending.FileIOConnectToService(MELRADEXEx) Then Return False
+            End If
+            If Request.SourceId <> Guid.Empty Then
+                ' The caller is reached through its callback: the request goes back to it like a completed one.
+                Dim Sent As FileTaskRequest = Request.Clone(False)
+                Sent.exData = If(Sent.ex Is Nothing, Nothing, New MELRADEXExceptionData(Sent.ex))
+                Return ServiceForSending.FileIOSendResponse(Sent)
+            End If
+            Dim Reply As FileTaskRequest = ServiceForSending.FileIOFileTaskRequest(Request, True)
+            If Reply.ex IsNot Nothing Then
+                MELRADEXEx = CreateDroppedConnectionException(Reply.ex, ServiceForSending.ComServerName, ServiceForSending.AccessName, ViaCallback:=False)
+                Return False
+            End If
+            Request = Reply
+            Return True
+        Catch ex As Exception
+            MELRADEXEx = CreateDroppedConnectionException(ex, DestServerName, If(ServiceForSending Is Nothing, DestServerName, ServiceForSending.AccessName), ViaCallback:=False)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Gives up waiting for a request sent to another agent.</summary>
+    Friend Sub CancelQueuedRemoteRequest(ByVal RequestId As Guid)
+        m_ServiceSet.FileIORequestAborted(RequestId)
+    End Sub
+
 End Class

@@ -116,6 +116,13 @@ Partial Friend Class FileTask
         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Path event on {FullPath(ActnPath)}: {MEx.Message}", True, True)
     End Sub
 
+    ''' <summary>Fails the copy to a path: its event (Message, with the cause Ex) and the result CopyFailed.</summary>
+    Private Sub InvalidateFileCopy(ByVal ActnPath As ActionPath, ByVal Message As String, Optional ByVal Ex As Exception = Nothing)
+        If ActnPath Is Nothing Then Return
+        CreatePathEvent(ActnPath, EventSeverity.Error, EventCategory.RequestCopy, Message, Ex)
+        ActnPath.ActionResult = ActionPath.ActionResults.CopyFailed
+    End Sub
+
     ''' <summary>Hands a request from another task of the copy to this task's queue.</summary>
     Friend Sub EnqueInterTaskRequest(ByVal Request As FileTaskRequest)
         SyncLock m_InterTaskRequestsQueue
