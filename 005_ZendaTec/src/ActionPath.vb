@@ -201,7 +201,7 @@ Public Class ActionPath
     <DataMember(Order:=28)> Public Property ArchiveVersion As Integer
     <DataMember(Order:=29)> Public Property ArchiveVersionPrior As Integer
     <DataMember(Order:=30)> Public Property FileRecoverySize As Long
-    <DataMember(Order:=31)> Public Property FileRecoveryLastWriteTime As Long
+    <DataMember(Order:=31)> Public Property FileRecoveryLastWriteTime As Date
     <DataMember(Order:=32)> Public Property BytesDeleted As Long
     <DataMember(Order:=33)> Public Property AgentTimeDiff As TimeSpan
     <DataMember(Order:=34)> Public Property AgentVersion As Integer

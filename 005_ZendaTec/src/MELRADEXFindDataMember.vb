@@ -12,10 +12,10 @@ Public Class MELRADEXFindDataMember
     <DataMember(Order:=5)> Public Property ftLastWriteTime As Long
     <DataMember(Order:=6)> Public Property FileSize As Long
 
-    ''' <summary>The creation time as a FILETIME (UTC), as the recovery checks compare it.</summary>
-    Public ReadOnly Property Created As Long
+    ''' <summary>The creation time (UTC), as the recovery checks compare it.</summary>
+    Public ReadOnly Property Created As Date
         Get
-            Return ftCreationTime
+            Return Date.FromFileTimeUtc(ftCreationTime)
         End Get
     End Property
 

@@ -438,12 +438,12 @@ Partial Friend Class FileTask
 
     ' mark all pending action paths with the given result
     Private Sub MarkAllBusyPathsAction(withAction As ActionPath.ActionResults)
-        ' Only Pending paths are changed, so results already recorded are kept. A Nothing
+        ' Only Busy paths are changed, so results already recorded are kept. A Nothing
         ' ActionPaths array does nothing.
         Dim MethodTrace As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".MarkAllBusyPathsAction " & withAction.ToString)
         If m_TaskRequest.ActionPaths IsNot Nothing Then
             For Each path As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
-                If path.ActionResult <> ActionPath.ActionResults.Pending Then Continue For
+                If path.ActionResult <> ActionPath.ActionResults.Busy Then Continue For
                 path.ActionResult = withAction
             Next
         End If

@@ -4,6 +4,13 @@ Public Class MELRADEXSafeFindHandle : Inherits Microsoft.Win32.SafeHandles.SafeH
         MyBase.New(True)
     End Sub
 
+    ''' <summary>The handle's value, as traces show it.</summary>
+    Public ReadOnly Property HandlePtr As IntPtr
+        Get
+            Return handle
+        End Get
+    End Property
+
     Protected Overrides Function ReleaseHandle() As Boolean
         Return WinAPIs.FindClose(handle)
     End Function
