@@ -114,6 +114,17 @@ Public Class MELRADEXCommon
         Unrecover = 72
         WriteEncryptedFile = 73
         WriteFails = 74
+        Cancellation = 75
+        Codes = 76
+        ConnectionFailure = 77
+        Connectivity = 78
+        DeleteFailure = 79
+        FileOpenFails = 80
+        FileServerFailure = 81
+        FileVerificationFailure = 82
+        Internal = 83
+        PathErr = 84
+        ServiceShutdown = 85
     End Enum
 
     Public Enum ProductIds

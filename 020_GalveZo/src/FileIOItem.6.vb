@@ -37,8 +37,8 @@ Partial Friend Class FileIOItem
 
     ''' <summary>A new item of the task OriginFileTaskId, kept under its FileIOGuid until DisposeFileIOClass.</summary>
     Public Shared Function CreateFileIOItem(ByVal JobState As JobStateItem, ByVal OriginFileTaskId As Guid, ByVal DataBlockSize As Integer,
-                                            Optional ByVal Unused As Object = Nothing) As FileIOItem
-        Dim Item As New FileIOItem(JobState, OriginFileTaskId, DataBlockSize)
+                                            Optional ByVal ThreadPoolClass As FileIOService.ThreadPoolItem = Nothing) As FileIOItem
+        Dim Item As New FileIOItem(JobState, OriginFileTaskId, DataBlockSize) With {.CurThreadPoolItem = ThreadPoolClass}
         SyncLock s_Items
             s_Items.Add(Item.FileIOGuid, Item)
         End SyncLock
@@ -46,11 +46,12 @@ Partial Friend Class FileIOItem
     End Function
 
     ''' <summary>The item FileIOGuid names; Nothing when it is gone.</summary>
-    Public Shared Function GetFileIOClass(ByVal FileIOGuid As Guid, ByVal ThreadPoolClass As Object) As FileIOItem
+    Public Shared Function GetFileIOClass(ByVal FileIOGuid As Guid, ByVal ThreadPoolClass As FileIOService.ThreadPoolItem) As FileIOItem
         Dim Item As FileIOItem = Nothing
         SyncLock s_Items
             s_Items.TryGetValue(FileIOGuid, Item)
         End SyncLock
+        If Item IsNot Nothing AndAlso ThreadPoolClass IsNot Nothing Then Item.CurThreadPoolItem = ThreadPoolClass
         Return Item
     End Function
 
@@ -85,6 +86,11 @@ Partial Friend Class FileIOItem
         SyncLock s_Items
             Return s_Items.Values.Where(Test).ToList()
         End SyncLock
+    End Function
+
+    ''' <summary>The items of a job that hold a file open.</summary>
+    Public Shared Function OpenItems(ByVal JobState As JobStateItem) As List(Of FileIOItem)
+        Return ItemsWhere(Function(i) i.JobState Is JobState AndAlso i.m_FileStream IsNot Nothing)
     End Function
 
     ''' <summary>The items in use, one line each, for the service's status trace.</summary>
@@ -123,6 +129,8 @@ Partial Friend Class FileIOItem
     End Function
 
     Public ReadOnly Property FileIOGuid As Guid
+    ''' <summary>The privileges of the thread the item's file is used on.</summary>
+    Public Property CurThreadPoolItem As FileIOService.ThreadPoolItem
     Public ReadOnly Property JobState As JobStateItem
     Public ReadOnly Property OriginFileTaskId As Guid
     ''' <summary>The trace task id the item logs under.</summary>

@@ -221,4 +221,38 @@ Partial Public Class FileIOService
         m_ServiceSet.FileIORequestAborted(RequestId)
     End Sub
 
+    ''' <summary>
+    ''' The Windows privileges (backup, restore, take ownership) a task's thread holds for the files of a computer.
+    ''' Each thread a task runs on has one; the service keeps none between tasks.
+    ''' </summary>
+    Friend Class ThreadPoolItem
+        Private m_Privileges As MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges
+        Private m_ServerName As String = ""
+
+        ''' <summary>Enables the privileges Privileges names, on the computer ServerName, for the calling thread.</summary>
+        Public Sub SetPrivileges(ByVal Privileges As MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges, ByVal ServerName As String)
+            m_Privileges = Privileges
+            m_ServerName = ServerName
+            ResetPrivileges(ServerName)
+        End Sub
+
+        ''' <summary>Enables the thread's privileges again (after a file was refused); False when one can't be.</summary>
+        Public Function ResetPrivileges(ByVal ServerName As String) As Boolean
+            Dim AllEnabled As Boolean = True
+            For Each Privilege In {New KeyValuePair(Of MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges, String)(MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges.Backup, "SeBackupPrivilege"),
+                                   New KeyValuePair(Of MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges, String)(MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges.Restore, "SeRestorePrivilege"),
+                                   New KeyValuePair(Of MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges, String)(MELRADEXEnumLib.MELRADEXEnums.TokenPrivileges.TakeOwnership, "SeTakeOwnershipPrivilege")}
+                If (m_Privileges And Privilege.Key) <> 0 AndAlso Not cFileIOService.EnablePrivilege(Privilege.Value, If(ServerName, m_ServerName)) Then AllEnabled = False
+            Next
+            Return AllEnabled
+        End Function
+
+        ''' <summary>Ends the threads the service keeps; it keeps none between tasks.</summary>
+        Public Shared Sub TerminateAllThreads()
+        End Sub
+
+        Public Shared Sub ReleaseIdleThreads()
+        End Sub
+    End Class
+
 End Class

@@ -41,6 +41,9 @@ Partial Friend Class FileTask
 
     Public Property JobState As JobStateItem
 
+    ''' <summary>The privileges of the task's thread.</summary>
+    Public ReadOnly Property ThreadPoolClass As New FileIOService.ThreadPoolItem
+
     ''' <summary>The bytes a block of this task's copy carries (SetBlocksize).</summary>
     Public Property DataBlockSize As Integer
 
