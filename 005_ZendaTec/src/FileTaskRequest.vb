@@ -17,6 +17,14 @@ Public Class FileTaskRequest
     ''' <summary>The last order number given to a request; services increment it.</summary>
     Public Shared s_RequestOrder As Long
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>A request with room for NumberOfPaths action paths, none set yet.</summary>
+    Public Sub New(NumberOfPaths As Integer)
+        ActionPaths = New ActionPath(NumberOfPaths - 1) {}
+    End Sub
+
     Public Enum ActionRequests As Integer
         NoActionRequested = &H0
         AddArchive = &H1

@@ -326,7 +326,7 @@ Public Class MELRADEXCommon
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
-    Public Sub MELRADEX_ErrAttach(ErrNumber As Integer, Description As String,
+    Public Sub MELRADEX_ErrAttach(Optional ErrNumber As Integer = 0, Optional Description As String = "",
                                   Optional Trace As Boolean = True, Optional ShowMsg As Boolean = False,
                                   Optional DllError As Integer = -1, Optional ClearErr As Boolean = False,
                                   Optional Severity As EventSeverity = EventSeverity.None,

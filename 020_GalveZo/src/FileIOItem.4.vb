@@ -72,7 +72,7 @@ Partial Friend Class FileIOItem
             Do
                 DoAgain = False
                 IOStart()
-                GetFoundHandle = FindFirstFile(FindSearchPath, GetFoundW32FindData)
+                GetFoundHandle = WinAPIs.FindFirstFile(FindSearchPath, GetFoundW32FindData)
                 If GetFoundHandle.IsInvalid Then
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindFirstFile, {2}", m_LastError, m_LastError.ToString, DecodeAPIError(CType(m_LastError, APIErrors))))
@@ -147,7 +147,7 @@ Partial Friend Class FileIOItem
                     End If
                 End If
                 IOStart()
-                If Not FindNextFile(GetFoundHandle, GetFoundW32FindData) Then
+                If Not WinAPIs.FindNextFile(GetFoundHandle, GetFoundW32FindData) Then
 
                     ' Load our last error
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)

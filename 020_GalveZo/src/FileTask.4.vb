@@ -8,7 +8,6 @@ Imports System.ServiceModel
 Imports System.Threading
 Imports DorleTra
 Imports DorleTra.MELRADEXCommon
-Imports DorleTra.MELRADEXException
 Imports ZendaTec
 Imports ZendaTec.ActionPath
 Imports ZendaTec.ActionPath.ActionGroup
