@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization
 ''' request starts a listing, GetNext... continues it, End... closes it; the last block carries LastRange.
 ''' Results and errors travel back in the same object.
 ''' </summary>
-<DataContract, KnownType(GetType(MELRADEXSQLServer)), KnownType(GetType(MELRADEXSqlDatabase)), KnownType(GetType(MELRADEXSqlBackupFile))>
+<DataContract, KnownType(GetType(MELRADEXSQLServer)), KnownType(GetType(MELRADEXSqlDatabase)), KnownType(GetType(MELRADEXSqlBackupFile)), KnownType(GetType(MELRADEXFindDataMember))>
 Public Class BrowseRequest
     Public Enum RequestTypes
         GetSQLSrvBlock

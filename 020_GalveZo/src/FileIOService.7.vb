@@ -248,6 +248,8 @@ Partial Public Class FileIOService
 	Private Class BrowseItem
 		Public Property BrowseCls As MELRADEXBrowseLib.Browse
 		Public Property SQLCls As MELRADEXSql
+		''' <summary>The request that started the browse: its replies go back to its SourceMachine and SourceId.</summary>
+		Public Property Requester As BrowseRequest
 
 	End Class
 

@@ -400,7 +400,7 @@ Partial Public Class FileIOService : Inherits AltaNix.MELRADEXServiceBase
       '== Check for an existing browse request.
       If BrowseRequest.BrowseClassId = Guid.Empty Then
         '== No, there is no existing browse class, create one and initiate a browse.
-        BrowseItem = New BrowseItem             ' Create a new Browse Class item
+        BrowseItem = New BrowseItem With {.Requester = BrowseRequest}            ' Create a new Browse Class item
         ' FileStarted selects the file browser; every other request type is handled as a SQL
         ' browse.
         If BrowseRequest.RequestType = ZendaTec.BrowseRequest.RequestTypes.FileStarted Then         ' Is this a file request?
@@ -478,6 +478,15 @@ Partial Public Class FileIOService : Inherits AltaNix.MELRADEXServiceBase
     Dim RoutineId As Integer
     Try
       RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReturnBrowseRequest", -2)
+      ' A browse class answers with a request of its own: it goes back to the caller that started the browse.
+      Dim StartedBy As BrowseItem = Nothing
+      SyncLock m_BrowseLock
+        m_BrowseItems.TryGetValue(BrowseRequest.BrowseClassId, StartedBy)
+      End SyncLock
+      If StartedBy IsNot Nothing AndAlso StartedBy.Requester IsNot Nothing AndAlso Len(BrowseRequest.SourceMachine) = 0 Then
+        BrowseRequest.SourceMachine = StartedBy.Requester.SourceMachine
+        BrowseRequest.SourceId = StartedBy.Requester.SourceId
+      End If
       ' A completed file, record or instance browse frees its class id; later requests with that
       ' id get the "no longer exists" warning.
       If BrowseRequest.RequestType = ZendaTec.BrowseRequest.RequestTypes.FileCompleted OrElse

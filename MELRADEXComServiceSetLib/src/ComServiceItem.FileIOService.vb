@@ -62,11 +62,12 @@ Partial Public Class ComServiceItem
         Return True
     End Function
 
-    ''' <summary>Sends a browse result to each service set of the program that has an open channel.</summary>
+    ''' <summary>Sends a browse result to the service set that asked (SourceId), or to each one of the program with an open channel.</summary>
     Public Sub FileIOBrowseResponse(Request As BrowseRequest)
         Dim Callbacks As List(Of IFileIOCallback)
+        Dim Asker As IFileIOCallback = CallbackFor(Request.SourceId)
         SyncLock m_Callbacks
-            Callbacks = m_Callbacks.Values.ToList()
+            Callbacks = If(Asker Is Nothing, m_Callbacks.Values.ToList(), New List(Of IFileIOCallback) From {Asker})
         End SyncLock
         For Each Callback As IFileIOCallback In Callbacks
             Try
