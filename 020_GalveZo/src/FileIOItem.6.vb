@@ -270,4 +270,83 @@ Partial Friend Class FileIOItem
         m_clsHash = New MELRADEXLicenseLib4.MELRADEXCrypto.Hash(Provider)
     End Sub
 
+    Private ReadOnly Property BackupStream As MELRADEXBackupStream
+        Get
+            Return TryCast(m_FileStream, MELRADEXBackupStream)
+        End Get
+    End Property
+
+    ''' <summary>Where the item is in its file: the bytes read or written, stream headers included with the backup functions.</summary>
+    Public ReadOnly Property CurrentFilePosition As Long
+        Get
+            If m_FileStream Is Nothing Then Return 0
+            If BackupStream IsNot Nothing OrElse m_FileStream.CanSeek Then Return m_FileStream.Position
+            Return m_TotalReadBytes + m_AllStreamsBytesWritten
+        End Get
+    End Property
+
+    ''' <summary>Where the item is in the stream it reads (the file's data unless the backup functions read it).</summary>
+    Public ReadOnly Property CurrentStreamPosition As Long
+        Get
+            Return If(BackupStream Is Nothing, CurrentFilePosition, BackupStream.StreamPosition)
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentStreamSize As Long
+        Get
+            Return If(BackupStream Is Nothing, m_TotalFileSize, BackupStream.StreamSize)
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentStreamId As StreamIds
+        Get
+            Return If(BackupStream Is Nothing, StreamIds.Data, BackupStream.StreamId)
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentStreamName As String
+        Get
+            Return If(BackupStream Is Nothing, "", BackupStream.StreamName)
+        End Get
+    End Property
+
+    ''' <summary>True once the stream being read has been read to its end.</summary>
+    Public ReadOnly Property EndOfStream As Boolean
+        Get
+            Return If(BackupStream Is Nothing, EOF, BackupStream.StreamPosition >= BackupStream.StreamSize)
+        End Get
+    End Property
+
+    Public ReadOnly Property NumberOfStreams As Integer
+        Get
+            Return If(BackupStream Is Nothing, 1, BackupStream.NumberOfStreams)
+        End Get
+    End Property
+
+    ''' <summary>The data still to read of the stream being read, and the header bytes of the last block read.</summary>
+    Public ReadOnly Property NextStreamLength As Long
+        Get
+            Return CurrentStreamSize - CurrentStreamPosition
+        End Get
+    End Property
+
+    Public ReadOnly Property NextStreamHeaderLength As Integer
+        Get
+            Return HeaderBytesInLastBuffer
+        End Get
+    End Property
+
+    Public ReadOnly Property HeaderBytesInLastBuffer As Integer
+        Get
+            Return If(BackupStream Is Nothing, 0, BackupStream.HeaderBytesInLastBuffer)
+        End Get
+    End Property
+
+    ''' <summary>The size of the file the item opened, all its streams with the backup functions.</summary>
+    Public ReadOnly Property SourceTotalFileSize As Long
+        Get
+            Return m_TotalFileSize
+        End Get
+    End Property
+
 End Class

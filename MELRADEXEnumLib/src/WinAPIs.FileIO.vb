@@ -259,4 +259,19 @@ Partial Public NotInheritable Class WinAPIs
     <DllImport("advapi32.dll")>
     Public Shared Function GetSecurityDescriptorLength(pSecurityDescriptor As IntPtr) As Integer
     End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function BackupRead(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As Byte(), nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer,
+                                      bAbort As Boolean, bProcessSecurity As Boolean, ByRef lpContext As IntPtr) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function BackupWrite(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As Byte(), nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer,
+                                       bAbort As Boolean, bProcessSecurity As Boolean, ByRef lpContext As IntPtr) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function BackupSeek(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, dwLowBytesToSeek As Integer, dwHighBytesToSeek As Integer,
+                                      ByRef lpdwLowByteSeeked As Integer, ByRef lpdwHighByteSeeked As Integer, ByRef lpContext As IntPtr) As Boolean
+    End Function
 End Class
