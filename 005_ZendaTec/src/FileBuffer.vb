@@ -43,6 +43,17 @@ Public Class FileBuffer
         SourceEncrypted = &H80000000L
         WriteFlush = &H100000000L
         ZLibCompressed = &H200000000L
+        EndOfBatchBlock = &H400000000L
+        EndOfInputFileDeltaBlock = &H800000000L
+        EndOfJournalBlock = &H1000000000L
+        ''' <summary>The bits that mark a block as a header of the file's signatures.</summary>
+        FileHeaderBlockTypes = SignatureHeaderBuffer Or LastSignatureHeaderBuffer
+    End Enum
+
+    ''' <summary>Further bits of BlockType.</summary>
+    Public Enum FileBufferTypes As Long
+        ''' <summary>The block goes to a mirror destination of the copy.</summary>
+        MirrorBufferInternal = &H2000000000L
     End Enum
 
     <DataMember(Order:=1)> Public Property SequenceNumber As Long

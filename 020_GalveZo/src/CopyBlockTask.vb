@@ -307,10 +307,10 @@ Friend Class CopyBlockTask
 
                                             ' The SHA1 flag wins when both hash flags are set.
                                             ' MurmurHash2 is used when neither flag is set.
-                                            If (Request.Flags And FileTaskRequest.FileTaskFlags.UseSha1HashAlgorithm) <> 0 Then
+                                            If (Request.Flags And FileTaskRequest.RequestFlags.UseSha1HashAlgorithm) <> 0 Then
                                                 ' Acquire SHA1 Managed, we will generate a SHA1 Managed hash by default
                                                 .HashProvider = MELRADEXCrypto.Hash.Provider.SHA1Managed
-                                            ElseIf (Request.Flags And FileTaskRequest.FileTaskFlags.UseSha256Hash) <> 0 Then
+                                            ElseIf (Request.Flags And FileTaskRequest.RequestFlags.UseSha256Hash) <> 0 Then
                                                 .HashProvider = MELRADEXCrypto.Hash.Provider.SHA256Managed
                                             Else
                                                 .HashProvider = MELRADEXCrypto.Hash.Provider.MurmurHash2Managed
@@ -357,7 +357,7 @@ Friend Class CopyBlockTask
                         ' Decryption happens only with a key, the EncryptOutgoingData flag, a data
                         ' block and at least one byte of data.
                         If Len(Request.SymKey) > 0 _
-                                AndAlso (Request.Flags And FileTaskRequest.FileTaskFlags.EncryptOutgoingData) <> 0 _
+                                AndAlso (Request.Flags And FileTaskRequest.RequestFlags.EncryptOutgoingData) <> 0 _
                                 AndAlso (FileBuf.BlockType And FileBuffer.sectDescFlags.Data) <> 0 _
                                 AndAlso FileBuf.Buffer Is Nothing = False AndAlso FileBuf.DataInBuffer > 0 Then
 

@@ -16,4 +16,7 @@ Friend Class DeltaRequestState
     Public Property NextOutputOffset As Long
     ''' <summary>The file bytes the compressed block being filled stands for.</summary>
     Public Property LogicalBytesInCompressedBlock As Long
+    ''' <summary>Blocks sent back since the request came; every so many, the sender waits for the destination's reply.</summary>
+    Public Property BufferSentCount As Integer
+    Public Property WaitingForBufferReply As Boolean
 End Class

@@ -1,40 +1,48 @@
+Imports System.IO.MemoryMappedFiles
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The RDC signatures of one recursion level of a file, kept in memory: the seed's as they are generated, or
-''' the source's as they arrive. Read back from FilePosition by the comparator.
+''' The RDC signatures of one recursion level of a file, kept in a memory-mapped block the size the level is
+''' expected to take: the seed's as they are generated, or the source's as they arrive. Read back from
+''' FilePosition by the comparator, or through a view of part of it.
 ''' </summary>
 Friend Class DeltaSignatureItem
     Implements IDisposable
 
-    Private ReadOnly m_Data As IO.MemoryStream
+    Private ReadOnly m_Map As MemoryMappedFile
+    Private ReadOnly m_Stream As MemoryMappedViewStream
+    Private m_FileSize As Long
 
     Public ReadOnly Property Level As Integer
+    ''' <summary>True once the last signature of the level has been written.</summary>
+    Public ReadOnly Property EOF As Boolean
 
-    ''' <param name="ExpectedSize">How many bytes the level is expected to take, to size the store.</param>
+    ''' <param name="ExpectedSize">How many bytes the level is expected to take: the size of the block.</param>
     Public Sub New(Level As Integer, ExpectedSize As Long, ParentTask As FileTask)
         Me.Level = Level
-        m_Data = New IO.MemoryStream(CInt(Math.Min(Math.Max(ExpectedSize, 0), 16 * 1024 * 1024)))
+        m_Map = MemoryMappedFile.CreateNew(Nothing, Math.Max(ExpectedSize, 4096))
+        m_Stream = m_Map.CreateViewStream()
     End Sub
 
     ''' <summary>The bytes the level holds.</summary>
     Public ReadOnly Property FileSize As Long
         Get
-            Return m_Data.Length
+            Return m_FileSize
         End Get
     End Property
 
     Public Property FilePosition As Long
         Get
-            Return m_Data.Position
+            Return m_Stream.Position
         End Get
         Set(value As Long)
-            m_Data.Position = value
+            m_Stream.Position = value
         End Set
     End Property
 
     Public Sub Write(Buffer As Byte(), Offset As Integer, Count As Integer, ByRef BytesWritten As Integer)
-        m_Data.Write(Buffer, Offset, Count)
+        m_Stream.Write(Buffer, Offset, Count)
+        m_FileSize = Math.Max(m_FileSize, m_Stream.Position)
         BytesWritten = Count
     End Sub
 
@@ -46,10 +54,20 @@ Friend Class DeltaSignatureItem
     End Sub
 
     Public Function Read(Buffer As Byte(), Offset As Integer, Count As Integer) As Integer
-        Return m_Data.Read(Buffer, Offset, Count)
+        Return m_Stream.Read(Buffer, Offset, CInt(Math.Max(0, Math.Min(Count, m_FileSize - m_Stream.Position))))
+    End Function
+
+    Public Sub MarkEOF()
+        _EOF = True
+    End Sub
+
+    ''' <summary>A view of Count bytes from Offset (to the end of the level when Count is 0).</summary>
+    Public Function GetReadView(Offset As Long, Count As Long) As MemoryMappedViewStream
+        Return m_Map.CreateViewStream(Offset, If(Count = 0, m_FileSize - Offset, Count), MemoryMappedFileAccess.Read)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        m_Data.Dispose()
+        m_Stream.Dispose()
+        m_Map.Dispose()
     End Sub
 End Class

@@ -342,11 +342,7 @@ Partial Friend Class FileIOItem
         End Get
     End Property
 
-    ''' <summary>The size of the file the item opened, all its streams with the backup functions.</summary>
-    Public ReadOnly Property SourceTotalFileSize As Long
-        Get
-            Return m_TotalFileSize
-        End Get
-    End Property
+    ''' <summary>The size of the source file a copy reads, all its streams with the backup functions, as the copy found it.</summary>
+    Public Property SourceTotalFileSize As Long
 
 End Class
