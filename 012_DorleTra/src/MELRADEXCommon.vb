@@ -34,6 +34,8 @@ Public Class MELRADEXCommon
         ErrorImmediate = 4
         ErrorAbort = 4
         sevCritical = 5
+        CriticalWarning = 2
+        CriticalError = 5
     End Enum
 
     Public Enum EventCategory
@@ -125,6 +127,11 @@ Public Class MELRADEXCommon
         Internal = 83
         PathErr = 84
         ServiceShutdown = 85
+        Configuration = 86
+        IO = 87
+        ObjectMissing = 88
+        Software = 89
+        SourceAccess = 90
     End Enum
 
     Public Enum ProductIds
