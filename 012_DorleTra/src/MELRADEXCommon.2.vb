@@ -5,9 +5,6 @@ Partial Public Class MELRADEXCommon
     Public Shared ReadOnly Property MinFileTime As Long = New Date(1980, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToFileTimeUtc
     Public Shared ReadOnly Property MaxFileTime As Long = Date.MaxValue.ToFileTimeUtc
 
-    ''' <summary>The category of the running product; Undefined unless the program sets it.</summary>
-    Public Property ProductCategory As ProductCategories
-
     ''' <summary>True when this is version 7 of the product.</summary>
     Public ReadOnly Property IsSureSync7 As Boolean
         Get
@@ -21,10 +18,6 @@ Partial Public Class MELRADEXCommon
             Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version >= New Version(5, 1)
         End Get
     End Property
-
-    Public Function MELRADEX_GetComputerName() As String
-        Return Environment.MachineName
-    End Function
 
     ''' <summary>Milliseconds of a high-resolution clock.</summary>
     Public Function MELRADEX_TimerValue() As Double
@@ -40,11 +33,6 @@ Partial Public Class MELRADEXCommon
     ''' <summary>The four parts of a version such as "8.0.1.1", one byte each; missing parts are 0.</summary>
     Public Function ParseVersionString(Version As String) As Byte()
         Return (From Part In (If(Version, "") & ".0.0.0.0").Split("."c).Take(4) Select CByte(Val(Part))).ToArray()
-    End Function
-
-    ''' <summary>The path without the separators at its end ("\", "/" or Separator).</summary>
-    Public Function MELRADEX_NoBackslashAtEnd(Path As String, Optional Separator As String = "\") As String
-        Return If(Path, "").TrimEnd(("\/" & Separator).ToCharArray())
     End Function
 
     ''' <summary>The file name part of a path.</summary>

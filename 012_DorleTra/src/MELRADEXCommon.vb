@@ -151,24 +151,25 @@ Public Class MELRADEXCommon
 
     Public Enum ProductCategories
         Undefined = 0
-        SureSync = 1
-        SqlServerBackup = 2
-        SPInfinity = 3
-        SPExecute = 4
-        SPBridge = 5
-        Plain = 6
-        MELRADEX_ProductCat_2011_Ult = 7
-        MELRADEX_ProductCat_2011_Pro = 8
-        MELRADEX_ProductCat_2011_Peer = 9
-        MELRADEX_PRO = 10
-        MELRADEX_EDGE = 11
-        MELRADEX_BPRO = 12
-        MELRADEXEnterprise = 13
-        MELRADEXDiscover = 14
-        GlobalControl = 15
-        FileIO = 16
-        FileCmd = 17
-        ControlCenter = 18
+        MigratePro = 1
+        SureSync = 2
+        SqlServerBackup = 3
+        SPInfinity = 4
+        SPExecute = 5
+        SPBridge = 6
+        Plain = 7
+        MELRADEX_ProductCat_2011_Ult = 8
+        MELRADEX_ProductCat_2011_Pro = 9
+        MELRADEX_ProductCat_2011_Peer = 10
+        MELRADEX_PRO = 11
+        MELRADEX_EDGE = 12
+        MELRADEX_BPRO = 13
+        MELRADEXEnterprise = 14
+        MELRADEXDiscover = 15
+        GlobalControl = 16
+        FileIO = 17
+        FileCmd = 18
+        ControlCenter = 19
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -177,13 +178,14 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
-        SureSync = 5
-        VirtualSource = 6
-        MelradexCloud = 7
-        MELRADEXFileIOFederator = 8
-        MELRADEXFileCopyConsoleExe = 9
-        MELRADEXDiscoveryExe = 10
-        MELRADEXFileIOAuditor = 11
+        SchedMgr = 5
+        SureSync = 6
+        VirtualSource = 7
+        MelradexCloud = 8
+        MELRADEXFileIOFederator = 9
+        MELRADEXFileCopyConsoleExe = 10
+        MELRADEXDiscoveryExe = 11
+        MELRADEXFileIOAuditor = 12
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -236,6 +238,20 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MELRADEX_ProgramName As String
         Get
             Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    Public ReadOnly Property ProductCategory As ProductCategories
+        Get
+            Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
+        End Get
+    End Property
+
+    ''' <summary>The user's registry key of this product version, below HKEY_CURRENT_USER.</summary>
+    Public ReadOnly Property ProductRegBaseKeyWithVer As String
+        Get
+            Return "Software\" & ProductName & "\" & ProductVersion.Split("."c)(0)
         End Get
     End Property
 
@@ -357,17 +373,36 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Number As Integer
+    ''' <summary>Number of the current error, 0 for none; setting 0 leaves no current error.</summary>
+    Public Property MELRADEXErr_Number As Integer
         Get
             Return If(m_LastError Is Nothing, 0, m_LastError.ErrNumber)
         End Get
+        Set(value As Integer)
+            If value = 0 Then
+                m_LastError = Nothing
+            ElseIf m_LastError Is Nothing Then
+                m_LastError = New MELRADEXException(Me, "", False, value)
+            Else
+                m_LastError.ErrNumber = value
+            End If
+        End Set
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Description As String
+    Public Property MELRADEXErr_Description As String
         Get
             Return If(m_LastError Is Nothing, "", m_LastError.Message)
         End Get
+        Set(value As String)
+            If m_LastError Is Nothing Then m_LastError = New MELRADEXException(Me, "", False)
+            m_LastError.SetMessage(value)
+        End Set
     End Property
+
+    ''' <summary>Name of this computer.</summary>
+    Public Function MELRADEX_GetComputerName() As String
+        Return MachineName.LocalMachineName
+    End Function
 
     ''' <summary>Tells the user of the current error, or of Msg; without a user interface, traces it.</summary>
     Public Sub MELRADEX_DebugNotify(Optional Msg As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical, Optional Force As Boolean = False)
@@ -417,6 +452,21 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_BackslashAtEnd(Path As String, Optional Separator As String = "\") As String
         If Path.EndsWith(Separator) Then Return Path
         Return Path & Separator
+    End Function
+
+    ''' <summary>Path without its trailing backslashes; IfEmpty when nothing else is left.</summary>
+    Public Function MELRADEX_NoBackslashAtEnd(Path As String, Optional IfEmpty As String = "") As String
+        Dim Result As String = If(Path, "").TrimEnd("\"c)
+        Return If(Result.Length = 0, IfEmpty, Result)
+    End Function
+
+    ''' <summary>Text made literal for the Like operator: its wildcards ? * # and [ each stand in brackets.</summary>
+    Public Function MELRADEX_RemoveLikeCharacters(Text As String) As String
+        Dim Result As New Text.StringBuilder(Len(Text) + 8)
+        For Each c As Char In If(Text, "")
+            If c = "?"c OrElse c = "*"c OrElse c = "#"c OrElse c = "["c Then Result.Append("["c).Append(c).Append("]"c) Else Result.Append(c)
+        Next
+        Return Result.ToString
     End Function
 
     Public Function ForceValidFileName(Name As String) As String
