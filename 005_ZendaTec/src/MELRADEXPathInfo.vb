@@ -65,6 +65,13 @@ Public Class MELRADEXPathInfo
         End Get
     End Property
 
+    ''' <summary>The file name with its extension (FileNameAndExt).</summary>
+    Public ReadOnly Property FileName As String
+        Get
+            Return m_FileName
+        End Get
+    End Property
+
     Public ReadOnly Property FileNameAndExt As String
         Get
             Return m_FileName
