@@ -46,6 +46,8 @@ Public Class FileBuffer
         EndOfBatchBlock = &H400000000L
         EndOfInputFileDeltaBlock = &H800000000L
         EndOfJournalBlock = &H1000000000L
+        ''' <summary>The block holds what a partial read of a compressed (deflated) block gave.</summary>
+        DeflatePartialRead = &H8000000000L
         ''' <summary>The bits that mark a block as a header of the file's signatures.</summary>
         FileHeaderBlockTypes = SignatureHeaderBuffer Or LastSignatureHeaderBuffer
     End Enum

@@ -50,4 +50,10 @@ Partial Public Class MELRADEXCommon
     Public Sub LogTaskIdClose(Optional TaskId As String = "")
         If String.IsNullOrEmpty(TaskId) OrElse TaskId = LogTaskId Then LogTaskId = ""
     End Sub
+
+    ''' <summary>Error numbers of file transfers through a FileCatalyst server.</summary>
+    Public Enum s_FileCatalystErrors As Integer
+        ''' <summary>The transfer was given up.</summary>
+        FileCatalyst_AbortingTransfer = -2001
+    End Enum
 End Class

@@ -207,7 +207,7 @@ Partial Public Class FileIOService
             If .ActionPaths.Length > 0 Then
                 Dim MaxIdxPath As Integer = -1
                 Dim DoCheckUnmappedPaths As Boolean = False
-                Dim AnyServiceItem As MELRADEXServiceItem
+                Dim AnyServiceItem As ComServiceItem
                 For idxActionPath As Integer = 0 To UBound(.ActionPaths)
                     If .ActionPaths(idxActionPath) IsNot Nothing Then
                         With .ActionPaths(idxActionPath)

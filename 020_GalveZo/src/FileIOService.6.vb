@@ -419,7 +419,7 @@ Partial Public Class FileIOService
                     cMELRADEX.cMELRADEXLog.LogStop()
                 End If
 
-                If (((CType(Credentials.Flags, Int32)) And CInt(CredentialFlags.UseWindowsCredentials)) <> 0) Then
+                If (((CType(Credentials.Flags, Int32)) And CInt(MELRADEXCredentials.CredentialsFlags.UseWindowsCredentials)) <> 0) Then
                     Dim UserName As String = "(not allowed)"
                     With CurrJobState
                         .UseWindowsCredential = True

@@ -59,6 +59,7 @@ Partial Public Class FileIOService
             m_ReturnRequestThread.Start()
             m_FileIOTimer = New Timers.Timer(30000)
             m_FileIOTimer.Enabled = True
+            InitializeDiskThrottling()
 
             StartService(GetType(IFileIOService), ValriRiaLib.ServiceConfig.ServiceName_FileIOService, clsValriRia, Nothing, 0, GetType(IUdpFileIOService))
         Catch ex As Exception
@@ -159,6 +160,18 @@ Partial Public Class FileIOService
                 MELRADEX_AssertErrAttach(ex)
             End Try
         Loop
+    End Sub
+
+    ''' <summary>Spaces the disk reads and writes on the drive Drive so that each takes at least the time its throttle asks; IOTime is what this one took.</summary>
+    Friend Sub DelayDiskIO(ByVal Drive As String, ByVal IOTime As Double)
+        Dim Throttles As List(Of PhysicalDiskThrottleInfo) = Nothing
+        SyncLock m_LogicalDriveThrottles
+            If Not m_LogicalDriveThrottles.TryGetValue(If(Drive, "").TrimEnd("\"c), Throttles) Then Return
+        End SyncLock
+        For Each Throttle As PhysicalDiskThrottleInfo In Throttles
+            Throttle.TransfersInInterval += 1
+            If Throttle.DesiredMsPerIO > IOTime Then Thread.Sleep(CInt(Throttle.DesiredMsPerIO - IOTime))
+        Next
     End Sub
 
     ''' <summary>Ends the tasks of a job: its copy tasks and file tasks stop, and its state is dropped.</summary>

@@ -125,6 +125,7 @@ Partial Public NotInheritable Class WinAPIs
 
     Public Enum EIOControlCode As Integer
         FSCTL_SET_SPARSE = &H900C4
+        FSCTL_SET_COMPRESSION = &H9C040
     End Enum
 
     <StructLayout(LayoutKind.Sequential)>
@@ -273,5 +274,13 @@ Partial Public NotInheritable Class WinAPIs
     <DllImport("kernel32.dll", SetLastError:=True)>
     Public Shared Function BackupSeek(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, dwLowBytesToSeek As Integer, dwHighBytesToSeek As Integer,
                                       ByRef lpdwLowByteSeeked As Integer, ByRef lpdwHighByteSeeked As Integer, ByRef lpContext As IntPtr) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function DeleteFile(lpFileName As String) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function MoveFileEx(lpExistingFileName As String, lpNewFileName As String, dwFlags As MoveFileOptions) As Boolean
     End Function
 End Class
