@@ -1391,4 +1391,9 @@ Friend Class CopyBlockTask
         End SyncLock
     End Function
 
+    ''' <summary>Closes a wait handle whose operation has ended; one still waited on is left to its operation.</summary>
+    Private Shared Sub DisposeWaitHandleIfSignaled(ByVal WaitHandle As Threading.WaitHandle)
+        If WaitHandle.WaitOne(0) Then WaitHandle.Close()
+    End Sub
+
 End Class

@@ -487,7 +487,7 @@ Partial Friend Class FileTask
                         m_SeedBufferQueue = New Queue(Of FileBuffer)
                         m_SeedBufferAvailable = New ManualResetEvent(False)
                         m_SeedBufferCanAdd = New ManualResetEvent(True)
-                        SeedTask = Task.Factory.StartNew(Sub() CollectSeedQueueBuffers(SourceSeedNeeds),
+                        SeedTask = Task.Factory.StartNew(Sub() ReadDeltaSeedData(SourceSeedNeeds),
                                                          TaskCreationOptions.LongRunning Or
                                                          TaskCreationOptions.AttachedToParent)
                         '--- End of Editable Code Block
