@@ -273,6 +273,13 @@ Public Class FileTaskRequest
         HoldsFileLock = FileLockHeld
         UseSha1HashAlgorithm = UseHash_SHA1
         UseSHA256Hash = &H8000000000000000L
+        ' No part sets these: they have no bit of their own while the 64 above are all named.
+        RequestBackupWrite = None
+        RequestForwardWithLocalSrcHash = None
+        RequestNoBackupWrite = None
+        ServiceSetForwardedRequest = None
+        UseSHA512Hash = None
+        VerifyDestinationsOnly = None
     End Enum
 
     ''' <summary>The bits of a FileActions row's Flags, carried by FileActnFlags.</summary>

@@ -11,13 +11,13 @@ Public Class MELRADEXFileRequest
         FO_Request_DeltaFile = &H2
         UseBackupRead = &H4
         MELRADEX_File_Request_Force_Encryption = &H8
-        IsEFSFileFormat = &H10
+        IsEFSFileFormat = &H80
         MELRADEX_File_Request_Process_Deltas = &H20
         UseRemoteDeltaCompression = &H40
-        DeltaModeOn = &H80
+        DeltaModeOn = &H10
         DestinationFileChanged = &H100
         UseBackupWrite = &H200
-        UseSuresyncTempToCheckFileLock = &H400
+        UseSuresyncTempToCheckFileLock = &H400000000000000L
         FileOpen_EnableOnCloseCRCCheck = &H800
         FileRDCWanted = &H1000
         MELRADEX_File_Request_BackupSemantics = &H2000
@@ -65,11 +65,24 @@ Public Class MELRADEXFileRequest
         FO_Request_TimeStamp = &H80000000000000L
         FO_Request_TruncateUsed = &H100000000000000L
         ForceFullFileCopy = &H200000000000000L
-        IsSparseFileCopy = &H400000000000000L
+        IsSparseFileCopy = &H400
         MELRADEX_File_Copy_EA = &H800000000000000L
         MELRADEX_File_Make_Nested_Dirs = &H1000000000000000L
         MELRADEX_File_Open_Attempt_NT_Backup_Privilege = &H2000000000000000L
         MELRADEX_File_Open_Overwrite = &H4000000000000000L
+        ' No part sets these: they have no bit of their own while the 64 above are all named.
+        MELRADEX_File_Request_FullBackupAvailable = NotSet
+        MELRADEX_File_Request_SourceWasVss = NotSet
+        ObtainFileIDForHardLink = NotSet
+        OpenFlag_DeleteSource = NotSet
+        OpenLockedFileForHashOrDelta = NotSet
+        OpenReparentPoints = NotSet
+        RestoreSecurity = NotSet
+        RetryBecauseOpenReparsePoint = NotSet
+        SoureOpenAlreadyCompleted = NotSet
+        TargetFileAlreadyExists = NotSet
+        VerifyLockedContentsSame = NotSet
+        WriteToDestinationFile = NotSet
     End Enum
 
     ''' <summary>Where a path keeps its files.</summary>
@@ -81,9 +94,9 @@ Public Class MELRADEXFileRequest
     Public Property FileName As MELRADEXPathInfo
     Public Property DeltaPath As MELRADEXPathInfo
     Public Property TempName As String = ""
-    Public Property FileAccess As Integer
-    Public Property FileShareMode As Integer
-    Public Property FileDisposition As Integer
+    Public Property FileAccess As MELRADEXEnumLib.MELRADEXEnums.AccessFlags
+    Public Property FileShareMode As MELRADEXEnumLib.MELRADEXEnums.ShareFlags
+    Public Property FileDisposition As MELRADEXEnumLib.MELRADEXEnums.CreationFlags
     Public Property FileFlagsAttr As Integer
     Public Property FileHTemplate As IntPtr
     Public Property Flags As MELRADEX_File_Request_Flags

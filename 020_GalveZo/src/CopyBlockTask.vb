@@ -1000,7 +1000,7 @@ Friend Class CopyBlockTask
                             FileCopyState.CopyError = FileCopyState.FIOItem.LastMELRADEXException
                         Else
                             FileCopyState.CopyError = New MELRADEXException( _
-                                cMELRADEX, Nothing, -FileCopyState.FIOItem.LastError, _
+                                cMELRADEX, Nothing, -CInt(FileCopyState.FIOItem.LastError), _
                                 String.Format("WriteToFile error={0} on path.", _
                                 FileCopyState.FIOItem.LastError), MELRADEX_Enums.MELRADEX_EventSeverity.Err, MELRADEX_Enums.MELRADEX_EventCategory.Copy_File)
                         End If
@@ -1083,7 +1083,7 @@ Friend Class CopyBlockTask
                             If Not (FileCopyState.FIOItem.LastMELRADEXException Is Nothing) Then
                                 FileCopyState.CopyError = FileCopyState.FIOItem.LastMELRADEXException
                             Else
-                                FileCopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, -FileCopyState.FIOItem.LastError, _
+                                FileCopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, -CInt(FileCopyState.FIOItem.LastError), _
                                                                        String.Format("WriteToFile error={0} on path.", _
                                                                                      FileCopyState.FIOItem.LastError), _
                                                                        MELRADEX_Enums.MELRADEX_EventSeverity.Err, MELRADEX_Enums.MELRADEX_EventCategory.Copy_File)

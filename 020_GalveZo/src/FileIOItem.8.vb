@@ -21,8 +21,8 @@ Partial Friend Class FileIOItem
         End Enum
     End Class
 
-    ''' <summary>Closes the file the item has open (its stream, handle and lock); with DeleteFile the file is deleted too.</summary>
-    Public Sub CloseFile(ByVal CopyStats As CopyStats, Optional ByVal DeleteFile As Boolean = False, Optional ByVal ReleaseLock As Boolean = True)
+    ''' <summary>Closes the file the item has open (its stream, handle and lock); with DeleteFile the file is deleted too (False when it can't be).</summary>
+    Public Function CloseFile(ByVal CopyStats As CopyStats, Optional ByVal DeleteFile As Boolean = False, Optional ByVal ReleaseLock As Boolean = True) As Boolean
         Try
             If m_FileStream IsNot Nothing Then m_FileStream.Dispose()
             If m_FileHandle IsNot Nothing AndAlso Not m_FileHandle.IsInvalid AndAlso Not m_FileHandle.IsClosed Then m_FileHandle.Dispose()
@@ -38,8 +38,9 @@ Partial Friend Class FileIOItem
             m_FileStream = Nothing
             m_FileHandle = New Microsoft.Win32.SafeHandles.SafeFileHandle(IntPtr.Zero, False)
         End Try
-        If DeleteFile AndAlso m_FilePathInfo IsNot Nothing AndAlso Not m_PreserveOutputFile Then Me.DeleteFile(m_FilePathInfo, CopyStats)
-    End Sub
+        If DeleteFile AndAlso m_FilePathInfo IsNot Nothing AndAlso Not m_PreserveOutputFile Then Return Me.DeleteFile(m_FilePathInfo, CopyStats)
+        Return True
+    End Function
 
     ''' <summary>
     ''' Ends a copy that succeeded: the file gets the times of the source, is closed and, when it was written under a
@@ -159,7 +160,7 @@ Partial Friend Class FileIOItem
     End Function
 
     ''' <summary>Writes a block of a copy: NumBytesWritten of its bytes went to the file; the block's sequence number is kept.</summary>
-    Public Function Write(ByVal Buffer As Byte(), ByVal NumBytesToWrite As Integer, ByRef NumBytesWritten As Integer, ByVal TaskId As Guid,
+    Public Function Write(ByVal Buffer As Byte(), ByVal NumBytesToWrite As Integer, ByRef NumBytesWritten As Integer, ByVal TaskId As Integer,
                           ByVal BlockType As FileBuffer.sectDescFlags, ByVal SequenceNumber As Long, ByRef HdrBytesInBuffer As Integer) As Boolean
         Dim DataBytesWritten As Integer
         If Not WriteBlock(Buffer, NumBytesToWrite, NumBytesWritten, DataBytesWritten, BlockType, HdrBytesInBuffer) Then Return False

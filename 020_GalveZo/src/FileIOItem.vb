@@ -22,7 +22,7 @@ Partial Friend Class FileIOItem
 #Region "Open and Close File"
 
     Public Function OpenFile(ByVal FileRequest As MELRADEXFileRequest, ByVal FtpProperties As MELRADEXFtpProperties, ByVal ParentTask As FileTask, _
-                             ByVal CopyStats As CopyStats, ByVal HashProvider As MELRADEXLicenseLib4.MELRADEXCrypto.Hash.Provider, ByVal ThreadPriority As Threading.ThreadPriority) As Boolean
+                             ByVal CopyStats As CopyStats, ByVal HashProvider As MELRADEXLicenseLib4.MELRADEXCrypto.Hash.Provider, Optional ByVal ThreadPriority As Threading.ThreadPriority = Threading.ThreadPriority.Normal) As Boolean
 
         ' Return TRUE if file is open.
 
@@ -482,7 +482,7 @@ SkipFileExists:
                 If (m_FileRequest2.Flags And MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.MustCreateFile) <> 0 AndAlso _
                     (m_FileRequest2.Flags And MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.UseDirectIO) = 0 Then
 
-                    If GetFileAttributes(m_DestinationPathInfo.InternalPath) <> -1 Then
+                    If GetFileAttributes(m_DestinationPathInfo) <> -1 Then
                         ' File must not already exist when we are creating the destination for a copy.
                         FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.MustCreateFile
                         m_LastError = APIErrors.ERROR_FILE_NOT_FOUND
@@ -923,7 +923,7 @@ ExitFunction:
                 If m_DeltaSupport Then
                     Try
 
-                        m_MELRADEXDelta = New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize) ' Disposed in closefile code
+                        m_MELRADEXDelta = New MELRADEXDelta(Me, CStr(TraceLogId), ParentTask.DataBlockSize) ' Disposed in closefile code
                         If ((m_OpenDesiredAccess And AccessFlags.GenericWrite) <> 0) Then
                             Dim DeltaSourceFullPath As String
                             DeltaSourceFullPath = DeltaPath.InternalPath

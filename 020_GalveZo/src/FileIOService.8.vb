@@ -120,10 +120,11 @@ Partial Public Class FileIOService
         Return Request.SourceId <> Guid.Empty OrElse Request.ServiceItem IsNot Nothing
     End Function
 
-    ''' <summary>A task has finished its request: it goes back to the program that sent it.</summary>
-    Friend Sub FileTaskRequestComplete(ByVal Request As FileTaskRequest)
+    ''' <summary>A task has finished its request: it is queued to go back to the program that sent it (Nothing: queued).</summary>
+    Friend Function FileTaskRequestComplete(ByVal Request As FileTaskRequest) As MELRADEXException
         QueueRequestForReturn(New RequestToReturn With {.Request = Request})
-    End Sub
+        Return Nothing
+    End Function
 
     Private Sub QueueRequestForReturn(ByVal RequestToReturn As RequestToReturn)
         SyncLock m_RequestsToReturnPool
