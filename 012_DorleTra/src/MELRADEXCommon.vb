@@ -16,23 +16,24 @@ Public Class MELRADEXCommon
         SysError = 4
         Critical = 5
         SystemFail = 6
+        [Error] = 7
+        SevError = SysError
         Info = 1
         Informational = 1
         Notification = 1
         [Event] = 1
         Alert = 2
         Mixed = 2
-        [Error] = 3
-        Err = 3
-        Errors = 3
-        esError = 3
-        eError = 3
-        MELRADEX_EVENT_SEVERITY_ERROR = 3
-        DebugError = 3
-        Severe = 4
-        ErrorSevere = 4
-        ErrorImmediate = 4
-        ErrorAbort = 4
+        Err = [Error]
+        Errors = [Error]
+        esError = [Error]
+        eError = [Error]
+        MELRADEX_EVENT_SEVERITY_ERROR = [Error]
+        DebugError = [Error]
+        Severe = 8
+        ErrorSevere = 8
+        ErrorImmediate = 8
+        ErrorAbort = 8
         sevCritical = 5
         CriticalWarning = 2
         CriticalError = 5
@@ -132,6 +133,7 @@ Public Class MELRADEXCommon
         ObjectMissing = 88
         Software = 89
         SourceAccess = 90
+        CatComService = ComService
     End Enum
 
     Public Enum ProductIds
@@ -170,6 +172,9 @@ Public Class MELRADEXCommon
         FileIO = 17
         FileCmd = 18
         ControlCenter = 19
+        Engine = 20
+        MFTHub = 21
+        MFTHubConsole = 22
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -186,6 +191,8 @@ Public Class MELRADEXCommon
         MELRADEXFileCopyConsoleExe = 10
         MELRADEXDiscoveryExe = 11
         MELRADEXFileIOAuditor = 12
+        ProgID_FastSync = 13
+        ProgID_FastScan = 14
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -267,6 +274,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>

@@ -1,4 +1,5 @@
 Imports System.ServiceModel
+Imports System.ServiceModel.Channels
 Imports System.Threading
 Imports DorleTra
 Imports MELRADEXComServiceSetLib
@@ -106,9 +107,11 @@ Partial Public Class FileIOService
     ''' this computer's item when the message names no computer.
     ''' </summary>
     Private Function ExtractHeaderValues(ByRef SourceId As Guid, ByRef SessionId As String, ByRef SourceMachine As String) As ComServiceItem
-        Dim HeaderSourceId As Guid = MELRADEXMsgHeader(Of Guid).Current("SourceId")
+        Dim Headers As MessageHeaders = OperationContext.Current?.IncomingMessageHeaders
+        If Headers Is Nothing Then Return m_ServiceSet.LocalServiceItem
+        Dim HeaderSourceId As Guid = MELRADEXMsgHeader(Of Guid).ValueFromHeaders(Headers, "SourceId")
         If HeaderSourceId <> Guid.Empty Then SourceId = HeaderSourceId
-        Dim HeaderMachine As String = MELRADEXMsgHeader(Of String).Current("SourceMachine")
+        Dim HeaderMachine As String = MELRADEXMsgHeader(Of String).ValueFromHeaders(Headers, "SourceMachine")
         If Len(HeaderMachine) > 0 Then SourceMachine = HeaderMachine
         SessionId = cMELRADEX.LogTaskId
         If Len(SourceMachine) = 0 Then Return m_ServiceSet.LocalServiceItem

@@ -19,12 +19,6 @@ Partial Public Class ComServiceItem
     Public Property AttemptDirectConnect As Boolean
     Public Property NextDirectConnectAttempt As Date = #1/1/1900#
 
-    Public ReadOnly Property ComServerName As String
-        Get
-            Return Me.MachineName.ComputerName
-        End Get
-    End Property
-
     ''' <summary>The computer's name as traces show it.</summary>
     Public ReadOnly Property DisplayTraceName As String
         Get

@@ -44,12 +44,16 @@ Public NotInheritable Class MFTEnums
         ''' <summary>A program connected to this agent, answered through its callback.</summary>
         ActiveCallback = &H100
         AllowFileIO = &H200
-        FileIOService = &H400
+        FileIOService = &H4000
         ''' <summary>A console (user interface).</summary>
         GUI = &H800
         ''' <summary>An agent already contacted, whose version is known.</summary>
         PingContacted = &H1000
         SkipStatusListInEventLog = &H2000
+        ''' <summary>Server_ServiceConfigsFlags.Scheduler: the computer runs a scheduler.</summary>
+        ConfigFlag_HasScheduler = &H400
+        ''' <summary>The schedulers, whose job status the consoles gather.</summary>
+        ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -62,6 +66,8 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXFileJrnl_Verbose = &H20
         NotSchedulerDisabled = &H100
         DiscoverOtherServices = &H200
+        ''' <summary>The computer runs a scheduler.</summary>
+        Scheduler = &H400
         TraceIOService = &H1000
         TraceIOServiceWrap = &H2000
         TraceJrnlService = &H4000
