@@ -216,7 +216,7 @@ Public Class ActionPath
     <DataMember(Order:=43)> Public Property SQLAuthType As Integer
     <DataMember(Order:=44)> Public Property SQLBackupFileType As Integer
     <DataMember(Order:=45)> Public Property SQLSeedFileName As String
-    <DataMember(Order:=46)> Public Property SQLRelocationFiles As String()
+    <DataMember(Order:=46)> Public Property SQLRelocationFiles As SqlFileItem()
     ''' <summary>The error of the action on this path as it travels; ResultEx on either end.</summary>
     <DataMember(Order:=47)> Public Property ResultExData As MELRADEXExceptionData
     <DataMember(Order:=48)> Public Property VolumeId As Long

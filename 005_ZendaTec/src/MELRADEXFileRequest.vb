@@ -17,7 +17,7 @@ Public Class MELRADEXFileRequest
         DeltaModeOn = &H10
         DestinationFileChanged = &H100
         UseBackupWrite = &H200
-        UseSuresyncTempToCheckFileLock = &H400000000000000L
+        UseSuresyncTempToCheckFileLock = &H8000000
         FileOpen_EnableOnCloseCRCCheck = &H800
         FileRDCWanted = &H1000
         MELRADEX_File_Request_BackupSemantics = &H2000
@@ -34,7 +34,7 @@ Public Class MELRADEXFileRequest
         MELRADEX_File_Request_CopyFile_CalculateSourceChecksum = &H1000000
         MELRADEX_File_Request_Skip_Meta_Data = &H2000000
         MustCreateFile = &H4000000
-        OpenTransacted = &H8000000
+        OpenTransacted = &H400000000000000L
         UseVSSForLockedFile = &H10000000
         BackupSecurity = &H20000000
         CanWriteStreams = &H40000000

@@ -57,8 +57,8 @@ Public Class MELRADEXFileRequest2
     <DataMember(Order:=9)> Public Property NewAttributes As Integer
     <DataMember(Order:=10)> Public Property SecurityDescriptor As Byte()
     ''' <summary>The parts of the security descriptor to read or write (SECURITY_INFORMATION bits).</summary>
-    <DataMember(Order:=11)> Public Property SecInfo As Integer
-    <DataMember(Order:=12)> Public Property SecFlags As Integer
+    <DataMember(Order:=11)> Public Property SecInfo As MELRADEXEnumLib.WinAPIs.SECURITY_INFORMATION
+    <DataMember(Order:=12)> Public Property SecFlags As MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags
     ''' <summary>The kind of network file system the path is on.</summary>
     <DataMember(Order:=13)> Public Property NetType As Integer
     ''' <summary>The creation time of the backup copy of a replaced file, as a Windows file time.</summary>

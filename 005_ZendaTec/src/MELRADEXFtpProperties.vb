@@ -35,4 +35,6 @@ Public Class MELRADEXFtpProperties
     ''' <summary>Bits per second; 0 for no limit.</summary>
     <DataMember(Order:=20)> Public Property TargetTransferRate As Integer
     <DataMember(Order:=21)> Public Property IsFileCatalystServer As Boolean
+    ''' <summary>A TLS server's certificate is accepted even when it does not verify.</summary>
+    <DataMember(Order:=22)> Public Property IgnoreCertificateErrors As Boolean
 End Class

@@ -8,7 +8,7 @@ Imports MELRADEXEnumLib.WinAPIs
 Partial Friend Class FileIOItem
 
     ''' <summary>Write run asynchronously, one call for each destination of a block.</summary>
-    Public Delegate Function AsyncWrite(ByVal Buffer As Byte(), ByVal NumBytesToWrite As Integer, ByRef NumBytesWritten As Integer, ByVal TaskId As Guid,
+    Public Delegate Function AsyncWrite(ByVal Buffer As Byte(), ByVal NumBytesToWrite As Integer, ByRef NumBytesWritten As Integer, ByVal TaskId As Integer,
                                         ByVal BlockType As FileBuffer.sectDescFlags, ByVal SequenceNumber As Long, ByRef HdrBytesInBuffer As Integer) As Boolean
 
     ''' <summary>The items in use, by FileIOGuid: a request names an open file by it.</summary>

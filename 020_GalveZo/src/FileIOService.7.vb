@@ -208,9 +208,9 @@ Partial Public Class FileIOService
 	''' <param name="Request"></param>
 	''' <remarks>IUdpFileIOService Interface Method</remarks>
 	Public Sub UdpFileIORequest(Request As FileTaskRequest) Implements IUdpFileIOService.UdpFileIORequest
-		' UDP requests share FileIORequest, so they follow the same rules as any other
+		' UDP requests share QueueReceivedRequest, so they follow the same rules as any other
 		' request.
-		FileIORequest(Request)
+		QueueReceivedRequest(Request)
 	End Sub
 
 	''' <summary>

@@ -138,7 +138,7 @@ Partial Friend Class FileTask
                     ' The ActionPath is passed as AsyncState so the result can be mapped back
                     ' to its FileIOGuid. ListCopyAsync, LocalAsyncResults and LocalWaitHandles
                     ' are appended together and must stay index-parallel.
-                    Dim LocalAsync As IAsyncResult = CopyAsyncDelegate.BeginInvoke(localFileUtil, tgtPath.CopyStats, m_HashProvider, FileCopyStatus, Nothing, tgtPath)
+                    Dim LocalAsync As IAsyncResult = CopyAsyncDelegate.BeginInvoke(localFileUtil, tgtPath.CopyStats, m_HashProvider, FileCopyStatus, Nothing, tgtPath, Nothing, Nothing)
                     ListCopyAsync.Add(CopyAsyncDelegate)
                     LocalAsyncResults.Add(LocalAsync)
                     LocalWaitHandles.Add(LocalAsync.AsyncWaitHandle)

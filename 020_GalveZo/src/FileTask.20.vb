@@ -13,6 +13,8 @@ Partial Friend Class FileTask
     Private m_ProgressTimer As Timers.Timer
     Private m_SourceIsFtp As Boolean
     Private m_HasFtpDest As Boolean
+    Private m_FtpIsOnFileCatalyst As Boolean
+    Private m_FileCatalystHelper As MELRADEXFileCatalyst
     Private m_GeneratingNeeds As Boolean
     Private m_Thread As Thread
 
@@ -100,14 +102,15 @@ Partial Friend Class FileTask
     ''' Records an event on a path of the request: its exception (Message, with the cause Ex, at Severity in
     ''' Category); at error severity or worse a path still running counts as failed.
     ''' </summary>
-    Private Sub CreatePathEvent(ByVal ActnPath As ActionPath, ByVal Severity As EventSeverity, ByVal Category As EventCategory,
+    Private Sub CreatePathEvent(ByVal ActnPath As ActionPath, Optional ByVal Severity As EventSeverity = EventSeverity.None, Optional ByVal Category As EventCategory = EventCategory.None,
                                 Optional ByVal Message As String = "", Optional ByVal Ex As Exception = Nothing, Optional ByVal ErrNumber As Integer = 0)
         If ActnPath Is Nothing Then Return
         Dim Number As Integer = If(ErrNumber = Integer.MinValue, 0, ErrNumber)
         Dim MEx As MELRADEXException = TryCast(Ex, MELRADEXException)
         If MEx IsNot Nothing AndAlso Len(Message) = 0 Then
-            MEx.EventSeverity = Severity
-            MEx.EventCategory = Category
+            If Severity <> EventSeverity.None Then MEx.EventSeverity = Severity
+            If Category <> EventCategory.None Then MEx.EventCategory = Category
+            Severity = MEx.EventSeverity
         Else
             MEx = New MELRADEXException(cMELRADEX, Ex, Number, Message & If(Ex Is Nothing, "", MELRADEXException.MELRADEX_ExceptionMessage(Ex)), Severity, Category, "")
         End If

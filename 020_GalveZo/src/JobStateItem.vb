@@ -216,7 +216,7 @@ Friend Class JobStateItem
                     cMELRADEX.LogTaskId = Me.JobDisplayId
                     savedRoutineNum = cMELRADEX.MELRADEX_RoutinePush(ModuleName & _
                             String.Format(".Dispose JobId={0}, JobDisplayId={1}", Me.JobId.ToString, Me.JobDisplayId), MELRADEXLogClass.TracingDetailLevels.lvlCriticalErrorTracing)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dispose called from: " & StackTrace, True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dispose called from: " & Environment.StackTrace, True)
 
                     ' The job leaves the service's list first. Its copy-block tasks, file tasks
                     ' and file IO are released after that.

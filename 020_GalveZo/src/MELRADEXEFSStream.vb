@@ -1,5 +1,8 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
+Imports ZendaTec
+Imports MELRADEXEnumLib
+Imports MELRADEXEnumLib.WinAPIs
 
 ''' <summary>
 ''' An encrypted (EFS) file as a stream of its raw, still encrypted form: read opens export the

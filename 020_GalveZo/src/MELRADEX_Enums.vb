@@ -4,18 +4,20 @@ Public Class MELRADEX_Enums
         Msg5787_WriteBlkTimeOut = 5787
     End Enum
 
-    Public Enum MELRADEX_EventSeverity
-        Warn = DorleTra.MELRADEXCommon.EventSeverity.Warning
-        Err = DorleTra.MELRADEXCommon.EventSeverity.Error
-    End Enum
+    ''' <summary>Event severities under the copy block task's names.</summary>
+    Public NotInheritable Class MELRADEX_EventSeverity
+        Public Const Warn As DorleTra.MELRADEXCommon.EventSeverity = DorleTra.MELRADEXCommon.EventSeverity.Warning
+        Public Const Err As DorleTra.MELRADEXCommon.EventSeverity = DorleTra.MELRADEXCommon.EventSeverity.Error
+    End Class
 
-    Public Enum MELRADEX_EventCategory
-        Copy_File = DorleTra.MELRADEXCommon.EventCategory.RequestCopy
-        Dest_File_Exists = DorleTra.MELRADEXCommon.EventCategory.DestErr
-        File_IO_Error = DorleTra.MELRADEXCommon.EventCategory.FileIOError
-        File_IO_Error_No_Retry = DorleTra.MELRADEXCommon.EventCategory.IOError
-        File_Not_Writable = DorleTra.MELRADEXCommon.EventCategory.WriteFails
-    End Enum
+    ''' <summary>Event categories under the copy block task's names.</summary>
+    Public NotInheritable Class MELRADEX_EventCategory
+        Public Const Copy_File As DorleTra.MELRADEXCommon.EventCategory = DorleTra.MELRADEXCommon.EventCategory.RequestCopy
+        Public Const Dest_File_Exists As DorleTra.MELRADEXCommon.EventCategory = DorleTra.MELRADEXCommon.EventCategory.DestErr
+        Public Const File_IO_Error As DorleTra.MELRADEXCommon.EventCategory = DorleTra.MELRADEXCommon.EventCategory.FileIOError
+        Public Const File_IO_Error_No_Retry As DorleTra.MELRADEXCommon.EventCategory = DorleTra.MELRADEXCommon.EventCategory.IOError
+        Public Const File_Not_Writable As DorleTra.MELRADEXCommon.EventCategory = DorleTra.MELRADEXCommon.EventCategory.WriteFails
+    End Class
 
     Public Enum MELRADEX_TraceFlags
         EnterExit = 1

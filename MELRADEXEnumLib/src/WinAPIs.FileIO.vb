@@ -47,6 +47,11 @@ Partial Public NotInheritable Class WinAPIs
         ERROR_JOURNAL_ENTRY_DELETED = 1181
     End Enum
 
+    ''' <summary>How a path was opened, as its open flags tell: OPEN_FOR_STREAMS is their bit CanWriteStreams.</summary>
+    Public Enum dwCreationDisposition As Long
+        OPEN_FOR_STREAMS = &H40000000
+    End Enum
+
     ''' <summary>The parts of a security descriptor to read or write.</summary>
     <Flags> Public Enum SECURITY_INFORMATION As Integer
         OWNER_SECURITY_INFORMATION = 1
