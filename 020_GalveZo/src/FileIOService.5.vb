@@ -157,7 +157,7 @@ Partial Public Class FileIOService
                 ' Every request reaching this point must belong to a job that is still tracked. A
                 ' job already dropped by DropJobStateFromList throws here.
                 If Not m_JobStates.TryGetValue(Request.JobId, JobState) Then _
-                    Throw New MELRADEXException(cMELRADEX, message:=String.Format("JobState not found for JobId={0}.", Request.JobId), eventCategory:=EventCategory.Unexpected_Exceptions)
+                    Throw New MELRADEXException(cMELRADEX, Desc:=String.Format("JobState not found for JobId={0}.", Request.JobId), eventCategory:=EventCategory.Unexpected_Exceptions)
             End SyncLock
 
             ' The connection is made only when no service item matched the name. An item that was
@@ -269,7 +269,7 @@ Partial Public Class FileIOService
             End If
 
             CreateDroppedConnectionException = New MELRADEXException(cMELRADEX, False, ex,
-                                            message:=String.Format(MELRADEX_Msg(MsgNbr.msg5782_NotConnectedToLocalAgent), ServiceSet.LocalServiceItem.DisplayName, DestNode) & SendingMsg,
+                                            Desc:=String.Format(MELRADEX_Msg(MsgNbr.msg5782_NotConnectedToLocalAgent), ServiceSet.LocalServiceItem.DisplayName, DestNode) & SendingMsg,
                                             eventSeverity:=EventSeverity.Alert,
                                             eventCategory:=EventCategory.Transmissions)
         End If
