@@ -277,6 +277,9 @@ Partial Public Class FileIOService
             End If
 
             'Translate the State Locks, if any - done in GetOrCreateJobState
+            ' The program that sent the request, by the headers of its message, gets it back.
+            If .ServiceItem Is Nothing Then .ServiceItem = ExtractHeaderValues(.SourceId, "", "")
+
             Dim JobState As JobStateItem = GetOrCreateJobState(Request)
             If JobState.CancelException IsNot Nothing Then
                 'For the user connection that performs the cancel,

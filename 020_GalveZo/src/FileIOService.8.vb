@@ -120,7 +120,7 @@ Partial Public Class FileIOService
 
     ''' <summary>The requests a program gets back completed: all but the ones sent to keep a copy going.</summary>
     Friend Function IsResponseRequired(ByVal Request As FileTaskRequest) As Boolean
-        Return Request.SourceId <> Guid.Empty OrElse Request.ServiceItem IsNot Nothing
+        Return Request.FileAction <> FileTaskRequest.ActionRequests.WriteFileBlock AndAlso (Request.Flags And FileTaskRequest.RequestFlags.DummyCopyTask) = 0
     End Function
 
     ''' <summary>A task has finished its request: it is queued to go back to the program that sent it (Nothing: queued).</summary>

@@ -33,6 +33,8 @@ Partial Friend Class FileTask
         m_UdpCopyBlocks = New SortedList(Of Integer, FileBuffer)
         m_DeltaBufferQueue = New PriorityQueue(Of FileTaskRequest)
         m_DeltaBufferAvailable = New ManualResetEvent(False)
+        ' A block and its request fit in one message of the service.
+        m_MaxDataBlksize = ValriRiaLib.ServiceConfig.DefaultIOMaxBuffSize - FileTaskRequest.SerializedOverheadSize
     End Sub
 
     Public ReadOnly Property TaskId As Guid

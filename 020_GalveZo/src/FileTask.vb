@@ -510,6 +510,8 @@ Partial Class FileTask
                     If m_TaskRequest Is Nothing Then
                         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Request to return is Nothing.", True)
                     Else
+                        m_TaskRequest.SourceId = m_ParentSourceId
+                        m_TaskRequest.ServiceItem = m_ParentSourceAgent
                         FileIOService.cFileIOService.FileTaskRequestComplete(m_TaskRequest)
                     End If
                 End If

@@ -1,0 +1,74 @@
+Imports GalveZo
+Imports MELRADEXComServiceSetLib
+Imports ZendaTec
+
+<Collection("AgentConfig")>
+Public Class GalveZoTests
+    ''' <summary>Opens this computer's file I/O service and returns a program's connection to it.</summary>
+    Private Shared Function StartFileIOService() As ComServiceItem
+        Dim Common = NewCommon()
+        Dim Config = NewConfig(Common)
+        AddAgent(Config, MachineName.LocalMachine.ComputerName, FreePort())
+        ServiceConfig.WriteXMLDatabase()
+        Dim Service As New FileIOService(MELRADEXEnums.LogDetailLevels.None, Config, Common)
+        Return New ComServiceSet(Common).FindOrCreateServiceItem(MachineName.LocalMachine.ComputerName, "", MFTEnums.AgentConfig_Flags.SQM_Server)
+    End Function
+
+    ''' <summary>An FTP server on 127.0.0.1 (Debian's pyftpdlib) serving Folder to the user u, password p.</summary>
+    Private Shared Function StartFtpServer(Folder As String, ByRef Ftp As MELRADEXFtpProperties) As Process
+        Dim Port As Integer = FreePort()
+        Dim Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -w -d {Folder} -u u -P p") With {.UseShellExecute = False, .RedirectStandardError = True})
+        Ftp = New MELRADEXFtpProperties With {.HostName = "127.0.0.1", .PortNumber = Port, .UserName = "u", .UserPassword = "p", .UsePassive = True}
+        For Try_ As Integer = 1 To 50
+            Try
+                Using New Net.Sockets.TcpClient("127.0.0.1", Port)
+                End Using
+                Exit For
+            Catch ex As Net.Sockets.SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Return Server
+    End Function
+
+    ''' <summary>Has the service run Action on the file Name under Root (through Ftp when it is given) and returns the request that comes back.</summary>
+    Private Shared Function Run(Agent As ComServiceItem, Action As FileTaskRequest.ActionRequests, Root As String, Name As String, Ftp As MELRADEXFtpProperties,
+                                Optional FindData As MELRADEXFindData = Nothing) As FileTaskRequest
+        Dim Request As New FileTaskRequest With {.FileAction = Action, .Subfolder = "", .PrimaryFileName = Name, .FindData = FindData,
+                                                 .ActionPaths = {New ActionPath With {.RootPath = Root, .ActionResult = ActionPath.ActionResults.Busy, .FtpProperties = Ftp}}}
+        Return Agent.FileIOFileTaskRequest(Request, True, 30000)
+    End Function
+
+    <Fact>
+    Public Sub FtpPathIsCheckedListedAndDeletedThroughTheStandIn()
+        Dim Folder = NewFolder()
+        IO.File.WriteAllText(Folder & "a.txt", "a")
+        Dim Ftp As MELRADEXFtpProperties = Nothing
+        Using Server = StartFtpServer(Folder, Ftp)
+            Try
+                Dim Agent = StartFileIOService()
+                Assert.Equal(ActionPath.ActionResults.Success, Run(Agent, FileTaskRequest.ActionRequests.FileExists, "/", "a.txt", Ftp).ActionPaths(0).ActionResult)
+                Assert.Equal(ActionPath.ActionResults.NotFound, Run(Agent, FileTaskRequest.ActionRequests.FileExists, "/", "missing.txt", Ftp).ActionPaths(0).ActionResult)
+                Dim Find As New MELRADEXFindData With {.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst, .IsFTPPath = True, .FtpProperties = Ftp,
+                                                       .SearchPath = New MELRADEXPathInfo("/*"), .ServerName = "127.0.0.1"}
+                Dim Listed = Run(Agent, FileTaskRequest.ActionRequests.FindData, "/", "", Ftp, Find)
+                Assert.Equal({"a.txt"}, Listed.FindData.FindDataMembers.Select(Function(m) m.FileName))
+                Dim Deleted = Run(Agent, FileTaskRequest.ActionRequests.DeleteFile, "/", "a.txt", Ftp)
+                Assert.Equal(ActionPath.ActionResults.Success, Deleted.ActionPaths(0).ActionResult)
+                Assert.False(IO.File.Exists(Folder & "a.txt"))
+            Finally
+                Server.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LocalDeleteStopsAtItsWindowsCallAndReturnsTheError()
+        Dim Folder = NewFolder()
+        IO.File.WriteAllText(Folder & "a.txt", "a")
+        Dim Deleted = Run(StartFileIOService(), FileTaskRequest.ActionRequests.DeleteFile, Folder, "a.txt", Nothing)
+        Assert.Equal(ActionPath.ActionResults.ActionFailed, Deleted.ActionPaths(0).ActionResult)
+        Assert.Contains("DeleteFile", Deleted.ActionPaths(0).ResultExData.Message)
+        Assert.True(IO.File.Exists(Folder & "a.txt"))
+    End Sub
+End Class
