@@ -19,13 +19,6 @@ Partial Public Class ComServiceItem
     Public Property AttemptDirectConnect As Boolean
     Public Property NextDirectConnectAttempt As Date = #1/1/1900#
 
-    ''' <summary>The computer's name as traces show it.</summary>
-    Public ReadOnly Property DisplayTraceName As String
-        Get
-            Return DisplayName(True)
-        End Get
-    End Property
-
     ''' <summary>True while this program is connected to the computer's file I/O service, or the computer to this one.</summary>
     Public ReadOnly Property FileIOAnyConnectionFullyOpen As Boolean
         Get

@@ -5,13 +5,6 @@ Partial Public Class ComServiceSet
     ''' <summary>The share of the network all copies together may take, 1 for all of it.</summary>
     Public Property SystemLimitPercentOfNet As Double = 1
 
-    ''' <summary>The agent configuration the set reads.</summary>
-    Public ReadOnly Property clsValriRia As ValriRiaLib.ValriRia
-        Get
-            Return m_Config
-        End Get
-    End Property
-
     ''' <summary>Ends the use of the data buffers a request carries.</summary>
     Public Sub ReleaseBuffers(Request As FileTaskRequest)
         If Request.Buffer IsNot Nothing Then BufferManager.ReleaseBuffer(Request.Buffer.Buffer)
