@@ -367,7 +367,7 @@ Friend Class CopyBlockTask
                                 ' Set using key type
                                 m_SymCrypto = New MELRADEXCrypto.Symmetric(Request.SymKeyType, True)
                             End If
-                            FileIOService.cFileIOService.GetSymKey(Request.SymKey)
+                            m_SymCrypto.Key = FileIOService.cFileIOService.GetSymKey(Request.SymKey)
 
 
                             Dim bufBytes As Byte() = Nothing

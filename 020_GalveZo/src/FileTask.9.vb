@@ -145,7 +145,7 @@ Partial Friend Class FileTask
         If m_SymCrypto Is Nothing Then
           m_SymCrypto = New MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric(m_TaskRequest.SymKeyType, True)
         End If
-        cFileIOService.GetSymKey(m_TaskRequest.SymKey)
+        m_SymCrypto.Key = cFileIOService.GetSymKey(m_TaskRequest.SymKey)
       End If
 
       While 1
