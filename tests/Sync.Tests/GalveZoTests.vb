@@ -5,10 +5,11 @@ Imports ZendaTec
 <Collection("AgentConfig")>
 Public Class GalveZoTests
     ''' <summary>Opens this computer's file I/O service and returns a program's connection to it.</summary>
-    Private Shared Function StartFileIOService() As ComServiceItem
+    Private Shared Function StartFileIOService(Optional ByRef Port As Integer = 0) As ComServiceItem
         Dim Common = NewCommon()
         Dim Config = NewConfig(Common)
-        AddAgent(Config, MachineName.LocalMachine.ComputerName, FreePort())
+        Port = FreePort()
+        AddAgent(Config, MachineName.LocalMachine.ComputerName, Port)
         ServiceConfig.WriteXMLDatabase()
         Dim Service As New FileIOService(MELRADEXEnums.LogDetailLevels.None, Config, Common)
         Return New ComServiceSet(Common).FindOrCreateServiceItem(MachineName.LocalMachine.ComputerName, "", MFTEnums.AgentConfig_Flags.SQM_Server)
@@ -60,6 +61,44 @@ Public Class GalveZoTests
                 Server.Kill()
             End Try
         End Using
+    End Sub
+
+    ''' <summary>A console's callback, which keeps the browse reply.</summary>
+    Private Class BrowseCallback
+        Implements IFileIOCallback
+        Public ReadOnly Done As New Threading.ManualResetEvent(False)
+        Public Reply As BrowseRequest
+
+        Public Sub FileIOResponse(Request As FileTaskRequest) Implements IFileIOCallback.FileIOResponse
+        End Sub
+        Public Sub BrowseResponse(Request As BrowseRequest) Implements IFileIOCallback.BrowseResponse
+            Reply = Request
+            Done.Set()
+        End Sub
+        Public Sub CallbackConnectionStatus(ConnectionStatus As ConnectionStatus) Implements IFileIOCallback.CallbackConnectionStatus
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub BrowseListsAFolderBackThroughTheCallersCallback()
+        Dim Folder = NewFolder()
+        IO.Directory.CreateDirectory(Folder & "sub")
+        IO.File.WriteAllText(Folder & "a.txt", "a")
+        Dim Port As Integer
+        StartFileIOService(Port)
+        Dim Callback As New BrowseCallback
+        Dim Factory As New DuplexChannelFactory(Of IFileIOService)(New InstanceContext(Callback), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 1 << 24, True, 0),
+                                                                  $"net.tcp://localhost:{Port}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
+        Dim Channel = Factory.CreateChannel()
+        Using New OperationContextScope(CType(Channel, IContextChannel))
+            MELRADEXMsgHeader(Of Guid).Current("SourceId") = Guid.NewGuid
+            MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachineName
+            Channel.ConnectToService(MELRADEXCommon.MELRADEXProgramIds.SyncCmd, "", Guid.Empty, "", New FileIOConnectData With {.VersionString = "1.0.0.0", .ComputerName = MachineName.LocalMachineName})
+            Channel.BrowseWithReply(New BrowseRequest With {.RequestType = BrowseRequest.RequestTypes.FileStarted, .Path = Folder})
+        End Using
+        Assert.True(Callback.Done.WaitOne(30000))
+        Factory.Abort()
+        Assert.Equal({"sub", "a.txt"}, Callback.Reply.EnumeratedObjects.Cast(Of MELRADEXFindDataMember).Select(Function(m) m.FileName))
     End Sub
 
     <Fact>
