@@ -64,6 +64,7 @@ Public Class GalveZoTests
     End Sub
 
     ''' <summary>A console's callback, which keeps the browse reply.</summary>
+    <CallbackBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, UseSynchronizationContext:=False)>
     Private Class BrowseCallback
         Implements IFileIOCallback
         Public ReadOnly Done As New Threading.ManualResetEvent(False)
