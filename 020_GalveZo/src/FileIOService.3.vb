@@ -207,7 +207,7 @@ Partial Public Class FileIOService
             If .ActionPaths.Length > 0 Then
                 Dim MaxIdxPath As Integer = -1
                 Dim DoCheckUnmappedPaths As Boolean = False
-                Dim AnyServiceItem As MELRADEXServiceItem
+                Dim AnyServiceItem As ComServiceItem
                 For idxActionPath As Integer = 0 To UBound(.ActionPaths)
                     If .ActionPaths(idxActionPath) IsNot Nothing Then
                         With .ActionPaths(idxActionPath)
@@ -277,6 +277,9 @@ Partial Public Class FileIOService
             End If
 
             'Translate the State Locks, if any - done in GetOrCreateJobState
+            ' The program that sent the request, by the headers of its message, gets it back.
+            If .ServiceItem Is Nothing Then .ServiceItem = ExtractHeaderValues(.SourceId, "", "")
+
             Dim JobState As JobStateItem = GetOrCreateJobState(Request)
             If JobState.CancelException IsNot Nothing Then
                 'For the user connection that performs the cancel,

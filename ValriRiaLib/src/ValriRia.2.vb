@@ -45,13 +45,14 @@ Partial Public Class ValriRia
         Next
     End Sub
 
-    ''' <summary>True when address is one of the addresses of the computer machinename.</summary>
+    ''' <summary>True when address is an address of the computer machinename (a loopback address for this computer).</summary>
     Public Function ValidateSendersIPAddress(machinename As String, address As String) As Boolean
         Dim Sender As Net.IPAddress = Nothing
         If Not Net.IPAddress.TryParse(address, Sender) Then Return False
-        If Net.IPAddress.IsLoopback(Sender) AndAlso String.Equals(machinename, DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.OrdinalIgnoreCase) Then Return True
+        If Sender.IsIPv4MappedToIPv6 Then Sender = Sender.MapToIPv4
+        If Net.IPAddress.IsLoopback(Sender) Then Return String.Equals(machinename, DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.OrdinalIgnoreCase)
         Try
-            Return Net.Dns.GetHostAddresses(machinename).Contains(Sender)
+            Return Net.Dns.GetHostAddresses(machinename).Any(Function(a) a.Equals(Sender))
         Catch ex As Net.Sockets.SocketException
             Return False
         End Try
