@@ -1,6 +1,6 @@
 ''' <summary>
-''' The link of the agent's other services to the file I/O service in the same process: the file
-''' I/O service sets ptrExecuteRequest when it starts.
+''' The link of the agent's other services to the file I/O service in the same process, for the
+''' trace requests the status service passes on: ptrExecuteRequest, when a service that takes them sets it.
 ''' </summary>
 Public NotInheritable Class MELRADEXIOBus
     Public Shared ptrExecuteRequest As Func(Of ZendaTec.RequestTrace, DorleTra.MELRADEXExceptionData)

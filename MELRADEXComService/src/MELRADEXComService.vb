@@ -1,6 +1,6 @@
 ''' <summary>
-''' The agent services of this computer, as the Windows service SPIComService8: the status service,
-''' opened from the agent configuration when the service starts and closed when it stops.
+''' The agent services of this computer, as the Windows service SPIComService8: the status service and
+''' the file I/O service, opened from the agent configuration when the service starts and closed when it stops.
 ''' </summary>
 Public Class MELRADEXComService
     Inherits ServiceProcess.ServiceBase
@@ -8,6 +8,7 @@ Public Class MELRADEXComService
     Private m_Common As MELRADEXCommon
     Private m_ServiceBus As RalveTec.ServiceBus
     Private m_Status As LormeVio.MELRADEXStatus
+    Private m_FileIO As GalveZo.FileIOService
 
     Public Sub New()
         ServiceName = "SPIComService8"
@@ -24,11 +25,18 @@ Public Class MELRADEXComService
         Dim Config As New ValriRiaLib.ValriRia(m_Common)
         m_Status = New LormeVio.MELRADEXStatus(m_Common, Config)
         m_Status.StartService(GetType(ZendaTec.IMELRADEXStatus), ValriRiaLib.ServiceConfig.ServiceName_StatusService, Config)
-        ' The file I/O service (020_GalveZo) is opened here the same way once it is in the build.
+        Try
+            m_FileIO = New GalveZo.FileIOService(MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.None, Config, m_Common)
+        Catch ex As Exception
+            ' Under Mono a second service host can't listen on the port the status service holds.
+            m_Common.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error)
+        End Try
     End Sub
 
     Protected Overrides Sub OnStop()
+        If m_FileIO IsNot Nothing Then m_FileIO.Dispose()
         m_Status.Dispose()
-        m_Common.Dispose()
+        ' The services' threads may still report as the process ends, so the trace is stopped, not disposed.
+        m_Common.cMELRADEXLog.LogStop()
     End Sub
 End Class
