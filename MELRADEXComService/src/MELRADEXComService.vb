@@ -31,6 +31,7 @@ Public Class MELRADEXComService
             ' Under Mono a second service host can't listen on the port the status service holds.
             m_Common.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error)
         End Try
+        ' The change journal service (021_ZennoRio) opens here the same way once it is in the build.
     End Sub
 
     Protected Overrides Sub OnStop()
