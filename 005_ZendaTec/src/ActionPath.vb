@@ -212,7 +212,7 @@ Public Class ActionPath
     <DataMember(Order:=28)> Public Property ArchiveVersion As Integer
     <DataMember(Order:=29)> Public Property ArchiveVersionPrior As Integer
     <DataMember(Order:=30)> Public Property FileRecoverySize As Long
-    <DataMember(Order:=31)> Public Property FileRecoveryLastWriteTime As Long
+    <DataMember(Order:=31)> Public Property FileRecoveryLastWriteTime As Date
     <DataMember(Order:=32)> Public Property BytesDeleted As Long
     <DataMember(Order:=33)> Public Property AgentTimeDiff As TimeSpan
     <DataMember(Order:=34)> Public Property AgentVersion As Integer
@@ -227,7 +227,7 @@ Public Class ActionPath
     <DataMember(Order:=43)> Public Property SQLAuthType As Integer
     <DataMember(Order:=44)> Public Property SQLBackupFileType As Integer
     <DataMember(Order:=45)> Public Property SQLSeedFileName As String
-    <DataMember(Order:=46)> Public Property SQLRelocationFiles As String()
+    <DataMember(Order:=46)> Public Property SQLRelocationFiles As SqlFileItem()
     ''' <summary>The error of the action on this path as it travels; ResultEx on either end.</summary>
     <DataMember(Order:=47)> Public Property ResultExData As MELRADEXExceptionData
     <DataMember(Order:=48)> Public Property VolumeId As Long

@@ -17,6 +17,14 @@ Public Class FileTaskRequest
     ''' <summary>The last order number given to a request; services increment it.</summary>
     Public Shared s_RequestOrder As Long
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>A request with NumberOfPaths action paths, each knowing its place.</summary>
+    Public Sub New(NumberOfPaths As Integer)
+        ActionPaths = Enumerable.Range(0, NumberOfPaths).Select(Function(i) New ActionPath With {.IdxPath = i}).ToArray
+    End Sub
+
     Public Enum ActionRequests As Integer
         NoActionRequested = &H0
         AddArchive = &H1
@@ -279,6 +287,13 @@ Public Class FileTaskRequest
         NormalReason = None
         EventScan = FTrbExternalEvent
         RescanFileSuspect = USNMismatchCheck
+        ' No part sets these: they have no bit of their own while the 64 above are all named.
+        RequestBackupWrite = None
+        RequestForwardWithLocalSrcHash = None
+        RequestNoBackupWrite = None
+        ServiceSetForwardedRequest = None
+        UseSHA512Hash = None
+        VerifyDestinationsOnly = None
     End Enum
 
     ''' <summary>The bits of a FileActions row's Flags, carried by FileActnFlags.</summary>

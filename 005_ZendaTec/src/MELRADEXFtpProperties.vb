@@ -11,6 +11,11 @@ Public Class MELRADEXFtpProperties
         Sftp = 1
     End Enum
 
+    ''' <summary>The Flags of an FTP profile.</summary>
+    <Flags> Public Enum MELRADEXFtpFlags As Integer
+        IgnoreCertificateErrors = 1
+    End Enum
+
     <DataMember(Order:=1)> Public Property FtpConnectionType As Integer
     <DataMember(Order:=2)> Public Property IsSftp As Boolean
     <DataMember(Order:=3)> Public Property HostName As String = ""
@@ -35,4 +40,6 @@ Public Class MELRADEXFtpProperties
     ''' <summary>Bits per second; 0 for no limit.</summary>
     <DataMember(Order:=20)> Public Property TargetTransferRate As Integer
     <DataMember(Order:=21)> Public Property IsFileCatalystServer As Boolean
+    ''' <summary>A TLS server's certificate is accepted even when it does not verify.</summary>
+    <DataMember(Order:=22)> Public Property IgnoreCertificateErrors As Boolean
 End Class

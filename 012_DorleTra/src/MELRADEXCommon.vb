@@ -47,6 +47,25 @@ Public Class MELRADEXCommon
         ActionFailure = 3
         SyncErrJobCanceled = 2
         SevError = SysError
+        Info = 1
+        Informational = 1
+        Notification = 1
+        [Event] = 1
+        Alert = 2
+        Mixed = 2
+        Err = [Error]
+        Errors = [Error]
+        esError = [Error]
+        eError = [Error]
+        MELRADEX_EVENT_SEVERITY_ERROR = [Error]
+        DebugError = [Error]
+        Severe = 8
+        ErrorSevere = 8
+        ErrorImmediate = 8
+        ErrorAbort = 8
+        sevCritical = 5
+        CriticalWarning = 2
+        CriticalError = 5
     End Enum
 
     Public Enum EventCategory
@@ -64,7 +83,6 @@ Public Class MELRADEXCommon
         CategoryCustomScanRetryWaitingForTargets = 206
         CategoryFldClean = 207
         CheckForDeletes = 208
-        Configuration = 209
         ConnectionLost = 210
         CopyLockedDB_10 = 211
         DateFilterRetry = 212
@@ -111,7 +129,6 @@ Public Class MELRADEXCommon
         JobRun = 256
         JobStart = 257
         Jobs = 258
-        License = 259
         Licensing = 260
         MELRADEXServices = 261
         MELRADEX_ProgressCatastrophicError = 262
@@ -189,7 +206,92 @@ Public Class MELRADEXCommon
         System_67 = 417
         System_69 = 418
         Synchronize = 420
+        ActionCancelled = 10
+        ActionErr = 11
+        AgentConnect = 12
+        AgentVersion = 13
+        ArchiveCopy = 14
+        ArchiveErr = 15
+        BackupErr = 16
+        BUG = 17
+        Cancelled = 18
+        catLogon = 19
+        CommunicationFailed = 20
+        Compare = 21
+        Connecting = 22
+        CopyDelta = 23
+        CopyWrite = 24
+        CorruptFile = 25
+        CreateDir = 26
+        DATA = 27
+        DataTransmissionError = 28
+        DeleteErr = 29
+        DestErr = 30
+        Destination = 31
+        eConnection = 32
+        Errors = 33
+        eScripts = 34
+        FileCreate = 35
+        FileEncrypted = 36
+        FileInUse = 37
+        FileIOError = 38
+        FileOperations = 39
+        Files = 40
+        FileSpace = 41
+        FileSpaceAborted = 42
+        FileSystem = 43
+        ecFileSystem = 43
+        FileUpdate = 44
+        FtpError = 45
+        General = 46
+        IntegrityViolation = 47
+        IOError = 48
+        ManageFilesystemObjects = 49
+        MELRADEX_EVENT_CATEGORY_REDIR_TARGET = 50
+        NETWORK = 51
+        ParameterError = 52
+        PartialSuccess = 53
+        Rename = 54
+        RequestCopy = 55
+        RequestFileIOConnection = 56
+        ROBOCOPY = 57
+        Security = 58
+        SecurityChanges = 59
+        SecurityErr = 60
+        Service = 61
+        SourceCollision = 62
+        SourceErr = 63
+        SourceFileContainedChanges = 64
+        Success = 65
+        TASK = 66
+        Timeout = 67
+        Transmissions = 68
+        Unexpected_Exceptions = 69
+        UnexpectedError = 70
+        UnexpectedFailure = 71
+        Unrecover = 72
+        WriteEncryptedFile = 73
+        WriteFails = 74
+        Cancellation = 75
+        Codes = 76
+        ConnectionFailure = 77
+        Connectivity = 78
+        DeleteFailure = 79
+        FileOpenFails = 80
+        FileServerFailure = 81
+        FileVerificationFailure = 82
+        Internal = 83
+        PathErr = 84
+        ServiceShutdown = 85
+        Configuration = 86
+        IO = 87
+        ObjectMissing = 88
+        Software = 89
+        SourceAccess = 90
         CatComService = ComService
+        License = 91
+        Validation = 92
+        Communication = 93
     End Enum
 
     Public Enum ProductIds
@@ -208,6 +310,14 @@ Public Class MELRADEXCommon
         FileSystemWatcher = 22
         MELRADEXProduct_AFP = 23
         CloudSync = 24
+        SurePathSync = 9
+        VirtualSource = 10
+        VirtualTarget = 11
+        PROD_CLIENT_EM = 12
+        PROD_COMSVC_EM_STATUS = 13
+        PROD_COMSVC_EM_SYNC = 14
+        PROD_COMSVC_SS = 15
+        PROD_SYNC_SERVER = 16
     End Enum
 
     Public Enum ProductCategories
@@ -227,9 +337,31 @@ Public Class MELRADEXCommon
         LetUsers = 112
         MigratePro = 1
         Cloud = 113
-        Engine = 2
-        MFTHub = 3
-        MFTHubConsole = 4
+        SureSync = 2
+        SqlServerBackup = 3
+        SPInfinity = 4
+        SPExecute = 5
+        SPBridge = 6
+        Plain = 7
+        MELRADEX_ProductCat_2011_Ult = 8
+        MELRADEX_ProductCat_2011_Pro = 9
+        MELRADEX_ProductCat_2011_Peer = 10
+        MELRADEX_PRO = 11
+        MELRADEX_EDGE = 12
+        MELRADEX_BPRO = 13
+        MELRADEXEnterprise = 14
+        MELRADEXDiscover = 15
+        GlobalControl = 16
+        FileIO = 17
+        FileCmd = 18
+        ControlCenter = 19
+        Engine = 20
+        MFTHub = 21
+        MFTHubConsole = 22
+        QuickAccess = 23
+        MELRADEXConfigOnline = 24
+        Backup = 25
+        SyncOnline = 26
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -240,8 +372,24 @@ Public Class MELRADEXCommon
         SJS2 = 4
         SyncFiles = 20
         SchedMgr = 5
-        ProgID_FastSync = 6
-        ProgID_FastScan = 7
+        SureSync = 6
+        VirtualSource = 7
+        MelradexCloud = 8
+        MELRADEXFileIOFederator = 9
+        MELRADEXFileCopyConsoleExe = 10
+        MELRADEXDiscoveryExe = 11
+        MELRADEXFileIOAuditor = 12
+        ProgID_FastSync = 13
+        ProgID_FastScan = 14
+        SureSyncClient = 15
+        QuickAccessClient = 16
+        ProductLicense = 17
+        MELRADEXLocking = 18
+        MELRADEXLockManager = 19
+        MELRADEXStatusControl = 20
+        ProgId_Client = 21
+        ProgId_Service = 22
+        ProgId_Comservice = 23
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -294,6 +442,12 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MELRADEX_ProgramName As String
         Get
             Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    Public ReadOnly Property MachineNameUpper As String
+        Get
+            Return MachineName.LocalMachine.ComputerNameUpper
         End Get
     End Property
 
@@ -422,6 +576,11 @@ Public Class MELRADEXCommon
         Dim Err As New MELRADEXException(Me, Trace, Exception, ErrNumber, Description, Severity, Category, Suffix)
         m_LastError = If(ClearErr, Nothing, Err)
         If ShowMsg Then MELRADEX_DebugNotify(Err.Message, MsgBoxStyle.Critical, True)
+    End Sub
+
+    ''' <summary>Records source as the current error (none with ClearErr) and traces it.</summary>
+    Public Sub MELRADEX_ErrAttach(source As Exception, Optional ClearErr As Boolean = False)
+        MELRADEX_ErrAttach(0, "", True, False, -1, ClearErr, EventSeverity.None, EventCategory.None, source)
     End Sub
 
     Public Sub MELRADEX_ErrClear()

@@ -14,7 +14,6 @@ Partial Friend Class FileTask
 #Region "Private Declarations"
 
     ' a local fileIO item is created for each Local Copy as they can run on a different thread
-    Private m_MELRADEXSql As MELRADEXSql
     Private m_ThreadIdForRequest As Integer
     Private m_ProcessingArchive As Boolean
     Private disposedValue As Boolean
@@ -139,7 +138,7 @@ Partial Friend Class FileTask
                     ' The ActionPath is passed as AsyncState so the result can be mapped back
                     ' to its FileIOGuid. ListCopyAsync, LocalAsyncResults and LocalWaitHandles
                     ' are appended together and must stay index-parallel.
-                    Dim LocalAsync As IAsyncResult = CopyAsyncDelegate.BeginInvoke(localFileUtil, tgtPath.CopyStats, m_HashProvider, FileCopyStatus, Nothing, tgtPath)
+                    Dim LocalAsync As IAsyncResult = CopyAsyncDelegate.BeginInvoke(localFileUtil, tgtPath.CopyStats, m_HashProvider, FileCopyStatus, Nothing, tgtPath, Nothing, Nothing)
                     ListCopyAsync.Add(CopyAsyncDelegate)
                     LocalAsyncResults.Add(LocalAsync)
                     LocalWaitHandles.Add(LocalAsync.AsyncWaitHandle)
@@ -439,12 +438,12 @@ Partial Friend Class FileTask
 
     ' mark all pending action paths with the given result
     Private Sub MarkAllBusyPathsAction(withAction As ActionPath.ActionResults)
-        ' Only Pending paths are changed, so results already recorded are kept. A Nothing
+        ' Only Busy paths are changed, so results already recorded are kept. A Nothing
         ' ActionPaths array does nothing.
         Dim MethodTrace As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".MarkAllBusyPathsAction " & withAction.ToString)
         If m_TaskRequest.ActionPaths IsNot Nothing Then
             For Each path As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
-                If path.ActionResult <> ActionPath.ActionResults.Pending Then Continue For
+                If path.ActionResult <> ActionPath.ActionResults.Busy Then Continue For
                 path.ActionResult = withAction
             Next
         End If

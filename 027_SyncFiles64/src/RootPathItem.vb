@@ -158,9 +158,9 @@ Friend Class RootPathItem : Implements IDisposable
     End Sub
 
     ''' <summary>The physical files of the root's database, for a restore that relocates them.</summary>
-    Public Function GetSqlDbFiles() As String()
-        If SqlDatabase Is Nothing OrElse SqlDatabase.FileList Is Nothing Then Return New String() {}
-        Return SqlDatabase.FileList.Select(Function(f) f.FileName).ToArray
+    Public Function GetSqlDbFiles() As ZendaTec.SqlFileItem()
+        If SqlDatabase Is Nothing OrElse SqlDatabase.FileList Is Nothing Then Return New ZendaTec.SqlFileItem() {}
+        Return SqlDatabase.FileList.ToArray
     End Function
 
     ''' <summary>A request of Action on FileName, addressed to the root's agent with the root's login.</summary>

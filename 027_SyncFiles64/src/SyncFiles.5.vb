@@ -219,7 +219,7 @@ CheckFlags:
                         ' Nothing here compares as zero, so only roots without the
                         ' Copy1to1DestPath flag are counted. The others only set
                         ' Copy1to1destFound.
-                        If (Hist(Idx).Flags And FileFlags.Copy1to1DestPath) = Nothing Then
+                        If (Hist(Idx).Flags And ActionPath.FileHistoryFlags.Copy1to1DestPath) = Nothing Then
                             'count the number of roots that have events to process
                             'second condition is true when current path changed
                             'from when folder event was queued

@@ -1,22 +1,12 @@
 ''' <summary>What the sync engine asks of an agent besides its file tasks: its names and version, its
 ''' credentials and volume details, and the lock status the engine owes it.</summary>
 Partial Public Class ComServiceItem
-    ''' <summary>The computer's name as the trace shows it.</summary>
-    Public ReadOnly Property DisplayTraceName As String
-        Get
-            Return DisplayName(True)
-        End Get
-    End Property
-
     ''' <summary>True when the agent is this computer's.</summary>
     Public ReadOnly Property OnLocalMachine As Boolean
         Get
             Return ComServerNameUpper = DorleTra.MachineName.LocalMachine.ComputerNameUpper
         End Get
     End Property
-
-    ''' <summary>The version of the agent's file I/O service as a number (see MELRADEXCommon.BytesToInt); 0 while unknown.</summary>
-    Public ReadOnly Property AgentVersion As Integer
 
     ''' <summary>The remote differential compression version the agent needs of its peers.</summary>
     Public ReadOnly Property MinimumRDCVersion As Integer

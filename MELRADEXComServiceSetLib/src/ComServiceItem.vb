@@ -30,6 +30,16 @@ Partial Public Class ComServiceItem
         End Get
     End Property
 
+    ''' <summary>The computer's name as traces show it.</summary>
+    Public ReadOnly Property DisplayTraceName As String
+        Get
+            Return DisplayName(True)
+        End Get
+    End Property
+
+    ''' <summary>True for an agent found on the network rather than in the configuration (the set's AgentDiscovered).</summary>
+    Public Property AutoDiscovered As Boolean
+
     ''' <summary>The options of the computer's service configuration; none without one.</summary>
     Public ReadOnly Property ServiceConfigsFlags As MFTEnums.Server_ServiceConfigsFlags
         Get
@@ -91,11 +101,6 @@ Partial Public Class ComServiceItem
     ''' </summary>
     Public Sub StatusSendCommand(ByRef Command As CommandRequest)
         Try
-            Dim ex As MELRADEXException = Nothing
-            If Not StatusConnectToService(ex) Then
-                Command.ExData = New MELRADEXExceptionData(ex)
-                Exit Sub
-            End If
             If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg(String.Format("StatusSendCommand {0} {1} to {2}", Command.CommandType, Command.CommandText, DisplayName), True, True)
             Dim Sent As CommandRequest = Command
             Dim ExData As MELRADEXExceptionData = StatusCall(Function(c) c.SendCommand(Sent))

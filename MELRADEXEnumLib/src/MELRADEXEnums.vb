@@ -57,6 +57,8 @@ Partial Public NotInheritable Class MELRADEXEnums
         Journal_MaxDetail = &H200
         ''' <summary>The change journal service traces the journal records it reads.</summary>
         JournalTrace = &H400
+        ''' <summary>Trace the details of each request.</summary>
+        LogDetailTrace = &H2
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>
@@ -105,6 +107,17 @@ Partial Public NotInheritable Class MELRADEXEnums
         Default_Required = &H6
         PersistentSecurity_Anyone = &H8
         Streams_Anyone = &H10
+        ''' <summary>Take ownership of files (SeTakeOwnershipPrivilege).</summary>
+        TakeOwnership = &H1
+        ''' <summary>Write files and security as a restore does (SeRestorePrivilege).</summary>
+        Restore = &H2
+        ''' <summary>Read files as a backup does (SeBackupPrivilege).</summary>
+        Backup = &H4
+        ''' <summary>The privileges each kind of file action may use.</summary>
+        QueryServerFiles = Backup
+        OpenServerFiles = Backup
+        AlterServerFiles = Backup Or Restore Or TakeOwnership
+        DeleteServerFiles = Backup Or Restore
     End Enum
 
     ''' <summary>Shows a 64-bit key whose high 16 bits hold a hub id as "hub:key".</summary>

@@ -48,10 +48,13 @@ Public NotInheritable Class MFTEnums
         [New] = 0
         tcp = 1
         namedpipe = 2
+        NamedPipes = namedpipe
         HTTP = 3
         HttpsS = 4
         Udp = 5
         NetPipe = namedpipe
+        ''' <summary>Any binding: a search that matches each.</summary>
+        Both = 9
     End Enum
 
     ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
@@ -62,6 +65,8 @@ Public NotInheritable Class MFTEnums
         SSL = 3
         MaxValue = 4
         Unspecified = [Default]
+        ''' <summary>Any security: a search that matches each.</summary>
+        Unknown = 5
     End Enum
 
     ''' <summary>Role and options of an agent's listen port.</summary>
@@ -74,10 +79,21 @@ Public NotInheritable Class MFTEnums
         RPCSecured = &H40
         AllowLocalControl = &H80
         ConfigServerRecord = &H4
+        ''' <summary>A program connected to this agent, answered through its callback.</summary>
+        ActiveCallback = &H100
+        AllowFileIO = &H200
+        FileIOService = &H4000
+        ''' <summary>A console (user interface).</summary>
+        GUI = &H800
+        ''' <summary>An agent already contacted, whose version is known.</summary>
+        PingContacted = &H1000
+        SkipStatusListInEventLog = &H2000
         ''' <summary>Server_ServiceConfigsFlags.Scheduler: the computer runs a scheduler.</summary>
         ConfigFlag_HasScheduler = &H400
         ''' <summary>The schedulers, whose job status the consoles gather.</summary>
         ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
+        ''' <summary>The service configuration of the agent's services (not of a listen port), whose options set their trace.</summary>
+        ServiceBaseControlsTrace = &H100
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -90,6 +106,8 @@ Public NotInheritable Class MFTEnums
         TraceMELRADEXFileJrnl_Verbose = &H20
         NotSchedulerDisabled = &H100
         DiscoverOtherServices = &H200
+        ''' <summary>The endpoint program of the computer traces (AppInitUtil).</summary>
+        TraceTrayApp = &H80
         ''' <summary>The computer runs a scheduler.</summary>
         Scheduler = &H400
         TraceIOService = &H1000
@@ -101,5 +119,18 @@ Public NotInheritable Class MFTEnums
         TraceDriver = &H40000
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
+        None = 0
+        ''' <summary>The status service traces from its start; ...ViaMsgBuffer into its wrapping buffer.</summary>
+        TraceComServiceStart = &H200000
+        TraceComServiceViaMsgBuffer = &H400000
+        ''' <summary>The file I/O service traces (...Flow in full detail, ...Clear from an empty trace).</summary>
+        TraceComService = &H800000
+        TraceComServiceFlow = &H1000000
+        TraceComServiceClear = &H2000000
+        ''' <summary>The change journal service traces (...Flow in full detail, ...Trace its records, ...Clear from an empty trace).</summary>
+        TraceComServiceJournal = &H4000000
+        TraceComServiceJournalFlow = &H8000000
+        TraceComServiceJournalTrace = &H10000000
+        TraceComServiceJournalClear = &H20000000
     End Enum
 End Class

@@ -86,12 +86,4 @@ Partial Public NotInheritable Class WinAPIs
     <DllImport("advapi32.dll")>
     Public Shared Function IsValidSid(Sid As IntPtr) As Boolean
     End Function
-
-    <DllImport("advapi32.dll")>
-    Public Shared Function IsValidSecurityDescriptor(SecurityDescriptor As IntPtr) As Boolean
-    End Function
-
-    <DllImport("advapi32.dll")>
-    Public Shared Function GetSecurityDescriptorLength(SecurityDescriptor As IntPtr) As Integer
-    End Function
 End Class

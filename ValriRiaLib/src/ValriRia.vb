@@ -4,7 +4,6 @@ Option Explicit On
 ''' message sizes and bindings.</summary>
 Public Class ValriRia
     Public Const ServiceName_UdpFileIOService As String = "UdpFileIOService"
-    Public Const ServiceName_JrnlService As String = "MELRADEXFileJrnl"
 
     Private ReadOnly m_Common As MELRADEXCommon
 
@@ -29,9 +28,33 @@ Public Class ValriRia
     ''' <summary>The service configuration of MachineName. A computer without one gets one, and a
     ''' configuration without listen ports gets one of Binding, Encryption and PortNo, with Flags.</summary>
     ''' <param name="Program">Not used; every program of a computer shares its configuration.</param>
+    ''' <param name="ConfigFlags">The options of a service configuration made here.</param>
     Public Function FindOrCreateServiceConfig(MachineName As String, Program As String, Flags As MFTEnums.AgentConfig_Flags,
-                                              Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer) As ServiceConfig
-        Return ServiceConfig.FindOrCreateServiceConfig(MachineName, Program, Flags, Binding, Encryption, PortNo)
+                                              Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer,
+                                              Optional ConfigFlags As MFTEnums.Server_ServiceConfigsFlags = MFTEnums.Server_ServiceConfigsFlags.None) As ServiceConfig
+        Dim DB As DBAgentConfig = ServiceConfig.s_DB
+        SyncLock DB
+            Dim Row As DBAgentConfig.ServiceConfigsRow = ServiceConfig.FindRow(MachineName)
+            If Row Is Nothing Then
+                Row = DB.ServiceConfigs.NewServiceConfigsRow
+                Row.ServiceConfigId = Guid.NewGuid
+                Row.ComputerName = MachineName
+                Row.AgentOptions = ConfigFlags
+                DB.ServiceConfigs.AddServiceConfigsRow(Row)
+            End If
+            Dim RowId As Guid = Row.ServiceConfigId
+            If Not DB.AgentConfigs.Any(Function(a) a.ServiceConfigId = RowId) Then
+                Dim Port As DBAgentConfig.AgentConfigsRow = DB.AgentConfigs.NewAgentConfigsRow
+                Port.AgentConfigId = Guid.NewGuid
+                Port.ServiceConfigId = RowId
+                Port.BindingType = Binding
+                Port.EncryptionType = Encryption
+                Port.PortNumber = PortNo
+                Port.Flags = Flags
+                DB.AgentConfigs.AddAgentConfigsRow(Port)
+            End If
+            Return New ServiceConfig(m_Common, Row)
+        End SyncLock
     End Function
 
     ''' <summary>ServiceConfig.CreateBinding for this program.</summary>
