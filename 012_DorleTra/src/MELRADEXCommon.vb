@@ -17,6 +17,10 @@ Public Class MELRADEXCommon
         Critical = 5
         SystemFail = 6
         [Error] = 7
+        WarningRoutineFailure = 2
+        ''' <summary>From here up an error is written to the log (and sent to the server of the job).</summary>
+        SendLogToServer = 3
+        ErrorExceptionHandled = 4
     End Enum
 
     Public Enum EventCategory
@@ -31,6 +35,10 @@ Public Class MELRADEXCommon
         Synchronization = 7
         DirectoryNoExist = 8
         DirCreationFailed = 9
+        Communication = 12
+        ValidationWarning = 40
+        ''' <summary>A call of the operating system failed.</summary>
+        OSErrors = 41
     End Enum
 
     Public Enum ProductIds
@@ -48,6 +56,16 @@ Public Class MELRADEXCommon
     Public Enum ProductCategories
         Undefined = 0
         MigratePro = 1
+        SureBackup = 4
+        SureSyncOnline = 5
+        SureSync = 6
+    End Enum
+
+    ''' <summary>Messages of the catalogue (MELRADEX_Msg) that callers name.</summary>
+    Public Enum Messages
+        _4910_Server__0__Volume__1_ = 4910
+        _4911_Possible_last_message_ = 4911
+        _5831_Volume_is__0__Expected_volume_type_NTFS_or_ReFS_ = 5831
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -112,9 +130,10 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    ''' <summary>The category of the product: MigratePro or SureSync for those products.</summary>
     Public ReadOnly Property ProductCategory As ProductCategories
         Get
+            If MELRADEX_ProductId = ProductIds.SureSync Then Return ProductCategories.SureSync
             Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
         End Get
     End Property
@@ -193,6 +212,33 @@ Public Class MELRADEXCommon
             State.LogTaskId = value
         End Set
     End Property
+
+    ''' <summary>Ends the task of the calling thread: its trace lines no longer carry a LogTaskId.</summary>
+    Public Sub LogTaskIdClose()
+        State.LogTaskId = ""
+    End Sub
+
+    ''' <summary>True for version 7 of the sync product.</summary>
+    Public ReadOnly Property IsSureSync7 As Boolean
+        Get
+            Return MELRADEX_ProductId = ProductIds.SureSync AndAlso Val(ProductVersion) = 7
+        End Get
+    End Property
+
+    ''' <summary>Errors of these severities the program takes before it stops.</summary>
+    Public Property MELRADEX_ErrorCountMaxCritical As Integer
+    Public Property MELRADEX_ErrorCountWarnings As Integer
+
+    ''' <summary>The four parts of a version such as 8.0.1.1 as bytes; a part above 255 (a year such as 2010) keeps its last two digits.</summary>
+    Public Function ParseVersionString(Version As String) As Byte()
+        Dim Parts() As String = Version.Split("."c)
+        Dim Bytes(3) As Byte
+        For i As Integer = 0 To Math.Min(3, Parts.Length - 1)
+            Dim Part As Integer = CInt(Val(Parts(i)))
+            Bytes(i) = CByte(If(Part > 255, Part Mod 100, Part))
+        Next
+        Return Bytes
+    End Function
 
     '===================== Routine stack =============================
     ''' <summary>Enters a routine on the calling thread's stack.</summary>
@@ -397,6 +443,11 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_GetLogonId() As String
         Return Environment.UserName
     End Function
+
+    ''' <summary>Sleeps between MinMilliseconds and MaxMilliseconds, so that waiting threads do not wake together.</summary>
+    Public Sub MELRADEX_SleepRandom(MinMilliseconds As Integer, MaxMilliseconds As Integer, Optional DoEvents As Boolean = True)
+        MELRADEX_Sleep(New Random().Next(MinMilliseconds, MaxMilliseconds + 1), DoEvents)
+    End Sub
 
     Public Sub MELRADEX_Sleep(Milliseconds As Integer, Optional DoEvents As Boolean = True)
         Threading.Thread.Sleep(Milliseconds)

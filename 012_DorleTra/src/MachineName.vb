@@ -9,6 +9,13 @@ Public Class MachineName
         End Get
     End Property
 
+    ''' <summary>The name the trace and the messages show.</summary>
+    Public ReadOnly Property DisplayName As String
+        Get
+            Return ComputerName
+        End Get
+    End Property
+
     Public Sub New(ComputerName As String)
         Me.ComputerName = ComputerName
     End Sub

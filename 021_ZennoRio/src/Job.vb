@@ -1158,24 +1158,11 @@ Friend Class Job
             ' A copy is kept in LastQueryJournal, taken before the response is sent.
             Me.LastQueryJournal = Response.Clone
 
-            If m_RequestQueueItem.OpContext Is Nothing Then
-                Me.m_RequestQueueItem.Callback.CallbackQueryJournal(Response)
-            Else
-                Using New OperationContextScope(m_RequestQueueItem.OpContext)
-                    MELRADEXMsgHeader(Of Guid).Current("JobId") = JobId
-                    MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
-                    MELRADEXMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(m_RequestQueueItem.OpContext.Channel.LocalAddress.Uri.AbsoluteUri)
-                    If Me.ClientSupportsTwoWayCallbacks Then
-                        m_RequestQueueItem.Callback.CallbackQueryJournalWithReply(Response)
-                    Else
-                        If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Sending one-way CallbackQueryJournal")
-                        m_RequestQueueItem.Callback.CallbackQueryJournal(Response)
-                    End If
-                End Using
-            End If
+            SendQueryJournal(Response)
         Catch ex As Exception
             ' If the failure came before the volume answered, a response carrying only the
-            ' request's ids is built so the error can be attached to it.
+            ' request's ids is built so the error can be attached to it, and sent as the reply.
+            Dim VolumeAnswered As Boolean = Response IsNot Nothing
             If Response Is Nothing Then
                 Response = New ResponseQueryJournal
                 With Me.m_RequestQueueItem.Request
@@ -1188,6 +1175,7 @@ Friend Class Job
                 End With
             End If
             Response.ExData = New MELRADEXExceptionData(ex)
+            If Not VolumeAnswered Then SendQueryJournal(Response)
         Finally
             ' Errors at or above SendLogToServer are written to the log, and the wrap trace is
             ' dumped when no log file is open.
@@ -1201,6 +1189,24 @@ Friend Class Job
             End If
             MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(iReturn)
         End Try
+    End Sub
+
+    Private Sub SendQueryJournal(ByVal Response As ResponseQueryJournal)
+        If m_RequestQueueItem.OpContext Is Nothing Then
+            Me.m_RequestQueueItem.Callback.CallbackQueryJournal(Response)
+        Else
+            Using New OperationContextScope(m_RequestQueueItem.OpContext)
+                MELRADEXMsgHeader(Of Guid).Current("JobId") = JobId
+                MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
+                MELRADEXMsgHeader(Of String).Current("DestMachine") = Me.MachineNameFromURI(m_RequestQueueItem.OpContext.Channel.LocalAddress.Uri.AbsoluteUri)
+                If Me.ClientSupportsTwoWayCallbacks Then
+                    m_RequestQueueItem.Callback.CallbackQueryJournalWithReply(Response)
+                Else
+                    If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("Sending one-way CallbackQueryJournal")
+                    m_RequestQueueItem.Callback.CallbackQueryJournal(Response)
+                End If
+            End Using
+        End If
     End Sub
 
     Private Function ReadJournal() As MELRADEXExceptionData
@@ -1425,7 +1431,7 @@ Friend Class Job
                                     If Not (MonEvent.FileAttributes And WinAPIs.FileAttributes.Directory) <> 0 OrElse Not UsesLocking Then
                                         ' IsLocked receives True unless the winning rule has
                                         ' IgnoreFileLocks set.
-                                        If LockManager.LockManagerInstance.IsLocked(LocalRoot, MonEvent, ((CInt(.Request.Rules(IdxSkipSubfolders).Flags) And CInt(MonitorRule.RuleFlags.IgnoreFileLocks)) = 0)) Then
+                                        If LockManager.LockManagerInstance.IsLocked(LocalRoot, MonEvent, ((CInt(.Request.Rules(IdxSkipSubfolders).Flags) And CInt(MonitorRule.MonitorRule_Flags.IgnoreFileLocks)) = 0)) Then
                                             SkipReason = "Event for locked file. "
                                             GoTo SkipCheck
                                         End If

@@ -22,6 +22,14 @@ Partial Public NotInheritable Class MELRADEXEnums
         Journal_MaxDetail = &H200
         ''' <summary>The change journal service traces the journal records it reads.</summary>
         JournalTrace = &H400
+        MemoryStats = EveryMinute
+        LogMemory = EveryMinute
+        ''' <summary>A job of the journal service traces while its locking starts.</summary>
+        LockMgrInit = &H800
+        ''' <summary>The file locking driver traces too.</summary>
+        LockMgrDeep = &H1000
+        TraceDrivers = LockMgrDeep
+        TraceJournal = JournalTrace
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

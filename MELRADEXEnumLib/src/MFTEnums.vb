@@ -20,6 +20,7 @@ Public NotInheritable Class MFTEnums
         HTTP = 3
         HttpsS = 4
         Udp = 5
+        netTcpBinding = tcp
     End Enum
 
     ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
@@ -40,6 +41,8 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ''' <summary>The listen port of the journal service.</summary>
+        JrnlServiceConfig = &H10
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -61,5 +64,11 @@ Public NotInheritable Class MFTEnums
         TraceDriver = &H40000
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
+        TraceStart = TraceJrnlService
+        TraceWrapped = TraceJrnlServiceWrap
+        ''' <summary>The journal service traces while the locking of a job starts.</summary>
+        TraceLockMgr = &H40000000
+        ''' <summary>The service configuration of a computer that receives requests.</summary>
+        ServerReceive = &H80000000
     End Enum
 End Class

@@ -1,18 +1,19 @@
 Partial Public NotInheritable Class MELRADEXEnums
     ''' <summary>
     ''' The reasons of a change journal record (the USN_REASON bits of Windows, some under a second,
-    ''' shorter name), and the product's own reasons in bits Windows leaves unused.
+    ''' shorter name), and the product's own reasons in bits Windows leaves unused. Signed, as the
+    ''' journal service reads a record's reasons: CLOSE is the sign bit.
     ''' </summary>
     <Flags>
-    Public Enum USN_ReasonCodes As UInteger
+    Public Enum USN_ReasonCodes As Integer
         None = 0
-        USN_REASON_FILE_CREATE = &H100UI
-        USN_REASON_FILE_DELETE = &H200UI
-        USN_REASON_SECURITY_CHANGE = &H800UI
-        USN_REASON_RENAME_OLD_NAME = &H1000UI
-        USN_REASON_RENAME_NEW_NAME = &H2000UI
-        USN_REASON_BASIC_INFO_CHANGE = &H8000UI
-        USN_REASON_CLOSE = &H80000000UI
+        USN_REASON_FILE_CREATE = &H100
+        USN_REASON_FILE_DELETE = &H200
+        USN_REASON_SECURITY_CHANGE = &H800
+        USN_REASON_RENAME_OLD_NAME = &H1000
+        USN_REASON_RENAME_NEW_NAME = &H2000
+        USN_REASON_BASIC_INFO_CHANGE = &H8000
+        USN_REASON_CLOSE = &H80000000
         SECURITY = USN_REASON_SECURITY_CHANGE
         RENAME_OLD_NAME = USN_REASON_RENAME_OLD_NAME
         RENAME_NEW_NAME = USN_REASON_RENAME_NEW_NAME
@@ -27,11 +28,11 @@ Partial Public NotInheritable Class MELRADEXEnums
         ''' <summary>The reasons that make a name new on the volume.</summary>
         NewFileMask = USN_REASON_FILE_CREATE Or USN_REASON_RENAME_NEW_NAME
         ''' <summary>A folder changed because a file in it did.</summary>
-        FolderModify = &H1000000UI
+        FolderModify = &H1000000
         DirectorySubFileChange = FolderModify
         ''' <summary>The record was made when the monitor started.</summary>
-        RcdMonitorStartup = &H2000000UI
+        RcdMonitorStartup = &H2000000
         ''' <summary>The record asks for a scan after the program restarted.</summary>
-        USN_AutoScanAppRestart = &H4000000UI
+        USN_AutoScanAppRestart = &H4000000
     End Enum
 End Class

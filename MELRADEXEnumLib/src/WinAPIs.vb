@@ -113,6 +113,14 @@ Public NotInheritable Class WinAPIs
     End Function
     <Flags> Public Enum FileAttributes As Integer
         None = 0
+        Hidden = &H2
+        System = &H4
+        Directory = &H10
+        Normal = &H80
+        ''' <summary>CreateFile: open a folder, or a file for backup.</summary>
+        BackupSemantics = &H2000000
+        ''' <summary>CreateFile: the handle's I/O completes asynchronously (FILE_FLAG_OVERLAPPED).</summary>
+        Overlapped = &H40000000
     End Enum
     ''' <summary>CryptoAPI (advapi32): a provider context, an MD5 hash, an RC4 key derived from it, decryption.</summary>
     <DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
@@ -133,5 +141,193 @@ Public NotInheritable Class WinAPIs
 
     <DllImport("advapi32.dll", SetLastError:=True)>
     Public Shared Function CryptDestroyKey(hKey As IntPtr) As Boolean
+    End Function
+
+    Public Enum APIErrors As Integer
+        ERROR_SUCCESS = 0
+        ERROR_FILE_NOT_FOUND = 2
+        ERROR_PATH_NOT_FOUND = 3
+        ERROR_INVALID_DRIVE = 15
+        ERROR_NOT_READY = 21
+        ERROR_BAD_NETPATH = 53
+        ERROR_DEV_NOT_EXIST = 55
+        ERROR_NETNAME_DELETED = 64
+        ERROR_OPERATION_ABORTED = 995
+        ERROR_IO_PENDING = 997
+        ERROR_JOURNAL_NOT_ACTIVE = 1179
+        ERROR_JOURNAL_ENTRY_DELETED = 1181
+        ERROR_NO_NET_OR_BAD_PATH = 1203
+        ERROR_NETWORK_UNREACHABLE = 1231
+        ERROR_PRIVILEGE_NOT_HELD = 1314
+    End Enum
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function CreateFile(lpFileName As String, dwDesiredAccess As MELRADEXEnums.AccessFlags, dwShareMode As MELRADEXEnums.ShareFlags,
+                                      lpSecurityAttributes As IntPtr, dwCreationDisposition As MELRADEXEnums.CreationFlags,
+                                      dwFlagsAndAttributes As FileAttributes, hTemplateFile As IntPtr) As Microsoft.Win32.SafeHandles.SafeFileHandle
+    End Function
+
+    ''' <summary>Flags of a file system (GetVolumeInformation).</summary>
+    <Flags> Public Enum FileSystemFeature As Integer
+        None = 0
+        SupportsUsnJournal = &H2000000
+    End Enum
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function GetVolumeInformation(lpRootPathName As String, lpVolumeNameBuffer As System.Text.StringBuilder, nVolumeNameSize As Integer,
+                                                ByRef lpVolumeSerialNumber As Integer, ByRef lpMaximumComponentLength As Integer,
+                                                ByRef lpFileSystemFlags As FileSystemFeature, lpFileSystemNameBuffer As System.Text.StringBuilder,
+                                                nFileSystemNameSize As Integer) As Boolean
+    End Function
+
+    Public Enum GET_FILEEX_INFO_LEVELS
+        Standard = 0
+    End Enum
+
+    ''' <summary>The file times are Windows file times (FILETIME).</summary>
+    <StructLayout(LayoutKind.Sequential, Pack:=4)>
+    Public Structure WIN32_FILE_ATTRIBUTE_DATA
+        Public dwFileAttributes As FileAttributes
+        Public ftCreationTime As Long
+        Public ftLastAccessTime As Long
+        Public ftLastWriteTime As Long
+        Public nFileSizeHigh As Integer
+        Public nFileSizeLow As Integer
+    End Structure
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function GetFileAttributesEx(lpFileName As String, fInfoLevelId As GET_FILEEX_INFO_LEVELS, ByRef lpFileInformation As WIN32_FILE_ATTRIBUTE_DATA) As Boolean
+    End Function
+
+    Public Enum SE_OBJECT_TYPE
+        SE_FILE_OBJECT = 1
+    End Enum
+
+    <Flags> Public Enum SECURITY_INFORMATION As Integer
+        OWNER_SECURITY_INFORMATION = &H1
+        DACL_SECURITY_INFORMATION = &H4
+        SACL_SECURITY_INFORMATION = &H8
+    End Enum
+
+    <DllImport("advapi32.dll", CharSet:=CharSet.Unicode)>
+    Public Shared Function GetNamedSecurityInfo(pObjectName As String, ObjectType As SE_OBJECT_TYPE, SecurityInfo As SECURITY_INFORMATION,
+                                                ppsidOwner As IntPtr, ppsidGroup As IntPtr, ppDacl As IntPtr, ppSacl As IntPtr,
+                                                ByRef ppSecurityDescriptor As IntPtr) As Integer
+    End Function
+
+    <DllImport("advapi32.dll")>
+    Public Shared Function GetSecurityDescriptorLength(pSecurityDescriptor As IntPtr) As Integer
+    End Function
+
+    ''' <summary>Control codes of a volume's change journal (DeviceIoControl).</summary>
+    Public Const FSCTL_READ_USN_JOURNAL As Integer = &H900BB
+    Public Const FSCTL_CREATE_USN_JOURNAL As Integer = &H900E7
+    Public Const FSCTL_QUERY_USN_JOURNAL As Integer = &H900F4
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure USN_JOURNAL_DATA
+        Public UsnJournalID As Long
+        Public FirstUsn As Long
+        Public NextUsn As Long
+        Public LowestValidUsn As Long
+        Public MaxUsn As Long
+        Public MaximumSize As Long
+        Public AllocationDelta As Long
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure READ_USN_JOURNAL_DATA
+        Public StartUsn As Long
+        Public ReasonMask As Integer
+        Public ReturnOnlyOnClose As Integer
+        Public Timeout As Long
+        Public BytesToWaitFor As Long
+        Public UsnJournalID As Long
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure CREATE_USN_JOURNAL_DATA
+        Public MaximumSize As Long
+        Public AllocationDelta As Long
+    End Structure
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function DeviceIoControl(hDevice As Microsoft.Win32.SafeHandles.SafeFileHandle, dwIoControlCode As Integer,
+                                           lpInBuffer As IntPtr, nInBufferSize As Integer, lpOutBuffer As IntPtr, nOutBufferSize As Integer,
+                                           ByRef lpBytesReturned As Integer, lpOverlapped As IntPtr) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function GetOverlappedResult(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpOverlapped As IntPtr,
+                                               ByRef lpNumberOfBytesTransferred As Integer, bWait As Boolean) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function CancelIoEx(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpOverlapped As IntPtr) As Boolean
+    End Function
+
+    ''' <summary>FILE_ID_DESCRIPTOR of a 64-bit file reference number (Type 0).</summary>
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure FILE_ID_DESCRIPTOR
+        Public dwSize As Integer
+        Public Type As Integer
+        Public FileId As Long
+        Public Reserved As Long
+    End Structure
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function OpenFileById(hVolumeHint As Microsoft.Win32.SafeHandles.SafeFileHandle, ByRef lpFileId As FILE_ID_DESCRIPTOR,
+                                        dwDesiredAccess As Integer, dwShareMode As MELRADEXEnums.ShareFlags, lpSecurityAttributes As IntPtr,
+                                        dwFlagsAndAttributes As FileAttributes) As Microsoft.Win32.SafeHandles.SafeFileHandle
+    End Function
+
+    ''' <summary>dwFlags VOLUME_NAME_NONE (2) gives the path without its volume, such as \Data\Sub.</summary>
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function GetFinalPathNameByHandle(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpszFilePath As System.Text.StringBuilder,
+                                                    cchFilePath As Integer, dwFlags As Integer) As Integer
+    End Function
+
+    ''' <summary>TOKEN_PRIVILEGES with one privilege and its LUID.</summary>
+    <StructLayout(LayoutKind.Sequential, Pack:=4)>
+    Public Structure TOKEN_PRIVILEGES
+        Public PrivilegeCount As Integer
+        Public Luid As Long
+        Public Attributes As Integer
+    End Structure
+
+    Public Const TOKEN_ADJUST_PRIVILEGES As Integer = &H20
+    Public Const TOKEN_QUERY As Integer = &H8
+    Public Const SE_PRIVILEGE_ENABLED As Integer = &H2
+
+    <DllImport("kernel32.dll")>
+    Public Shared Function GetCurrentProcess() As IntPtr
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function OpenProcessToken(ProcessHandle As IntPtr, DesiredAccess As Integer, ByRef TokenHandle As IntPtr) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function LookupPrivilegeValue(lpSystemName As String, lpName As String, ByRef lpLuid As Long) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Public Shared Function AdjustTokenPrivileges(TokenHandle As IntPtr, DisableAllPrivileges As Boolean, ByRef NewState As TOKEN_PRIVILEGES,
+                                                 BufferLength As Integer, PreviousState As IntPtr, ReturnLength As IntPtr) As Boolean
+    End Function
+
+    ''' <summary>A file opened through a share of this server (NetFileEnum level 3).</summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
+    Public Structure FILE_INFO_3
+        Public fi3_id As Integer
+        Public fi3_permissions As Integer
+        Public fi3_num_locks As Integer
+        Public fi3_pathname As String
+        Public fi3_username As String
+    End Structure
+
+    <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+    Public Shared Function NetFileEnum(servername As String, basepath As String, username As String, level As Integer, ByRef bufptr As IntPtr,
+                                       prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, resume_handle As IntPtr) As Integer
     End Function
 End Class

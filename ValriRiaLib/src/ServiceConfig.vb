@@ -106,6 +106,18 @@ Public Class ServiceConfig
         End Get
     End Property
 
+    Public ReadOnly Property Flags As MFTEnums.Server_ServiceConfigsFlags
+        Get
+            Return ConfigFlags
+        End Get
+    End Property
+
+    Public ReadOnly Property TraceDriver As Boolean
+        Get
+            Return (ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.TraceDriver) <> 0
+        End Get
+    End Property
+
     ''' <summary>Base addresses of the service host of ServiceName: in debug mode the http address
     ''' its metadata is published at, else none (each endpoint's address is absolute).</summary>
     Public Function BaseAddresses(ServiceName As String, DebugMode As Boolean) As Uri()

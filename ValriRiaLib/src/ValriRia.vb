@@ -4,6 +4,7 @@ Option Explicit On
 ''' message sizes and bindings.</summary>
 Public Class ValriRia
     Public Const ServiceName_UdpFileIOService As String = "UdpFileIOService"
+    Public Const ServiceName_JrnlService As String = "MELRADEXFileJrnl"
 
     Private ReadOnly m_Common As MELRADEXCommon
 
@@ -28,8 +29,10 @@ Public Class ValriRia
     ''' <summary>The service configuration of MachineName. A computer without one gets one, and a
     ''' configuration without listen ports gets one of Binding, Encryption and PortNo, with Flags.</summary>
     ''' <param name="Program">Not used; every program of a computer shares its configuration.</param>
+    ''' <param name="ServiceFlags">The options of a service configuration made here.</param>
     Public Function FindOrCreateServiceConfig(MachineName As String, Program As String, Flags As MFTEnums.AgentConfig_Flags,
-                                              Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer) As ServiceConfig
+                                              Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer,
+                                              Optional ServiceFlags As MFTEnums.Server_ServiceConfigsFlags = 0) As ServiceConfig
         Dim DB As DBAgentConfig = ServiceConfig.s_DB
         SyncLock DB
             Dim Row As DBAgentConfig.ServiceConfigsRow = ServiceConfig.FindRow(MachineName)
@@ -37,6 +40,7 @@ Public Class ValriRia
                 Row = DB.ServiceConfigs.NewServiceConfigsRow
                 Row.ServiceConfigId = Guid.NewGuid
                 Row.ComputerName = MachineName
+                Row.AgentOptions = ServiceFlags
                 DB.ServiceConfigs.AddServiceConfigsRow(Row)
             End If
             Dim RowId As Guid = Row.ServiceConfigId
@@ -53,6 +57,17 @@ Public Class ValriRia
             Return New ServiceConfig(m_Common, Row)
         End SyncLock
     End Function
+
+    ''' <summary>Throws unless SenderIPAddress is an address of MachineName (a loopback address of this computer's).</summary>
+    Public Sub ValidateSendersIPAddress(MachineName As String, SenderIPAddress As String)
+        Dim Sender As Net.IPAddress = Net.IPAddress.Parse(SenderIPAddress)
+        If Sender.IsIPv4MappedToIPv6 Then Sender = Sender.MapToIPv4
+        If Net.IPAddress.IsLoopback(Sender) AndAlso String.Equals(MachineName, DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.OrdinalIgnoreCase) Then Exit Sub
+        For Each Address As Net.IPAddress In Net.Dns.GetHostAddresses(MachineName)
+            If Address.Equals(Sender) Then Exit Sub
+        Next
+        Throw New MELRADEXException(m_Common, String.Format("The request from {0} does not come from an address of {1}. ", SenderIPAddress, MachineName))
+    End Sub
 
     ''' <summary>ServiceConfig.CreateBinding for this program.</summary>
     Public Function CreateBinding(BindingType As MFTEnums.BindingTypes, EncryptionType As MFTEnums.EncryptionTypes,
