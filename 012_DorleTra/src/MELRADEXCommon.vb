@@ -21,6 +21,7 @@ Public Class MELRADEXCommon
         ''' <summary>From here up an error is written to the log (and sent to the server of the job).</summary>
         SendLogToServer = 3
         ErrorExceptionHandled = 4
+        SevError = SysError
     End Enum
 
     Public Enum EventCategory
@@ -39,6 +40,7 @@ Public Class MELRADEXCommon
         ValidationWarning = 40
         ''' <summary>A call of the operating system failed.</summary>
         OSErrors = 41
+        CatComService = ComService
     End Enum
 
     Public Enum ProductIds
@@ -56,9 +58,12 @@ Public Class MELRADEXCommon
     Public Enum ProductCategories
         Undefined = 0
         MigratePro = 1
-        SureBackup = 4
-        SureSyncOnline = 5
-        SureSync = 6
+        Engine = 2
+        MFTHub = 3
+        MFTHubConsole = 4
+        SureBackup = 5
+        SureSyncOnline = 6
+        SureSync = 7
     End Enum
 
     ''' <summary>Messages of the catalogue (MELRADEX_Msg) that callers name.</summary>
@@ -75,6 +80,8 @@ Public Class MELRADEXCommon
         SureBackup = 3
         SJS2 = 4
         SchedMgr = 5
+        ProgID_FastSync = 6
+        ProgID_FastScan = 7
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -157,6 +164,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>
