@@ -388,6 +388,8 @@ Public MustInherit Class MELRADEXServiceBase
                 m_ServiceHost.Extensions.Add(Extension)
             End If
 
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then AdaptHostToMono()
+
             m_ServiceHost.Open() 'Start the service
 
             objHost = m_ServiceHost
@@ -401,6 +403,19 @@ Public MustInherit Class MELRADEXServiceBase
 
         Return objHost
     End Function
+
+    ''' <summary>Under Mono, whose ServiceSecurityAuditBehavior can't validate (not implemented) and whose
+    ''' net.tcp framing takes only its own binary encoder, the host opens without the audit and the counting encoder.</summary>
+    Private Sub AdaptHostToMono()
+        m_ServiceHost.Description.Behaviors.Remove(Of ServiceModel.Description.ServiceSecurityAuditBehavior)()
+        For Each Endpoint As ServiceModel.Description.ServiceEndpoint In m_ServiceHost.Description.Endpoints
+            Dim Binding = TryCast(Endpoint.Binding, CustomBinding)
+            If Binding Is Nothing Then Continue For
+            For i As Integer = 0 To Binding.Elements.Count - 1
+                If TypeOf Binding.Elements(i) Is CountingEncoderBindingElement Then Binding.Elements(i) = New BinaryMessageEncodingBindingElement
+            Next
+        Next
+    End Sub
 
     Protected Sub EnablePerformanceCounters()
         Dim Index As Integer

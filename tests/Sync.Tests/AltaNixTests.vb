@@ -16,19 +16,6 @@ Public Class EchoService
     Public Function Echo(Text As String) As String Implements IEcho.Echo
         Return "echo " & Text
     End Function
-
-    ''' <summary>Under Mono, whose ServiceSecurityAuditBehavior can't validate (not implemented) and whose
-    ''' net.tcp framing takes only its own binary encoder, the host opens without the audit and the counting encoder.</summary>
-    Private Sub ForMono(sender As Object, e As EventArgs) Handles m_ServiceHost.Opening
-        If Type.GetType("Mono.Runtime") Is Nothing Then Exit Sub
-        m_ServiceHost.Description.Behaviors.Remove(Of Description.ServiceSecurityAuditBehavior)()
-        For Each Endpoint In m_ServiceHost.Description.Endpoints
-            Dim Elements = CType(Endpoint.Binding, Channels.CustomBinding).Elements
-            For i = 0 To Elements.Count - 1
-                If TypeOf Elements(i) Is AltaNix.CountingEncoderBindingElement Then Elements(i) = New Channels.BinaryMessageEncodingBindingElement
-            Next
-        Next
-    End Sub
 End Class
 
 <Collection("AgentConfig")>
