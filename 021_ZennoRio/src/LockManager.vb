@@ -59,7 +59,7 @@ Friend Class LockManager
         Try
             If Not OpenProcessToken(GetCurrentProcess, TOKEN_ADJUST_PRIVILEGES Or TOKEN_QUERY, Token) Then Return False
             Dim State As New TOKEN_PRIVILEGES With {.PrivilegeCount = 1, .Attributes = SE_PRIVILEGE_ENABLED}
-            If Not LookupPrivilegeValue(Nothing, PrivilegeName, State.Luid) Then Return False
+            If Not LookupPrivilegeValue(Nothing, PrivilegeName, State.TheLuid) Then Return False
             If Not AdjustTokenPrivileges(Token, False, State, 0, IntPtr.Zero, IntPtr.Zero) Then Return False
             ' ERROR_NOT_ALL_ASSIGNED when the account does not hold the privilege.
             Return Marshal.GetLastWin32Error = APIErrors.ERROR_SUCCESS

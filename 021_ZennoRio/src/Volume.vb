@@ -45,7 +45,7 @@ Friend Class Volume
     End Function
 
     ''' <summary>A DeviceIoControl that waits for its end; returns the Windows error, 0 when it succeeded.</summary>
-    Private Function IoControl(ByVal Code As Int32, ByVal InBuffer As Object, ByVal OutBuffer As IntPtr, ByVal OutSize As Int32, ByRef Bytes As Int32) As Int32
+    Private Function IoControl(ByVal Code As EIOControlCode, ByVal InBuffer As Object, ByVal OutBuffer As IntPtr, ByVal OutSize As Int32, ByRef Bytes As Int32) As Int32
         Dim InSize As Int32 = If(InBuffer Is Nothing, 0, Marshal.SizeOf(InBuffer))
         Dim InMemory As IntPtr = If(InSize = 0, IntPtr.Zero, Marshal.AllocHGlobal(InSize))
         Dim Ovl As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(NativeOverlapped)))
@@ -73,7 +73,7 @@ Friend Class Volume
         Dim Memory As IntPtr = Marshal.AllocHGlobal(4096)
         Try
             Dim Bytes As Int32
-            Dim ErrorNum As Int32 = IoControl(FSCTL_QUERY_USN_JOURNAL, Nothing, Memory, 4096, Bytes)
+            Dim ErrorNum As Int32 = IoControl(EIOControlCode.FSCTL_QUERY_USN_JOURNAL, Nothing, Memory, 4096, Bytes)
             If ErrorNum <> 0 Then Throw VolumeError(ErrorNum, "FSCTL_QUERY_USN_JOURNAL")
             Dim Data As USN_JOURNAL_DATA = CType(Marshal.PtrToStructure(Memory, GetType(USN_JOURNAL_DATA)), USN_JOURNAL_DATA)
             m_JournalId = Data.UsnJournalID
@@ -82,7 +82,7 @@ Friend Class Volume
                 .JournalSize = Data.NextUsn - Data.FirstUsn, .MaximumSize = Data.MaximumSize}
 
             Dim FirstRead As New READ_USN_JOURNAL_DATA With {.StartUsn = Data.FirstUsn, .ReasonMask = -1, .UsnJournalID = Data.UsnJournalID}
-            If IoControl(FSCTL_READ_USN_JOURNAL, FirstRead, Memory, 4096, Bytes) = 0 AndAlso Bytes > 8 Then
+            If IoControl(EIOControlCode.FSCTL_READ_USN_JOURNAL, FirstRead, Memory, 4096, Bytes) = 0 AndAlso Bytes > 8 Then
                 Response.AgeOldest = DateTime.UtcNow - DateTime.FromFileTimeUtc(EventFromRecord(Memory + 8, Nothing).EventTimestamp)
             End If
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Response.ToString, True, True)
@@ -96,7 +96,7 @@ Friend Class Volume
     ''' <summary>Creates the journal, or changes its size, with FSCTL_CREATE_USN_JOURNAL.</summary>
     Friend Sub ResizeJournal(ByVal MaximumSize As Int64, ByVal AllocationDelta As Int64)
         Dim Bytes As Int32
-        Dim ErrorNum As Int32 = IoControl(FSCTL_CREATE_USN_JOURNAL, New CREATE_USN_JOURNAL_DATA With {.MaximumSize = MaximumSize, .AllocationDelta = AllocationDelta}, IntPtr.Zero, 0, Bytes)
+        Dim ErrorNum As Int32 = IoControl(EIOControlCode.FSCTL_CREATE_USN_JOURNAL, New CREATE_USN_JOURNAL_DATA With {.MaximumSize = MaximumSize, .AllocationDelta = AllocationDelta}, IntPtr.Zero, 0, Bytes)
         If ErrorNum <> 0 Then Throw VolumeError(ErrorNum, "FSCTL_CREATE_USN_JOURNAL")
     End Sub
 #End Region
@@ -119,7 +119,7 @@ Friend Class Volume
                 .BytesToWaitFor = If(MinBlockRead, 1, JournalIO.BufferSize), .UsnJournalID = JournalIO.JournalId}
             Marshal.StructureToPtr(Request, JournalIO.ReadData, False)
             Dim Bytes As Int32
-            If Not DeviceIoControl(m_Handle, FSCTL_READ_USN_JOURNAL, JournalIO.ReadData, Marshal.SizeOf(Request), JournalIO.Buffer, JournalIO.BufferSize, Bytes, JournalIO.Overlapped) Then
+            If Not DeviceIoControl(m_Handle, EIOControlCode.FSCTL_READ_USN_JOURNAL, JournalIO.ReadData, Marshal.SizeOf(Request), JournalIO.Buffer, JournalIO.BufferSize, Bytes, JournalIO.Overlapped) Then
                 Dim ErrorNum As Int32 = Marshal.GetLastWin32Error
                 If ErrorNum <> APIErrors.ERROR_IO_PENDING Then
                     ' Lost records are reported and the job goes on from where it is told to;

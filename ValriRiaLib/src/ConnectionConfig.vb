@@ -140,6 +140,13 @@ Public Class ConnectionConfig
         End Get
     End Property
 
+    ''' <summary>The short name of the port's transport, as traces and connection tests show it.</summary>
+    Public ReadOnly Property BindingTypeShortName As String
+        Get
+            Return BindingType.ToString()
+        End Get
+    End Property
+
     ''' <summary>The base addresses the port listens on; each ends with a slash, for a service name to follow.</summary>
     Public Function BaseAddrList() As List(Of Uri)
         Return New List(Of Uri) From {New Uri(BaseUri & "/")}

@@ -58,17 +58,6 @@ Public Class ValriRia
         End SyncLock
     End Function
 
-    ''' <summary>Throws unless SenderIPAddress is an address of MachineName (a loopback address of this computer's).</summary>
-    Public Sub ValidateSendersIPAddress(MachineName As String, SenderIPAddress As String)
-        Dim Sender As Net.IPAddress = Net.IPAddress.Parse(SenderIPAddress)
-        If Sender.IsIPv4MappedToIPv6 Then Sender = Sender.MapToIPv4
-        If Net.IPAddress.IsLoopback(Sender) AndAlso String.Equals(MachineName, DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.OrdinalIgnoreCase) Then Exit Sub
-        For Each Address As Net.IPAddress In Net.Dns.GetHostAddresses(MachineName)
-            If Address.Equals(Sender) Then Exit Sub
-        Next
-        Throw New MELRADEXException(m_Common, String.Format("The request from {0} does not come from an address of {1}. ", SenderIPAddress, MachineName))
-    End Sub
-
     ''' <summary>ServiceConfig.CreateBinding for this program.</summary>
     Public Function CreateBinding(BindingType As MFTEnums.BindingTypes, EncryptionType As MFTEnums.EncryptionTypes,
                                   MaxMessageSize As Integer, MaxQuotas As Boolean, TimeoutSeconds As Integer) As Binding
