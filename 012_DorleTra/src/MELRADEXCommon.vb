@@ -137,11 +137,13 @@ Public Class MELRADEXCommon
         ObjectMissing = 88
         Software = 89
         SourceAccess = 90
-        Communication = 91
-        ValidationWarning = 92
-        ''' <summary>A call of the operating system failed.</summary>
-        OSErrors = 93
         CatComService = ComService
+        License = 91
+        Validation = 92
+        Communication = 93
+        ValidationWarning = Validation
+        ''' <summary>A call of the operating system failed.</summary>
+        OSErrors = 94
     End Enum
 
     Public Enum ProductIds
@@ -157,6 +159,11 @@ Public Class MELRADEXCommon
         SurePathSync = 9
         VirtualSource = 10
         VirtualTarget = 11
+        PROD_CLIENT_EM = 12
+        PROD_COMSVC_EM_STATUS = 13
+        PROD_COMSVC_EM_SYNC = 14
+        PROD_COMSVC_SS = 15
+        PROD_SYNC_SERVER = 16
     End Enum
 
     Public Enum ProductCategories
@@ -183,8 +190,12 @@ Public Class MELRADEXCommon
         Engine = 20
         MFTHub = 21
         MFTHubConsole = 22
-        SureBackup = 23
-        SureSyncOnline = 24
+        QuickAccess = 23
+        MELRADEXConfigOnline = 24
+        Backup = 25
+        SyncOnline = 26
+        SureBackup = Backup
+        SureSyncOnline = SyncOnline
     End Enum
 
     ''' <summary>Messages of the catalogue (MELRADEX_Msg) that callers name.</summary>
@@ -210,6 +221,15 @@ Public Class MELRADEXCommon
         MELRADEXFileIOAuditor = 12
         ProgID_FastSync = 13
         ProgID_FastScan = 14
+        SureSyncClient = 15
+        QuickAccessClient = 16
+        ProductLicense = 17
+        MELRADEXLocking = 18
+        MELRADEXLockManager = 19
+        MELRADEXStatusControl = 20
+        ProgId_Client = 21
+        ProgId_Service = 22
+        ProgId_Comservice = 23
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -262,6 +282,12 @@ Public Class MELRADEXCommon
     Public ReadOnly Property MELRADEX_ProgramName As String
         Get
             Return MELRADEXProgramId.ToString
+        End Get
+    End Property
+
+    Public ReadOnly Property MachineNameUpper As String
+        Get
+            Return MachineName.LocalMachine.ComputerNameUpper
         End Get
     End Property
 
@@ -395,6 +421,11 @@ Public Class MELRADEXCommon
         Dim Err As New MELRADEXException(Me, Trace, Exception, ErrNumber, Description, Severity, Category, Suffix)
         m_LastError = If(ClearErr, Nothing, Err)
         If ShowMsg Then MELRADEX_DebugNotify(Err.Message, MsgBoxStyle.Critical, True)
+    End Sub
+
+    ''' <summary>Records source as the current error (none with ClearErr) and traces it.</summary>
+    Public Sub MELRADEX_ErrAttach(source As Exception, Optional ClearErr As Boolean = False)
+        MELRADEX_ErrAttach(0, "", True, False, -1, ClearErr, EventSeverity.None, EventCategory.None, source)
     End Sub
 
     Public Sub MELRADEX_ErrClear()

@@ -21,6 +21,8 @@ Public NotInheritable Class MFTEnums
         HTTP = 3
         HttpsS = 4
         Udp = 5
+        ''' <summary>Any binding: a search that matches each.</summary>
+        Both = 9
         netTcpBinding = tcp
     End Enum
 
@@ -31,6 +33,8 @@ Public NotInheritable Class MFTEnums
         Windows = 2
         SSL = 3
         MaxValue = 4
+        ''' <summary>Any security: a search that matches each.</summary>
+        Unknown = 5
     End Enum
 
     ''' <summary>Role and options of an agent's listen port.</summary>
@@ -57,6 +61,8 @@ Public NotInheritable Class MFTEnums
         ConfigFlag_HasScheduler = &H400
         ''' <summary>The schedulers, whose job status the consoles gather.</summary>
         ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
+        ''' <summary>The service configuration of the agent's services (not of a listen port), whose options set their trace.</summary>
+        ServiceBaseControlsTrace = &H100
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>
@@ -83,6 +89,18 @@ Public NotInheritable Class MFTEnums
         TraceAllRunTasks = &H80000
         TraceAllWRunTasks = &H100000
         None = 0
+        ''' <summary>The status service traces from its start; ...ViaMsgBuffer into its wrapping buffer.</summary>
+        TraceComServiceStart = &H200000
+        TraceComServiceViaMsgBuffer = &H400000
+        ''' <summary>The file I/O service traces (...Flow in full detail, ...Clear from an empty trace).</summary>
+        TraceComService = &H800000
+        TraceComServiceFlow = &H1000000
+        TraceComServiceClear = &H2000000
+        ''' <summary>The change journal service traces (...Flow in full detail, ...Trace its records, ...Clear from an empty trace).</summary>
+        TraceComServiceJournal = &H4000000
+        TraceComServiceJournalFlow = &H8000000
+        TraceComServiceJournalTrace = &H10000000
+        TraceComServiceJournalClear = &H20000000
         TraceStart = TraceJrnlService
         TraceWrapped = TraceJrnlServiceWrap
         ''' <summary>The journal service traces while the locking of a job starts.</summary>
