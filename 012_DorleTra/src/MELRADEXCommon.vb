@@ -46,6 +46,10 @@ Public Class MELRADEXCommon
         Failure = 5
         ActionFailure = 3
         SyncErrJobCanceled = 2
+        WarningRoutineFailure = 2
+        ''' <summary>From here up an error is written to the log (and sent to the server of the job).</summary>
+        SendLogToServer = 3
+        ErrorExceptionHandled = 4
         SevError = SysError
         Info = 1
         Informational = 1
@@ -292,6 +296,9 @@ Public Class MELRADEXCommon
         License = 91
         Validation = 92
         Communication = 93
+        ValidationWarning = Validation
+        ''' <summary>A call of the operating system failed.</summary>
+        OSErrors = 94
     End Enum
 
     Public Enum ProductIds
@@ -362,6 +369,15 @@ Public Class MELRADEXCommon
         MELRADEXConfigOnline = 24
         Backup = 25
         SyncOnline = 26
+        SureBackup = Backup
+        SureSyncOnline = SyncOnline
+    End Enum
+
+    ''' <summary>Messages of the catalogue (MELRADEX_Msg) that callers name.</summary>
+    Public Enum Messages
+        _4910_Server__0__Volume__1_ = 4910
+        _4911_Possible_last_message_ = 4911
+        _5831_Volume_is__0__Expected_volume_type_NTFS_or_ReFS_ = 5831
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -451,9 +467,10 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    ''' <summary>The category of the product: MigratePro or SureSync for those products.</summary>
     Public ReadOnly Property ProductCategory As ProductCategories
         Get
+            If MELRADEX_ProductId = ProductIds.SureSync Then Return ProductCategories.SureSync
             Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
         End Get
     End Property
@@ -537,6 +554,10 @@ Public Class MELRADEXCommon
             State.LogTaskId = value
         End Set
     End Property
+
+    ''' <summary>Errors of these severities the program takes before it stops.</summary>
+    Public Property MELRADEX_ErrorCountMaxCritical As Integer
+    Public Property MELRADEX_ErrorCountWarnings As Integer
 
     '===================== Routine stack =============================
     ''' <summary>Enters a routine on the calling thread's stack.</summary>
@@ -746,6 +767,11 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_GetLogonId() As String
         Return Environment.UserName
     End Function
+
+    ''' <summary>Sleeps between MinMilliseconds and MaxMilliseconds, so that waiting threads do not wake together.</summary>
+    Public Sub MELRADEX_SleepRandom(MinMilliseconds As Integer, MaxMilliseconds As Integer, Optional DoEvents As Boolean = True)
+        MELRADEX_Sleep(New Random().Next(MinMilliseconds, MaxMilliseconds + 1), DoEvents)
+    End Sub
 
     Public Sub MELRADEX_Sleep(Milliseconds As Integer, Optional DoEvents As Boolean = True)
         Threading.Thread.Sleep(Milliseconds)

@@ -9,7 +9,7 @@ Public Class MachineName
         End Get
     End Property
 
-    ''' <summary>The name shown to the user.</summary>
+    ''' <summary>The name the trace and the messages show.</summary>
     Public ReadOnly Property DisplayName As String
         Get
             Return ComputerName

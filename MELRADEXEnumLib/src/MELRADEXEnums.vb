@@ -59,6 +59,14 @@ Partial Public NotInheritable Class MELRADEXEnums
         JournalTrace = &H400
         ''' <summary>Trace the details of each request.</summary>
         LogDetailTrace = &H2
+        MemoryStats = EveryMinute
+        LogMemory = EveryMinute
+        ''' <summary>A job of the journal service traces while its locking starts.</summary>
+        LockMgrInit = &H800
+        ''' <summary>The file locking driver traces too.</summary>
+        LockMgrDeep = &H1000
+        TraceDrivers = LockMgrDeep
+        TraceJournal = JournalTrace
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

@@ -55,6 +55,7 @@ Public NotInheritable Class MFTEnums
         NetPipe = namedpipe
         ''' <summary>Any binding: a search that matches each.</summary>
         Both = 9
+        netTcpBinding = tcp
     End Enum
 
     ''' <summary>Security of an agent's listen port; Default takes the library's default type.</summary>
@@ -88,6 +89,8 @@ Public NotInheritable Class MFTEnums
         ''' <summary>An agent already contacted, whose version is known.</summary>
         PingContacted = &H1000
         SkipStatusListInEventLog = &H2000
+        ''' <summary>The listen port of the journal service.</summary>
+        JrnlServiceConfig = &H10
         ''' <summary>Server_ServiceConfigsFlags.Scheduler: the computer runs a scheduler.</summary>
         ConfigFlag_HasScheduler = &H400
         ''' <summary>The schedulers, whose job status the consoles gather.</summary>
@@ -132,5 +135,11 @@ Public NotInheritable Class MFTEnums
         TraceComServiceJournalFlow = &H8000000
         TraceComServiceJournalTrace = &H10000000
         TraceComServiceJournalClear = &H20000000
+        TraceStart = TraceJrnlService
+        TraceWrapped = TraceJrnlServiceWrap
+        ''' <summary>The journal service traces while the locking of a job starts.</summary>
+        TraceLockMgr = &H40000000
+        ''' <summary>The service configuration of a computer that receives requests.</summary>
+        ServerReceive = &H80000000
     End Enum
 End Class

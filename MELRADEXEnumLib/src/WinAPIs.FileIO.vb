@@ -51,6 +51,8 @@ Partial Public NotInheritable Class WinAPIs
         ERROR_NO_NETWORK = ErrorNoNetwork
         FILE_NOTFOUND = ERROR_FILE_NOT_FOUND
         FILE_PATHNOTFOUND = ERROR_PATH_NOT_FOUND
+        ERROR_OPERATION_ABORTED = 995
+        ERROR_IO_PENDING = 997
     End Enum
 
     ''' <summary>How a path was opened, as its open flags tell: OPEN_FOR_STREAMS is their bit CanWriteStreams.</summary>
@@ -138,6 +140,10 @@ Partial Public NotInheritable Class WinAPIs
     Public Enum EIOControlCode As Integer
         FSCTL_SET_SPARSE = &H900C4
         FSCTL_SET_COMPRESSION = &H9C040
+        ''' <summary>The change journal of a volume: read its records, create or resize it, query its state.</summary>
+        FSCTL_READ_USN_JOURNAL = &H900BB
+        FSCTL_CREATE_USN_JOURNAL = &H900E7
+        FSCTL_QUERY_USN_JOURNAL = &H900F4
     End Enum
 
     <StructLayout(LayoutKind.Sequential)>

@@ -145,6 +145,12 @@ Public Class ServiceConfig
         End Get
     End Property
 
+    Public ReadOnly Property TraceDriver As Boolean
+        Get
+            Return (ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.TraceDriver) <> 0
+        End Get
+    End Property
+
     Public ReadOnly Property TraceTrayApp As Boolean
         Get
             Return (ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.TraceTrayApp) <> 0
