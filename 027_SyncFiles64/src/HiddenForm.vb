@@ -23,12 +23,12 @@ Friend Class HiddenForm
             .DeleteCommand = New SqlClient.SqlCommand("Delete from " & Table.TableName & Where)}
         For Each Cmd In {da.InsertCommand, da.UpdateCommand}
             For Each Col In Cols
-                Cmd.Parameters.Add(New SqlClient.SqlParameter("@" & Col.ColumnName, Nothing) With {.SourceColumn = Col.ColumnName})
+                Cmd.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@" & Col.ColumnName, .SourceColumn = Col.ColumnName})
             Next
         Next
         For Each Cmd In {da.UpdateCommand, da.DeleteCommand}
             For Each Col In Keys
-                Cmd.Parameters.Add(New SqlClient.SqlParameter("@Original_" & Col.ColumnName, Nothing) With {.SourceColumn = Col.ColumnName, .SourceVersion = DataRowVersion.Original})
+                Cmd.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@Original_" & Col.ColumnName, .SourceColumn = Col.ColumnName, .SourceVersion = DataRowVersion.Original})
             Next
         Next
         Return da
