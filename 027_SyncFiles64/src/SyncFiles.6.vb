@@ -475,10 +475,10 @@ Partial Friend Module SyncFiles
             Case SyncActions.DeleteKeepFileAndAttributes, SyncActions.RenameOriginalFileAndAttributes, SyncActions.XferNoFeedback,
                  SyncActions.cChangeLogged, SyncActions.PlaceholderWithNoChange, SyncActions.cChangeNoChange
               'Ignore
-            Case SyncActions.CollisionDelete, SyncActions.DeleteKeepFileOldENAttributes, SyncActions.ForceDirectoryDelete
+            Case SyncActions.CollisionDelete, SyncActions.DeleteKeepFileOldENAttributes, SyncActions.ForceDirectoryDelete, SyncActions.eDeleteDest
               CountTrialRunActions = True
               cProgress.IncrementDeleted(DirFound, 1)
-            Case SyncActions.XferReplaceOlderFile
+            Case SyncActions.XferReplaceOlderFile, SyncActions.eCopyToDestGt
               CountTrialRunActions = True
               cProgress.IncrementReplaced()
               ' The source root's file size is added once for each destination root with this
@@ -492,13 +492,13 @@ Partial Friend Module SyncFiles
             ' Recreating a deleted folder is never counted.
             Case SyncActions.ForceCreateDeletedDir 'Don't count folder account stuff - variables not initialized correctly yet.
               'Ignore
-            Case SyncActions.XferToDest, SyncActions.MoveToDest
+            Case SyncActions.XferToDest, SyncActions.MoveToDest, SyncActions.eCopyToDestNl
               CountTrialRunActions = True
               ' For folders the added count is skipped, but bytes are still added from the source
               ' size.
               If Not DirFound Then cProgress.IncrementAdded(DirFound, 1)
               cProgress.IncrementStepBytesCopied(Hist(iSrc).FileSize)
-            Case SyncActions.DeleteOriginalFileAndAttributes
+            Case SyncActions.DeleteOriginalFileAndAttributes, SyncActions.eChgAttributes
               CountTrialRunActions = True
               cProgress.IncrementAltered(DirFound)
           End Select

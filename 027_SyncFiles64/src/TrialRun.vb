@@ -142,28 +142,26 @@ Public Class TrialRun
                     '*** Action
                     If DirFound Then
                         Select Case Hist(RootIdx).DirAction
-                            Case SyncActions.SyncAction_NoChange
+                            Case SyncActions.SyncAction_NoChange, SyncActions.eSkip, SyncActions.eNoOp
                                 ' NoChange is written as a single space rather than an empty cell,
                                 ' and Update is shown as "Alter".
                                 .Append(" ")
-                            Case SyncActions.SyncAction_Update
+                            Case SyncActions.SyncAction_Update, SyncActions.eChgAttributes
                                 .Append("Alter")
                             Case Else
-                                ' The text after the "SyncAction_" prefix becomes the Action
-                                ' column, so every SyncActions member name must begin with that
-                                ' prefix. A member named SyncAction_Copy, for example, would be
-                                ' logged as "Copy".
-                                .Append(Hist(RootIdx).DirAction.ToString.Remove(0, "SyncAction_".Length))
+                                ' The action's name, without a "SyncAction_" prefix: a member
+                                ' named SyncAction_Copy, for example, is logged as "Copy".
+                                .Append(Hist(RootIdx).DirAction.ToString.Replace("SyncAction_", ""))
                         End Select
                         .Append(ControlChars.Tab)
                     Else
                         Select Case Hist(RootIdx).FileAction
-                            Case SyncActions.SyncAction_NoChange
+                            Case SyncActions.SyncAction_NoChange, SyncActions.eSkip, SyncActions.eNoOp
                                 .Append(" ")
-                            Case SyncActions.SyncAction_Update
+                            Case SyncActions.SyncAction_Update, SyncActions.eChgAttributes
                                 .Append("Alter")
                             Case Else
-                                .Append(Hist(RootIdx).FileAction.ToString.Remove(0, "SyncAction_".Length))
+                                .Append(Hist(RootIdx).FileAction.ToString.Replace("SyncAction_", ""))
                         End Select
                         .Append(ControlChars.Tab)
                     End If
