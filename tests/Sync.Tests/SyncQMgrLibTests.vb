@@ -13,10 +13,27 @@ Public Class FileIOServiceStandIn
 
     Public Sub QueueReceivedRequest(Request As FileTaskRequest) Implements IFileIOService.QueueReceivedRequest
         Requests.Add(Request)
-        For Each Path In Request.ActionPaths
+        If Request.FindData IsNot Nothing Then ListFolder(Request.FindData)
+        For Each Path In If(Request.ActionPaths, {})
             Path.ActionResult = ActionPath.ActionResults.Completed
         Next
         OperationContext.Current.GetCallbackChannel(Of IFileIOCallback).FileIOResponse(Request)
+    End Sub
+
+    ''' <summary>A find's first step lists the entries of its folder (a path of this computer) that match its mask; the next finds no more.</summary>
+    Private Shared Sub ListFolder(Find As MELRADEXFindData)
+        Dim Search As String = Find.SearchPath.FullPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        Dim Folder As New IO.DirectoryInfo(IO.Path.GetDirectoryName(Search))
+        If Find.RequestType <> MELRADEXFindData.MELRADEXFindData_Requests.FindFirst Then
+            Find.ErrorCode = 18
+        ElseIf Not Folder.Exists Then
+            Find.ErrorCode = 3
+        Else
+            Find.FindDataMembers = Folder.GetFileSystemInfos(IO.Path.GetFileName(Search)).Select(Function(Entry) New MELRADEXFindDataMember With {
+                .FileName = Entry.Name, .dwFileAttributes = CType(Entry.Attributes, MELRADEXEnumLib.WinAPIs.FileAttributes), .ftCreationTime = Entry.CreationTimeUtc.ToFileTimeUtc,
+                .ftLastWriteTime = Entry.LastWriteTimeUtc.ToFileTimeUtc, .ftLastAccessTime = Entry.LastAccessTimeUtc.ToFileTimeUtc,
+                .FileSize = If(TypeOf Entry Is IO.FileInfo, CType(Entry, IO.FileInfo).Length, 0)}).ToArray
+        End If
     End Sub
 
     Public Function SetCredentials(Credentials As MELRADEXCredentials) As MELRADEXExceptionData Implements IFileIOService.SetCredentials
