@@ -1,6 +1,6 @@
 ''' <summary>
-''' The agent services of this computer, as the Windows service SPIComService8: the status service and
-''' the file I/O service, opened from the agent configuration when the service starts and closed when it stops.
+''' The agent services of this computer, as the Windows service SPIComService8: the status service, the
+''' file I/O service and the change journal service, opened from the agent configuration when the service starts and closed when it stops.
 ''' </summary>
 Public Class MELRADEXComService
     Inherits ServiceProcess.ServiceBase
@@ -9,6 +9,7 @@ Public Class MELRADEXComService
     Private m_ServiceBus As RalveTec.ServiceBus
     Private m_Status As LormeVio.MELRADEXStatus
     Private m_FileIO As GalveZo.FileIOService
+    Private m_Jrnl As ZennoRio.MELRADEXFileJrnl
 
     Public Sub New()
         ServiceName = "SPIComService8"
@@ -31,10 +32,15 @@ Public Class MELRADEXComService
             ' Under Mono a second service host can't listen on the port the status service holds.
             m_Common.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error)
         End Try
-        ' The change journal service (021_ZennoRio) opens here the same way once it is in the build.
+        Try
+            m_Jrnl = New ZennoRio.MELRADEXFileJrnl(0, MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.None, Config, False, m_Common)
+        Catch ex As Exception
+            m_Common.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error)
+        End Try
     End Sub
 
     Protected Overrides Sub OnStop()
+        If m_Jrnl IsNot Nothing Then m_Jrnl.Dispose()
         If m_FileIO IsNot Nothing Then m_FileIO.Dispose()
         m_Status.Dispose()
         ' The services' threads may still report as the process ends, so the trace is stopped, not disposed.
