@@ -1094,6 +1094,9 @@ Public Class MELRADEXServerItem
         End Set
     End Property
 
+    ''' <summary>The GUID of the database whose jobs this computer's agent takes; Guid.Empty while it is not known.</summary>
+    Public Property DBGuid As Guid
+
     Public Property ServiceVersion As String
         Get
             Return Me.ServersRow.ServiceVersion

@@ -40,9 +40,16 @@ Public Class MELRADEXServerSet
     ''' <summary>How many times an item has queried its computer again.</summary>
     Public Property ServerRecReChecks As Integer
 
-    Public ReadOnly Property Item(ServerId As Integer) As MELRADEXServerItem
+    Default Public ReadOnly Property Item(ServerId As Integer) As MELRADEXServerItem
         Get
             Return Me.Servers.FirstOrDefault(Function(s) s.ServerId = ServerId)
+        End Get
+    End Property
+
+    ''' <summary>The item of this computer; Nothing when the Servers table has none.</summary>
+    Public ReadOnly Property LocalServer As MELRADEXServerItem
+        Get
+            Return FindServer(MachineName.LocalMachine.ComputerName)
         End Get
     End Property
 

@@ -37,6 +37,10 @@ Public Class SyncCommon
     ''' <summary>The local agent's service item (ComServiceItem), which takes status commands; Nothing when not connected.</summary>
     Public Property LocalAgent As Object
     Public Property LocalSchedulerIsActive As Boolean
+    ''' <summary>The lowest severity written to the application event log (the control value NTLogLevel).</summary>
+    Public Property NTLogLevel As Integer
+    ''' <summary>Held while control numbers and queue rows are changed as one step.</summary>
+    Public ReadOnly Property LockTables As New Threading.Mutex(False)
 
     ''' <param name="ShowMessages">True to tell the user of the errors given to DebugNotify; False only records them.</param>
     Public Sub New(clsMELRADEX As DorleTra.MELRADEXCommon, ShowMessages As Boolean, clsSyncDBAccess As SyncDBLib.SyncDBAccess)
@@ -168,6 +172,19 @@ Public Class SyncCommon
         Finally
             cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
         End Try
+    End Sub
+
+    ''' <summary>Reschedules a schedule that runs as two linked schedules, its source and its
+    ''' destination part: the schedule as <see cref="Reschedule"/> does, and both parts to the same
+    ''' next run.</summary>
+    Public Sub RescheduleSQL(ByRef Severity As DorleTra.MELRADEXCommon.EventSeverity, ByRef Category As DorleTra.MELRADEXCommon.EventCategory, ByRef EventMsg As String,
+                             Schedule As SyncDBLib.DBTables.SchedulesRow, SrcSchedule As SyncDBLib.DBTables.SchedulesRow,
+                             DstSchedule As SyncDBLib.DBTables.SchedulesRow, FromNow As Boolean)
+        Reschedule(Severity, Category, EventMsg, Schedule, FromNow)
+        For Each Part As SyncDBLib.DBTables.SchedulesRow In {SrcSchedule, DstSchedule}
+            Part.NextExecution = Schedule.NextExecution
+            Part.NextSchedExec = Schedule.NextSchedExec
+        Next
     End Sub
 
     ''' <summary>True when Day passes the schedule's masks: Weekdays (Sunday first), Days (32 = last

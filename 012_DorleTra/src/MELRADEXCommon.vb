@@ -16,6 +16,13 @@ Public Class MELRADEXCommon
         SysError = 4
         Critical = 5
         SystemFail = 6
+        ''' <summary>Nothing to write to the logs.</summary>
+        NoLog = 0
+        Success = 1
+        MsgWarning = 2
+        Severe = 3
+        MELRADEXError = 4
+        MsgError = 4
     End Enum
 
     Public Enum EventCategory
@@ -24,6 +31,13 @@ Public Class MELRADEXCommon
         Exception = 1
         DiskIntensive = 2
         UIError = 3
+        Schedule = 4
+        Security = 5
+        Communication = 6
+        ''' <summary>The message is one the receiver handles in its own way (a warning of a request it carried out).</summary>
+        MsgSpecialHandling = 7
+        ''' <summary>A queued item waits to be tried again.</summary>
+        Processing_Retry = 8
     End Enum
 
     Public Enum ProductIds
@@ -36,6 +50,8 @@ Public Class MELRADEXCommon
         MELRADEXCK_ScheduleService = 6
         MELRADEXCK_Server = 7
         MELRADEXCK_WinService = 8
+        [SyncLock] = 9
+        SyncEndpoint = 10
     End Enum
 
     Public Enum ProductCategories
@@ -48,6 +64,7 @@ Public Class MELRADEXCommon
         MELRADEXClientAgent = 2
         SureBackup = 3
         SJS2 = 4
+        Scheduler = 5
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -138,6 +155,13 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
+    ''' <summary>True on a 64-bit operating system.</summary>
+    Public ReadOnly Property Is_x64 As Boolean
+        Get
+            Return Environment.Is64BitOperatingSystem
+        End Get
+    End Property
+
     Public ReadOnly Property Is_x64Mode As Boolean
         Get
             Return Environment.Is64BitProcess
@@ -197,7 +221,7 @@ Public Class MELRADEXCommon
     ''' <param name="ErrNumber">Error number; 0 takes one from the exception.</param>
     ''' <param name="DllError">A Windows error number to decode, or -1 for none.</param>
     ''' <param name="ClearErr">True to record the error but leave no current error.</param>
-    Public Sub MELRADEX_ErrAttach(ErrNumber As Integer, Description As String,
+    Public Sub MELRADEX_ErrAttach(Optional ErrNumber As Integer = 0, Optional Description As String = "",
                                   Optional Trace As Boolean = True, Optional ShowMsg As Boolean = False,
                                   Optional DllError As Integer = -1, Optional ClearErr As Boolean = False,
                                   Optional Severity As EventSeverity = EventSeverity.None,
@@ -227,10 +251,14 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    Public ReadOnly Property MELRADEXErr_Description As String
+    ''' <summary>Text of the current error; setting it replaces the text (with no current error, it is lost).</summary>
+    Public Property MELRADEXErr_Description As String
         Get
             Return If(m_LastError Is Nothing, "", m_LastError.Message)
         End Get
+        Set(value As String)
+            If m_LastError IsNot Nothing Then m_LastError.SetMessage(value)
+        End Set
     End Property
 
     ''' <summary>Tells the user of the current error, or of Msg; without a user interface, traces it.</summary>
@@ -336,6 +364,10 @@ Public Class MELRADEXCommon
     Public Sub MELRADEX_MemoryFree(Memory As IntPtr)
         Runtime.InteropServices.Marshal.FreeHGlobal(Memory)
     End Sub
+
+    Public Function MELRADEX_GetComputerName() As String
+        Return MachineName.LocalMachine.ComputerName
+    End Function
 
     Public Function MELRADEX_GetLogonId() As String
         Return Environment.UserName

@@ -37,6 +37,27 @@ Public Class MELRADEXAdoNet
         End Get
     End Property
 
+    ''' <summary>The database's name: the SQL Server database, or the Jet file's name without its extension.</summary>
+    Public ReadOnly Property DatabaseName As String
+        Get
+            Return If(IsSqlServer, SQLDBName, IO.Path.GetFileNameWithoutExtension(JetPath))
+        End Get
+    End Property
+
+    ''' <summary>The Jet file of the database.</summary>
+    Public ReadOnly Property DatabasePath As String
+        Get
+            Return JetPath
+        End Get
+    End Property
+
+    ''' <summary>The folder of the database's lock files, ending with a backslash: the settings' folder.</summary>
+    Public ReadOnly Property LockPath As String
+        Get
+            Return DBInfoFolder
+        End Get
+    End Property
+
     Public ReadOnly Property IsSqlServer As Boolean
         Get
             Return Len(SQLDBName) > 0
@@ -332,6 +353,25 @@ Public Class MELRADEXAdoNet
                                       Optional ParamNames As String() = Nothing) As String
         Return SQL.Replace("<DELETE *>", If(IsJet, "DELETE *", "DELETE"))
     End Function
+
+    ''' <summary>Value as a date literal in SQL text: 'yyyy-MM-ddTHH:mm:ss.fff' on SQL Server, #MM/dd/yyyy HH:mm:ss# on Jet.</summary>
+    ''' <param name="ToUtc">True to turn a local time into UTC first.</param>
+    Public Function SQLDateTime(Value As Date, Optional ToUtc As Boolean = False) As String
+        If ToUtc Then Value = Value.ToUniversalTime
+        If IsJet Then Return Value.ToString("\#MM\/dd\/yyyy HH\:mm\:ss\#", Globalization.CultureInfo.InvariantCulture)
+        Return Value.ToString("\'yyyy-MM-dd\THH\:mm\:ss.fff\'", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>The Jet form of a SQL Server command: each @name in its text becomes ?, and its
+    ''' parameters follow in the order the text names them.</summary>
+    Public Sub OleCmdFromSQLCmd(ByRef OleCmd As OleDbCommand, SqlCmd As SqlCommand)
+        OleCmd = New OleDbCommand(Text.RegularExpressions.Regex.Replace(SqlCmd.CommandText, "@\w+", "?"))
+        For Each Name As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(SqlCmd.CommandText, "@\w+")
+            Dim Param As SqlParameter = SqlCmd.Parameters(Name.Value)
+            OleCmd.Parameters.Add(New OleDbParameter(Param.ParameterName, Nothing) With {.DbType = Param.DbType, .Size = Param.Size, .Direction = Param.Direction,
+                                  .SourceColumn = Param.SourceColumn, .SourceVersion = Param.SourceVersion, .IsNullable = Param.IsNullable})
+        Next
+    End Sub
 #End Region
 
 #Region " Data adapters"

@@ -8,6 +8,13 @@ Public NotInheritable Class MELRADEXEnums
         None = 0
         ''' <summary>Stop a running job.</summary>
         [Stop] = &H4
+        ''' <summary>Start a job.</summary>
+        JobStart = &H2
+        JobStop = &H4
+        ''' <summary>Start a job from a script.</summary>
+        JobStart_Script = &H10
+        ''' <summary>Stop a job from a script.</summary>
+        JobStop_Script = &H20
     End Enum
 
     ''' <summary>What a program's trace records besides its lines.</summary>
@@ -15,6 +22,7 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum LogDetailLevels
         ''' <summary>The memory in use, once a minute.</summary>
         EveryMinute = &H1
+        MemoryMon = &H1
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

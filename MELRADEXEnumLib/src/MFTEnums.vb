@@ -10,6 +10,8 @@ Public NotInheritable Class MFTEnums
         None = 0
         ''' <summary>A root could not be reached; VerifiedRootOnline resolves these alerts.</summary>
         RootOffline = 2
+        ''' <summary>Every type of alert.</summary>
+        All = -1
     End Enum
 
     ''' <summary>Transport of an agent's listen port.</summary>
