@@ -162,7 +162,7 @@ Partial Public Class Scheduler
       End If
       ' The local machine is the default server only for the /D form. A /J path never gets one.
       If Len(DBName) > 0 AndAlso Len(ServerName) = 0 Then
-        ServerName = MachineName.LocalMachine.ComputerName
+        ServerName = DorleTra.MachineName.LocalMachine.ComputerName
       End If
       cAdoNet.Register1 = Register1
       cAdoNet.Register2 = Register2
@@ -300,7 +300,7 @@ Partial Public Class Scheduler
           End SyncLock
           ' Each command runs on its own task, so a slow command does not hold the queue lock or
           ' delay the scan.
-          Task.Factory.StartNew(Sub() ProcessCommandRequest(Request))
+          Task.Factory.StartNew(Sub() ProcessCommand(Request))
         Loop
         ' Termination is checked after queued commands are dispatched, so commands already queued
         ' at shutdown are still started.

@@ -304,7 +304,7 @@ Partial Public Class Scheduler
                                 Dim vFlags As Object = Nothing
                                 cAdoNet.ExecuteCmd(String.Concat("Select Flags from Schedules where ScheduleId=", .ScheduleId), _
                                     CommandType.Text, 600, Nothing, Nothing, vFlags, True)
-                                If vFlags IsNot Nothing AndAlso CBool(CInt(vFlags) And SchedulesFlagValues.Is64BitJob) Then
+                                If vFlags IsNot Nothing AndAlso CBool(CInt(vFlags) And DBTables.SchedulesRow.FlagsDef.Is64BitJob) Then
                                     SyncFilesPathKey &= "SyncFiles64.exe "
                                 Else
                                     SyncFilesPathKey &= "SyncFiles.exe "
@@ -477,13 +477,13 @@ Partial Public Class Scheduler
                     String.Format(MELRADEX_Msg(6219) & MELRADEX_Msg(6216), Command.RequestorMachine), _
                     EventSeverity.Warning, EventCategory.Communication)
                 Exit Sub
-            ElseIf CBool(SchedSerInfo.Flags And ServerFlagValues.SyncEndpoint) = False AndAlso _
-             CBool(SchedSerInfo.Flags And ServerFlagValues.SyncEndpointSource) = False Then
+            ElseIf CBool(SchedSerInfo.Flags And MELRADEXServerItem.ServersFlags.SyncEndpointClient) = False AndAlso _
+             CBool(SchedSerInfo.Flags And MELRADEXServerItem.ServersFlags.SyncEndpointClientEnabled) = False Then
                 Command.ExData = New MELRADEXExceptionData(0, _
                     String.Format(MELRADEX_Msg(6460) & MELRADEX_Msg(6221), Command.RequestorMachine), _
                     EventSeverity.Warning, EventCategory.Communication)
                 Exit Sub
-            ElseIf CBool(SchedSerInfo.Flags And ServerFlagValues.SyncEndpointSource) = False Then
+            ElseIf CBool(SchedSerInfo.Flags And MELRADEXServerItem.ServersFlags.SyncEndpointClientEnabled) = False Then
                 Command.ExData = New MELRADEXExceptionData(0, _
                     String.Format(MELRADEX_Msg(6461) & MELRADEX_Msg(6221), Command.RequestorMachine), _
                     EventSeverity.Warning, EventCategory.Communication)
@@ -492,6 +492,54 @@ Partial Public Class Scheduler
 
             Dim IOU = New SyncEndpointUtil
             IOU.ProcessSyncEndpointJobRequest(cAdoNet, Command, SchedSerInfo.ServerId, ServiceSet, ServerSet)
+
+        Catch eInner As Exception
+            MELRADEX_AssertErrAttach(eInner, "", "")
+            Throw
+        Finally
+            cMELRADEX.MELRADEX_RoutinePop(nRoutine)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Writes the job activity that a sync endpoint reports for its schedule to the job log, one
+    ''' entry a line of CommandText, under the run the schedule's log is in. A line that begins with
+    ''' the job's start message opens a new run (a new ExecId) as a job start entry, and the agent
+    ''' version it names is stored for the requesting computer. Nothing is sent back.
+    ''' </summary>
+    Private Sub ProcessJobLog(Command As CommandRequest)
+        Dim nRoutine As Integer
+        Try
+            nRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.ProcessJobLog", ProcIds.StatusComService)
+            Dim MemSEJ As ActiveSyncEndpointJob = Nothing
+            If Not ActiveSyncEndpointJob.ActiveSyncEndpointJobs.TryGetValue(Command.ScheduleId, MemSEJ) Then
+                MemSEJ = New ActiveSyncEndpointJob
+                MemSEJ.ScheduleId = Command.ScheduleId
+                ActiveSyncEndpointJob.ActiveSyncEndpointJobs.Add(Command.ScheduleId, MemSEJ)
+            End If
+            For Each Line As String In Split(If(Command.CommandText, ""), vbCrLf)
+                If Len(Line) = 0 Then Continue For
+                Dim Severity As Short = CShort(EventSeverity.Information)
+                Dim Category As Short = CShort(EventCategory.None)
+                If Line.StartsWith(MemSEJ.JobStartMsg) OrElse MemSEJ.ExecId = 0 Then
+                    MemSEJ.GetNewExecId(cSyncDBAccess)
+                    MemSEJ.EventNum = 0
+                    UpdateEndpointClientVersion(Line, Command.RequestorMachine)
+                    ' The job start entry, which the log purge keeps until last.
+                    Severity = 20
+                    Category = 1
+                End If
+                MemSEJ.EventNum += 1
+                Dim Values As Object() = {MemSEJ.ExecId, MemSEJ.EventNum, Date.UtcNow, Severity, Category, Left(Line, 255), Left(Command.RequestorMachine, 254), Command.ScheduleId, Command.RelationId, Left(Command.RequestorUserId, 254)}
+                Dim Names As String() = {"@ExecId", "@EventNum", "@EventTime", "@EventSeverity", "@EventCategory", "@EventDesc", "@AgentName", "@ScheduleId", "@RelationId", "@UserId"}
+                If cAdoNet.IsJet Then
+                    cAdoNet.ExecuteCmd("Insert Into JobLog (ExecId, EventNum, EventTime, EventSeverity, EventCategory, EventDesc, AgentName, ScheduleId, RelationId, UserId) Values (?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
+                                       CommandType.Text, 600, Values, Names, Nothing, False)
+                Else
+                    cAdoNet.ExecuteCmd("Insert Into JobLog (ExecId, EventNum, EventTime, EventSeverity, EventCategory, EventDesc, AgentName, ScheduleId, RelationId, UserId) Values (@ExecId, @EventNum, @EventTime, @EventSeverity, @EventCategory, @EventDesc, @AgentName, @ScheduleId, @RelationId, @UserId)",
+                                       CommandType.Text, 600, Values, Names, Nothing, False)
+                End If
+            Next
 
         Catch eInner As Exception
             MELRADEX_AssertErrAttach(eInner, "", "")

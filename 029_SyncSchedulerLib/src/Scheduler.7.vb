@@ -216,7 +216,7 @@ Partial Public Class Scheduler
             End If
 
             Dim dt As New DBTables.SchedulesDataTable
-            cAdoNet.FillDataTable("Select * from Schedules ", Nothing, CommandType.Text, 600, Nothing, Nothing, False,
+            cAdoNet.FillDataTable("Select * from Schedules ", Nothing, System.Data.CommandType.Text, 600, Nothing, Nothing, False,
                 dt, 0, Nothing, Nothing, False)
             For Each Schedule As DBTables.SchedulesRow In dt.Rows
                 ' A ScheduleId of 0 publishes every schedule.
@@ -229,7 +229,7 @@ Partial Public Class Scheduler
                         ' Schedules assigned to another server are skipped unless flag bit 64 is
                         ' set. An empty SchedServer counts as this machine.
                         If Schedule.SchedServer.Length > 0 AndAlso
-                            Not Schedule.SchedServer.Equals(MachineName.LocalMachine.ComputerName,
+                            Not Schedule.SchedServer.Equals(DorleTra.MachineName.LocalMachine.ComputerName,
                                                             StringComparison.InvariantCultureIgnoreCase) AndAlso
                             (Schedule.Flags And 64) = 0 Then
                             'This schedule belongs to another server running the scheduler...
@@ -270,14 +270,14 @@ Partial Public Class Scheduler
                                     If cAdoNet.IsJet Then
                                         cAdoNet.ExecuteCmd(
                                             "Update Schedules Set BusyAgentId=? Where ScheduleId=? ",
-                                            CommandType.Text, 600,
+                                            System.Data.CommandType.Text, 600,
                                             New Object() {Schedule.BusyAgentId, Schedule.ScheduleId},
                                             New String() {"@BusyAgentId", "@ScheduleId"},
                                             Nothing, False)
                                     Else
                                         cAdoNet.ExecuteCmd(
                                             "Update Schedules Set BusyAgentId=@BusyAgentId Where ScheduleId=@ScheduleId ",
-                                            CommandType.Text, 600,
+                                            System.Data.CommandType.Text, 600,
                                             New Object() {Schedule.BusyAgentId, Schedule.ScheduleId},
                                             New String() {"@BusyAgentId", "@ScheduleId"},
                                             Nothing, False)
@@ -343,7 +343,7 @@ Partial Public Class Scheduler
                                                       String.Format(
                                                         "Where ScheduleId={0} and RelationId=0 order by CompletionTime desc",
                                                         Schedule.ScheduleId),
-                                                        Nothing, CommandType.Text, 600, Nothing, Nothing, False,
+                                                        Nothing, System.Data.CommandType.Text, 600, Nothing, Nothing, False,
                                                         JobStats, 0, Nothing, Nothing, False)
                                 .JobStatistics = New JobStatistics
                                 .StatusChange = .StatusChange Or PublisherInfo.StatusChangeFlags.csc_JobStatisticsChanged
@@ -498,7 +498,7 @@ Partial Public Class Scheduler
                     End If
                 End If
                 cAdoNet.FillDataTable(
-                    Sqlstmt, Nothing, CommandType.Text, 600,
+                    Sqlstmt, Nothing, System.Data.CommandType.Text, 600,
                     Params.ToArray,
                     ParmNames.ToArray,
                     False,
@@ -634,7 +634,7 @@ Partial Public Class Scheduler
                 End If
                 ResolveCount += cAdoNet.ExecuteCmd(
                     SqlStmt,
-                    CommandType.Text, 600,
+                    System.Data.CommandType.Text, 600,
                     Params.ToArray,
                     ParmNames.ToArray,
                     Nothing, False)

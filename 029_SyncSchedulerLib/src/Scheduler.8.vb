@@ -401,7 +401,7 @@ Partial Public Class Scheduler
                         Dim NewQRow As SyncDBLib.DBTables.QueueRow
                         NewQRow = cSyncDBAccess.Tables.Queue.NewQueueRow
                         With NewQRow
-                            .EventType = CShort(SqlEveGlobals.EventTypes.RetryQueueItem)
+                            .EventType = CShort(MELRADEXCommon.EventCategory.Processing_Retry)
                             .FileRetries = 0
                             .Flags = 0
                             .OpenRetries = 0

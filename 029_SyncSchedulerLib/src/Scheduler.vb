@@ -105,16 +105,6 @@ Partial Public Class Scheduler
 
 #Region " NT Service control API "
 
-    <StructLayout(LayoutKind.Sequential)> Private Structure SERVICE_STATUS
-        Public serviceType As Long
-        Public currentState As Long
-        Public controlsAccepted As Long
-        Public win32ExitCode As Long
-        Public serviceSpecificExitCode As Long
-        Public checkPoint As Long
-        Public waitHint As Long
-    End Structure
-
     <DllImport("ADVAPI32.DLL", CharSet:=CharSet.Auto, SetLastError:=True)>
     Private Shared Function SetServiceStatus(ByVal hServiceStatus As IntPtr, ByVal lpServiceStatus As SERVICE_STATUS) As Boolean
     End Function

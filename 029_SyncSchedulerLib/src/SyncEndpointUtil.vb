@@ -105,7 +105,7 @@ Friend Class SyncEndpointUtil
 
       ' Get all of the servers with their replacement values...
       sServerIdList = String.Join(",", (From r As DBTables.RootPathsRow In cTbls.RootPaths
-                                        Select r.ServerId.ToString).Distinct.ToArray)
+                                        Select CStr(r.ServerId)).Distinct.ToArray)
       cAdoNet.FillDataTable(String.Format("select s.* from Servers as s where s.ServerId in ({0}) ", sServerIdList), , , , , , False, cTbls.Servers, , , , False)
       ' A server with bit 2048 clear and bit 1024 set is removed together with all of its root
       ' paths. The walk runs backwards for the same reason as above.
