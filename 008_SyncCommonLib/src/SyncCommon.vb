@@ -130,8 +130,9 @@ Public Class SyncCommon
     End Sub
 
     ''' <summary>Sets the schedule's next run (NextExecution and NextSchedExec) from its run time,
-    ''' its day, week and month masks and its repeat window. A schedule past its Terminate date
-    ''' is put on hold, and EventMsg, Severity and Category tell of it.</summary>
+    ''' its day, week and month masks and its repeat window; a recurring schedule set done (Status
+    ''' "D") waits for it again (Status "W"). A schedule past its Terminate date is put on hold, and
+    ''' EventMsg, Severity and Category tell of it.</summary>
     ''' <param name="FromNow">True to search from now; False from the schedule's last NextExecution.</param>
     Public Sub Reschedule(ByRef Severity As DorleTra.MELRADEXCommon.EventSeverity, ByRef Category As DorleTra.MELRADEXCommon.EventCategory, ByRef EventMsg As String,
                           Schedule As SyncDBLib.DBTables.SchedulesRow, FromNow As Boolean)
@@ -158,6 +159,9 @@ Public Class SyncCommon
                     End If
                     Day = Day.AddDays(1)
                 Loop While Day < Start.Date.AddYears(5)
+                ' A recurring schedule that its caller set done ("D"), a missed or freed one, waits for
+                ' this next run; a schedule that runs once stays done.
+                If .Status = "D" AndAlso (.Repeat <> 0 OrElse .SchedInterval <> 0) Then .Status = "W"
                 If .Terminate > #1/2/1900# AndAlso .Terminate <= NextRun.Date Then
                     .Repeat = 0
                     .SchedInterval = 0
