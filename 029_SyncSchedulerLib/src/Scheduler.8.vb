@@ -151,27 +151,27 @@ Partial Public Class Scheduler
                     End If
 
                     'determine additional selection criteria from the status-query fields specified.
-                    If ((.StatusAlertQuery.Flags And AlertQueryFlags.CheckIsResolved) = 0) OrElse
-                       ((.StatusAlertQuery.Flags And AlertQueryFlags.CheckIsNotResolved) = 0) Then
+                    If ((.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.Resolved) = 0) OrElse
+                       ((.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.NotResolved) = 0) Then
                         ' This is reached only when the two flags are not both set. Only
-                        ' CheckIsResolved selects resolved alerts, and any other case selects
+                        ' Resolved selects resolved alerts, and any other case selects
                         ' unresolved ones. With both flags set, no IsResolved filter is applied.
-                        If (.StatusAlertQuery.Flags And AlertQueryFlags.CheckIsResolved) <> 0 Then
+                        If (.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.Resolved) <> 0 Then
                             StrSqlCmd &= "and a.IsResolved=1 "
                         Else
                             StrSqlCmd &= "and a.IsResolved=0 "
                         End If
                     End If
 
-                    If (.StatusAlertQuery.Flags And AlertQueryFlags.CheckRelation) <> 0 Then
+                    If (.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.BySpecificRelation) <> 0 Then
                         StrSqlCmd &= String.Format("and a.RelationId={0} ", .RelationId)
                     End If
 
-                    If (.StatusAlertQuery.Flags And AlertQueryFlags.CheckNode) <> 0 Then
+                    If (.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.BySpecificComputer) <> 0 Then
                         StrSqlCmd &= String.Format("and a.NodeId={0} ", .NodeId)
                     End If
 
-                    If (.StatusAlertQuery.Flags And AlertQueryFlags.CheckFileName) <> 0 Then
+                    If (.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.BySpecificFileName) <> 0 Then
                         ParamNames.Add("@FileName")
                         ParamValues.Add(.FileName)
                         If cAdoNet.IsJet Then
@@ -183,7 +183,7 @@ Partial Public Class Scheduler
 
                     ' This keeps only alerts raised since the schedule last started. It needs a
                     ' ScheduleId.
-                    If (.StatusAlertQuery.Flags And AlertQueryFlags.FilterBySchedStatus) <> 0 AndAlso
+                    If (.StatusAlertQuery.Flags And SubscribeRequest.StatusAlertFlags.SinceLastScan) <> 0 AndAlso
                        .ScheduleId <> 0 Then
                         StrSqlCmd &= "and a.EventTime >= (select s.LastStarted from Schedules as s where s.ScheduleId=a.ScheduleId) "
                     End If
