@@ -46,10 +46,10 @@ Public Class MELRADEXServerSet
         End Get
     End Property
 
-    ''' <summary>The item of this computer; Nothing when the Servers table has none.</summary>
+    ''' <summary>The item of this computer; Nothing when there is none.</summary>
     Public ReadOnly Property LocalServer As MELRADEXServerItem
         Get
-            Return FindServer(MachineName.LocalMachine.ComputerName)
+            Return FindServer(DorleTra.MachineName.LocalMachineName)
         End Get
     End Property
 

@@ -1,6 +1,6 @@
 ''' <summary>Common services of a sync program over one database: the job log, alerts, lock-file
 ''' paths, the database GUID, rescheduling and the SQL text of the stored queries.</summary>
-Public Class SyncCommon
+Partial Public Class SyncCommon
     Implements IDisposable
 
     Private Const ModuleName As String = "SyncCommon"
@@ -238,6 +238,30 @@ Public Class SyncCommon
         If ParamNamesGiven AndAlso ParamVals IsNot Nothing Then SQL = String.Format(SQL, ParamVals)
         Return cAdoNet.FormatSQLCommands(SQL)
     End Function
+
+    ''' <summary>What a scheduler does with a run it missed (control value RunMissedJobs); RunMissedJobsMax
+    ''' gives the minutes within which RunImmediately still runs it.</summary>
+    Public Enum JobMissedOptions
+        DoNotRun = 0
+        Cancel = 0
+        RunNext = 1
+        Run = 1
+        RunImmediately = 2
+        RunIfWithin = 2
+        Disabled = 3
+        SkipAndResetBusy = 4
+    End Enum
+
+    ''' <summary>The help file of the programs, set by SetHelpNamespace.</summary>
+    Public Property HelpNamespace As String = ""
+
+    ''' <summary>Sets HelpNamespace to the help file of the user's language in the program folder
+    ''' (AppPath &amp; "de\" &amp; ProductName &amp; ".de.chm"), or without it to the language-neutral one.</summary>
+    Public Sub SetHelpNamespace()
+        Dim CurrentCulture As String = Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower
+        HelpNamespace = AppPath & CurrentCulture & "\" & cMELRADEX.ProductName & "." & CurrentCulture & ".chm"
+        If Not IO.File.Exists(HelpNamespace) Then HelpNamespace = AppPath & cMELRADEX.ProductName & ".chm"
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         cAlertMessage = Nothing

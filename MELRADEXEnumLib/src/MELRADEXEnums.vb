@@ -1,7 +1,7 @@
 Option Explicit On
 
 ''' <summary>The product's shared enumerations.</summary>
-Public NotInheritable Class MELRADEXEnums
+Partial Public NotInheritable Class MELRADEXEnums
     ''' <summary>Rights a Security row grants: 1 full control, 2 to 32 single rights; 64 to 2048 knock the same rights out.</summary>
     <Flags>
     Public Enum PermissionGrantedFlags
@@ -22,6 +22,13 @@ Public NotInheritable Class MELRADEXEnums
     Public Enum LogDetailLevels
         ''' <summary>The memory in use, once a minute.</summary>
         EveryMinute = &H1
+        None = 0
+        ''' <summary>The status service's trace in full detail.</summary>
+        MaxDetail = &H100
+        ''' <summary>The change journal service's trace in full detail.</summary>
+        Journal_MaxDetail = &H200
+        ''' <summary>The change journal service traces the journal records it reads.</summary>
+        JournalTrace = &H400
         MemoryMon = &H1
     End Enum
 
