@@ -267,6 +267,9 @@ Partial Public Class Scheduler
             ' exception from starting it goes to the Catch, which reschedules or holds the
             ' schedule.
             Shell(AppName & args.ToString, AppWinStyle.NormalFocus, False, -1)
+            SyncLock m_StartedSchedules
+                m_StartedSchedules(ScheduleItem.ScheduleId) = DateTime.UtcNow
+            End SyncLock
 
             ' Each launch uses up one allowance: ScheduleType 1 counts against monitors, every
             ' other type against schedules.

@@ -313,6 +313,9 @@ Partial Public Class Scheduler
                                 SyncFilesPathKey &= "SyncFiles.exe "
                             End If
                             Shell(String.Concat(SyncFilesPathKey, Command.CommandText), AppWinStyle.NormalFocus, False, -1)
+                            SyncLock m_StartedSchedules
+                                m_StartedSchedules(.ScheduleId) = DateTime.UtcNow
+                            End SyncLock
 
                             Dim objBlank As Object = Nothing
                             If cAdoNet.IsJet Then
@@ -340,18 +343,18 @@ Partial Public Class Scheduler
                             End If
 
                             Select Case .RequestType
-                                Case Is = RequestTrace.RequestTypes.StartCurrent
+                                Case Is = RequestTrace.RequestTypes.LogTraceStartLine
                                     cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
-                                Case Is = RequestTrace.RequestTypes.StartRolling
+                                Case Is = RequestTrace.RequestTypes.LogTraceWrap
                                     cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
-                                Case Is = RequestTrace.RequestTypes.Stop
+                                Case Is = RequestTrace.RequestTypes.LogTraceStop
                                     cMELRADEX.cMELRADEXLog.LogStop()
-                                Case Is = RequestTrace.RequestTypes.StartNew
+                                Case Is = RequestTrace.RequestTypes.LogTraceSplit
                                     cMELRADEX.cMELRADEXLog.LogStop()
                                     cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
-                                Case Is = RequestTrace.RequestTypes.DumpCurrent
+                                Case Is = RequestTrace.RequestTypes.LogTraceDumpFull
                                     cMELRADEX.cMELRADEXLog.DumpWrapTrace(False)
-                                Case Is = RequestTrace.RequestTypes.DumpPrior
+                                Case Is = RequestTrace.RequestTypes.LogTraceDumpToEndOfError
                                     cMELRADEX.cMELRADEXLog.DumpWrapTrace(True)
                             End Select
                         End With

@@ -287,7 +287,7 @@ Partial Public Class Scheduler
                                 End If
                                 .ScheduleId = Schedule.ScheduleId
 
-                                .PublisherDetailLevel = StatusDetailFlags.dfDetailLevel_1
+                                .PublisherDetailLevel = SubscribeRequest.StatusDetailFlags.dfDetailLevel_1
                                 .StatusChange = PublisherInfo.StatusChangeFlags.csc_AlertsChanged
 
                                 .DBConnectInfo = New DBConnectInfo

@@ -374,7 +374,7 @@ Partial Public Class Scheduler
                             ' Jet reads the current Flags and ORs in Deactivated before writing
                             ' them back. If no node row is found the value is just Deactivated and
                             ' the update matches no rows.
-                            Dim NewFlags As Integer = (From node In tbNodes Select node.Flags).FirstOrDefault Or NodeFlags.Deactivated
+                            Dim NewFlags As Integer = (From node In tbNodes Select node.Flags).FirstOrDefault Or SyncCommon.Nodes_Flags.Deactivated
 
                             ' Rows changed by the deactivation also count toward the reported
                             ' retry total.
@@ -384,7 +384,7 @@ Partial Public Class Scheduler
 
                         Else
                             NumRetries += cAdoNet.ExecuteCmd("Update Nodes Set Flags=(Flags | @NewFlag) Where RelationId=@RelationId and NodeId=@NodeId ", CommandType.Text, 600,
-                                                       {NodeFlags.Deactivated, AlertRow.RelationId, AlertRow.NodeId},
+                                                       {SyncCommon.Nodes_Flags.Deactivated, AlertRow.RelationId, AlertRow.NodeId},
                                                        {"@NewFlag", "@RelationId", "@NodeId"}, Nothing, False)
                         End If
 

@@ -52,10 +52,14 @@ Public Class MELRADEXAdoNet
         End Get
     End Property
 
-    ''' <summary>The folder of the database's lock files, ending with a backslash: the settings' folder.</summary>
+    ''' <summary>The folder of the database's lock files, which the programs on every computer share,
+    ''' ending with a backslash: the control value LockFolder, or the settings' folder without one.</summary>
     Public ReadOnly Property LockPath As String
         Get
-            Return DBInfoFolder
+            Dim Folder As Object = Nothing
+            ExecuteCmd("Select StringValue from MELRADEX_Control where ItemName=" & If(IsJet, "?", "@ItemName"), CommandType.Text, 600, {"LockFolder"}, {"@ItemName"}, Folder, True)
+            Dim Text As String = m_cMELRADEX.MELRADEX_StringFromObj(Folder)
+            Return m_cMELRADEX.MELRADEX_BackslashAtEnd(If(Len(Text) > 0, Text, DBInfoFolder))
         End Get
     End Property
 
