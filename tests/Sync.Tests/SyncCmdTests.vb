@@ -4,18 +4,25 @@ Public Class StatusServiceStandIn
     Implements ZendaTec.IMELRADEXStatus
     Public ReadOnly Commands As New Concurrent.ConcurrentQueue(Of ZendaTec.CommandRequest)
 
+    ''' <summary>The answers of subscribers to the commands handed them.</summary>
+    Public ReadOnly Completions As New Concurrent.ConcurrentQueue(Of ZendaTec.CommandRequest)
+    ''' <summary>The callback of the latest subscriber, which commands are handed to.</summary>
+    Public Subscriber As ZendaTec.IMELRADEXStatusCallback
+
     Public Function SendCommand(ByRef Command As ZendaTec.CommandRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendCommand
         Commands.Enqueue(Command)
         Return Nothing
     End Function
     Public Function Subscribe(Request As ZendaTec.SubscribeRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.Subscribe
+        Subscriber = OperationContext.Current.GetCallbackChannel(Of ZendaTec.IMELRADEXStatusCallback)()
         Return Nothing
     End Function
     Public Function Publish(Info As ZendaTec.PublisherInfo) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.Publish
-        Throw New NotImplementedException
+        Return Nothing
     End Function
     Public Function SendCommandCompletion(Command As ZendaTec.CommandRequest) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.SendCommandCompletion
-        Throw New NotImplementedException
+        Completions.Enqueue(Command)
+        Return Nothing
     End Function
     Public Function TraceRequest(Request As ZendaTec.RequestTrace) As MELRADEXExceptionData Implements ZendaTec.IMELRADEXStatus.TraceRequest
         Throw New NotImplementedException
@@ -66,15 +73,7 @@ Public Class SyncCmdTests
 
     ''' <summary>Stores a row of Table as the program would: every column has a value, plain unless Values gives it.</summary>
     Private Sub Store(Table As String, Values As Dictionary(Of String, Object))
-        Dim Tbl As New DataTable(Table), daSQL As SqlDataAdapter = Nothing, daOle As OleDb.OleDbDataAdapter = Nothing
-        Ado.DataAdapterInit(Tbl, True, daSQL, daOle, True)
-        Dim Row As DataRow = Tbl.NewRow
-        For Each Col As DataColumn In Tbl.Columns
-            Row(Col) = If(Values.ContainsKey(Col.ColumnName), Values(Col.ColumnName),
-                          If(Col.DataType Is GetType(String), "", If(Col.DataType Is GetType(Date), #1/1/2020#, Activator.CreateInstance(Col.DataType))))
-        Next
-        Tbl.Rows.Add(Row)
-        Ado.DataAdapterUpdate(Tbl, daSQL, daOle)
+        StoreRow(Ado, Table, Values)
     End Sub
 
     ''' <summary>Runs SyncCmd.exe with Args and its trace on; returns what it wrote to the console, then its trace.</summary>

@@ -29,4 +29,17 @@ Module TestCommon
         Next
         Return Server
     End Function
+
+    ''' <summary>Stores a row of Table as the program would: every column has a value, plain unless Values gives it.</summary>
+    Sub StoreRow(Ado As MELRADEXDBLib4.MELRADEXAdoNet, Table As String, Values As Dictionary(Of String, Object))
+        Dim Tbl As New DataTable(Table), daSQL As SqlDataAdapter = Nothing, daOle As OleDb.OleDbDataAdapter = Nothing
+        Ado.DataAdapterInit(Tbl, True, daSQL, daOle, True)
+        Dim Row As DataRow = Tbl.NewRow
+        For Each Col As DataColumn In Tbl.Columns
+            Row(Col) = If(Values.ContainsKey(Col.ColumnName), Values(Col.ColumnName),
+                          If(Col.DataType Is GetType(String), "", If(Col.DataType Is GetType(Date), #1/1/2020#, Activator.CreateInstance(Col.DataType))))
+        Next
+        Tbl.Rows.Add(Row)
+        Ado.DataAdapterUpdate(Tbl, daSQL, daOle)
+    End Sub
 End Module

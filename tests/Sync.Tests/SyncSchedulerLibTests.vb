@@ -1,0 +1,131 @@
+''' <summary>
+''' One run of the scheduler service, SyncScheduler.exe under mono-service, on a database of the SQL
+''' Server stand-in with the status service of the tests on this computer's default port: its first
+''' scan over four schedules, then two JobStart commands handed to it. The engine is not beside the
+''' program during the scan; for the commands, a script in its place keeps the arguments it is given.
+''' </summary>
+Public Class SchedulerRun
+    Implements IDisposable
+
+    Public ReadOnly Ado As New MELRADEXDBLib4.MELRADEXAdoNet(NewCommon())
+    Public ReadOnly StandIn As New StatusServiceStandIn
+    Public ReadOnly Trace As String = ""
+    Public ReadOnly EngineArgs As String = ""
+    Private ReadOnly Db As SqlServerStandIn.StandInServer
+    Private ReadOnly Engine As String = IO.Path.Combine(AppContext.BaseDirectory, "SyncFiles.exe")
+
+    Public Sub New()
+        Db = StartStandInDatabase(Ado)
+        Dim Machine As String = MachineName.LocalMachineName, TraceFolder As String = NewFolder()
+        StoreRow(Ado, "Servers", New Dictionary(Of String, Object) From {{"ServerId", 1}, {"ServerName", Machine}, {"HasScheduler", True},
+            {"Security", MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Machine, 3)}, {"Security2", QuaroTo.MELRADEXServerSet.Servers_Security2_Calc(1, 0, 0, #1/1/2020#, 0, 0, 0, 0, 0, 0, 0)}})
+        For Each Value In {("LockFolder", NewFolder()), ("TraceFolder", TraceFolder)}
+            StoreRow(Ado, "MELRADEX_Control", New Dictionary(Of String, Object) From {{"ItemName", Value.Item1}, {"StringValue", Value.Item2}})
+        Next
+        StoreRow(Ado, "MELRADEX_Control", New Dictionary(Of String, Object) From {{"ItemName", "RunMissedJobs"}, {"IntegerValue", CInt(SyncCommonLib.SyncCommon.JobMissedOptions.RunIfWithin)}})
+        ' Daily schedules: due a minute ago, the same on hold, due 10 minutes ago and due 2 hours ago.
+        For Each Schedule In {(7, "Nightly", "W", -1), (8, "Held", "H", -1), (9, "Recent", "W", -10), (10, "Stale", "W", -120)}
+            StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", Schedule.Item1}, {"ScheduleName", Schedule.Item2},
+                {"Status", Schedule.Item3}, {"NextExecution", Now.AddMinutes(Schedule.Item4)}, {"SchedInterval", CByte(1)}, {"RunTime", 7200.0}, {"Terminate", #1/1/1900#}})
+        Next
+        StoreRow(Ado, "Security", New Dictionary(Of String, Object) From {{"SecurityId", 1}, {"GroupName", "dom/ops"}, {"Permissions", CInt(MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.JobStart)}})
+
+        Dim Host As New ServiceHost(StandIn)
+        Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 65536, True, 0),
+                                $"net.tcp://{Machine}:{ServiceConfig.DefaultTCPPort}/{ServiceConfig.ServiceName_StatusService}{CInt(ConnectionConfig.DefaultEncryptionType)}")
+        Host.Open()
+        Dim Info As New Diagnostics.ProcessStartInfo("mono-service", $"--no-daemon -l:{NewFolder()}scheduler.lock -d:{AppContext.BaseDirectory} SyncScheduler.exe /I{Ado.SQLServerName} /DSyncTest /$sync /#sync /T /P{TraceFolder} /W0") With {.UseShellExecute = False}
+        Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim Scheduler As Diagnostics.Process = Diagnostics.Process.Start(Info)
+        Try
+            ' The scan handles the schedules by their time; Nightly comes last.
+            Until(Function() CInt(Read("SELECT LastNumFilesScanned FROM Schedules WHERE ScheduleId = 7")) = 1)
+            IO.File.WriteAllText(Engine, "#!/bin/sh" & vbLf & "echo ""$*"" >> ""$0.args""" & vbLf)
+            Diagnostics.Process.Start("chmod", $"+x ""{Engine}""").WaitForExit()
+            For Each Groups In {"dom/ops", "dom/guests"}
+                StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart,
+                    .CommandText = "/SNightly /T", .RequestorGroups = Groups, .RequestorMachine = Machine, .RequestorUserId = "dom\ops"})
+            Next
+            Until(Function() StandIn.Completions.Count = 2)
+            Until(Function() IO.File.Exists(Engine & ".args"))
+            EngineArgs = IO.File.ReadAllText(Engine & ".args")
+        Finally
+            Diagnostics.Process.Start("kill", Scheduler.Id.ToString).WaitForExit()
+            If Not Scheduler.WaitForExit(60000) Then Scheduler.Kill()
+            Host.Abort()
+            IO.File.Delete(Engine)
+            IO.File.Delete(Engine & ".args")
+        End Try
+        Trace = String.Concat(IO.Directory.GetFiles(TraceFolder).Select(AddressOf IO.File.ReadAllText))
+    End Sub
+
+    Private Shared Sub Until(Condition As Func(Of Boolean))
+        Dim GiveUp As Date = Now.AddSeconds(60)
+        Do Until Condition()
+            If Now > GiveUp Then Throw New TimeoutException
+            Threading.Thread.Sleep(250)
+        Loop
+    End Sub
+
+    Public Function Read(SQL As String) As Object
+        Dim Result As Object = Nothing
+        Ado.ExecuteCmd(SQL, CommandType.Text, 600, Nothing, Nothing, Result, True)
+        Return Result
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Ado.CloseDB(True)
+        Db.Stop()
+    End Sub
+End Class
+
+Public Class SyncSchedulerLibTests
+    Implements IClassFixture(Of SchedulerRun)
+
+    Private ReadOnly Run As SchedulerRun
+
+    Public Sub New(Run As SchedulerRun)
+        Me.Run = Run
+    End Sub
+
+    ''' <summary>The launch of the engine for schedule Name in the trace; Login is the SQL login it hands on, encoded.</summary>
+    Private Function Launch(Name As String) As Text.RegularExpressions.Match
+        Return Text.RegularExpressions.Regex.Match(Run.Trace, Text.RegularExpressions.Regex.Escape(
+            $"Starting Job Package: {IO.Path.Combine(AppContext.BaseDirectory, "SyncFiles.exe")} /Q /C""{MachineName.LocalMachineName}"" /S""{Name}"" " &
+            $"/U""{Environment.UserDomainName}\{Environment.UserName}"" /I""{Run.Ado.SQLServerName}"" /H"""" /D""SyncTest""  /$""") & "(?<Login>[^""]+)"" ")
+    End Function
+
+    <Fact>
+    Public Sub DueScheduleStartsTheEngineWithItsSwitchesAndRetriesWhenTheEngineIsMissing()
+        Assert.Equal("sync", MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(Launch("Nightly").Groups("Login").Value, 1))
+        Assert.Contains("System.IO.FileNotFoundException", Run.Trace)
+        Assert.Equal("W", CStr(Run.Read("SELECT Status FROM Schedules WHERE ScheduleId = 7")))
+        Assert.Equal(4, CInt(Run.Read("SELECT Flags FROM Schedules WHERE ScheduleId = 7")))
+        Assert.InRange(CDate(Run.Read("SELECT NextExecution FROM Schedules WHERE ScheduleId = 7")), Now.AddMinutes(8), Now.AddMinutes(10))
+    End Sub
+
+    <Fact>
+    Public Sub HeldScheduleIsNotStarted()
+        Assert.Contains("Name=Held", Run.Trace)
+        Assert.False(Launch("Held").Success)
+        Assert.Equal("H", CStr(Run.Read("SELECT Status FROM Schedules WHERE ScheduleId = 8")))
+    End Sub
+
+    <Fact>
+    Public Sub MissedRunIsMadeOnlyWithinItsMaximumAge()
+        Assert.True(Launch("Recent").Success)
+        Assert.False(Launch("Stale").Success)
+        Assert.Equal("W", CStr(Run.Read("SELECT Status FROM Schedules WHERE ScheduleId = 10")))
+        Assert.InRange(CDate(Run.Read("SELECT NextExecution FROM Schedules WHERE ScheduleId = 10")), Now, Now.AddDays(1))
+        Assert.Equal(1, CInt(Run.Read("SELECT count(*) FROM JobLog WHERE EventDesc LIKE 'Schedule ''Stale'' missed its scheduled execution%'")))
+    End Sub
+
+    <Fact>
+    Public Sub JobStartStartsTheEngineWithTheRequestedSwitchesForARequestorWithTheRight()
+        Assert.Equal("/SNightly /T" & vbLf, Run.EngineArgs)
+        Dim Answers = Run.StandIn.Completions.ToDictionary(Function(c) c.RequestorGroups)
+        Assert.Null(Answers("dom/ops").ExData)
+        Assert.Equal("Message 5503", Answers("dom/guests").ExData.Message)
+        Assert.Equal(MachineName.LocalMachineName, CStr(Run.Read("SELECT SchedulerUsed FROM Schedules WHERE ScheduleId = 7")))
+    End Sub
+End Class
