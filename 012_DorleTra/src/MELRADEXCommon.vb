@@ -17,6 +17,7 @@ Public Class MELRADEXCommon
         Critical = 5
         SystemFail = 6
         [Error] = 7
+        SevError = SysError
         ''' <summary>Nothing to write to the logs.</summary>
         NoLog = 0
         Success = 1
@@ -38,6 +39,7 @@ Public Class MELRADEXCommon
         Synchronization = 7
         DirectoryNoExist = 8
         DirCreationFailed = 9
+        CatComService = ComService
         Schedule = 10
         Security = 11
         Communication = 12
@@ -64,6 +66,9 @@ Public Class MELRADEXCommon
     Public Enum ProductCategories
         Undefined = 0
         MigratePro = 1
+        Engine = 2
+        MFTHub = 3
+        MFTHubConsole = 4
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -73,7 +78,9 @@ Public Class MELRADEXCommon
         SureBackup = 3
         SJS2 = 4
         SchedMgr = 5
-        Scheduler = 6
+        ProgID_FastSync = 6
+        ProgID_FastScan = 7
+        Scheduler = 8
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -155,6 +162,11 @@ Public Class MELRADEXCommon
 
     Public Function MELRADEX_PublishedVersion() As String
         Return ProductVersion
+    End Function
+
+    ''' <summary>Span rounded to the nearest whole multiple of Seconds seconds.</summary>
+    Public Shared Function RoundSeconds(Span As TimeSpan, Seconds As Integer) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Round(Span.TotalSeconds / Seconds) * Seconds)
     End Function
 
     ''' <summary>Folder below a user's documents that holds this product's files, starting with a backslash.</summary>
