@@ -29,6 +29,9 @@ Public Class SchedulerRun
                 {"Status", Schedule.Item3}, {"NextExecution", Now.AddMinutes(Schedule.Item4)}, {"SchedInterval", CByte(1)}, {"RunTime", 7200.0}, {"Terminate", #1/1/1900#}})
         Next
         StoreRow(Ado, "Security", New Dictionary(Of String, Object) From {{"SecurityId", 1}, {"GroupName", "dom/ops"}, {"Permissions", CInt(MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.JobStart)}})
+        For Each Alert In {(1, False), (2, True)}
+            StoreRow(Ado, "Alerts", New Dictionary(Of String, Object) From {{"AlertId", Alert.Item1}, {"ScheduleId", 7}, {"IsResolved", Alert.Item2}, {"EventTime", Now.AddHours(-1)}})
+        Next
 
         Dim Host As New ServiceHost(StandIn)
         Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 65536, True, 0),
@@ -46,7 +49,13 @@ Public Class SchedulerRun
                 StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart,
                     .CommandText = "/SNightly /T", .RequestorGroups = Groups, .RequestorMachine = Machine, .RequestorUserId = "dom\ops"})
             Next
-            Until(Function() StandIn.Completions.Count = 2)
+            StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobAlertQuery, .ScheduleId = 7,
+                .StatusAlertQuery = New ZendaTec.StatusAlertQuery With {.Flags = ZendaTec.SubscribeRequest.StatusAlertFlags.NotResolved}})
+            ' The job activity a sync endpoint reports: its start message, then a line of its log.
+            StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobActivityQuery, .ScheduleId = 7,
+                .RequestorMachine = Machine, .RequestorUserId = "dom\ops", .CommandText = "Starting SureSync Endpoint log OS= 6.2, Ver=8.1.2." & vbCrLf & "Copied a.txt"})
+            Until(Function() StandIn.Completions.Count = 3)
+            Until(Function() CInt(Read("SELECT count(*) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops'")) = 2)
             Until(Function() IO.File.Exists(Engine & ".args"))
             EngineArgs = IO.File.ReadAllText(Engine & ".args")
         Finally
@@ -121,9 +130,24 @@ Public Class SyncSchedulerLibTests
     End Sub
 
     <Fact>
+    Public Sub AlertQueryAnswersWithTheUnresolvedAlertsOfTheSchedule()
+        Dim Answer = Run.StandIn.Completions.Single(Function(c) c.CommandType = ZendaTec.CommandRequest.CommandTypes.JobAlertQuery)
+        Assert.Equal(1, Assert.Single(Answer.StatusAlerts).AlertId)
+    End Sub
+
+    <Fact>
+    Public Sub EndpointJobActivityIsLoggedAsANewRunAndItsVersionStored()
+        Dim Start As Date = CDate(Run.Read("SELECT min(EventTime) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops'"))
+        Assert.Equal(20, CInt(Run.Read($"SELECT EventSeverity FROM JobLog WHERE ScheduleId = 7 AND EventNum = 1 AND UserId = 'dom\ops'")))
+        Assert.Equal(1, CInt(Run.Read("SELECT count(DISTINCT ExecId) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops' AND ExecId > 0")))
+        Assert.Equal("Copied a.txt", CStr(Run.Read("SELECT EventDesc FROM JobLog WHERE ScheduleId = 7 AND EventNum = 2 AND UserId = 'dom\ops'")))
+        Assert.Equal("8.1.2", CStr(Run.Read("SELECT ServiceVersion FROM Servers WHERE ServerId = 1")))
+    End Sub
+
+    <Fact>
     Public Sub JobStartStartsTheEngineWithTheRequestedSwitchesForARequestorWithTheRight()
         Assert.Equal("/SNightly /T" & vbLf, Run.EngineArgs)
-        Dim Answers = Run.StandIn.Completions.ToDictionary(Function(c) c.RequestorGroups)
+        Dim Answers = Run.StandIn.Completions.Where(Function(c) c.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart).ToDictionary(Function(c) c.RequestorGroups)
         Assert.Null(Answers("dom/ops").ExData)
         Assert.Equal("Message 5503", Answers("dom/guests").ExData.Message)
         Assert.Equal(MachineName.LocalMachineName, CStr(Run.Read("SELECT SchedulerUsed FROM Schedules WHERE ScheduleId = 7")))
