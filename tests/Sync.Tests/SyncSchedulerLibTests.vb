@@ -33,10 +33,7 @@ Public Class SchedulerRun
             StoreRow(Ado, "Alerts", New Dictionary(Of String, Object) From {{"AlertId", Alert.Item1}, {"ScheduleId", 7}, {"IsResolved", Alert.Item2}, {"EventTime", Now.AddHours(-1)}})
         Next
 
-        Dim Host As New ServiceHost(StandIn)
-        Host.AddServiceEndpoint(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 65536, True, 0),
-                                $"net.tcp://{Machine}:{ServiceConfig.DefaultTCPPort}/{ServiceConfig.ServiceName_StatusService}{CInt(ConnectionConfig.DefaultEncryptionType)}")
-        Host.Open()
+        Dim Host As ServiceHost = StandIn.Open(ServiceConfig.DefaultTCPPort, MFTEnums.EncryptionTypes.Default)
         Dim Info As New Diagnostics.ProcessStartInfo("mono-service", $"--no-daemon -l:{NewFolder()}scheduler.lock -d:{AppContext.BaseDirectory} SyncScheduler.exe /I{Ado.SQLServerName} /DSyncTest /$sync /#sync /T /P{TraceFolder} /W0") With {.UseShellExecute = False}
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim Scheduler As Diagnostics.Process = Diagnostics.Process.Start(Info)
