@@ -17,6 +17,14 @@ Public Class FileTaskRequest
     ''' <summary>The last order number given to a request; services increment it.</summary>
     Public Shared s_RequestOrder As Long
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>A request with room for NumberOfPaths action paths, none set yet.</summary>
+    Public Sub New(NumberOfPaths As Integer)
+        ActionPaths = New ActionPath(NumberOfPaths - 1) {}
+    End Sub
+
     Public Enum ActionRequests As Integer
         NoActionRequested = &H0
         AddArchive = &H1
@@ -265,6 +273,13 @@ Public Class FileTaskRequest
         HoldsFileLock = FileLockHeld
         UseSha1HashAlgorithm = UseHash_SHA1
         UseSHA256Hash = &H8000000000000000L
+        ' No part sets these: they have no bit of their own while the 64 above are all named.
+        RequestBackupWrite = None
+        RequestForwardWithLocalSrcHash = None
+        RequestNoBackupWrite = None
+        ServiceSetForwardedRequest = None
+        UseSHA512Hash = None
+        VerifyDestinationsOnly = None
     End Enum
 
     ''' <summary>The bits of a FileActions row's Flags, carried by FileActnFlags.</summary>

@@ -18,11 +18,29 @@ Public Class MELRADEXCommon
         SystemFail = 6
         [Error] = 7
         SevError = SysError
+        Info = 1
+        Informational = 1
+        Notification = 1
+        [Event] = 1
+        Alert = 2
+        Mixed = 2
+        Err = [Error]
+        Errors = [Error]
+        esError = [Error]
+        eError = [Error]
+        MELRADEX_EVENT_SEVERITY_ERROR = [Error]
+        DebugError = [Error]
+        Severe = 8
+        ErrorSevere = 8
+        ErrorImmediate = 8
+        ErrorAbort = 8
+        sevCritical = 5
+        CriticalWarning = 2
+        CriticalError = 5
         ''' <summary>Nothing to write to the logs.</summary>
         NoLog = 0
         Success = 1
         MsgWarning = 2
-        Severe = 3
         MELRADEXError = 4
         MsgError = 4
     End Enum
@@ -39,14 +57,95 @@ Public Class MELRADEXCommon
         Synchronization = 7
         DirectoryNoExist = 8
         DirCreationFailed = 9
+        ActionCancelled = 10
+        ActionErr = 11
+        AgentConnect = 12
+        AgentVersion = 13
+        ArchiveCopy = 14
+        ArchiveErr = 15
+        BackupErr = 16
+        BUG = 17
+        Cancelled = 18
+        catLogon = 19
+        CommunicationFailed = 20
+        Compare = 21
+        Connecting = 22
+        CopyDelta = 23
+        CopyWrite = 24
+        CorruptFile = 25
+        CreateDir = 26
+        DATA = 27
+        DataTransmissionError = 28
+        DeleteErr = 29
+        DestErr = 30
+        Destination = 31
+        eConnection = 32
+        Errors = 33
+        eScripts = 34
+        FileCreate = 35
+        FileEncrypted = 36
+        FileInUse = 37
+        FileIOError = 38
+        FileOperations = 39
+        Files = 40
+        FileSpace = 41
+        FileSpaceAborted = 42
+        FileSystem = 43
+        ecFileSystem = 43
+        FileUpdate = 44
+        FtpError = 45
+        General = 46
+        IntegrityViolation = 47
+        IOError = 48
+        ManageFilesystemObjects = 49
+        MELRADEX_EVENT_CATEGORY_REDIR_TARGET = 50
+        NETWORK = 51
+        ParameterError = 52
+        PartialSuccess = 53
+        Rename = 54
+        RequestCopy = 55
+        RequestFileIOConnection = 56
+        ROBOCOPY = 57
+        Security = 58
+        SecurityChanges = 59
+        SecurityErr = 60
+        Service = 61
+        SourceCollision = 62
+        SourceErr = 63
+        SourceFileContainedChanges = 64
+        Success = 65
+        TASK = 66
+        Timeout = 67
+        Transmissions = 68
+        Unexpected_Exceptions = 69
+        UnexpectedError = 70
+        UnexpectedFailure = 71
+        Unrecover = 72
+        WriteEncryptedFile = 73
+        WriteFails = 74
+        Cancellation = 75
+        Codes = 76
+        ConnectionFailure = 77
+        Connectivity = 78
+        DeleteFailure = 79
+        FileOpenFails = 80
+        FileServerFailure = 81
+        FileVerificationFailure = 82
+        Internal = 83
+        PathErr = 84
+        ServiceShutdown = 85
+        Configuration = 86
+        IO = 87
+        ObjectMissing = 88
+        Software = 89
+        SourceAccess = 90
         CatComService = ComService
-        Schedule = 10
-        Security = 11
-        Communication = 12
+        Schedule = 91
+        Communication = 92
         ''' <summary>The message is one the receiver handles in its own way (a warning of a request it carried out).</summary>
-        MsgSpecialHandling = 13
+        MsgSpecialHandling = 93
         ''' <summary>A queued item waits to be tried again.</summary>
-        Processing_Retry = 14
+        Processing_Retry = 94
     End Enum
 
     Public Enum ProductIds
@@ -59,16 +158,37 @@ Public Class MELRADEXCommon
         MELRADEXCK_ScheduleService = 6
         MELRADEXCK_Server = 7
         MELRADEXCK_WinService = 8
-        [SyncLock] = 9
-        SyncEndpoint = 10
+        SurePathSync = 9
+        VirtualSource = 10
+        VirtualTarget = 11
+        [SyncLock] = 12
+        SyncEndpoint = 13
     End Enum
 
     Public Enum ProductCategories
         Undefined = 0
         MigratePro = 1
-        Engine = 2
-        MFTHub = 3
-        MFTHubConsole = 4
+        SureSync = 2
+        SqlServerBackup = 3
+        SPInfinity = 4
+        SPExecute = 5
+        SPBridge = 6
+        Plain = 7
+        MELRADEX_ProductCat_2011_Ult = 8
+        MELRADEX_ProductCat_2011_Pro = 9
+        MELRADEX_ProductCat_2011_Peer = 10
+        MELRADEX_PRO = 11
+        MELRADEX_EDGE = 12
+        MELRADEX_BPRO = 13
+        MELRADEXEnterprise = 14
+        MELRADEXDiscover = 15
+        GlobalControl = 16
+        FileIO = 17
+        FileCmd = 18
+        ControlCenter = 19
+        Engine = 20
+        MFTHub = 21
+        MFTHubConsole = 22
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -78,9 +198,16 @@ Public Class MELRADEXCommon
         SureBackup = 3
         SJS2 = 4
         SchedMgr = 5
-        ProgID_FastSync = 6
-        ProgID_FastScan = 7
-        Scheduler = 8
+        SureSync = 6
+        VirtualSource = 7
+        MelradexCloud = 8
+        MELRADEXFileIOFederator = 9
+        MELRADEXFileCopyConsoleExe = 10
+        MELRADEXDiscoveryExe = 11
+        MELRADEXFileIOAuditor = 12
+        ProgID_FastSync = 13
+        ProgID_FastScan = 14
+        Scheduler = 15
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>

@@ -72,7 +72,7 @@ Partial Friend Class FileIOItem
             Do
                 DoAgain = False
                 IOStart()
-                GetFoundHandle = FindFirstFile(FindSearchPath, GetFoundW32FindData)
+                GetFoundHandle = WinAPIs.FindFirstFile(FindSearchPath, GetFoundW32FindData)
                 If GetFoundHandle.IsInvalid Then
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindFirstFile, {2}", m_LastError, m_LastError.ToString, DecodeAPIError(CType(m_LastError, APIErrors))))
@@ -147,7 +147,7 @@ Partial Friend Class FileIOItem
                     End If
                 End If
                 IOStart()
-                If Not FindNextFile(GetFoundHandle, GetFoundW32FindData) Then
+                If Not WinAPIs.FindNextFile(GetFoundHandle, GetFoundW32FindData) Then
 
                     ' Load our last error
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
@@ -664,6 +664,32 @@ Partial Friend Class FileIOItem
 #End Region
 
 #Region "IDisposable Support"
+
+    ''' <summary>Closes what the item still holds open: its stream and handle, its FTP connection, its delta class and hash.</summary>
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+        If Not disposedValue Then
+            If disposing Then
+                Try
+                    If m_FileStream IsNot Nothing Then m_FileStream.Dispose()
+                    If m_FileHandle IsNot Nothing AndAlso Not m_FileHandle.IsClosed Then m_FileHandle.Dispose()
+                    If m_FtpClass IsNot Nothing Then MELRADEXFtp.ReleaseFTPConnection(m_FtpClass)
+                    If m_clsHash IsNot Nothing Then m_clsHash.Dispose()
+                Catch ex As Exception
+                    MELRADEX_AssertErrAttach(ex)
+                End Try
+                m_FileStream = Nothing
+                m_FileHandle = Nothing
+                m_FtpClass = Nothing
+                m_clsHash = Nothing
+            End If
+        End If
+        disposedValue = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dispose(True)
+        GC.SuppressFinalize(Me)
+    End Sub
 
 #End Region
 
