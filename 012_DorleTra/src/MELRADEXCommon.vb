@@ -17,6 +17,10 @@ Public Class MELRADEXCommon
         Critical = 5
         SystemFail = 6
         [Error] = 7
+        WarningRoutineFailure = 2
+        ''' <summary>From here up an error is written to the log (and sent to the server of the job).</summary>
+        SendLogToServer = 3
+        ErrorExceptionHandled = 4
         SevError = SysError
         Info = 1
         Informational = 1
@@ -140,12 +144,17 @@ Public Class MELRADEXCommon
         Software = 89
         SourceAccess = 90
         CatComService = ComService
-        Schedule = 91
-        Communication = 92
+        License = 91
+        Validation = 92
+        Communication = 93
+        ValidationWarning = Validation
+        ''' <summary>A call of the operating system failed.</summary>
+        OSErrors = 94
+        Schedule = 95
         ''' <summary>The message is one the receiver handles in its own way (a warning of a request it carried out).</summary>
-        MsgSpecialHandling = 93
+        MsgSpecialHandling = 96
         ''' <summary>A queued item waits to be tried again.</summary>
-        Processing_Retry = 94
+        Processing_Retry = 97
     End Enum
 
     Public Enum ProductIds
@@ -161,8 +170,13 @@ Public Class MELRADEXCommon
         SurePathSync = 9
         VirtualSource = 10
         VirtualTarget = 11
-        [SyncLock] = 12
-        SyncEndpoint = 13
+        PROD_CLIENT_EM = 12
+        PROD_COMSVC_EM_STATUS = 13
+        PROD_COMSVC_EM_SYNC = 14
+        PROD_COMSVC_SS = 15
+        PROD_SYNC_SERVER = 16
+        [SyncLock] = 17
+        SyncEndpoint = 18
     End Enum
 
     Public Enum ProductCategories
@@ -189,6 +203,19 @@ Public Class MELRADEXCommon
         Engine = 20
         MFTHub = 21
         MFTHubConsole = 22
+        QuickAccess = 23
+        MELRADEXConfigOnline = 24
+        Backup = 25
+        SyncOnline = 26
+        SureBackup = Backup
+        SureSyncOnline = SyncOnline
+    End Enum
+
+    ''' <summary>Messages of the catalogue (MELRADEX_Msg) that callers name.</summary>
+    Public Enum Messages
+        _4910_Server__0__Volume__1_ = 4910
+        _4911_Possible_last_message_ = 4911
+        _5831_Volume_is__0__Expected_volume_type_NTFS_or_ReFS_ = 5831
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -207,7 +234,16 @@ Public Class MELRADEXCommon
         MELRADEXFileIOAuditor = 12
         ProgID_FastSync = 13
         ProgID_FastScan = 14
-        Scheduler = 15
+        SureSyncClient = 15
+        QuickAccessClient = 16
+        ProductLicense = 17
+        MELRADEXLocking = 18
+        MELRADEXLockManager = 19
+        MELRADEXStatusControl = 20
+        ProgId_Client = 21
+        ProgId_Service = 22
+        ProgId_Comservice = 23
+        Scheduler = 24
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -263,9 +299,16 @@ Public Class MELRADEXCommon
         End Get
     End Property
 
-    ''' <summary>The category of the product: MigratePro for the MigratePro product.</summary>
+    Public ReadOnly Property MachineNameUpper As String
+        Get
+            Return MachineName.LocalMachine.ComputerNameUpper
+        End Get
+    End Property
+
+    ''' <summary>The category of the product: MigratePro or SureSync for those products.</summary>
     Public ReadOnly Property ProductCategory As ProductCategories
         Get
+            If MELRADEX_ProductId = ProductIds.SureSync Then Return ProductCategories.SureSync
             Return If(MELRADEX_ProductId = ProductIds.MigratePro, ProductCategories.MigratePro, ProductCategories.Undefined)
         End Get
     End Property
@@ -357,6 +400,10 @@ Public Class MELRADEXCommon
         End Set
     End Property
 
+    ''' <summary>Errors of these severities the program takes before it stops.</summary>
+    Public Property MELRADEX_ErrorCountMaxCritical As Integer
+    Public Property MELRADEX_ErrorCountWarnings As Integer
+
     '===================== Routine stack =============================
     ''' <summary>Enters a routine on the calling thread's stack.</summary>
     ''' <returns>The stack depth before the push; give it to MELRADEX_RoutinePop.</returns>
@@ -395,6 +442,11 @@ Public Class MELRADEXCommon
         Dim Err As New MELRADEXException(Me, Trace, Exception, ErrNumber, Description, Severity, Category, Suffix)
         m_LastError = If(ClearErr, Nothing, Err)
         If ShowMsg Then MELRADEX_DebugNotify(Err.Message, MsgBoxStyle.Critical, True)
+    End Sub
+
+    ''' <summary>Records source as the current error (none with ClearErr) and traces it.</summary>
+    Public Sub MELRADEX_ErrAttach(source As Exception, Optional ClearErr As Boolean = False)
+        MELRADEX_ErrAttach(0, "", True, False, -1, ClearErr, EventSeverity.None, EventCategory.None, source)
     End Sub
 
     Public Sub MELRADEX_ErrClear()
@@ -560,6 +612,11 @@ Public Class MELRADEXCommon
     Public Function MELRADEX_GetLogonId() As String
         Return Environment.UserName
     End Function
+
+    ''' <summary>Sleeps between MinMilliseconds and MaxMilliseconds, so that waiting threads do not wake together.</summary>
+    Public Sub MELRADEX_SleepRandom(MinMilliseconds As Integer, MaxMilliseconds As Integer, Optional DoEvents As Boolean = True)
+        MELRADEX_Sleep(New Random().Next(MinMilliseconds, MaxMilliseconds + 1), DoEvents)
+    End Sub
 
     Public Sub MELRADEX_Sleep(Milliseconds As Integer, Optional DoEvents As Boolean = True)
         Threading.Thread.Sleep(Milliseconds)
