@@ -121,6 +121,10 @@ Partial Public Class SyncCommon
     Public Event EventLogged(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, CallingProgram As String)
     ''' <summary>Raised after LogEvent has logged a system failure, which fails the job.</summary>
     Public Event JobFailed(Sender As SyncCommon, Severity As DorleTra.MELRADEXCommon.EventSeverity)
+    ''' <summary>The lowest severity written to the application event log (the control value NTLogLevel).</summary>
+    Public Property NTLogLevel As Integer
+    ''' <summary>Held while control numbers and queue rows are changed as one step.</summary>
+    Public ReadOnly Property LockTables As New Threading.Mutex(False)
 
     ''' <param name="ShowMessages">True to tell the user of the errors given to DebugNotify; False only records them.</param>
     Public Sub New(clsMELRADEX As DorleTra.MELRADEXCommon, ShowMessages As Boolean, clsSyncDBAccess As SyncDBLib.SyncDBAccess)
@@ -244,8 +248,9 @@ Partial Public Class SyncCommon
     End Function
 
     ''' <summary>Sets the schedule's next run (NextExecution and NextSchedExec) from its run time,
-    ''' its day, week and month masks and its repeat window. A schedule past its Terminate date
-    ''' is put on hold, and EventMsg, Severity and Category tell of it.</summary>
+    ''' its day, week and month masks and its repeat window; a recurring schedule set done (Status
+    ''' "D") waits for it again (Status "W"). A schedule past its Terminate date is put on hold, and
+    ''' EventMsg, Severity and Category tell of it.</summary>
     ''' <param name="FromNow">True to search from now; False from the schedule's last NextExecution.</param>
     Public Sub Reschedule(ByRef Severity As DorleTra.MELRADEXCommon.EventSeverity, ByRef Category As DorleTra.MELRADEXCommon.EventCategory, ByRef EventMsg As String,
                           Schedule As SyncDBLib.DBTables.SchedulesRow, FromNow As Boolean)
@@ -272,6 +277,9 @@ Partial Public Class SyncCommon
                     End If
                     Day = Day.AddDays(1)
                 Loop While Day < Start.Date.AddYears(5)
+                ' A recurring schedule that its caller set done ("D"), a missed or freed one, waits for
+                ' this next run; a schedule that runs once stays done.
+                If .Status = "D" AndAlso (.Repeat <> 0 OrElse .SchedInterval <> 0) Then .Status = "W"
                 If .Terminate > #1/2/1900# AndAlso .Terminate <= NextRun.Date Then
                     .Repeat = 0
                     .SchedInterval = 0
@@ -286,6 +294,19 @@ Partial Public Class SyncCommon
         Finally
             cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
         End Try
+    End Sub
+
+    ''' <summary>Reschedules a schedule that runs as two linked schedules, its source and its
+    ''' destination part: the schedule as <see cref="Reschedule"/> does, and both parts to the same
+    ''' next run.</summary>
+    Public Sub RescheduleSQL(ByRef Severity As DorleTra.MELRADEXCommon.EventSeverity, ByRef Category As DorleTra.MELRADEXCommon.EventCategory, ByRef EventMsg As String,
+                             Schedule As SyncDBLib.DBTables.SchedulesRow, SrcSchedule As SyncDBLib.DBTables.SchedulesRow,
+                             DstSchedule As SyncDBLib.DBTables.SchedulesRow, FromNow As Boolean)
+        Reschedule(Severity, Category, EventMsg, Schedule, FromNow)
+        For Each Part As SyncDBLib.DBTables.SchedulesRow In {SrcSchedule, DstSchedule}
+            Part.NextExecution = Schedule.NextExecution
+            Part.NextSchedExec = Schedule.NextSchedExec
+        Next
     End Sub
 
     ''' <summary>True when Day passes the schedule's masks: Weekdays (Sunday first), Days (32 = last

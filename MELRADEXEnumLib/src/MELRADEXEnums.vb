@@ -25,6 +25,13 @@ Partial Public NotInheritable Class MELRADEXEnums
         NoTestOption = &H100000
         NoData = &H200000
         NoAccessGranted = &H400000
+        ''' <summary>Start a job.</summary>
+        JobStart = &H2
+        JobStop = &H4
+        ''' <summary>Start a job from a script.</summary>
+        JobStart_Script = &H10
+        ''' <summary>Stop a job from a script.</summary>
+        JobStop_Script = &H20
     End Enum
 
     ''' <summary>What a program's trace records besides its lines.</summary>
@@ -67,6 +74,7 @@ Partial Public NotInheritable Class MELRADEXEnums
         LockMgrDeep = &H1000
         TraceDrivers = LockMgrDeep
         TraceJournal = JournalTrace
+        MemoryMon = &H1
     End Enum
 
     ''' <summary>Bits of RelationRoots.Flags.</summary>

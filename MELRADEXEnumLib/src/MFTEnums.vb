@@ -41,6 +41,8 @@ Public NotInheritable Class MFTEnums
         Security = 24
         [Default] = Errors
         SyncCompletion = 25
+        ''' <summary>Every type of alert.</summary>
+        All = -1
     End Enum
 
     ''' <summary>Transport of an agent's listen port.</summary>
