@@ -1,6 +1,7 @@
 Partial Public Class SyncCommon
     ''' <summary>What the engine does with a file or folder on one root (FileHistory.FileAction,
-    ''' FileActions.Action); eNone is no action.</summary>
+    ''' FileActions.Action); eNone is no action. The name the rule step gives an action and the name
+    ''' the queue step, the trial run or its log reads it under share one value.</summary>
     Public Enum SyncActions
         eNone = 0
         NoAction = eNone
@@ -10,15 +11,15 @@ Partial Public Class SyncCommon
         eNoOp
         eCopyToDestNl
         eCopyToDestGt
-        eCopySrcToDst
-        eReplace
-        eDeleteDest
-        eDelete
-        eDeleteFile
-        eRemoveFromSrc
+        eCopySrcToDst = eNoOp
+        eReplace = eCopyToDestGt
+        eDeleteDest = 7
+        eDelete = eDeleteDest
+        eDeleteFile = eRemoveFromSrc
+        eRemoveFromSrc = 10
         eChgAttributes
-        eSetAttrs
-        eChgFileName
+        eSetAttrs = eChgAttributes
+        eChgFileName = 13
         eRestoreFile
         eRestoreDir
         eArchive
@@ -26,8 +27,8 @@ Partial Public Class SyncCommon
         eResume
         eRecord
         eMismatch
-        eNothing
-        eIgnore
+        eNothing = eNone
+        eIgnore = 22
         eInvalidSrc
         eInvalid
         eUnprocessObjects
@@ -48,16 +49,16 @@ Partial Public Class SyncCommon
         CopyFrom
         CopyTo
         CreatePassiveCopy
-        CreateTargetCopy
-        Del
+        CreateTargetCopy = eCopyToDestNl
+        Del = 44
         Delete4
         DeleteAndSecure
         Deleted
         DeleteFolder
         DeleteKeepFileAndAttributes
         DeleteKeepFileOldENAttributes
-        DeleteObject
-        DeleteOriginalFileAndAttributes
+        DeleteObject = eDeleteDest
+        DeleteOriginalFileAndAttributes = 52
         DirCopy
         DirCopyTo
         DirDelete
@@ -83,8 +84,8 @@ Partial Public Class SyncCommon
         PassiveRenameTarget
         PlaceholderWithNoChange
         RenameOriginalFileAndAttributes
-        RenameTarget
-        Replaced
+        RenameTarget = eChgAttributes
+        Replaced = 79
         ReScan12
         ResurrectDir17
         sbrokenconn
@@ -95,18 +96,18 @@ Partial Public Class SyncCommon
         SkipDoNotProcess
         SkipFileFilterExcluded
         SkipFlagged
-        SkipNoAction
-        SyncAction_NoChange
-        SyncAction_Update
-        UpdateFromSource
-        UpdateTarget
-        VerAddNew
+        SkipNoAction = eSkip
+        SyncAction_NoChange = eNoOp
+        SyncAction_Update = eChgAttributes
+        UpdateFromSource = eChgFileName
+        UpdateTarget = eCopyToDestGt
+        VerAddNew = 95
         VerAddNewUp
         VerFaildAddLongName
         VerPurgeAdd
         VerTrimPurgeOlder
         XferNoFeedback
-        XferReplaceOlderFile
-        XferToDest
+        XferReplaceOlderFile = eCopyToDestGt
+        XferToDest = eCopyToDestNl
     End Enum
 End Class

@@ -478,7 +478,7 @@ Partial Friend Module SyncFiles
             Case SyncActions.CollisionDelete, SyncActions.DeleteKeepFileOldENAttributes, SyncActions.ForceDirectoryDelete, SyncActions.eDeleteDest
               CountTrialRunActions = True
               cProgress.IncrementDeleted(DirFound, 1)
-            Case SyncActions.XferReplaceOlderFile, SyncActions.eCopyToDestGt
+            Case SyncActions.XferReplaceOlderFile
               CountTrialRunActions = True
               cProgress.IncrementReplaced()
               ' The source root's file size is added once for each destination root with this
@@ -492,7 +492,7 @@ Partial Friend Module SyncFiles
             ' Recreating a deleted folder is never counted.
             Case SyncActions.ForceCreateDeletedDir 'Don't count folder account stuff - variables not initialized correctly yet.
               'Ignore
-            Case SyncActions.XferToDest, SyncActions.MoveToDest, SyncActions.eCopyToDestNl
+            Case SyncActions.XferToDest, SyncActions.MoveToDest
               CountTrialRunActions = True
               ' For folders the added count is skipped, but bytes are still added from the source
               ' size.

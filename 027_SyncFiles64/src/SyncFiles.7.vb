@@ -240,7 +240,7 @@ Partial Module SyncFiles
                                     Case SyncActions.CreatePassiveCopy
 
                                         'Do nothing
-                                    Case SyncActions.SkipNoAction, SyncActions.eSkip, SyncActions.eNoOp
+                                    Case SyncActions.SkipNoAction, SyncActions.eNoOp
 
                                         'do nothing
                                     Case SyncActions.ObjectDeleted
@@ -304,7 +304,7 @@ Partial Module SyncFiles
                                             End If
                                         End If
 
-                                    Case SyncActions.CreateTargetCopy, SyncActions.UpdateTarget, SyncActions.RenameTarget, SyncActions.PassiveRenameTarget, SyncActions.eCopyToDestNl, SyncActions.eCopyToDestGt
+                                    Case SyncActions.CreateTargetCopy, SyncActions.UpdateTarget, SyncActions.RenameTarget, SyncActions.PassiveRenameTarget
 
                                         'Create copy or place a new version
                                         If CurJobItem.Roots(curRoot).IsArchiveRoot AndAlso Len(ActnFileName) + 10 > 260 Then
@@ -322,7 +322,7 @@ Partial Module SyncFiles
 
                                             Select Case curSyncAction
 
-                                                Case SyncActions.CreateTargetCopy, SyncActions.UpdateTarget, SyncActions.eCopyToDestNl, SyncActions.eCopyToDestGt
+                                                Case SyncActions.CreateTargetCopy, SyncActions.UpdateTarget
 
                                                     'Version History limitations for add new version 
                                                     Dim sigCopyAction As FileTaskRequest.ActionRequests

@@ -142,11 +142,11 @@ Public Class TrialRun
                     '*** Action
                     If DirFound Then
                         Select Case Hist(RootIdx).DirAction
-                            Case SyncActions.SyncAction_NoChange, SyncActions.eSkip, SyncActions.eNoOp
+                            Case SyncActions.SyncAction_NoChange, SyncActions.eSkip
                                 ' NoChange is written as a single space rather than an empty cell,
                                 ' and Update is shown as "Alter".
                                 .Append(" ")
-                            Case SyncActions.SyncAction_Update, SyncActions.eChgAttributes
+                            Case SyncActions.SyncAction_Update
                                 .Append("Alter")
                             Case Else
                                 ' The action's name, without a "SyncAction_" prefix: a member
@@ -156,9 +156,9 @@ Public Class TrialRun
                         .Append(ControlChars.Tab)
                     Else
                         Select Case Hist(RootIdx).FileAction
-                            Case SyncActions.SyncAction_NoChange, SyncActions.eSkip, SyncActions.eNoOp
+                            Case SyncActions.SyncAction_NoChange, SyncActions.eSkip
                                 .Append(" ")
-                            Case SyncActions.SyncAction_Update, SyncActions.eChgAttributes
+                            Case SyncActions.SyncAction_Update
                                 .Append("Alter")
                             Case Else
                                 .Append(Hist(RootIdx).FileAction.ToString.Replace("SyncAction_", ""))
