@@ -53,6 +53,7 @@ Public Class MELRADEXCommon
         Engine = 2
         MFTHub = 3
         MFTHubConsole = 4
+        MProSyncStatusD = 5
     End Enum
 
     Public Enum MELRADEXProgramIds

@@ -1,0 +1,44 @@
+Imports DorleTra
+
+''' <summary>
+''' The status window of a job: its messages, and Cancel, which asks in the cancel-job dialog what to
+''' do and keeps the answer.
+''' </summary>
+Public Class DetailDisplay
+
+    Private Const ModuleName As String = "DetailDisplay"
+
+    ''' <summary>The last answer of the cancel-job dialog.</summary>
+    Friend Property CancelChoice As SyncCancelChoices = SyncCancelChoices.IgnoreRequest
+    ''' <summary>Whether the job's locks are kept when it is cancelled.</summary>
+    Friend Property PreserveLocks As Boolean
+
+    Public Sub New()
+        cMELRADEX = New MELRADEXCommon("SureSync", MELRADEXCommon.ProductIds.SureSync, MELRADEX_ProductVersion,
+                                       MELRADEX_AssemblyFileVersion, True, MELRADEXCommon.MELRADEXProgramIds.Unassigned)
+        g_WPFThemes = New MELRADEXWPFLib.WPFTheme(cMELRADEX, Application.Current, "")
+        frmStatus = Me
+        InitializeComponent()
+    End Sub
+
+    Private Sub DetailDisplay_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        g_WPFThemes.SetWindowToTheme(Me)
+        txtMessages.Text = g_CurrentStatus.Messages
+    End Sub
+
+    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
+        Dim o As Integer
+        Try
+            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".btnCancel_Click", -2)
+            Dim Locks As Boolean = PreserveLocks
+            Dim IsMonitor As Boolean = g_CurrentStatus.JobStatus.JobType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor
+            CancelChoice = New CancelJobDialog With {.Owner = Me}.GetUserResponse(IsMonitor, Locks)
+            PreserveLocks = Locks
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Me, "", "")
+        Finally
+            cMELRADEX.MELRADEX_RoutinePop(o)
+        End Try
+    End Sub
+
+End Class
