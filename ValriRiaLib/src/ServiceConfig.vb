@@ -129,6 +129,7 @@ Public Class ServiceConfig
         End Get
         Set(value As MFTEnums.Server_ServiceConfigsFlags)
             m_Row.AgentOptions = value
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("Flags"))
         End Set
     End Property
 
