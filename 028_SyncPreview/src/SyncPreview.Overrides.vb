@@ -4,9 +4,6 @@ Imports SyncDBLib.DBTables
 
 Partial Public Class SyncPreview
 
-    ''' <summary>The flag of a Preview row that the user overrode.</summary>
-    Private Const PreviewOverrideFlag As Integer = 4096
-
     ''' <summary>The browse command whose replies fill m_BrowseItems.</summary>
     Private m_BrowseCommand As CommandRequest
     Private m_BrowseItems As Dictionary(Of String, FilePreviewItem)
@@ -75,23 +72,23 @@ Partial Public Class SyncPreview
         For Each Row As PreviewRow In Rows
             Select Case Action
                 Case OverrideMethods.UndoOverride
-                    If (Row.Flags And PreviewOverrideFlag) <> 0 Then
+                    If (Row.Flags And MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE) <> 0 Then
                         Row.FileAction = Row.OrigFileAction
                         Row.SourceRootIdx = Row.OrigSourceRootIdx
                         Row.DestRootIdx = Row.OrigDestRootIdx
-                        Row.Flags = Row.Flags And Not PreviewOverrideFlag
+                        Row.Flags = Row.Flags And Not MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE
                     End If
                 Case OverrideMethods.ArchiveVersion
                     If Version IsNot Nothing Then
                         Row.ArchiveSelVerNum = Version.Version
-                        Row.Flags = Row.Flags Or PreviewOverrideFlag
+                        Row.Flags = Row.Flags Or MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE
                     End If
                 Case OverrideMethods.IgnoreOverride
                 Case Else
                     If AllPaths OrElse OverrideDestRootIndexes.Contains(Row.DestRootIdx) Then
                         Row.FileAction = CByte(GetOverriderFileAction(Action))
                         If OverrideSourcePathIndex > 0 Then Row.SourceRootIdx = CShort(OverrideSourcePathIndex)
-                        Row.Flags = Row.Flags Or PreviewOverrideFlag
+                        Row.Flags = Row.Flags Or MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE
                     End If
             End Select
         Next
