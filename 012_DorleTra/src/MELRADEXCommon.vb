@@ -53,7 +53,8 @@ Public Class MELRADEXCommon
         Engine = 2
         MFTHub = 3
         MFTHubConsole = 4
-        MProSyncStatusD = 5
+        MProSyncStatusD = 200
+        ProductCategoryWanWinSyncPro = 201
     End Enum
 
     Public Enum MELRADEXProgramIds
@@ -65,6 +66,7 @@ Public Class MELRADEXCommon
         SchedMgr = 5
         ProgID_FastSync = 6
         ProgID_FastScan = 7
+        PreviewForm = 40
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -361,7 +363,7 @@ Public Class MELRADEXCommon
     End Function
 
     ''' <summary>Takes the text before the first Delimiter out of Source and returns it; with no delimiter, all of Source.</summary>
-    Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Delimiter As String) As String
+    Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Optional Delimiter As String = " ") As String
         If Source Is Nothing Then Source = ""
         Dim At As Integer = Source.IndexOf(Delimiter, StringComparison.Ordinal)
         If At < 0 Then

@@ -619,7 +619,7 @@ Friend Class AppInitializePreview
                 ' Exactly one matching schedule is required. No match and several rows of the same
                 ' name both end in the not-found alert.
                 If cSyncDBAccess.Tables.Schedules.Rows.Count = 1 Then
-                    With cSyncDBAccess.Tables.Schedules.Rows(0)
+                    With cSyncDBAccess.Tables.Schedules(0)
                         ' Only sync schedules can be previewed. Any other schedule type is
                         ' rejected.
                         If .ScheduleType <> MFTEnums.ScheduleTypes.SyncSchedule Then
@@ -688,7 +688,7 @@ Friend Class AppInitializePreview
 
                 ' Exactly one relation with this name is required.
                 If cSyncDBAccess.Tables.RelationRoots.Rows.Count = 1 Then
-                    With cSyncDBAccess.Tables.RelationRoots.Rows(0)
+                    With cSyncDBAccess.Tables.RelationRoots(0)
                         FolderId = .DesktopFolderId
                         ScheduleId = 0
                         RelationId = .RelationId

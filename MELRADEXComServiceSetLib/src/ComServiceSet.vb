@@ -32,7 +32,7 @@ Partial Public Class ComServiceSet
     Public Property LogDetailLevel As MELRADEXEnums.LogDetailLevels
 
     ''' <param name="AccessName">The name or address the computer is reached by; empty for its name.</param>
-    Public Function FindOrCreateServiceItem(ComputerName As String, AccessName As String, Flags As MFTEnums.AgentConfig_Flags) As ComServiceItem
+    Public Function FindOrCreateServiceItem(ComputerName As String, Optional AccessName As String = "", Optional Flags As MFTEnums.AgentConfig_Flags = 0) As ComServiceItem
         SyncLock m_Items
             Dim Item As ComServiceItem = Nothing
             If Not m_Items.TryGetValue(ComputerName.ToUpperInvariant, Item) Then

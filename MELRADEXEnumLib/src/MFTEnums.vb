@@ -44,6 +44,8 @@ Public NotInheritable Class MFTEnums
         ConfigFlag_HasScheduler = &H400
         ''' <summary>The schedulers, whose job status the consoles gather.</summary>
         ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
+        ''' <summary>The status service that a program's command line names.</summary>
+        ForceExtSecHint = &H8000
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>

@@ -18,5 +18,7 @@ Partial Public NotInheritable Class MFTEnums
         eAllowSubDirs = &H1000
         ArchiveOption = &H2000
         SecCopyChanges = &H4000
+        ''' <summary>The relation restores files.</summary>
+        Restore = &H80000
     End Enum
 End Class

@@ -27,5 +27,6 @@ Partial Public NotInheritable Class MFTEnums
         Master = &H400000
         DirectoryHardLinks = &H800000
         BackupPath = &H1000000
+        Archive = ArchiveRoot
     End Enum
 End Class
