@@ -307,10 +307,10 @@ Friend Class CopyBlockTask
 
                                             ' The SHA1 flag wins when both hash flags are set.
                                             ' MurmurHash2 is used when neither flag is set.
-                                            If (Request.Flags And FileTaskRequest.FileTaskFlags.UseSha1HashAlgorithm) <> 0 Then
+                                            If (Request.Flags And FileTaskRequest.RequestFlags.UseSha1HashAlgorithm) <> 0 Then
                                                 ' Acquire SHA1 Managed, we will generate a SHA1 Managed hash by default
                                                 .HashProvider = MELRADEXCrypto.Hash.Provider.SHA1Managed
-                                            ElseIf (Request.Flags And FileTaskRequest.FileTaskFlags.UseSha256Hash) <> 0 Then
+                                            ElseIf (Request.Flags And FileTaskRequest.RequestFlags.UseSha256Hash) <> 0 Then
                                                 .HashProvider = MELRADEXCrypto.Hash.Provider.SHA256Managed
                                             Else
                                                 .HashProvider = MELRADEXCrypto.Hash.Provider.MurmurHash2Managed
@@ -357,7 +357,7 @@ Friend Class CopyBlockTask
                         ' Decryption happens only with a key, the EncryptOutgoingData flag, a data
                         ' block and at least one byte of data.
                         If Len(Request.SymKey) > 0 _
-                                AndAlso (Request.Flags And FileTaskRequest.FileTaskFlags.EncryptOutgoingData) <> 0 _
+                                AndAlso (Request.Flags And FileTaskRequest.RequestFlags.EncryptOutgoingData) <> 0 _
                                 AndAlso (FileBuf.BlockType And FileBuffer.sectDescFlags.Data) <> 0 _
                                 AndAlso FileBuf.Buffer Is Nothing = False AndAlso FileBuf.DataInBuffer > 0 Then
 
@@ -367,7 +367,7 @@ Friend Class CopyBlockTask
                                 ' Set using key type
                                 m_SymCrypto = New MELRADEXCrypto.Symmetric(Request.SymKeyType, True)
                             End If
-                            FileIOService.cFileIOService.GetSymKey(Request.SymKey)
+                            m_SymCrypto.Key = FileIOService.cFileIOService.GetSymKey(Request.SymKey)
 
 
                             Dim bufBytes As Byte() = Nothing
@@ -1000,7 +1000,7 @@ Friend Class CopyBlockTask
                             FileCopyState.CopyError = FileCopyState.FIOItem.LastMELRADEXException
                         Else
                             FileCopyState.CopyError = New MELRADEXException( _
-                                cMELRADEX, Nothing, -FileCopyState.FIOItem.LastError, _
+                                cMELRADEX, Nothing, -CInt(FileCopyState.FIOItem.LastError), _
                                 String.Format("WriteToFile error={0} on path.", _
                                 FileCopyState.FIOItem.LastError), MELRADEX_Enums.MELRADEX_EventSeverity.Err, MELRADEX_Enums.MELRADEX_EventCategory.Copy_File)
                         End If
@@ -1083,7 +1083,7 @@ Friend Class CopyBlockTask
                             If Not (FileCopyState.FIOItem.LastMELRADEXException Is Nothing) Then
                                 FileCopyState.CopyError = FileCopyState.FIOItem.LastMELRADEXException
                             Else
-                                FileCopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, -FileCopyState.FIOItem.LastError, _
+                                FileCopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, -CInt(FileCopyState.FIOItem.LastError), _
                                                                        String.Format("WriteToFile error={0} on path.", _
                                                                                      FileCopyState.FIOItem.LastError), _
                                                                        MELRADEX_Enums.MELRADEX_EventSeverity.Err, MELRADEX_Enums.MELRADEX_EventCategory.Copy_File)
@@ -1390,5 +1390,10 @@ Friend Class CopyBlockTask
             End With
         End SyncLock
     End Function
+
+    ''' <summary>Closes a wait handle whose operation has ended; one still waited on is left to its operation.</summary>
+    Private Shared Sub DisposeWaitHandleIfSignaled(ByVal WaitHandle As Threading.WaitHandle)
+        If WaitHandle.WaitOne(0) Then WaitHandle.Close()
+    End Sub
 
 End Class
