@@ -99,7 +99,9 @@ Public Class MELRADEXFileJrnl
                     End If
 
                     'raise exception if sender is invalid
-                    m_clsValriRia.ValidateSendersIPAddress(RequestorMELRADEXMachineName, SenderIPAddress)
+                    If Not m_clsValriRia.ValidateSendersIPAddress(RequestorMELRADEXMachineName, SenderIPAddress) Then Throw New MELRADEXException(cMELRADEX, Nothing, 0,
+                        String.Format("The request from {0} does not come from an address of {1}. ", SenderIPAddress, RequestorMELRADEXMachineName),
+                        MELRADEXCommon.EventSeverity.WarningRoutineFailure, MELRADEXCommon.EventCategory.ValidationWarning, "")
                 End If
 
             End If

@@ -140,6 +140,8 @@ Public NotInheritable Class WinAPIs
         Encrypted = &H4000
         FILE_ATTRIBUTE_ENCRYPTED = &H4000
         BackupSemantics = &H2000000
+        ''' <summary>CreateFile: the handle's I/O completes asynchronously (FILE_FLAG_OVERLAPPED).</summary>
+        Overlapped = &H40000000
     End Enum
     ''' <summary>CryptoAPI (advapi32): a provider context, an MD5 hash, an RC4 key derived from it, decryption.</summary>
     <DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
@@ -160,5 +162,94 @@ Public NotInheritable Class WinAPIs
 
     <DllImport("advapi32.dll", SetLastError:=True)>
     Public Shared Function CryptDestroyKey(hKey As IntPtr) As Boolean
+    End Function
+
+    ''' <summary>Flags of a file system (GetVolumeInformation).</summary>
+    <Flags> Public Enum FileSystemFeature As Integer
+        None = 0
+        SupportsUsnJournal = &H2000000
+    End Enum
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function GetVolumeInformation(lpRootPathName As String, lpVolumeNameBuffer As System.Text.StringBuilder, nVolumeNameSize As Integer,
+                                                ByRef lpVolumeSerialNumber As Integer, ByRef lpMaximumComponentLength As Integer,
+                                                ByRef lpFileSystemFlags As FileSystemFeature, lpFileSystemNameBuffer As System.Text.StringBuilder,
+                                                nFileSystemNameSize As Integer) As Boolean
+    End Function
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure USN_JOURNAL_DATA
+        Public UsnJournalID As Long
+        Public FirstUsn As Long
+        Public NextUsn As Long
+        Public LowestValidUsn As Long
+        Public MaxUsn As Long
+        Public MaximumSize As Long
+        Public AllocationDelta As Long
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure READ_USN_JOURNAL_DATA
+        Public StartUsn As Long
+        Public ReasonMask As Integer
+        Public ReturnOnlyOnClose As Integer
+        Public Timeout As Long
+        Public BytesToWaitFor As Long
+        Public UsnJournalID As Long
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure CREATE_USN_JOURNAL_DATA
+        Public MaximumSize As Long
+        Public AllocationDelta As Long
+    End Structure
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function GetOverlappedResult(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpOverlapped As IntPtr,
+                                               ByRef lpNumberOfBytesTransferred As Integer, bWait As Boolean) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function CancelIoEx(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpOverlapped As IntPtr) As Boolean
+    End Function
+
+    ''' <summary>FILE_ID_DESCRIPTOR of a 64-bit file reference number (Type 0).</summary>
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure FILE_ID_DESCRIPTOR
+        Public dwSize As Integer
+        Public Type As Integer
+        Public FileId As Long
+        Public Reserved As Long
+    End Structure
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function OpenFileById(hVolumeHint As Microsoft.Win32.SafeHandles.SafeFileHandle, ByRef lpFileId As FILE_ID_DESCRIPTOR,
+                                        dwDesiredAccess As Integer, dwShareMode As MELRADEXEnums.ShareFlags, lpSecurityAttributes As IntPtr,
+                                        dwFlagsAndAttributes As FileAttributes) As Microsoft.Win32.SafeHandles.SafeFileHandle
+    End Function
+
+    ''' <summary>dwFlags VOLUME_NAME_NONE (2) gives the path without its volume, such as \Data\Sub.</summary>
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Public Shared Function GetFinalPathNameByHandle(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpszFilePath As System.Text.StringBuilder,
+                                                    cchFilePath As Integer, dwFlags As Integer) As Integer
+    End Function
+
+    <DllImport("kernel32.dll")>
+    Public Shared Function GetCurrentProcess() As IntPtr
+    End Function
+
+    ''' <summary>A file opened through a share of this server (NetFileEnum level 3).</summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
+    Public Structure FILE_INFO_3
+        Public fi3_id As Integer
+        Public fi3_permissions As Integer
+        Public fi3_num_locks As Integer
+        Public fi3_pathname As String
+        Public fi3_username As String
+    End Structure
+
+    <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+    Public Shared Function NetFileEnum(servername As String, basepath As String, username As String, level As Integer, ByRef bufptr As IntPtr,
+                                       prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, resume_handle As IntPtr) As Integer
     End Function
 End Class
