@@ -83,13 +83,15 @@ Public Class CommandRequest
         ''' <summary>The reply has more data; the command is to be sent again for the rest.</summary>
         MoreData = &H1
         KeepStatusNotReady = &H2
-        CheckpointPresent = &H4
-        CheckpointStop = &H8
+        ''' <summary>A journal event's checkpoint and end-of-journal marks, as the journal service sets them.</summary>
+        CheckpointPresent = MonitorEvent.EventFlags.Checkpoint
+        CheckpointStop = MonitorEvent.EventFlags.EndOfJournal
         RescanSubfolder = &H10
         RescanSuspect = &H20
         RescanEventSuspect = &H40
         RescanTestSuspect = &H80
         RescanChildIsSourceFocus = &H100
+        LeaveLocksInPlace = &H200
     End Enum
 
     ''' <summary>Rights a command's requestor claims or is granted (PermissionsGranted).</summary>

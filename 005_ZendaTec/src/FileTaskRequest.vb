@@ -20,9 +20,9 @@ Public Class FileTaskRequest
     Public Sub New()
     End Sub
 
-    ''' <summary>A request with room for NumberOfPaths action paths, none set yet.</summary>
+    ''' <summary>A request with NumberOfPaths action paths, each knowing its place.</summary>
     Public Sub New(NumberOfPaths As Integer)
-        ActionPaths = New ActionPath(NumberOfPaths - 1) {}
+        ActionPaths = Enumerable.Range(0, NumberOfPaths).Select(Function(i) New ActionPath With {.IdxPath = i}).ToArray
     End Sub
 
     Public Enum ActionRequests As Integer
@@ -186,6 +186,9 @@ Public Class FileTaskRequest
         UpdatePathOnly = &H9E
         Write = &H9F
         WriteFileBlock = &HA0
+        FileRetention = &HA1
+        MoveFolder = &HA2
+        SetMELRADEXFileInfo = &HA3
         ReqeustResend = RequestResend
     End Enum
 
@@ -208,6 +211,9 @@ Public Class FileTaskRequest
         RescanNextOnly = &HE
         Baseline = &HF
         UseOldTransitionScan = &H10
+        SessionChange = &H11
+        RestartLoading = &H12
+        SchedulerReinitialize = &H13
         ScanTypeFlags = &H1F
         ImportJrnlUSNStart = &H20
         ImportJrnlUSNStartInitial = &H40
@@ -273,6 +279,14 @@ Public Class FileTaskRequest
         HoldsFileLock = FileLockHeld
         UseSha1HashAlgorithm = UseHash_SHA1
         UseSHA256Hash = &H8000000000000000L
+        SourceRootInvalid = PathDroppedDuringProcessing
+        Requeued = QueuedAction
+        ServiceTask = JobMgrProcess
+        AllChildren = DelEmptySubs
+        ''' <summary>The scan reasons of a journal event: none given (the engine finds the reason), an event's own scan, a rescan of a suspect file.</summary>
+        NormalReason = None
+        EventScan = FTrbExternalEvent
+        RescanFileSuspect = USNMismatchCheck
         ' No part sets these: they have no bit of their own while the 64 above are all named.
         RequestBackupWrite = None
         RequestForwardWithLocalSrcHash = None

@@ -47,6 +47,8 @@ Public Class RequestTrace
         LogTraceDumpToEndOfError = TraceWrapDumpStop
         DumpPrior = TraceWrapDumpStop
         WrapTrace = TraceWrapDumpStop
+        TraceToSingleFile = TraceBasic
+        TraceToRotatingFile = TraceFull
     End Enum
 
     <DataMember(Order:=1)> Public Property RequestType As RequestTypes

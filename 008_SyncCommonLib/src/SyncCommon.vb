@@ -9,9 +9,79 @@ Partial Public Class SyncCommon
     Private m_LockPathBase As String = ""
     Private m_EventNum As Integer
 
-    ''' <summary>Status of the current run; the engine raises it as the run goes on.</summary>
+    ''' <summary>Status of the current run; the engine raises it as the run goes on. The values are
+    ''' ordered: running states, then completion, then stops and cancels, then errors, then aborts,
+    ''' so that a comparison such as SyncStatus &gt;= Canceling tests for that state or a later one.</summary>
     Public Enum SyncStsTypes
         syncAttemptCheating = 100
+        None = 0
+        NotSet = None
+        NotSpecified = None
+        Undefined = None
+        Initializing = 1
+        SyncRunning
+        eRunning = SyncRunning
+        Executing
+        Processing
+        Monitoring
+        Watch
+        SchedStarted
+        SchedIdle
+        SchedWaiting
+        StatusIdle
+        StatusPause
+        CheckServices
+        Backup
+        Info
+        jsWarn
+        Complete = 20
+        Completed = Complete
+        CloseComplete
+        WaitForCompletion
+        SyncStoppingWaitForCompletion
+        WaitForServiceStart = 30
+        Stopping
+        StopReceived
+        StopNotAtCheckpoint
+        SyncStoppingJob
+        CancelioRequested
+        Canceling
+        StatusCanceling = Canceling
+        Cancel
+        ssCancel = Cancel
+        CancelioSoft
+        PartialSync
+        Intact
+        eJobDone
+        CanceledByOperator
+        CanceledByScheduleExpiration
+        CancelJob
+        JobCanceled
+        Canceled
+        StatusCanceled = Canceled
+        SyncCanceled
+        CancelioHard
+        CancelAll
+        [Error] = 60
+        StatusError = [Error]
+        Errors = [Error]
+        ssError1 = [Error]
+        SyncStsType_Error = [Error]
+        ErrorComplete
+        jsCrit
+        Failed
+        JobFailed
+        eFailDone
+        SyncStoppingError
+        REQUIREMENT_FAILED
+        SyncMissDepedency
+        NotInitial_Error
+        SyncErrSevereFailure
+        NoJobSet
+        Aborting = 80
+        stAbortJob
+        AbortingRttf
+        StatusAborted
     End Enum
 
     ''' <summary>The stored queries that the database utility creates from <see cref="GetSQL"/>.</summary>
@@ -37,6 +107,20 @@ Partial Public Class SyncCommon
     ''' <summary>The local agent's service item (ComServiceItem), which takes status commands; Nothing when not connected.</summary>
     Public Property LocalAgent As Object
     Public Property LocalSchedulerIsActive As Boolean
+    ''' <summary>The agent that logs the events of an OEM server (a ComServiceItem); Nothing when there is none.</summary>
+    Public Property ServerLogAgent As Object
+    ''' <summary>The highest error level the run's scripts returned; the end script runs only up to the schedule's limit.</summary>
+    Public Property MaxScriptErrorLevel As Integer
+    ''' <summary>The job log level of the run (control value JobLogLevel, or the schedule's LoggingLevel).</summary>
+    Public Property LogEventFilter As Integer
+    ''' <summary>The warnings and the severe errors counted in the run.</summary>
+    Public Property WarnErrors As Integer
+    Public Property SevereErrors As Integer
+
+    ''' <summary>Raised after LogEvent has logged an event.</summary>
+    Public Event EventLogged(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, CallingProgram As String)
+    ''' <summary>Raised after LogEvent has logged a system failure, which fails the job.</summary>
+    Public Event JobFailed(Sender As SyncCommon, Severity As DorleTra.MELRADEXCommon.EventSeverity)
 
     ''' <param name="ShowMessages">True to tell the user of the errors given to DebugNotify; False only records them.</param>
     Public Sub New(clsMELRADEX As DorleTra.MELRADEXCommon, ShowMessages As Boolean, clsSyncDBAccess As SyncDBLib.SyncDBAccess)
@@ -56,6 +140,13 @@ Partial Public Class SyncCommon
     Public Sub DebugNotify(ex As Exception, Optional Desc As String = "", Optional Style As MsgBoxStyle = MsgBoxStyle.Critical)
         MELRADEX_AssertErrAttach(ex, Desc, "")
         If m_ShowMessages Then cMELRADEX.MELRADEX_DebugNotify(Desc, Style, True)
+    End Sub
+
+    ''' <summary>Records an error as DebugNotify does, with the message, agent and file it is about;
+    ''' CallErrAttach False leaves the current error as it is.</summary>
+    Public Sub DebugNotify(OptMsg As String, Style As MsgBoxStyle, CallErrAttach As Boolean, AgentName As String, FileName As String, Optional ex As Exception = Nothing)
+        If CallErrAttach Then MELRADEX_AssertErrAttach(ex, OptMsg, If(Len(AgentName) > 0 OrElse Len(FileName) > 0, "[" & AgentName & "]" & FileName, ""))
+        If m_ShowMessages Then cMELRADEX.MELRADEX_DebugNotify(OptMsg, Style, True)
     End Sub
 
     ''' <summary>The GUID that names this database, from the control value DatabaseGUID; a database
@@ -85,45 +176,72 @@ Partial Public Class SyncCommon
     End Function
 
     ''' <summary>Writes an event to the job log of the current run and, for an alert type other than
-    ''' 0, an alert through <see cref="cAlertMessage"/>.</summary>
+    ''' 0, an alert through <see cref="cAlertMessage"/>. A call without a message logs nothing.</summary>
     ''' <param name="EventTime">Time of the event; 1/1/1900 or earlier means now.</param>
+    ''' <param name="NameSpace">The file or folder the event is about.</param>
+    ''' <param name="ComService">The agent the event is about.</param>
+    ''' <param name="JobId">The relation of the event; -1 for none.</param>
     ''' <param name="SkipJobLog">True to leave the job log out (the trace and the alert still get it).</param>
-    Public Sub LogEvent(EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, EventCategory As DorleTra.MELRADEXCommon.EventCategory, Message As String,
-                        Optional EventTime As Date = #1/1/1900#, Optional FileName As String = "", Optional IsFolder As Boolean = False,
-                        Optional AgentName As String = "", Optional IsDestination As Boolean = False, Optional BytesCopied As Long = 0,
-                        Optional Duration As Double = 0, Optional RelationId As Integer = -1, Optional SkipJobLog As Boolean = False,
-                        Optional AlwaysLog As Boolean = True, Optional SourceRootId As Integer = -1, Optional DestRootId As Integer = -1,
-                        Optional NodeId As Integer = 0, Optional DisplayPath As String = "",
+    ''' <param name="PathNum">The root of the event (the alert's destination root).</param>
+    ''' <param name="PathName">The path of the event as shown.</param>
+    Public Sub LogEvent(Optional EventSeverity As DorleTra.MELRADEXCommon.EventSeverity = 0, Optional EventCategory As DorleTra.MELRADEXCommon.EventCategory = 0, Optional Message As String = "",
+                        Optional EventTime As Date = #1/1/1900#, Optional [NameSpace] As String = "", Optional IsFolder As Boolean = False,
+                        Optional ComService As String = "", Optional IsDestination As Boolean = False, Optional Bytes As Long = 0,
+                        Optional Seconds As Double = 0, Optional JobId As Integer = -1, Optional SkipJobLog As Boolean = False,
+                        Optional AlwaysLog As Boolean = True, Optional SourceRootId As Integer = -1, Optional PathNum As Integer = -1,
+                        Optional NodeId As Integer = 0, Optional PathName As String = "",
                         Optional AlertFilterId As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = 0)
+        If Len(Message) = 0 Then Return
         Dim iLogIndent As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
         Try
             If EventTime <= #1/1/1900# Then EventTime = Date.UtcNow
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Severity={0}, Category={1}, RelationId={2}, FileName={3}", EventSeverity, EventCategory, RelationId, FileName) & vbCrLf & Message, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Severity={0}, Category={1}, RelationId={2}, FileName={3}", EventSeverity, EventCategory, JobId, [NameSpace]) & vbCrLf & Message, True, True)
             If Not SkipJobLog Then
                 Dim Desc2 As String = If(Len(Message) > 255, Message.Substring(255), "")
                 If Len(Desc2) > 255 Then Desc2 = Desc2.Substring(0, 255)
                 Dim Names = New String() {"@ExecId", "@EventNum", "@EventTime", "@EventSeverity", "@EventCategory", "@EventDesc", "@EventDesc2", "@AgentName", "@FileName", "@ScheduleId", "@RelationId", "@EventSource", "@UserId", "@BytesCopied", "@Duration"}
                 Dim Values = New Object() {ExecId, Threading.Interlocked.Increment(m_EventNum), EventTime, CShort(EventSeverity), CShort(EventCategory), Left(Message, 255), Desc2,
-                                           Left(AgentName, 254), Left(FileName, 255), ScheduleId, RelationId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(BytesCopied), Duration}
+                                           Left(ComService, 254), Left([NameSpace], 255), ScheduleId, JobId, cMELRADEX.MELRADEX_ProgramName, Left(Environment.UserDomainName & "\" & Environment.UserName, 254), CDec(Bytes), Seconds}
                 Dim Marks As String = If(cADONet.IsJet, String.Join(", ", Names.Select(Function(n) "?")), String.Join(", ", Names))
                 cADONet.ExecuteCmd("Insert Into JobLog (" & String.Join(", ", Names.Select(Function(n) n.Substring(1))) & ") Values (" & Marks & ")", CommandType.Text, 600, Values, Names, Nothing, False)
             End If
             If AlertFilterId <> 0 Then
                 Dim Alert As SyncDBLib.DBTables.AlertsRow = cSyncDBAccess.Tables.Alerts.NewAlertsRow
                 With Alert
-                    .AlertType = CShort(AlertFilterId) : .ScheduleId = ScheduleId : .RelationId = RelationId
-                    .SourceRootId = SourceRootId : .DestRootId = DestRootId : .NodeId = NodeId
-                    .FileName = FileName : .DisplayPath = DisplayPath : .Message = Message : .EventTime = EventTime
+                    .AlertType = CShort(AlertFilterId) : .ScheduleId = ScheduleId : .RelationId = JobId
+                    .SourceRootId = SourceRootId : .DestRootId = PathNum : .NodeId = NodeId
+                    .FileName = [NameSpace] : .DisplayPath = PathName : .Message = Message : .EventTime = EventTime
                     .EventSeverity = CByte(EventSeverity) : .EventCategory = CShort(EventCategory) : .IsResolved = False : .Flags = 0 : .LastError = 0
                 End With
                 cAlertMessage.WriteAlert(Alert)
             End If
+            RaiseEvent EventLogged(EventSeverity, EventCategory, cMELRADEX.MELRADEX_ProgramName)
+            If EventSeverity >= DorleTra.MELRADEXCommon.EventSeverity.SystemFail Then RaiseEvent JobFailed(Me, EventSeverity)
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
         Finally
             cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
         End Try
     End Sub
+
+    ''' <summary>Writes an error as an event, with its severity, category and message.</summary>
+    Public Sub LogEvent(Ex As DorleTra.MELRADEXException, Optional ComService As String = "", Optional [NameSpace] As String = "", Optional AlwaysLog As Boolean = True,
+                        Optional BytesCopied As Long = 0, Optional Duration As Double = 0, Optional JobId As Integer = -1, Optional SourceRootId As Integer = -1,
+                        Optional PathNum As Integer = -1, Optional NodeId As Integer = 0, Optional PathName As String = "",
+                        Optional AlertFilterId As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = 0)
+        LogEvent(Ex.EventSeverity, Ex.EventCategory, DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(Ex), #1/1/1900#, [NameSpace], False, ComService, False,
+                 BytesCopied, Duration, JobId, False, AlwaysLog, SourceRootId, PathNum, NodeId, PathName, AlertFilterId)
+    End Sub
+
+    ''' <summary>The name of a rule method (RuleMethods) as shown.</summary>
+    Public Function MethodName(Method As Integer, HasArchiveRoots As Boolean) As String
+        Return CType(Method, RuleMethods).ToString
+    End Function
+
+    ''' <summary>The number of root paths of a relation whose changes are monitored.</summary>
+    Public Function NumPathsMonitoredByRelation(RelationId As Integer) As Integer
+        Return cSyncDBAccess.Tables.RootPaths.Where(Function(r) r.RelationId = RelationId AndAlso Not r.IsEnableMonitoringNull AndAlso r.EnableMonitoring).Count
+    End Function
 
     ''' <summary>Sets the schedule's next run (NextExecution and NextSchedExec) from its run time,
     ''' its day, week and month masks and its repeat window. A schedule past its Terminate date

@@ -47,6 +47,7 @@ Friend Module Globals
     Dim SelAttr As Integer
   End Structure
   <Flags()> Friend Enum FileDifferences
+    None0 = 0
     eMismatch = &H1
     eMultChanges = &H2
     eSize = &H4
@@ -302,6 +303,19 @@ Friend Module Globals
   Friend Const ProcessTime_OldFolderRename As Date = #1/1/2010#
   Friend Const ProcessTime_DroppedPath As Date = #1/1/2100#
 
+  ''' <summary>
+  ''' The date that stands for no date (a log event at this time is logged at the current time),
+  ''' under the names the files use.
+  ''' </summary>
+  Friend Const cDateNull As Date = #1/1/1900#
+  Friend Const ZeroDate As Date = cDateNull
+  Friend Const s_DateZero As Date = cDateNull
+  Friend Const DteMM0 As Date = cDateNull
+  ''' <summary>An I/O time earlier than this was never set.</summary>
+  Friend Const MinIODate As Date = #1/2/1900#
+  ''' <summary>A time that never comes.</summary>
+  Friend Const cDateMaxValue As Date = #12/31/9999 11:59:59 PM#
+
   Friend g_NodeIdsToDelete As New Queue(Of Long)
 
   ''' <summary>
@@ -360,7 +374,7 @@ Friend Module Globals
   Friend Sub ValidateSuccess(ByVal ReturnCode As Boolean, ByVal ErrSource As String, Optional ByVal ErrDesc As String = "")
     ' Err.LastDllError must be read right after the API call, so this must be called before any
     ' other API call.
-    If Not ReturnCode Then cMELRADEX.MELRADEX_ApiRaise(Err.LastDllError, ErrSource, ErrDesc)
+    If Not ReturnCode Then cMELRADEX.MELRADEX_ApiRaise(Microsoft.VisualBasic.Err.LastDllError, ErrSource, ErrDesc)
   End Sub
   ''' <summary>
   ''' In count mode, counts the elements equal to Value. In set mode, sets the elements that differ
@@ -545,7 +559,7 @@ Friend Module Globals
               If cSyncCommon.SyncStatus >= SyncStsTypes.StatusAborted Then
                 .PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.ViewJobs
               Else
-                .PermissionsGranted = SyncObjSecurity.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId,, cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups)
+                .PermissionsGranted = SyncObjSecurity.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId, 0, cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups)
               End If
               SyncObjSecurity = Nothing
             Case CommandRequest.CommandTypes.CheckScanOnJob
@@ -571,7 +585,7 @@ Friend Module Globals
                       Subfolder = cMELRADEX.MELRADEX_GetDirFromPath(Subfolder, True)
                     End If
                     Subfolder = ValidateSubfolder(Subfolder)
-                    Dim NewRequest As FileTaskRequest = cSyncWatch.CreateJrnlWorkItem(JobSet.Item(JobIdx, False), 1, Subfolder, FileName, False, QueueTime, DateTime.UtcNow,, EventCategory.ProgramIds, New FRN() With {.FRN1 = 0, .FRN2 = 0}, 0, Guid.NewGuid, False,, FileTaskRequest.RequestFlags.FocusIsSubfolder Or FileTaskRequest.RequestFlags.UserRequestedAction)
+                    Dim NewRequest As FileTaskRequest = cSyncWatch.CreateJrnlWorkItem(JobSet.Item(JobIdx, False), 1, Subfolder, FileName, False, QueueTime, DateTime.UtcNow, 0, EventCategory.ProgramIds, New FRN() With {.FRN1 = 0, .FRN2 = 0}, 0, Guid.NewGuid, False,, FileTaskRequest.RequestFlags.FocusIsSubfolder Or FileTaskRequest.RequestFlags.UserRequestedAction)
                     cSyncWatch.QueueRequestToDBQueue(NewRequest, EventCategory.ProgramIds)
                   End If
                 End If
@@ -668,7 +682,7 @@ Friend Module Globals
     Try
       ProcEnter = cMELRADEX.MELRADEX_RoutinePush("Globals.ProcessTraceRequest")
       With Command.RequestTrace
-        If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnFileIO) <> 0 Then
+        If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnFileIO) <> 0 Then
           ' A Stop request does not remove detail bits. It only sets the trace mode to Stop.
           If .RequestType <> RequestTrace.RequestTypes.Stop Then
             ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or .LogDetailLevel
@@ -677,9 +691,9 @@ Friend Module Globals
         End If
         ' The locking-driver flag takes precedence. Journal I/O tracing is applied only when that
         ' flag is absent.
-        If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnLockingDriver) <> 0 Then
+        If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnLockingDriver) <> 0 Then
           ServiceSet.TraceLockDriver = True
-        ElseIf (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.JrnlIOLogging) <> 0 Then
+        ElseIf (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.JrnlIOLogging) <> 0 Then
           If .RequestType <> RequestTrace.RequestTypes.Stop Then
             ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or .LogDetailLevel
           End If
@@ -688,13 +702,13 @@ Friend Module Globals
         cMELRADEX.cMELRADEXLog.DetailLevel = ServiceSet.LogDetailLevel
         ' The log starts or stops only when DeferStartStop is set. Otherwise only the detail level
         ' changes.
-        If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.DeferStartStop) <> 0 Then
+        If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.DeferStartStop) <> 0 Then
           If .RequestType = RequestTrace.RequestTypes.StartDefault Then
             cMELRADEX.cMELRADEXLog.LogStart(True, True)
-            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
+            If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
           ElseIf .RequestType = RequestTrace.RequestTypes.StartProgOnly Then
             cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
-            If (.LogDetailLevel And DorleTra.LogFile.DetailLevelFlags.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
+            If (.LogDetailLevel And MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.TurnOnMemoryStats) <> 0 Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
           ElseIf .RequestType = RequestTrace.RequestTypes.Stop Then
             cMELRADEX.cMELRADEXLog.LogStop()
             cMELRADEX.cMELRADEXLog.MemoryStatsStop()

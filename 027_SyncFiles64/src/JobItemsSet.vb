@@ -76,9 +76,9 @@ Class JobItemsSet
         Set(ByVal value As SchedulesFlags)
             _SchedFlags = value
             If (_SchedFlags And SchedulesFlags.IsVersioningJob) <> 0 Then
-                cMELRADEX.MELRADEX_ProductId = MELRADEXEnumLib.MFTEnums.ProductIds.MELRADEXProduct_AFP
+                cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.MELRADEXProduct_AFP
             ElseIf (_SchedFlags And SchedulesFlags.IsCloudSync) <> 0 Then
-                cMELRADEX.MELRADEX_ProductId = MELRADEXEnumLib.MFTEnums.ProductIds.CloudSync
+                cMELRADEX.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.CloudSync
             End If
         End Set
     End Property
@@ -859,7 +859,7 @@ PostLogging:
     ''' 1-based and maps to m_RelationIds(Index - 1). A failed load leaves the slot empty and
     ''' returns Nothing.
     ''' </summary>
-    Default Public ReadOnly Property Relation(ByVal Index As Integer, Optional ByVal InitNewRel As Boolean = False) As JobItem
+    Default Public ReadOnly Property Item(ByVal Index As Integer, Optional ByVal InitNewRel As Boolean = False) As JobItem
         Get
             If m_RelItems(Index) Is Nothing AndAlso m_Initialized = True Then
                 If InitNewRel Then
@@ -878,7 +878,7 @@ PostLogging:
                 End If
             End If
 
-            Relation = m_RelItems(Index)
+            Item = m_RelItems(Index)
 
         End Get
     End Property
@@ -893,11 +893,11 @@ PostLogging:
 
         EOJAlertRecord = cSyncDBAccess.Tables.Alerts.NewAlertsRow
         With EOJAlertRecord
-            .AlertType = SyncDBLib.AlertTypes.SyncCompletion
+            .AlertType = MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.SyncCompletion
             .DestRootId = 0
             .DisplayPath = ""
-            .EventCategory = SyncCommonLib.SyncCommon.EventCategory.Job_136
-            .EventSeverity = MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Information
+            .EventCategory = DorleTra.MELRADEXCommon.EventCategory.Job_136
+            .EventSeverity = DorleTra.MELRADEXCommon.EventSeverity.Information
             .EventTime = Date.UtcNow
             .FileName = ""
             .Flags = 0
@@ -954,7 +954,7 @@ PostLogging:
                     'Set the next relation to process.
                     m_ActiveRelIdx += 1
 
-                    CurJobItem = Relation(m_ActiveRelIdx, True)
+                    CurJobItem = Item(m_ActiveRelIdx, True)
 
                     Call SaveHistoryTables(False, True, 0)
 
@@ -1063,7 +1063,7 @@ PostLogging:
             PriorityDefs = Nothing
 
             ' A monitor stopped mid-interval still runs its end script.
-            If SyncObjType = SyncObjectTypes.RealtimeMonitor AndAlso cSyncWatch.ActiveInterval() <> 0 Then
+            If SyncObjType = SyncObjectTypes.RealtimeMonitor AndAlso cSyncWatch.ActiveInterval <> 0 Then
                 RunEndScript()
             End If
 
@@ -1470,13 +1470,13 @@ PostLogging:
             rl_ProcessClosingLogEntries = cMELRADEX.MELRADEX_RoutinePush("JobItemsSet.ProcessClosingLogEntries", -2)
 
             Dim ClosingMessageSeverity As DorleTra.MELRADEXCommon.EventSeverity =
-                MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Information
+                DorleTra.MELRADEXCommon.EventSeverity.Information
 
             ' A non-monitor job with an aborted relation closes at Warning severity instead of
             ' Information.
             If SyncObjType <> SyncObjectTypes.RealtimeMonitor AndAlso
               JobSet.RelationAborted Then
-                ClosingMessageSeverity = MELRADEXEnumLib.MELRADEXEnums.EventSeverity.Warning
+                ClosingMessageSeverity = DorleTra.MELRADEXCommon.EventSeverity.Warning
             End If
 
             Dim jobStats As ZendaTec.JobStatistics = cProgress.CurrentJobStatistics
@@ -2051,7 +2051,7 @@ PostLogging:
                 ' History and Interrupt runs reschedule here. For the other modes, rescheduling
                 ' happens in the block below, and only for repeating or interval schedules.
                 If SyncRunMode = SyncRunModes.History OrElse SyncRunMode = SyncRunModes.Interrupt Then
-                    SyncScheduling.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
+                    cSyncCommon.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
                 End If
 
                 If SyncObjType = SyncObjectTypes.RealtimeMonitor Then
@@ -2127,9 +2127,9 @@ PostLogging:
                     If .Repeat <> 0 OrElse .SchedInterval <> 0 Then
                         If SyncObjType <> SyncObjectTypes.RealtimeMonitor Then
                             If cMELRADEX.ProductCategory = ProductCategories.Cloud Then
-                                SyncScheduling.RescheduleSQL(SevInf, FmtId, ErrMsg, DbSchedRecord, SchGroup, toDelete, ForceFullSQLBackup, False)
+                                cSyncCommon.RescheduleSQL(SevInf, FmtId, ErrMsg, DbSchedRecord, SchGroup, toDelete, ForceFullSQLBackup, False)
                             Else
-                                SyncScheduling.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
+                                cSyncCommon.Reschedule(SevInf, FmtId, ErrMsg, DbSchedRecord, False)
                             End If
                         End If
                     End If
@@ -2306,7 +2306,7 @@ PostEval:
             Dim agents As List(Of MELRADEXComServiceSetLib.ComServiceItem) = ServiceSet.CloneAgentList()
 
             ' Find the journaling entry for each server
-            If (CancelFlags And SyncCommon.SyncStartFlags.LeaveLocksInPlace) <> 0 Then
+            If (CancelFlags And ZendaTec.CommandRequest.CommandFlags.LeaveLocksInPlace) <> 0 Then
                 'Skip attempt to release locks if we are preserving them for next job execution.
                 cMELRADEX.cMELRADEXLog.InsertMsg("Preserving Locks - No EndJob will be sent. ", True, True)
                 Exit Sub

@@ -116,7 +116,7 @@ Friend Class RootPathSet : Implements IDisposable
 
                   ' Any other rule qualifies the root only when it is flagged DestPath; a root
                   ' with neither kind is deleted.
-                  If (DBRecord.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
+                  If (DBRecord.Flags And CInt(RuleIncludeRootFlags.IncludeAsDestination)) <> 0 Then
                      HasValidRule = True
                   End If
                Next
@@ -220,9 +220,9 @@ Friend Class RootPathSet : Implements IDisposable
 
                   If .IsSQLProtectionPath Then
                      If (ThisRootPath.Flags And CInt(RootPathFlags.SqlIntegratedSecurity)) <> 0 Then
-                        .SqlAuthorizationType = DBAuthenticationCodes.SQLIntegratedSecurity
+                        .SqlAuthorizationType = DBAuthenticationCodes.WindowsAuth
                      ElseIf (ThisRootPath.Flags And CInt(RootPathFlags.SqlUserNamePassword)) <> 0 Then
-                        .SqlAuthorizationType = DBAuthenticationCodes.SQLUserNamePassword
+                        .SqlAuthorizationType = DBAuthenticationCodes.SQLAuth
                      End If
                   End If
 
@@ -243,7 +243,7 @@ Friend Class RootPathSet : Implements IDisposable
                   .FtpProfileId = ThisRootPath.FtpProfileID
 
                   If ThisRootPath.EnableMonitoring = False Then
-                     If (JobSet.SchedFlags And ScheduleFlagNames.MultiWaySync) <> 0 OrElse m_RelItem.HasMultiWayRule Then
+                     If (JobSet.SchedFlags And SchedulesFlags.MultiWaySync) <> 0 OrElse m_RelItem.HasMultiWayRule Then
                         ' This changes the database row itself; it is written only if a later
                         ' DataAdapterUpdate on RootPaths runs.
                         ThisRootPath.EnableMonitoring = True
@@ -296,7 +296,7 @@ Friend Class RootPathSet : Implements IDisposable
                         cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.Operations,
                                              MELRADEX_Msg(4783) &
                                              String.Format(MELRADEX_Msg(4784), ThisRootPath.RootPath, RootArray(ValidRootCount).RelItem.Name),
-                                             #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.Configuration)
+                                             #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.Configuration)
                         cSyncCommon.SyncStatus = SyncStsTypes.CancelioSoft : Return
                      End If
 
@@ -307,7 +307,7 @@ Friend Class RootPathSet : Implements IDisposable
                      ' A locally run destination root cannot be combined with another root on a
                      ' remote agent; that also soft-cancels the job.
                      For Each rp As DBTables.RelationRulePathsRow In ValidRelationRulePaths
-                        If (rp.Flags And CInt(RulePathFlags.DestPath)) <> 0 Then
+                        If (rp.Flags And CInt(RuleIncludeRootFlags.IncludeAsDestination)) <> 0 Then
                            For Each toRoot In ThisRootPaths
                               If toRoot.RootNumber <> RootArray(ValidRootCount).PathNum AndAlso toRoot.AgentId <> 0 Then
                                  cMELRADEX.MELRADEX_ErrClear()
@@ -516,7 +516,7 @@ Friend Class RootPathSet : Implements IDisposable
                   If Not cSyncLicense.VerifyLicense(ChangesMade, cAdoNet.JetPath, cAdoNet.SQLServerName, cAdoNet.SQLFailoverPartner, cAdoNet.SQLDBName, cAdoNet.Register1, cAdoNet.Register2, True) Then
                      cMELRADEX.MELRADEX_ErrClear()
                      cSyncCommon.LogEvent(EventSeverity.Shutdown, EventCategory.License,
-                                          MELRADEX_Msg(4363) & String.Format(MELRADEX_Msg(6159), SyncObjTypeName), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                          MELRADEX_Msg(4363) & String.Format(MELRADEX_Msg(6159), SyncObjTypeName), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                      cSyncWatch.CancelJob(SyncStsTypes.CancelioSoft) : Return
                   End If
                Catch ex As Exception
@@ -619,7 +619,7 @@ Friend Class RootPathSet : Implements IDisposable
    '        But if you delete B and C then the Root Index and array index will not
    '        match. This allows us to convert a Root Index to an array index.
    ' ********************************************************************************
-   Default Public ReadOnly Property RootMap(ByVal Index As Integer) As Integer
+   Public ReadOnly Property RootMap(ByVal Index As Integer) As Integer
       Get
          ' A root number outside Map returns 0. That is also the value of every unmapped entry,
          ' and it is never a filled RootArray slot.
@@ -629,7 +629,7 @@ Friend Class RootPathSet : Implements IDisposable
       End Get
    End Property
 
-   Public ReadOnly Property Item(Index As Integer) As RootPathItem
+   Default Public ReadOnly Property Item(Index As Integer) As RootPathItem
       Get
          ' There is no bounds check; index 0 returns Nothing.
          Item = RootArray(Index)
@@ -778,7 +778,7 @@ Friend Class RootPathSet : Implements IDisposable
                                        MELRADEX_Msg(6698) &
                                        MELRADEX_Msg(6699) &
                                        MELRADEX_Msg(4789),
-                                       #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                   cSyncWatch.CancelJob(SyncStsTypes.CancelioHard) : Return False
 
                End If
@@ -791,12 +791,12 @@ Friend Class RootPathSet : Implements IDisposable
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
                                        MELRADEX_Msg(6700) &
                                        MELRADEX_Msg(6701) &
-                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                Else
                   cSyncCommon.LogEvent(EventSeverity.Unknown, EventCategory.License,
                                        MELRADEX_Msg(6702) &
                                        MELRADEX_Msg(6703) &
-                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, iMftAlertFilter:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
+                                       MELRADEX_Msg(4789), #1/1/1900#, "", False, "", False, 0, 0, m_RelItem.Id, False, AlertFilterId:=MFTEnums.AlertFilter_FilterTypes.UserLicense)
                End If
                cSyncWatch.CancelJob(SyncStsTypes.CancelioHard) : Return False
             End If

@@ -506,7 +506,7 @@ GetAttrDiff:
             ' A single-file trigger on a multi-way rule without saved history gets eMultChanges
             ' from any time, attribute or security difference. No count of changed paths is
             ' required here.
-            If TriggerRequest.TriggerPathIdx >= 0 AndAlso Not TriggerRequest.IsFolderScan AndAlso CurJobItem.Rules(ActnRuleNum).MultiWayRule AndAlso CBool(TriggerRequest.Flags And FileTaskRequest.FileActionRequestFlags.eHistoryCheckSubDir) AndAlso Not CurJobItem.SavesHistory Then
+            If TriggerRequest.TriggerPathIdx >= 0 AndAlso Not TriggerRequest.IsFolderScan AndAlso CurJobItem.Rules(ActnRuleNum).MultiWayRule AndAlso CBool(TriggerRequest.Flags And FileTaskRequest.RequestFlags.eHistoryCheckSubDir) AndAlso Not CurJobItem.SavesHistory Then
                 If DifferMask And (FileDifferences.eNewer Or FileDifferences.eOlder Or FileDifferences.eAttr Or FileDifferences.eSecurity) Then
                     DifferMask = DifferMask Or FileDifferences.eMultChanges
                 End If
@@ -619,8 +619,8 @@ GetAttrDiff:
 
                     cProgress.SendStatus()
                 Else
-                    cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.eError, DorleTra.MELRADEXCommon.EventCategory.eFolderAlert, ErrMsg & " " & MELRADEX_Msg(MELRADEXEnumLib.ErrorCodes.eMsgHasBeenAutoCorrected4), #1/1/1900#, CurJobItem.Roots(ErrRootIdx).Path & CurJobItem.SubDir, False, CurJobItem.Roots(ErrRootIdx).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(ErrRootIdx).PathNum, CurJobItem.CurrentNodeItem(True, True), CurJobItem.Roots(ErrRootIdx).ReportName(False) & CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eSubDirAcessed)
-                    If cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eInsufficientRights OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.ePathError OrElse cMELRADEX.MELRADEXErr_Number = SyncCommonLib.SyncCommon.ErrorCodes.eSourcePathFound Then
+                    cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.eError, DorleTra.MELRADEXCommon.EventCategory.eFolderAlert, ErrMsg & " " & MELRADEX_Msg(MELRADEXEnumLib.ErrorCodes.eMsgHasBeenAutoCorrected4), #1/1/1900#, CurJobItem.Roots(ErrRootIdx).Path & CurJobItem.SubDir, False, CurJobItem.Roots(ErrRootIdx).ComServiceName, False, 0, 0, CurJobItem.Id, False, True, -1, CurJobItem.Roots(ErrRootIdx).PathNum, CurJobItem.CurrentNodeItem(True, True), CurJobItem.Roots(ErrRootIdx)(False) & CurJobItem.SubDir, MFTEnums.AlertFilter_FilterTypes.eSubDirAcessed)
+                    If cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eInsufficientRights OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.ePathError OrElse cMELRADEX.MELRADEXErr_Number = DorleTra.MELRADEXCommon.ErrorCodes.eSourcePathFound Then
                         If cSyncCommon.SyncStatus < SyncStsTypes.eJobDone Then cSyncCommon.SyncStatus = SyncStsTypes.eFailDone
                         bRetry = False
                     Else

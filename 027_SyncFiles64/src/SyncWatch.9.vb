@@ -9,7 +9,6 @@ Imports DorleTra.MELRADEXCommon
 Imports DorleTra
 Imports ZendaTec
 Imports SyncObjSecurityLib
-Imports DorleTra.MELRADEXException
 Imports DorleTra.MELRADEXException.MELRADEXExceptionTypes
 Imports SyncUtilLib
 Imports MELRADEXWPFLib
@@ -23,12 +22,6 @@ Partial Friend Class SyncWatch
     Implements IDisposable
 
 #Region "Private Variables"
-
-    ''' <summary>
-    ''' #1/1/1900# means no journal work time is pending; NewJournalItemAdded then accepts any
-    ''' earlier-than-2078 time.
-    ''' </summary>
-    Private Property m_TimeForNextJrnlWork As Date
 
     ''' <summary>
     ''' An alarm time set to this date never passes the "&lt;= Date.UtcNow" checks, so that alarm
@@ -57,6 +50,7 @@ Partial Friend Class SyncWatch
         ''' alarm means raising this count too.
         ''' </summary>
         AlarmEnumCount = 3
+        AlarmPropChangeNotifyMax = AlarmEnumCount
     End Enum
 
 #End Region
@@ -126,7 +120,7 @@ Partial Friend Class SyncWatch
                         ' they are allowed only when the job's schedule flags permit it.
                         If g_LockingController IsNot Nothing Then  'Do we need to track locks for only active situations?
                             .Flags = .Flags Or RequestMonitor.RequestFlags.AdvancedLocking
-                            If JobSet.SchedFlags And JobClass.SchedFlagOptions.AllowInSyncLocks Then
+                            If JobSet.SchedFlags And SchedulesFlags.AllowInSyncLocks Then
                                 .Flags = .Flags Or RequestMonitor.RequestFlags.AllowInSyncLocks
                             End If
                         Else

@@ -10,6 +10,37 @@ Public NotInheritable Class MFTEnums
         None = 0
         ''' <summary>A root could not be reached; VerifiedRootOnline resolves these alerts.</summary>
         RootOffline = 2
+        AlertFilterNone = None
+        eNone = None
+        eNotSet = None
+        Errors = 3
+        eErrors = Errors
+        AlertFilterErrors = Errors
+        Warnings = 4
+        Abort = 5
+        eLogs = 6
+        Server = 7
+        UserLicense = 8
+        Licensing = UserLicense
+        eLicense = UserLicense
+        Path = 9
+        Jrnl = 10
+        FileInUse = 11
+        Configuration = 12
+        eSubDirAcessed = 13
+        SynchronizeReported = 14
+        SyncQueued = 15
+        Preview = 16
+        PathErrors = 17
+        MustHandlePathOff = 18
+        JobErrors = 19
+        HandledExceptions = 20
+        FileCopy = 21
+        ConnectionLost = 22
+        AgentConnectFailure = 23
+        Security = 24
+        [Default] = Errors
+        SyncCompletion = 25
     End Enum
 
     ''' <summary>Transport of an agent's listen port.</summary>
@@ -21,6 +52,7 @@ Public NotInheritable Class MFTEnums
         HTTP = 3
         HttpsS = 4
         Udp = 5
+        NetPipe = namedpipe
         ''' <summary>Any binding: a search that matches each.</summary>
         Both = 9
         netTcpBinding = tcp
@@ -33,6 +65,7 @@ Public NotInheritable Class MFTEnums
         Windows = 2
         SSL = 3
         MaxValue = 4
+        Unspecified = [Default]
         ''' <summary>Any security: a search that matches each.</summary>
         Unknown = 5
     End Enum
@@ -46,6 +79,7 @@ Public NotInheritable Class MFTEnums
         RPCUnsecured = &H20
         RPCSecured = &H40
         AllowLocalControl = &H80
+        ConfigServerRecord = &H4
         ''' <summary>A program connected to this agent, answered through its callback.</summary>
         ActiveCallback = &H100
         AllowFileIO = &H200

@@ -18,6 +18,10 @@ Partial Public NotInheritable Class MFTEnums
         eAllowSubDirs = &H1000
         ArchiveOption = &H2000
         SecCopyChanges = &H4000
+        DisableChangeJournal = &H8000
+        UseNewFileIdForCompare = &H10000
+        ForceFirstRootScan = &H20000
+        DelFromSource = &H40000
         ''' <summary>The relation restores files.</summary>
         Restore = &H80000
     End Enum

@@ -45,6 +45,12 @@ Partial Public NotInheritable Class WinAPIs
         ERROR_NO_NET_OR_BAD_PATH = 1203
         ErrorNoNetOrBadPath = 1203
         ERROR_JOURNAL_ENTRY_DELETED = 1181
+        ERROR_BAD_NET_NAME = ErrorBadNetName
+        ERROR_BAD_DEVICE = ErrorBadDevice
+        ERROR_CONNECTION_UNAVAIL = ErrorConnectionUnavail
+        ERROR_NO_NETWORK = ErrorNoNetwork
+        FILE_NOTFOUND = ERROR_FILE_NOT_FOUND
+        FILE_PATHNOTFOUND = ERROR_PATH_NOT_FOUND
         ERROR_OPERATION_ABORTED = 995
         ERROR_IO_PENDING = 997
     End Enum
@@ -57,6 +63,7 @@ Partial Public NotInheritable Class WinAPIs
     ''' <summary>The parts of a security descriptor to read or write.</summary>
     <Flags> Public Enum SECURITY_INFORMATION As Integer
         OWNER_SECURITY_INFORMATION = 1
+        GROUP_SECURITY_INFORMATION = 2
         DACL_SECURITY_INFORMATION = 4
         SACL_SECURITY_INFORMATION = 8
     End Enum
