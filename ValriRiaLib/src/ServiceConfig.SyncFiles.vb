@@ -1,7 +1,7 @@
 Partial Public Class ServiceConfig
     ''' <summary>The service configuration of MachineName (ValriRia's FindOrCreateServiceConfig), for the program's common object.</summary>
-    Public Shared Function FindOrCreateServiceConfig(MachineName As String, Program As String, Flags As MFTEnums.AgentConfig_Flags,
-                                                     Binding As MFTEnums.BindingTypes, Encryption As MFTEnums.EncryptionTypes, PortNo As Integer,
+    Public Shared Function FindOrCreateServiceConfig(MachineName As String, Optional Program As String = "", Optional Flags As MFTEnums.AgentConfig_Flags = MFTEnums.AgentConfig_Flags.None,
+                                                     Optional Binding As MFTEnums.BindingTypes = MFTEnums.BindingTypes.tcp, Optional Encryption As MFTEnums.EncryptionTypes = MFTEnums.EncryptionTypes.Default, Optional PortNo As Integer = 0,
                                                      Optional ConfigFlags As MFTEnums.Server_ServiceConfigsFlags = MFTEnums.Server_ServiceConfigsFlags.None) As ServiceConfig
         Return New ValriRia(MELRADEXMsgManager4.cMELRADEX).FindOrCreateServiceConfig(MachineName, Program, Flags, Binding, Encryption, PortNo, ConfigFlags)
     End Function
