@@ -108,6 +108,10 @@ Partial Public NotInheritable Class MELRADEXEnums
         ForceDifferentialBackup = &H1000000
         ForceLogBackup = &H4000000
         AllowInSyncLocks = &H8000
+        ''' <summary>The job runs as the 64-bit engine where it can.</summary>
+        Run64Bit = &H20000000
+        ''' <summary>The job's programs run in 32-bit mode.</summary>
+        SF_32bitsched = &H10000000
     End Enum
     <Flags>
     Public Enum TokenPrivileges
