@@ -11,5 +11,7 @@ Partial Public Class SyncCommon
         Modified_ScanComplete = &H10
         BackupPending = &H20
         BackupTriggered = &H40
+        ''' <summary>The folder is no longer synchronised.</summary>
+        Deactivated = &H80
     End Enum
 End Class

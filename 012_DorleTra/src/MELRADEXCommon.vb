@@ -70,6 +70,12 @@ Public Class MELRADEXCommon
         sevCritical = 5
         CriticalWarning = 2
         CriticalError = 5
+        ''' <summary>Nothing to write to the logs.</summary>
+        NoLog = 0
+        Success = 1
+        MsgWarning = 2
+        MELRADEXError = 4
+        MsgError = 4
     End Enum
 
     Public Enum EventCategory
@@ -299,6 +305,11 @@ Public Class MELRADEXCommon
         ValidationWarning = Validation
         ''' <summary>A call of the operating system failed.</summary>
         OSErrors = 94
+        Schedule = 95
+        ''' <summary>The message is one the receiver handles in its own way (a warning of a request it carried out).</summary>
+        MsgSpecialHandling = 96
+        ''' <summary>A queued item waits to be tried again.</summary>
+        Processing_Retry = 97
     End Enum
 
     Public Enum ProductIds
@@ -325,6 +336,8 @@ Public Class MELRADEXCommon
         PROD_COMSVC_EM_SYNC = 14
         PROD_COMSVC_SS = 15
         PROD_SYNC_SERVER = 16
+        [SyncLock] = 17
+        SyncEndpoint = 18
     End Enum
 
     Public Enum ProductCategories
@@ -408,6 +421,7 @@ Public Class MELRADEXCommon
         ProgId_Client = 21
         ProgId_Service = 22
         ProgId_Comservice = 23
+        Scheduler = 24
         PreviewForm = 40
     End Enum
 
@@ -522,6 +536,13 @@ Public Class MELRADEXCommon
     Public ReadOnly Property OperatingSystemName As String
         Get
             Return Environment.OSVersion.VersionString
+        End Get
+    End Property
+
+    ''' <summary>True on a 64-bit operating system.</summary>
+    Public ReadOnly Property Is_x64 As Boolean
+        Get
+            Return Environment.Is64BitOperatingSystem
         End Get
     End Property
 

@@ -23,9 +23,14 @@ Public Class SyncLicense
 
     ''' <summary>Shows the licences in force, and each stored licence that is refused.</summary>
     Public Sub DisplayActive()
+        m_Common.MELRADEXMsgBox(DisplayLicenses())
+    End Sub
+
+    ''' <summary>The licences in force, and each stored licence that is refused, as text.</summary>
+    Public Function DisplayLicenses() As String
         Dim Proc As Integer
         Try
-            Proc = m_Common.MELRADEX_RoutinePush("SyncLicense.DisplayActive", -2)
+            Proc = m_Common.MELRADEX_RoutinePush("SyncLicense.DisplayLicenses", -2)
             With m_SyncCommon.cSyncDBAccess
                 .DataAdapterInit(.Tables.Licenses, False)
                 .DataAdapterFill(.Tables.Licenses)
@@ -34,12 +39,12 @@ Public Class SyncLicense
                     Text.AppendLine().AppendFormat("License {0} refused: it can't be verified.", Row("LicenseId"))
                 Next
                 .DataAdapterFree(.Tables.Licenses)
-                m_Common.MELRADEXMsgBox(Text.ToString)
+                Return Text.ToString
             End With
         Finally
             m_Common.MELRADEX_RoutinePop(Proc)
         End Try
-    End Sub
+    End Function
 
     ''' <summary>Reads the stored licences of the database the arguments name (the open one here) and
     ''' puts in force those that are verified; each one is refused, so every product's summary grants nothing.</summary>
@@ -58,6 +63,14 @@ Public Class SyncLicense
         Finally
             m_Common.MELRADEX_RoutinePop(Proc)
         End Try
+    End Sub
+
+    ''' <summary>Reads the licences again (LoadLicenses) from the database the names give, the open one
+    ''' when they are empty. With no licence in force none can fail, so ErrorNumber and ErrorText are left as they are.</summary>
+    Public Sub GetLicenses(Prompt As Boolean, Force As Boolean, JetPath As String, SQLServer As String, SQLFailoverPartner As String, SQLDBName As String,
+                           Register1 As String, Register2 As String, ByRef ErrorNumber As Integer, ShowErrors As Boolean, Owner As Object,
+                           ProductName As String, ByRef ErrorText As String)
+        LoadLicenses(JetPath, SQLServer, SQLFailoverPartner, SQLDBName, Register1, Register2)
     End Sub
 
     ''' <summary>Checks the stored licences again after the servers changed; True when one is verified,
