@@ -1,5 +1,3 @@
-Imports DorleTra
-
 ''' <summary>
 ''' The status window of a job: its messages, and Cancel, which asks in the cancel-job dialog what to
 ''' do and keeps the answer.
