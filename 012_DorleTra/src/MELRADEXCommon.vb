@@ -384,6 +384,8 @@ Public Class MELRADEXCommon
         SyncOnline = 26
         SureBackup = Backup
         SureSyncOnline = SyncOnline
+        MProSyncStatusD = 200
+        ProductCategoryWanWinSyncPro = 201
     End Enum
 
     ''' <summary>Messages of the catalogue (MELRADEX_Msg) that callers name.</summary>
@@ -420,6 +422,7 @@ Public Class MELRADEXCommon
         ProgId_Service = 22
         ProgId_Comservice = 23
         Scheduler = 24
+        PreviewForm = 40
     End Enum
 
     ''' <summary>Event ids of the application event log.</summary>
@@ -739,7 +742,7 @@ Public Class MELRADEXCommon
     End Function
 
     ''' <summary>Takes the text before the first Delimiter out of Source and returns it; with no delimiter, all of Source.</summary>
-    Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Delimiter As String) As String
+    Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Optional Delimiter As String = " ") As String
         If Source Is Nothing Then Source = ""
         Dim At As Integer = Source.IndexOf(Delimiter, StringComparison.Ordinal)
         If At < 0 Then

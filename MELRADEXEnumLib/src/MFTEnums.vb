@@ -99,6 +99,8 @@ Public NotInheritable Class MFTEnums
         ConfigFlag_ImportStatusAlerts = ConfigFlag_HasScheduler
         ''' <summary>The service configuration of the agent's services (not of a listen port), whose options set their trace.</summary>
         ServiceBaseControlsTrace = &H100
+        ''' <summary>The status service that a program's command line names.</summary>
+        ForceExtSecHint = &H8000
     End Enum
 
     ''' <summary>Options of an agent's service configuration.</summary>

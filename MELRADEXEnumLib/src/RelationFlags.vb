@@ -22,5 +22,7 @@ Partial Public NotInheritable Class MFTEnums
         UseNewFileIdForCompare = &H10000
         ForceFirstRootScan = &H20000
         DelFromSource = &H40000
+        ''' <summary>The relation restores files.</summary>
+        Restore = &H80000
     End Enum
 End Class
