@@ -622,7 +622,7 @@ Friend Class AppInitializePreview
                     With cSyncDBAccess.Tables.Schedules(0)
                         ' Only sync schedules can be previewed. Any other schedule type is
                         ' rejected.
-                        If .ScheduleType <> MFTEnums.ScheduleTypes.SyncSchedule Then
+                        If .ScheduleType <> DBTables.SchedulesRow.ScheduleTypeEnum.Schedule Then
                             g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(3597) & MELRADEX_Msg(5415), strParamScheduleName))
                             Exit Function
                         End If
