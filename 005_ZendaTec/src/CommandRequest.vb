@@ -57,7 +57,8 @@ Public Class CommandRequest
         JobAlertSatisfy = 38
         RetrySchedule = 39
         SendMessage = 40
-        RequestJobDefs = 41
+        ''' <summary>An endpoint asks the scheduler for its job definitions, as StartSyncEndpointJob.</summary>
+        RequestJobDefs = StartSyncEndpointJob
         CommandGetTaskStatus = 42
         MELRADEX_GET_STATUS_PACKAGE = 43
         PingPreviewCmd = 44
@@ -71,7 +72,8 @@ Public Class CommandRequest
         BrowseFolderContent = 52
         QueryJrnlActnVersions = 53
         ReleaseLocks = 54
-        ServerCommand_CancelJob = 55
+        ''' <summary>The preview cancels its job, as CancelJob.</summary>
+        ServerCommand_CancelJob = CancelJob
         ServerCommand_FilePreviewSyncOK = 56
         ServerCommand_GetFileVersions = 57
         ServerCommand_OutputFile = 58
