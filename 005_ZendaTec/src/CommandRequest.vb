@@ -93,7 +93,8 @@ Public Class CommandRequest
         RescanEventSuspect = &H40
         RescanTestSuspect = &H80
         RescanChildIsSourceFocus = &H100
-        LeaveLocksInPlace = &H200
+        ''' <summary>A cancel keeps the job's locks: bit 2, as the engine's end of a relation's monitoring reads it.</summary>
+        LeaveLocksInPlace = &H2
     End Enum
 
     ''' <summary>Rights a command's requestor claims or is granted (PermissionsGranted).</summary>

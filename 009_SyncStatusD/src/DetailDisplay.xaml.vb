@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The status window of a job: its messages, and Cancel, which asks in the cancel-job dialog what to
-''' do and keeps the answer.
+''' do and sends the answer to the job.
 ''' </summary>
 Public Class DetailDisplay
 
@@ -22,6 +22,14 @@ Public Class DetailDisplay
     Private Sub DetailDisplay_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         g_WPFThemes.SetWindowToTheme(Me)
         txtMessages.Text = g_CurrentStatus.Messages
+        Try
+            ProcessCommandLine(Environment.GetCommandLineArgs)
+            ' After Globals' handler, which keeps the package.
+            AddHandler ServiceSet.StatusPackages, Sub() Dispatcher.BeginInvoke(Sub() txtMessages.Text = g_CurrentStatus.Messages)
+            FollowJob()
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Me, "", "")
+        End Try
     End Sub
 
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
@@ -32,6 +40,8 @@ Public Class DetailDisplay
             Dim IsMonitor As Boolean = g_CurrentStatus.JobStatus.JobType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor
             CancelChoice = New CancelJobDialog With {.Owner = Me}.GetUserResponse(IsMonitor, Locks)
             PreserveLocks = Locks
+            Dim Sent As ZendaTec.CommandRequest = SendCancelJob(CancelChoice, PreserveLocks)
+            If Sent IsNot Nothing AndAlso Sent.ExData IsNot Nothing Then g_WPFThemes.DisplayAlert(Sent.ExData.Message, Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
@@ -40,3 +50,8 @@ Public Class DetailDisplay
     End Sub
 
 End Class
+
+''' <summary>The status window, kept apart from Globals, whose logic runs without WPF.</summary>
+Friend Module StatusWindow
+    Friend frmStatus As DetailDisplay
+End Module

@@ -1,9 +1,9 @@
 <Collection("AgentConfig")>
 Public Class LormeVioTests
-    ''' <summary>Starts the status service of this computer from an agent configuration with a listen port on a free port.</summary>
-    Private Shared Function StartStatus(Common As MELRADEXCommon) As LormeVio.MELRADEXStatus
+    ''' <summary>Starts the status service of this computer from an agent configuration with a listen port on Port, a free port unless given.</summary>
+    Friend Shared Function StartStatus(Common As MELRADEXCommon, Optional Port As Integer = 0) As LormeVio.MELRADEXStatus
         Dim Config = NewConfig(Common)
-        AddAgent(Config, MachineName.LocalMachine.ComputerName, FreePort())
+        AddAgent(Config, MachineName.LocalMachine.ComputerName, If(Port = 0, FreePort(), Port))
         ServiceConfig.WriteXMLDatabase()
         Dim Status As New LormeVio.MELRADEXStatus(Common, Config)
         Status.StartService(GetType(ZendaTec.IMELRADEXStatus), ServiceConfig.ServiceName_StatusService, Config)
