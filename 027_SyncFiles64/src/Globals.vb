@@ -548,11 +548,6 @@ Friend Module Globals
               End If
             Case CommandRequest.CommandTypes.ServerCommand_FilePreviewSyncOK
               ' The preview is accepted: a dry run's wait for its preview ends, and the run from it goes on.
-              If (.PermissionsGranted And (MELRADEXEnums.PermissionGrantedFlags.JobStart Or MELRADEXEnums.PermissionGrantedFlags.JobStart_Script)) = 0 Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("User lacks permissions to run the Job. ", True)
-                .ExData = New MELRADEXExceptionData(1010, MELRADEXMsgManager4.MELRADEX_Msg(5503), EventSeverity.ErrorWithoutWarning, EventCategory.SyncSecurity)
-                Exit Select
-              End If
               cProgress.WaitingForPreview = False
             Case CommandRequest.CommandTypes.EffectiveRightsReady
               Dim SyncObjSecurity As New SyncObjSecurity(cMELRADEX, cSyncCommon)
