@@ -546,6 +546,9 @@ Friend Module Globals
                 End If
                 cSyncCommon.SyncStatus = SyncStsTypes.StatusCanceling
               End If
+            Case CommandRequest.CommandTypes.ServerCommand_FilePreviewSyncOK
+              ' The preview is accepted: a dry run's wait for its preview ends, and the run from it goes on.
+              cProgress.WaitingForPreview = False
             Case CommandRequest.CommandTypes.EffectiveRightsReady
               Dim SyncObjSecurity As New SyncObjSecurity(cMELRADEX, cSyncCommon)
               Dim UserGroups As String = SyncObjSecurity.GetUserGroups
