@@ -1094,7 +1094,7 @@ Public Class MELRADEXServerItem
         End Set
     End Property
 
-    ''' <summary>The GUID of the database whose jobs this computer's agent takes; Guid.Empty while it is not known.</summary>
+    ''' <summary>The GUID of the database whose Servers table holds this computer, as the server set read it; Guid.Empty while it is not known.</summary>
     Public Property DBGuid As Guid
 
     Public Property ServiceVersion As String

@@ -60,7 +60,8 @@ Public Class MELRADEXServerSet
 
     ''' <summary>
     ''' Reads the agent configs, connections and servers from the database. Configs come first, so
-    ''' each server item finds its configs when its row arrives.
+    ''' each server item finds its configs when its row arrives. Each item then holds the database's
+    ''' GUID, its control value DatabaseGUID, as its DBGuid.
     ''' </summary>
     Public Sub InitializeFromDatabase()
         Dim PushCount As Integer
@@ -73,6 +74,11 @@ Public Class MELRADEXServerSet
                 Me.m_daSQL(Tbl) = daSQL
                 Me.m_daOle(Tbl) = daOle
                 cAdoNet.DataAdapterFill(Tbl, g_ServersTables, daSQL, daOle, False, 0)
+            Next
+            Dim DatabaseGUID As Object = Nothing
+            cAdoNet.ExecuteCmd("SELECT StringValue FROM MELRADEX_Control WHERE ItemName = @ItemName", CommandType.Text, 600, New Object() {"DatabaseGUID"}, New String() {"@ItemName"}, DatabaseGUID, True)
+            For Each Server As MELRADEXServerItem In Me.Servers
+                Guid.TryParse(Convert.ToString(DatabaseGUID), Server.DBGuid)
             Next
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")

@@ -1,7 +1,8 @@
 ''' <summary>
 ''' One run of the scheduler service, SyncScheduler.exe under mono-service, on a database of the SQL
 ''' Server stand-in with the status service of the tests on this computer's default port: its first
-''' scan over four schedules, then two JobStart commands handed to it. The engine is not beside the
+''' scan over four schedules, then two JobStart commands handed to it, and a sync endpoint's request for
+''' its job definitions before and after its Servers flags allow it. The engine is not beside the
 ''' program during the scan; for the commands, a script in its place keeps the arguments it is given.
 ''' </summary>
 Public Class SchedulerRun
@@ -28,6 +29,12 @@ Public Class SchedulerRun
             StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", Schedule.Item1}, {"ScheduleName", Schedule.Item2},
                 {"Status", Schedule.Item3}, {"NextExecution", Now.AddMinutes(Schedule.Item4)}, {"SchedInterval", CByte(1)}, {"RunTime", 7200.0}, {"Terminate", #1/1/1900#}})
         Next
+        ' An enabled endpoint schedule whose job has a client path on this computer.
+        StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", 11}, {"ScheduleName", "Endpoint"}, {"Status", "R"}, {"ScheduleType", CByte(1)}, {"Flags", 16777216}, {"Terminate", #1/1/1900#}})
+        StoreRow(Ado, "DesktopFolders", New Dictionary(Of String, Object) From {{"DesktopFolderId", 0}})
+        StoreRow(Ado, "RelationRoots", New Dictionary(Of String, Object) From {{"RelationId", 5}, {"RelationName", "Docs"}})
+        StoreRow(Ado, "JobDefinitions", New Dictionary(Of String, Object) From {{"ScheduleId", 11}, {"JobStep", 1S}, {"RelationId", 5}})
+        StoreRow(Ado, "RootPaths", New Dictionary(Of String, Object) From {{"RelationId", 5}, {"RootNumber", 1S}, {"RootPath", "C:\Docs"}, {"AgentId", 1}, {"ServerId", 1}, {"Flags", 268435456}})
         StoreRow(Ado, "Security", New Dictionary(Of String, Object) From {{"SecurityId", 1}, {"GroupName", "dom/ops"}, {"Permissions", CInt(MELRADEXEnumLib.MELRADEXEnums.PermissionGrantedFlags.JobStart)}})
         For Each Alert In {(1, False), (2, True)}
             StoreRow(Ado, "Alerts", New Dictionary(Of String, Object) From {{"AlertId", Alert.Item1}, {"ScheduleId", 7}, {"IsResolved", Alert.Item2}, {"EventTime", Now.AddHours(-1)}})
@@ -53,6 +60,13 @@ Public Class SchedulerRun
                 .RequestorMachine = Machine, .RequestorUserId = "dom\ops", .CommandText = "Starting SureSync Endpoint log OS= 6.2, Ver=8.1.2." & vbCrLf & "Copied a.txt"})
             Until(Function() StandIn.Completions.Count = 3)
             Until(Function() CInt(Read("SELECT count(*) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops'")) = 2)
+            ' The endpoint's request as it sends it, once the job activity has stored this computer's version: refused while this computer is no endpoint client, then answered.
+            For Each Flags In {0, 3072}
+                Ado.ExecuteCmd($"UPDATE Servers SET Flags = {Flags} WHERE ServerId = 1", CommandType.Text, 600, Nothing, Nothing, Nothing, False)
+                Dim Answered As Integer = StandIn.Completions.Count + 1
+                StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.RequestJobDefs, .RequestorGroups = "", .RequestorMachine = Machine})
+                Until(Function() StandIn.Completions.Count = Answered)
+            Next
             Until(Function() IO.File.Exists(Engine & ".args"))
             EngineArgs = IO.File.ReadAllText(Engine & ".args")
         Finally
@@ -139,6 +153,19 @@ Public Class SyncSchedulerLibTests
         Assert.Equal(1, CInt(Run.Read("SELECT count(DISTINCT ExecId) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops' AND ExecId > 0")))
         Assert.Equal("Copied a.txt", CStr(Run.Read("SELECT EventDesc FROM JobLog WHERE ScheduleId = 7 AND EventNum = 2 AND UserId = 'dom\ops'")))
         Assert.Equal("8.1.2", CStr(Run.Read("SELECT ServiceVersion FROM Servers WHERE ServerId = 1")))
+    End Sub
+
+    <Fact>
+    Public Sub EndpointGetsTheJobDefinitionsOfItsEnabledScheduleOnlyWhenItsServersFlagsAllowIt()
+        Dim Answers = Run.StandIn.Completions.Where(Function(c) c.CommandType = ZendaTec.CommandRequest.CommandTypes.RequestJobDefs).ToArray
+        Assert.Equal("Message 6460Message 6221", Answers(0).ExData.Message)
+        Assert.Null(Answers(0).CommandText)
+        Assert.Null(Answers(1).ExData)
+        Dim JobDefs As New SyncDBLib.DBTables With {.EnforceConstraints = False}
+        JobDefs.ReadXml(New IO.StringReader(Answers(1).CommandText), XmlReadMode.IgnoreSchema)
+        Assert.Equal("Endpoint", Assert.Single(JobDefs.Schedules).ScheduleName)
+        Assert.Equal("C:\Docs", Assert.Single(JobDefs.RootPaths).RootPath)
+        Assert.Equal(MachineName.LocalMachineName, CStr(Run.Read("SELECT BusyMachine FROM Schedules WHERE ScheduleId = 11")))
     End Sub
 
     <Fact>
