@@ -472,7 +472,7 @@ Partial Public Class Scheduler
 
             ServerSet.InitializeFromDatabase()
             Command.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
-            Dim SchedSerInfo = (From s In ServerSet.Servers Where s.DBGuid = Command.DBGuid _
+            Dim SchedSerInfo = (From s In ServerSet.Servers Where s.DBGuid = Command.DBGuid AndAlso s.ServerName.Equals(Command.RequestorMachine, StringComparison.InvariantCultureIgnoreCase) _
              Select s).FirstOrDefault
 
             If SchedSerInfo Is Nothing Then

@@ -61,10 +61,11 @@ Public Class SchedulerRun
             Until(Function() StandIn.Completions.Count = 3)
             Until(Function() CInt(Read("SELECT count(*) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops'")) = 2)
             ' The endpoint's request as it sends it, once the job activity has stored this computer's version: refused while this computer is no endpoint client, then answered.
-            For Each Flags In {0, 3072}
-                Ado.ExecuteCmd($"UPDATE Servers SET Flags = {Flags} WHERE ServerId = 1", CommandType.Text, 600, Nothing, Nothing, Nothing, False)
+            ' A computer the Servers table doesn't hold is refused as unknown.
+            For Each Request In {(0, Machine), (3072, Machine), (3072, "NOSUCHPC")}
+                Ado.ExecuteCmd($"UPDATE Servers SET Flags = {Request.Item1} WHERE ServerId = 1", CommandType.Text, 600, Nothing, Nothing, Nothing, False)
                 Dim Answered As Integer = StandIn.Completions.Count + 1
-                StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.RequestJobDefs, .RequestorGroups = "", .RequestorMachine = Machine})
+                StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.RequestJobDefs, .RequestorGroups = "", .RequestorMachine = Request.Item2})
                 Until(Function() StandIn.Completions.Count = Answered)
             Next
             Until(Function() IO.File.Exists(Engine & ".args"))
@@ -166,6 +167,7 @@ Public Class SyncSchedulerLibTests
         Assert.Equal("Endpoint", Assert.Single(JobDefs.Schedules).ScheduleName)
         Assert.Equal("C:\Docs", Assert.Single(JobDefs.RootPaths).RootPath)
         Assert.Equal(MachineName.LocalMachineName, CStr(Run.Read("SELECT BusyMachine FROM Schedules WHERE ScheduleId = 11")))
+        Assert.Equal("Message 6219Message 6216", Answers(2).ExData.Message)
     End Sub
 
     <Fact>
