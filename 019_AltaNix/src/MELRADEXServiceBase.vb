@@ -405,10 +405,17 @@ Public MustInherit Class MELRADEXServiceBase
     End Function
 
     ''' <summary>Under Mono, whose ServiceSecurityAuditBehavior can't validate (not implemented) and whose
-    ''' net.tcp framing takes only its own binary encoder, the host opens without the audit and the counting encoder.</summary>
+    ''' net.tcp framing takes only its own binary encoder, the host opens without the audit and the counting encoder.
+    ''' Its net.tcp opens a listener per endpoint, so two service hosts of one process can't share a port: there the
+    ''' file I/O service listens one port above the listen port, the change journal service two.</summary>
     Private Sub AdaptHostToMono()
         m_ServiceHost.Description.Behaviors.Remove(Of ServiceModel.Description.ServiceSecurityAuditBehavior)()
+        Dim PortOffset As Integer = If(ServiceName.EndsWith("FileIOService"), 1, If(ServiceName.EndsWith("MELRADEXFileJrnl"), 2, 0))
         For Each Endpoint As ServiceModel.Description.ServiceEndpoint In m_ServiceHost.Description.Endpoints
+            If PortOffset > 0 AndAlso Endpoint.Address.Uri.Scheme = "net.tcp" Then
+                Endpoint.ListenUri = New UriBuilder(Endpoint.Address.Uri) With {.Port = Endpoint.Address.Uri.Port + PortOffset}.Uri
+                Endpoint.Address = New ServiceModel.EndpointAddress(Endpoint.ListenUri)
+            End If
             Dim Binding = TryCast(Endpoint.Binding, CustomBinding)
             If Binding Is Nothing Then Continue For
             For i As Integer = 0 To Binding.Elements.Count - 1

@@ -26,22 +26,13 @@ Public Class MELRADEXComService
         Dim Config As New ValriRiaLib.ValriRia(m_Common)
         m_Status = New LormeVio.MELRADEXStatus(m_Common, Config)
         m_Status.StartService(GetType(ZendaTec.IMELRADEXStatus), ValriRiaLib.ServiceConfig.ServiceName_StatusService, Config)
-        Try
-            m_FileIO = New GalveZo.FileIOService(MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.None, Config, m_Common)
-        Catch ex As Exception
-            ' Under Mono a second service host can't listen on the port the status service holds.
-            m_Common.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error)
-        End Try
-        Try
-            m_Jrnl = New ZennoRio.MELRADEXFileJrnl(0, MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.None, Config, False, m_Common)
-        Catch ex As Exception
-            m_Common.MELRADEX_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error)
-        End Try
+        m_FileIO = New GalveZo.FileIOService(MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.None, Config, m_Common)
+        m_Jrnl = New ZennoRio.MELRADEXFileJrnl(0, MELRADEXEnumLib.MELRADEXEnums.LogDetailLevels.None, Config, False, m_Common)
     End Sub
 
     Protected Overrides Sub OnStop()
-        If m_Jrnl IsNot Nothing Then m_Jrnl.Dispose()
-        If m_FileIO IsNot Nothing Then m_FileIO.Dispose()
+        m_Jrnl.Dispose()
+        m_FileIO.Dispose()
         m_Status.Dispose()
         ' The services' threads may still report as the process ends, so the trace is stopped, not disposed.
         m_Common.cMELRADEXLog.LogStop()

@@ -32,7 +32,7 @@ Partial Public Class ComServiceItem
                 If Len(m_AccessName) > 0 Then Port = New ValriRiaLib.ConnectionConfig(Config, m_AccessName, Nothing, Port.AgentConfigsRow)
                 Dim Encryption As MFTEnums.EncryptionTypes = Port.EncryptionTypeResolved
                 Dim Binding = ValriRiaLib.ServiceConfig.CreateBinding(m_Set.m_Common, Port.BindingType, Encryption, ValriRiaLib.ServiceConfig.DefaultIOMaxBuffSize, True, Port.TimeoutSeconds)
-                Dim Address As String = Port.BaseUri & "/" & ValriRiaLib.ServiceConfig.ServiceName_FileIOService & CInt(Encryption).ToString
+                Dim Address As String = ServiceBaseUri(Port, 1) & "/" & ValriRiaLib.ServiceConfig.ServiceName_FileIOService & CInt(Encryption).ToString
                 If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg("FileIOConnectToService " & Address, True, True)
                 m_FileIOFactory = New DuplexChannelFactory(Of IFileIOService)(New InstanceContext(New FileIOCallback(m_Set)), Binding, Address)
                 m_FileIOChannel = m_FileIOFactory.CreateChannel()

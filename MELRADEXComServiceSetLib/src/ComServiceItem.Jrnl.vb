@@ -17,7 +17,7 @@ Partial Public Class ComServiceItem
         If cc Is Nothing Then Return
         Dim Encryption As MFTEnums.EncryptionTypes = cc.EncryptionTypeResolved
         Dim Binding = ValriRiaLib.ServiceConfig.CreateBinding(m_Set.m_Common, cc.BindingType, Encryption, ValriRiaLib.ServiceConfig.DefaultMaxBuffSize, False, cc.TimeoutSeconds)
-        Dim Factory As New DuplexChannelFactory(Of IMELRADEXFileJrnl)(New InstanceContext(New JrnlTestCallback), Binding, cc.BaseUri & "/" & ServiceName_JrnlService & CInt(Encryption).ToString)
+        Dim Factory As New DuplexChannelFactory(Of IMELRADEXFileJrnl)(New InstanceContext(New JrnlTestCallback), Binding, ServiceBaseUri(cc, 2) & "/" & ServiceName_JrnlService & CInt(Encryption).ToString)
         Try
             Factory.CreateChannel().GetServiceStatus(Guid.Empty, m_Set.m_Common.MELRADEXProgramId, MachineName.LocalMachineName, m_Set.m_Common.AssemblyVersion, 0)
             Factory.Close()
@@ -79,7 +79,7 @@ Partial Public Class ComServiceItem
                 If Len(m_AccessName) > 0 Then Port = New ValriRiaLib.ConnectionConfig(Config, m_AccessName, Nothing, Port.AgentConfigsRow)
                 Dim Encryption As MFTEnums.EncryptionTypes = Port.EncryptionTypeResolved
                 Dim Binding = ValriRiaLib.ServiceConfig.CreateBinding(m_Set.m_Common, Port.BindingType, Encryption, ValriRiaLib.ServiceConfig.DefaultMaxBuffSize, True, Port.TimeoutSeconds)
-                Dim Address As String = Port.BaseUri & "/" & ServiceName_JrnlService & CInt(Encryption).ToString
+                Dim Address As String = ServiceBaseUri(Port, 2) & "/" & ServiceName_JrnlService & CInt(Encryption).ToString
                 If m_Set.m_Common.cMELRADEXLog.LogIsActive Then m_Set.m_Common.cMELRADEXLog.InsertMsg("JrnlConnectToService " & Address, True, True)
                 m_JrnlFactory = New DuplexChannelFactory(Of IMELRADEXFileJrnl)(New InstanceContext(New JrnlCallback(m_Set)), Binding, Address)
                 m_JrnlChannel = m_JrnlFactory.CreateChannel()

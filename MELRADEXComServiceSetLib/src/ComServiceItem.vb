@@ -16,6 +16,15 @@ Partial Public Class ComServiceItem
         Me.m_Flags = Flags
     End Sub
 
+    ''' <summary>The base address of a service of the computer's agent reached at Port. Under Mono, whose net.tcp can't share a port
+    ''' between two service hosts of one process, a service listens PortOffset ports above the listen port (the file I/O
+    ''' service 1, the change journal service 2); Windows shares the one port.</summary>
+    Private Shared Function ServiceBaseUri(Port As ValriRiaLib.ConnectionConfig, PortOffset As Integer) As String
+        Dim Base As New Uri(Port.BaseUri)
+        If Type.GetType("Mono.Runtime") Is Nothing OrElse Base.Scheme <> "net.tcp" Then Return Port.BaseUri
+        Return New UriBuilder(Base) With {.Port = Base.Port + PortOffset}.Uri.GetLeftPart(UriPartial.Authority)
+    End Function
+
     Public ReadOnly Property MachineName As MachineName
 
     Public ReadOnly Property ComServerNameUpper As String

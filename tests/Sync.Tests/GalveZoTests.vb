@@ -89,7 +89,7 @@ Public Class GalveZoTests
         StartFileIOService(Port)
         Dim Callback As New BrowseCallback
         Dim Factory As New DuplexChannelFactory(Of IFileIOService)(New InstanceContext(Callback), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 1 << 24, True, 0),
-                                                                  $"net.tcp://localhost:{Port}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
+                                                                  $"net.tcp://localhost:{ServicePort(Port, 1)}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
         Dim Channel = Factory.CreateChannel()
         Using New OperationContextScope(CType(Channel, IContextChannel))
             MELRADEXMsgHeader(Of Guid).Current("SourceId") = Guid.NewGuid

@@ -23,7 +23,7 @@ Public Class SyncFiles64Tests
     Private Function Run(Args As String) As String
         Dim Host As New ServiceHost(New FileIOServiceStandIn)
         Host.AddServiceEndpoint(GetType(ZendaTec.IFileIOService), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.Default, 65536, True, 0),
-                                $"net.tcp://localhost:{ServiceConfig.DefaultTCPPort}/{ServiceConfig.ServiceName_FileIOService}{CInt(ConnectionConfig.DefaultEncryptionType)}")
+                                $"net.tcp://localhost:{ServicePort(ServiceConfig.DefaultTCPPort, 1)}/{ServiceConfig.ServiceName_FileIOService}{CInt(ConnectionConfig.DefaultEncryptionType)}")
         Host.Open()
         Dim Info As New Diagnostics.ProcessStartInfo(Diagnostics.Process.GetCurrentProcess.MainModule.FileName,
                                                      $"""{IO.Path.Combine(AppContext.BaseDirectory, "SyncFiles64.exe")}"" {Args} /Q /T /P{TraceFolder}") With {

@@ -80,7 +80,7 @@ Public Class SyncQMgrLibTests
         ServiceConfig.WriteXMLDatabase()
         Dim Host As New ServiceHost(StandIn)
         Host.AddServiceEndpoint(GetType(IFileIOService), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 65536, True, 0),
-                                $"net.tcp://localhost:{Port}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
+                                $"net.tcp://localhost:{ServicePort(Port, 1)}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
         Host.Open()
         Try
             Dim ServiceSet As New MELRADEXComServiceSetLib.ComServiceSet(Common)

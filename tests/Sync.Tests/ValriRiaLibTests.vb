@@ -8,6 +8,12 @@ Module AgentConfigFiles
         Listener.Stop()
     End Function
 
+    ''' <summary>The port of the agent's service PortOffset above the listen port Port: under Mono the file I/O service
+    ''' listens at 1, the change journal service at 2; Windows shares the listen port.</summary>
+    Function ServicePort(Port As Integer, PortOffset As Integer) As Integer
+        Return If(Type.GetType("Mono.Runtime") Is Nothing, Port, Port + PortOffset)
+    End Function
+
     ''' <summary>An empty agent configuration in a new file.</summary>
     Function NewConfig(Common As MELRADEXCommon) As ValriRia
         ServiceConfig.ConfigFileName = NewFolder() & "agent.config"

@@ -52,7 +52,7 @@ Public Class ZennoRioTests
         ServiceConfig.WriteXMLDatabase()
         Dim Service As New ZennoRio.MELRADEXFileJrnl(RequestTrace.RequestTypes.RtypeNull, 0, New ValriRia(Common), False, Common)
         Dim Binding = ServiceConfig.CreateBinding(Common, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 65536, True, 20)
-        Dim Address = String.Format("net.tcp://localhost:{0}/{1}{2}", Port, ValriRia.ServiceName_JrnlService, CInt(MFTEnums.EncryptionTypes.None))
+        Dim Address = String.Format("net.tcp://localhost:{0}/{1}{2}", ServicePort(Port, 2), ValriRia.ServiceName_JrnlService, CInt(MFTEnums.EncryptionTypes.None))
         Channel = New DuplexChannelFactory(Of IMELRADEXFileJrnl)(New InstanceContext(Client), Binding, Address).CreateChannel()
         Return Service
     End Function
