@@ -98,7 +98,29 @@ Public Class MELRADEXServerSet
             Next
             If Not g_ServersTables.HasChanges Then Return False
             For Each Tbl As DataTable In Enumerable.Reverse(ServerTables())
-                cAdoNet.DataAdapterUpdate(Tbl, Me.m_daSQL(Tbl), Me.m_daOle(Tbl))
+                Try
+                    cAdoNet.DataAdapterUpdate(Tbl, Me.m_daSQL(Tbl), Me.m_daOle(Tbl))
+                Catch ex As DBConcurrencyException
+                    ' Another process wrote these rows since they were read: read them again as stored, put
+                    ' this process's changed values back on them, then write again. A server row that passed its
+                    ' check as stored gets its check value from the values written.
+                    Dim Mine As DataTable = Tbl.GetChanges(DataRowState.Modified Or DataRowState.Deleted)
+                    cAdoNet.DataAdapterFill(Tbl, g_ServersTables, Me.m_daSQL(Tbl), Me.m_daOle(Tbl), True)
+                    For Each Row As DataRow In Mine.Rows
+                        Dim Stored As DataRow = Tbl.Rows.Find(Tbl.PrimaryKey.Select(Function(Key) Row(Key.ColumnName, DataRowVersion.Original)).ToArray)
+                        If Row.RowState = DataRowState.Deleted Then
+                            Stored.Delete()
+                            Continue For
+                        End If
+                        Dim Server As DBServers.ServersRow = TryCast(Stored, DBServers.ServersRow)
+                        Dim Valid As Boolean = Server IsNot Nothing AndAlso Security2Of(Server) = Server.Security2
+                        For Each Col As DataColumn In Mine.Columns
+                            If Not Equals(Row(Col, DataRowVersion.Original), Row(Col)) Then Stored(Col.ColumnName) = Row(Col)
+                        Next
+                        If Valid Then Server.Security2 = Security2Of(Server)
+                    Next
+                    cAdoNet.DataAdapterUpdate(Tbl, Me.m_daSQL(Tbl), Me.m_daOle(Tbl))
+                End Try
             Next
             Return True
         Catch ex As Exception
@@ -163,6 +185,10 @@ Public Class MELRADEXServerSet
                 Return True
         End Select
         Return False
+    End Function
+
+    Private Shared Function Security2Of(Row As DBServers.ServersRow) As Integer
+        Return Servers_Security2_Calc(Row.ServerId, Row.NetType, Row.NetSubType, Row.DateChecked, Row.Flags, Row.VersionMajor, Row.VersionMinor, Row.SV_Type, Row.SV_Flags, Row.LicensedUse, Row.ProductUse)
     End Function
 
     ''' <summary>

@@ -741,17 +741,21 @@ Public Class MELRADEXCommon
         Return Name
     End Function
 
-    ''' <summary>Takes the text before the first Delimiter out of Source and returns it; with no delimiter, all of Source.</summary>
+    ''' <summary>Takes the text before the first Delimiter out of Source and returns it; with no delimiter, all of Source.
+    ''' A token enclosed in double quotes comes back without them, a doubled quote inside it as one quote.</summary>
     Public Function MELRADEX_ParseDelimitedString(ByRef Source As String, Optional Delimiter As String = " ") As String
         If Source Is Nothing Then Source = ""
         Dim At As Integer = Source.IndexOf(Delimiter, StringComparison.Ordinal)
+        Dim Token As String
         If At < 0 Then
-            MELRADEX_ParseDelimitedString = Source
+            Token = Source
             Source = ""
         Else
-            MELRADEX_ParseDelimitedString = Source.Substring(0, At)
+            Token = Source.Substring(0, At)
             Source = Source.Substring(At + Delimiter.Length)
         End If
+        If Token.Length > 1 AndAlso Token.StartsWith("""") AndAlso Token.EndsWith("""") Then Token = Token.Substring(1, Token.Length - 2).Replace("""""", """")
+        Return Token
     End Function
 
     ''' <summary>The folder part of Path (text up to its last backslash), with or without the backslash at its end.</summary>

@@ -30,7 +30,16 @@ Public Class MELRADEXAdoNet
     ''' <summary>The encoded SQL Server password.</summary>
     Public Property Register2 As String = ""
     Public Property ConnectionPooling As Boolean = True
-    Public Property DBInfoFileName As String = "MELRADEXAdoNet.xml"
+    Private m_DBInfoFileName As String = "MELRADEXAdoNet.xml"
+    ''' <summary>The settings file's name; an empty name, as the programs hand it to ValidateDB, is MELRADEXAdoNet.xml.</summary>
+    Public Property DBInfoFileName As String
+        Get
+            Return m_DBInfoFileName
+        End Get
+        Set(value As String)
+            m_DBInfoFileName = If(Len(value) > 0, value, "MELRADEXAdoNet.xml")
+        End Set
+    End Property
 
     Public ReadOnly Property DBInfoFolder As String
         Get

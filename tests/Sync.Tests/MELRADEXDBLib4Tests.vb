@@ -21,6 +21,7 @@ Public Class MELRADEXDBLib4Tests
             End Using
             Assert.True(IO.File.Exists(Common.SharedDataFolderForProductVersion & "MELRADEXAdoNet.xml"))
             Using Ado As New MELRADEXAdoNet(Common)
+                Ado.DBInfoFileName = ""  ' as ValidateDB sets it for the programs, which pass no name
                 Ado.SaveConnectionInfo("", "", "")
                 Assert.Equal("server1", Ado.SQLServerName)
                 Assert.Equal("SyncDB", Ado.SQLDBName)

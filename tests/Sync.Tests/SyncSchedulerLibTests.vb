@@ -1,9 +1,11 @@
 ''' <summary>
 ''' One run of the scheduler service, SyncScheduler.exe under mono-service, on a database of the SQL
 ''' Server stand-in with the status service of the tests on this computer's default port: its first
-''' scan over four schedules, then two JobStart commands handed to it, and a sync endpoint's request for
+''' scan over five schedules, then three JobStart commands handed to it, and a sync endpoint's request for
 ''' its job definitions before and after its Servers flags allow it. The engine is not beside the
 ''' program during the scan; for the commands, a script in its place keeps the arguments it is given.
+''' The Servers flags of the endpoint's computer are written by a server set loaded before the start,
+''' as an engine holds one, onto the row the scheduler marks busy.
 ''' </summary>
 Public Class SchedulerRun
     Implements IDisposable
@@ -12,6 +14,7 @@ Public Class SchedulerRun
     Public ReadOnly StandIn As New StatusServiceStandIn
     Public ReadOnly Trace As String = ""
     Public ReadOnly EngineArgs As String = ""
+    Public ReadOnly BusyAfterEngineWrite As Integer
     Private ReadOnly Db As SqlServerStandIn.StandInServer
     Private ReadOnly Engine As String = IO.Path.Combine(AppContext.BaseDirectory, "SyncFiles.exe")
 
@@ -24,8 +27,8 @@ Public Class SchedulerRun
             StoreRow(Ado, "MELRADEX_Control", New Dictionary(Of String, Object) From {{"ItemName", Value.Item1}, {"StringValue", Value.Item2}})
         Next
         StoreRow(Ado, "MELRADEX_Control", New Dictionary(Of String, Object) From {{"ItemName", "RunMissedJobs"}, {"IntegerValue", CInt(SyncCommonLib.SyncCommon.JobMissedOptions.RunIfWithin)}})
-        ' Daily schedules: due a minute ago, the same on hold, due 10 minutes ago and due 2 hours ago.
-        For Each Schedule In {(7, "Nightly", "W", -1), (8, "Held", "H", -1), (9, "Recent", "W", -10), (10, "Stale", "W", -120)}
+        ' Daily schedules: due a minute ago, the same on hold, due 10 minutes ago, due 2 hours ago and due tomorrow.
+        For Each Schedule In {(7, "Nightly", "W", -1), (8, "Held", "H", -1), (9, "Recent", "W", -10), (10, "Stale", "W", -120), (12, "A""B", "W", 1440)}
             StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", Schedule.Item1}, {"ScheduleName", Schedule.Item2},
                 {"Status", Schedule.Item3}, {"NextExecution", Now.AddMinutes(Schedule.Item4)}, {"SchedInterval", CByte(1)}, {"RunTime", 7200.0}, {"Terminate", #1/1/1900#}})
         Next
@@ -40,6 +43,8 @@ Public Class SchedulerRun
             StoreRow(Ado, "Alerts", New Dictionary(Of String, Object) From {{"AlertId", Alert.Item1}, {"ScheduleId", 7}, {"IsResolved", Alert.Item2}, {"EventTime", Now.AddHours(-1)}})
         Next
 
+        Dim EngineSet As New QuaroTo.MELRADEXServerSet(cMELRADEX, New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX), Ado)
+        EngineSet.InitializeFromDatabase()
         Dim Host As ServiceHost = StandIn.Open(ServiceConfig.DefaultTCPPort, MFTEnums.EncryptionTypes.Default)
         Dim Info As New Diagnostics.ProcessStartInfo("mono-service", $"--no-daemon -l:{NewFolder()}scheduler.lock -d:{AppContext.BaseDirectory} SyncScheduler.exe /I{Ado.SQLServerName} /DSyncTest /$sync /#sync /T /P{TraceFolder} /W0") With {.UseShellExecute = False}
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -47,28 +52,31 @@ Public Class SchedulerRun
         Try
             ' The scan handles the schedules by their time; Nightly comes last.
             Until(Function() CInt(Read("SELECT LastNumFilesScanned FROM Schedules WHERE ScheduleId = 7")) = 1)
-            IO.File.WriteAllText(Engine, "#!/bin/sh" & vbLf & "echo ""$*"" >> ""$0.args""" & vbLf)
+            IO.File.WriteAllText(Engine, "#!/bin/sh" & vbLf & "printf '%s\n' ""$*"" >> ""$0.args""" & vbLf)
             Diagnostics.Process.Start("chmod", $"+x ""{Engine}""").WaitForExit()
-            For Each Groups In {"dom/ops", "dom/guests"}
+            ' The command text as SyncCmd builds it, quotes inside a name doubled.
+            For Each Request In {("dom/ops", "Nightly"), ("dom/guests", "Nightly"), ("dom/ops", "A""""B")}
                 StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart,
-                    .CommandText = "/SNightly /T", .RequestorGroups = Groups, .RequestorMachine = Machine, .RequestorUserId = "dom\ops"})
+                    .CommandText = $" /S""{Request.Item2}"" /C""{Machine}"" /U""{Environment.UserDomainName}\{Environment.UserName}""", .RequestorGroups = Request.Item1, .RequestorMachine = Machine, .RequestorUserId = "dom\ops"})
             Next
             StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobAlertQuery, .ScheduleId = 7,
                 .StatusAlertQuery = New ZendaTec.StatusAlertQuery With {.Flags = ZendaTec.SubscribeRequest.StatusAlertFlags.NotResolved}})
             ' The job activity a sync endpoint reports: its start message, then a line of its log.
             StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobActivityQuery, .ScheduleId = 7,
                 .RequestorMachine = Machine, .RequestorUserId = "dom\ops", .CommandText = "Starting SureSync Endpoint log OS= 6.2, Ver=8.1.2." & vbCrLf & "Copied a.txt"})
-            Until(Function() StandIn.Completions.Count = 3)
+            Until(Function() StandIn.Completions.Count = 4)
             Until(Function() CInt(Read("SELECT count(*) FROM JobLog WHERE ScheduleId = 7 AND UserId = 'dom\ops'")) = 2)
             ' The endpoint's request as it sends it, once the job activity has stored this computer's version: refused while this computer is no endpoint client, then answered.
             ' A computer the Servers table doesn't hold is refused as unknown.
             For Each Request In {(0, Machine), (3072, Machine), (3072, "NOSUCHPC")}
-                Ado.ExecuteCmd($"UPDATE Servers SET Flags = {Request.Item1} WHERE ServerId = 1", CommandType.Text, 600, Nothing, Nothing, Nothing, False)
+                EngineSet.LocalServer.Flags = CType(Request.Item1, QuaroTo.MELRADEXServerItem.ServersFlags)
+                EngineSet.UpdateDatabase()
                 Dim Answered As Integer = StandIn.Completions.Count + 1
                 StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.RequestJobDefs, .RequestorGroups = "", .RequestorMachine = Request.Item2})
                 Until(Function() StandIn.Completions.Count = Answered)
             Next
-            Until(Function() IO.File.Exists(Engine & ".args"))
+            BusyAfterEngineWrite = CInt(Read("SELECT SchedBusyProcessId FROM Servers WHERE ServerId = 1"))
+            Until(Function() IO.File.Exists(Engine & ".args") AndAlso IO.File.ReadAllLines(Engine & ".args").Length = 2)
             EngineArgs = IO.File.ReadAllText(Engine & ".args")
         Finally
             Diagnostics.Process.Start("kill", Scheduler.Id.ToString).WaitForExit()
@@ -172,10 +180,22 @@ Public Class SyncSchedulerLibTests
 
     <Fact>
     Public Sub JobStartStartsTheEngineWithTheRequestedSwitchesForARequestorWithTheRight()
-        Assert.Equal("/SNightly /T" & vbLf, Run.EngineArgs)
-        Dim Answers = Run.StandIn.Completions.Where(Function(c) c.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart).ToDictionary(Function(c) c.RequestorGroups)
-        Assert.Null(Answers("dom/ops").ExData)
-        Assert.Equal("Message 5503", Answers("dom/guests").ExData.Message)
+        Assert.Contains($"/SNightly /C{MachineName.LocalMachineName} /U{Environment.UserDomainName}\{Environment.UserName}" & vbLf, Run.EngineArgs)
+        Dim Answers = Run.StandIn.Completions.Where(Function(c) c.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart).ToArray
+        Assert.Null(Answers.Single(Function(c) c.RequestorGroups = "dom/ops" AndAlso c.ScheduleId = 7).ExData)
+        Assert.Null(Answers.Single(Function(c) c.ScheduleId = 12).ExData)
+        Assert.Equal("Message 5503", Answers.Single(Function(c) c.RequestorGroups = "dom/guests").ExData.Message)
         Assert.Equal(MachineName.LocalMachineName, CStr(Run.Read("SELECT SchedulerUsed FROM Schedules WHERE ScheduleId = 7")))
+        Assert.Equal(MachineName.LocalMachineName, CStr(Run.Read("SELECT SchedulerUsed FROM Schedules WHERE ScheduleId = 12")))
+    End Sub
+
+    <Fact>
+    Public Sub ServersRowKeepsWhatTheSchedulerAndAnEngineEachWrote()
+        Assert.NotEqual(0, Run.BusyAfterEngineWrite)
+        Dim Reloaded As New QuaroTo.MELRADEXServerSet(cMELRADEX, New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX), Run.Ado)
+        Reloaded.InitializeFromDatabase()
+        Assert.False(Reloaded.LocalServer.ServerVoid)
+        Assert.True(Reloaded.LocalServer.IsSyncEndpointClientEnabled)
+        Assert.Equal(0, Reloaded.LocalServer.SchedBusyProcessId)
     End Sub
 End Class
