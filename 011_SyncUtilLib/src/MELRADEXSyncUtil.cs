@@ -158,9 +158,11 @@ namespace SyncUtilLib
                         string containerName = "MELRADEXAgentBase";
                         string providerName = "Microsoft Base Cryptographic Provider v1.0";
                         int providerType = 1; // PROV_RSA_FULL
-                        // 8 + 0x20 gives 0x28, the two flags named beside it.
-                        int flags = 8 + 0x20; // CRYPT_NEWKEYSET + CRYPT_MACHINE_KEYSET
-                        if (!WinAPIs.CryptAcquireContext(ref hProv, containerName, providerName, providerType, flags))
+                        // The existing container is opened first; 8 is added to request a new one
+                        // only when opening fails.
+                        int flags = 0x20; // CRYPT_MACHINE_KEYSET
+                        if (!WinAPIs.CryptAcquireContext(ref hProv, containerName, providerName, providerType, flags) &&
+                            !WinAPIs.CryptAcquireContext(ref hProv, containerName, providerName, providerType, flags + 8)) // + CRYPT_NEWKEYSET
                         {
                             if (MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive)
                             {
@@ -221,12 +223,12 @@ namespace SyncUtilLib
                             return "";
                         }
 
-                        // argsLen goes in as the 256-character buffer size and comes back as the
-                        // length CryptDecrypt wrote. The capacity is then set to that returned
-                        // length.
-                        StringBuilder MSValue = new StringBuilder(256);
+                        // argsLen goes in as the length of the ciphertext copied into the buffer
+                        // and comes back as the length CryptDecrypt wrote. The capacity is then
+                        // set to that returned length.
+                        StringBuilder MSValue = new StringBuilder(SourceText, 256);
                         var argsb = MSValue;
-                        int argsLen = MSValue.Capacity;
+                        int argsLen = MSValue.Length;
                         bool decrypted = WinAPIs.CryptDecrypt(hKey, IntPtr.Zero, true, 0, argsb, ref argsLen);
                         MSValue.Capacity = argsLen;
                         if (!decrypted)
