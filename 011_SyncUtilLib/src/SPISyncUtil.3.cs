@@ -308,6 +308,14 @@ namespace SyncUtilLib
                         try
                         {
                             DBCatalog.Views.Delete(ProcName);
+                        }
+                        catch (Exception exc)
+                        {
+                            // ignore
+                        }
+
+                        try
+                        {
                             DBCatalog.Procedures.Delete(ProcName);
                         }
                         catch (Exception exc)
@@ -325,6 +333,14 @@ namespace SyncUtilLib
                         try
                         {
                             DBCatalog.Views.Delete(ProcName);
+                        }
+                        catch (Exception exc)
+                        {
+                            // ignore
+                        }
+
+                        try
+                        {
                             DBCatalog.Procedures.Delete(ProcName);
                         }
                         catch (Exception exc)
@@ -459,6 +475,7 @@ namespace SyncUtilLib
                     }
 
                     string msg = string.Empty;
+                    m_CopyToExistingDB = false;
                     try
                     {
                         if (destinationDataBase.IsJet)
@@ -501,8 +518,7 @@ namespace SyncUtilLib
                             destinationDataBase.OpenDatabase("", ref openFlag, true);
                             DataTable rs = destinationDataBase.SQLDBConnection.GetSchema("Tables");
                             // Any table in a SQL Server target blocks the copy. m_CopyToExistingDB
-                            // is set to true only in the empty case and is never reset to false on
-                            // this path.
+                            // is set to true only in the empty case.
                             if (rs.Rows.Count > 0)
                             {
                                 msg = MELRADEX_Msg(5612);
