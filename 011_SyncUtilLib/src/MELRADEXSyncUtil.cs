@@ -227,9 +227,8 @@ namespace SyncUtilLib
                         // and comes back as the length CryptDecrypt wrote. The capacity is then
                         // set to that returned length.
                         StringBuilder MSValue = new StringBuilder(SourceText, 256);
-                        var argsb = MSValue;
                         int argsLen = MSValue.Length;
-                        bool decrypted = WinAPIs.CryptDecrypt(hKey, IntPtr.Zero, true, 0, argsb, ref argsLen);
+                        bool decrypted = WinAPIs.CryptDecrypt(hKey, IntPtr.Zero, true, 0, MSValue, ref argsLen);
                         MSValue.Capacity = argsLen;
                         if (!decrypted)
                         {
