@@ -1,4 +1,4 @@
-''' <summary>The database schema of 025_SyncDBLib, created and used through MELRADEXAdoNet on the SQL
+''' <summary>The database schema of SyncDBLib, created and used through MELRADEXAdoNet on the SQL
 ''' Server stand-in, which each test starts on a free loopback port with a database of its own.</summary>
 Public Class SqlServerStandInTests
     Implements IDisposable

@@ -16,7 +16,7 @@ Module TestCommon
     End Function
 
     ''' <summary>Starts the SQL Server stand-in on a free loopback port and creates in it, through Ado,
-    ''' a database with the schema of 025_SyncDBLib.</summary>
+    ''' a database with the schema of SyncDBLib.</summary>
     Function StartStandInDatabase(Ado As MELRADEXDBLib4.MELRADEXAdoNet) As SqlServerStandIn.StandInServer
         Dim Server As New SqlServerStandIn.StandInServer(NewFolder() & "sync.sqlite")
         Ado.SaveConnectionInfo(ServerName:="127.0.0.1," & Server.Start(0), DBName:="SyncTest")
