@@ -777,7 +777,7 @@ Friend Class CopyBlockTask
         Try
             TaskId = cMELRADEX.MELRADEX_RoutinePush(Me.ModuleName & ".DequeueBuffer", MELRADEX_Enums.MELRADEX_TraceFlags.EnterExit)
             Do While Request Is Nothing
-                Dim TestForRite As Boolean = False
+                Dim IsResumeSend As Boolean = False
                 SyncLock m_BufferQueueLock
                     ' A cancel returns Nothing, even when blocks are still queued.
                     If CancelCopy Then Exit Do
@@ -793,7 +793,7 @@ Friend Class CopyBlockTask
                             End With
                         End If
                         ' Read under the lock, acted on outside it.
-                        TestForRite = (Request.Buffer.BlockType And FileBuffer.sectDescFlags.ResumeSend) <> 0
+                        IsResumeSend = (Request.Buffer.BlockType And FileBuffer.sectDescFlags.ResumeSend) <> 0
                     End If
                 End SyncLock
                 If CancelCopy Then Exit Do
@@ -801,7 +801,7 @@ Friend Class CopyBlockTask
                     LastActivityTime = System.DateTime.UtcNow
                     ' A ResumeSend block makes the origin resume sending. A local task resumes its
                     ' writer directly, otherwise the request goes through the file IO service.
-                    If TestForRite Then
+                    If IsResumeSend Then
                         ' Send a request complete with resume send on this buffer to the destiniation
                         Dim ResumeRequest As FileTaskRequest = Request.Clone(bAllBuffers:=False, bAllActionPaths:=False, LogicalClone:=False)
                         ResumeRequest.FileBuffers = Nothing

@@ -315,13 +315,13 @@ Partial Public Class FileIOService
                 If pc.JobKeys.Count = 0 Then
                     oConnectionItems.Add(pc)
                 ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    Dim sj As New System.Text.StringBuilder(1024)
+                    Dim JobIdList As New System.Text.StringBuilder(1024)
                     For Each ji In pc.JobKeys
-                        If sj.Length > 0 Then sj.Append(", ")
-                        sj.Append(ji.ToString)
+                        If JobIdList.Length > 0 Then JobIdList.Append(", ")
+                        JobIdList.Append(ji.ToString)
                     Next
                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("UNC Connection={0} not released, JobKeys={1:n0}, ThreadIds={2:n0}, Active JobIds={3}",
-                                              pc.PathKey, pc.JobKeys.Count, pc.ThreadIds.Count, sj), True, True)
+                                              pc.PathKey, pc.JobKeys.Count, pc.ThreadIds.Count, JobIdList), True, True)
                 End If
             Next
         End SyncLock

@@ -191,15 +191,15 @@ Partial Friend Class FileTask
                         m_DeltaProgress.DeltaRequest.ActivityCounter += 1
                     End SyncLock
                 Else
-                    Dim WOWE As MELRADEXException = Nothing
+                    Dim SendEx As MELRADEXException = Nothing
                     ' A send failure is reported as a Major ROBOCOPY exception and ends the copy.
                     ' Nothing further is sent.
                     FileIOService.cFileIOService.SendRequestToRemotes(
-                        TempFileTaskRequest, WOWE, m_ParentSourceId, m_ParentSourceAgent, False)
-                    If Not WOWE Is Nothing Then
-                        WOWE.EventSeverity = MELRADEXCommon.EventSeverity.Major
-                        WOWE.EventCategory = MELRADEXCommon.EventCategory.ROBOCOPY
-                        CreateTaskException(WOWE)
+                        TempFileTaskRequest, SendEx, m_ParentSourceId, m_ParentSourceAgent, False)
+                    If Not SendEx Is Nothing Then
+                        SendEx.EventSeverity = MELRADEXCommon.EventSeverity.Major
+                        SendEx.EventCategory = MELRADEXCommon.EventCategory.ROBOCOPY
+                        CreateTaskException(SendEx)
                         Return
                     End If
                     SyncLock m_DeltaProgressLock
@@ -458,13 +458,13 @@ Partial Friend Class FileTask
                             If TempFileTaskRequest.DestinationFileTaskId = TaskId Then
                                 EnqueInterTaskRequest(TempFileTaskRequest)
                             Else
-                                Dim WOWE As MELRADEXException = Nothing
+                                Dim SendEx As MELRADEXException = Nothing
                                 FileIOService.cFileIOService.SendRequestToRemotes(
-                                    TempFileTaskRequest, WOWE, m_ParentSourceId, m_ParentSourceAgent, False)
-                                If Not WOWE Is Nothing Then
-                                    WOWE.EventSeverity = MELRADEXCommon.EventSeverity.Major
-                                    WOWE.EventCategory = MELRADEXCommon.EventCategory.ROBOCOPY
-                                    CreateTaskException(WOWE)
+                                    TempFileTaskRequest, SendEx, m_ParentSourceId, m_ParentSourceAgent, False)
+                                If Not SendEx Is Nothing Then
+                                    SendEx.EventSeverity = MELRADEXCommon.EventSeverity.Major
+                                    SendEx.EventCategory = MELRADEXCommon.EventCategory.ROBOCOPY
+                                    CreateTaskException(SendEx)
                                     Return
                                 End If
                             End If

@@ -341,8 +341,8 @@ ExitPoint:
                     FileIO.DeltaClass.CloseFile(ActnPath.CopyStats)
                 End If
 
-                Dim SFU As New ZendaTec.MELRADEXFileUtility
-                With SFU
+                Dim CloseUtility As New ZendaTec.MELRADEXFileUtility
+                With CloseUtility
                     .Request = ZendaTec.MELRADEXFileUtility.MELRADEX_File_Utility_Req.MELRADEX_FS_Utility_Close_File
                     If Delete Then
                         .Flags = .Flags Or ZendaTec.MELRADEXFileUtility.MELRADEX_File_Utility_Flags.MELRADEX_FS_Utility_Delete
@@ -356,9 +356,9 @@ ExitPoint:
                     End If
                 End With
 
-                If FileIO.FileUtility(SFU, ActnPath.CopyStats, m_HashProvider, FileCopyStatus, m_TaskRequest, ActnPath) = False Then
+                If FileIO.FileUtility(CloseUtility, ActnPath.CopyStats, m_HashProvider, FileCopyStatus, m_TaskRequest, ActnPath) = False Then
                     ' retry without a backup semantics open
-                    If FileIO.IsEFS AndAlso SFU.EventCategory = EventCategory.WriteEncryptedFile AndAlso SFU.ErrorCode = -1 Then
+                    If FileIO.IsEFS AndAlso CloseUtility.EventCategory = EventCategory.WriteEncryptedFile AndAlso CloseUtility.ErrorCode = -1 Then
 
                         Dim taskRequest = m_TaskRequest.Clone(False, False)
                         For Each ap In From p In taskRequest.ActionPaths Where p IsNot Nothing
@@ -397,21 +397,21 @@ ExitPoint:
                     Else
                         ' A detected file change is a warning, not a failure. The path is marked
                         ' FilesInUse, but control falls through to the stats and returns True.
-                        If SFU.EventCategory = EventCategory.Files Then
-                            ActnPath.ResultEx = New MELRADEXException(cMELRADEX, Nothing, 0, "File change detected during file close. Retry is required", EventSeverity.Warning, SFU.EventCategory, "")
+                        If CloseUtility.EventCategory = EventCategory.Files Then
+                            ActnPath.ResultEx = New MELRADEXException(cMELRADEX, Nothing, 0, "File change detected during file close. Retry is required", EventSeverity.Warning, CloseUtility.EventCategory, "")
                             ActnPath.ActionResult = ActionPath.ActionResults.FilesInUse
                         Else
                             cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, FileIO.LastError, False)
                             If cMELRADEX.MELRADEXErr_Number = -5 Then
-                                CreatePathEvent(ActnPath, EventSeverity.Critical, SFU.EventCategory, MELRADEX_Msg(4983), cMELRADEX.MELRADEXErr_LastException)
+                                CreatePathEvent(ActnPath, EventSeverity.Critical, CloseUtility.EventCategory, MELRADEX_Msg(4983), cMELRADEX.MELRADEXErr_LastException)
                                 ' problems in creating an EFS (or other) file on the destination system
                             ElseIf cMELRADEX.MELRADEXErr_Number = -183 AndAlso Len(m_TaskRequest.PrimaryFileName) <= 12 AndAlso
                                    Len(m_TaskRequest.PrimaryFileName) >= 8 AndAlso m_TaskRequest.PrimaryFileName.Substring(6, 1) = "~" Then
-                                CreatePathEvent(ActnPath, EventSeverity.Critical, SFU.EventCategory, "You might have a conflict between short and long file names where this short name conflicts with an existing long file name. ", cMELRADEX.MELRADEXErr_LastException)
+                                CreatePathEvent(ActnPath, EventSeverity.Critical, CloseUtility.EventCategory, "You might have a conflict between short and long file names where this short name conflicts with an existing long file name. ", cMELRADEX.MELRADEXErr_LastException)
                             ElseIf FileIO.LastMELRADEXException Is Nothing Then
-                                CreatePathEvent(ActnPath, EventSeverity.Critical, SFU.EventCategory, "", cMELRADEX.MELRADEXErr_LastException)
+                                CreatePathEvent(ActnPath, EventSeverity.Critical, CloseUtility.EventCategory, "", cMELRADEX.MELRADEXErr_LastException)
                             Else
-                                CreatePathEvent(ActnPath, EventSeverity.Critical, SFU.EventCategory, "", FileIO.LastMELRADEXException)
+                                CreatePathEvent(ActnPath, EventSeverity.Critical, CloseUtility.EventCategory, "", FileIO.LastMELRADEXException)
                             End If
 
                             GoTo ExitPoint

@@ -637,23 +637,23 @@ Partial Friend Class FileTask : Implements IDisposable
     Public Sub ResendFileBlock(ByVal SeqToResend As Integer, ByVal ToServerName As String, ByVal ResendAllSavedBuffers As Boolean)
         Dim nProcIdx As Integer
         Dim ThisBuf As FileBuffer
-        Dim FrvList As List(Of FileBuffer)
+        Dim ResendBuffers As List(Of FileBuffer)
         Dim LockTaken As Boolean
 
         Try
             LockTaken = False
             nProcIdx = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResendFileBlock", -2)
-            FrvList = New List(Of FileBuffer)
+            ResendBuffers = New List(Of FileBuffer)
 
             ' Do a scan of the list to determine if the block ever existed
             ThisBuf = Nothing
-            ' The buffers are copied into FrvList under the list lock. That lock is released
+            ' The buffers are copied into ResendBuffers under the list lock. That lock is released
             ' before m_LockCopyDests is taken, so the two locks are never held together here.
             SyncLock m_UdpCopyBlocks
                 If ResendAllSavedBuffers Then
                     ' SortedList values are in key order, so blocks are resent in ascending
                     ' order from SeqToResend.
-                    FrvList = m_UdpCopyBlocks.Values.Where(Function(FB) FB.SequenceNumber >= SeqToResend).ToList
+                    ResendBuffers = m_UdpCopyBlocks.Values.Where(Function(FB) FB.SequenceNumber >= SeqToResend).ToList
                 Else
                     If Not m_UdpCopyBlocks.TryGetValue(SeqToResend, ThisBuf) Then
                         ' block sequence number is not there
@@ -661,7 +661,7 @@ Partial Friend Class FileTask : Implements IDisposable
                         Exit Sub
                     Else
                         ' Build a list of buffers to enumerate through
-                        FrvList.Add(ThisBuf)
+                        ResendBuffers.Add(ThisBuf)
                     End If
                 End If
             End SyncLock
@@ -673,20 +673,20 @@ Partial Friend Class FileTask : Implements IDisposable
             ' OR a Linux box with user folders started with different user accounts.
             m_LockCopyDests.WaitOne()
             LockTaken = True
-            For Each ThisBuf In FrvList
+            For Each ThisBuf In ResendBuffers
 
-                Dim FrvIdx As FileTaskRequest = Nothing
+                Dim CopyDestRequest As FileTaskRequest = Nothing
                 ' Matched by computer name, see above. Exit Sub skips any remaining buffers,
                 ' and Finally still releases the mutex.
-                If Not m_CopyRemoteDests.TryGetValue(ToServerName, FrvIdx) Then
+                If Not m_CopyRemoteDests.TryGetValue(ToServerName, CopyDestRequest) Then
                     ' This ThreadDestWrite task for this file action is no longer associated with this computerName.
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Copies to server {0} are no longer acitve.  Request ignored.", ToServerName), True, True)
                     Exit Sub
                 End If
 
-                Dim AugFrc As FileTaskRequest = FrvIdx.Clone(False, False, False)
+                Dim ResendRequest As FileTaskRequest = CopyDestRequest.Clone(False, False, False)
 
-                With AugFrc   ' Clone the previous FileTaskRequest, with certain value overrides
+                With ResendRequest   ' Clone the previous FileTaskRequest, with certain value overrides
 
                     ' Resend differs from ReadBufferFromQueue in that it
                     ' sends a packet to the destination filename and path
@@ -694,7 +694,7 @@ Partial Friend Class FileTask : Implements IDisposable
                     ' The FileTaskRequests that ThreadDestWrite processes contain a FileBuffer instance structure that contains the buffer with data.
                     .Buffer = ThisBuf
                     ' Initialize other locked input/output action parameters
-                    PrepDestinationRequest(AugFrc)
+                    PrepDestinationRequest(ResendRequest)
                     ' Each resend gets a new RequestId so it is tracked separately from the
                     ' original send.
                     .RequestId = Guid.NewGuid
@@ -703,19 +703,19 @@ Partial Friend Class FileTask : Implements IDisposable
 
                     .Flags = m_TaskRequest.Flags Or CType(m_MinDataBlksize, FileTaskRequest.RequestFlags)
 
-                    If Not FileIOService.cFileIOService.SendRequestToRemotes(AugFrc, AugFrc.ex, m_ParentSourceId, m_ParentSourceAgent, False) Then
-                        Dim apList = From ap In AugFrc.ActionPaths Where ap IsNot Nothing
+                    If Not FileIOService.cFileIOService.SendRequestToRemotes(ResendRequest, ResendRequest.ex, m_ParentSourceId, m_ParentSourceAgent, False) Then
+                        Dim apList = From ap In ResendRequest.ActionPaths Where ap IsNot Nothing
                         For Each ap As ActionPath In apList
                             If ap.IsSourcePath = False _
                              AndAlso ap.ActionResult = ActionPath.ActionResults.actTransferring _
-                             AndAlso cMELRADEX.cMELRADEXLog.LogIsActive() Then cMELRADEX.cMELRADEXLog.InsertMsg($"Error resending block sequence {SeqToResend} - Ex={AugFrc.ex}",
+                             AndAlso cMELRADEX.cMELRADEXLog.LogIsActive() Then cMELRADEX.cMELRADEXLog.InsertMsg($"Error resending block sequence {SeqToResend} - Ex={ResendRequest.ex}",
                                     True, True)
                         Next
-                    ElseIf (AugFrc.Flags And FileTaskRequest.RequestFlags.IsCompletedRequest) <> 0 Then
+                    ElseIf (ResendRequest.Flags And FileTaskRequest.RequestFlags.IsCompletedRequest) <> 0 Then
                         ' Send this back to us with the original requestID so it forces a queue completion on all calling parents/children.
-                        AugFrc.RequestId = FrvIdx.RequestId
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Enqueuing completed request from resend {AugFrc.RequestId}", True, True)
-                        FileIOService.cFileIOService.ServiceSet.EnqueueFileIOResponse(AugFrc)
+                        ResendRequest.RequestId = CopyDestRequest.RequestId
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Enqueuing completed request from resend {ResendRequest.RequestId}", True, True)
+                        FileIOService.cFileIOService.ServiceSet.EnqueueFileIOResponse(ResendRequest)
                     End If
 
                     ' Counted whether or not the send succeeded.

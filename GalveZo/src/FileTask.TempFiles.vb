@@ -192,18 +192,18 @@ NextItem:
     Property LastBlockSequenceReplyReceived As Int32
     Property IsDeltaStateObject As Boolean
     Public Overrides Function ToString() As String
-      Dim whl As New StringBuilder(2048)
-      whl.AppendFormat("PauseResumeState DestMachineName={0}", DestMachineName)
-      whl.AppendFormat(", LastBlockSequenceReplyReceived={0:n0}", LastBlockSequenceReplyReceived)
-      whl.AppendFormat(", LastRequestWasPause={0}", LastRequestWasPause)
-      whl.Append(Environment.NewLine)
+      Dim sb As New StringBuilder(2048)
+      sb.AppendFormat("PauseResumeState DestMachineName={0}", DestMachineName)
+      sb.AppendFormat(", LastBlockSequenceReplyReceived={0:n0}", LastBlockSequenceReplyReceived)
+      sb.AppendFormat(", LastRequestWasPause={0}", LastRequestWasPause)
+      sb.Append(Environment.NewLine)
       ' Times are shown in local time. ReplyRequestTime shows only the time of day, to the
       ' millisecond.
-      whl.AppendFormat("ReplyRequestTime={0:HH:mm:ss.fff}", ReplyRequestTime.ToLocalTime)
-      whl.AppendFormat(", LastPauseResumeTime={0}", LastPauseResumeTime.ToLocalTime)
-      whl.AppendFormat(", IsDeltaStateObject={0}", IsDeltaStateObject)
+      sb.AppendFormat("ReplyRequestTime={0:HH:mm:ss.fff}", ReplyRequestTime.ToLocalTime)
+      sb.AppendFormat(", LastPauseResumeTime={0}", LastPauseResumeTime.ToLocalTime)
+      sb.AppendFormat(", IsDeltaStateObject={0}", IsDeltaStateObject)
 
-      Return whl.ToString
+      Return sb.ToString
     End Function
 
   End Class

@@ -256,17 +256,17 @@ Partial Friend Class FileTask
                     ' value zero are skipped entirely.
                     If .ActionResult Then
                         If .IsSourcePath = False Then
-                            Dim ADPth As ActionPath = m_TaskRequest.ActionPaths(.IdxPath)
+                            Dim OriginalPath As ActionPath = m_TaskRequest.ActionPaths(.IdxPath)
                             If .ActionResult = ActionPath.ActionResults.Pending OrElse .ActionResult = ActionPath.ActionResults.SuccessfullyCompleted Then
                                 .ActionResult = ActionPath.ActionResults.SuccessfullyCompleted
-                                If ADPth.CopyStats IsNot Nothing Then
+                                If OriginalPath.CopyStats IsNot Nothing Then
                                     If .CopyStats Is Nothing Then .CopyStats = New CopyStats
                                     ' When both sides hold the same CopyStats object, nothing
                                     ' is merged, because adding the counters into themselves
                                     ' would double them.
-                                    If ADPth.CopyStats Is .CopyStats = False Then
+                                    If OriginalPath.CopyStats Is .CopyStats = False Then
                                         If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MergeCompletitionIntoOriginalRequest ReturnedRequest.FileAction={0}, IdxPath={1:0}, FromCopyWithDeltas={2}", ReturnedRequest.FileAction, .IdxPath, FromCopyWithDeltas) + Environment.NewLine + "Old: " + ADPth.CopyStats.ToString + Environment.NewLine + Environment.NewLine + "New Updates: " + .CopyStats.ToString)
+                                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MergeCompletitionIntoOriginalRequest ReturnedRequest.FileAction={0}, IdxPath={1:0}, FromCopyWithDeltas={2}", ReturnedRequest.FileAction, .IdxPath, FromCopyWithDeltas) + Environment.NewLine + "Old: " + OriginalPath.CopyStats.ToString + Environment.NewLine + Environment.NewLine + "New Updates: " + .CopyStats.ToString)
                                         End If
                                         With .CopyStats
                                             If FromCopyWithDeltas = False Then
@@ -274,10 +274,10 @@ Partial Friend Class FileTask
                                                 ' returned ones whenever the original recorded any
                                                 ' delta bytes. With FromCopyWithDeltas set, the
                                                 ' returned stats are kept unchanged.
-                                                If ADPth.CopyStats.DeltaBytes > 0 Then
-                                                    .BytesFromLocal = ADPth.CopyStats.BytesFromLocal
-                                                    .DeltaBytes = ADPth.CopyStats.DeltaBytes
-                                                    .DeltaBlocks = ADPth.CopyStats.DeltaBlocks
+                                                If OriginalPath.CopyStats.DeltaBytes > 0 Then
+                                                    .BytesFromLocal = OriginalPath.CopyStats.BytesFromLocal
+                                                    .DeltaBytes = OriginalPath.CopyStats.DeltaBytes
+                                                    .DeltaBlocks = OriginalPath.CopyStats.DeltaBlocks
                                                 End If
                                                 ' A zero BytesCopied on the returned path means the
                                                 ' destination reported no totals, so the original
@@ -286,9 +286,9 @@ Partial Friend Class FileTask
                                                 ' returned totals are kept and never summed with the
                                                 ' original.
                                                 If .BytesCopied = 0 Then
-                                                    .BytesCopied += ADPth.CopyStats.BytesCopied
-                                                    .DataBytes += ADPth.CopyStats.DataBytes
-                                                    .DataBlocks += ADPth.CopyStats.DataBlocks
+                                                    .BytesCopied += OriginalPath.CopyStats.BytesCopied
+                                                    .DataBytes += OriginalPath.CopyStats.DataBytes
+                                                    .DataBlocks += OriginalPath.CopyStats.DataBlocks
                                                 End If
                                             End If
                                         End With
@@ -306,8 +306,8 @@ Partial Friend Class FileTask
                                 .ResultEx = ReturnedRequest.ex
                                 bCopyError = True
                             End If
-                            If ADPth.ResultEx IsNot Nothing AndAlso .ResultEx Is Nothing Then
-                                .ResultEx = ADPth.ResultEx
+                            If OriginalPath.ResultEx IsNot Nothing AndAlso .ResultEx Is Nothing Then
+                                .ResultEx = OriginalPath.ResultEx
                             End If
                             m_TaskRequest.ActionPaths(ReturnPath.IdxPath) = .Clone
                             ' The counters are reset only after the clone above is stored.

@@ -63,7 +63,7 @@ Friend Class MELRADEXDelta
     ''' </summary>
     Private m_DecompressClass As MELRADEXCompress = Nothing
     Private m_DecompressedBuffer As FileBuffer = Nothing
-    Private m_TracelogidId As String = "" 'Log id to use for traces
+    Private m_TraceLogId As String = "" 'Log id to use for traces
 
     ''' <summary>
     ''' Shared by the background task and the needs, header, return and copy methods; callers
@@ -89,7 +89,7 @@ Friend Class MELRADEXDelta
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.New")
 
             m_ParentFile = FileIOCls
-            m_TracelogidId = TraceLogId
+            m_TraceLogId = TraceLogId
 
             'Buffer size
             m_InputBufferSize = DataBlockSize
@@ -140,7 +140,7 @@ Friend Class MELRADEXDelta
 
         Open = False
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.Open")
             cMELRADEX.cMELRADEXLog.InsertMsg($"SeedFilePath={SeedFilePath}", True)
 
@@ -235,7 +235,7 @@ ExitRoutine:
         Dim Buffer() As Byte = Nothing
 
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.GenerateSignatures")
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Generating signatures for {FileIO.FilePath}, StreamId={FileIO.CurrentStreamId}, StreamName={FileIO.CurrentStreamName}", True)
@@ -525,7 +525,7 @@ ExitRoutine:
         GenerateNeedsList = False
 
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.GenerateNeedsList")
 
             'Wait for the signature generation to complete
@@ -649,7 +649,7 @@ ExitRoutine:
         GetSignatureHeaders = Nothing
 
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.GetSignatureHeaders")
 
             'Make sure we are done
@@ -713,7 +713,7 @@ ExitRoutine:
         SetSourceSignatures = 1
 
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.SetSourceSignatures")
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FileBuf.StreamId={FileBuf.StreamId.ToString}, ParentTaskId={If(ParentTask Is Nothing, "(Nothing)", ParentTask.TaskId.ToString)}, m_SeedFile={If(m_SeedFile Is Nothing, "(Nothing)", "exists")}", True)
@@ -784,7 +784,7 @@ ExitRoutine:
         Dim EofFlag As Boolean = False
 
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.ReturnSignatures")
 
             m_SignaturesGenerated.WaitOne()
@@ -1046,7 +1046,7 @@ ExitRoutine:
 
         ReceiveSourceSignatures = 0
         Try
-            cMELRADEX.LogTaskId = m_TracelogidId
+            cMELRADEX.LogTaskId = m_TraceLogId
             Pushed = cMELRADEX.MELRADEX_RoutinePush("SPIDelta.ReceiveSourceSignatures")
 
             LastBlockSignature = (FileBuf.BlockType And FileBuffer.sectDescFlags.SessionOrderEof)
