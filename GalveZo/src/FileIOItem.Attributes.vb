@@ -75,7 +75,7 @@ Partial Friend Class FileIOItem
                 GetFoundHandle = WinAPIs.FindFirstFile(FindSearchPath, GetFoundW32FindData)
                 If GetFoundHandle.IsInvalid Then
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindFirstFile, {2}", m_LastError, m_LastError.ToString, DecodeAPIError(CType(m_LastError, APIErrors))))
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindFirstFile, {2}", m_LastError, m_LastError.ToString, DecodeAPIError(m_LastError)))
 
                     ' This deadline is tested before the error is classified. Once 30 s have
                     ' passed, any FindFirstFile failure returns False, even one meaning "nothing
@@ -151,7 +151,7 @@ Partial Friend Class FileIOItem
 
                     ' Load our last error
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindNextFile, {2}", m_LastError, m_LastError.ToString, DecodeAPIError(CType(m_LastError, APIErrors))))
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindNextFile, {2}", m_LastError, m_LastError.ToString, DecodeAPIError(m_LastError)))
                     If m_LastError = APIErrors.ERROR_FILE_NOT_FOUND OrElse m_LastError = APIErrors.ERROR_NO_MORE_FILES Then
                         ' No more files.
                         m_LastError = 0
@@ -210,7 +210,7 @@ Partial Friend Class FileIOItem
                 m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
             End If
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetFileAttributes LastError=0x{0:x}, Attr={1}, Path={2}, {3}", _
-                                          m_LastError, RetVal, PathInfo.InternalPath(False), DecodeAPIError(CType(m_LastError, APIErrors))))
+                                          m_LastError, RetVal, PathInfo.InternalPath(False), DecodeAPIError(m_LastError)))
         Catch ex As Exception
             If Not disposedValue Then
                 MELRADEX_AssertErrAttach(ex, "", "")
@@ -249,7 +249,7 @@ Partial Friend Class FileIOItem
                     m_FileHandle = CreateFile(AttributeBlock.FilePath.FullPath, AccessFlags.GENERIC_READ Or AccessFlags.GENERIC_WRITE, ShareFlags.FILE_SHARE_READWRITE, IntPtr.Zero, CreationFlags.OPEN_EXISTING, &H2000000, IntPtr.Zero)   ' FILE_FLAG_BACKUP_SEMANTICS
                     If m_FileHandle.IsInvalid Then
                         m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. Error=0x{0:x} {1}", m_LastError, DecodeAPIError(CType(m_LastError, APIErrors))))
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. Error=0x{0:x} {1}", m_LastError, DecodeAPIError(m_LastError)))
                         ' Failing to open returns False without setting the other attributes.
                         Exit Function
                     End If

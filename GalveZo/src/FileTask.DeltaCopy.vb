@@ -45,8 +45,7 @@ Partial Friend Class FileTask
                 Return
             Else
                 If m_FileCopyStatus IsNot Nothing Then
-                    m_FileCopyStatus.Flags = CType(m_FileCopyStatus.Flags Or FileActionStatus.FileActionFlags.SignatureCalculated,
-                                                   FileActionStatus.FileActionFlags)
+                    m_FileCopyStatus.Flags = m_FileCopyStatus.Flags Or FileActionStatus.FileActionFlags.SignatureCalculated
                 End If
                 ' m_DeltaProgress is the progress request reported during the copy. It is rebuilt
                 ' under m_DeltaProgressLock because every later update and the teardown in Finally
@@ -170,8 +169,8 @@ Partial Friend Class FileTask
                         ActivityCounter += 1
                         .SignatureLevel = LastSigLevel
                         .RequestType = DeltaRequest.RequestTypes.DeltaGetSeed
-                        .Flags = CType(DeltaRequest.DeltaRequestFlags.CheckCompressed Or
-                                       DeltaRequest.DeltaRequestFlags.GetSeedQueueFull, DeltaRequest.DeltaRequestFlags)
+                        .Flags = DeltaRequest.DeltaRequestFlags.CheckCompressed Or
+                                       DeltaRequest.DeltaRequestFlags.GetSeedQueueFull
                         ' set Seed Queue full to speed entire seed... queue sequentially, if going across the network.
                         ReDim .Needs(0 To 15)
                         ' The Needs buffer holds 16 bytes per need: an Int64 offset followed by an
@@ -276,9 +275,8 @@ Partial Friend Class FileTask
                     ' cleared once the needs for this level exist.
                     If m_FileCopyStatus IsNot Nothing Then
                         m_FileCopyStatus.BytesCopied = 0
-                        m_FileCopyStatus.Flags = CType(m_FileCopyStatus.Flags And Not FileActionStatus.FileActionFlags.
-                                                                                       SignatureCalculated,
-                                                       FileActionStatus.FileActionFlags)
+                        m_FileCopyStatus.Flags = m_FileCopyStatus.Flags And Not FileActionStatus.FileActionFlags.
+                                                                                       SignatureCalculated
                     End If
                     ' No needs left means nothing more can be matched. The level is forced to 0 so
                     ' the outer loop ends, and the remainder is copied straight from the seed
@@ -558,13 +556,11 @@ Partial Friend Class FileTask
                                             ' only on a ForwardToSeed buffer when no needs remain.
                                             ' That way only the buffer ending the pass's final
                                             ' need reaches the destinations with it.
-                                            .BlockType = CType((.BlockType And Not FileBuffer.sectDescFlags.EntireSeed),
-                                                               FileBuffer.sectDescFlags)
+                                            .BlockType = (.BlockType And Not FileBuffer.sectDescFlags.EntireSeed)
                                             If ((.BlockType And FileBuffer.sectDescFlags.ForwardToSeed) <>
                                                 FileBuffer.sectDescFlags.NoFlags) AndAlso
                                                NeedsQueue.Count = 0 Then
-                                                .BlockType = CType(.BlockType Or FileBuffer.sectDescFlags.EntireSeed,
-                                                                   FileBuffer.sectDescFlags)
+                                                .BlockType = .BlockType Or FileBuffer.sectDescFlags.EntireSeed
                                             End If
 
                                             RequestBufferReply(SeedDataBuffer)
@@ -664,12 +660,10 @@ Partial Friend Class FileTask
                                         BlockNumber += 1
                                     End If
                                     TempDeltaBuffer.BlockType =
-                                        CType((TempDeltaBuffer.BlockType And Not FileBuffer.sectDescFlags.EntireSeed),
-                                              FileBuffer.sectDescFlags)
+                                        (TempDeltaBuffer.BlockType And Not FileBuffer.sectDescFlags.EntireSeed)
                                     If LastBlockForRequest AndAlso NeedsQueue.Count = 0 Then
-                                        TempDeltaBuffer.BlockType = CType(TempDeltaBuffer.BlockType Or
-                                                                          FileBuffer.sectDescFlags.EntireSeed,
-                                                                          FileBuffer.sectDescFlags)
+                                        TempDeltaBuffer.BlockType = TempDeltaBuffer.BlockType Or
+                                                                          FileBuffer.sectDescFlags.EntireSeed
                                     End If
                                     'BytesWritten is return as -1 for an error or a delta request for the next level was sent
                                     'to the seed file.
@@ -721,12 +715,10 @@ Partial Friend Class FileTask
                                         BlockNumber += 1
                                     End If
                                     TempDeltaBuffer.BlockType =
-                                        CType((TempDeltaBuffer.BlockType And Not FileBuffer.sectDescFlags.EntireSeed),
-                                              FileBuffer.sectDescFlags)
+                                        (TempDeltaBuffer.BlockType And Not FileBuffer.sectDescFlags.EntireSeed)
                                     If LastBlockForRequest AndAlso NeedsQueue.Count = 0 Then
-                                        TempDeltaBuffer.BlockType = CType(TempDeltaBuffer.BlockType Or
-                                                                          FileBuffer.sectDescFlags.EntireSeed,
-                                                                          FileBuffer.sectDescFlags)
+                                        TempDeltaBuffer.BlockType = TempDeltaBuffer.BlockType Or
+                                                                          FileBuffer.sectDescFlags.EntireSeed
                                     End If
                                     RequestBufferReply(TempDeltaBuffer)
                                     If Not WriteToDestinations(TempDeltaBuffer, True) Then

@@ -402,13 +402,13 @@ Partial Friend Class FileTask : Implements IDisposable
                 ' IsLast is cleared while the current need still has bytes left, so a partial
                 ' slice is not taken as the end of the data.
                 If SeedNeedBytesLeft > 0 Then
-                    seedBuf.BlockType = CType(seedBuf.BlockType And Not FileBuffer.sectDescFlags.IsLast, FileBuffer.sectDescFlags)
+                    seedBuf.BlockType = seedBuf.BlockType And Not FileBuffer.sectDescFlags.IsLast
                 End If
                 cMELRADEX.cMELRADEXLog.InsertMsg($"{ModuleName}ReadDeltaSeedData SeedBytesRemaining={SeedNeedBytesLeft:n0}, Next Offset={SeedNeedOffset:n0}", True, True)
                 ' NtfsDataFinished marks the end of each individual need, not the end of the
                 ' file.
                 If SeedNeedBytesLeft = 0 Then
-                    seedBuf.BlockType = CType(seedBuf.BlockType Or FileBuffer.sectDescFlags.NtfsDataFinished, FileBuffer.sectDescFlags)
+                    seedBuf.BlockType = seedBuf.BlockType Or FileBuffer.sectDescFlags.NtfsDataFinished
                 End If
 
                 ' Enqueue and the byte count change under the same lock that

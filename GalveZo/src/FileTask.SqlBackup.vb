@@ -317,7 +317,7 @@ Partial Friend Class FileTask : Implements IDisposable
             m_TaskRequest.ex.AddMessage(Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex))
         End If
 
-        With CType(m_TaskRequest.ex, MELRADEXException)
+        With m_TaskRequest.ex
             If .EventSeverity = MELRADEXCommon.EventSeverity.NotSet Then
                 .EventSeverity = MELRADEXCommon.EventSeverity.Alert
             End If
@@ -331,7 +331,7 @@ Partial Friend Class FileTask : Implements IDisposable
                     .SetStackTrace(ex.StackTrace)
 
                 Else
-                    CType(m_TaskRequest.ex, Exception).Source = MELRADEXCommon.StackTrace(cMELRADEX.DebugMode, 2)
+                    m_TaskRequest.ex.Source = MELRADEXCommon.StackTrace(cMELRADEX.DebugMode, 2)
                 End If
             End If
         End With

@@ -115,13 +115,13 @@ Partial Class FileTask
                             String.Compare(.ComServerName, m_TaskRequest.ComServerName, True) = 0 Then
                             ' is our ServerName
                             ' We will use system events on the same service machine for all local paths
-                            Dim CurPrivs As TokenPrivileges = CType(.RequiredPrivileges And TokenPrivs, TokenPrivileges)
+                            Dim CurPrivs As TokenPrivileges = .RequiredPrivileges And TokenPrivs
                             ' Without SuperOpenParams or SecInfo, the privileges come from the
                             ' path's RequiredPrivileges minus TakeOwnership and Restore, not from
                             ' the action mask.
                             If .SuperOpenParams Is Nothing OrElse .SuperOpenParams.SecInfo = Nothing Then
-                                CurPrivs = CType(.RequiredPrivileges And Not (TokenPrivileges.TakeOwnership _
-                                    Or TokenPrivileges.Restore), TokenPrivileges)
+                                CurPrivs = .RequiredPrivileges And Not (TokenPrivileges.TakeOwnership _
+                                    Or TokenPrivileges.Restore)
                             End If
                             ThreadPoolClass.SetPrivileges(CurPrivs, .ServerName)
                         End If
