@@ -240,8 +240,7 @@ Partial Public Class FileIOService
 		Public Function CompareTo(other As RequestToReturn) As Integer Implements IComparable(Of RequestToReturn).CompareTo
 			' Ordering is decided entirely by FileTaskRequest.CompareTo. A Nothing other or
 			' Request throws rather than sorting first.
-			Dim iResult = Request.CompareTo(other.Request)
-			Return iResult
+			Return Request.CompareTo(other.Request)
 		End Function
 	End Class
 

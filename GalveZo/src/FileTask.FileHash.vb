@@ -129,8 +129,7 @@ Partial Friend Class FileTask
                         End If
                     End SyncLock
                     ' start calculation on this item
-                    Dim CpyFileIOItemCopy As FileIOItem = CopyFileIOItem
-                    Dim CopyAsyncDelegate As New FileIOItem.AsyncFileUtility(AddressOf CpyFileIOItemCopy.CalculateFileHash)
+                    Dim CopyAsyncDelegate As New FileIOItem.AsyncFileUtility(AddressOf CopyFileIOItem.CalculateFileHash)
                     CopyFileIOItem.TraceLogId = m_CopyLocalDest.JobDisplayId
                     Dim localFileUtil As New MELRADEXFileUtility With {.Request = MELRADEXFileUtility.MELRADEX_File_Utility_Req.DigestProcess Or MELRADEXFileUtility.MELRADEX_File_Utility_Req.ReadData,
                                                                   .Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.WriteData}
