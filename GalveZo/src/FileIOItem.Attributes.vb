@@ -246,7 +246,7 @@ Partial Friend Class FileIOItem
             If (AttributeBlock.Flags And MELRADEXAttributes.MELRADEX_Attrib_Flags.SetCompress) <> 0 Then
                 If m_FileHandle.IsInvalid Then
                     ' We need to open a file handle if our file isn't already opened.
-                    m_FileHandle = CreateFile(AttributeBlock.FilePath.FullPath, AccessFlags.GENERIC_READ Or AccessFlags.GENERIC_WRITE, ShareFlags.FILE_SHARE_READWRITE, IntPtr.Zero, CreationFlags.OPEN_EXISTING, &H2000000, IntPtr.Zero)   ' FILE_FLAG_BACKUP_SEMANTICS
+                    m_FileHandle = CreateFile(AttributeBlock.FilePath.FullPath, AccessFlags.GENERIC_READ Or AccessFlags.GENERIC_WRITE, ShareFlags.FILE_SHARE_READWRITE, IntPtr.Zero, CreationFlags.OPEN_EXISTING, CreateFileFlags.FILE_FLAG_BACKUP_SEMANTICS, IntPtr.Zero)
                     If m_FileHandle.IsInvalid Then
                         m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
                         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. Error=0x{0:x} {1}", m_LastError, DecodeAPIError(m_LastError)))

@@ -275,7 +275,7 @@ Partial Friend Class FileIOItem
 					ReadSize = CInt(toRead)
 				End If
 				' A failed read makes the function return False. Exceptions are rethrown.
-				If (ReadBlock(Buffer, 0, ReadSize, NumOfBytesRead, 0L, CType(0, FileBuffer.sectDescFlags))) = False Then
+				If (ReadBlock(Buffer, 0, ReadSize, NumOfBytesRead, 0L, FileBuffer.sectDescFlags.NoFlags)) = False Then
 					Exit Try
 				End If
 				toRead -= NumOfBytesRead
@@ -921,7 +921,7 @@ Partial Friend Class FileIOItem
 					' False and m_LastError set.
 					If (m_LastError = WinAPIs.APIErrors.ERROR_ACCESS_DENIED) Then
 						If (Not (AttrCleared)) Then
-							WinAPIs.SetFileAttributes(DirPath.InternalPath(False), CType(0, WinAPIs.FileAttributes))
+							WinAPIs.SetFileAttributes(DirPath.InternalPath(False), WinAPIs.FileAttributes.None)
 							AttrCleared = True
 						End If
 

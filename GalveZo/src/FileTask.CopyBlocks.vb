@@ -393,7 +393,7 @@ Partial Friend Class FileTask
               'It makes comressing faster if we use a larger destination buffer
               sendfsb.Buffer = GetBuffer(DataBlockSize, True)
               Compressor.SetOutputBuffer(sendfsb.Buffer, 0)
-              sendfsb.BlockType = encfsb.BlockType Or CType(256, FileBuffer.sectDescFlags)
+              sendfsb.BlockType = encfsb.BlockType Or FileBuffer.sectDescFlags.IsData
               sendfsb.BlockType = sendfsb.BlockType And Not (FileBuffer.sectDescFlags.EndOfStream Or FileBuffer.sectDescFlags.EndOfChange)
 
               ' Only sequence 1 carries header bytes.

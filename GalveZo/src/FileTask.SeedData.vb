@@ -603,7 +603,7 @@ Partial Friend Class FileTask : Implements IDisposable
             If m_CopyRemoteDests Is Nothing OrElse m_CopyRemoteDests.Count = 0 Then Exit Sub
 
             For Each copyRemoteDest As FileTaskRequest In m_CopyRemoteDests.Values
-                Dim svcItem As MELRADEXComServiceSetLib.ComServiceItem = FileIOService.cFileIOService.ServiceSet.FindOrCreateServiceItem(copyRemoteDest.ComServerName, "", CType(32, MELRADEXEnumLib.MFTEnums.AgentConfig_Flags))
+                Dim svcItem As MELRADEXComServiceSetLib.ComServiceItem = FileIOService.cFileIOService.ServiceSet.FindOrCreateServiceItem(copyRemoteDest.ComServerName, "", MELRADEXEnumLib.MFTEnums.AgentConfig_Flags.RPCUnsecured)
                 If svcItem IsNot Nothing Then
                     ' If no service item is found, the request keeps its existing
                     ' UseUdpTransport value.

@@ -1160,7 +1160,7 @@ Public Class MELRADEXFtp : Implements IDisposable
                         ElseIf ftpFile.IsFile Then
                             .dwFileAttributes = WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL
                         Else
-                            .dwFileAttributes = CType(0, WinAPIs.FileAttributes)
+                            .dwFileAttributes = WinAPIs.FileAttributes.None
                         End If
                         .ftCreationTime = ftpFile.Modified.ToFileTimeUtc
                         .ftLastAccessTime = 0
@@ -1193,7 +1193,7 @@ Public Class MELRADEXFtp : Implements IDisposable
                         ElseIf ftpFile.IsFile Then
                             .dwFileAttributes = WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL
                         Else
-                            .dwFileAttributes = CType(0, WinAPIs.FileAttributes)
+                            .dwFileAttributes = WinAPIs.FileAttributes.None
                         End If
                         .ftCreationTime = ftpFile.Modified.ToFileTimeUtc
                         .ftLastAccessTime = ftpFile.Modified.ToFileTimeUtc
