@@ -11,14 +11,16 @@ Imports FileTaskRequest = ZendaTec.FileTaskRequest
 Partial Module SyncFiles
 #Region "Quarter Options"
     ''' <summary>
-    ''' dt, du and dv cache the result of TotalNumberOfVolumes. dw, dx and dy cache the result of
-    ''' HasRemovableDrive. dz and ea hold the licence counters as they were at the last save.
+    ''' m_VolumeCountValid, m_VolumeCountRelId and m_VolumeCount cache the result of
+    ''' TotalNumberOfVolumes. m_RemovableDriveValid, m_RemovableDriveRelId and m_HasRemovableDrive
+    ''' cache the result of HasRemovableDrive. dz and ea hold the licence counters as they were at
+    ''' the last save.
     ''' </summary>
-    Dim dt As Boolean
-    Dim du, dv As Integer
-    Dim dw As Boolean
-    Dim dx As Integer
-    Dim dy As Boolean
+    Dim m_VolumeCountValid As Boolean
+    Dim m_VolumeCountRelId, m_VolumeCount As Integer
+    Dim m_RemovableDriveValid As Boolean
+    Dim m_RemovableDriveRelId As Integer
+    Dim m_HasRemovableDrive As Boolean
     Dim dz As Double
     Dim ea As Double
 
@@ -27,47 +29,47 @@ Partial Module SyncFiles
         ' For job sync objects RelId is ignored, so the first count is kept for the life of the
         ' module. Other types recount when RelId changes.
         If Globals.SyncObjType <> MELRADEXEnums.SyncObjectTypes.SyncTypeJob Then
-            If RelId <> du Then
-                du = RelId
-                dt = False
+            If RelId <> m_VolumeCountRelId Then
+                m_VolumeCountRelId = RelId
+                m_VolumeCountValid = False
             End If
         End If
         ' A server with no Volumes adds nothing, so no volumes gives 0.
-        If dt = False Then
-            dt = True
-            dv = 0
+        If m_VolumeCountValid = False Then
+            m_VolumeCountValid = True
+            m_VolumeCount = 0
 
             For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers
                 If ServItem.Volumes IsNot Nothing Then
-                    dv += CInt(DirectCast(ServItem.Volumes, VolumeSet).Count())
+                    m_VolumeCount += CInt(DirectCast(ServItem.Volumes, VolumeSet).Count())
                 End If
             Next
         End If
-        Return dv
+        Return m_VolumeCount
     End Function
 
     Friend Function HasRemovableDrive(RelId As Integer) As Boolean
 
         If SyncObjType <> MELRADEXEnums.SyncObjectTypes.SyncTypeJob Then
-            If RelId <> dx Then
-                dx = RelId
-                dw = False
+            If RelId <> m_RemovableDriveRelId Then
+                m_RemovableDriveRelId = RelId
+                m_RemovableDriveValid = False
             End If
         End If
-        ' dy ends True if any server's volume set reports a removable drive.
-        If dw = False Then
-            dw = True
-            dy = False
+        ' m_HasRemovableDrive ends True if any server's volume set reports a removable drive.
+        If m_RemovableDriveValid = False Then
+            m_RemovableDriveValid = True
+            m_HasRemovableDrive = False
 
             For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers
                 If ServItem.Volumes IsNot Nothing Then
                     If DirectCast(ServItem.Volumes, VolumeSet).HasRemovableDrive Then
-                        dy = True
+                        m_HasRemovableDrive = True
                     End If
                 End If
             Next
         End If
-        Return dy
+        Return m_HasRemovableDrive
     End Function
 
     Private Sub ProcessCompletedFileCopy(ByVal ftRequest As FileTaskRequest, ByVal ActionPath As ActionPath)
