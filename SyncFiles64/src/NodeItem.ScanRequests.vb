@@ -16,10 +16,10 @@ Partial Friend Class NodeItem
 
 #Region " Schedule next cache scan. "
   Public Sub ScanRequest(ByVal ScanReason As FileTaskRequest.RequestFlags, ByVal ScanSubfolders As Boolean, Optional ByVal ForceScan As Boolean = False)
-    Dim FnVi As Int32
+    Dim ThisRtn As Int32
     Dim NewNodeFlags As Int32
     Try
-      FnVi = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ScanRequest", MELRADEX_Status_GroupId.GroupId_cMELRADEX)
+      ThisRtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ScanRequest", MELRADEX_Status_GroupId.GroupId_cMELRADEX)
       ' The mutex is taken before s_LockNodes here and in PurgeObsoleteNodes. Keep that order
       ' wherever both are held. The early Return below still releases the mutex in Finally.
       s_LockNodesTable.WaitOne()
@@ -137,7 +137,7 @@ Partial Friend Class NodeItem
       MELRADEX_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(FnVi)
+      cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
       s_LockNodesTable.ReleaseMutex()
     End Try
   End Sub
@@ -278,12 +278,12 @@ Partial Friend Class NodeItem
   Public Shared Sub PurgeObsoleteNodes(ByVal PurgeAll As Boolean)
     Static NextPurgeDate As Date = #1/1/1900#
 
-    Dim FnVi As Int32
+    Dim ThisRtn As Int32
     Dim ObsoleteId As Date
     Dim NodesToPurge As LinkedList(Of NodeItem)
     Dim SearchList As LinkedList(Of String)
     Try
-      FnVi = cMELRADEX.MELRADEX_RoutinePush("SPINodeItem.PurgeObsoleteNodes PurgeAll=" & CStr(PurgeAll), MELRADEX_Status_GroupId.GroupId_cMELRADEX)
+      ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SPINodeItem.PurgeObsoleteNodes PurgeAll=" & CStr(PurgeAll), MELRADEX_Status_GroupId.GroupId_cMELRADEX)
 
       ' No purging happens while backup thinning is active.
       If g_BackupThinningActive Then Return
@@ -366,7 +366,7 @@ ContinueLoop:
       MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
     Finally
       If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Nodes remain active. ", s_Nodes.Count), True, True)
-      cMELRADEX.MELRADEX_RoutinePop(FnVi)
+      cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
     End Try
 
   End Sub
@@ -395,10 +395,10 @@ ContinueLoop:
   ''' </summary>
   Private Sub ReadNodesForFolderContents()
     If m_ChildNodesLoaded = True Then Return
-    Dim FnVi As Integer
+    Dim ThisRtn As Integer
     Try
       'Read all child nodes. This will become the cSyncDBAccess.Tables.Nodes Collection.
-      FnVi = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReadNodesForFolderContents", MELRADEX_Status_GroupId.GroupId_cMELRADEX)
+      ThisRtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReadNodesForFolderContents", MELRADEX_Status_GroupId.GroupId_cMELRADEX)
       Dim FillCount As Int32 = 0
       ' Jet gets positional ? parameters, while other providers get named ones. The values are the
       ' same in both cases.
@@ -432,7 +432,7 @@ ContinueLoop:
     Finally
       ' LastAccess is refreshed even when the read fails.
       m_LastAccess = Date.UtcNow
-      cMELRADEX.MELRADEX_RoutinePop(FnVi)
+      cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
     End Try
   End Sub
 

@@ -424,11 +424,11 @@ Friend Class RuleItem
             Else
                 ' The handle from the push must be given back to the pop so the routine stack
                 ' stays balanced.
-                Dim mh As Integer = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("RuleItem.Dispose", -2)
+                Dim ThisRtn As Integer = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("RuleItem.Dispose", -2)
                 'Free Unmanaged objects
                 'Free Managed objects
                 FileMasks = Nothing
-                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(mh)
+                MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
             End If
         Catch ex As Exception
             Call MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")

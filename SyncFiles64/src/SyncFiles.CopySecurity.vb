@@ -39,7 +39,7 @@ Partial Module SyncFiles
 
         Dim Request As FileTaskRequest
         Dim Request2 As FileTaskRequest
-        Dim k1 As Integer
+        Dim ThisRtn As Integer
 
         Dim ArchiveRoot As Boolean
         Dim ActionResult As Integer
@@ -50,7 +50,7 @@ Partial Module SyncFiles
         Dim tForm As SIDTransform_Flags
 
         Try
-            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.FileCopySecurity", RoutinePriorities.ProfileLevel12)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.FileCopySecurity", RoutinePriorities.ProfileLevel12)
 
             ArchiveRoot = CurJobItem.Roots(iDest).IsArchiveRoot And Not IgnoreDestArchive
 
@@ -187,7 +187,7 @@ Partial Module SyncFiles
                     AlertFilter_FilterTypes.FileCopy)
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
         Return False
@@ -196,16 +196,16 @@ Partial Module SyncFiles
 
     Private Sub TerminateSyncProg()
 
-        Dim k1 As Integer
+        Dim ThisRtn As Integer
         Dim JobName As String
         Dim dictRelationNames As Dictionary(Of Integer, String)
         Dim xServer As QuaroTo.MELRADEXServerItem
 
         Try
-            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.TerminateSyncProg", RoutinePriorities.ProfileLevel12)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.TerminateSyncProg", RoutinePriorities.ProfileLevel12)
 
             ' The flag is set before any work, so a second call returns at once even if the
-            ' first failed part way; Exit Sub still runs Finally and pops k1.
+            ' first failed part way; Exit Sub still runs Finally and pops ThisRtn.
             If m_TerminateStarted Then Exit Sub
             m_TerminateStarted = True
 
@@ -321,7 +321,7 @@ Partial Module SyncFiles
             End If
             Exit Try
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
     End Sub
@@ -638,11 +638,11 @@ Partial Module SyncFiles
     End Sub
 
     Private Sub MarkDeletesToCleanArchive()
-        Dim k1 As Integer
+        Dim ThisRtn As Integer
         Dim Index1 As Integer
 
         Try
-            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.MarkDeletesToCleanArchive", RoutinePriorities.ProfileLevel12)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.MarkDeletesToCleanArchive", RoutinePriorities.ProfileLevel12)
 
             ' Restore rules, jobs without archives and rule sets with subfolder references
             ' never mark archive deletes.
@@ -669,7 +669,7 @@ Partial Module SyncFiles
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
     End Sub

@@ -17,7 +17,7 @@ Partial Module SyncFiles
 
     Private Function WriteFileHistory(ByVal TriggerRequest As FileTaskRequest) As Boolean
         Const cRoutine As String = "SyncFiles.WriteFileHistory"
-        Dim LastHist As Integer, cRed As Integer, DeletedPaths As Integer
+        Dim LastHist As Integer, ThisRtn As Integer, DeletedPaths As Integer
         Dim UpdHist As Boolean, FileListChanged As Boolean, AsscHistExists As Boolean
         Dim OrigHist As Boolean
         Dim ActionsFlags As Integer
@@ -27,7 +27,7 @@ Partial Module SyncFiles
         ' The result is False only when an exception is caught. Every other exit returns True.
         WriteFileHistory = True
         Try 'Catch
-            cRed = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
             ' Returning from inside Try still runs the Finally block, so the tables are saved even
             ' in TestMode.
             If SyncRunMode = SyncRunModes.TestMode Then Return True
@@ -336,7 +336,7 @@ Partial Module SyncFiles
             ' This runs on every exit: the TestMode return, both Exit Function paths, the early
             ' Return for adds, and after an exception.
             SaveHistoryTables(False, False, 0)
-            cMELRADEX.MELRADEX_RoutinePop(cRed)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
     End Function
 
@@ -466,9 +466,9 @@ Partial Module SyncFiles
     ''' <summary>   Syncs file close job. </summary>
     Friend Sub SyncCloseJob()
         Const cRoutine As String = "SyncFiles.SyncCloseJob"
-        Dim cRed As Integer
+        Dim ThisRtn As Integer
         Try 'Catch
-            cRed = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2) 'Entering routine. Push onto stack.
 
             cProgress.StartInitTask(MELRADEX_Msg(6707), False, True)
             ' Queue items are written before the history tables are saved.
@@ -484,7 +484,7 @@ Partial Module SyncFiles
             ' Errors are shown and swallowed, so closing never throws to the caller.
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(cRed)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
     End Sub
 

@@ -114,9 +114,9 @@ Module SyncScheduling
         Dim NewDBConnectionMade As Boolean
         Dim MonitorIntervals As MonitorIntervalsRow()
 
-        Dim FxN As Integer
+        Dim ThisRtn As Integer
         Try
-            FxN = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LoadMonitorIntervals", -2)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LoadMonitorIntervals", -2)
             ' The mutex guards the shared tables through the fill and the select, and is released
             ' in Finally.
             cSyncCommon.LockTables.WaitOne()
@@ -159,7 +159,7 @@ Module SyncScheduling
         Finally
             ' The adapter is freed only when this call created it.
             If NewDBConnectionMade Then cSyncDBAccess.DataAdapterFree(cSyncDBAccess.Tables.MonitorIntervals)
-            cMELRADEX.MELRADEX_RoutinePop(FxN)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
             cSyncCommon.LockTables.ReleaseMutex()
 
         End Try
@@ -211,7 +211,7 @@ Module SyncScheduling
     Dim ExecInSeconds As Date
 
         Dim TDay As Int32
-        Dim FxN As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetNextExecutionDateAndTime", -2)
+        Dim ThisRtn As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetNextExecutionDateAndTime", -2)
         ' A base date in the past restarts today at the configured RunTime.
         If Schedule.BaseDate < Today Then
 
@@ -339,7 +339,7 @@ GetOut:
         ' NextSchedExec mirrors NextExecution on every exit, including after disabling.
         Schedule.SchedulesRow.NextSchedExec = Schedule.SchedulesRow.NextExecution
         MELRADEXDBLib4.MELRADEXAdoNet.VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.Schedules, Schedule.SchedulesRow)
-        cMELRADEX.MELRADEX_RoutinePop(FxN)
+        cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
 
     End Sub
     ''' <summary>
@@ -352,7 +352,7 @@ GetOut:
         Dim TDate As Date
         Dim Week As Int32
 
-        Dim FxN As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetNextExecutionDate", -2)
+        Dim ThisRtn As Integer = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetNextExecutionDate", -2)
 
         NewDate = Schedule.BaseDate.Date
         Do
@@ -392,7 +392,7 @@ NextDay:
             NewDate = NewDate.AddDays(1)
         Loop
         TDate = NewDate
-        cMELRADEX.MELRADEX_RoutinePop(FxN)
+        cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         Return TDate
 
     End Function

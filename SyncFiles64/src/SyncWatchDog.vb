@@ -23,9 +23,9 @@ Partial Friend Class SyncWatch
     ''' </summary>
     Private Sub ProcessIdle()
 
-        Dim RB As Integer
+        Dim ThisRtn As Integer
         Try
-            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ProcessIdle", -2)
+            ThisRtn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ProcessIdle", -2)
 
             ProcessCompletedFileTasks("")
 
@@ -190,7 +190,7 @@ Partial Friend Class SyncWatch
 
         Finally
             ' This Finally also runs on the early Return, keeping push and pop paired.
-            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
     End Sub
 
@@ -272,7 +272,7 @@ Partial Friend Class SyncWatch
     ''' <param name="ftRequest">The request object with the checkpoint information.</param>
     Public Sub CheckpointRequest(ByVal ftRequest As FileTaskRequest, Optional ByVal PurgeFromQueueTable As Boolean = False)
 
-        Dim RB As Integer
+        Dim ThisRtn As Integer
 
         Static dateNextUpdateStopJrnlMonitorTime As Date = #1/1/1900# 'For Periodic Checkpointing
 
@@ -283,7 +283,7 @@ Partial Friend Class SyncWatch
                 Exit Sub
 
         Try
-            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CheckpointRequest", -2)
+            ThisRtn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CheckpointRequest", -2)
             'Since the journal was not updated in some obscure case, this can get called and assert asking the limit
             'The buffer overflow interval will not have any journal record to processes.
 
@@ -366,7 +366,7 @@ Partial Friend Class SyncWatch
             Throw                           'SPI_AssertErrAttach handles the cleanup
 
         Finally
-            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
     End Sub
 
@@ -378,14 +378,14 @@ Partial Friend Class SyncWatch
     ''' <remarks>Certain items on the SystemJournalQueue must be processed before checkpointing the change journal</remarks>
     Friend Sub CheckpointChangeJournals(Optional ByVal IsIdle As Boolean = False)
 
-        Dim RB As Integer
+        Dim ThisRtn As Integer
 
         Dim VolumesToWrite As Dictionary(Of String, VolumeInfo)
         Dim LimJobs, JobIdx, lim_RootIndex, RootIndex As Integer
         Dim rootItem As RootPathItem
         Dim VolKey As String
         Try
-            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CheckpointChangeJournals", -2)
+            ThisRtn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CheckpointChangeJournals", -2)
 
             ' Queue table items are written before the stop check, so they are saved even when no
             ' checkpoint follows.
@@ -442,7 +442,7 @@ Partial Friend Class SyncWatch
             ' Errors are reported here and not rethrown, so callers carry on.
             Globals.AssertDebugNotify(exp1, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
-            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
     End Sub
 
@@ -461,8 +461,8 @@ Partial Friend Class SyncWatch
 
     Private Sub InitializeMonitorIntervals()
 
-        Dim RB As Integer
-        RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.InitializeMonitorIntervals", -2)
+        Dim ThisRtn As Integer
+        ThisRtn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.InitializeMonitorIntervals", -2)
 
         If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then
             SyncScheduling.LoadMonitorIntervals(Globals.cSyncCommon.ScheduleId, m_Intervals)
@@ -497,7 +497,7 @@ Partial Friend Class SyncWatch
         ActiveInterval = -1
         ScanMonitorIntervals(False)
 
-        MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
+        MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
     End Sub
 
     ''' <summary>
@@ -518,10 +518,10 @@ Partial Friend Class SyncWatch
         Dim OldActiveInterval As Integer
         Dim nowLocal As Date, nowDateLocal As Date
         Dim nowSecondsLocal As Double
-        Dim RB As Integer
+        Dim ThisRtn As Integer
 
         Try
-            RB = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ScanMonitorIntervals", -2)
+            ThisRtn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.ScanMonitorIntervals", -2)
 
             ' check for updated Monitor intervals.
 
@@ -785,7 +785,7 @@ Partial Friend Class SyncWatch
             Globals.AssertDebugNotify(exp1, "", "", "", True, MsgBoxStyle.OkOnly)
         Finally
             ReCursingON = False
-            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(RB)
+            MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
     End Sub
