@@ -2091,7 +2091,7 @@ SkipDestShare:
                     If Len(cMELRADEX.MELRADEXErr_Description) = 0 Then
                         Result = "ERROR_UNKNOWN"
                     Else
-                        Result = CStr(cMELRADEX.MELRADEXErr_Description)
+                        Result = cMELRADEX.MELRADEXErr_Description
                     End If
             End Select
         Catch ex As Exception

@@ -160,7 +160,7 @@ Partial Friend Class NodeItem
       ' Keys are (RelationId << 32) + NodeId, so the high half gives the relation and the low 31
       ' bits give the node; NodeId 17 in relation 3 is key 12884901905, which splits back to 3 and
       ' 17. Bit 31 is masked off, so this round trip holds only for non-negative NodeIds.
-      Dim NodeId As Int32 = CInt(Key And CType(&H7FFFFFFFL, Int64))
+      Dim NodeId As Int32 = CInt(Key And &H7FFFFFFFL)
       Dim Node As NodeItem = NodeItem.FindNodeByNodeId(RelIndex, NodeId)
       If Not Node Is Nothing Then
         ' 1/1/1900 is passed when there is no scan time to show, and the time is then left out of
@@ -187,7 +187,7 @@ Partial Friend Class NodeItem
             ' Add in matching filenames
             For Each kvp As KeyValuePair(Of Long, Date) In s_NodesToScan
               Dim RelIndex As Int32 = CInt(kvp.Key >> 32)
-              Dim NodeId As Int32 = CInt(kvp.Key And CType(&H7FFFFFFFL, Int64))
+              Dim NodeId As Int32 = CInt(kvp.Key And &H7FFFFFFFL)
               Dim Node As NodeItem = NodeItem.FindNodeByNodeId(RelIndex, NodeId)
               If Not Node Is Nothing Then
                 sb.Append(Chr(13) & Chr(10))
@@ -199,7 +199,7 @@ Partial Friend Class NodeItem
             ' Add in matching filenames
             For Each Key As Long In s_NodesReturnedForScan.Keys
               Dim RelIndex As Int32 = CInt(Key >> 32)
-              Dim NodeId As Int32 = CInt(Key And CType(&H7FFFFFFFL, Int64))
+              Dim NodeId As Int32 = CInt(Key And &H7FFFFFFFL)
               Dim Node As NodeItem = NodeItem.FindNodeByNodeId(RelIndex, NodeId)
               If Not Node Is Nothing Then
                 sb.Append(Chr(13) & Chr(10))
