@@ -76,8 +76,7 @@ Public Class ArchiveRuleItem
     ''' </summary>
     Public ReadOnly Property ArchiveRuleId As Integer
         Get
-            Dim retval As Integer = m_ArchiveRuleRow.ArchiveRuleId
-            Return retval
+            Return m_ArchiveRuleRow.ArchiveRuleId
         End Get
     End Property
 
@@ -99,8 +98,7 @@ Public Class ArchiveRuleItem
 
     Public ReadOnly Property NumIntervals As Integer
         Get
-            Dim Temp As Integer = m_Intervals.Count
-            Return Temp
+            Return m_Intervals.Count
         End Get
     End Property
 
@@ -117,8 +115,7 @@ Public Class ArchiveRuleItem
     ''' </summary>
     Public Property ArchiveRuleName As String
         Get
-            Dim retval As String = m_ArchiveRuleRow.ArchiveRuleName
-            Return retval
+            Return m_ArchiveRuleRow.ArchiveRuleName
         End Get
         Set(value As String)
             If m_ArchiveRuleRow.ArchiveRuleName <> value Then
@@ -135,8 +132,7 @@ Public Class ArchiveRuleItem
     ''' </summary>
     Public ReadOnly Property ArchiveRetention As Double
         Get
-            Dim retval As Double = m_ArchiveRuleRow.ArchiveRetention
-            Return retval
+            Return m_ArchiveRuleRow.ArchiveRetention
         End Get
     End Property
 

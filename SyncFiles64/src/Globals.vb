@@ -402,8 +402,7 @@ Friend Module Globals
     Return Result
   End Function
   Friend Function ArchiveExtractName(ByRef FileName As String) As String
-    Dim ExtractName As String = Left(FileName, Len(FileName) - 10)
-    Return ExtractName
+    Return Left(FileName, Len(FileName) - 10)
   End Function
   Friend Function ArchiveExtractVersion(ByRef FileName As String) As Integer
     ' The version sits at characters 9–6 from the end. In "a.doc~0012C.~~A" it is 12.
