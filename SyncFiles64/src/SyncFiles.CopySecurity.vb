@@ -450,9 +450,9 @@ Partial Module SyncFiles
 
             End If
 
-            Dim Protect1 As Boolean
+            Dim PreferTriggerPath As Boolean
             ' Only journal triggers, not folder scans, start out protected.
-            Protect1 = Not TriggerRequest.IsFolderScan
+            PreferTriggerPath = Not TriggerRequest.IsFolderScan
 
             'Need to set change journal case with highest index and no date changes also
             For Index1 = 1 To Rule.NumDestRoots
@@ -537,7 +537,7 @@ Partial Module SyncFiles
                         End If
                         If TriggerRequest.TriggerPathIdx >= 0 Then
                             'Dont sync other roots during folder scan during Journal sync 1 path/folder
-                            If Protect1 AndAlso _
+                            If PreferTriggerPath AndAlso _
                                TriggerRequest.ActionPaths(TriggerRequest.TriggerPathIdx).RootIndex = Index2 AndAlso _
                               Not CurJobItem.SavesHistory Then
                                 Dim RootItem As VolumeInfo
@@ -548,7 +548,7 @@ Partial Module SyncFiles
                                     ' trigger path stops being preferred.
                                     If (Hist(Index2).CreateDate > RootItem.LastJournalEventTime OrElse _
                                             Hist(Index2).AlterDate > RootItem.LastJournalEventTime) Then
-                                        Protect1 = False
+                                        PreferTriggerPath = False
                                         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File {0} modified or created after trigger journal entry.", Hist(Index2).FileName), True)
                                     End If
                                 End If
@@ -580,7 +580,7 @@ Partial Module SyncFiles
                         GetMultiWaySourcePath = NewFileNum
                     ElseIf NewAttrNum <> 0 Then
                         GetMultiWaySourcePath = NewAttrNum
-                    ElseIf TriggerRequest.TriggerPathIdx >= 0 AndAlso Protect1 Then
+                    ElseIf TriggerRequest.TriggerPathIdx >= 0 AndAlso PreferTriggerPath Then
                         GetMultiWaySourcePath = TriggerRequest.ActionPaths(TriggerRequest.TriggerPathIdx).RootIndex
                     ElseIf CaseChgPath <> 0 Then
                         GetMultiWaySourcePath = CaseChgPath
@@ -592,7 +592,7 @@ Partial Module SyncFiles
                 End If
             Else
                 ' Without history a protected journal trigger outranks every date comparison.
-                If TriggerRequest.TriggerPathIdx >= 0 AndAlso Protect1 Then
+                If TriggerRequest.TriggerPathIdx >= 0 AndAlso PreferTriggerPath Then
                     GetMultiWaySourcePath = TriggerRequest.ActionPaths(TriggerRequest.TriggerPathIdx).RootIndex
                 ElseIf UseFileMatch Then
                     GetMultiWaySourcePath = NewFileNum

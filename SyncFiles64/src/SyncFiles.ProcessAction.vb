@@ -14,7 +14,7 @@ Partial Friend Module SyncFiles
   ''' Holds the JournalItemsProcessed value recorded at the last self-gen filter purge.
   ''' ProcessAction compares against it so a purge runs at most once per 100 journal items.
   ''' </summary>
-  Private dm As Long ' variables for optimizing the self-gen filter purge function
+  Private m_JournalItemsAtLastPurge As Long ' variables for optimizing the self-gen filter purge function
 
   ''' <summary>
   ''' This function processes one action request (TriggerRequest) against all of the current items in Globals.Hist(),
@@ -75,15 +75,15 @@ Partial Friend Module SyncFiles
       'NOTE: If we do this, pieces such as automailbox are not going to work until we get actions into the file activity table.  To 
       '           say the least, this should not happen very often.
       SelfGeneratedChangeEvents = cQueueMgr.SelfGenChangeEventsCount
-      ' FilesSincePurge counts journal items since the last purge, with dm holding the count taken
-      ' at that purge. For example, if dm is 500 and JournalItemsProcessed is 620, FilesSincePurge
+      ' FilesSincePurge counts journal items since the last purge, with m_JournalItemsAtLastPurge holding the count taken
+      ' at that purge. For example, if m_JournalItemsAtLastPurge is 500 and JournalItemsProcessed is 620, FilesSincePurge
       ' is 120. The purge runs only if there are also more than 1000 self-generated change events,
-      ' and dm then becomes 620, so the next purge cannot happen before item 721.
-      Dim FilesSincePurge As Long = cProgress.CurrentJobStatistics.JournalItemsProcessed - dm
+      ' and m_JournalItemsAtLastPurge then becomes 620, so the next purge cannot happen before item 721.
+      Dim FilesSincePurge As Long = cProgress.CurrentJobStatistics.JournalItemsProcessed - m_JournalItemsAtLastPurge
       If SelfGeneratedChangeEvents > 1000 AndAlso FilesSincePurge > 100 Then
         'Dictionary.Remove() is a slow operation.  We're willing to only purge once per 100 files.  
         'This keeps the normal code operating quickly and prevents constant performance impact.
-        dm = cProgress.CurrentJobStatistics.JournalItemsProcessed
+        m_JournalItemsAtLastPurge = cProgress.CurrentJobStatistics.JournalItemsProcessed
         PurgeSelfGenFilters(False)
       End If
 

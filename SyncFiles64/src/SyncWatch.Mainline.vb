@@ -171,11 +171,11 @@ Partial Friend Class SyncWatch
                         If JobSet(rGlblRel) Is Nothing Then Continue For
                         ' Constraints are turned off only while the tables are cleared, then put
                         ' back to their previous value, not forced on.
-                        Dim ECMyPointer As Boolean = cSyncDBAccess.Tables.EnforceConstraints
+                        Dim SavedEnforceConstraints As Boolean = cSyncDBAccess.Tables.EnforceConstraints
                         cSyncDBAccess.Tables.EnforceConstraints = False
                         cSyncDBAccess.Tables.FileActions.Clear()
                         cSyncDBAccess.Tables.FileHistory.Clear()
-                        cSyncDBAccess.Tables.EnforceConstraints = ECMyPointer
+                        cSyncDBAccess.Tables.EnforceConstraints = SavedEnforceConstraints
                     Next
 
                     ' This relies on the enum order: every status below AbortingRttf is treated as
