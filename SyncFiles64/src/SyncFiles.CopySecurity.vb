@@ -39,7 +39,7 @@ Partial Module SyncFiles
 
         Dim Request As FileTaskRequest
         Dim Request2 As FileTaskRequest
-        Dim k1 As Integer
+        Dim ThisRtn As Integer
 
         Dim ArchiveRoot As Boolean
         Dim ActionResult As Integer
@@ -50,7 +50,7 @@ Partial Module SyncFiles
         Dim tForm As SIDTransform_Flags
 
         Try
-            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.FileCopySecurity", RoutinePriorities.ProfileLevel12)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.FileCopySecurity", RoutinePriorities.ProfileLevel12)
 
             ArchiveRoot = CurJobItem.Roots(iDest).IsArchiveRoot And Not IgnoreDestArchive
 
@@ -187,7 +187,7 @@ Partial Module SyncFiles
                     AlertFilter_FilterTypes.FileCopy)
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
         Return False
@@ -196,16 +196,16 @@ Partial Module SyncFiles
 
     Private Sub TerminateSyncProg()
 
-        Dim k1 As Integer
+        Dim ThisRtn As Integer
         Dim JobName As String
         Dim dictRelationNames As Dictionary(Of Integer, String)
         Dim xServer As QuaroTo.MELRADEXServerItem
 
         Try
-            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.TerminateSyncProg", RoutinePriorities.ProfileLevel12)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.TerminateSyncProg", RoutinePriorities.ProfileLevel12)
 
             ' The flag is set before any work, so a second call returns at once even if the
-            ' first failed part way; Exit Sub still runs Finally and pops k1.
+            ' first failed part way; Exit Sub still runs Finally and pops ThisRtn.
             If m_TerminateStarted Then Exit Sub
             m_TerminateStarted = True
 
@@ -321,7 +321,7 @@ Partial Module SyncFiles
             End If
             Exit Try
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
     End Sub
@@ -450,9 +450,9 @@ Partial Module SyncFiles
 
             End If
 
-            Dim Protect1 As Boolean
+            Dim PreferTriggerPath As Boolean
             ' Only journal triggers, not folder scans, start out protected.
-            Protect1 = Not TriggerRequest.IsFolderScan
+            PreferTriggerPath = Not TriggerRequest.IsFolderScan
 
             'Need to set change journal case with highest index and no date changes also
             For Index1 = 1 To Rule.NumDestRoots
@@ -537,7 +537,7 @@ Partial Module SyncFiles
                         End If
                         If TriggerRequest.TriggerPathIdx >= 0 Then
                             'Dont sync other roots during folder scan during Journal sync 1 path/folder
-                            If Protect1 AndAlso _
+                            If PreferTriggerPath AndAlso _
                                TriggerRequest.ActionPaths(TriggerRequest.TriggerPathIdx).RootIndex = Index2 AndAlso _
                               Not CurJobItem.SavesHistory Then
                                 Dim RootItem As VolumeInfo
@@ -548,7 +548,7 @@ Partial Module SyncFiles
                                     ' trigger path stops being preferred.
                                     If (Hist(Index2).CreateDate > RootItem.LastJournalEventTime OrElse _
                                             Hist(Index2).AlterDate > RootItem.LastJournalEventTime) Then
-                                        Protect1 = False
+                                        PreferTriggerPath = False
                                         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File {0} modified or created after trigger journal entry.", Hist(Index2).FileName), True)
                                     End If
                                 End If
@@ -580,7 +580,7 @@ Partial Module SyncFiles
                         GetMultiWaySourcePath = NewFileNum
                     ElseIf NewAttrNum <> 0 Then
                         GetMultiWaySourcePath = NewAttrNum
-                    ElseIf TriggerRequest.TriggerPathIdx >= 0 AndAlso Protect1 Then
+                    ElseIf TriggerRequest.TriggerPathIdx >= 0 AndAlso PreferTriggerPath Then
                         GetMultiWaySourcePath = TriggerRequest.ActionPaths(TriggerRequest.TriggerPathIdx).RootIndex
                     ElseIf CaseChgPath <> 0 Then
                         GetMultiWaySourcePath = CaseChgPath
@@ -592,7 +592,7 @@ Partial Module SyncFiles
                 End If
             Else
                 ' Without history a protected journal trigger outranks every date comparison.
-                If TriggerRequest.TriggerPathIdx >= 0 AndAlso Protect1 Then
+                If TriggerRequest.TriggerPathIdx >= 0 AndAlso PreferTriggerPath Then
                     GetMultiWaySourcePath = TriggerRequest.ActionPaths(TriggerRequest.TriggerPathIdx).RootIndex
                 ElseIf UseFileMatch Then
                     GetMultiWaySourcePath = NewFileNum
@@ -638,11 +638,11 @@ Partial Module SyncFiles
     End Sub
 
     Private Sub MarkDeletesToCleanArchive()
-        Dim k1 As Integer
+        Dim ThisRtn As Integer
         Dim Index1 As Integer
 
         Try
-            k1 = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.MarkDeletesToCleanArchive", RoutinePriorities.ProfileLevel12)
+            ThisRtn = cMELRADEX.MELRADEX_RoutinePush("SyncFiles.MarkDeletesToCleanArchive", RoutinePriorities.ProfileLevel12)
 
             ' Restore rules, jobs without archives and rule sets with subfolder references
             ' never mark archive deletes.
@@ -669,7 +669,7 @@ Partial Module SyncFiles
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(k1)
+            cMELRADEX.MELRADEX_RoutinePop(ThisRtn)
         End Try
 
     End Sub
