@@ -234,7 +234,7 @@ Module MSyncCmd
               ' BusyAgentId holds "<server key>|<job GUID>". The first part indexes ServerSet.
               Dim aBusyAgentId As String() = Schedule.BusyAgentId.Split("|")
               Dim Sched As QuaroTo.MELRADEXServerItem = ServerSet.Item(CInt(aBusyAgentId(0)))
-              Dim JobId As Guid = New Guid(CStr(aBusyAgentId(1)))
+              Dim JobId As Guid = New Guid(aBusyAgentId(1))
 
               ' The module name fields are set only so that StopRunningJob's messages name this
               ' schedule. ScheduleType 1 is treated as a monitor.
@@ -619,7 +619,7 @@ Module MSyncCmd
 
           Dim Sched As QuaroTo.MELRADEXServerItem = ServerSet.Item(CInt(aBusyAgentId(0)))
           FindRunningJob = Sched.ComService
-          JobId = New Guid(CStr(aBusyAgentId(1)))
+          JobId = New Guid(aBusyAgentId(1))
 
         End With
 
@@ -661,7 +661,7 @@ Module MSyncCmd
           End If
 
           FindRunningJob = ServerSet.Item(CInt(aBusyAgentId(0))).ComService
-          JobId = New Guid(CStr(aBusyAgentId(1)))
+          JobId = New Guid(aBusyAgentId(1))
         End With
       End If
 

@@ -1502,14 +1502,14 @@ Partial Public Class SyncPreview
             If FileGrid.SelectedItems.Count > 0 Then
                 SelectedPreviewItems = FileGrid.SelectedItems
                 CurPreviewItem = CType(SelectedPreviewItems(0), FilePreviewItem)
-                iSelectedRelationId = CInt(CurPreviewItem.RelationId)
+                iSelectedRelationId = CurPreviewItem.RelationId
                 iSelectedNodeId = CurPreviewItem.NodeId
                 iSelectedFileId = CurPreviewItem.FileId
             ElseIf NodesTree.SelectedItems.Count > 0 Then
                 SelectedTreeItems = NodesTree.SelectedItems
                 SelectedTreeItem = CType(SelectedTreeItems(0), TreeNodeItem)
-                iSelectedRelationId = CInt(SelectedTreeItem.RelationId)
-                iSelectedNodeId = CInt(SelectedTreeItem.NodeId)
+                iSelectedRelationId = SelectedTreeItem.RelationId
+                iSelectedNodeId = SelectedTreeItem.NodeId
                 iSelectedFileId = 0
             Else
                 'Both SelectedPreviewItems and SelectedTreeItems have no rows

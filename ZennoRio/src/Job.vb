@@ -942,10 +942,10 @@ Friend Class Job
                 ' The handle only checks that the root can be opened and is closed at once.
                 ' BackupSemantics is what lets CreateFile open a folder.
                 NewMonitor = WinAPIs.CreateFile(FullPath.InternalPath,
-                    CType(MELRADEXEnums.AccessFlags.GENERIC_READ, MELRADEXEnums.AccessFlags),
+                    MELRADEXEnums.AccessFlags.GENERIC_READ,
                     CType(3, MELRADEXEnums.ShareFlags),
                     System.IntPtr.Zero,
-                    CType(MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags),
+                    MELRADEXEnums.CreationFlags.OPEN_EXISTING,
                     WinAPIs.FileAttributes.BackupSemantics,
                     Nothing)
                 If NewMonitor Is Nothing OrElse NewMonitor.IsInvalid Then
@@ -2025,10 +2025,10 @@ SkipCheck:
             Dim FullPath As New MELRADEXPathInfo(LocalRoot.FullRootPath & LockItem.Folder & LockItem.FileName, False, False, 0, False, 0, "")
 
             hHandle = WinAPIs.CreateFile(FullPath.InternalPath,
-                    CType(MELRADEXEnums.AccessFlags.GENERIC_READ, MELRADEXEnums.AccessFlags),
-                    CType(MELRADEXEnums.ShareFlags.FILE_SHARE_NONE, MELRADEXEnums.ShareFlags),
+                    MELRADEXEnums.AccessFlags.GENERIC_READ,
+                    MELRADEXEnums.ShareFlags.FILE_SHARE_NONE,
                     Nothing,
-                    CType(MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags),
+                    MELRADEXEnums.CreationFlags.OPEN_EXISTING,
                     WinAPIs.FileAttributes.BackupSemantics,
                     IntPtr.Zero)
             Dim hError As WinAPIs.APIErrors = 0

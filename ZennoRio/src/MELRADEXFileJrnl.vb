@@ -577,7 +577,7 @@ Public Class MELRADEXFileJrnl
                         ErrorNum = Marshal.GetLastWin32Error
 
                         Throw New MELRADEXException(cMELRADEX, Nothing,
-                                       CInt(If(ErrorNum < 0, ErrorNum, ErrorNum * -1)),  'incorrect but what user really wants...
+                                       If(ErrorNum < 0, ErrorNum, ErrorNum * -1),  'incorrect but what user really wants...
                                            String.Format("GetVolumeInformation error on Server={0}, Volume={1}",
                                                          MachineName.LocalMachine.DisplayName, DriveLetter & ":"),
                                        MELRADEXCommon.EventSeverity.ErrorExceptionHandled, MELRADEXCommon.EventCategory.OSErrors, "")
@@ -839,7 +839,7 @@ Public Class MELRADEXFileJrnl
                         SyncLock m_LockJobs
                             If m_Jobs.Count = 0 Then Exit Do
                             Job = m_Jobs.Values.ElementAtOrDefault(0)
-                            m_Jobs.Remove(CType(m_Jobs.Keys.ElementAtOrDefault(0), Guid))
+                            m_Jobs.Remove(m_Jobs.Keys.ElementAtOrDefault(0))
                         End SyncLock
                         Job.Dispose()
                     Loop
