@@ -94,7 +94,7 @@ Friend Class Job
     ''' Reason masks used by ProcessUSN to decide which record types each root requested.
     ''' </summary>
     Private m_MonReasonsBasic As MELRADEXEnums.USN_ReasonCodes = CType(&H8000B300, MELRADEXEnums.USN_ReasonCodes)
-    Private m_MonReasonsSecurity As MELRADEXEnums.USN_ReasonCodes = CType(&H800, MELRADEXEnums.USN_ReasonCodes)
+    Private m_MonReasonsSecurity As MELRADEXEnums.USN_ReasonCodes = MELRADEXEnums.USN_ReasonCodes.SECURITY
     Private m_MonReasonsOpenFiles As MELRADEXEnums.USN_ReasonCodes = CType(&H200066, MELRADEXEnums.USN_ReasonCodes)
 
 
@@ -386,7 +386,7 @@ Friend Class Job
                                 .RuleIndex = 0, _
                                 .Subfolder = "\", _
                                 .USN = Root.JobVolJournalIO.NextUSN, _
-                                .USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes), _
+                                .USN_ReasonCode = MELRADEXEnums.USN_ReasonCodes.None, _
                                 .VolumeId = Root.Request.VolumeId}
                             .JobVolJournalIO.LastUSNReported = NewEvent.NextUSN
                             Me.m_Events.Enqueue(NewEvent)
@@ -470,7 +470,7 @@ Friend Class Job
             m_EventsByFRN.Clear()
             For Each Evt As MonitorEvent In Me.m_Events
                 With Evt
-                    If (.USN_ReasonCode And CType(&H1000, MELRADEXEnums.USN_ReasonCodes)) = 0 AndAlso Not Me.m_EventsByFRN.ContainsKey(.FRN) Then
+                    If (.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME) = 0 AndAlso Not Me.m_EventsByFRN.ContainsKey(.FRN) Then
                         Me.m_EventsByFRN.Add(.FRN, Evt)
                     End If
                 End With
@@ -780,7 +780,7 @@ Friend Class Job
                 .RuleIndex = MELRADEXEx.ErrNumber
                 .Subfolder = "\"
                 .USN = LocalRoot.JobVolJournalIO.NextUSN
-                .USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes)
+                .USN_ReasonCode = MELRADEXEnums.USN_ReasonCodes.None
                 .VolumeId = LocalRoot.Request.VolumeId
             End With
             Me.m_Events.Enqueue(ExceptionEvent)
@@ -927,7 +927,7 @@ Friend Class Job
             iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartMonitor")
 
             With Me.m_RequestQueueItem.Request
-                If 32 = (CInt(.Flags) And CInt(RequestMonitor.RequestFlags.MoveOtherRoots)) Then
+                If CInt(RequestMonitor.RequestFlags.MoveOtherRoots) = (CInt(.Flags) And CInt(RequestMonitor.RequestFlags.MoveOtherRoots)) Then
                     ' Runs from the end because StopMonitorOfRoot removes entries from
                     ' m_RootPaths. Roots belonging to other job ids are dropped.
                     For RootIndex As Int32 = Me.m_RootPaths.Count - 1 To 0 Step -1
@@ -943,7 +943,7 @@ Friend Class Job
                 ' BackupSemantics is what lets CreateFile open a folder.
                 NewMonitor = WinAPIs.CreateFile(FullPath.InternalPath,
                     MELRADEXEnums.AccessFlags.GENERIC_READ,
-                    CType(3, MELRADEXEnums.ShareFlags),
+                    MELRADEXEnums.ShareFlags.FILE_SHARE_READWRITE,
                     System.IntPtr.Zero,
                     MELRADEXEnums.CreationFlags.OPEN_EXISTING,
                     WinAPIs.FileAttributes.BackupSemantics,
@@ -1283,7 +1283,7 @@ Friend Class Job
                             NewEvent.FileName = "$StopJrnl$"
                             NewEvent.FileAttributes = WinAPIs.FileAttributes.Normal
                             NewEvent.FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
-                            NewEvent.USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes)
+                            NewEvent.USN_ReasonCode = MELRADEXEnums.USN_ReasonCodes.None
                             .JobVolJournalIO.LastUSNReported = MonEvent.NextUSN
                             Me.m_Events.Enqueue(NewEvent)
                             EventSaved = True
@@ -1314,7 +1314,7 @@ Friend Class Job
                             End If
                             ' The arrival of a file renamed out of the temp area is reported as a
                             ' basic-info change plus close instead of a rename-new-name.
-                            If m_RenameOldsFromSync.Contains(MonEvent.FRN) AndAlso (MonEvent.USN_ReasonCode And CType(8192, MELRADEXEnums.USN_ReasonCodes)) <> 0 Then 'name created without an old name
+                            If m_RenameOldsFromSync.Contains(MonEvent.FRN) AndAlso (MonEvent.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME) <> 0 Then 'name created without an old name
                                 MonEvent.USN_ReasonCode = (MonEvent.USN_ReasonCode And Not MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME) Or MELRADEXEnums.USN_ReasonCodes.BASIC_INFO_CHANGE Or MELRADEXEnums.USN_ReasonCodes.CLOSE
                             End If
 
@@ -1424,7 +1424,7 @@ Friend Class Job
 
                                 'When a file's ACL gets changed the Next USN won't change AND
                                 'a set security event will be in the journal!!!?? 
-                                If ((MonEvent.USN_ReasonCode And 512) <> 0) AndAlso UsesLocking Then
+                                If ((MonEvent.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_DELETE) <> 0) AndAlso UsesLocking Then
                                     If LockManager.LockManagerInstance.ReleaseLock(LocalRoot, MonEvent) Then
                                     End If
                                 ElseIf UsesLocking AndAlso (MonEvent.USN_ReasonCode And (MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME Or MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME)) = 0 Then
@@ -1459,7 +1459,7 @@ Friend Class Job
                                                 MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Merged status for {0:x}, FileAttributes={1}, USN_ReasonCode={2}", MonEvent.FRN, MonEvent.FileAttributes.ToString, MonEvent.USN_ReasonCode.ToString) & Environment.NewLine &
                                                     "Path=" & .Subfolder & .FileName)
                                             End If
-                                            If UsesLocking AndAlso (CInt(.FileAttributes) And 16) <> 0 AndAlso CInt(.USN_ReasonCode) < 0 AndAlso (CInt(.USN_ReasonCode) And 256) <> 0 Then
+                                            If UsesLocking AndAlso (CInt(.FileAttributes) And CInt(WinAPIs.FileAttributes.Directory)) <> 0 AndAlso CInt(.USN_ReasonCode) < 0 AndAlso (CInt(.USN_ReasonCode) And CInt(MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_CREATE)) <> 0 Then
                                                 LockManager.LockManagerInstance.UpdateFolderLock(LocalRoot, DupSaveEvent)
                                             End If
                                             EventSaved = True
@@ -1468,7 +1468,7 @@ Friend Class Job
                                     End With
                                 Else
                                     With MonEvent
-                                        If UsesLocking AndAlso (CInt(.FileAttributes) And 16) <> 0 AndAlso CInt(.USN_ReasonCode) < 0 AndAlso (CInt(.USN_ReasonCode) And 256) <> 0 Then
+                                        If UsesLocking AndAlso (CInt(.FileAttributes) And CInt(WinAPIs.FileAttributes.Directory)) <> 0 AndAlso CInt(.USN_ReasonCode) < 0 AndAlso (CInt(.USN_ReasonCode) And CInt(MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_CREATE)) <> 0 Then
                                             LockManager.LockManagerInstance.UpdateFolderLock(LocalRoot, MonEvent)
                                         End If
                                     End With
@@ -1482,7 +1482,7 @@ Friend Class Job
                                         MELRADEXMsgManager4.cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureSyncOnline OrElse
                                         MELRADEXMsgManager4.cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.SureBackup Then
                                     'Get the file created date
-                                    If (CInt(MonEvent.USN_ReasonCode) And 512) = 0 Then
+                                    If (CInt(MonEvent.USN_ReasonCode) And CInt(MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_DELETE)) = 0 Then
                                         Dim wAttributes As New WinAPIs.WIN32_FILE_ATTRIBUTE_DATA
                                         Dim suFullPath As New MELRADEXPathInfo(.FullRootPath & SubfolderForEvent & MonEvent.FileName, False, False, 0, False, 0, "")
                                         If Not WinAPIs.GetFileAttributesEx(suFullPath.InternalPath, WinAPIs.GET_FILEEX_INFO_LEVELS.Standard, wAttributes) Then
@@ -1541,7 +1541,7 @@ Friend Class Job
                                 EventSaved = True
                                 If MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("--> " & EventFilter.ToString)
 
-                                If DupSaveEvent Is Nothing AndAlso Not ((EventFilter.USN_ReasonCode And CType(&H1000, MELRADEXEnums.USN_ReasonCodes)) <> 0) Then
+                                If DupSaveEvent Is Nothing AndAlso Not ((EventFilter.USN_ReasonCode And MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME) <> 0) Then
                                     Me.m_EventsByFRN.Add(EventFilter.FRN, EventFilter)
                                 End If
                             End If
@@ -1583,7 +1583,7 @@ SkipCheck:
                     Event1.FileName = "*"
                     Event1.FileAttributes = WinAPIs.FileAttributes.Normal
                     Event1.FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
-                    Event1.USN_ReasonCode = CType(0, MELRADEXEnums.USN_ReasonCodes)
+                    Event1.USN_ReasonCode = MELRADEXEnums.USN_ReasonCodes.None
                     .JobVolJournalIO.LastUSNReported = MonEvent.NextUSN
                     Me.m_Events.Enqueue(Event1)
                     Me.NumRecsRead += 1
