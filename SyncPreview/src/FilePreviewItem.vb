@@ -321,7 +321,7 @@ Public Class FilePreviewItem
             ' Only bit 16 decides the icon. For example, FileAttrs 48 (32 + 16) picks FolderIcon
             ' and 32 picks FileIcon. Both are looked up by key in the running application's
             ' resources on every read.
-            If (FileAttrs And 16) <> 0 Then
+            If (FileAttrs And MELRADEX_SYNC_FILE_ATTRIBUTES.DIRECTORY) <> 0 Then
                 Return Application.Current.Resources("FolderIcon")
             Else
                 Return Application.Current.Resources("FileIcon")

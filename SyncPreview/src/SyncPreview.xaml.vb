@@ -670,7 +670,7 @@ Partial Public Class SyncPreview
                     ' Rows whose SourceAttr has bit 16 set are dropped unless Folders was checked
                     ' when BuildFilterSQL last ran. m_DisplayFolders is read here instead of the
                     ' checkbox because this method runs on a worker thread.
-                    If (m_DisplayFolders OrElse (PreviewRecord.SourceAttr And 16) = 0) Then
+                    If (m_DisplayFolders OrElse (PreviewRecord.SourceAttr And MELRADEX_SYNC_FILE_ATTRIBUTES.DIRECTORY) = 0) Then
 
                         If FilterPathList Is Nothing = False AndAlso FilterPathList.Count > 0 Then
                             Dim SourceRootNum As Integer = -1
@@ -793,7 +793,7 @@ Partial Public Class SyncPreview
                     .NodeId = PreviewRow.NodeId
                     .ScheduleId = PreviewRow.ScheduleId
                     .EventId = PreviewRow.EventId
-                    .HasOverrides = (PreviewRow.Flags And 4096) <> 0      'User override flag
+                    .HasOverrides = (PreviewRow.Flags And MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE) <> 0      'User override flag
 
                     .RuleNum = PreviewRow.RuleNum
                     .ArchiveFileVerNum = PreviewRow.ArchiveFileVerNum
@@ -895,7 +895,7 @@ Partial Public Class SyncPreview
 
             ' Checked on every row of the file, so an override on any one path marks the whole
             ' file and replaces the rule method text.
-            If (PreviewRow.Flags And 4096) <> 0 Then
+            If (PreviewRow.Flags And MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE) <> 0 Then
                 FilePreviewItem.HasOverrides = True
                 FilePreviewItem.Method = "(Overridden)"
             End If
@@ -1364,7 +1364,7 @@ Partial Public Class SyncPreview
             If TraceReg Is Nothing Then
                 TraceReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Preview")
                 If TraceReg Is Nothing Then
-                    cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, CType(0, MELRADEXCommon.EventSeverity), CType(0, MELRADEXCommon.EventCategory), Nothing, "")
+                    cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, MELRADEXCommon.EventSeverity.None, MELRADEXCommon.EventCategory.None, Nothing, "")
                     cMELRADEX.MELRADEX_ErrRaise()
                 End If
             End If
@@ -1431,7 +1431,7 @@ Partial Public Class SyncPreview
             If TraceReg Is Nothing Then
                 TraceReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Preview")
                 If TraceReg Is Nothing Then
-                    cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, CType(0, MELRADEXCommon.EventSeverity), CType(0, MELRADEXCommon.EventCategory), Nothing, "")
+                    cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cMELRADEX.ProductRegBaseKeyWithVer & "\Preview", True, False, -1, False, MELRADEXCommon.EventSeverity.None, MELRADEXCommon.EventCategory.None, Nothing, "")
                     cMELRADEX.MELRADEX_ErrRaise()
                 End If
             End If

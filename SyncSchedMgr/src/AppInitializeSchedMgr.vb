@@ -52,10 +52,10 @@ Friend Class AppInitializeSchedMgr
             End If
 
             Dim General As New MELRADEXSyncUtil(cMELRADEX, g_WPFThemes)
-            Dim PromptOption As MELRADEXSyncUtil.PromptOptions = CType(3, MELRADEXSyncUtil.PromptOptions)
+            Dim PromptOption As MELRADEXSyncUtil.PromptOptions = MELRADEXSyncUtil.PromptOptions.PromptOnError
             Dim ErrDescription As String = ""
 
-            ' The literal arguments 3 and 4 are passed through as given. The return code lands in
+            ' The literal argument 4 is passed through as given. The return code lands in
             ' SPIErr_Number.
             cMELRADEX.MELRADEXErr_Number = General.ValidateDB(ErrDescription, JetDBName, SQLDBServer, SQLFailServer, SQLDBName, Register1, Register2, "", 4, PromptOption)
             If cMELRADEX.MELRADEXErr_Number <> 0 Then
