@@ -112,8 +112,7 @@ Public Class FileDetailsForPath
         Get
             ' Formatted again on every read from the current m_FileSize, so no cached text can go
             ' stale.
-            Dim Str As String = cMELRADEX.MELRADEX_FormatByteCount(m_FileSize, False, False, False)
-            Return Str
+            Return cMELRADEX.MELRADEX_FormatByteCount(m_FileSize, False, False, False)
         End Get
     End Property
 
