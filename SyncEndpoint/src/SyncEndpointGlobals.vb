@@ -1977,7 +1977,7 @@ Module SyncEndpointGlobals
                 cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.Schedules)
 
                 For Each Sched As SyncDBLib.DBTables.SchedulesRow In cSyncDBAccess.Tables.Schedules
-                    Dim CurrentJobStatus As JobObjectStatus = CType(Nothing, JobObjectStatus)
+                    Dim CurrentJobStatus As JobObjectStatus = Nothing
 
                     ' Any status letter not listed leaves CurrentJobStatus at the enum's zero
                     ' value.
