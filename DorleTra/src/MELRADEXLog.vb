@@ -895,10 +895,10 @@ Public Class MELRADEXLog
                 m_NumWrapTraces = 0 ' So we do mapping to log file easier
             End If
 
-            Dim La2ThreadSessionId As String = m_cMELRADEX.ThreadSessionId
+            Dim SessionId As String = m_cMELRADEX.ThreadSessionId
             ' A session id of exactly one space drops the line when writing to a file. With only
             ' the wrap trace active, the line is still kept.
-            If La2ThreadSessionId = " " Then
+            If SessionId = " " Then
                 If LogIsOpen() Then
                     Exit Try
                 End If
@@ -910,11 +910,11 @@ Public Class MELRADEXLog
             End If
             ' A header is added when the thread changes (with no session id), when the session id
             ' changes, or when a non-empty task id changes.
-            If (Len(La2ThreadSessionId) = 0 AndAlso ThreadId <> LastThread) OrElse
-               La2ThreadSessionId <> PrevSessionInfo Then
+            If (Len(SessionId) = 0 AndAlso ThreadId <> LastThread) OrElse
+               SessionId <> PrevSessionInfo Then
                 Descriptor = True
                 LastThread = ThreadId
-                PrevSessionInfo = La2ThreadSessionId
+                PrevSessionInfo = SessionId
             End If
 
             Dim FlowTaskId As String = m_cMELRADEX.LogTaskId
@@ -938,7 +938,7 @@ Public Class MELRADEXLog
                 If Len(FlowTaskId) > 0 Then
                     DescString.AppendFormat("LogTaskId={0} ", FlowTaskId)
                 End If
-                If Len(La2ThreadSessionId) = 0 Then
+                If Len(SessionId) = 0 Then
                     Dim CurThread As Threading.Thread = Threading.Thread.CurrentThread
                     DescString.AppendFormat("ThreadId={0}", LastThread)
                     If Len(CurThread.Name) > 0 Then

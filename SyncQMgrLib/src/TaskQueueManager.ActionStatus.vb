@@ -120,13 +120,13 @@ Partial Public Class TaskQueueManager
                             '12-9-2018: sometimes, the busy request has already removed this file. Then the waiting request should be
                             'processed after the busy request is done
 
-                            Dim busyteAction As FileTaskRequest.ActionRequests = .FileAction
+                            Dim busyFileAction As FileTaskRequest.ActionRequests = .FileAction
                             ' A busy request that has reached the copy/move completion stage is
                             ' compared by the action it was forwarded from, so a repeat of that
                             ' copy still matches.
-                            If busyteAction = FileTaskRequest.ActionRequests.rqCopyMoveActionComplete Then busyteAction = .ForwardedFileAction
+                            If busyFileAction = FileTaskRequest.ActionRequests.rqCopyMoveActionComplete Then busyFileAction = .ForwardedFileAction
 
-                            If ftRequest.FileAction <> busyteAction OrElse ftRequest.SourcePathIdx <> .SourcePathIdx Then
+                            If ftRequest.FileAction <> busyFileAction OrElse ftRequest.SourcePathIdx <> .SourcePathIdx Then
                                 'The request is on the busy queue, but the request to add is a rename/delete and we should let it be queued
                                 'because that means the busy request might do some error cleanup rather than a simple move/copy
                                 If cMELRADEX.cMELRADEXLog.LogIsActive Then

@@ -29,7 +29,7 @@ Partial Public Class TaskQueueManager : Implements IDisposable
         Dim Request As FileTaskRequest
         Dim WaitHandles() As WaitHandle
         Dim AsyncCalls(CType(0, Integer)) As ComServiceItem.FileIOFileTaskRequestDelegate
-        Dim AR(CType(0, Integer)) As IAsyncResult
+        Dim AsyncResults(CType(0, Integer)) As IAsyncResult
 
 
         Try
@@ -39,7 +39,7 @@ Partial Public Class TaskQueueManager : Implements IDisposable
 
             ReDim WaitHandles(RequestsToSend.Count - 1)
             ReDim AsyncCalls(CType(RequestsToSend.Count - 1, Integer))
-            ReDim AR(CType(RequestsToSend.Count - 1, Integer))
+            ReDim AsyncResults(CType(RequestsToSend.Count - 1, Integer))
 
             For I = 0 To RequestsToSend.Count - 1
                 Dim ComService As ComServiceItem = m_ComServiceSet.FindServiceByComputerName(RequestsToSend.Item(I).ComServerName)
@@ -84,8 +84,8 @@ Partial Public Class TaskQueueManager : Implements IDisposable
                     End If
 
                     AsyncCalls(I) = AddressOf ComService.FileIOFileTaskRequest
-                    AR(I) = AsyncCalls(I).BeginInvoke(RequestsToSend.Item(I), True, Integer.MaxValue, Nothing, Nothing)
-                    WaitHandles(I) = AR(I).AsyncWaitHandle
+                    AsyncResults(I) = AsyncCalls(I).BeginInvoke(RequestsToSend.Item(I), True, Integer.MaxValue, Nothing, Nothing)
+                    WaitHandles(I) = AsyncResults(I).AsyncWaitHandle
 
                     ' Each copy request carrying OpenCopyDest adds a half-second pause while
                     ' the batch starts, so four such copies add two seconds before the wait.
@@ -138,7 +138,7 @@ Partial Public Class TaskQueueManager : Implements IDisposable
                             ' EndInvoke rethrows any exception from the service call. The
                             ' exception is stored on the sent request only if no error is set
                             ' there already, and that request is then left unmerged.
-                            NewRequestToSend = AsyncCalls(I).EndInvoke(AR(I))
+                            NewRequestToSend = AsyncCalls(I).EndInvoke(AsyncResults(I))
                             ' The returned request is a new object from the service. Members
                             ' not carried over the call are copied back from the sent request,
                             ' and a zero OpenRetryDelay keeps the sent value. Paths are
@@ -221,10 +221,10 @@ AllDone:
                 End If
 
 
-                For I = 0 To AR.Count - 1
-                    If AR(I) IsNot Nothing Then
-                        AR(I).AsyncWaitHandle.Close()
-                        AR(I) = Nothing
+                For I = 0 To AsyncResults.Count - 1
+                    If AsyncResults(I) IsNot Nothing Then
+                        AsyncResults(I).AsyncWaitHandle.Close()
+                        AsyncResults(I) = Nothing
                     End If
                 Next
 

@@ -493,8 +493,8 @@ Partial Public Class Scheduler
                 Exit Sub
             End If
 
-            Dim IOU = New SyncEndpointUtil
-            IOU.ProcessSyncEndpointJobRequest(cAdoNet, Command, SchedSerInfo.ServerId, ServiceSet, ServerSet)
+            Dim EndpointUtil = New SyncEndpointUtil
+            EndpointUtil.ProcessSyncEndpointJobRequest(cAdoNet, Command, SchedSerInfo.ServerId, ServiceSet, ServerSet)
 
         Catch eInner As Exception
             MELRADEX_AssertErrAttach(eInner, "", "")

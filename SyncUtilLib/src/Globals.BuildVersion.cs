@@ -20,7 +20,7 @@ namespace SyncUtilLib
         bool AskToUpgrade(int UpgradeFrom, bool NewDatabase = true)
         {
             int lExecID = 0;
-            bool AskToUpgradeTr = false;
+            bool Result = false;
             try
             {
                 lExecID = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SPISyncUtil.AskToUpgrade");
@@ -34,7 +34,7 @@ namespace SyncUtilLib
                     //open a new DB first
                     if (Globals.g_WPFThemes.DisplayConfirm(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3254), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(5615) + MELRADEXMsgManager4.MELRADEX_Msg(6242) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5617)) == false)
                     {
-                        return AskToUpgradeTr;
+                        return Result;
                     }
                     if(UpgradeFrom< m_CurrentDBVersion)
                     {
@@ -83,7 +83,7 @@ namespace SyncUtilLib
                         {
                             myNewAdoNet.Dispose(); myNewAdoNet = null;
                             MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("No Connect String returned from form.", true, true);
-                            return AskToUpgradeTr;
+                            return Result;
                         }
 
                         //Make sure that was an old DB was selected
@@ -91,7 +91,7 @@ namespace SyncUtilLib
                         try
                         {
                             DataTable Tables = null;
-                            bool OpenTr = false;
+                            bool WasOpen = false;
                             if (myNewAdoNet.IsJet)
                             {
                                 // Jet targets carry no Register values, so they are blanked before
@@ -99,7 +99,7 @@ namespace SyncUtilLib
                                 myNewAdoNet.Register1 = "";
                                 myNewAdoNet.Register2 = "";
                                 myNewAdoNet.SaveConnectionInfo(m_NewDataSource, m_NewSQLServer, m_NewSQLDatabase);
-                                myNewAdoNet.OpenDatabase("", ref OpenTr, true); 
+                                myNewAdoNet.OpenDatabase("", ref WasOpen, true); 
                                 Tables = myNewAdoNet.OleDBConnection.GetSchema("Tables");
                                 // A Jet file whose schema returns no rows at all is accepted as
                                 // empty.
@@ -131,7 +131,7 @@ namespace SyncUtilLib
                                 myNewAdoNet.Register1 = m_NewRegister1;
                                 myNewAdoNet.Register2 = m_NewRegister2;
                                 myNewAdoNet.SaveConnectionInfo("", m_NewSQLFailServer, "", m_NewSQLServer, m_NewSQLDatabase);
-                                myNewAdoNet.OpenDatabase("", ref OpenTr, true);
+                                myNewAdoNet.OpenDatabase("", ref WasOpen, true);
                                 // On SQL Server any row in the Tables schema rejects the target.
                                 // Here the target must have no tables at all.
                                 if(myNewAdoNet.SQLDBConnection.GetSchema("Tables").Rows.Count<=0)
@@ -169,7 +169,7 @@ namespace SyncUtilLib
                         if (m_CopyToExistingDB==false)
                         {
                             Globals.g_WPFThemes.DisplayAlert(strError);
-                            return AskToUpgradeTr;
+                            return Result;
                         }
                     }
                     else if (m_CopyFromExistingDB)
@@ -181,7 +181,7 @@ namespace SyncUtilLib
                         }
                         else
                         {
-                            return AskToUpgradeTr;
+                            return Result;
                         }
                     }
                     else
@@ -193,7 +193,7 @@ namespace SyncUtilLib
                             }
                             else
                             {
-                                return AskToUpgradeTr;
+                                return Result;
                             }
                         }
                         else if (Globals.g_WPFThemes.DisplayConfirm(MELRADEXMsgManager4.MELRADEX_Msg(5621) + MELRADEXMsgManager4.MELRADEX_Msg(5622) + MELRADEXMsgManager4.MELRADEX_Msg(957) + string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3255), MELRADEXMsgManager4.cMELRADEX.ProductName) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(5617)))
@@ -201,7 +201,7 @@ namespace SyncUtilLib
                         }
                         else
                         {
-                            return AskToUpgradeTr;
+                            return Result;
                         }
                     }
                 }
@@ -212,7 +212,7 @@ namespace SyncUtilLib
                     m_CopyToExistingDB = true;
                     if (Globals.g_WPFThemes.DisplayConfirm(string.Format(MELRADEXMsgManager4.MELRADEX_Msg(3254), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(960) + string.Format(MELRADEXMsgManager4.MELRADEX_Msg(5623), MELRADEXMsgManager4.cMELRADEX.ProductName) + "\r\n\r\n" + MELRADEXMsgManager4.MELRADEX_Msg(959)) == false)
                     {
-                        return AskToUpgradeTr;
+                        return Result;
                     }
                 }
 
@@ -243,7 +243,7 @@ namespace SyncUtilLib
                     {
                         MELRADEXMsgManager4.cMELRADEX.cMELRADEXLog.InsertMsg("No Connect String returned from form.", true, true);
                         myNewAdoNet.Dispose(); myNewAdoNet = null;
-                        return AskToUpgradeTr;
+                        return Result;
                     }
                     if (myNewAdoNet.IsJet)
                     {
@@ -277,7 +277,7 @@ namespace SyncUtilLib
 
                 // True is returned only when the method gets this far. Every declined prompt and
                 // every failure returns false.
-                AskToUpgradeTr = true;
+                Result = true;
             }
             catch (Exception Ex)
             {
@@ -290,7 +290,7 @@ namespace SyncUtilLib
                 m_WelcomeForm.SetMessage("");
                 MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePop(lExecID);
             }
-            return AskToUpgradeTr;
+            return Result;
         }
 
         public string LastErrorMessage
