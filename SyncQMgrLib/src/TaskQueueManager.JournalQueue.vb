@@ -28,8 +28,8 @@ Partial Public Class TaskQueueManager : Implements IDisposable
         Dim I As Integer
         Dim Request As FileTaskRequest
         Dim WaitHandles() As WaitHandle
-        Dim AsyncCalls(CType(0, Integer)) As ComServiceItem.FileIOFileTaskRequestDelegate
-        Dim AsyncResults(CType(0, Integer)) As IAsyncResult
+        Dim AsyncCalls(0) As ComServiceItem.FileIOFileTaskRequestDelegate
+        Dim AsyncResults(0) As IAsyncResult
 
 
         Try
@@ -38,8 +38,8 @@ Partial Public Class TaskQueueManager : Implements IDisposable
             RoutineIdx = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AsyncSendRequests", -2)
 
             ReDim WaitHandles(RequestsToSend.Count - 1)
-            ReDim AsyncCalls(CType(RequestsToSend.Count - 1, Integer))
-            ReDim AsyncResults(CType(RequestsToSend.Count - 1, Integer))
+            ReDim AsyncCalls(RequestsToSend.Count - 1)
+            ReDim AsyncResults(RequestsToSend.Count - 1)
 
             For I = 0 To RequestsToSend.Count - 1
                 Dim ComService As ComServiceItem = m_ComServiceSet.FindServiceByComputerName(RequestsToSend.Item(I).ComServerName)

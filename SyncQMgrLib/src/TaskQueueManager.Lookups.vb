@@ -275,13 +275,13 @@ Partial Public Class TaskQueueManager
                 If QueuedJrnlItem.WhenToProcess > NewProcessTime Then
 
                     'Reduce the time to process the request
-                    Dim qjrLocal = DirectCast(QueuedJrnlItem, FileTaskRequest)
+                    Dim qjrLocal = QueuedJrnlItem
                     ' Take the old key before WhenToProcess or JrnlItemNumber change. The key is
                     ' built from both, so the old entry could not be found afterwards.
                     Dim OldJrnlItemKey As String = JrnlItemKey(QueuedJrnlItem)
 
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Altering JrnlWorkQueue JrnlItemNumber={0} to JrnlItemNumber={1}, WhenToProcess from {2} to {3}",
-                                                                                          qjrLocal.JrnlItemNumber, m_JrnlItemNumber + 1, CDate(qjrLocal.WhenToProcess).ToLocalTime, NewProcessTime.ToLocalTime), True, True)
+                                                                                          qjrLocal.JrnlItemNumber, m_JrnlItemNumber + 1, qjrLocal.WhenToProcess.ToLocalTime, NewProcessTime.ToLocalTime), True, True)
 
                     'Remove the jrnl item from the queue
                     m_JrnlWorkQueue.Remove(OldJrnlItemKey)
@@ -309,7 +309,7 @@ Partial Public Class TaskQueueManager
 
                 cMELRADEX.cMELRADEXLog.InsertMsg("Found queued Jrnl: " &
                         String.Format("QID={0}, JrnlItemNumber={1}, WhenToProcess.ToLocalTime={2}, Path={3}{4}",
-                                      qjrJrnlWorkQueue.QID.ToString, qjrJrnlWorkQueue.JrnlItemNumber, CDate(qjrJrnlWorkQueue.WhenToProcess).ToLocalTime,
+                                      qjrJrnlWorkQueue.QID.ToString, qjrJrnlWorkQueue.JrnlItemNumber, qjrJrnlWorkQueue.WhenToProcess.ToLocalTime,
                                       qjrJrnlWorkQueue.Subfolder, qjrJrnlWorkQueue.PrimaryFileName), True, True)
 
                 AlreadyQueued = True
