@@ -297,9 +297,7 @@ namespace SyncUtilLib
         {
             get
             {
-                string LastErrorMessageRet = null;
-                LastErrorMessageRet = MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description;
-                return LastErrorMessageRet;
+                return MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description;
             }
         }
 
@@ -518,9 +516,7 @@ namespace SyncUtilLib
         /// </summary>
         private string DblQuotes(ref string SQLString)
         {
-            string DblQuotesRet = null;
-            DblQuotesRet = Microsoft.VisualBasic.Strings.Replace(SQLString, "'", "''", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
-            return DblQuotesRet;
+            return Microsoft.VisualBasic.Strings.Replace(SQLString, "'", "''", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
         }
 
         /// <summary>
