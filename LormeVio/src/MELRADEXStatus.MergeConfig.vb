@@ -369,7 +369,7 @@ Partial Public Class MELRADEXStatus
                         .LogDetailLevel = LogDetailLevels.None,
                         .RequestorMachine = DorleTra.MachineName.LocalMachine.ComputerName,
                         .RequestorUserId = "System",
-                        .RequestType = CType(0, RequestTrace.RequestTypes),
+                        .RequestType = RequestTrace.RequestTypes.RtypeNull,
                         .TraceFolder = servicecfgInfo.TracePath
                     }
 

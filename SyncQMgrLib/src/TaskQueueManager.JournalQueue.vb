@@ -90,7 +90,7 @@ Partial Public Class TaskQueueManager : Implements IDisposable
                     ' Each copy request carrying OpenCopyDest adds a half-second pause while
                     ' the batch starts, so four such copies add two seconds before the wait.
                     If RequestsToSend.Item(I).IsCopyAction = True _
-                        AndAlso (RequestsToSend.Item(I).Flags And FileTaskRequest.RequestFlags.OpenCopyDest) <> CType(0, FileTaskRequest.RequestFlags) Then
+                        AndAlso (RequestsToSend.Item(I).Flags And FileTaskRequest.RequestFlags.OpenCopyDest) <> FileTaskRequest.RequestFlags.None Then
                         '
                         '   For copy requests wait a little for the async calls to start up
                         '   so everything get's setup before allowing a copy to client and 
