@@ -103,8 +103,7 @@ Partial Public Class TaskQueueManager
                         m_RequestQueue.Remove(ftkp.Key)
                         ' ftkp is a KeyValuePair structure copied out by the enumerator, so its
                         ' Value is still usable after the entry is removed.
-                        Dim ftrComplete As FileTaskRequest = ftkp.Value
-                        FileTaskRequestComplete(ftrComplete)
+                        FileTaskRequestComplete(ftkp.Value)
 
                         bSelfCleaningPathsFound = True
                         Exit For

@@ -401,8 +401,7 @@ Partial Public Class Scheduler
 
        ' ToUniversalTime treats a value of Unspecified kind as local time and leaves a Utc value
        ' unchanged.
-       Dim dtDueTime As DateTime = dbrow.NextExecution
-       Dim NextDue As DateTime = dtDueTime.ToUniversalTime
+       Dim NextDue As DateTime = dbrow.NextExecution.ToUniversalTime
 
        If cMELRADEX.cMELRADEXLog.LogIsActive Then
         cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Processing Schedule Id={0}, Name={1}, NextExecution={2}, ScheduleStatus={3}, SchedServer={4}",
