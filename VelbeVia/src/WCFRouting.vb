@@ -26,11 +26,11 @@ Public Class WCFRouting
     Public Sub New(ByVal clsMELRADEX As MELRADEXCommon)
         cMELRADEX = clsMELRADEX
 
-        Dim lShell1 As Integer
+        Dim MELRADEXProcId As Integer
 
         Try
 
-            lShell1 = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.New", -2)
+            MELRADEXProcId = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.New", -2)
 
             Dim serviceName As String = "Router"
 
@@ -56,9 +56,9 @@ Public Class WCFRouting
                     ' PrimaryPath desc puts the primary route first, and that row order
                     ' becomes the order of the endpoint lists given to the routing table.
                     .AgentRoutingsRows = m_ServiceConfig.DBConfig.AgentRoutings.Select("SourceConfigId='" & conf.AgentConfigsRow.AgentConfigId.ToString() & "'", "DestinationConfigId, PrimaryPath desc")
-                    Dim arrow As DBAgentConfig.AgentRoutingsRow
-                    For Each arrow In .AgentRoutingsRows
-                        Dim row As DBAgentConfig.AgentConfigsRow = m_ServiceConfig.DBConfig.AgentConfigs.FindByAgentConfigId(arrow.TargetConfigId)
+                    Dim routingRow As DBAgentConfig.AgentRoutingsRow
+                    For Each routingRow In .AgentRoutingsRows
+                        Dim row As DBAgentConfig.AgentConfigsRow = m_ServiceConfig.DBConfig.AgentConfigs.FindByAgentConfigId(routingRow.TargetConfigId)
                         With row
                             ' Targets are deduplicated on "BindingType|PortNumber". Two
                             ' targets with the same key share the ConnectionConfig made for
@@ -110,12 +110,12 @@ Public Class WCFRouting
 
                             Dim lastDestId As Guid = Guid.Empty
                             Dim listOfFills As Dictionary(Of String, FilterItem) = Nothing
-                            Dim arrow As DBAgentConfig.AgentRoutingsRow
-                            For Each arrow In .AgentRoutingsRows
+                            Dim routingRow As DBAgentConfig.AgentRoutingsRow
+                            For Each routingRow In .AgentRoutingsRows
                                 ' A new destination starts here. The previous destination's
                                 ' filters are written to the table and a fresh set begins, so
                                 ' filters are merged only within one destination.
-                                If arrow.DestinationConfigId <> lastDestId Then
+                                If routingRow.DestinationConfigId <> lastDestId Then
                                     If listOfFills IsNot Nothing AndAlso listOfFills.Count > 0 Then
                                         Dim aFillItem As FilterItem
                                         For Each aFillItem In listOfFills.Values
@@ -126,10 +126,10 @@ Public Class WCFRouting
                                             routingConfig.FilterTable.Add(aFillItem.Filter, aFillItem.FilterEndpoints)
                                         Next
                                     End If
-                                    lastDestId = arrow.DestinationConfigId
+                                    lastDestId = routingRow.DestinationConfigId
                                     listOfFills = New Dictionary(Of String, FilterItem)()
                                 End If
-                                Dim destinRow As DBAgentConfig.AgentConfigsRow = m_ServiceConfig.DBConfig.AgentConfigs.FindByAgentConfigId(arrow.TargetConfigId)
+                                Dim destinRow As DBAgentConfig.AgentConfigsRow = m_ServiceConfig.DBConfig.AgentConfigs.FindByAgentConfigId(routingRow.TargetConfigId)
                                 Dim rowPort As String = String.Format("{0}|{1}", destinRow.BindingType, destinRow.PortNumber)
                                 ' The key is always present, because the first pass added a
                                 ' connection for every target of these same rows.
@@ -141,7 +141,7 @@ Public Class WCFRouting
                                     ' file-IO services are called directly. Otherwise the
                                     ' message is relayed to the target's Router endpoint, with
                                     ' the destination id kept in the path.
-                                    If arrow.DestinationConfigId = arrow.TargetConfigId Then
+                                    If routingRow.DestinationConfigId = routingRow.TargetConfigId Then
                                         Dim lCfgEndpointName As String = String.Format("{0}|{1}|MELRADEXStatus", destinRow.BindingType, destinRow.PortNumber)
                                         Dim lCfgEndpoint As ServiceEndpoint = Nothing
                                         ' Outbound endpoints are cached by binding type, port
@@ -152,14 +152,14 @@ Public Class WCFRouting
                                             Dim lCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
                                             Dim cfgEndpointUri2 As String = targetConfigConn.BaseUri.ToString() & "/MELRADEXStatus"
                                             lCfgEndpoint = New ServiceEndpoint(requestReplContract, lCfgEndpointBinding, New EndpointAddress(cfgEndpointUri2))
-                                            lCfgEndpoint.Name = String.Format("{0}|MELRADEXStatus", arrow.TargetConfigId.ToString())
+                                            lCfgEndpoint.Name = String.Format("{0}|MELRADEXStatus", routingRow.TargetConfigId.ToString())
                                             configEndps.Add(lCfgEndpointName, lCfgEndpoint)
                                         End If
                                         ' This is a prefix filter, so a message addressed to
                                         ' this path or anything under it matches. Example:
                                         ' listening at {base}/Router with destination id D
                                         ' gives the prefix {base}/Router/D/MELRADEXStatus.
-                                        Dim lFilterAddy As String = cfgEndpointUri & "/" & arrow.DestinationConfigId.ToString() & "/MELRADEXStatus"
+                                        Dim lFilterAddy As String = cfgEndpointUri & "/" & routingRow.DestinationConfigId.ToString() & "/MELRADEXStatus"
                                         Dim lItem As FilterItem = Nothing
                                         ' Several rows for one destination can give the same
                                         ' filter address. They share one FilterItem and append
@@ -177,10 +177,10 @@ Public Class WCFRouting
                                             Dim lCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
                                             Dim cfgEndpointUri2 As String = targetConfigConn.BaseUri.ToString() & "/MELRADEXFileJrnl"
                                             lCfgEndpoint = New ServiceEndpoint(requestReplContract, lCfgEndpointBinding, New EndpointAddress(cfgEndpointUri2))
-                                            lCfgEndpoint.Name = String.Format("{0}|MELRADEXFileJrnl", arrow.TargetConfigId.ToString())
+                                            lCfgEndpoint.Name = String.Format("{0}|MELRADEXFileJrnl", routingRow.TargetConfigId.ToString())
                                             configEndps.Add(lCfgEndpointName, lCfgEndpoint)
                                         End If
-                                        lFilterAddy = cfgEndpointUri & "/" & arrow.DestinationConfigId.ToString() & "/MELRADEXFileJrnl"
+                                        lFilterAddy = cfgEndpointUri & "/" & routingRow.DestinationConfigId.ToString() & "/MELRADEXFileJrnl"
                                         lItem = Nothing
                                         If Not listOfFills.TryGetValue(lFilterAddy, lItem) Then
                                             lItem = New FilterItem()
@@ -194,10 +194,10 @@ Public Class WCFRouting
                                             Dim lCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
                                             Dim cfgEndpointUri2 As String = targetConfigConn.BaseUri.ToString() & "/FileIOService"
                                             lCfgEndpoint = New ServiceEndpoint(requestReplContract, lCfgEndpointBinding, New EndpointAddress(cfgEndpointUri2))
-                                            lCfgEndpoint.Name = String.Format("{0}|FileIOService", arrow.TargetConfigId.ToString())
+                                            lCfgEndpoint.Name = String.Format("{0}|FileIOService", routingRow.TargetConfigId.ToString())
                                             configEndps.Add(lCfgEndpointName, lCfgEndpoint)
                                         End If
-                                        lFilterAddy = cfgEndpointUri & "/" & arrow.DestinationConfigId.ToString() & "/FileIOService"
+                                        lFilterAddy = cfgEndpointUri & "/" & routingRow.DestinationConfigId.ToString() & "/FileIOService"
                                         lItem = Nothing
                                         If Not listOfFills.TryGetValue(lFilterAddy, lItem) Then
                                             lItem = New FilterItem()
@@ -210,12 +210,12 @@ Public Class WCFRouting
                                         Dim newCfgEndpoint As ServiceEndpoint = Nothing
                                         If Not configEndps.TryGetValue(newCfgEndpointName, newCfgEndpoint) Then
                                             Dim newCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
-                                            Dim newCfgEndpointUri As String = targetConfigConn.BaseUri.ToString() & "/" & serviceName & "/" & arrow.DestinationConfigId.ToString()
+                                            Dim newCfgEndpointUri As String = targetConfigConn.BaseUri.ToString() & "/" & serviceName & "/" & routingRow.DestinationConfigId.ToString()
                                             newCfgEndpoint = New ServiceEndpoint(requestReplContract, newCfgEndpointBinding, New EndpointAddress(newCfgEndpointUri))
-                                            newCfgEndpoint.Name = String.Format("{0}|{1}", arrow.TargetConfigId.ToString(), serviceName)
+                                            newCfgEndpoint.Name = String.Format("{0}|{1}", routingRow.TargetConfigId.ToString(), serviceName)
                                             configEndps.Add(newCfgEndpointName, newCfgEndpoint)
                                         End If
-                                        Dim lFilterAddy As String = cfgEndpointUri & "/" & arrow.DestinationConfigId.ToString()
+                                        Dim lFilterAddy As String = cfgEndpointUri & "/" & routingRow.DestinationConfigId.ToString()
                                         Dim lItem As FilterItem = Nothing
                                         If Not listOfFills.TryGetValue(lFilterAddy, lItem) Then
                                             lItem = New FilterItem()
@@ -253,21 +253,21 @@ Public Class WCFRouting
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(lShell1)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Sub
 
     Private Sub LoadRoutingConfig()
-        Dim lShell1 As Integer
+        Dim MELRADEXProcId As Integer
         Try
 
-            lShell1 = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.LoadRoutingConfig", -2)
+            MELRADEXProcId = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.LoadRoutingConfig", -2)
 
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(lShell1)
+            cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Sub
 
@@ -275,13 +275,13 @@ Public Class WCFRouting
     Private disposedValue As Boolean 'To Detect redundant calls
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        Dim lShell1 As Integer
+        Dim MELRADEXProcId As Integer
 
         If Not Me.disposedValue Then
             If disposing Then
                 If IsMELRADEXCommonInitialized Then
                     Try
-                        lShell1 = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.Dispose", -2)
+                        MELRADEXProcId = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.Dispose", -2)
 
                         ' Abort stops the host at once without waiting for in-flight requests.
                         m_ServiceHost.Abort()
@@ -290,7 +290,7 @@ Public Class WCFRouting
                         ' block still disposes the common object.
                         MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                     Finally
-                        cMELRADEX.MELRADEX_RoutinePop(lShell1)
+                        cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
                         cMELRADEX.Dispose()
                         cMELRADEX = Nothing
                     End Try
