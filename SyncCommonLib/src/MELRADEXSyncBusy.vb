@@ -229,7 +229,7 @@ Public Class MELRADEXSyncBusy
 
                             Dim constraints As Boolean = cSyncDBAccess.Tables.EnforceConstraints
                             cSyncDBAccess.Tables.EnforceConstraints = False
-                            'Issue #381273 - Potential Deadlock when canceling a job 
+                            'Potential Deadlock when canceling a job
                             cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRoots Where RelationId=" & relationId, Nothing, CommandType.Text, 600, Nothing, Nothing, True, cSyncDBAccess.Tables.RelationRoots, 0, Nothing, Nothing, False)
                             cSyncDBAccess.Tables.EnforceConstraints = constraints
                             RelationRootsRow = cSyncDBAccess.Tables.RelationRoots.FindByRelationId(relationId)
@@ -507,7 +507,7 @@ Public Class MELRADEXSyncBusy
                         Catch ex As DBConcurrencyException
                             Dim constraints As Boolean = cSyncDBAccess.Tables.EnforceConstraints
                             cSyncDBAccess.Tables.EnforceConstraints = False
-                            'Issue #381273 - Potential Deadlock when canceling a job 
+                            'Potential Deadlock when canceling a job
                             cSyncDBAccess.cADONet.FillDataTable("Select * from Schedules Where ScheduleId=" & scheduleId, Nothing, CommandType.Text, 600, Nothing, Nothing, True, cSyncDBAccess.Tables.Schedules, 0, Nothing, Nothing, False)
                             cSyncDBAccess.Tables.EnforceConstraints = constraints
                             SchedulesRow = cSyncDBAccess.Tables.Schedules.FindByScheduleId(scheduleId)
