@@ -235,7 +235,7 @@ ExitTryNow:
                 If RelationIds.Count = 0 Then
                     Me.m_AlertFilters = .Tables.AlertFilters.OrderBy(Function(a) a.ScheduleId).ThenBy(Function(a) a.RelationId).Select(Function(a) New AlertFilterItem(a)).ToList
                 Else
-                    Me.m_AlertFilters = .Tables.AlertFilters.Where(Function(a) RelationIds.Contains(DirectCast(a.RelationId, Integer)) OrElse (a.RelationId = 0 And a.ScheduleId = 0) OrElse Me.m_cSyncCommon.ScheduleId = a.ScheduleId). _
+                    Me.m_AlertFilters = .Tables.AlertFilters.Where(Function(a) RelationIds.Contains(a.RelationId) OrElse (a.RelationId = 0 And a.ScheduleId = 0) OrElse Me.m_cSyncCommon.ScheduleId = a.ScheduleId). _
                                                                 OrderBy(Function(a) a.RelationId). _
                                                                 Select(Function(a) New AlertFilterItem(a)).ToList
                 End If

@@ -293,7 +293,7 @@ Public Class PurgeLogs
                     ' Single quotes in the database name are doubled so that the name stays inside
                     ' the N'' literal. TRUNCATEONLY releases only free space at the end of the
                     ' files and moves no pages.
-                    cSyncDBAccess.cADONet.ExecuteCmd(String.Format("DBCC SHRINKDATABASE(N'{0}', TRUNCATEONLY)", Replace(CStr(cSyncDBAccess.cADONet.SQLDBName), "'", "''")), CommandType.Text, 600, Nothing, Nothing, Nothing, False)
+                    cSyncDBAccess.cADONet.ExecuteCmd(String.Format("DBCC SHRINKDATABASE(N'{0}', TRUNCATEONLY)", Replace(cSyncDBAccess.cADONet.SQLDBName, "'", "''")), CommandType.Text, 600, Nothing, Nothing, Nothing, False)
                 Catch ex As Exception
                     ' usually if shrink aborts due to about 0 reclaimed disk space
                     MELRADEX_AssertErrAttach(ex, "", "")

@@ -173,7 +173,7 @@ Partial Public Class SyncCommon
     Public Function LockPathBasePath(Refresh As Boolean) As String
         If Refresh OrElse Len(m_LockPathBase) = 0 Then
             Dim Folder As String = cSyncDBAccess.ControlValueGet("LockFolder", cMELRADEX.SharedDataFolderForProductVersion)
-            Dim DBName As String = If(cADONet.IsSqlServer, CStr(cADONet.SQLDBName), IO.Path.GetFileNameWithoutExtension(cADONet.JetPath))
+            Dim DBName As String = If(cADONet.IsSqlServer, cADONet.SQLDBName, IO.Path.GetFileNameWithoutExtension(cADONet.JetPath))
             m_LockPathBase = cMELRADEX.MELRADEX_BackslashAtEnd(Folder) & DBName
         End If
         Return m_LockPathBase
