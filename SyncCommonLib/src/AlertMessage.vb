@@ -164,7 +164,7 @@ Public Class AlertMessage
                     ' queue with FilterValue as minutes, so a FilterValue of 0 on other types
                     ' still waits for the next QueueDelayedAlerts.
                     Select Case CInt(AlertFilter.FilterType)
-                        Case 2, 8, 9, 10
+                        Case MFTEnums.AlertFilter_FilterTypes.RootOffline, MFTEnums.AlertFilter_FilterTypes.UserLicense, MFTEnums.AlertFilter_FilterTypes.Path, MFTEnums.AlertFilter_FilterTypes.Jrnl
                             If AlertFilter.FilterValue = 0 OrElse AlertDefnIds IsNot Nothing Then
                                 AlertFiltersForThisDest.AlertsToSend.Add(CurAlertItem)
                                 If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -333,7 +333,7 @@ ExitTryNow:
     Public Function AlertSatisfied(ByVal AlertType As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes, ByVal ScheduleId As Integer, ByVal RelationId As Integer, ByVal SourceRootId As Integer, ByVal DestRootId As Integer, ByVal NodeId As Integer, ByVal FileName As String, ByRef AlertDefnIds As List(Of String)) As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes
         Const SubName As String = "AlertSatisfied"
         Dim iLogIndent As Integer
-        Dim SatisfiedAlertType As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = CType(0, MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes)
+        Dim SatisfiedAlertType As MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes = MELRADEXEnumLib.MFTEnums.AlertFilter_FilterTypes.None
 
         ' Assigned before the Try so the caller's variable is always replaced, even when an
         ' exception is rethrown.
@@ -430,12 +430,12 @@ ExitTryNow:
             If NumRowsAffected > 0 AndAlso m_cSyncCommon.LocalAgent IsNot Nothing AndAlso m_cSyncCommon.LocalAgent.StatusConnected AndAlso m_cSyncCommon.LocalSchedulerIsActive Then
                 GetAlertStatistics(m_cSyncCommon.ScheduleId, m_cSyncCommon.SchedLastStarted)
                 Dim Request As New ZendaTec.CommandRequest
-                Request.CommandType = CType(11, ZendaTec.CommandRequest.CommandTypes)
+                Request.CommandType = ZendaTec.CommandRequest.CommandTypes.AlertsQuery
                 ' GetDatabaseGUID must return text that Guid can parse; otherwise the
                 ' FormatException is rethrown by the Catch below.
                 Request.DBGuid = New Guid(m_cSyncCommon.GetDatabaseGUID(False))
                 Request.ExData = Nothing
-                Request.Flags = CType(0, ZendaTec.CommandRequest.CommandFlags)
+                Request.Flags = ZendaTec.CommandRequest.CommandFlags.None
                 Request.RequestId = Guid.NewGuid()
                 Request.ScheduleId = m_cSyncCommon.ScheduleId
                 m_cSyncCommon.LocalAgent.StatusSendCommand(Request)
