@@ -189,7 +189,7 @@ Public Class MELRADEXSyncBusy
         ' The deadline starts at entry, before the lock file is deleted. With 10 seconds and
         ' 500 ms sleeps, conflicts are retried at most about 20 times before the reset gives
         ' up and leaves the row as reloaded.
-        Dim sngTarget As DateTime = Date.UtcNow.AddSeconds(secTotalWait)
+        Dim Deadline As DateTime = Date.UtcNow.AddSeconds(secTotalWait)
         blnLocked = False
 
         ' Only a row with a nonzero BusyProcessId is reset; otherwise the method returns False
@@ -243,7 +243,7 @@ Public Class MELRADEXSyncBusy
                                 blnSuccess = True
                             End If
 
-                            If Date.UtcNow < sngTarget Then
+                            If Date.UtcNow < Deadline Then
                                 'This is another process,  we want to check for completion of a busy resolution on success. However, we may want to abort if there are connection issues. Otherwise this thread pool gets very flooded. 
                                 cMELRADEX.MELRADEX_Sleep(500, False)
                             Else
@@ -454,7 +454,7 @@ Public Class MELRADEXSyncBusy
         Const secTotalWait As Integer = 5
         Dim blnLocked As Boolean
         ' 5 seconds at 500 ms per sleep allows about 10 retries after conflicts.
-        Dim sngTarget As DateTime = Date.UtcNow.AddSeconds(secTotalWait)
+        Dim Deadline As DateTime = Date.UtcNow.AddSeconds(secTotalWait)
         blnLocked = False
 
         Try
@@ -516,7 +516,7 @@ Public Class MELRADEXSyncBusy
                                 blnSuccess = True
                             End If
 
-                            If Date.UtcNow < sngTarget Then
+                            If Date.UtcNow < Deadline Then
                                 'This is another process,  we want to check for completion of a busy resolution on success. However, we may want to abort if there are connection issues. Otherwise this thread pool gets very flooded. 
                                 cMELRADEX.MELRADEX_Sleep(500, False)
                             Else
