@@ -724,8 +724,7 @@ Public Class MELRADEXServerItem
                 g_ServersTables.AgentConfigs.AddAgentConfigsRow(agc)
                 ' Each new row is added to the table before its AgentConfig is made and put
                 ' into the bound list.
-                Dim ac1 = New AgentConfig(Me, agc)
-                Me.AgentConfigs.Add(ac1)
+                Me.AgentConfigs.Add(New AgentConfig(Me, agc))
 
                 agc = g_ServersTables.AgentConfigs.NewAgentConfigsRow
                 With agc
@@ -740,8 +739,7 @@ Public Class MELRADEXServerItem
                     .PortNumber = 0  ' This is a dynamic port
                 End With
                 g_ServersTables.AgentConfigs.AddAgentConfigsRow(agc)
-                Dim ac2 = New AgentConfig(Me, agc)
-                Me.AgentConfigs.Add(ac2)
+                Me.AgentConfigs.Add(New AgentConfig(Me, agc))
             End If
             OnPropertyChanged("AgentRunning")
         End Set

@@ -148,8 +148,7 @@ Public Class SyncOptionsForm
 
       ' The first selection has no removed tab, so there is no page to check before switching.
       If e.RemovedItems.Count = 0 Then Return
-      Dim removedItem = e.RemovedItems(0)
-      SelectedTab = DirectCast(removedItem, RadTabItem).Uid
+      SelectedTab = DirectCast(e.RemovedItems(0), RadTabItem).Uid
       If SelectedTab = "prioritiestab" AndAlso m_PriorityOptions IsNot Nothing AndAlso m_PriorityOptions.HasChanges Then
         ' Setting Handled keeps the current tab selected while its changes are invalid, so the
         ' user must correct them before leaving. Only the priorities and logging tabs are checked,

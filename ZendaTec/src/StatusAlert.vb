@@ -73,8 +73,7 @@ Public Class StatusAlert
   Public Function Clone() As StatusAlert
     ' Every member is a value type, an enum or an immutable String, so the shallow copy shares
     ' nothing either object can change. A mutable reference member added later would be shared.
-    Dim res As StatusAlert = DirectCast(Me.MemberwiseClone(), StatusAlert)
-    Return res
+    Return DirectCast(Me.MemberwiseClone(), StatusAlert)
   End Function
 
   ''' <summary>
