@@ -33,9 +33,9 @@ Public Class DetailDisplay
     End Sub
 
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        Dim o As Integer
+        Dim RoutineFrame As Integer
         Try
-            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".btnCancel_Click", -2)
+            RoutineFrame = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".btnCancel_Click", -2)
             Dim Locks As Boolean = PreserveLocks
             Dim IsMonitor As Boolean = g_CurrentStatus.JobStatus.JobType = MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.stMonitor
             CancelChoice = New CancelJobDialog With {.Owner = Me}.GetUserResponse(IsMonitor, Locks)
@@ -45,7 +45,7 @@ Public Class DetailDisplay
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineFrame)
         End Try
     End Sub
 

@@ -23,10 +23,10 @@ Public Class CancelJobDialog
     ''' written only on OK, so otherwise the caller's value stands.
     ''' </summary>
     Friend Function GetUserResponse(IsMonitor As Boolean, ByRef PreserveLocks As Boolean) As Globals.SyncCancelChoices
-        Dim o As Integer
+        Dim RoutineFrame As Integer
         Try
             Dim ret_val As SyncCancelChoices 'return value
-            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetUserResponse", -2)
+            RoutineFrame = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetUserResponse", -2)
             ' This runs after the Initialized handler, so it replaces any icon set there.
             Icon = frmStatus.Icon 'set cancel icon the same as the status window
             ' ShowDialog throws if the window is already visible, so the dialog is hidden first.
@@ -67,7 +67,7 @@ Public Class CancelJobDialog
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
             ' Pop in Finally keeps it paired with the Push even when an exception is thrown.
-            cMELRADEX.MELRADEX_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineFrame)
         End Try
     End Function
 
@@ -77,9 +77,9 @@ Public Class CancelJobDialog
 	End Sub
 
     Private Sub MELRADEXCancelJob_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        Dim o As Integer
+        Dim RoutineFrame As Integer
         Try
-            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Closing", -2)
+            RoutineFrame = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Closing", -2)
             ' While the window is disabled, closing is refused, so the dialog cannot be dismissed
             ' in that state.
             If Not Me.IsEnabled Then
@@ -88,14 +88,14 @@ Public Class CancelJobDialog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineFrame)
         End Try
     End Sub
 
     Private Sub MELRADEXCancelJob_Initialized(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Initialized
-        Dim o As Integer
+        Dim RoutineFrame As Integer
         Try
-            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Initialized", -2)
+            RoutineFrame = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Initialized", -2)
             If cMELRADEX.ProductCategory = ProductCategories.MProSyncStatusD Then
                 Dim iconUri As New Uri("pack://application:,,,/SyncStatusD;component/Graphics/MProSyncStatusD.ico", UriKind.RelativeOrAbsolute)
                 Me.Icon = BitmapFrame.Create(iconUri)
@@ -103,14 +103,14 @@ Public Class CancelJobDialog
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineFrame)
         End Try
     End Sub
 
     Private Sub MELRADEXCancelJob_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        Dim o As Integer
+        Dim RoutineFrame As Integer
         Try
-            o = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Loaded", -2)
+            RoutineFrame = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SPICancelJob_Loaded", -2)
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetPanelToTheme(Me.panelPage, Nothing, Nothing, Nothing, True, True, False)
             If g_UsesLocking Then
@@ -119,7 +119,7 @@ Public Class CancelJobDialog
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(o)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineFrame)
         End Try
     End Sub
 
