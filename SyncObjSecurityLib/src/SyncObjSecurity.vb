@@ -68,7 +68,7 @@ Public Class SyncObjSecurity
         Static m_LastEffectiveRightsRelationId As Integer
         Static m_LastEffectiveRightsFolderId As Integer
         Static m_LastEffectiveRights As MELRADEXEnums.PermissionGrantedFlags
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim SecurityView As DataView = Nothing
         Dim drv As DataRowView
         Dim KnockoutPermissions As MELRADEXEnums.PermissionGrantedFlags
@@ -89,7 +89,7 @@ Public Class SyncObjSecurity
 
         EffectiveRights = 0
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.EffectiveRights", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.EffectiveRights", -2)
 
             ' Get default values
             If GroupString Is Nothing Then
@@ -248,14 +248,14 @@ Public Class SyncObjSecurity
             If MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("EffectiveRights={0}, FolderId={1}, ScheduleId={2}, RelationId={3}", _
             EffectiveRights.ToString, FolderId, ScheduleId, RelationId), True, True)
             m_LockShared.ReleaseMutex()
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Function
 
     Public Sub JobPermissions(ByVal FolderId As Integer, ByVal ScheduleId As Integer, ByVal RelationId As Integer, _
                                 ByRef PermissionGroups As String(), ByRef PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags(), _
                                     ByVal SecurityTbl As MELRADEXDBTables.SecurityDataTable)
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim SecurityView As DataView = Nothing
         Dim drv As DataRowView
         Dim groupName As String = String.Empty
@@ -263,7 +263,7 @@ Public Class SyncObjSecurity
 
         ' get the group permission for the current selected folder
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.JobPermissions", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.JobPermissions", -2)
 
             m_LockShared.WaitOne()
 
@@ -353,7 +353,7 @@ move_data:  ' move data to output variables
             If Not (SecurityView Is Nothing) Then SecurityView.Dispose()
             SecurityView = Nothing
             m_LockShared.ReleaseMutex()
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
 
     End Sub
@@ -369,7 +369,7 @@ move_data:  ' move data to output variables
     '   NOTES:      cSync.cSyncDBAccess must be set with the database to access
     '
     Public Sub BuildDefaultSecurity()
-        Dim intMELRADEXMsgId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.BuildDefaultSecurity", -2)
+        Dim MELRADEXProcId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.BuildDefaultSecurity", -2)
 
         Try
             ' Load security table into memory
@@ -404,7 +404,7 @@ move_data:  ' move data to output variables
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Exit Sub
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Sub
 
@@ -414,9 +414,9 @@ move_data:  ' move data to output variables
     '
     '   PARAMETERS: DeskTopFolderRow        The row to add defaults to
     Public Sub AddDefaultSecurity(ByVal DeskTopFolderRow As MELRADEXDBTables.DesktopFoldersRow)
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
 
             For Each NewSecurityRow As MELRADEXDBTables.SecurityRow In CreateDefaultSecurityRows(DeskTopFolderRow)
                 cSyncDBAccess.Tables.Security.AddSecurityRow(NewSecurityRow)
@@ -428,16 +428,16 @@ move_data:  ' move data to output variables
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Exit Sub
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
 
     End Sub
 
     Public Function CreateDefaultSecurityRows(ByVal DesktopFolderRow As MELRADEXDBTables.DesktopFoldersRow) As List(Of MELRADEXDBTables.SecurityRow)
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim SecurityRows As New List(Of MELRADEXDBTables.SecurityRow)
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.CreateDefaultSecurityRows", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.CreateDefaultSecurityRows", -2)
 
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True, False, "")
 
@@ -518,7 +518,7 @@ move_data:  ' move data to output variables
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
 
         End Try
 
@@ -610,10 +610,10 @@ move_data:  ' move data to output variables
     '   NOTES:      cSync.cSyncDBAccess must be set with the database to access
     '               Security system for inherited directories and down folder levels.
     Public Sub AddDefaultSecurity()
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
 
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.AddDefaultSecurity", -2)
 
             ' initialize table for data access
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True, False, "")
@@ -784,7 +784,7 @@ move_data:  ' move data to output variables
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
             Exit Sub
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
 
     End Sub
@@ -796,7 +796,7 @@ move_data:  ' move data to output variables
     Private Sub InitNewSecurityRow(ByVal DeskFolderRow As MELRADEXDBTables.DesktopFoldersRow, _
                                    ByVal rowSecurity As MELRADEXDBTables.SecurityRow)
 
-        Dim intMELRADEXMsgId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.InitNewSecurityRow", -2)
+        Dim MELRADEXProcId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.InitNewSecurityRow", -2)
 
         Try
             rowSecurity.DesktopFolderId = DeskFolderRow.DesktopFolderId
@@ -812,19 +812,19 @@ move_data:  ' move data to output variables
             MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
 
     End Sub
 
     Private Function NextSecurityId(ByVal DeskFolderRow As MELRADEXDBTables.DesktopFoldersRow) As Integer
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim intMySecurityId As Integer
         Dim blnSuccess As Boolean
         Dim DeskRow As MELRADEXDBTables.DesktopFoldersRow = DeskFolderRow
 
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.NextSecurityId", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.NextSecurityId", -2)
 
             ' Make sure we have the Security table loaded
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Security, True, False, "")
@@ -862,7 +862,7 @@ move_data:  ' move data to output variables
             Throw
 
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
 
         Return intMySecurityId
@@ -878,7 +878,7 @@ move_data:  ' move data to output variables
     Public Function GetAccountSIDFromDE(ByRef AccountName As String) As String
         Dim objDE As DirectoryEntry = Nothing
 
-        Dim intMELRADEXMsgId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetAccountSIDFromDE", -2)
+        Dim MELRADEXProcId As Integer = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetAccountSIDFromDE", -2)
         Try
             objDE = New DirectoryEntry("WinNT://" & AccountName)
             Return New SecurityIdentifier(CType(objDE.Properties("objectSid").Value, Byte()), 0).Value
@@ -887,19 +887,19 @@ move_data:  ' move data to output variables
             Return ""
         Finally
             If Not (objDE Is Nothing) Then objDE.Dispose()
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Function
 
     ' Returns the name of the specified acct
     Public Function GetAccountBySIDType(ByVal SidType As MELRADEXEnumLib.WinAPIs.WELL_KNOWN_SID_TYPE, ByVal DomainName As String) As MELRADEXEnumLib.WinAPIs.WellKnownSidInfo
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim dcName As IntPtr
         Dim ptrModalInfo_2 As IntPtr
         Dim wniSid As IntPtr
         Dim cbSid As Int32 = 512
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetAccountBySIDType", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetAccountBySIDType", -2)
             Dim accountInfo As New MELRADEXEnumLib.WinAPIs.WellKnownSidInfo
             Dim iResult As Int32
             Dim strDCName As String
@@ -975,7 +975,7 @@ move_data:  ' move data to output variables
                 MELRADEXMsgManager.cMELRADEX.MELRADEX_MemoryFree(wniSid)
                 wniSid = IntPtr.Zero
             End If
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Function
 
@@ -989,7 +989,7 @@ move_data:  ' move data to output variables
     '
     '   RETURN:     String          Comma separated user and group names
     Public Function GetUserGroups() As String
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim StaticGroupString As New System.Text.StringBuilder(512)
         Dim intGroupIndex As Integer
 
@@ -1003,7 +1003,7 @@ move_data:  ' move data to output variables
         ' and there is a very low cost to checking against those we could enhance away anyway.
         GetUserGroups = ""
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetUserGroups", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.GetUserGroups", -2)
 
             ' Note we can optimize this even more, by picking up the new gp movements for clients
             ' commands using the following two commands.
@@ -1088,7 +1088,7 @@ move_data:  ' move data to output variables
         Finally
             GetUserGroups = StaticGroupString.ToString
             MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg("UserId and Groups=" & StaticGroupString.ToString, True, True)
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
 
     End Function
@@ -1101,12 +1101,12 @@ move_data:  ' move data to output variables
     '
     '   NOTES:      'cSyncCommon.cSyncDBAccess' must be set with the database to access
     Public Sub VerifySecurityRecords()
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Dim sr As MELRADEXDBTables.SecurityRow
         Dim strMyUser As String
 
         Try
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.VerifySecurityRecords", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.VerifySecurityRecords", -2)
 
 
             strMyUser = ""
@@ -1134,7 +1134,7 @@ move_data:  ' move data to output variables
             Exit Sub
 
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
 
         End Try
 
@@ -1196,11 +1196,11 @@ move_data:  ' move data to output variables
     '   NOTES:      [None]
     '
     Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal clsSyncCommon As SyncCommon)
-        Dim intMELRADEXMsgId As Integer
+        Dim MELRADEXProcId As Integer
         Try
             MELRADEXMsgManager.cMELRADEX = clsMELRADEX
 
-            intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.New", -2)
+            MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.New", -2)
 
             ' Save passed classes for future access
             cSyncCommon = clsSyncCommon
@@ -1210,7 +1210,7 @@ move_data:  ' move data to output variables
             MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+            MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
         End Try
     End Sub
 
@@ -1224,9 +1224,9 @@ move_data:  ' move data to output variables
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                Dim intMELRADEXMsgId As Integer
+                Dim MELRADEXProcId As Integer
                 Try
-                    intMELRADEXMsgId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.Dispose", -2)
+                    MELRADEXProcId = MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePush("SyncObjSecurity.Dispose", -2)
 
                     If Not (m_LockShared Is Nothing) Then
                         m_LockShared.Close()
@@ -1236,7 +1236,7 @@ move_data:  ' move data to output variables
                 Catch ex As Exception
                     MELRADEXMsgManager.MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
                 Finally
-                    MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(intMELRADEXMsgId)
+                    MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
                 End Try
             End If
         End If
