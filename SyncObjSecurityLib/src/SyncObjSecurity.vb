@@ -234,7 +234,7 @@ Public Class SyncObjSecurity
             ' Now, remove all permissions knocked out!
             EffectiveRights = EffectiveRights And (Not KnockoutPermissions)
 
-            If (EffectiveRights And 1) <> 0 Then
+            If (EffectiveRights And MELRADEXEnums.PermissionGrantedFlags.FullControl) <> 0 Then
                 ' full control grants all rights
                 EffectiveRights = 63
             End If
@@ -289,7 +289,7 @@ Public Class SyncObjSecurity
                 Dim groupSID As String = sr.SID.Split("|".ToCharArray)(0).ToUpperInvariant()
 
                 Dim permGroup As MELRADEXEnums.PermissionGrantedFlags = sr.Permissions
-                If (permGroup And 1) <> 0 Then
+                If (permGroup And MELRADEXEnums.PermissionGrantedFlags.FullControl) <> 0 Then
                     permGroup = 63
                 End If
                 ' push group name
@@ -329,7 +329,7 @@ Public Class SyncObjSecurity
                 Dim groupSID As String = sr.SID.Split("|".ToCharArray)(0).ToUpperInvariant()
 
                 Dim permGroup As MELRADEXEnums.PermissionGrantedFlags = sr.Permissions
-                If (permGroup And 1) <> 0 Then
+                If (permGroup And MELRADEXEnums.PermissionGrantedFlags.FullControl) <> 0 Then
                     permGroup = 63
                 End If
                 ' push group name
