@@ -231,7 +231,7 @@ NextCache:
                                 Globals.ActnFlags = Globals.ActnFlags Or Ce1.ActnFlags
                                 If Globals.ActnArchiveVersion = 0 Then Globals.ActnArchiveVersion = Ce1.ArchVersion
 
-                                '' Change per Bug#03765 where Hist was not getting values from the File Actions table
+                                '' Hist gets its values from the File Actions table
                                 If Ce1.FileActionsRow IsNot Nothing Then
                                     Globals.ActnFileActionsRow = Ce1.FileActionsRow
                                     Hist(Ce1.IdxRoot).ArchiveSelVer = Globals.ActnFileActionsRow.ArchiveVersion
@@ -251,7 +251,7 @@ NextCache:
                                     If Len(Globals.ActnFileName) = 0 Then Globals.ActnFileName = Ce1.FileActionsRow.FileName : Globals.HistoricalFileName = Globals.ActnFileName
                                 End If
 
-                                '' Added per Bug#03292 to meet rule method for restores and handle Version rules
+                                '' To meet rule method for restores and handle Version rules
                                 If Ce1.FileHistoryRow IsNot Nothing AndAlso SyncRunMode = SyncRunModes.RestoreFiles Then
                                     Hist(Ce1.IdxRoot).DirAction = CType(Ce1.FileHistoryRow.DirAction, SyncActions)
                                     Hist(Ce1.IdxRoot).FileAction = CType(Ce1.FileHistoryRow.FileAction, SyncActions)
@@ -307,7 +307,6 @@ NextCache:
 
                             If Len(Globals.ActnFileName) = 0 Then Globals.ActnFileName = sArchiveFileName
 
-                            '' Fix for Bug#03292
                             If Globals.AllDirPaths Then Globals.ActnFlags = Globals.ActnFlags Or FileActionsFlags.InheritDestSecInDir Or FileActionsFlags.AddDirPaths
                             If Globals.DirFound AndAlso Not Globals.AllDirPaths Then Globals.ActnFlags = Globals.ActnFlags Or FileActionsFlags.RecursionHaltPath
                             If Globals.ProcessDirsOnly Then
@@ -427,7 +426,6 @@ NextCache:
                                                     .ArchiveType = MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.ArchiveOutersection
                                                     .ArchiveSelVer = Globals.ActnArchiveVersion
 
-                                                    '' Changes made for Bug#03939:
                                                     If .AlterDate = 0 Then
                                                         .ArchiveType = MELRADEXEnumLib.MELRADEXEnums.ArchInternalTypes.KeepEntry
                                                         .AlterDate = Date.UtcNow.ToFileTimeUtc

@@ -57,7 +57,7 @@ Partial Friend Class SyncWatch
          ReturnToQueueReason = ""
          ReturnToQueueRetryReason = 0
 
-         'Issue 4283 - Sync had stopped running even though Schedules flag showed running
+         'Sync had stopped running even though Schedules flag showed running
          If cSyncCommon.SyncStatus >= SyncStsTypes.SyncStoppingJob Then
             ' Exiting here still runs the Finally block, which releases monitor and timer
             ' requests.
@@ -239,7 +239,7 @@ Partial Friend Class SyncWatch
             'to true, indicating that a Path was removed so we can exit the Loop here.... Not go into the GetNext Loop that
             ' retrieves any remaining Events.
             If g_PathLostOnCurrentJournalItem AndAlso ftRequest.InQueueTable Then
-               'Issue 4054 Lost Path but following code replaced the true with false and the Request was deleted from work
+               'Lost Path but following code replaced the true with false and the Request was deleted from work
                ' only if this is in the list then return it
                ReturnToQueue = True
                ReturnToQueueReason = MELRADEX_Msg(6715)
@@ -249,7 +249,7 @@ Partial Friend Class SyncWatch
             ' A request is also put back when the job is stopping, so unfinished work stays
             ' queued.
             If ReturnToQueue OrElse cSyncCommon.SyncStatus >= SyncStsTypes.SyncStoppingJob Then
-               'Issue 4935 Generate an alert
+               'Generate an alert
                If .IsFolderScan Then
                   cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.BaselineCurReqItemFSStart, MELRADEX_Msg(5673) & ReturnToQueueReason, #1/1/1900#,
                                    .ActionPaths(.TriggerPathIdx).RootPath & .Subfolder & .PrimaryFileName, True, ComputerName, False, 0L, 0.0, -1, False, True, -1, -1, 0, "", AlertFilter_FilterTypes.None)
@@ -267,7 +267,7 @@ Partial Friend Class SyncWatch
                ' the in-memory queue until every root of the job is valid again.
                If JobSet.Item(.IdxRel, False).Roots.NumValidPaths <> JobSet.Item(.IdxRel, False).Roots.Count Then
                   'all paths must be checked and available before work can be processed
-                  'if not then make sure that it remains in the queue. Issue 5185
+                  'if not then make sure that it remains in the queue.
                   RetryTime = #1/1/2100#
                End If
 
@@ -357,7 +357,7 @@ Partial Friend Class SyncWatch
 
 
       Catch ex As Exception
-         'Issue 4283 - Need at try catch around entire ProcessQueue Routine so the calling routine doesn't deadlock
+         'Need at try catch around entire ProcessQueue Routine so the calling routine doesn't deadlock
          AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
          ' The job is cancelled here instead of rethrowing, so the calling loop does not wait
          ' forever.
@@ -383,7 +383,7 @@ Partial Friend Class SyncWatch
                         ' 10:01:00 is kept unless this was a folder scan.
                         Dim QRunTime As Date = DateTime.UtcNow.AddSeconds(5)
                         Dim JobItem = JobSet.Item(ftRequest.IdxRel, False)
-                        'Issue 1798 - Never wait for work to start on initialize mode
+                        'Never wait for work to start on initialize mode
                         If DbRow IsNot Nothing Then
                            '29april2014  Moved this code up here and removed it below.
                            '     Requested to reinstate this and discuss the issues more once live
@@ -461,7 +461,6 @@ Partial Friend Class SyncWatch
    ''' single case, returns "".
    ''' </summary>
    Friend Function DisplayScanReason(ScanFlags As FileTaskRequest.RequestFlags) As String
-      ' Developed for Issue 4688
       Dim Msg As String
 
       ScanFlags = ScanFlags And RequestFlags.ScanTypeFlags
