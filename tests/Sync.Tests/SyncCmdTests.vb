@@ -58,6 +58,7 @@ End Class
 
 ''' <summary>SyncCmd run as the program, under Mono without a display, on a database of the SQL Server
 ''' stand-in; its console output and its trace (/T) are what it reports.</summary>
+<Collection("AgentConfig")>
 Public Class SyncCmdTests
     Implements IDisposable
 

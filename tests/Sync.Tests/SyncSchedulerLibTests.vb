@@ -108,6 +108,7 @@ Public Class SchedulerRun
     End Sub
 End Class
 
+<Collection("AgentConfig")>
 Public Class SyncSchedulerLibTests
     Implements IClassFixture(Of SchedulerRun)
 
