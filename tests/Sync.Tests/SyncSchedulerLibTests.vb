@@ -54,10 +54,12 @@ Public Class SchedulerRun
             Until(Function() CInt(Read("SELECT LastNumFilesScanned FROM Schedules WHERE ScheduleId = 7")) = 1)
             IO.File.WriteAllText(Engine, "#!/bin/sh" & vbLf & "printf '%s\n' ""$*"" >> ""$0.args""" & vbLf)
             Diagnostics.Process.Start("chmod", $"+x ""{Engine}""").WaitForExit()
-            ' The command text as SyncCmd builds it, quotes inside a name doubled.
+            ' The command text as SyncCmd builds it, quotes inside a name doubled; one start at a time, as each SyncCmd sends one.
             For Each Request In {("dom/ops", "Nightly"), ("dom/guests", "Nightly"), ("dom/ops", "A""""B")}
+                Dim Started As Integer = StandIn.Completions.Count + 1
                 StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobStart,
                     .CommandText = $" /S""{Request.Item2}"" /C""{Machine}"" /U""{Environment.UserDomainName}\{Environment.UserName}""", .RequestorGroups = Request.Item1, .RequestorMachine = Machine, .RequestorUserId = "dom\ops"})
+                Until(Function() StandIn.Completions.Count = Started)
             Next
             StandIn.Subscriber.CallbackCommand(New ZendaTec.CommandRequest With {.CommandType = ZendaTec.CommandRequest.CommandTypes.JobAlertQuery, .ScheduleId = 7,
                 .StatusAlertQuery = New ZendaTec.StatusAlertQuery With {.Flags = ZendaTec.SubscribeRequest.StatusAlertFlags.NotResolved}})
