@@ -927,7 +927,7 @@ Friend Class Job
             iReturn = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".StartMonitor")
 
             With Me.m_RequestQueueItem.Request
-                If CInt(RequestMonitor.RequestFlags.MoveOtherRoots) = (CInt(.Flags) And CInt(RequestMonitor.RequestFlags.MoveOtherRoots)) Then
+                If (CInt(.Flags) And CInt(RequestMonitor.RequestFlags.MoveOtherRoots)) <> 0 Then
                     ' Runs from the end because StopMonitorOfRoot removes entries from
                     ' m_RootPaths. Roots belonging to other job ids are dropped.
                     For RootIndex As Int32 = Me.m_RootPaths.Count - 1 To 0 Step -1
