@@ -2167,11 +2167,11 @@ Public Class MELRADEXServerItem
 
             If ConnectionI Is Nothing Then
                 ' A new row starts with default values: priority 100, no limit, and all of the
-                ' network. Only SourceAgentId is taken from the arguments.
+                ' network. Only SourceAgentId and AgentConfigId are taken from the arguments.
                 Dim agc = g_ServersTables.AgentConnections.NewAgentConnectionsRow
                 With agc
                     .AccessName = ""
-                    .AgentConfigId = ""
+                    .AgentConfigId = AgentConfigId
                     .BestBytesPerMS = 0
                     .Compression = 0
                     .ConnectionId = Guid.NewGuid().ToString()
