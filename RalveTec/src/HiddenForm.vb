@@ -18,6 +18,7 @@ Public Class HiddenForm
             ' SystemEvents events are static, so an attached handler keeps this form referenced
             ' and still firing after it closes.
             RemoveHandler Microsoft.Win32.SystemEvents.PowerModeChanged, AddressOf PowerModeChangedEventHandler
+            RemoveHandler Microsoft.Win32.SystemEvents.SessionEnding, AddressOf SessionEndingEventHandler
 
         Catch ex As Exception
             MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
