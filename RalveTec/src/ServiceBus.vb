@@ -37,6 +37,7 @@ Public Class ServiceBus
             m_Hidden = New HiddenForm
             m_Hidden.Opacity = 0
             m_Hidden.ShowInTaskbar = False
+            m_Hidden.Show()
             m_Hidden.Hide()
         Catch ex As Exception
             MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
