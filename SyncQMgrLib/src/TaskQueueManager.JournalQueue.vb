@@ -157,6 +157,9 @@ Partial Public Class TaskQueueManager : Implements IDisposable
 
                             ' From here on, later steps and the busy-list release in the final
                             ' block read the returned object.
+                            If NewRequestToSend.FileAction = FileTaskRequest.ActionRequests.CopyLocal Then
+                                NewRequestToSend.FileAction = RequestsToSend.Item(I).FileAction
+                            End If
                             RequestsToSend.Item(I) = NewRequestToSend
 
                         Catch ex As Exception
@@ -375,7 +378,7 @@ AllDone:
 
                         ' A change only in letter case still merges, but leaves RenameMatched
                         ' False.
-                        If Not .Subfolder.Equals(ExistingQueueItem.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse Not .PrimaryFileName.Equals(ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
+                        If Not .Subfolder.Equals(ExistingQueueItem.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse Not .PrimaryFileName.Equals(ExistingQueueItem.PrimaryFileName, StringComparison.InvariantCultureIgnoreCase) Then
                             RenameMatched = True
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}", ExistingQueueItem.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
