@@ -418,6 +418,7 @@ Public Class MFTFileStatusPkg
                 ' The piece's header is charged first. Example: with a budget of 200 and a header
                 ' of 36, 164 bytes are left for items.
                 BytesAvail -= .ClassSize
+                Dim TookAny As Boolean = False
                 ' deal with the starting part of each
                 ' add as many items to array as we can
                 ' remove those we have done from the array
@@ -433,9 +434,10 @@ Public Class MFTFileStatusPkg
                         Dim SizeNeeds As Integer = Item.ClassSize
                         ' The test is strict, so an item exactly equal to the remaining budget
                         ' waits. Example: with 164 left and files of 146 each, one file is taken
-                        ' and 18 bytes remain. If the head item alone needs the whole budget, this
-                        ' list contributes nothing and the item stays in Me.
-                        If SizeNeeds < BytesAvail Then
+                        ' and 18 bytes remain. If the piece is still empty, its first item is taken
+                        ' even when it alone needs the whole budget, so every piece carries something.
+                        If SizeNeeds < BytesAvail OrElse Not TookAny Then
+                            TookAny = True
                             .VolumeItems.Add(Item)
                             LastAdded = A
                             BytesAvail -= SizeNeeds
@@ -455,7 +457,8 @@ Public Class MFTFileStatusPkg
                     For A As Integer = 0 To FileItems.Count - 1
                         Dim Item As MFTFileStatus = FileItems(A)
                         Dim SizeNeeds As Integer = Item.ClassSize
-                        If SizeNeeds < BytesAvail Then
+                        If SizeNeeds < BytesAvail OrElse Not TookAny Then
+                            TookAny = True
                             .FileItems.Add(Item)
                             LastAdded = A
                             BytesAvail -= SizeNeeds
@@ -473,7 +476,8 @@ Public Class MFTFileStatusPkg
                     For A As Integer = 0 To Alerts.Count - 1
                         Dim Item As StatusAlert = Alerts(A)
                         Dim SizeNeeds As Integer = Item.ClassSize
-                        If SizeNeeds < BytesAvail Then
+                        If SizeNeeds < BytesAvail OrElse Not TookAny Then
+                            TookAny = True
                             .Alerts.Add(Item)
                             LastAdded = A
                             BytesAvail -= SizeNeeds
