@@ -67,6 +67,8 @@ Public Class SyncObjSecurity
         Static m_LastEffectiveRightsScheduleId As Integer
         Static m_LastEffectiveRightsRelationId As Integer
         Static m_LastEffectiveRightsFolderId As Integer
+        Static m_LastEffectiveRightsInherit As Boolean
+        Static m_LastEffectiveRightsTable As MELRADEXDBTables.SecurityDataTable
         Static m_LastEffectiveRights As MELRADEXEnums.PermissionGrantedFlags
         Dim MELRADEXProcId As Integer
         Dim SecurityView As DataView = Nothing
@@ -109,6 +111,8 @@ Public Class SyncObjSecurity
                 RelationId = m_LastEffectiveRightsRelationId AndAlso _
                 ScheduleId = m_LastEffectiveRightsScheduleId AndAlso _
                 FolderId = m_LastEffectiveRightsFolderId AndAlso _
+                Inherit = m_LastEffectiveRightsInherit AndAlso _
+                SecurityTbl Is m_LastEffectiveRightsTable AndAlso _
                 m_LastEffectiveRights <> 0 Then
                 EffectiveRights = m_LastEffectiveRights
                 Exit Try
@@ -118,13 +122,14 @@ Public Class SyncObjSecurity
             m_LastEffectiveRightsFolderId = FolderId
             m_LastEffectiveRightsScheduleId = ScheduleId
             m_LastEffectiveRightsRelationId = RelationId
+            m_LastEffectiveRightsInherit = Inherit
+            m_LastEffectiveRightsTable = SecurityTbl
 
             SecurityView = New DataView(SecurityTbl)
 
             ' If Inherit, then read from the computer folder up.
-            If Inherit Then
+            If Inherit AndAlso (ScheduleId <> 0 OrElse RelationId <> 0) Then
                 'Only check here if one of the other keys is not zero (See comments above)
-                If ScheduleId = 0 AndAlso RelationId = 0 Then Exit Try
 
                 ' First, build group strings and knockout strings, from root down
                 PermString.Append("ScheduleID = 0 AND RelationId = 0")
@@ -140,6 +145,7 @@ Public Class SyncObjSecurity
                         groupDomain = sr.GroupName.Substring(0, indDomainSeparator)
                         groupName = sr.GroupName.Substring(indDomainSeparator + 1)
                     Else
+                        groupDomain = ""
                         groupName = sr.GroupName
                     End If
                     ' if we have a sid, use it
@@ -200,6 +206,7 @@ Public Class SyncObjSecurity
                     groupDomain = sr.GroupName.Substring(0, indDomainSeparator)
                     groupName = sr.GroupName.Substring(indDomainSeparator + 1)
                 Else
+                    groupDomain = ""
                     groupName = sr.GroupName
                 End If
                 ' if we have a sid, use it
@@ -542,7 +549,12 @@ move_data:  ' move data to output variables
                                                                        "ScheduleId={1} and RelationId={2} and GroupName='{3}'", _
                                                                        FolderId, ScheduleId, RelationId, Replace(GroupName, "'", "''")))
         Dim blnSecurityrecordExists As Boolean = srs.Length > 0
-        If blnSecurityrecordExists AndAlso srs(0).Permissions <> NewPermissions Then srs(0).Permissions = NewPermissions
+        If blnSecurityrecordExists AndAlso srs(0).Permissions <> NewPermissions Then
+            Dim strSid As String = ""
+            Dim blnSealed As Boolean = DecryptSID(strSid, srs(0))
+            srs(0).Permissions = NewPermissions
+            If blnSealed Then srs(0).SID = EncryptSID(strSid, srs(0))
+        End If
         Return blnSecurityrecordExists
     End Function
 
@@ -992,6 +1004,7 @@ move_data:  ' move data to output variables
         Dim MELRADEXProcId As Integer
         Dim StaticGroupString As New System.Text.StringBuilder(512)
         Dim intGroupIndex As Integer
+        Dim NtUser As System.Security.Principal.WindowsIdentity = Nothing
 
         ' This will find the groups a person is a member of (only nested once though).
         ' If NT Groups need to be nested 2-3 deep, the recursion would make it slow
@@ -1019,7 +1032,7 @@ move_data:  ' move data to output variables
             StaticGroupString.Append(domainName & "/" & System.Environment.UserName)
             MELRADEXMsgManager.cMELRADEX.MELRADEX_ErrClear()
             ' Build group tree for current user
-            Dim NtUser As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent
+            NtUser = System.Security.Principal.WindowsIdentity.GetCurrent
             ' I will try now getting a domain identity, if this user has a domain account
             Dim userNamePartsSeperatedByBackslash As String() = NtUser.Name.Split("\"c)
             ' get the domain based identity here to fetch user groups as the 
@@ -1029,6 +1042,7 @@ move_data:  ' move data to output variables
                 Dim domainNtUser As System.Security.Principal.WindowsIdentity = New System.Security.Principal.WindowsIdentity _
                                    (String.Format("{0}@{1}.com", userNamePartsSeperatedByBackslash(1), userNamePartsSeperatedByBackslash(0)))
                 If Not domainNtUser Is Nothing Then
+                    NtUser.Dispose()
                     NtUser = domainNtUser
                 End If
             Catch ex As Exception
@@ -1086,6 +1100,7 @@ move_data:  ' move data to output variables
         Catch ex As Exception
             MELRADEXMsgManager.MELRADEX_AssertErrAttach(ex, "", "")
         Finally
+            If NtUser IsNot Nothing Then NtUser.Dispose()
             GetUserGroups = StaticGroupString.ToString
             MELRADEXMsgManager.cMELRADEX.cMELRADEXLog.InsertMsg("UserId and Groups=" & StaticGroupString.ToString, True, True)
             MELRADEXMsgManager.cMELRADEX.MELRADEX_RoutinePop(MELRADEXProcId)
