@@ -60,10 +60,10 @@ Public Class WCFRouting
                     For Each routingRow In .AgentRoutingsRows
                         Dim row As DBAgentConfig.AgentConfigsRow = m_ServiceConfig.DBConfig.AgentConfigs.FindByAgentConfigId(routingRow.TargetConfigId)
                         With row
-                            ' Targets are deduplicated on "BindingType|PortNumber". Two
-                            ' targets with the same key share the ConnectionConfig made for
+                            ' Targets are deduplicated on "BindingType|PortNumber|AgentConfigId".
+                            ' Two targets with the same key share the ConnectionConfig made for
                             ' the first.
-                            aOtherPort = String.Format("{0}|{1}", .BindingType, .PortNumber)
+                            aOtherPort = String.Format("{0}|{1}|{2}", .BindingType, .PortNumber, .AgentConfigId)
                             If Not listenPortConns.ContainsKey(aOtherPort) Then
                                 Dim newConf As New ConnectionConfig(m_ServiceConfig, Nothing, Nothing, row)
                                 listenPortConns.Add(aOtherPort, newConf)
@@ -130,7 +130,7 @@ Public Class WCFRouting
                                     listOfFills = New Dictionary(Of String, FilterItem)()
                                 End If
                                 Dim destinRow As DBAgentConfig.AgentConfigsRow = m_ServiceConfig.DBConfig.AgentConfigs.FindByAgentConfigId(routingRow.TargetConfigId)
-                                Dim rowPort As String = String.Format("{0}|{1}", destinRow.BindingType, destinRow.PortNumber)
+                                Dim rowPort As String = String.Format("{0}|{1}|{2}", destinRow.BindingType, destinRow.PortNumber, destinRow.AgentConfigId)
                                 ' The key is always present, because the first pass added a
                                 ' connection for every target of these same rows.
                                 Dim targetConfigConn As ConnectionConfig = listenPortConns.Item(rowPort)
@@ -142,10 +142,10 @@ Public Class WCFRouting
                                     ' message is relayed to the target's Router endpoint, with
                                     ' the destination id kept in the path.
                                     If routingRow.DestinationConfigId = routingRow.TargetConfigId Then
-                                        Dim lCfgEndpointName As String = String.Format("{0}|{1}|MELRADEXStatus", destinRow.BindingType, destinRow.PortNumber)
+                                        Dim lCfgEndpointName As String = String.Format("{0}|{1}|{2}|MELRADEXStatus", destinRow.BindingType, destinRow.PortNumber, destinRow.AgentConfigId)
                                         Dim lCfgEndpoint As ServiceEndpoint = Nothing
-                                        ' Outbound endpoints are cached by binding type, port
-                                        ' and service name. One ServiceEndpoint is shared by
+                                        ' Outbound endpoints are cached by binding type, port,
+                                        ' target and service name. One ServiceEndpoint is shared by
                                         ' every filter and listen port that reaches the same
                                         ' target service.
                                         If Not configEndps.TryGetValue(lCfgEndpointName, lCfgEndpoint) Then
@@ -172,7 +172,7 @@ Public Class WCFRouting
                                         End If
                                         lItem.FilterEndpoints.Add(lCfgEndpoint)
 
-                                        lCfgEndpointName = String.Format("{0}|{1}|MELRADEXFileJrnl", destinRow.BindingType, destinRow.PortNumber)
+                                        lCfgEndpointName = String.Format("{0}|{1}|{2}|MELRADEXFileJrnl", destinRow.BindingType, destinRow.PortNumber, destinRow.AgentConfigId)
                                         If Not configEndps.TryGetValue(lCfgEndpointName, lCfgEndpoint) Then
                                             Dim lCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
                                             Dim cfgEndpointUri2 As String = targetConfigConn.BaseUri.ToString() & "/MELRADEXFileJrnl"
@@ -189,7 +189,7 @@ Public Class WCFRouting
                                         End If
                                         lItem.FilterEndpoints.Add(lCfgEndpoint)
 
-                                        lCfgEndpointName = String.Format("{0}|{1}|FileIOService", destinRow.BindingType, destinRow.PortNumber)
+                                        lCfgEndpointName = String.Format("{0}|{1}|{2}|FileIOService", destinRow.BindingType, destinRow.PortNumber, destinRow.AgentConfigId)
                                         If Not configEndps.TryGetValue(lCfgEndpointName, lCfgEndpoint) Then
                                             Dim lCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
                                             Dim cfgEndpointUri2 As String = targetConfigConn.BaseUri.ToString() & "/FileIOService"
@@ -206,7 +206,7 @@ Public Class WCFRouting
                                         End If
                                         lItem.FilterEndpoints.Add(lCfgEndpoint)
                                     Else
-                                        Dim newCfgEndpointName As String = String.Format("{0}|{1}|{2}", destinRow.BindingType, destinRow.PortNumber, serviceName)
+                                        Dim newCfgEndpointName As String = String.Format("{0}|{1}|{2}|{3}|{4}", destinRow.BindingType, destinRow.PortNumber, destinRow.AgentConfigId, serviceName, routingRow.DestinationConfigId)
                                         Dim newCfgEndpoint As ServiceEndpoint = Nothing
                                         If Not configEndps.TryGetValue(newCfgEndpointName, newCfgEndpoint) Then
                                             Dim newCfgEndpointBinding As Channels.Binding = ValriRiaLib.ServiceConfig.CreateBinding(cMELRADEX, targetConfigConn.BindingType, targetConfigConn.EncryptionType, ServiceConfig.DefaultIOMaxBuffSize, True, 0)
@@ -284,7 +284,9 @@ Public Class WCFRouting
                         MELRADEXProcId = cMELRADEX.MELRADEX_RoutinePush("WCFRouting.Dispose", -2)
 
                         ' Abort stops the host at once without waiting for in-flight requests.
-                        m_ServiceHost.Abort()
+                        If m_ServiceHost IsNot Nothing Then
+                            m_ServiceHost.Abort()
+                        End If
                     Catch ex As Exception
                         ' Errors while stopping are reported, not rethrown, and the Finally
                         ' block still disposes the common object.
