@@ -65,6 +65,7 @@ Public Class AlertMessage
         Const SubName As String = "WriteAlert"
         Dim iLogIndent As Integer
         Dim AlertWasInsertedInDb As Boolean = False
+        Dim AlertRowAdded As Boolean = False
 
         Try
             iLogIndent = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & SubName, -2)
@@ -128,20 +129,21 @@ Public Class AlertMessage
                 End If
             End If
 
-            If AlertRow.IsResolved Then
-                _NumCurrentResolvedAlerts += 1
-            Else
-                _NumCurrentAlerts += 1
-            End If
             With m_cSyncCommon.cSyncDBAccess
                 ' The id is drawn from the control-number counter before the row is added, so each
                 ' insert consumes one number.
                 AlertRow.AlertId = .ControlNumIncrement("AlertId", 1, False)
 
                 .Tables.Alerts.AddAlertsRow(AlertRow)
+                AlertRowAdded = True
 
                 .DataAdapterUpdate(.Tables.Alerts)
             End With
+            If AlertRow.IsResolved Then
+                _NumCurrentResolvedAlerts += 1
+            Else
+                _NumCurrentAlerts += 1
+            End If
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 With AlertRow
                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AlertRow AlertId={0}, AlertType={1}, ScheduleId={2}, RelationId={3}, DestRootId={4}, NodeId={5}", .AlertId, CType(.AlertType, MFTEnums.AlertFilter_FilterTypes), .ScheduleId, .RelationId, .DestRootId, .NodeId) & vbCrLf & _
@@ -207,6 +209,9 @@ Public Class AlertMessage
 
 ExitTryNow:
         Catch ex As Exception
+            If AlertRowAdded AndAlso Not AlertWasInsertedInDb Then
+                m_cSyncCommon.cSyncDBAccess.Tables.Alerts.RemoveAlertsRow(AlertRow)
+            End If
             MELRADEX_AssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
             cMELRADEX.MELRADEX_RoutinePop(iLogIndent)
@@ -365,7 +370,7 @@ ExitTryNow:
                 Dim AlertFound As Boolean = False
                 For iAlert = AlertDest.DelayedAlerts.Count - 1 To 0 Step -1
                     With AlertDest.DelayedAlerts(iAlert)
-                        If .AlertType = AlertType AndAlso .ScheduleId = ScheduleId AndAlso .RelationId = RelationId AndAlso .DestRootId = DestRootId AndAlso .NodeId = NodeId AndAlso .FileName = FileName Then
+                        If .AlertType = AlertType AndAlso .ScheduleId = ScheduleId AndAlso .RelationId = RelationId AndAlso .SourceRootId = SourceRootId AndAlso .DestRootId = DestRootId AndAlso .NodeId = NodeId AndAlso .FileName = FileName Then
                             AlertDest.DelayedAlerts.RemoveAt(iAlert)
                             AlertFound = True
                         End If
@@ -373,7 +378,7 @@ ExitTryNow:
                 Next
                 For iAlert = AlertDest.AlertsToSend.Count - 1 To 0 Step -1
                     With AlertDest.AlertsToSend(iAlert)
-                        If .AlertType = AlertType AndAlso .ScheduleId = ScheduleId AndAlso .RelationId = RelationId AndAlso .DestRootId = DestRootId AndAlso .NodeId = NodeId AndAlso .FileName = FileName Then
+                        If .AlertType = AlertType AndAlso .ScheduleId = ScheduleId AndAlso .RelationId = RelationId AndAlso .SourceRootId = SourceRootId AndAlso .DestRootId = DestRootId AndAlso .NodeId = NodeId AndAlso .FileName = FileName Then
                             AlertDest.AlertsToSend.RemoveAt(iAlert)
                             AlertFound = True
                         End If
