@@ -512,7 +512,7 @@ Public Class MELRADEXSyncBusy
                             cSyncDBAccess.Tables.EnforceConstraints = constraints
                             SchedulesRow = cSyncDBAccess.Tables.Schedules.FindByScheduleId(scheduleId)
                             RefilledTable = True
-                            If SchedulesRow.Status = "B" OrElse SchedulesRow.Status = "M" Then
+                            If SchedulesRow.Status <> "B" AndAlso SchedulesRow.Status <> "M" Then
                                 blnSuccess = True
                             End If
 
