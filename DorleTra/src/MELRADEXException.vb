@@ -50,7 +50,7 @@ Imports System.Text
     ''' </summary>
     Private Sub AddDecodedAPIError()
         If m_ErrNumber < 0 Then
-            Dim msg As String = MELRADEXCommon.DecodeAPIError(m_ErrNumber)
+            Dim msg As String = MELRADEXCommon.DecodeAPIError(-m_ErrNumber)
             If Len(msg) > 0 AndAlso Not m_Message.Contains(msg) Then
                 m_Message &= vbCrLf & msg
             End If
@@ -246,12 +246,18 @@ Imports System.Text
                 nErrNumber = 1026
             ElseIf TypeOf Exception Is ApplicationException Then
                 nErrNumber = 1026
-            ElseIf TypeOf Exception Is ArgumentException Then
-                nErrNumber = 1028
             ElseIf TypeOf Exception Is ArgumentNullException Then
                 nErrNumber = 1029
             ElseIf TypeOf Exception Is ArgumentOutOfRangeException Then
                 nErrNumber = 1030
+            ElseIf TypeOf Exception Is ArgumentException Then
+                nErrNumber = 1028
+            ElseIf TypeOf Exception Is System.DivideByZeroException Then
+                nErrNumber = 1036
+            ElseIf TypeOf Exception Is System.NotFiniteNumberException Then
+                nErrNumber = 1043
+            ElseIf TypeOf Exception Is System.OverflowException Then
+                nErrNumber = 1045
             ElseIf TypeOf Exception Is ArithmeticException Then
                 nErrNumber = 1031
             ElseIf TypeOf Exception Is ArrayTypeMismatchException Then
@@ -260,8 +266,6 @@ Imports System.Text
                 nErrNumber = 1033
             ElseIf TypeOf Exception Is System.CannotUnloadAppDomainException Then
                 nErrNumber = 1034
-            ElseIf TypeOf Exception Is System.DivideByZeroException Then
-                nErrNumber = 1036
             ElseIf TypeOf Exception Is System.DllNotFoundException Then
                 nErrNumber = 1037
             ElseIf TypeOf Exception Is System.DuplicateWaitObjectException Then
@@ -272,14 +276,10 @@ Imports System.Text
                 nErrNumber = 1040
             ElseIf TypeOf Exception Is System.InvalidCastException Then
                 nErrNumber = 1041
-            ElseIf TypeOf Exception Is System.InvalidOperationException Then
-                nErrNumber = 1042
-            ElseIf TypeOf Exception Is System.NotFiniteNumberException Then
-                nErrNumber = 1043
             ElseIf TypeOf Exception Is System.ObjectDisposedException Then
                 nErrNumber = 1044
-            ElseIf TypeOf Exception Is System.OverflowException Then
-                nErrNumber = 1045
+            ElseIf TypeOf Exception Is System.InvalidOperationException Then
+                nErrNumber = 1042
             ElseIf TypeOf Exception Is System.IO.DirectoryNotFoundException Then
                 nErrNumber = -3
             ElseIf TypeOf Exception Is System.IO.DriveNotFoundException Then
@@ -323,8 +323,6 @@ Imports System.Text
 
             ElseIf TypeOf Exception Is System.Data.ConstraintException Then
                 nErrNumber = 1047
-            ElseIf TypeOf Exception Is System.Data.DataException Then
-                nErrNumber = 1048
             ElseIf TypeOf Exception Is System.Data.DBConcurrencyException Then
                 nErrNumber = 1049
             ElseIf TypeOf Exception Is System.Data.DeletedRowInaccessibleException Then
@@ -355,6 +353,8 @@ Imports System.Text
                 nErrNumber = 1062
             ElseIf TypeOf Exception Is System.Data.VersionNotFoundException Then
                 nErrNumber = 1063
+            ElseIf TypeOf Exception Is System.Data.DataException Then
+                nErrNumber = 1048
 
             Else
                 nErrNumber = 1024
