@@ -161,15 +161,14 @@ Public Class MELRADEXLog
         End Get
     End Property
 
-    ''' <summary>Start logging to a file, or to a wrap trace. 
-    ''' <para>TimeStamps added and timers set relative to start of each line.</para></summary>
+    ''' <summary>Start logging to a file, or to a wrap trace, without time stamps or durations.</summary>
     ''' <param name="GenerateInfoLines">False to suppress generation of lines that are not required. Usually true gives high level indemnification info. When true gives more details but still very terse.</param>
     ''' <param name="WrapTraceSize">If non-zero then code will enable debug wrap trace to cache last X lines in an array instead of a file. Negative one means leave cache size as is (initailizing to zero if not set previously).</param>
     ''' <returns>True if file has now been started, false if not open</returns>
     Public Overloads Function LogStart(ByVal GenerateInfoLines As Boolean, _
                                       ByVal WrapTraceSize As Integer _
                                       ) As Boolean
-        Return LogStart(False, False, True, WrapTraceSize)
+        Return LogStart(False, False, GenerateInfoLines, WrapTraceSize)
     End Function ' LogStart
 
     ''' <summary>Start logging to a file, or to a wrap trace</summary>
@@ -230,7 +229,7 @@ Public Class MELRADEXLog
                 End If
             End If
 
-            LogStarted = True
+            LogStarted = LogIsActive
             Exit Try
         Catch ex As Exception
             Try
@@ -418,8 +417,10 @@ Public Class MELRADEXLog
                     m_LastDateDisplayed = #1/1/1900# ' Cause new date to be handled on next insert
                     LogStart(True)
                     ' LogStop cleared the per-thread options list, so the buffering limit read
-                    ' before the split is put back on this thread's options object.
+                    ' before the split is put back on this thread's options object, which is
+                    ' added to the list again.
                     ThreadOptions.ThreadBufferedLinesMax = iThreadBufferedLinesMax ' Preserve 
+                    m_ThreadOptionList(Threading.Thread.CurrentThread.ManagedThreadId) = ThreadOptions
                 End If
 
                 ' Start each line with proper indentation, current system time (High Res format) and the message itself	
