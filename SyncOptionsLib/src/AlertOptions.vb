@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows
+Imports System.Windows.Data
 Imports SyncDBLib.DBTables
 
 ''' <summary>
@@ -254,6 +255,7 @@ Public Class AlertOptions
       For Each row As AlertDataRow In cSyncDBAccess.Tables.AlertData.Rows.Cast(Of AlertDataRow)()
         m_AlertNamesColleciton.Add(row.AlertName, row.AlertName)
       Next row
+      CollectionViewSource.GetDefaultView(m_AlertNamesColleciton).Refresh()
 
     Catch ex As Exception
       MELRADEXMsgManager4.MELRADEX_AssertNotify(ex, "")
@@ -270,6 +272,10 @@ Public Class AlertOptions
   ''' </summary>
   Private Sub OnPropertyChanged(ByVal propname As String)
     Dim newPropValue As Object = Me.GetType.GetProperty(propname).GetValue(Me, Nothing)
+    Dim originalValue As Object = m_OriginalHash(propname)
+    If propname = "AlertName" AndAlso String.IsNullOrEmpty(CStr(originalValue)) Then
+      originalValue = "(None)"
+    End If
     If Not m_ChangedHash.ContainsKey(propname) Then
       m_ChangedHash.Add(propname, newPropValue)
       RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("HasChanges"))
@@ -278,7 +284,7 @@ Public Class AlertOptions
       'This property value is already in our changed list
       'so let's see if the user changes the value back to the original value
       'and remove it from the list, so we don't try to update it unnecessarily.
-      If m_OriginalHash(propname).Equals(newPropValue) Then
+      If originalValue.Equals(newPropValue) Then
         m_ChangedHash.Remove(propname)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("HasChanges"))
         RaiseEvent AlertOptionsHasChanges(Me)
