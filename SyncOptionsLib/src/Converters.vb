@@ -104,8 +104,8 @@ Public Class MaxSduSizeConverter
 
         RV = 0
         If value IsNot Nothing Then
-            ' The Integer product overflows above 2097151 kilobytes, and nothing here catches it.
-            RV = CType(value, Integer) * 1024
+            ' The Integer result overflows above 2097151 kilobytes, and nothing here catches it.
+            RV = CType(CType(value, Double) * 1024, Integer)
         End If
 
         Return RV
