@@ -174,6 +174,9 @@ Public Class GeneralOptions
             Next strKey
             ' Safe to clear: every key was either saved or reverted, so each current value now
             ' equals its original.
+            m_OriginalHash.Item("ConfirmDeletes") = m_ConfirmDeletes
+            m_OriginalHash.Item("PreviewPrompt") = m_PreviewPrompt
+            m_OriginalHash.Item("ThemeName") = m_ThemeName
             m_ChangedHash.Clear()
 
             Globals.cSyncCommon.optUNCPaths = True
@@ -212,12 +215,11 @@ Public Class GeneralOptions
         objValue = Me.GetType.GetProperty(propname).GetValue(Me, Nothing)
         If Not m_ChangedHash.ContainsKey(propname) Then
             ' Equals compares the boxed values, e.g. True with True, or "C:\A\" with "C:\A\".
-            If m_OriginalHash.Item(propname).Equals(objValue) Then
-                Exit Sub
+            If Not m_OriginalHash.Item(propname).Equals(objValue) Then
+                m_ChangedHash.Add(propname, objValue)
+                RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("HasChanges"))
+                RaiseEvent GeneralOptionsHasChanges(Me)
             End If
-            m_ChangedHash.Add(propname, objValue)
-            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("HasChanges"))
-            RaiseEvent GeneralOptionsHasChanges(Me)
         Else
             If m_OriginalHash.Item(propname).Equals(objValue) Then
                 ' -- this property has been changed back to its original value, remove from changed hash
