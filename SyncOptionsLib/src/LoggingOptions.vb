@@ -325,6 +325,8 @@ Public Class LoggingOptions
             Globals.cSyncCommon.OptUITraceFolder = UITraceFolder
             ' The UI trace options are only persisted by this call, not by SyncControlValueSetObj.
             Globals.cSyncCommon.SyncOptionsSet()
+            m_OriginalHash.Item("TraceUserInterface") = TraceUserInterface
+            m_OriginalHash.Item("UITraceFolder") = UITraceFolder
 
             RaiseEvent LoggingHasChanges(Me)
 
