@@ -128,24 +128,27 @@ Public Class LoggingOptionsControl
             chkTraceWrap.IsChecked = False
             Dim tblSchedules As New DBTables.SchedulesDataTable
             objSyncDBAccess.DataAdapterInit(tblSchedules, True, False, "")
-            objSyncDBAccess.DataAdapterFill(tblSchedules, False, 0)
-            Dim nChecked As Integer
+            Try
+                objSyncDBAccess.DataAdapterFill(tblSchedules, False, 0)
+                Dim nChecked As Integer
 
-            For Each RowModify As DBTables.SchedulesRow In tblSchedules.Rows
-                With RowModify
-                    ' 18304 is the mask of schedule flag bits cleared here. Only rows with at
-                    ' least one of those bits set are changed. Every other row stays untouched in
-                    ' the table.
-                    If (.Flags And 18304) <> 0 Then
-                        ' -1 - 18304 equals Not 18304 in two's complement, so every bit outside
-                        ' the mask is kept.
-                        .Flags = .Flags And (-1 - 18304)
-                        nChecked = nChecked + 1
-                    End If
-                End With
-            Next
-            objSyncDBAccess.DataAdapterUpdate(tblSchedules)
-            objSyncDBAccess.DataAdapterFree(tblSchedules)
+                For Each RowModify As DBTables.SchedulesRow In tblSchedules.Rows
+                    With RowModify
+                        ' 18304 is the mask of schedule flag bits cleared here. Only rows with at
+                        ' least one of those bits set are changed. Every other row stays untouched in
+                        ' the table.
+                        If (.Flags And 18304) <> 0 Then
+                            ' -1 - 18304 equals Not 18304 in two's complement, so every bit outside
+                            ' the mask is kept.
+                            .Flags = .Flags And (-1 - 18304)
+                            nChecked = nChecked + 1
+                        End If
+                    End With
+                Next
+                objSyncDBAccess.DataAdapterUpdate(tblSchedules)
+            Finally
+                objSyncDBAccess.DataAdapterFree(tblSchedules)
+            End Try
             tblSchedules.Dispose()
             tblSchedules = Nothing
         Catch ex As Exception
