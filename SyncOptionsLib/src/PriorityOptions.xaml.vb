@@ -258,7 +258,7 @@ Public Class PriorityOptions
         ' A deleted row's current values cannot be read, so the id comes from the Original
         ' version. Resetting through the property records the change, and IsValid then fails until
         ' another default is chosen.
-        If CInt(DirectCast(e.Row, PriorityDefinitionsRow).Item("PriorityId", DataRowVersion.Original)) = Me.DefaultPriorityId Then
+        If e.Row.HasVersion(DataRowVersion.Original) AndAlso CInt(DirectCast(e.Row, PriorityDefinitionsRow).Item("PriorityId", DataRowVersion.Original)) = Me.DefaultPriorityId Then
             Me.DefaultPriorityId = 0
         End If
         RaiseEvent PrioritiesHasChanges(Me)
