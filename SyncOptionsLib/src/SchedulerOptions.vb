@@ -179,6 +179,7 @@ Public Class SchedulerOptions
             ' changed or not.
             cSyncCommon.optDefaultTime = m_DefaultStartTime.TimeOfDay.TotalSeconds
             cSyncCommon.SyncOptionsSet()
+            m_OriginalHash.Item("DefaultStartTime") = m_DefaultStartTime
 
             ' Cleared after the loop, not inside it, because the keys are being enumerated. Failed
             ' keys are dropped too, since they were reverted.
