@@ -26,9 +26,14 @@ Public Class SyncOptionsForm
   Dim WithEvents m_AlertOptions As AlertOptions = Nothing
 
   ''' <summary>
-  ''' "55" is the same topic id the general tab sets when it is first built.
+  ''' "55" is the same topic id the general tab sets when it is selected.
   ''' </summary>
   Dim m_HelpTopicId As String = "55" ' Initialized to General options
+
+  ''' <summary>
+  ''' Set when the last SaveDBTables call did not write the tables.
+  ''' </summary>
+  Private m_DBSaveFailed As Boolean = False
 
   ''' <summary>
   ''' The message manager and theme globals are assigned first, because the handlers in this form
@@ -171,8 +176,8 @@ Public Class SyncOptionsForm
     ' This assumes a tab was added to the selection; the event argument is cast to the Telerik
     ' selection type to read it.
     SelectedTab = DirectCast(DirectCast(e, RadSelectionChangedEventArgs).AddedItems(0), RadTabItem)
-    ' A tab's page object and control are built only the first time it is shown, and the help
-    ' topic is updated only then as well.
+    ' A tab's page object and control are built only the first time it is shown. The help
+    ' topic is updated on every selection.
     If SelectedTab.Content Is Nothing Then
       If SelectedTab.Uid = "generaltab" Then
         If m_GeneralOptions Is Nothing Then
@@ -182,14 +187,12 @@ Public Class SyncOptionsForm
           SelectedTab.DataContext = m_GeneralOptions
         End If
         SelectedTab.Content = New GeneralOptionsControl(m_GeneralOptions)
-        m_HelpTopicId = "55"
       ElseIf SelectedTab.Uid = "loggingtab" Then
         If m_LoggingOptions Is Nothing Then
           m_LoggingOptions = New LoggingOptions
           SelectedTab.DataContext = m_LoggingOptions
         End If
         SelectedTab.Content = New LoggingOptionsControl()
-        m_HelpTopicId = "56"
 
       ElseIf SelectedTab.Uid = "schedulertab" Then
         If m_SchedulerOptions Is Nothing Then
@@ -197,7 +200,6 @@ Public Class SyncOptionsForm
           SelectedTab.DataContext = m_SchedulerOptions
         End If
         SelectedTab.Content = New SchedulerOptionsControl()
-        m_HelpTopicId = "58"  '<---- Scheduler tab help
 
       ElseIf SelectedTab.Uid = "prioritiestab" Then
         If m_PriorityOptions Is Nothing Then
@@ -208,7 +210,6 @@ Public Class SyncOptionsForm
         ' The priority list is bound in code rather than through the tab's DataContext.
         priorityOptionsControl.rcbPriorities.ItemsSource = m_PriorityOptions.PriorityDefintions
         SelectedTab.Content = priorityOptionsControl
-        m_HelpTopicId = "57"  '<----- CHANGE PRIORITIES
 
       ElseIf SelectedTab.Uid = "ftptab" Then   ' added 2010/06/24
         If m_FtpOptions Is Nothing Then
@@ -216,7 +217,6 @@ Public Class SyncOptionsForm
           SelectedTab.DataContext = m_FtpOptions
         End If
         SelectedTab.Content = New FtpOptionsControl()
-        m_HelpTopicId = "54"
 
       ElseIf SelectedTab.Uid = "alertstab" Then
         If m_AlertOptions Is Nothing Then
@@ -224,9 +224,16 @@ Public Class SyncOptionsForm
           SelectedTab.DataContext = m_AlertOptions
         End If
         SelectedTab.Content = New AlertOptionsControl(m_AlertOptions)
-        m_HelpTopicId = "53"
       End If
     End If
+    Select Case SelectedTab.Uid
+      Case "generaltab" : m_HelpTopicId = "55"
+      Case "loggingtab" : m_HelpTopicId = "56"
+      Case "schedulertab" : m_HelpTopicId = "58"
+      Case "prioritiestab" : m_HelpTopicId = "57"
+      Case "ftptab" : m_HelpTopicId = "54"
+      Case "alertstab" : m_HelpTopicId = "53"
+    End Select
   End Sub
 
   ''' <summary>
@@ -355,7 +362,7 @@ Public Class SyncOptionsForm
           If String.IsNullOrEmpty(ChangedValues) Then
             ChangedValues = m_LoggingOptions.ChangedValues
           Else
-            ChangedValues = ", " & m_LoggingOptions.ChangedValues
+            ChangedValues = ChangedValues & m_LoggingOptions.ChangedValues
           End If
         End If
       End If
@@ -365,7 +372,7 @@ Public Class SyncOptionsForm
           If String.IsNullOrEmpty(ChangedValues) Then
             ChangedValues = m_SchedulerOptions.ChangedValues
           Else
-            ChangedValues = ", " & m_SchedulerOptions.ChangedValues
+            ChangedValues = ChangedValues & m_SchedulerOptions.ChangedValues
           End If
         End If
       End If
@@ -375,7 +382,7 @@ Public Class SyncOptionsForm
           If String.IsNullOrEmpty(ChangedValues) Then
             ChangedValues = m_alertoptions.ChangedValues
           Else
-            ChangedValues = ", " & m_alertoptions.ChangedValues
+            ChangedValues = ChangedValues & m_alertoptions.ChangedValues
           End If
         End If
       End If
@@ -385,7 +392,7 @@ Public Class SyncOptionsForm
           If String.IsNullOrEmpty(ChangedValues) Then
             ChangedValues = m_PriorityOptions.ChangedValues
           Else
-            ChangedValues = ", " & m_PriorityOptions.ChangedValues
+            ChangedValues = ChangedValues & m_PriorityOptions.ChangedValues
           End If
         End If
       End If
@@ -395,7 +402,7 @@ Public Class SyncOptionsForm
           If String.IsNullOrEmpty(ChangedValues) Then
             ChangedValues = m_ftpoptions.ChangedValues
           Else
-            ChangedValues = ", " & m_ftpoptions.ChangedValues
+            ChangedValues = ChangedValues & m_ftpoptions.ChangedValues
           End If
         End If
       End If
@@ -408,7 +415,7 @@ Public Class SyncOptionsForm
       If Len(ChangedValues) > 0 Then
         g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(5408), Mid(ChangedValues,3)) & MELRADEX_Msg(1151),Me)
       Else
-        SaveChanges = True
+        SaveChanges = Not m_DBSaveFailed
       End If
 
     Catch ex As Exception
@@ -434,6 +441,8 @@ Public Class SyncOptionsForm
 
     Try
       RoutineFrame = cMELRADEX.MELRADEX_RoutinePush(RoutineName, -2)
+
+      m_DBSaveFailed = False
 
       If cSyncDBAccess.Tables.HasErrors Then
       End If
@@ -462,8 +471,10 @@ Public Class SyncOptionsForm
 
       MsgBox(MELRADEX_Msg(2845) & MELRADEX_Msg(2846)) ' (2845) = WARNING: Concurrency issue detected.| (2846) = The change can not be saved.
       cADONet.CommitTransaction()
+      cADONet.CloseDB()
 
     Catch ex as Exception
+      m_DBSaveFailed = True
       ErrorString = New System.Text.StringBuilder()
 
       If cSyncDBAccess.Tables.HasErrors Then
@@ -480,6 +491,7 @@ Public Class SyncOptionsForm
         Next
       End If
       cADONet.CommitTransaction()
+      cADONet.CloseDB()
       MELRADEX_AssertNotify(ex, ErrorString.ToString,,msgboxstyle:= MsgBoxStyle.Critical)
     End Try
 
