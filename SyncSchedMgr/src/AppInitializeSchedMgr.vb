@@ -75,8 +75,8 @@ Friend Class AppInitializeSchedMgr
                 Call cAdoNet.SaveConnectionInfo("", SQLFailServer, JetDBName, SQLDBServer, SQLDBName)
             End If
 
-            '   Report it worked
-            AppInit = True
+            '   Report whether it worked
+            AppInit = Not Failure
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex)
             cMELRADEX.MELRADEX_DebugNotify(, MsgBoxStyle.Critical)
