@@ -433,9 +433,12 @@ Public Class SyncSchedMgr
       Dim addForm As New AddSchedulerForm
 
       If addForm.ShowDialog() Then
-        RefreshServerList()
         ' Runs only when the Add dialog returns True.
-        CheckSchedulerDBChange()
+        Try
+          CheckSchedulerDBChange()
+        Finally
+          RefreshServerList()
+        End Try
       End If
 
       Exit Sub
