@@ -261,8 +261,8 @@ Partial Public Class SendEmail
                 Else
                     'Both versions are available, send the HTML as an alternate view of the plain text
                     Dim avHtml = AlternateView.CreateAlternateViewFromString(
-                        "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0 Transitional//EN""><HTML><HEAD><META http-equiv=Content-Type content=""text/html; charset=iso-8859-1""></HEAD><BODY>" & HTMLText & "</BODY></HTML>")
-                    avHtml.ContentType = New System.Net.Mime.ContentType("text/html")
+                        "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0 Transitional//EN""><HTML><HEAD><META http-equiv=Content-Type content=""text/html; charset=utf-8""></HEAD><BODY>" & HTMLText & "</BODY></HTML>", System.Text.Encoding.UTF8, "text/html")
+                    avHtml.ContentType = New System.Net.Mime.ContentType("text/html; charset=utf-8")
                     MsgEMail.AlternateViews.Add(avHtml)
                     ' In this branch IsBodyHtml stays False, so the character substitution below
                     ' applies to the plain text only and not to the HTML view.
@@ -281,7 +281,7 @@ Partial Public Class SendEmail
                 sbBODY.Replace("‘"c, "'"c)    ' Quote our apostrophe
                 sbBODY.Replace("’"c, "'"c)    ' Flip this one here... The "apostrophe" is misused.
                 sbBODY.Replace(ChrW(&H93), """"c)  ' Double Quote
-                sbBODY.Replace(ChrW(&H94), "'"c)  ' Single Quote
+                sbBODY.Replace(ChrW(&H94), """"c)  ' Double Quote
                 MsgEMail.Body = sbBODY.ToString
                 sbBODY = Nothing
             End If
@@ -717,7 +717,7 @@ Partial Public Class SendEmail
                     End If
                 End If
 
-                If EnableSsl Then
+                If EnableSsl AndAlso MailClient.Credentials Is Nothing Then
                     cMELRADEX.cMELRADEXLog.InsertMsg("Forcing Default Credential of currently logged on user. ", True, True)
                     MailClient.UseDefaultCredentials = True
                 End If
@@ -1056,12 +1056,13 @@ Partial Public Class SendEmail
                 .Replace("‘"c, "'"c)    ' Quote our apostrophe
                 .Replace("’"c, "'"c)    ' Flip this one here... The "apostrophe" is misused.
                 .Replace(ChrW(&H93), """"c)  ' Double Quote
-                .Replace(ChrW(&H94), "'"c)  ' Single Quote
+                .Replace(ChrW(&H94), """"c)  ' Double Quote
             End With
         End If
 
         ' No HTML gives a plain body, which is empty when there is no plain text either. HTML
-        ' alone becomes the body. Both together give a plain body with an HTML alternate view.
+        ' alone becomes the body, or an HTML alternate view when it has embedded images. Both
+        ' together give a plain body with an HTML alternate view.
         If sbHTMLText Is Nothing Then
             Msg.IsBodyHtml = False
             If sbPlainText Is Nothing Then
@@ -1072,7 +1073,7 @@ Partial Public Class SendEmail
             Return
         End If
 
-        If sbPlainText Is Nothing Then
+        If sbPlainText Is Nothing AndAlso LinkedResources Is Nothing Then
             Msg.IsBodyHtml = True
             Msg.Body = sbHTMLText.ToString
             Return
@@ -1091,7 +1092,7 @@ Partial Public Class SendEmail
         Msg.AlternateViews.Add(avHtml)
 
         ' Always need a plain text version since some e-mail clients still cannot read HTML
-        Msg.Body = sbPlainText.ToString
+        Msg.Body = If(sbPlainText Is Nothing, "", sbPlainText.ToString)
 
     End Sub
 
