@@ -210,11 +210,12 @@ Public MustInherit Class MELRADEXServiceBase
 
                     ' Get the appropriate EncryptionType. 
                     Dim Encryption As MFTEnums.EncryptionTypes = clsEndpointWrkng.EncryptionType
+                    Dim EndpointMaxMessageSize As Integer = MaxMessageSize
 
                     ' Get the encryption value. 
                     If clsEndpoint.BindingType = MFTEnums.BindingTypes.Udp Then
                         Encryption = MFTEnums.EncryptionTypes.MaxValue
-                        MaxMessageSize = 65507
+                        EndpointMaxMessageSize = 65507
                     ElseIf Encryption = MFTEnums.EncryptionTypes.Default Then
                         Encryption = ConnectionConfig.DefaultEncryptionType
                     End If
@@ -248,7 +249,7 @@ Public MustInherit Class MELRADEXServiceBase
                         End If
 
                         Dim binding As ServiceModel.Channels.Binding = clsValriRia.CreateBinding(clsEndpointWrkng.BindingType, _
-                                                                                                     Encryption, MaxMessageSize, _
+                                                                                                     Encryption, EndpointMaxMessageSize, _
                                                                                                      True, clsEndpointWrkng.TimeoutSeconds)
 
                         ' Spew every element in this binding for debug if logging is active. 
@@ -433,6 +434,7 @@ Public MustInherit Class MELRADEXServiceBase
             Dim config As System.Configuration.Configuration = System.Configuration.ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
             Dim scg As ServiceModel.Configuration.ServiceModelSectionGroup = ServiceModel.Configuration.ServiceModelSectionGroup.GetSectionGroup(config)
             scg.Diagnostic.PerformanceCounters = ServiceModel.Diagnostics.PerformanceCounterScope.ServiceOnly
+            config.Save()
         Catch ex As Exception
             m_clsMELRADEX.MELRADEX_DebugNotify("Performance Counters may be corrupted. ", vbCritical, True)
         Finally
@@ -509,11 +511,12 @@ Public MustInherit Class MELRADEXServiceBase
                 End If
 
                 Dim bDeleteCert As Boolean = False
+                Dim bWaitForKey As Boolean = False
                 Try
                     ' Get the private key for use by machine-machine activation
                     ' There can be a delay after creating the key because the operation is performed on a worker thread. 
                     If (ServerCert.PrivateKey Is Nothing) AndAlso (iCount = 1) Then
-                        iCount += 1
+                        bWaitForKey = True
                         clsMELRADEX.MELRADEX_Sleep(2000, False)
                         Continue For
                     Else
@@ -536,7 +539,7 @@ Public MustInherit Class MELRADEXServiceBase
                         Throw
                     End If
                 Finally
-                    If (_ServerCert IsNot Nothing) AndAlso (bDeleteCert = False) Then
+                    If (_ServerCert IsNot Nothing) AndAlso (bDeleteCert = False) AndAlso (bWaitForKey = False) Then
                         If Len(ServerCertPrivateKey) = 0 OrElse Len(ServerCertPublicKey) = 0 Then
                             If iCount > 2 Then
                                 ' This will abort the machine link. 
@@ -544,14 +547,18 @@ Public MustInherit Class MELRADEXServiceBase
                             Else
                                 ' If this iteration was unable to create the required SSL certificate key, get rid of the deadwood cert. 
                                 Try
-                                    ' Forget about this cert, it's broken... 
-                                    _ServerCert = Nothing
                                     Dim store As New X509Store(StoreName.My, StoreLocation.LocalMachine)
-                                    store.Open(OpenFlags.OpenExistingOnly)
-                                    store.Remove(ServerCert)
+                                    Try
+                                        store.Open(OpenFlags.ReadWrite Or OpenFlags.OpenExistingOnly)
+                                        store.Remove(ServerCert)
+                                    Finally
+                                        store.Close()
+                                    End Try
                                 Catch ex2 As Exception
                                     MELRADEX_AssertErrAttach(ex2, "Unable to delete problem certificate. ", "")
                                 End Try
+                                ' Forget about this cert, it's broken... 
+                                _ServerCert = Nothing
                             End If
                         End If
                     End If
