@@ -333,7 +333,7 @@ Friend Class CopyBlockTask
                         EndCallbackRequest.RequestId = Request.RequestId
                         For Each ap As ActionPath In From p As ActionPath In EndCallbackRequest.ActionPaths Where p Is Nothing = False
                             If ap.ActionResult <> ActionPath.ActionResults.Err Then
-                                Request.ActionPaths(ap.IdxPath) = Nothing
+                                EndCallbackRequest.ActionPaths(ap.IdxPath) = Nothing
                             End If
                         Next
                         EndCallbackRequest.Buffer = Nothing
@@ -454,7 +454,7 @@ Friend Class CopyBlockTask
                                 If FileCopyState.CopyError Is Nothing _
                                         OrElse FileCopyState.CopyError.EventCategory = MELRADEX_Enums.MELRADEX_EventCategory.File_Not_Writable _
                                         OrElse FileCopyState.CopyError.EventCategory = MELRADEX_Enums.MELRADEX_EventCategory.Dest_File_Exists _
-                                        OrElse FileCopyState.CopyError.EventSeverity < MELRADEX_Enums.MELRADEX_EventSeverity.Warn Then
+                                        OrElse FileCopyState.CopyError.EventSeverity <= MELRADEX_Enums.MELRADEX_EventSeverity.Warn Then
                                     ' Set the copy status to complete as well as returning back the 
                                     ' hash code value for the file.  If the data was actually written then 
                                     ' reset the hash status on the file.  This is used for example in incremental
@@ -1166,7 +1166,7 @@ Friend Class CopyBlockTask
             Dim CurrentTime As DateTime = DateTime.UtcNow
 
             ' Check for time between requests...
-            If SaveProcessingSequence = m_LowestMissingSequenceNumber AndAlso Me.m_LastResendRequestTime > CurrentTime.AddSeconds(3) Then
+            If SaveProcessingSequence = m_LowestMissingSequenceNumber AndAlso Me.m_LastResendRequestTime > CurrentTime.AddSeconds(-3) Then
                 ' If we have not processed any buffer by now then just request the last one again
                 Exit Sub
             End If
@@ -1242,7 +1242,7 @@ Friend Class CopyBlockTask
                     Exit Sub
                 ElseIf Me.m_LowestMissingSequenceNumber = 0 Then
                     If Me.LastSequenceNumberQueued <> 0 Then
-                        If Me.LastActivityTime <= DateTime.UtcNow.AddMilliseconds(200) Then
+                        If Me.LastActivityTime <= DateTime.UtcNow.AddMilliseconds(-200) Then
                             Me.m_LowestMissingSequenceNumber = Me.LastSequenceNumberQueued + 1
                             ' Request just one because  we are either waiting on the last one or the start of a new invocation of the file copy
                             ResendAll = True
