@@ -464,8 +464,8 @@ Partial Friend Class FileIOItem
             m_DeltaSupport = False
             Do
                 If Not ReadBlock(NewBuffer, 0, NewBuffer.Length, NumBytesRead, 0, 0) Then Exit Try
-                ' This advances once per block read, not by the number of bytes.
-                FileCopyStatus.BytesCopied += 1
+                ' This advances by the number of bytes read in each block.
+                FileCopyStatus.BytesCopied += NumBytesRead
             Loop While NumBytesRead > 0 AndAlso (Not EndOfStream)
             RequestInfo.HashValue = m_clsHash.Value.Bytes
             ReReadForCRC = True
@@ -536,8 +536,11 @@ Partial Friend Class FileIOItem
                     ' CalculateCRC is forced on for the reread and put back afterwards.
                     Dim SaveCalcCRC As Boolean = CalculateCRC
                     CalculateCRC = True
-                    FileUtility = ReReadForCRC(RequestInfo, HashProvider, FileCopyStatus)
-                    CalculateCRC = SaveCalcCRC
+                    Try
+                        FileUtility = ReReadForCRC(RequestInfo, HashProvider, FileCopyStatus)
+                    Finally
+                        CalculateCRC = SaveCalcCRC
+                    End Try
                     ' A failure that reported no error code is reported as an aborted transfer.
                     If FileUtility = False AndAlso RequestInfo.ErrorCode = 0 Then RequestInfo.ErrorCode = FileCatalyst_AbortingTransfer
                 Case Else
