@@ -244,7 +244,7 @@ Partial Friend Class FileIOItem
 
             ' If compression was requested, open the file with the correct access and then SetNTFSCompression
             If (AttributeBlock.Flags And MELRADEXAttributes.MELRADEX_Attrib_Flags.SetCompress) <> 0 Then
-                If m_FileHandle.IsInvalid Then
+                If m_FileHandle Is Nothing OrElse m_FileHandle.IsInvalid Then
                     ' We need to open a file handle if our file isn't already opened.
                     m_FileHandle = CreateFile(AttributeBlock.FilePath.FullPath, AccessFlags.GENERIC_READ Or AccessFlags.GENERIC_WRITE, ShareFlags.FILE_SHARE_READWRITE, IntPtr.Zero, CreationFlags.OPEN_EXISTING, CreateFileFlags.FILE_FLAG_BACKUP_SEMANTICS, IntPtr.Zero)
                     If m_FileHandle.IsInvalid Then
@@ -421,8 +421,10 @@ Partial Friend Class FileIOItem
                 Dim CurLastWriteTime As Int64
                 If VerifyFile(Nothing, FilePath.InternalPath(False), 4, 500000L, MELRADEXEnumLib.WinAPIs.FileAttributes.ReadOnly Or MELRADEXEnumLib.WinAPIs.FileAttributes.Hidden, _
                     CurFileSize, CurLastWriteTime) Then
-                    m_FileRequest2.CurFileSize = CurFileSize
-                    m_FileRequest2.CurLastWriteTime = CurLastWriteTime
+                    If m_FileRequest2 IsNot Nothing Then
+                        m_FileRequest2.CurFileSize = CurFileSize
+                        m_FileRequest2.CurLastWriteTime = CurLastWriteTime
+                    End If
                     ' Example: expiry 10:08:00 and now 10:03:30 give 270 + 5 = 275 s. If already
                     ' past, e.g. -20 + 5 = -15, 60 s is used instead.
                     _SnapshotExpireSeconds = CInt((ExpirationDateTime - Date.UtcNow).TotalSeconds) + 5
@@ -436,7 +438,7 @@ Partial Friend Class FileIOItem
                         ' This uses the size recorded in the request, not the snapshot's. Over
                         ' 100,000,000, a missing file forces a new snapshot even when the current
                         ' one has not expired.
-                        If ExpirationDateTime < Date.UtcNow OrElse m_FileRequest2.CurFileSize > 100000000 Then
+                        If ExpirationDateTime < Date.UtcNow OrElse (m_FileRequest2 IsNot Nothing AndAlso m_FileRequest2.CurFileSize > 100000000) Then
                             If Not NewSnapshotRequested Then
                                 ForceNewSnapshot = True
                                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Forcing a new VSS Snapshot because the source file was not found in the snapshot. ")
@@ -620,7 +622,7 @@ Partial Friend Class FileIOItem
 
             ' Or if this is an UNC path to a general \\servername\share root
             If FullPath.IsUNC AndAlso _
-                cMELRADEX.MELRADEX_NoBackslashAtEnd(FullPath.FullPath).Split("\"c).Length <= 2 Then ' UNC root folder
+                cMELRADEX.MELRADEX_NoBackslashAtEnd(FullPath.FullPath).Split("\"c).Length <= 4 Then ' UNC root folder
                 RetVal = Directory.Exists(FullPath.FullPath)
                 Return RetVal
             End If
