@@ -176,7 +176,7 @@ ExitFunction:
     Dim LoopCount As Integer
 
     ' Checked before Try, so a no-op move is neither logged nor counted.
-    If FileOffset = CurrentFilePosition Then
+    If MoveMethod = SeekOrigin.Begin AndAlso FileOffset = CurrentFilePosition Then
       Return True
     Else
       SetFilePosition = False
@@ -362,8 +362,8 @@ SkipReadOfStreamHeader:
                ((SecurityHeader.Type <> MELRADEX_SimStreamTypes.MELRADEX_SimStream_NWSecur) OrElse
                  ((MelradexSecDesc.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEXSecurityDescriptor_UseSacl) <> 0))) Then Exit Do
             SetLastError(0)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Issuing SetFilePointerEx to read ahead {0:n0} bytes", StreamNameLength), True, True)
-            If Not (SetFilePointerEx(SafeFileHandle, StreamNameLength, NewPos, SeekOrigin.Current)) Then
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Issuing SetFilePointerEx to read ahead {0:n0} bytes", StreamNameLength - BytesReadFromStreamHeader), True, True)
+            If Not (SetFilePointerEx(SafeFileHandle, StreamNameLength - BytesReadFromStreamHeader, NewPos, SeekOrigin.Current)) Then
               m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
               If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFilePointerEx returned error=0x{0:x} {1}", m_LastError, DecodeAPIError(m_LastError)), True, True)
               GoTo ExitFunction
