@@ -187,28 +187,31 @@ Partial Public Class FileIOService
         Const ProcName As String = NameOf(IsLockingDriverPresent)
         Static IsLockingDriverPresentImplemented As Boolean
         Static IsLockingDriverPresentValue As Boolean
+        Static IsLockingDriverPresentLock As New Object
         Dim RoutineId As Integer
-        If IsLockingDriverPresentImplemented Then
-            Return IsLockingDriverPresentValue
-        End If
-        IsLockingDriverPresentImplemented = True
-
-        Try
-            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & ProcName)
-            Dim RegKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\SPIMFltr", False)
-            If RegKey IsNot Nothing Then
-                IsLockingDriverPresentValue = True
-                RegKey.Dispose()
-                RegKey = Nothing
+        SyncLock IsLockingDriverPresentLock
+            If IsLockingDriverPresentImplemented Then
+                Return IsLockingDriverPresentValue
             End If
-        Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
-        Finally
-            ' Assigned in Finally so the function returns the cached value even when the probe
-            ' threw.
-            IsLockingDriverPresent = IsLockingDriverPresentValue
-            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
-        End Try
+            IsLockingDriverPresentImplemented = True
+
+            Try
+                RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & ProcName)
+                Dim RegKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\SPIMFltr", False)
+                If RegKey IsNot Nothing Then
+                    IsLockingDriverPresentValue = True
+                    RegKey.Dispose()
+                    RegKey = Nothing
+                End If
+            Catch ex As Exception
+                MELRADEX_AssertErrAttach(ex)
+            Finally
+                ' Assigned in Finally so the function returns the cached value even when the probe
+                ' threw.
+                IsLockingDriverPresent = IsLockingDriverPresentValue
+                cMELRADEX.MELRADEX_RoutinePop(RoutineId)
+            End Try
+        End SyncLock
 
     End Function
 
