@@ -513,7 +513,7 @@ Partial Public Class FileIOService
                 lngNextCollect = lngAfter + 52428800
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("---- Garbage collected {0:n0}K, Total Managed Memory= {1:n0}K",
-                                           (lngAfter - lngBefore) \ 1024, lngAfter \ 1024), True, True)
+                                           (lngBefore - lngAfter) \ 1024, lngAfter \ 1024), True, True)
                 End If
             End If
             dtmNextCheck = Date.UtcNow.AddSeconds(30)
