@@ -303,7 +303,12 @@ Partial Public Class FileIOService : Inherits AltaNix.MELRADEXServiceBase
           ' The unsent items are stored under the same key and returned on the caller's next
           ' poll.
           SyncLock m_DelayedCopyProgress
-            m_DelayedCopyProgress.Add(key, DelayedCopyProgress)
+            Dim PendingProgress As List(Of FileActionStatus) = Nothing
+            If m_DelayedCopyProgress.TryGetValue(key, PendingProgress) Then
+              PendingProgress.AddRange(DelayedCopyProgress)
+            Else
+              m_DelayedCopyProgress.Add(key, DelayedCopyProgress)
+            End If
           End SyncLock
         End If
 
