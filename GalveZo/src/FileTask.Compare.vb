@@ -322,11 +322,11 @@ Partial Friend Class FileTask
                         Else
                             cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Source hash value={0}",
                                                             BitConverter.ToString(m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).CopyStats.HashValue)), True, True)
-
-                            If TryNum <> FileIOItem_Source.NumberOfStreams Then
-                                m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).ActionResult = ActionPath.ActionResults.PathOpen
-                            End If
                         End If
+                    End If
+
+                    If m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).CopyStats.HashValue IsNot Nothing AndAlso TryNum <> FileIOItem_Source.NumberOfStreams Then
+                        m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).ActionResult = ActionPath.ActionResults.PathOpen
                     End If
 
                     'We will issue a warning if the hash value is different
@@ -537,6 +537,10 @@ Partial Friend Class FileTask
                                     CStr(DestBytesRead))
                     Return False
                 Else
+                    ComparisonResult = -1
+                    For ByteIdx As Integer = 0 To NumberOfBytesToCompare - 1
+                        If System.Runtime.InteropServices.Marshal.ReadByte(Buffer, ByteIdx) <> System.Runtime.InteropServices.Marshal.ReadByte(ReadbackBuf, ByteIdx) Then ComparisonResult = ByteIdx : Exit For
+                    Next
                     ' Any value other than -1 is reported as a data difference at SourceBlkOffset
                     ' plus ComparisonResult, e.g. 4096 + 10 gives offset 4106.
                     If ComparisonResult <> -1 Then
