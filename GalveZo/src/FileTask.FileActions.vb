@@ -142,10 +142,10 @@ Partial Class FileTask
 
                 MELRADEXMsgManager4.cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, secDesc.ErrorCode)
                 CreatePathEvent(ActnPath, MELRADEXCommon.EventSeverity.Severe, MELRADEXCommon.EventCategory.SecurityErr, MELRADEXMsgManager4.MELRADEX_Msg(4973) & MELRADEXMsgManager4.MELRADEX_Msg(4974), MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_LastException)
-                ' A path-not-found failure is downgraded to Information and falls through to
-                ' return True, so a missing target counts as a successful security copy; every
-                ' other failure returns False.
-                If ActnPath.ResultEx.ErrNumber = WinAPIs.ERROR_PATH_NOT_FOUND OrElse ActnPath.ResultEx.ErrNumber = WinAPIs.ERROR_PATH_NOT_FOUND Then
+                ' A file-not-found or path-not-found failure (ErrAttach stores a Windows error as its
+                ' negative) is downgraded to Information and falls through to return True, so a
+                ' missing target counts as a successful security copy; every other failure returns False.
+                If ActnPath.ResultEx.ErrNumber = -WinAPIs.ERROR_FILE_NOT_FOUND OrElse ActnPath.ResultEx.ErrNumber = -WinAPIs.ERROR_PATH_NOT_FOUND Then
                     ActnPath.ResultEx.EventSeverity = MELRADEXCommon.EventSeverity.Information
                 Else
                     Return Result
@@ -480,9 +480,9 @@ Partial Class FileTask
                 End If
 
                 If m_CurActionPath.IsFTP Then
-                    ' The rename goes ahead only when the old and new file names match ignoring
-                    ' case. Any other change is rejected as Severe, and ActionResult is not set.
-                    If String.Compare(OldPath.FileNameAndExt, NewPath.FileNameAndExt, True) = 0 Then
+                    ' The rename goes ahead only when the old and new folders match ignoring
+                    ' case. A change of folder is rejected as Severe, and ActionResult is not set.
+                    If String.Compare(OldPath.Directory, NewPath.Directory, True) = 0 Then
                     Else
                         ' FTP rename does not allow a MOVE. So prevent that from occcurring.
                         CreatePathEvent(m_CurActionPath, MELRADEXCommon.EventSeverity.Severe, MELRADEXCommon.EventCategory.ActionErr, MELRADEXMsgManager4.MELRADEX_Msg(4314) & MELRADEXMsgManager4.MELRADEX_Msg(4315))
