@@ -283,7 +283,7 @@ Partial Class FileTask
                 If String.IsNullOrEmpty(m_CurActionPath.NewFileName) = False Then
                     'then rename the file after we adjust attribs if necessary
                     If (m_CurActionPath.SuperOpenParams.CurAttributes And WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY) <> 0 Then
-                        If AlterFileAttributes(New ZendaTec.MELRADEXPathInfo(m_CurActionPath.NewFileName, False, False, 0), m_CurActionPath.SuperOpenParams.CurAttributes And (Not WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY), m_CurActionPath, False) = False Then
+                        If AlterFileAttributes(DestMelradexFile, m_CurActionPath.SuperOpenParams.CurAttributes And (Not WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY), m_CurActionPath, False) = False Then
                             m_CurActionPath.ResultEx.AddMessagePrefix(MELRADEXMsgMgr.MELRADEX_Msg(450, m_CurActionPath.NewFileName))
                             Continue For
                         End If
