@@ -141,7 +141,7 @@ Partial Friend Class FileTask
                 ' remote then fails with the send exception.
                 If Not AsyncDest.EndInvoke(ftrProc, ftr.ex, arr) Then
                     If (cMELRADEX.cMELRADEXLog.LogIsActive) Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SendToRemote failed.  Ex={0}", ftr.ex), True, True)
-                    For Each ap As ActionPath In From p In ftrProc.ActionPaths Where p IsNot Nothing
+                    For Each ap As ActionPath In From p In ftr.ActionPaths Where p IsNot Nothing
                         If ap.ActionResult = ActionPath.ActionResults.Ready AndAlso ap.IsSourcePath = False Then
                             'command to remote failed so fail the file
                             IsError = True
@@ -157,10 +157,10 @@ Partial Friend Class FileTask
                 If ftrProc.ex IsNot Nothing Then
                     If (cMELRADEX.cMELRADEXLog.LogIsActive) Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error returned in FileTaskRequest={0}", ftrProc.ex), True, True)
                     For Each ap As ActionPath In From p In ftrProc.ActionPaths Where p IsNot Nothing
-                        ' Only paths that already carry an exception take the request-level one. A
+                        ' Only paths that carry no exception of their own take the request-level one. A
                         ' SourceFileContainedChanges category keeps the path's current result
                         ' instead of failing it.
-                        If ap.ActionResult = ActionPath.ActionResults.Ready AndAlso ap.ResultEx IsNot Nothing Then
+                        If ap.ActionResult = ActionPath.ActionResults.Ready AndAlso ap.ResultEx Is Nothing Then
                             ap.ResultEx = ftrProc.ex
                             If ftrProc.ex.EventCategory <> MELRADEXCommon.EventCategory.SourceFileContainedChanges Then ap.ActionResult = ActionPath.ActionResults.Failed
                         End If
