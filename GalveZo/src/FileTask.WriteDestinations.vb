@@ -206,7 +206,7 @@ Partial Friend Class FileTask
                     Dim SendBuffer As FileIOService.AsyncSendRequestToRemotes = CType(CType(ar, Runtime.Remoting.Messaging.AsyncResult).AsyncDelegate, FileIOService.AsyncSendRequestToRemotes)
                     If SendBuffer.EndInvoke(DestReturnRequest, tr.ex, ar) = False Then
                         If tr.ex IsNot Nothing Then
-                            For Each URPth As ActionPath In DestReturnRequest.ActionPaths.Where(Function(ap) (ap IsNot Nothing) _
+                            For Each URPth As ActionPath In tr.ActionPaths.Where(Function(ap) (ap IsNot Nothing) _
                                                              AndAlso (ap.ActionResult = ActionPath.ActionResults.SuccessfullyCompleted) _
                                                              AndAlso (ap.IsSourcePath = False))
                                 URPth.ActionResult = ActionPath.ActionResults.TransferFailed
