@@ -293,11 +293,11 @@ Partial Friend Class FileTask : Implements IDisposable
 
             If Not CurrentNeed.ReadBuffer Is Nothing Then
                 Dim InputBufferComplete As Boolean = False
+                Dim BlockTypeFlags As FileBuffer.sectDescFlags = 0
                 Do
                     If m_TaskRequest.AgentCompressLevel <> 0 Then
                         'compress the buffer
                         Dim OutOfOutputBuffer As Boolean = False
-                        Dim BlockTypeFlags As FileBuffer.sectDescFlags = 0
                         ' Once the whole need has been read, the deflater is told to finish
                         ' and flush its remaining output.
                         Dim FinishDeflate = CurrentNeed.BytesRemaining = 0
@@ -422,7 +422,7 @@ Partial Friend Class FileTask : Implements IDisposable
 
                         ' EndOfBatchBlock goes only on the block that completes the input of
                         ' the last need in the batch.
-                        If InputBufferComplete AndAlso LastNeedInBatch Then
+                        If InputBufferComplete AndAlso LastNeedInBatch AndAlso CurrentNeed.BytesRemaining = 0 Then
                             DestDeltaBufferGen.BlockType = DestDeltaBufferGen.BlockType Or EndOfBatchBlock
                             DeltaRequestState.LastDeltaBlockSeq = 0
                         End If
