@@ -325,6 +325,7 @@ Partial Friend Class FileTask : Implements IDisposable
                                 Catch ex As System.Exception
                                     Dim melradexEx As MELRADEXException = TryCast(ex, MELRADEXException)
                                     If melradexEx Is Nothing Then melradexEx = New MELRADEXException("Error repositioning to stream", ex)
+                                    CreateTaskException(melradexEx)
                                     Me.CancelAction = True
                                     Exit While
                                 End Try
