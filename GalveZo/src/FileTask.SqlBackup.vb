@@ -619,12 +619,12 @@ Partial Friend Class FileTask : Implements IDisposable
                         End With
                     End SyncLock
 
-                    ' FinalRecover gives Recovery, Recovery gives NoRecovery, and neither gives
-                    ' Standby. The flags come from path 0, so every file in the loop gets the same
-                    ' state.
+                    ' FinalRecover gives Recovery on the last file and NoRecovery before it,
+                    ' Recovery gives NoRecovery, and neither gives Standby. The flags come from
+                    ' path 0.
                     Dim RestoreState As FenraLia.MELRADEXSql.RecoveryState = FenraLia.MELRADEXSql.RecoveryState.Recovery
                     If (sp.Flags And PathFlags.FinalRecover) <> 0 Then
-                        RestoreState = FenraLia.MELRADEXSql.RecoveryState.Recovery
+                        RestoreState = If(DbIndex = m_TaskRequest.ActionPaths.Count - 1, FenraLia.MELRADEXSql.RecoveryState.Recovery, FenraLia.MELRADEXSql.RecoveryState.NoRecovery)
                     ElseIf (sp.Flags And PathFlags.Recovery) <> 0 Then
                         RestoreState = FenraLia.MELRADEXSql.RecoveryState.NoRecovery
                     Else
