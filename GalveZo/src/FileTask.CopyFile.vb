@@ -105,10 +105,10 @@ Partial Friend Class FileTask
                                 cisPingServer.FileIOConnectToService(lexFileIO)
                                 If lexFileIO IsNot Nothing Then
                                     CreatePathEvent(ap, EventSeverity.Warning, EventCategory.RequestFileIOConnection, "", lexFileIO, Integer.MinValue)
-                                    ' Marking the path Complete takes it out of every later loop,
+                                    ' Marking the path failed takes it out of every later loop,
                                     ' since those loops only act on Busy paths. The failure is
                                     ' carried by the event above.
-                                    apServer.ActionResult = ActionPath.ActionResults.Complete
+                                    apServer.ActionResult = ActionPath.ActionResults.Failed_Will_Not_Copy
                                     Continue For
                                 Else
                                     apServer.ActionResult = ActionPath.ActionResults.Busy 'set ActionResult back to busy
