@@ -184,7 +184,7 @@ Partial Class FileTask
 
                     'sync time/size in APs to reflect source file's time just retrieved above
                     Dim SourceAP As ActionPath = m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx)
-                    For Each ap As ActionPath In m_TaskRequest.ActionPaths
+                    For Each ap As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap2) (ap2 IsNot Nothing))
                         If ap.ActionResult = ActionPath.ActionResults.Busy AndAlso Not ap.IsSourcePath Then
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                                 If ap.SuperOpenParams.NewLastWriteTime <> SourceAP.SuperOpenParams.CurLastWriteTime Then
@@ -441,10 +441,12 @@ Partial Class FileTask
                 If SourceFileIO.UsingBackupRead AndAlso SourceFileIO.NumberOfStreams > 0 Then
                     ' With BackupRead streams, a point at or past the next stream's length is
                     ' clamped to that length and one stream is counted as skipped. A smaller point
-                    ' is left as it is.
+                    ' restarts the copy from the beginning.
                     If m_LowestResumePoint >= SourceFileIO.NextStreamLength Then
                         m_LowestResumePoint = SourceFileIO.NextStreamLength
                         NumOfStreamsSkipped = 1
+                    Else
+                        m_LowestResumePoint = 0
                     End If
                     'don't support resuming mid backupread stream, so set lowest resume point back to the beginning of this stream
                 Else
