@@ -192,6 +192,7 @@ Partial Friend Class FileTask
                                 cMELRADEX.cMELRADEXLog.InsertMsg("Skipping CRC for zero-byte file.", True, True)
 
                             ElseIf BypassCRCVerification = False Then
+                                DestStreamHash = Nothing
                                 If ap.CopyStats IsNot Nothing Then
                                     With ap.CopyStats
                                         DestStreamHash = .HashValue
