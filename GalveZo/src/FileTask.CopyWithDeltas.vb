@@ -101,9 +101,10 @@ Partial Class FileTask
                         apS.ResultEx = SourceFileIO.DeltaClass.GenerateSignatureError
                     End If
                 Next
+                AllDestinationsFailed = True
                 Exit Function
             End If
-            If CancelAction Then Exit Function
+            If CancelAction Then AllDestinationsFailed = True : Exit Function
 
             'm_CalculateCRC only for delta copy
             m_CopyDeltaSource.CalculateCRC = False
@@ -145,7 +146,7 @@ Partial Class FileTask
             JobState.LastJobReference = Date.UtcNow
             'Execution can be waiting here for a long time
             Do Until WaitHandle.WaitAll(WaitObjects.ToArray, 5000)
-                If CancelAction Then Exit Function
+                If CancelAction Then AllDestinationsFailed = True : Exit Function
             Loop
             JobState.LastJobReference = Date.UtcNow
 
