@@ -105,7 +105,7 @@ Partial Friend Class FileTask
                             ElseIf lfio.DeltaPath.IsUNC Then
                                 'Don't override a local drive with a UNC path or
                                 'a UNC path that is not local to the service that holds the source file.
-                                If m_CopyDeltaSeed IsNot Nothing Then
+                                If m_CopyDeltaSeed Is Nothing Then
                                     m_CopyDeltaSeed = lfio
                                 End If
                             ElseIf Not m_CopyDeltaSeed Is Nothing Then
@@ -799,9 +799,11 @@ Partial Friend Class FileTask
             ' used for every other access to m_DeltaProgress in this method, so nothing sees a
             ' half-torn-down progress request.
             SyncLock m_DeltaProgressLock
-                m_ProgressTimer.Enabled = False
-                m_ProgressTimer.Dispose()
-                m_ProgressTimer = Nothing
+                If m_ProgressTimer IsNot Nothing Then
+                    m_ProgressTimer.Enabled = False
+                    m_ProgressTimer.Dispose()
+                    m_ProgressTimer = Nothing
+                End If
                 m_DeltaProgress = Nothing
             End SyncLock
             ' TempDeltaBuffer is owned by this method until it is released. Every early Return
