@@ -163,6 +163,11 @@ Public Class LaunchProcess
 
     End Function
 
+    <DllImport("userenv.dll", SetLastError:=True)> _
+    Private Shared Function DestroyEnvironmentBlock(ByVal lpEnvironment As IntPtr) As Boolean
+
+    End Function
+
     <DllImport("Kernel32.dll", SetLastError:=True, CharSet:=CharSet.Auto)> _
     Private Shared Function GetExitCodeProcess( _
         ByVal hProcess As IntPtr, _
@@ -299,6 +304,10 @@ Public Class LaunchProcess
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
+            If lpEnv <> IntPtr.Zero Then
+                DestroyEnvironmentBlock(lpEnv)
+                lpEnv = IntPtr.Zero
+            End If
             ' The order matters: impersonation is undone before the identity is disposed and the
             ' token is closed.
             If hUserTokenDup <> IntPtr.Zero Then
