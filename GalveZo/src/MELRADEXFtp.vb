@@ -277,9 +277,14 @@ Public Class MELRADEXFtp : Implements IDisposable
                 End If
 
                 'Connect
+                UnregisterFtpEvents(m_FtpClient)
                 RegisterForFtpEvents()
 
-                m_FtpClient.Connect(m_Properties.HostName, m_Properties.PortNumber, CType(m_Properties.FtpSecurityType, SslMode))
+                If m_Properties.FtpSecurityType <> 0 Then
+                    m_FtpClient.Connect(m_Properties.HostName, m_Properties.PortNumber, m_TlsParameter, CType(m_Properties.FtpSecurityType, SslMode))
+                Else
+                    m_FtpClient.Connect(m_Properties.HostName, m_Properties.PortNumber, CType(m_Properties.FtpSecurityType, SslMode))
+                End If
 
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then
                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName))
@@ -364,29 +369,29 @@ Public Class MELRADEXFtp : Implements IDisposable
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
                         cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName))
                     End If
-
-                    'Check to see if a User Name is valid 
-                    Dim LoginName As String = m_Properties.UserName
-                    If Not String.IsNullOrEmpty(LoginName) Then
-                        LoginName = MELRADEXCrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(LoginName), 1)
-                    End If
-                    Dim LoginPwd As String = m_Properties.UserPassword
-                    If Not String.IsNullOrEmpty(LoginPwd) Then
-                        LoginPwd = MELRADEXCrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(LoginPwd), 2)
-                    End If
-                    m_SftpClient.Login(LoginName, LoginPwd)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Login to {0} has completed.", m_Properties.HostName))
-                    End If
-
-                    'Note home directory for later reference
-                    m_HomeDir = m_SftpClient.GetCurrentDirectory()
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Home directory for SFTP server {0} is {1}",
-                                                            m_Properties.HostName, m_HomeDir))
-                    End If
-                    m_Properties.UseTempFolder = True  'FTP does not have the concept of delaying a rename, SFTP does.
                 End If
+
+                'Check to see if a User Name is valid 
+                Dim LoginName As String = m_Properties.UserName
+                If Not String.IsNullOrEmpty(LoginName) Then
+                    LoginName = MELRADEXCrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(LoginName), 1)
+                End If
+                Dim LoginPwd As String = m_Properties.UserPassword
+                If Not String.IsNullOrEmpty(LoginPwd) Then
+                    LoginPwd = MELRADEXCrypto.Symmetric.TranslateFrom(FileIOService.cFileIOService.ProcessValue(LoginPwd), 2)
+                End If
+                m_SftpClient.Login(LoginName, LoginPwd)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Login to {0} has completed.", m_Properties.HostName))
+                End If
+
+                'Note home directory for later reference
+                m_HomeDir = m_SftpClient.GetCurrentDirectory()
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Home directory for SFTP server {0} is {1}",
+                                                        m_Properties.HostName, m_HomeDir))
+                End If
+                m_Properties.UseTempFolder = True  'FTP does not have the concept of delaying a rename, SFTP does.
             End If
         Catch e As Exception
             MELRADEX_AssertErrAttach(e, MELRADEX_Msg(389))
@@ -870,9 +875,12 @@ Public Class MELRADEXFtp : Implements IDisposable
                     For Each ftpItem As SftpItem In ftpFiles
                         If Not OnlyTempFolder OrElse ftpItem.Name = FileIOService.SureSyncTempFolder Then
                             If ftpItem.IsDirectory Then
-                                RemoveDirectory(FtpPath & "/" & ftpItem.Name, True, CopyStats, JobState)
+                                DeleteFolderContents(FtpPath & "/" & ftpItem.Name, CopyStats, False, JobState)
+                                m_SftpClient.RemoveDirectory(FtpPath & "/" & ftpItem.Name)
+                                CopyStats.NumFolders += 1
                             Else
-                                DeleteFile(FtpPath & "/" & ftpItem.Name, CopyStats, JobState)
+                                m_SftpClient.DeleteFile(FtpPath & "/" & ftpItem.Name)
+                                CopyStats.NumFiles += 1
                             End If
                         End If
                     Next
@@ -987,7 +995,7 @@ Public Class MELRADEXFtp : Implements IDisposable
                     Try
                         FolderMade = ""
                         If Not m_Properties.IsSftp Then
-                            FolderMade = m_FtpClient.CreateDirectory(Path)
+                            FolderMade = m_FtpClient.CreateDirectory(NormalizePath(Path, m_Properties.FtpPathIsAbsolute))
                         Else
                             FolderMade = m_SftpClient.CreateDirectory(NormalizePath(Path, m_Properties.FtpPathIsAbsolute))
                         End If
@@ -999,7 +1007,7 @@ Public Class MELRADEXFtp : Implements IDisposable
                         Dim AlreadyExists As Boolean = False
                         Try
                             If Not m_Properties.IsSftp Then
-                                AlreadyExists = m_FtpClient.DirectoryExists(Path)
+                                AlreadyExists = m_FtpClient.DirectoryExists(NormalizePath(Path, m_Properties.FtpPathIsAbsolute))
                             Else
                                 AlreadyExists = m_SftpClient.DirectoryExists(NormalizePath(Path, m_Properties.FtpPathIsAbsolute))
                             End If
@@ -1133,8 +1141,8 @@ Public Class MELRADEXFtp : Implements IDisposable
         Try
             PopCount = cMELRADEX.MELRADEX_RoutinePush(RoutineName)
             Dim FindDataMember As MELRADEXFindDataMember = Nothing
-            While BuffBytesAvailable > 0 OrElse
-                    DateTime.Compare(DateTime.UtcNow, expiredTime) > 0 'Fill the queue, this could take a couple of minutes
+            While BuffBytesAvailable > 0 AndAlso
+                    DateTime.Compare(DateTime.UtcNow, expiredTime) < 0 'Fill the queue, this could take a couple of minutes
                 'No ftp extension to support CRC / MD-5/ SHA-1 signatures so we will have to open a file stream
                 'and compute them ourselves.  USE THE FileCatalyst DLL from now on!!!
                 If FindData.FtpProperties.IsSftp Then

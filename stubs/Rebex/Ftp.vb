@@ -177,6 +177,11 @@ Namespace Net
             m_Mode = Mode
         End Sub
 
+        ' The TLS parameters are the ones FluentFTP negotiates itself.
+        Public Sub Connect(ByVal ServerName As String, ByVal ServerPort As Integer, ByVal Parameters As TlsParameters, ByVal Mode As SslMode)
+            Connect(ServerName, ServerPort, Mode)
+        End Sub
+
         Public Sub Login(ByVal UserName As String, ByVal Password As String)
             If m_Client IsNot Nothing Then m_Client.Dispose()
             If Proxy Is Nothing OrElse Proxy.ProxyType = FtpProxyType.None Then
