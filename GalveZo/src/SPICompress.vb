@@ -219,10 +219,10 @@ Public Class MELRADEXCompress
                     Return
                 End If
 
-            Loop While m_Codec.AvailableBytesIn <> 0 AndAlso m_Codec.AvailableBytesOut <> 0
+            Loop While Rc <> Ionic.Zlib.ZlibConstants.Z_STREAM_END AndAlso m_Codec.AvailableBytesIn <> 0 AndAlso m_Codec.AvailableBytesOut <> 0
 
 
-            InputBufferComplete = m_Codec.AvailableBytesIn = 0
+            InputBufferComplete = m_Codec.AvailableBytesIn = 0 OrElse Rc = Ionic.Zlib.ZlibConstants.Z_STREAM_END
             OutputDataLength = m_Codec.NextOut
             OutputBufferFull = m_Codec.AvailableBytesOut = 0
 
