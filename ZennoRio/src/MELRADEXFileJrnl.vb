@@ -535,8 +535,9 @@ Public Class MELRADEXFileJrnl
                         For I As Integer = 0 To Job.LockListQueue.Count - 1
                             LockManager.LockManagerInstance.ProcessLockListFromJob(Job.LockListQueue.Values(I), Job.JobKey)
                         Next
+                        Job.ExpectedLockListBlockNumber = Math.Max(Job.ExpectedLockListBlockNumber,
+                            Job.LockListQueue.Keys(Job.LockListQueue.Count - 1) + 1)
                         Job.LockListQueue.Clear()
-                        Job.ExpectedLockListBlockNumber = JobLockList.BlockNumber + 1
                     End If
                 End If
 
