@@ -47,9 +47,9 @@ Partial Public Class MELRADEXStatus
 			' Constraints are off while the file loads and are checked again when re-enabled. A
 			' file that breaks them throws a ConstraintException here.
 			cSvcConfigPrevious.EnforceConstraints = False
-			' A missing shared file throws. Like every failure here, it is caught and returned as
-			' exception data.
-			cSvcConfigPrevious.ReadXml(SharedConfigFilename)
+			' A missing shared file leaves the previous configuration empty. Every failure here is
+			' caught and returned as exception data.
+			If IO.File.Exists(SharedConfigFilename) Then cSvcConfigPrevious.ReadXml(SharedConfigFilename)
 			cSvcConfigPrevious.EnforceConstraints = True
 
 			cSvcConfigPrevious.AcceptChanges()
