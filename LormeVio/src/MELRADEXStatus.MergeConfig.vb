@@ -93,7 +93,7 @@ Partial Public Class MELRADEXStatus
                 Catch ex As Exception
                     cMELRADEX.MELRADEX_ErrAttach(source:=ex, clearerr:=True)
 
-                    DropSubscription(SubscriberJobId:=Subscriber.Key, SubscriberType:=m_Subscriptions(Subscriber.Key).Request.SubscriberType)
+                    DropSubscription(SubscriberJobId:=Subscriber.Key, SubscriberType:=Subscriber.Request.SubscriberType)
                 End Try
 
                 If LicFromSched IsNot Nothing Then
@@ -128,7 +128,7 @@ Partial Public Class MELRADEXStatus
                     Catch ex As Exception
                         cMELRADEX.MELRADEX_ErrAttach(source:=ex, clearerr:=True)
 
-                        DropSubscription(SubscriberJobId:=Subscriber.Key, SubscriberType:=m_Subscriptions(Subscriber.Key).Request.SubscriberType)
+                        DropSubscription(SubscriberJobId:=Subscriber.Key, SubscriberType:=Subscriber.Request.SubscriberType)
                     End Try
 
                     If LicFromSched IsNot Nothing Then
@@ -277,25 +277,27 @@ Partial Public Class MELRADEXStatus
             End If
 
             Dim RemoteMachine As String = SourceMachine.ToUpperInvariant
-            If (Opts And StatusServiceStatus.MergeConfig_Options.ClearPartialConfig) Then
-                PartialConfigs.Remove(RemoteMachine)
-            End If
+            SyncLock PartialConfigs
+                If (Opts And StatusServiceStatus.MergeConfig_Options.ClearPartialConfig) Then
+                    PartialConfigs.Remove(RemoteMachine)
+                End If
 
-            If (Opts And StatusServiceStatus.MergeConfig_Options.PartialConfig) Then
+                If (Opts And StatusServiceStatus.MergeConfig_Options.PartialConfig) Then
+                    If PartialConfigs.ContainsKey(RemoteMachine) Then
+                        PartialConfigs(RemoteMachine) = PartialConfigs(RemoteMachine) & ConnectionDB
+                    Else
+                        PartialConfigs.Add(RemoteMachine, ConnectionDB)
+                    End If
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Saved partial configuration from {0}. {1:n0} characters saved.", RemoteMachine, PartialConfigs(RemoteMachine).Length))
+                    End If
+                    Exit Try
+                End If
                 If PartialConfigs.ContainsKey(RemoteMachine) Then
-                    PartialConfigs(RemoteMachine) = PartialConfigs(RemoteMachine) & ConnectionDB
-                Else
-                    PartialConfigs.Add(RemoteMachine, ConnectionDB)
+                    ConnectionDB = PartialConfigs(RemoteMachine) & ConnectionDB
+                    PartialConfigs.Remove(RemoteMachine)
                 End If
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Saved partial configuration from {0}. {1:n0} characters saved.", RemoteMachine, PartialConfigs(RemoteMachine).Length))
-                End If
-                Exit Try
-            End If
-            If PartialConfigs.ContainsKey(RemoteMachine) Then
-                ConnectionDB = PartialConfigs(RemoteMachine) & ConnectionDB
-                PartialConfigs.Remove(RemoteMachine)
-            End If
+            End SyncLock
 
             Dim RetrievedConfig As DBAgentConfig
             RetrievedConfig = m_clsValriRia.ReadAndValidateDB(ConnectionDB:=ConnectionDB,
