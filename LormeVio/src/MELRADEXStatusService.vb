@@ -265,7 +265,7 @@ Partial Public Class MELRADEXStatus
                                     Select(Function(s) s).FirstOrDefault()
                             Dim copyDestServiceConfig As DBAgentConfig.ServiceConfigsRow =
                                     targetDBAgentConfig.ServiceConfigs.
-                                    Where(Function(s) s.ServiceConfigId = destSourceServiceConfig.ServiceConfigId).
+                                    Where(Function(s) s.ComputerName.ToUpperInvariant = destSourceServiceConfig.ComputerName.ToUpperInvariant).
                                     Select(Function(s) s).FirstOrDefault()
                             ' The destination service config is added with a new key and the
                             ' import flag cleared, like the other copied service configs.
