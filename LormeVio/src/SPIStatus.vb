@@ -68,10 +68,8 @@ Partial Public Class MELRADEXStatus
             If RequestersIdentityName.Contains("\") Then
                 Dim parts() As String = RequestersIdentityName.Split("\"c)
                 NetDomain = parts(0)
-                userId = New System.Security.Principal.WindowsIdentity(String.Format("{0}@{1}.com", parts(1), parts(0)))
             End If
-            ' A name without a backslash keeps the caller's own identity and uses the local
-            ' computer name as the domain.
+            ' A name without a backslash uses the local computer name as the domain.
             If Len(NetDomain) = 0 Then
                 NetDomain = MachineName.LocalMachine.ComputerName
             End If
