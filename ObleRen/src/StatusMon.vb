@@ -327,8 +327,10 @@ Public Class StatusMon
                         ' same lock.
                         If Dispatcher Is Nothing Then 'Application Client running es mas probable que no exista el dispatcher.
                             SyncLock Me.JobStatusItems
-                                JobStatusItems.Add(JobStatusItem)
-                                m_JobStatusByKey.Add(sKey, JobStatusItem)
+                                If Not m_JobStatusByKey.ContainsKey(sKey) Then
+                                    JobStatusItems.Add(JobStatusItem)
+                                    m_JobStatusByKey.Add(sKey, JobStatusItem)
+                                End If
                             End SyncLock
                         Else
                             'Application Client Viewer.
@@ -419,10 +421,12 @@ Public Class StatusMon
                     Try
                         Dim csi As ComServiceItem = ff
                         Dim exConnect As MELRADEXException = Nothing
-                        ' A connect that returns False sends nothing and adds no error entry; only
-                        ' an exception leads to one.
+                        ' A connect that returns False sends nothing; its returned error leads to an
+                        ' error entry, as an exception does.
                         If csi.StatusConnectToService(exConnect) Then
                             ff.StatusSendCommand(cr)
+                        Else
+                            exMELRADEX = exConnect
                         End If
                     Catch ex As Exception
                         exMELRADEX = New MELRADEXException(cMELRADEX, ex, 0, "", MELRADEXCommon.EventSeverity.SevError, MELRADEXCommon.EventCategory.CatComService, "")
