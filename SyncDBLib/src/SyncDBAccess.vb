@@ -350,6 +350,7 @@ Public Class SyncDBAccess
             ' once when DataAdapterFreeAll already holds m_LockAdapters on the same thread. Each
             ' WaitOne is matched by one ReleaseMutex.
             m_LockAdapters.WaitOne()
+            DataAdapterGet(Tbl, TableName, daSQL, daOle)
 
             ' The locals are set to Nothing so that DataAdapterSet below clears the stored
             ' properties too.
@@ -376,6 +377,7 @@ Public Class SyncDBAccess
         Dim TableName As String = ""
 
         Try
+            m_LockAdapters.WaitOne()
             DataAdapterGet(Tbl, TableName, daSQL, daOle)
 
             RtnLevel = cMELRADEX.MELRADEX_RoutinePush("SyncDBAccess.SetSelectCommandText " & TableName, -2)
@@ -387,8 +389,10 @@ Public Class SyncDBAccess
             End If
         Catch ex As Exception
             Throw
+        Finally
+            m_LockAdapters.ReleaseMutex()
+            cMELRADEX.MELRADEX_RoutinePop(RtnLevel)
         End Try
-        cMELRADEX.MELRADEX_RoutinePop(RtnLevel)
     End Sub
 
     ''' <summary>
@@ -570,7 +574,7 @@ Public Class SyncDBAccess
                         ' FileActions and Nodes loops below therefore run only when RootNumber is
                         ' below 0.
                         If FileIds.Rows.Count = 0 Then Return iRecords
-                        iRecords += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileHistory WHERE RelationId=" & RelationId.ToString & " and FileId <= " & CStr(FileIds(FileIds.Rows.Count - 1).FileId), Nothing, False, Nothing), CommandType.Text, 1800, Nothing, Nothing, Nothing, False)
+                        iRecords += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileHistory WHERE RelationId=" & RelationId.ToString & " and RootNumber=" & CStr(RootNumber) & " and FileId <= " & CStr(FileIds(FileIds.Rows.Count - 1).FileId), Nothing, False, Nothing), CommandType.Text, 1800, Nothing, Nothing, Nothing, False)
                     Loop
                 End If
 
