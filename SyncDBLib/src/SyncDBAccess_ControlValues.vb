@@ -804,13 +804,13 @@ Partial Public Class SyncDBAccess
         Try
             m_cADONet.ClassLock.WaitOne()
             RtnLevel = cMELRADEX.MELRADEX_RoutinePush("SyncDBAccess.ControlNumIncrement", -2)
-            ' Served locally only while the next number is strictly below EndOfRange. With
-            ' EndOfRange 150, NextNum 148 returns 149 here, while NextNum 149 goes to the
+            ' Served locally only while the next number is at most EndOfRange. With
+            ' EndOfRange 150, NextNum 149 returns 150 here, while NextNum 150 goes to the
             ' database. Exit Function still runs the Finally, which stores NextNum and releases
             ' the lock.
             If NextNum <> 0 AndAlso EndOfRange <> 0 Then
                 ControlNumIncrement = If(Mod11, m_cADONet.CheckDigitMod11Next(NextNum), NextNum + 1)
-                If ControlNumIncrement < EndOfRange Then Exit Function
+                If ControlNumIncrement <= EndOfRange Then Exit Function
             End If
             Dim Value As Object
             Do While Recs <> 1
@@ -843,8 +843,9 @@ Partial Public Class SyncDBAccess
                     'Update existing row
                     'Reset to 1 when approaching the max
                     If IsDBNull(Value) Then Value = 0
-                    If CInt(Value) >= CDec(Int32.MaxValue) - Increment Then Value = 1 'Reset to lower end of range
-                    ControlNumIncrement = If(Mod11, m_cADONet.CheckDigitMod11Next(CInt(Value)), CInt(Value) + 1)
+                    Dim BaseValue As Integer = CInt(Value)
+                    If BaseValue >= CDec(Int32.MaxValue) - Increment Then BaseValue = 1 'Reset to lower end of range
+                    ControlNumIncrement = If(Mod11, m_cADONet.CheckDigitMod11Next(BaseValue), BaseValue + 1)
                     EndOfRange = ControlNumIncrement + Increment - 1
                     If EndOfRange < ControlNumIncrement Then EndOfRange = ControlNumIncrement
                     ' Matches on the value read, and zero rows sends the loop back to re-read and

@@ -65,7 +65,7 @@ Public Class SyncDBLibTests
             ' The block is used up: the number comes from the database, here one that cannot be reached.
             Ado.SaveConnectionInfo("", "", "", "127.0.0.1,1", "SyncDB")
             Ado.DBConnString &= ";Connect Timeout=2"
-            NextNum = 149 : EndOfRange = 150
+            NextNum = 150 : EndOfRange = 150
             Assert.ThrowsAny(Of Exception)(Function() Access.ControlNumIncrement("OrderNum", 50, False, NextNum, EndOfRange))
             Assert.NotEqual(0, Common.MELRADEXErr_Number)
         End Using
