@@ -473,7 +473,7 @@ Class AppInitializeSyncFiles
                     ' Without a JobSet there is no job to cancel, so only the warning event is
                     ' written; dry runs use their own message.
                     If Globals.JobSet Is Nothing Then
-                        Globals.cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.ssError1
+                        If Globals.cSyncCommon IsNot Nothing Then Globals.cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.ssError1
                         If Globals.cProgress IsNot Nothing Then
                             ' Log NT event for starting Relation/Schedule/Monitor
                             If Globals.SyncRunMode = SyncCommonLib.SyncCommon.SyncRunModes.smDryRun Then
