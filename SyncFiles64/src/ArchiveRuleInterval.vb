@@ -338,7 +338,7 @@ Public Class ArchiveRuleInterval
 		Get
 			' A deleted row's current values cannot be read, so such rows report 1.
 			If m_RuleIntervalRow.RowState = DataRowState.Deleted OrElse _
-				m_RuleIntervalRow.RowState = DataRowState.Detached Then Return 1
+				(m_RuleIntervalRow.RowState = DataRowState.Detached AndAlso Not m_RuleIntervalRow.HasVersion(DataRowVersion.Proposed)) Then Return 1
 
 			If (m_RuleIntervalRow.IntervalEnd > Seconds50Years) Then
 				IntervalEnd = Seconds50Years
