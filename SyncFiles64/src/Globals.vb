@@ -2188,7 +2188,7 @@ Friend Module Globals
         cSyncCommon.LockTables.WaitOne()
         For Each qid As String In QidList
           Dim RetryRec As QueueRow = cSyncDBAccess.Tables.Queue.FindByQID(qid)
-          Dim Updates As Integer
+          Dim Updates As Integer = 0
           ' Rows held in memory are updated through the adapter. Otherwise the database row is
           ' changed directly.
           If RetryRec IsNot Nothing Then
@@ -2196,6 +2196,7 @@ Friend Module Globals
             Try
               Updates = cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Queue)
             Catch ex As Exception
+              MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex)
             End Try
           Else 'record is not in memory. Just update in db.
             If cAdoNet.IsJet Then
