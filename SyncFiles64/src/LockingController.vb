@@ -304,7 +304,7 @@ Friend Class LockingController
                                 .LockStartTime = LockFile.WhenLocked
                                 .NextLockTestTime = LockFile.LastUpdateTime
                                 .Flags = ZendaTec.LockStatus.LockStatus_Flags.None
-                                .RelationId = LockFile.RelationIndex
+                                .RelationId = JobSet(LockFile.RelationIndex).Id
                                 .RootIndex = LockFile.LockedRootIndex
                                 ' Add would throw ArgumentException on a repeated LockId.
                                 ' Assignment keeps the last entry instead.
