@@ -166,7 +166,7 @@ Partial Friend Class NodeItem
     ' Interactive mode does neither.
     If SyncRunMode = SyncCommon.SyncRunModes.Setup Then
       Dim ThinDate As Date = #12/31/2099#
-      If m_Relation.HasArchiveRoots = False Then ThinDate = NextArchiveThin
+      If m_Relation.HasArchiveRoots Then ThinDate = NextArchiveThin
       Dim NewFlags As SyncCommon.Nodes_Flags = NodesRow.Flags
       If m_ScanSubfolders = False OrElse SubfoldersScanned Then
         ' Clears the reason bits and the two lowest flag bits. This happens only if subfolders
@@ -199,14 +199,19 @@ Partial Friend Class NodeItem
       If List.Count > 0 Then
         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("ScanCompleted delayed due to active requests.", True, True)
         Dim NodeScan As SavedCompletedScan = Nothing
-        If s_CompletedScans.TryGetValue(Me.NodeItemId, NodeScan) = False Then
-          NodeScan = New SavedCompletedScan
-          NodeScan.Node = Me
-          s_CompletedScans.Add(Me.NodeItemId, NodeScan)
-        End If
-        ' Or-ing keeps a subfolder pass from being lost when several completions are deferred.
-        NodeScan.SubfoldersScanned = NodeScan.SubfoldersScanned Or SubfoldersScanned
-        NodeScan.BlockingRequests = List
+        s_LockNodesTable.WaitOne()
+        Try
+          If s_CompletedScans.TryGetValue(Me.NodeItemId, NodeScan) = False Then
+            NodeScan = New SavedCompletedScan
+            NodeScan.Node = Me
+            s_CompletedScans.Add(Me.NodeItemId, NodeScan)
+          End If
+          ' Or-ing keeps a subfolder pass from being lost when several completions are deferred.
+          NodeScan.SubfoldersScanned = NodeScan.SubfoldersScanned Or SubfoldersScanned
+          NodeScan.BlockingRequests = List
+        Finally
+          s_LockNodesTable.ReleaseMutex()
+        End Try
         Return
       End If
 
@@ -296,7 +301,11 @@ Partial Friend Class NodeItem
       NodesToPurge = New LinkedList(Of NodeItem)
       SearchList = New LinkedList(Of String)
       ' Create a list of items with a last access more than ten seconds ago and are not pending scans.
-      For Each Node As KeyValuePair(Of String, NodeItem) In s_Nodes
+      Dim NodesSnapshot As List(Of KeyValuePair(Of String, NodeItem))
+      SyncLock s_LockNodes
+        NodesSnapshot = New List(Of KeyValuePair(Of String, NodeItem))(s_Nodes)
+      End SyncLock
+      For Each Node As KeyValuePair(Of String, NodeItem) In NodesSnapshot
         ' Nodes touched in the last ten seconds are kept unless PurgeAll is set.
         If Node.Value.m_LastAccess > ObsoleteId AndAlso PurgeAll = False Then
           If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Node not yet expired. LastAccess.ToLocalTime={0}, Node={1}", Node.Value.m_LastAccess.ToLocalTime, Node.Key), True, True)
