@@ -507,9 +507,8 @@ Partial Friend Class NodeItem
   Private Sub CompleteReadFolderContents(ByVal AsyncResult As IAsyncResult)
     Dim ReadFolderReq As ReadFolderReq = CType(AsyncResult.AsyncState, ReadFolderReq)
     Try
-      ' The counter is decremented before EndInvoke, so a failed read still counts as finished.
+      ' The counter is decremented in the Finally block, after any exception is recorded, so a failed read still counts as finished.
       ' Only the first exception per root is kept.
-      Threading.Interlocked.Decrement(m_ReadFolderNumBusy)
       ReadFolderReq.AsyncObj.EndInvoke(AsyncResult)
     Catch ex As Exception
       'Probably would be better to take the item out of service
@@ -519,6 +518,7 @@ Partial Friend Class NodeItem
         ReadFolderReq.Root.ReadFolderException = ex
       End If
     Finally
+      Threading.Interlocked.Decrement(m_ReadFolderNumBusy)
       If AsyncResult.AsyncWaitHandle Is Nothing Then
       Else
         ' A handle is closed only if it is already signaled. An unsignaled handle is handed to
@@ -558,7 +558,7 @@ Partial Friend Class NodeItem
         OrphanWaitHandle(AsyncResult.AsyncWaitHandle)
       End If
       AsyncResult = Nothing
-      If m_ReadFolderNumBusy = 0 Then m_ReadFolderContentsComplete.Set()
+      If m_ReadFolderContentsComplete IsNot Nothing AndAlso m_ReadFolderNumBusy = 0 Then m_ReadFolderContentsComplete.Set()
     End Try
   End Sub
 
