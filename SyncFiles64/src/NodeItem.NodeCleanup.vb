@@ -247,6 +247,7 @@ Partial Class NodeItem : Implements IDisposable
                     'Check if records need to be deleted for current NodeIdsToDelete
                     If ParentId <> 0 Then
                         DeleteNodesRecByBatch(ParentId, NodeIdsToDelete, MaxRunTime)
+                        NodeIdsToDelete.Clear()
                     End If
 
                     ParentId = RelId
@@ -418,11 +419,11 @@ Partial Class NodeItem : Implements IDisposable
                 End If
                 NodeIds.Clear()
                 CommitCount = 0
-                ' Returning 0 on timeout also ends the Do loop in DeleteObsoleteNodes, and ids
-                ' still in NodeIdsToProcess are not deleted by this call. Archive backup and
-                ' verify modes ignore the time limit.
+                ' On timeout the rows deleted so far are returned, the time check in the Do loop of
+                ' DeleteObsoleteNodes then ends it, and ids still in NodeIdsToProcess are not
+                ' deleted by this call. Archive backup and verify modes ignore the time limit.
                 If SyncRunMode <> SyncCommon.SyncRunModes.BackupArchive AndAlso SyncRunMode <> SyncCommon.SyncRunModes.VerifyArchive AndAlso
-                    DateTime.UtcNow > AbortTime Then Return 0
+                    DateTime.UtcNow > AbortTime Then Return TotalDeleted
             End If
         End While
 
