@@ -363,7 +363,7 @@ Partial Friend Class NodeItem
     Public Property MayHaveHistory As Boolean
     Public ReadOnly Property ScanFullPendingForNode As Boolean
         Get
-            Return (m_ScanReason <> 0) And m_ScanSubfolders
+            Return (m_ScanReason <> 0) AndAlso m_ScanSubfolders
         End Get
     End Property
     Public ReadOnly Property ScanPending() As Boolean
