@@ -127,9 +127,10 @@ Friend Class PriorityDefinitions
             If (Index > 0) AndAlso (Index <= UBound(m_PriorityDefs)) Then m_PriorityDefs(0) = m_PriorityDefs(Index)
 
         Catch Ex As Exception
-            ' Errors are reported but not rethrown. Slots not yet filled when the failure happened
-            ' remain Nothing.
+            ' Errors are reported and then rethrown, so the caller learns that the load did not
+            ' complete.
             AssertDebugNotify(Ex)
+            Throw
         Finally
             cMELRADEX.MELRADEX_RoutinePop(Routine)
             cSyncCommon.LockTables.ReleaseMutex()
