@@ -36,7 +36,7 @@ Friend Class Progress
                 End If
             End If
             If Len(BackupRootScanMessage) > 0 Then OfflinePathsMsg &= vbCrLf & BackupRootScanMessage
-            OfflinePathsMsg = _OfflinePathsMsg
+            OfflinePathsMsg = _OfflinePathsMsg & OfflinePathsMsg
         End Get
     End Property
     Friend Property BackupRootScanMessage As String
@@ -257,10 +257,12 @@ Friend Class Progress
         End Get
         Set(ByVal Value As Integer)
             'Accept the update only if it has changed
-            If m_CurrentStatus.JobStatistics.QueuedFolderItems <> Value Then
-                m_CurrentStatus.JobStatistics.QueuedFolderItems = Value
-                m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
-            End If
+            SyncLock m_LockStatus
+                If m_CurrentStatus.JobStatistics.QueuedFolderItems <> Value Then
+                    m_CurrentStatus.JobStatistics.QueuedFolderItems = Value
+                    m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
+                End If
+            End SyncLock
         End Set
     End Property
 
@@ -1608,6 +1610,7 @@ Friend Class Progress
             Try
                 StkLvl = cMELRADEX.MELRADEX_RoutinePush("Progress.ConnectToSchedulerServers")
                 LastAttemptTime = Date.UtcNow.AddHours(1)
+                Dim SchedList As List(Of SchedulerServer) = Nothing
                 SyncLock m_LockStatus
                     For Each LSR As QuaroTo.MELRADEXServerItem In ServerSet.Servers
                         If LSR.HasScheduler Then
@@ -1639,9 +1642,10 @@ Friend Class Progress
                         OutSched.ServiceItem = ServiceSet.LocalServiceItem
                         m_SchedulerServers.Add(OutSched)
                     End If
+                    SchedList = New List(Of SchedulerServer)(m_SchedulerServers)
                 End SyncLock
                 Dim LocalSchedSvcDCOM As ComServiceItem = Nothing
-                For Each SchedSvr As SchedulerServer In m_SchedulerServers
+                For Each SchedSvr As SchedulerServer In SchedList
                     'Just perform special call against actual scheduler
                     'Even on the first failed attempt, the next attempt may or may not succeed.
                     With SchedSvr
@@ -1696,6 +1700,7 @@ Friend Class Progress
                 .StatusNeeds.DetailsNeeded = SubscribeRequest.StatusDetailFlags.Information Or SubscribeRequest.StatusDetailFlags.ObjectChanges
 
                 .StatusChanges = PublisherInfo.StatusChangeFlags.Msgs
+                Return True
             End With
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, MELRADEX_Msg(MsgId.cMsgExcConectingToAgent), MsgBoxStyle.Critical)
@@ -2035,8 +2040,10 @@ Friend Class Progress
     ''' </summary>
     Friend Sub BuildOfflinePathsMsg()
         Dim SaveOfflinePathsMsg As String
+        Dim SaveStatusMsg As String
         SyncLock m_LockStatus
             SaveOfflinePathsMsg = _OfflinePathsMsg
+            SaveStatusMsg = OfflinePathsMsg
             _OfflinePathsMsg = ""
             For i As Integer = 1 To JobSet.Count
                 If JobSet(i, False) IsNot Nothing AndAlso JobSet(i, False).Roots IsNot Nothing Then
@@ -2059,8 +2066,8 @@ Friend Class Progress
                 m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Msgs
                 ' The previous offline text is stripped from the end of the message before the
                 ' new text is appended, so repeated rebuilds do not stack copies.
-                If Len(SaveOfflinePathsMsg) > 0 AndAlso m_CurrentStatus.Messages.EndsWith(SaveOfflinePathsMsg) Then
-                    m_CurrentStatus.Messages = m_CurrentStatus.Messages.Substring(0, Len(m_CurrentStatus.Messages) - Len(SaveOfflinePathsMsg))
+                If Len(SaveStatusMsg) > 0 AndAlso m_CurrentStatus.Messages.EndsWith(SaveStatusMsg) Then
+                    m_CurrentStatus.Messages = m_CurrentStatus.Messages.Substring(0, Len(m_CurrentStatus.Messages) - Len(SaveStatusMsg))
                 End If
                 m_CurrentStatus.Messages &= OfflinePathsMsg
             End If
