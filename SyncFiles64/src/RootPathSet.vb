@@ -147,8 +147,10 @@ Friend Class RootPathSet : Implements IDisposable
          ' detached rows, so it is reselected in root number order.
          If cSyncDBAccess.Tables.RootPaths.Rows.Count <> LastRowCount Then
             ' Refresh row variable after accepting changes from above delete code
-            ThisRootPaths = CType(cSyncDBAccess.Tables.RootPaths.Select("RelationId=" & RelationItem.Id, "RootNumber"),
-                                  DBTables.RootPathsRow())
+            ThisRootPaths = (From r In cSyncDBAccess.Tables.RootPaths
+                             Where r.RelationId = m_RelItem.Id AndAlso Not r.IsBackupRoot
+                             Order By r.RootNumber
+                             Select r).ToArray
 
          End If
 
@@ -688,10 +690,10 @@ Friend Class RootPathSet : Implements IDisposable
          m_RelItem = Nothing
 
          ' RootArray is still set to Nothing in Finally on this early exit.
-         If Not m_Initialized Then Exit Sub
+         If RootArray Is Nothing Then Exit Sub
 
          For item = 1 To UBound(RootArray)
-            RootArray(item).Dispose()
+            If RootArray(item) IsNot Nothing Then RootArray(item).Dispose()
             RootArray(item) = Nothing
          Next
 
