@@ -504,6 +504,7 @@ NextRootRow:
         End Select
 
         fileAttr = FileData.dwFileAttributes
+        fileAttr = fileAttr Xor WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
         IncludeDir = (CInt(fileAttr) And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0
         ' Files in a subfolder that no rule covers are rejected without running the rule loop.
         ' Directories are always tested.
@@ -527,9 +528,7 @@ NextRootRow:
                     End If
                 End If
 NextStepRecurse:
-                RetValue = True
 
-                fileAttr = fileAttr Xor WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
                 If (IncludeDir) Then
                     'The parent dir flag is cleared for a delete-selection rule that processes subfolders.
                     If (m_Rules(RuleNbr).Method = SyncCommon.RuleMethods.DeleteSelection AndAlso m_Rules(RuleNbr).FileMasks.ProcessSubDirs) Then
