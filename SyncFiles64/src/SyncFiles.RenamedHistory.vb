@@ -52,10 +52,10 @@ Partial Module SyncFiles
          idxPath = -1
          For Each ap As ActionPath In ftRequest.ActionPaths
             With ap
-               ' idxPath ends as the IdxPath of the last non-source path whose ActionResult is
-               ' nonzero, DestFileExists included. If there is no such path, the method exits
+               ' idxPath ends as the IdxPath of the last non-source path, whatever its
+               ' ActionResult. If there is no such path, the method exits
                ' below without queuing tasks or writing history.
-               If (Not .IsSourcePath) AndAlso .ActionResult <> 0 Then idxPath = .IdxPath
+               If Not .IsSourcePath Then idxPath = .IdxPath
                ' With no actions record, every path's history row is dropped. Otherwise only rows
                ' already deleted or detached are dropped.
                If ftRequest.FileActionsRow Is Nothing Then
@@ -92,7 +92,7 @@ Partial Module SyncFiles
                End If
             End With
          Next
-         ' Reached with -1 when every destination returned 0, so nothing further is recorded.
+         ' Reached with -1 when there is no destination path, so nothing further is recorded.
          If idxPath < 0 Then Exit Sub
 
          Dim CurJob = JobSet(ftRequest.IdxRel, False)
