@@ -209,11 +209,11 @@ Partial Module SyncFiles
             If m_TerminateStarted Then Exit Sub
             m_TerminateStarted = True
 
-            ' TerminateProg is set while holding the write queue lock so writers under that
-            ' lock see a consistent value.
-            cSyncWatch.WriteQueueCollectionLock.WaitOne()
+            ' TerminateProg is set while holding the write queue lock, when the watch exists,
+            ' so writers under that lock see a consistent value.
+            If Not cSyncWatch Is Nothing Then cSyncWatch.WriteQueueCollectionLock.WaitOne()
             TerminateProg = True
-            cSyncWatch.WriteQueueCollectionLock.ReleaseMutex()
+            If Not cSyncWatch Is Nothing Then cSyncWatch.WriteQueueCollectionLock.ReleaseMutex()
 
             If Not cQueueMgr Is Nothing Then
                 cQueueMgr.CancelJob(False, True)
