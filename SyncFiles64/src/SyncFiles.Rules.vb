@@ -294,11 +294,9 @@ Partial Module SyncFiles
 									If ProcessRuleDoIf(RuleDefinition.DoIfTypes.ifSizeDiff, RuleDef.BothExist.SizeDiff, iSrc, CurDestRoot) Then
 										CopySrcToDest = True
 									Else
-										' Exit For ends the whole destination loop, not just this
-										' root. This root skips the size filter, archive and
-										' counting steps below, and roots later in the rule are
-										' never visited.
-										Exit For
+										' A declined size rule copies nothing for this root; the
+										' remaining checks and later roots are still processed.
+										CopySrcToDest = False
 									End If
 								Else          'Files not different in size
 									CopySrcToDest = CopySrcToDest Or ProcessRuleDoIf(RuleDefinition.DoIfTypes.ifSrcSame, RuleDef.BothExist.SrcSame, iSrc, CurDestRoot)
@@ -589,7 +587,7 @@ CopyFile_ArchRootsDone:
 					' when every job path is valid.
 					If (Hist(iSrc).FileAction = SyncActions.eRemoveFromSrc) AndAlso
 					   (CurJobItem.NumValidPaths = CurJobItem.Roots.Count) AndAlso
-					   (DifferMask And 16 And 8 And 4) = 0 Then
+					   (DifferMask And (16 Or 8 Or 4)) = 0 Then
 						Hist(iSrc).FileAction = SyncActions.eDeleteDest
 					ElseIf (Hist(iSrc).FileAction <> SyncActions.eDeleteDest) AndAlso (Hist(iSrc).FileAction <> SyncActions.eResume) Then
 						Hist(iSrc).FileAction = SyncActions.eSkip
