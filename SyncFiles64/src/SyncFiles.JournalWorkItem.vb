@@ -358,10 +358,10 @@ ProcessNextFile:
                 Else
                     '*** Process the file ***
                     Dim CloudAccessTime As DateTime = ProcessAction(TriggerRequest)
-                    If IsJobCanceling(SyncStsTypes.Canceled) Then GoTo SkipProcessing
                     ' Once any file has gone through ProcessAction, the Finally block no longer
                     ' generates a rename journal or requeues an in-use file.
                     EndProcessing = True
+                    If IsJobCanceling(SyncStsTypes.Canceled) Then GoTo SkipProcessing
 
                     ' Archive destinations are thinned after each rule action, except for
                     ' CloudToLocal, SQLBackup and ArchiveFolders, and never in SyncDiag or
