@@ -234,7 +234,7 @@ Partial Friend Class SyncWatch
                         ' even with no signal.
                         m_WorkIsReadyEvent.Reset()
 
-                        If IsJobCanceling(SyncStsTypes.CanceledByOperator) Then Exit While
+                        If IsJobCanceling(SyncStsTypes.CanceledByOperator) Then Exit Do
                         bDone = Not cProgress.WaitingForPreview
                         If bDone Then Exit Do
                         m_WorkIsReadyEvent.WaitOne(10000)
@@ -345,7 +345,7 @@ Partial Friend Class SyncWatch
                 Dim iRow As SyncDBLib.DBTables.QueueRow
                 ' Rows already marked Deleted are skipped because reading a field of a deleted
                 ' DataRow throws.
-                For Each iRow In cSyncDBAccess.Tables.Queue.Rows
+                For Each iRow In cSyncDBAccess.Tables.Queue.ToList
                     If iRow.RowState <> DataRowState.Deleted AndAlso iRow.RelationId = RelItem.Id Then
                         iRow.Delete()
                     End If
