@@ -250,6 +250,8 @@ Partial Friend Class SyncWatch
                 End If
               Case ActionRequests.Copy
                 .DirAction = SyncActions.DirCopyTo
+              Case ActionRequests.Move
+                .DirAction = SyncActions.DirMove
               Case ActionRequests.Recycle
                 ' Recycle is recorded like a delete in history. The recycled name is set on the
                 ' action path further down.
