@@ -354,7 +354,7 @@ Partial Friend Class SyncWatch
                         strSQLCmd = "Delete * FROM Queue WHERE RelationId=? AND QID = ?"
                     End If
                     DBQueueItemsDeleted = cAdoNet.ExecuteCmd(strSQLCmd, CommandType.Text, 600, _
-                                                             New Object() {.IdxRel, strQID}, _
+                                                             New Object() {JobSet.Item(.IdxRel, False).Id, strQID}, _
                                                              New String() {"@RelationId", "@QID"}, Nothing, False)
                 End If
 
