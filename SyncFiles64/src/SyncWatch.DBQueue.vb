@@ -262,7 +262,6 @@ Partial Friend Class SyncWatch
         OtherSideFN = .ActionPaths(.TriggerPathIdx).NewFileName
       End If
     End With
-    If cSyncCommon.SyncStatus = 0 Then JobSet.NumQueuedMustProcess += 1
     RetryPathIndex = ftRequest.TriggerPathIdx
     ' Without a multi-way rule, the retry path is the first action path with an ActionResult from
     ' 3 to 8, else the trigger path.
@@ -288,6 +287,7 @@ Partial Friend Class SyncWatch
 
     'Each scan thread calls this procedure, so lock before continuing
     SyncLock m_NeedToWriteLock
+      If cSyncCommon.SyncStatus = 0 Then JobSet.NumQueuedMustProcess += 1
       'Add a line to the database queue file for this request
       If NeedClone Then
         ' The staged copy gets a new QID and a zeroed FRN and USN on every action path.
@@ -315,7 +315,6 @@ Partial Friend Class SyncWatch
             End If
           Else
             cMELRADEX.cMELRADEXLog.InsertMsg("Duplicate journal request ignored. ", True, True)
-            ftRequest = Nothing
           End If
 
         End If
