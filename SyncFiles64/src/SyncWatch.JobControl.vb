@@ -230,7 +230,7 @@ Partial Friend Class SyncWatch
 					If Job.Roots(IdxPath).UseChangeJournal Then
 						.Flags = .Flags Or ActionPath.ActionPathFlags.UseChangeJournal
 					End If
-					If Not Job.Roots(IdxPath).Server.IsNetwareNet Then
+					If Job.Roots(IdxPath).Server Is Nothing OrElse Not Job.Roots(IdxPath).Server.IsNetwareNet Then
 						If Job.Roots(IdxPath).Volume.FileSystemType = "NTFS" OrElse Job.Roots(IdxPath).Volume.FileSystemType = "ReFS" Then
 							.Flags = .Flags Or ActionPath.ActionPathFlags.NtfsVolume
 						End If
@@ -500,7 +500,7 @@ Partial Friend Class SyncWatch
 		Static LastCanceledId As Integer = -1
 		Try
 			RoutineId = MELRADEXMsgManager4.cMELRADEX.MELRADEX_RoutinePush("SyncWatch.CancelJob " & CancelType.ToString(), -2)
-			' LastCanceledId 0 records that a CancelJob or stronger cancel was already handled, so
+			' LastCanceledId 0 records that a cancel stronger than CancelJob was already handled, so
 			' repeats return here.
 			If cSyncCommon.SyncStatus >= SyncCommon.SyncStsTypes.CancelJob AndAlso LastCanceledId = 0 Then
 				Return
@@ -539,7 +539,7 @@ Partial Friend Class SyncWatch
 			End If
 			SaveHistoryTables(False, True, 0)
 			SignalWorkIsReady()
-			If cSyncCommon.SyncStatus >= SyncCommon.SyncStsTypes.CancelJob Then
+			If cSyncCommon.SyncStatus > SyncCommon.SyncStsTypes.CancelJob Then
 				LastCanceledId = 0
 			ElseIf CurJobItem IsNot Nothing Then
 				LastCanceledId = CurJobItem.Id
