@@ -83,7 +83,7 @@ Friend Class ThinBackups
                     WaitTime = m_NextThinRootTime - Date.UtcNow
                     If WaitTime.TotalHours <= 0 Then
                         WaitTime = TimeSpan.FromSeconds(1)
-                    ElseIf WaitTime.TotalHours > 1 Then
+                    ElseIf WaitTime.TotalDays > 1 Then
                         WaitTime = TimeSpan.FromDays(1)
                     End If
                 End If
