@@ -31,14 +31,16 @@ Friend Class VolumeSet
     Public ReadOnly Property HasRemovableDrive() As Boolean
         Get
             ' Static locals here belong to this instance, so the result is worked out on the first
-            ' read and then reused on later reads.
+            ' read, reused on later reads, and worked out again once more volumes have been added.
             Static bPreviouslyCalculated As Boolean
             Static bRet As Boolean
+            Static lCalculatedCount As Integer
             Dim lIdx As Integer
 
-            If (Not bPreviouslyCalculated) Then
+            If (Not bPreviouslyCalculated) OrElse (lCalculatedCount <> m_NumVolumes) Then
 
                 bPreviouslyCalculated = True
+                lCalculatedCount = m_NumVolumes
                 For lIdx = 1 To m_NumVolumes
 
                     If (m_Volumes(lIdx).DriveType = DriveTypes.REMOVABLE) Then
