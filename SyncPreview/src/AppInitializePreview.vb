@@ -120,7 +120,7 @@ Friend Class AppInitializePreview
                     ' the Schedules table filled earlier. Flags stays Nothing when no row comes
                     ' back.
                     cAdoNet.ExecuteCmd("Select Flags from Schedules where ScheduleId=" & ScheduleId, CommandType.Text, 600, Nothing, Nothing, Flags)
-                    If Flags IsNot Nothing AndAlso CInt(Flags) And ScheduleTypeFlags.Run64Bit Then
+                    If Flags IsNot Nothing AndAlso (CInt(Flags) And ScheduleTypeFlags.Run64Bit) <> 0 Then
                         strProgram = AppPath & "SyncFiles64.exe"
                     Else
                         strProgram = AppPath & "SyncFiles.exe"
