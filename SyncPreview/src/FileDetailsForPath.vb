@@ -90,7 +90,9 @@ Public Class FileDetailsForPath
         Set(value As Integer)
             If value = m_Flags Then Exit Property
             m_Flags = value
+            m_FileActionStr = String.Empty
             OnPropertyChanged("Flags")
+            OnPropertyChanged("FileActionStr")
             ' IsOverridden is read from the override bit of Flags, so it must be raised whenever
             ' Flags changes.
             OnPropertyChanged("IsOverridden")
