@@ -334,7 +334,7 @@ End Module
             Get
                 ' A child node takes its relation name from the root node and caches it on first
                 ' read.
-                If Len(_RelationName) = 0 Then _RelationName = RootNode.RelationName
+                If Len(_RelationName) = 0 AndAlso Not _ParentNodeItem Is Nothing Then _RelationName = RootNode.RelationName
                 Return _RelationName
             End Get
         End Property
@@ -483,6 +483,8 @@ End Module
                         Child.Dispose()
                     Next
                     _SubNodes = Nothing
+                    Dim Registered As NodeItem = Nothing
+                    If s_Nodes.TryGetValue(NodeItemId, Registered) AndAlso Registered Is Me Then s_Nodes.Remove(NodeItemId)
                 End If
             End If
             Me.disposedValue = True
