@@ -155,7 +155,6 @@ Public Class OverrideForm : Implements INotifyPropertyChanged
          ' source 2, the list gets 1 and 3.
          If m_OverrideDestinationPaths(0).CheckedState Then
             'All destinations was selected - set all to true
-            destRootSelected = True
             For index = 0 To m_OverrideDestinationPaths.Count - 1
                ' Only the "all destinations" entry has RootNumber -1, so this test leaves it out.
                If m_OverrideDestinationPaths(index).RootNumber > 0 Then
@@ -163,6 +162,7 @@ Public Class OverrideForm : Implements INotifyPropertyChanged
                   ' RootRowView, so equal RootPathIndex values mean the same root path.
                   If m_OverrideDestinationPaths(index).RootPathIndex <> cSyncPreview.OverrideSourcePathIndex Then
                      cSyncPreview.OverrideDestRootIndexes.Add(m_OverrideDestinationPaths(index).RootPathIndex)
+                     destRootSelected = True
                   End If
                End If
             Next index
