@@ -1607,11 +1607,11 @@ Partial Public Class SyncPreview
                     If OverrideFolder(Action, SelectedTreeItem, AlterAllPaths, False) = False Then
                         Exit For        'Either the operation was canceled or there was an error
                     End If
-                    ' One refresh task starts per folder handled, each for the first selected
-                    ' folder's relation and node.
-                    Dim retAction As System.Action = Sub() Me.BuildFileList(iSelectedRelationId, iSelectedNodeId)
-                    Task.Factory.StartNew(retAction)
                 Next
+                ' One refresh task starts after the loop, for the first selected folder's
+                ' relation and node.
+                Dim retAction As System.Action = Sub() Me.BuildFileList(iSelectedRelationId, iSelectedNodeId)
+                Task.Factory.StartNew(retAction)
             End If
 
 
@@ -1842,6 +1842,7 @@ Partial Public Class SyncPreview
             ' The clause is an OR of the parts built above, wrapped in one AND group. With Deletes
             ' and Source checked it reads " AND ((FileAction In (<delete>,<archive delete>) OR
             ' (FileAction <> OrigFileAction)) OR (SourceRootIdx > 0 AND FileAction <> 0))".
+            m_SQLFileFilter = ""
             If FilterBuilt Then 'Build the SQL clause for the filters
                 m_SQLFileFilter = " AND ("
 
