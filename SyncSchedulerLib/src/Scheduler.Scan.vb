@@ -329,7 +329,7 @@ Partial Public Class Scheduler
    If cSyncDBAccess.ControlValueGet("NextLogCleanup", #1/1/1900#) <= DateTime.UtcNow Then
     'Log Cleanup is due or overdue, time to cleanup logs
     'Start a new task only if one is not already running
-    If m_LogPurgeTask Is Nothing OrElse m_LogPurgeTask.Status = Threading.Tasks.TaskStatus.RanToCompletion Then
+    If m_LogPurgeTask Is Nothing OrElse m_LogPurgeTask.IsCompleted Then
      m_LogPurgeTask = PurgeLogs.StartPurgeTask(cSyncDBAccess)
     End If
    Else
