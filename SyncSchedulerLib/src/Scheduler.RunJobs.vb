@@ -401,13 +401,11 @@ Partial Public Class Scheduler
         Try
             MELRADEXRoutine = cMELRADEX.MELRADEX_RoutinePush("Scheduler.RescheduleOrHold", -2)
             ' With flag 4 set, the schedule is held once LastNumFilesScanned exceeds 14. At 14 or
-            ' below the status stays as it is, and the row is only saved and published.
-            If (ScheduleItem.Flags And 4) <> 0 Then
-                If ScheduleItem.LastNumFilesScanned > 14 Then
-                    cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
-                    ScheduleItem.Status = "H"
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True, True)
-                End If
+            ' below it is retried again and the count goes up by one.
+            If (ScheduleItem.Flags And 4) <> 0 AndAlso ScheduleItem.LastNumFilesScanned > 14 Then
+                cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
+                ScheduleItem.Status = "H"
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True, True)
             Else
                 cMELRADEX.MELRADEX_LogEvent(String.Format(MELRADEXMsgManager4.MELRADEX_Msg(3614) & MELRADEXMsgManager4.MELRADEX_Msg(3615), ScheduleItem.ScheduleName), EventLogEntryType.Information, 0)
                 ScheduleItem.Status = "W"
