@@ -203,7 +203,10 @@ Partial Public Class Scheduler
             ' Other severity-20+ errors, and 18456 at severity 14, are retried only until
             ' GiveUpTime, which is 5 minutes after the first failure. Everything else is rethrown
             ' at once.
-            If exRetry.Class >= 20 AndAlso exRetry.Number = 2 Then
+            ' Once termination is pending, nothing is retried and the error is rethrown.
+            If m_TerminationPending Then
+              Throw
+            ElseIf exRetry.Class >= 20 AndAlso exRetry.Number = 2 Then
               Retry = True
             ElseIf exRetry.Class >= 20 OrElse (exRetry.Number = 18456 AndAlso exRetry.Class = 14) Then
               If DateTime.UtcNow < GiveUpTime Then
