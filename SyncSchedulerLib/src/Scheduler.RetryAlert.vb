@@ -217,6 +217,7 @@ Partial Public Class Scheduler
             Dim AlertsNotResolved As New List(Of SyncDBLib.DBTables.AlertsRow)
 
             'tbAlerts is the set of alerts that need a retry operation done.
+            Try
             For Each AlertRow As SyncDBLib.DBTables.AlertsRow In tbAlerts
                 'look at AlertRow, find the schedule that caused this failure by 
                 'doing a retry operation on the schedule
@@ -441,6 +442,12 @@ Partial Public Class Scheduler
                 End With
 
             Next
+            Catch ex As Exception
+                ' Alerts already handled before the error are still marked resolved below.
+                MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
+                If Len(Retval) > 0 Then Retval &= vbCrLf
+                Retval &= "Unexpected error while processing retry request. " & MELRADEXException.MELRADEX_ExceptionMessage(ex)
+            End Try
 
             ' Every unresolved alert with the same schedule, relation, node and file name is
             ' marked resolved, not just the row that was read.
