@@ -362,6 +362,7 @@ Public Class MELRADEXFtp : Implements IDisposable
                     End If
 
                     'Connect
+                    UnregistersFtpEvents(m_SftpClient)
                     RegisterForSFtpEvents()
 
                     m_SftpClient.Connect(m_Properties.HostName, m_Properties.PortNumber)
