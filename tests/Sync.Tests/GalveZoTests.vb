@@ -41,7 +41,7 @@ Public Class GalveZoTests
     End Function
 
     <Fact>
-    Public Sub FtpPathIsCheckedListedAndDeletedThroughTheStandIn()
+    Public Sub FtpPathIsCheckedListedRenamedAndDeletedThroughTheStandIn()
         Dim Folder = NewFolder()
         IO.File.WriteAllText(Folder & "a.txt", "a")
         Dim Ftp As MELRADEXFtpProperties = Nothing
@@ -54,9 +54,22 @@ Public Class GalveZoTests
                                                        .SearchPath = New MELRADEXPathInfo("/*"), .ServerName = "127.0.0.1"}
                 Dim Listed = Run(Agent, FileTaskRequest.ActionRequests.FindData, "/", "", Ftp, Find)
                 Assert.Equal({"a.txt"}, Listed.FindData.FindDataMembers.Select(Function(m) m.FileName))
-                Dim Deleted = Run(Agent, FileTaskRequest.ActionRequests.DeleteFile, "/", "a.txt", Ftp)
+                ' A rename within its folder goes ahead; a move to another folder is refused.
+                IO.Directory.CreateDirectory(Folder & "sub")
+                Dim Rename = Sub(Name As String, NewName As String)
+                                 Dim Request As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.RenameFile, .Subfolder = "", .PrimaryFileName = Name, .SourcePathIdx = 0,
+                                     .ActionPaths = {New ActionPath With {.IsSourcePath = True, .RootPath = "/", .ActionResult = ActionPath.ActionResults.Busy, .FtpProperties = Ftp},
+                                                     New ActionPath With {.IdxPath = 1, .RootPath = "/", .NewFileName = NewName, .ActionResult = ActionPath.ActionResults.Unknown,
+                                                                          .FtpProperties = Ftp, .SuperOpenParams = New MELRADEXFileRequest2}}}
+                                 Agent.FileIOFileTaskRequest(Request, True, 30000)
+                             End Sub
+                Rename("a.txt", "b.txt")
+                Assert.True(IO.File.Exists(Folder & "b.txt"))
+                Rename("b.txt", "sub/c.txt")
+                Assert.True(IO.File.Exists(Folder & "b.txt"))
+                Dim Deleted = Run(Agent, FileTaskRequest.ActionRequests.DeleteFile, "/", "b.txt", Ftp)
                 Assert.Equal(ActionPath.ActionResults.Success, Deleted.ActionPaths(0).ActionResult)
-                Assert.False(IO.File.Exists(Folder & "a.txt"))
+                Assert.False(IO.File.Exists(Folder & "b.txt"))
             Finally
                 Server.Kill()
             End Try
