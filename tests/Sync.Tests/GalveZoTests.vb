@@ -76,6 +76,18 @@ Public Class GalveZoTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CopyToAnAgentThatCantBeReachedFailsThatDestination()
+        Dim Folder = NewFolder()
+        IO.File.WriteAllText(Folder & "a.txt", "a")
+        Dim Local = MachineName.LocalMachine.ComputerName
+        Dim Request As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.OpenCopy, .Subfolder = "", .PrimaryFileName = "a.txt", .SourcePathIdx = 0, .OriginComServerName = Local,
+            .ActionPaths = {New ActionPath With {.IsSourcePath = True, .RootPath = Folder, .ComServerName = Local, .ActionResult = ActionPath.ActionResults.Busy, .SuperOpenParams = New MELRADEXFileRequest2},
+                            New ActionPath With {.IdxPath = 1, .RootPath = NewFolder(), .ComServerName = "nosuchagent", .ActionResult = ActionPath.ActionResults.Busy, .SuperOpenParams = New MELRADEXFileRequest2}}}
+        Dim Copied = StartFileIOService().FileIOFileTaskRequest(Request, True, 30000)
+        Assert.Equal(ActionPath.ActionResults.Failed_Will_Not_Copy, Copied.ActionPaths(1).ActionResult)
+    End Sub
+
     ''' <summary>A console's callback, which keeps the browse reply.</summary>
     <CallbackBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, UseSynchronizationContext:=False)>
     Private Class BrowseCallback
