@@ -429,48 +429,53 @@ Partial Friend Class NodeItem
     ' This routine is called whenever a FileTaskRequest associated with a scan is completed. 
     ' If the the last extant request is completed, the blocking requests are cleared out and
     ' the node is updated as satisfied
-    For i As Integer = s_CompletedScans.Values.Count - 1 To 0 Step -1
+    s_LockNodesTable.WaitOne()
+    Try
+      For i As Integer = s_CompletedScans.Values.Count - 1 To 0 Step -1
 
-      Dim CompletedScan As SavedCompletedScan = s_CompletedScans.Values(i)
-      For Each Req As FileTaskRequest In CompletedScan.BlockingRequests
-        If CompletedRequest.RequestId = Req.RequestId Then
-          ' Removing from the list inside For Each is allowed only because Exit For follows at
-          ' once and the enumerator is never advanced again. Only the first request with a
-          ' matching RequestId is removed.
-          CompletedScan.BlockingRequests.Remove(Req)
-          Exit For
-        End If
-      Next Req
-      If CompletedScan.BlockingRequests.Count = 0 Then
-        ' All blocking requetss have been completed or removed.
-        Dim Node As NodeItem = CompletedScan.Node
-        s_CompletedScans.Remove(CompletedScan.Node.NodeItemId)
-        ' Mark scan as complete
-        Dim NewFlags As Nodes_Flags = CType(Node.NodesRow.Flags, Nodes_Flags)
-        If Not Node.m_ScanSubfolders OrElse CompletedScan.SubfoldersScanned Then
-          ' Clear subfoldersScanned if it isn't needed or if the scan has been performed.
-          ' (We allow for the subfolders to be scanned again right away)
-          NewFlags = CType(Node.NodesRow.Flags And Not &HFF0003, Nodes_Flags)
-        End If
-        ' A value below the 2100 date means the folder was not fully processed. ScanPending and
-        ' ScanComplete are added only when ScanPending is not already set.
-        If Node.NextArchiveThin < #12/31/2099# Then
-          ' We failed to process the entire folder. Do not set the Preview scan
-          ' so that the scan will start again next time.
-          If (NewFlags And Nodes_Flags.Modified_ScanPending) = 0 Then
-            NewFlags = NewFlags Or Nodes_Flags.Modified_ScanPending Or Nodes_Flags.Modified_ScanComplete
+        Dim CompletedScan As SavedCompletedScan = s_CompletedScans.Values(i)
+        For Each Req As FileTaskRequest In CompletedScan.BlockingRequests
+          If CompletedRequest.RequestId = Req.RequestId Then
+            ' Removing from the list inside For Each is allowed only because Exit For follows at
+            ' once and the enumerator is never advanced again. Only the first request with a
+            ' matching RequestId is removed.
+            CompletedScan.BlockingRequests.Remove(Req)
+            Exit For
           End If
+        Next Req
+        If CompletedScan.BlockingRequests.Count = 0 Then
+          ' All blocking requetss have been completed or removed.
+          Dim Node As NodeItem = CompletedScan.Node
+          s_CompletedScans.Remove(CompletedScan.Node.NodeItemId)
+          ' Mark scan as complete
+          Dim NewFlags As Nodes_Flags = CType(Node.NodesRow.Flags, Nodes_Flags)
+          If Not Node.m_ScanSubfolders OrElse CompletedScan.SubfoldersScanned Then
+            ' Clear subfoldersScanned if it isn't needed or if the scan has been performed.
+            ' (We allow for the subfolders to be scanned again right away)
+            NewFlags = CType(Node.NodesRow.Flags And Not &HFF0003, Nodes_Flags)
+          End If
+          ' A value below the 2100 date means the folder was not fully processed. ScanPending and
+          ' ScanComplete are added only when ScanPending is not already set.
+          If Node.NextArchiveThin < #12/31/2099# Then
+            ' We failed to process the entire folder. Do not set the Preview scan
+            ' so that the scan will start again next time.
+            If (NewFlags And Nodes_Flags.Modified_ScanPending) = 0 Then
+              NewFlags = NewFlags Or Nodes_Flags.Modified_ScanPending Or Nodes_Flags.Modified_ScanComplete
+            End If
+          End If
+          ' The scan and subfolder flags have been set appropriately.
+          Node.NodesRow.NextArchiveThin = Node.NextArchiveThin ' update the next scan time, which may have been modified.
+          Node.NodesRow.Flags = CInt(NewFlags)
+          If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NodeId={0}, NodeItemId={1} marked as a satisfied scan completion", Node(False, True), Node.NodeItemId), True, True)
+          End If
+          cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
         End If
-        ' The scan and subfolder flags have been set appropriately.
-        Node.NodesRow.NextArchiveThin = Node.NextArchiveThin ' update the next scan time, which may have been modified.
-        Node.NodesRow.Flags = CInt(NewFlags)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NodeId={0}, NodeItemId={1} marked as a satisfied scan completion", Node(False, True), Node.NodeItemId), True, True)
-        End If
-        cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Nodes)
-      End If
 
-    Next i
+      Next i
+    Finally
+      s_LockNodesTable.ReleaseMutex()
+    End Try
 
 
   End Sub
