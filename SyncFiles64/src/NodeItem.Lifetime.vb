@@ -541,7 +541,6 @@ Partial Friend Class NodeItem
   Private Sub CompleteBrowseFolderContents(ByVal AsyncResult As IAsyncResult)
     Dim ReadFolderReq As ReadFolderReq = CType(AsyncResult.AsyncState, ReadFolderReq)
     Try
-      Threading.Interlocked.Decrement(m_ReadFolderNumBusy)
       ReadFolderReq.AsyncBrowseObj.EndInvoke(AsyncResult)
     Catch ex As Exception
       'Probably would be better to take the item out of service
@@ -551,6 +550,7 @@ Partial Friend Class NodeItem
         ReadFolderReq.Root.ReadFolderException = ex
       End If
     Finally
+      Threading.Interlocked.Decrement(m_ReadFolderNumBusy)
       ' Unlike the read callback, a Nothing handle also goes to OrphanWaitHandle here.
       If AsyncResult.AsyncWaitHandle IsNot Nothing AndAlso AsyncResult.AsyncWaitHandle.WaitOne(0) Then
         AsyncResult.AsyncWaitHandle.Close()
