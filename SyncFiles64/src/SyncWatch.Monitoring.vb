@@ -432,7 +432,7 @@ Partial Friend Class SyncWatch
             ' The folder and everything beneath it match, and the row path is upper-cased too for
             ' a case-insensitive compare.
             strLikePath = cMELRADEX.MELRADEX_RemoveLikeCharacters(Subfolder).ToUpperInvariant & "*"
-            For Each CurRow In cSyncDBAccess.Tables.Queue.Rows
+            For Each CurRow In cSyncDBAccess.Tables.Queue.ToList
                 ' Only rows of this relation are considered, and never the row QIDtoKeep.
                 If CurRow.RelationId = RelId AndAlso CurRow.QID <> QIDtoKeep Then
                     ' A queued path is split across four columns and must be joined before
@@ -513,7 +513,7 @@ Partial Friend Class SyncWatch
                 CurId = ftRequest.QID
                 strIdToCompare = CurId.ToString
                 DBQItemLikePath = ftRequest.Subfolder.ToUpperInvariant
-                For Each QueueRow In cSyncDBAccess.Tables.Queue.Rows
+                For Each QueueRow In cSyncDBAccess.Tables.Queue.ToList
                     ' The row for the request itself is never deleted here.
                     If QueueRow.RelationId = JobSet.Item(ftRequest.IdxRel, False).Id AndAlso QueueRow.QID <> strIdToCompare Then
                         DBQItemTaskPath = QueueRow.QItemSubPath & QueueRow.QItemSubPath2 & QueueRow.QItemSubPath3 & QueueRow.QItemSubPath4
