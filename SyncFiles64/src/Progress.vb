@@ -47,7 +47,9 @@ Friend Class Progress
             ' Setting the same text is ignored, so no Msgs change is flagged.
             If value = _BackupRootScanMessage Then Return
             _BackupRootScanMessage = value
-            m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Msgs
+            SyncLock m_LockStatus
+                m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Msgs
+            End SyncLock
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("BackupRootScanMessage: " & BackupRootScanMessage, True, True)
         End Set
     End Property
@@ -948,10 +950,12 @@ Friend Class Progress
                 End SyncLock
                 Dim JrnlQueueTime As Date
                 Dim NumJrnlItemsQueued As Integer = cQueueMgr.JrnlWorkQueueCount(JrnlQueueTime)
-                If m_CurrentStatus.JobStatistics.QueuedJrnlEvents <> NumJrnlItemsQueued Then
-                    m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
-                    m_CurrentStatus.JobStatistics.QueuedJrnlEvents = NumJrnlItemsQueued
-                End If
+                SyncLock m_LockStatus
+                    If m_CurrentStatus.JobStatistics.QueuedJrnlEvents <> NumJrnlItemsQueued Then
+                        m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
+                        m_CurrentStatus.JobStatistics.QueuedJrnlEvents = NumJrnlItemsQueued
+                    End If
+                End SyncLock
 
                 'Pull data from the Workers for their Queued Tasks
                 Dim PendingActions As List(Of FileActionStatus) = Nothing
@@ -1028,10 +1032,12 @@ Friend Class Progress
                 End SyncLock
             ElseIf NeedsActiveFiles AndAlso Not g_LockingController Is Nothing Then
                 Dim NumLocks As Integer = g_LockingController.NumActiveLocks
-                If NumLocks <> m_CurrentStatus.JobStatistics.NumLocks Then
-                    m_CurrentStatus.JobStatistics.NumLocks = NumLocks
-                    m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
-                End If
+                SyncLock m_LockStatus
+                    If NumLocks <> m_CurrentStatus.JobStatistics.NumLocks Then
+                        m_CurrentStatus.JobStatistics.NumLocks = NumLocks
+                        m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or PublisherInfo.StatusChangeFlags.Statistics
+                    End If
+                End SyncLock
             End If
 
             'Data Collection is complete, clone the object.
