@@ -38,6 +38,10 @@ Public Class SyncOptionsLibTests
         Assert.True(Options.HasChanges)
         Assert.True(Options.SaveChanges())
         Assert.False(Options.HasChanges)
+        ' Changed away and back, the option equals what was saved.
+        Options.TraceUserInterface = False
+        Options.TraceUserInterface = True
+        Assert.False(Options.HasChanges)
 
         ' As the dialog writes its tables.
         Ado.BeginTransaction()
@@ -47,6 +51,20 @@ Public Class SyncOptionsLibTests
         Dim NextRun As New SyncCommonLib.SyncCommon(Common, False, Access)
         NextRun.SyncOptionsGet()
         Assert.True(NextRun.OptTraceUserInterface)
+    End Sub
+
+    <Fact>
+    Public Sub SchedulerOptionsTrackTheDefaultStartTimeAgainstTheSavedValue()
+        Sync.optDefaultTime = 3600
+        Sync.SyncOptionsSet()
+        Dim Options As New SyncOptionsLib.SchedulerOptions
+        Options.DefaultStartTime = Date.Today.AddHours(2)
+        Assert.True(Options.SaveChanges())
+        ' Set elsewhere and then back to the time it had when the page was built: that differs
+        ' from what was saved, so it is still a change to save.
+        Options.DefaultStartTime = Date.Today.AddHours(3)
+        Options.DefaultStartTime = Date.Today.AddHours(1)
+        Assert.True(Options.HasChanges)
     End Sub
 
     <Fact>
