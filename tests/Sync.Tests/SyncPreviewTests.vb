@@ -24,5 +24,11 @@ Public Class SyncPreviewTests
         Assert.Equal(MELRADEX_Msg(1767), Details.FileActionStr)
         Details.IsSourcePath = True
         Assert.Equal(MELRADEX_Msg(5419), Details.FileActionStr)
+
+        ' Overridden after its text was shown as unchanged.
+        Dim Shown As New SyncPreview.FileDetailsForPath With {.FileAction = SyncPreview.MELRADEX_FILE_ACTIONS_ENUM.MELRADEX_FA_UNC}
+        Assert.Equal(MELRADEX_Msg(4203), Shown.FileActionStr)
+        Shown.Flags = SyncPreview.MELRADEX_FILE_FLAGS_ENUM.MELRADEX_FFLAGS_OVERRIDE
+        Assert.Equal(MELRADEX_Msg(1767), Shown.FileActionStr)
     End Sub
 End Class
