@@ -40,6 +40,10 @@ Public Class DorleTraTests
         Common.cMELRADEXLog.LogFolder = Folder
         Common.cMELRADEXLog.LogStart()
         Dim Ex As New MELRADEXException(Common, MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.DiskIntensive, "disk gone", 1234, "")
+        ' A wrapped exception gets the number of its own type, not of its base type; a negative number adds the text of its Windows error.
+        Assert.Equal({1029, 1036, 1044, 1057}, New Exception() {New ArgumentNullException("x"), New DivideByZeroException, New ObjectDisposedException("x"), New NoNullAllowedException}.
+                     Select(Function(e) New MELRADEXException(Common, e).ErrNumber))
+        Assert.Contains(MELRADEXCommon.DecodeAPIError(5), New MELRADEXException(Common, "denied", -5).Message)
         Common.Dispose()
         Assert.Equal(1234, Ex.ErrNumber)
         Assert.Equal(MELRADEXCommon.EventSeverity.Critical, Ex.EventSeverity)
