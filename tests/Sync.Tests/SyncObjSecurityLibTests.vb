@@ -27,6 +27,16 @@ Public Class SyncObjSecurityLibTests
         Assert.Equal(2 Or 8, Rights("dom/alice,dom/ops,dom/night"))
         Assert.Equal(63, Rights("dom/alice,dom/{S-1-5-32-544}"))
         Assert.Equal(0, Rights("dom/bob,dom/guests"))
+
+        ' A row without a domain is found by its SID also after a row with a domain.
+        AddRow(9, 5, "other/x", "", 2)
+        AddRow(9, 6, "Admins", "S-1-5-32-544|seal", 1)
+        Assert.Equal(63, CInt(Security.EffectiveRights(0, 0, 9, Access.Tables.Security, False, "dom/alice,dom/{S-1-5-32-544}")))
+        ' With inheritance, a desktop folder's own rows count, and the job's rights with its folder's are not given without them.
+        AddRow(0, 7, "dom/ops", "", 8)
+        Assert.Equal(8, CInt(Security.EffectiveRights(0, 0, 0, Access.Tables.Security, True, "dom/alice,dom/ops")))
+        Assert.Equal(2 Or 4 Or 8, CInt(Security.EffectiveRights(0, 0, 7, Access.Tables.Security, True, "dom/alice,dom/ops")))
+        Assert.Equal(6, Rights("dom/alice,dom/ops"))
     End Sub
 
     <Fact>
@@ -56,7 +66,13 @@ Public Class SyncObjSecurityLibTests
                 Ado.ExecuteCmd(Insert, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
             Next
 
+            ' The user's own row of the job, sealed with other rights, is given full control and still verifies.
+            Dim Own = AddRow(7, 90, Security.GetUserGroups().Split(","c)(0), "", 2)
+            Own.DesktopFolderId = 1
+            Own.SID = Security.EncryptSID("S-1-5-21-9", Own)
+
             Security.AddDefaultSecurity()
+            Security.VerifySecurityRecords()
 
             With Access
                 .DataAdapterInit(.Tables.Security, True)
