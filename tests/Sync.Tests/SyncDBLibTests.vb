@@ -57,6 +57,7 @@ Public Class SyncDBLibTests
             Dim NextNum As Integer = 148, EndOfRange As Integer = 150
             Assert.Equal(149, Access.ControlNumIncrement("OrderNum", 50, False, NextNum, EndOfRange))
             Assert.Equal(149, NextNum)
+            Assert.Equal(150, Access.ControlNumIncrement("OrderNum", 50, False, NextNum, EndOfRange))
 
             ' With check digits the next number is the next one whose last digit checks: 1 and 9.
             NextNum = 10 : EndOfRange = 1000
@@ -142,6 +143,19 @@ Public Class SyncDBAccessOnStandInTests
         Assert.Equal(3, Access.DeleteHistory(1))
         Dim Left As Object = Nothing
         Ado.ExecuteCmd("SELECT count(*) FROM FileHistory WHERE RelationId = 2", CommandType.Text, 600, Nothing, Nothing, Left)
+        Assert.Equal(1, CInt(Left))
+
+        ' A relation with 5000 FileActions rows or more is deleted in batches; deleting one root keeps the other root's history.
+        Ado.ExecuteCmd("INSERT INTO FileActions (RelationId, NodeId, FileName, FileId) VALUES (9, 1, N'0', 0), (9, 1, N'1', 1), (9, 1, N'2', 2), (9, 1, N'3', 3), (9, 1, N'4', 4), " &
+                       "(9, 1, N'5', 5), (9, 1, N'6', 6), (9, 1, N'7', 7), (9, 1, N'8', 8), (9, 1, N'9', 9)", CommandType.Text, 600, Nothing, Nothing)
+        Ado.ExecuteCmd("INSERT INTO FileActions (RelationId, NodeId, FileName, FileId) SELECT 3, 1, CAST(a.FileId * 1000 + b.FileId * 100 + c.FileId * 10 + d.FileId AS nvarchar(10)), " &
+                       "a.FileId * 1000 + b.FileId * 100 + c.FileId * 10 + d.FileId FROM FileActions a, FileActions b, FileActions c, FileActions d " &
+                       "WHERE a.RelationId = 9 AND b.RelationId = 9 AND c.RelationId = 9 AND d.RelationId = 9", CommandType.Text, 600, Nothing, Nothing)
+        For Root As Integer = 0 To 1
+            Ado.ExecuteCmd("INSERT INTO FileHistory (RelationId, FileId, RootNumber) VALUES (3, 1, @Root)", CommandType.Text, 600, {Root}, {"@Root"})
+        Next
+        Assert.Equal(1, Access.DeleteHistory(3, 1))
+        Ado.ExecuteCmd("SELECT count(*) FROM FileHistory WHERE RelationId = 3 AND RootNumber = 0", CommandType.Text, 600, Nothing, Nothing, Left)
         Assert.Equal(1, CInt(Left))
     End Sub
 End Class
