@@ -112,6 +112,8 @@ Public Class QuaroToTests
         Dim Port = Server.FindOrAddListenPort(9100, MELRADEXEnumLib.MFTEnums.BindingTypes.TCP, MELRADEXEnumLib.MFTEnums.EncryptionTypes.None, "")
         Assert.Same(Port, Server.FindOrAddListenPort(9100, MELRADEXEnumLib.MFTEnums.BindingTypes.TCP, MELRADEXEnumLib.MFTEnums.EncryptionTypes.None, ""))
         Assert.Equal(3, SetTables().AgentConfigs.Count)
+        Dim Connection = Server.FindOrAddAgentConnection(2, "cfg", "")
+        Assert.Same(Connection, Server.FindOrAddAgentConnection(2, "cfg", ""))
 
         Server.RejectChanges()
         Assert.False(Server.AgentRunning)
