@@ -138,6 +138,8 @@ Public Class SyncCommonLibTests
         Assert.True(New SyncCommonLib.MELRADEXSyncBusy(Sync).ScheduleMakeBusy(Row, 1, Guid.NewGuid, Lock))
         Assert.Equal("B", CStr(Value("SELECT Status FROM Schedules WHERE ScheduleId = 5")))
         Lock.Close()
+        ' Another process writes the row while it is still busy: the reset reads it again and still resets it.
+        Run("UPDATE Schedules SET BusyProcessId = 2 WHERE ScheduleId = 5")
 
         Assert.True(New SyncCommonLib.MELRADEXSyncBusy(Sync).ScheduleResetBusy(Row))
         Assert.Equal("H", CStr(Value("SELECT Status FROM Schedules WHERE ScheduleId = 5")))
