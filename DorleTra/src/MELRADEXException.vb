@@ -250,6 +250,8 @@ Imports System.Text
                 nErrNumber = 1029
             ElseIf TypeOf Exception Is ArgumentOutOfRangeException Then
                 nErrNumber = 1030
+            ElseIf TypeOf Exception Is System.DuplicateWaitObjectException Then
+                nErrNumber = 1038
             ElseIf TypeOf Exception Is ArgumentException Then
                 nErrNumber = 1028
             ElseIf TypeOf Exception Is System.DivideByZeroException Then
@@ -268,8 +270,6 @@ Imports System.Text
                 nErrNumber = 1034
             ElseIf TypeOf Exception Is System.DllNotFoundException Then
                 nErrNumber = 1037
-            ElseIf TypeOf Exception Is System.DuplicateWaitObjectException Then
-                nErrNumber = 1038
             ElseIf TypeOf Exception Is System.FormatException Then
                 nErrNumber = 1039
             ElseIf TypeOf Exception Is System.IndexOutOfRangeException Then
@@ -335,8 +335,6 @@ Imports System.Text
                 nErrNumber = 1053
             ElseIf TypeOf Exception Is System.Data.InvalidConstraintException Then
                 nErrNumber = 1054
-            ElseIf TypeOf Exception Is System.Data.InvalidExpressionException Then
-                nErrNumber = 1055
             ElseIf TypeOf Exception Is System.Data.MissingPrimaryKeyException Then
                 nErrNumber = 1056
             ElseIf TypeOf Exception Is System.Data.NoNullAllowedException Then
@@ -353,6 +351,8 @@ Imports System.Text
                 nErrNumber = 1062
             ElseIf TypeOf Exception Is System.Data.VersionNotFoundException Then
                 nErrNumber = 1063
+            ElseIf TypeOf Exception Is System.Data.InvalidExpressionException Then
+                nErrNumber = 1055
             ElseIf TypeOf Exception Is System.Data.DataException Then
                 nErrNumber = 1048
 
