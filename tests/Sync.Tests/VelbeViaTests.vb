@@ -36,6 +36,35 @@ Public Class VelbeViaTests
         Assert.IsType(Of FaultException)(Fault)
     End Sub
 
+    <Fact>
+    Public Sub EachTargetAndRelayedDestinationIsRoutedToItsOwnAddress()
+        Dim Common = NewCommon()
+        Dim Config = NewConfig(Common)
+        Dim Source = AddAgent(Config, MachineName.LocalMachine.ComputerName, FreePort())
+        ' Two agents on different hosts listen on the same port; the second relays for two more destinations.
+        Dim TargetPort = FreePort()
+        Dim Two = AddAgent(Config, "AgentTwo", TargetPort), Three = AddAgent(Config, "AgentThree", TargetPort)
+        Two.ListenAccessName = "hosttwo" : Three.ListenAccessName = "hostthree"
+        Dim Four = AddAgent(Config, "AgentFour", FreePort()), Five = AddAgent(Config, "AgentFive", FreePort())
+        Dim Routings = CType(Source.Table.DataSet, DBAgentConfig).AgentRoutings
+        Routings.Rows.Add(Source.AgentConfigId, Two.AgentConfigId, Two.AgentConfigId, True)
+        Routings.Rows.Add(Source.AgentConfigId, Three.AgentConfigId, Three.AgentConfigId, True)
+        Routings.Rows.Add(Source.AgentConfigId, Four.AgentConfigId, Three.AgentConfigId, True)
+        Routings.Rows.Add(Source.AgentConfigId, Five.AgentConfigId, Three.AgentConfigId, True)
+        ServiceConfig.WriteXMLDatabase()
+        Dim TwoId = Two.AgentConfigId, ThreeId = Three.AgentConfigId, FiveId = Five.AgentConfigId
+
+        Dim Router As New Router(NewCommon())
+        Try
+            Dim Routes = Router.Routes()
+            Assert.Equal("hosttwo", Routes("/" & TwoId.ToString & "/MELRADEXStatus").Host)
+            Assert.Equal("hostthree", Routes("/" & ThreeId.ToString & "/MELRADEXStatus").Host)
+            Assert.Equal(String.Format("net.tcp://hostthree:{0}/Router/{1}", TargetPort, FiveId), Routes("/" & FiveId.ToString).ToString)
+        Finally
+            Router.Abort()
+        End Try
+    End Sub
+
     ''' <summary>Stops the router without Dispose, which would leave the program (and the other tests) without cMELRADEX.</summary>
     Private Class Router
         Inherits VelbeVia.WCFRouting
@@ -45,5 +74,13 @@ Public Class VelbeViaTests
         Public Sub Abort()
             m_ServiceHost.Abort()
         End Sub
+
+        ''' <summary>The address of the first endpoint of each filter of the routing table given to the host, by the filter's address after "/Router".</summary>
+        Public Function Routes() As Dictionary(Of String, Uri)
+            Dim Behavior As Object = m_ServiceHost.Description.Behaviors.First(Function(b) b.GetType.Name = "RoutingBehavior")
+            Dim Config As Object = Behavior.GetType.GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).First(Function(f) f.FieldType.Name = "RoutingConfiguration").GetValue(Behavior)
+            Dim Table As Dispatcher.MessageFilterTable(Of IEnumerable(Of Description.ServiceEndpoint)) = Config.FilterTable
+            Return Table.ToDictionary(Function(e) CType(e.Key, Dispatcher.PrefixEndpointAddressMessageFilter).Address.Uri.AbsolutePath.Replace("/Router", ""), Function(e) e.Value.First.Address.Uri)
+        End Function
     End Class
 End Class
