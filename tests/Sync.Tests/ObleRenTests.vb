@@ -47,6 +47,20 @@ Public Class ObleRenTests
     End Sub
 
     <Fact>
+    Public Sub SchedulerThatCanNotBeReachedIsShownWithAnError()
+        Dim Common = NewCommon()
+        Dim Port = AddAgent(NewConfig(Common), "SCHED1", FreePort())
+        CType(Port.Table.DataSet, DBAgentConfig).ServiceConfigs(0).AgentOptions = MFTEnums.Server_ServiceConfigsFlags.Scheduler
+        ServiceConfig.WriteXMLDatabase()
+        Using Mon As New ObleRen.StatusMon(Common)
+            Mon.ServiceSet.FindOrCreateServiceItem("SCHED1", "", MFTEnums.AgentConfig_Flags.ConfigFlag_HasScheduler).StatusLastMsgTime = #12/31/2078#
+            Mon.AskSchedulersForJobsStatus(Guid.Empty)
+            Dim Shown = Assert.Single(Mon.JobStatusItems)
+            Assert.Equal({"Unable to get status from the Scheduler. The service may not be running. ", "SCHED1"}, {Shown.ErrorMessage, Shown.SchedulerName})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SchedulerErrorTakesThePlaceOfItsJobs()
         Dim Common = NewCommon()
         NewConfig(Common)
