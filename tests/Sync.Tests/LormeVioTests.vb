@@ -104,13 +104,17 @@ Public Class LormeVioTests
         Using Status = StartStatus(Common)
             Dim SharedFile = Common.SharedDataFolderForProductVersion & "MELRADEXComServiceAgent.config"
             IO.Directory.CreateDirectory(Common.SharedDataFolderForProductVersion)
-            Call New DBAgentConfig().WriteXml(SharedFile)
             Dim Sent As New DBAgentConfig
             Dim Source = Sent.SourceDatabases.NewSourceDatabasesRow
             Source.DBGUID = Guid.NewGuid : Source.Description = "Sales"
             Sent.SourceDatabases.AddSourceDatabasesRow(Source)
             Dim Xml As New IO.StringWriter
             Sent.WriteXml(Xml, XmlWriteMode.IgnoreSchema)
+            ' The first configuration sent finds no shared file and makes it.
+            IO.File.Delete(SharedFile)
+            Assert.Null(Status.SendConfiguration(Xml.ToString))
+            Assert.Contains("Sales", IO.File.ReadAllText(SharedFile))
+            Call New DBAgentConfig().WriteXml(SharedFile)
             Assert.Null(Status.SendConfiguration(Xml.ToString))
             Assert.Contains("Sales", IO.File.ReadAllText(SharedFile))
         End Using
