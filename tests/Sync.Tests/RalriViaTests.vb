@@ -84,7 +84,7 @@ Public Class RalriViaTests
             Mail.CopyToSender = False
             Assert.True(Mail.AddAttachment(AttachmentPath))
             Dim ErrorMessage As String = "", NumSent As Integer
-            Assert.True(Mail.SendEmail(ErrorMessage, "body text", "one@example.test; Two <two@example.test>", Nothing, "Alert", "sender@example.test", "Sender", Nothing, "127.0.0.1",
+            Assert.True(Mail.SendEmail(ErrorMessage, "body text " & ChrW(&H93) & "quoted" & ChrW(&H94), "one@example.test; Two <two@example.test>", Nothing, "Alert", "sender@example.test", "Sender", Nothing, "127.0.0.1",
                                        MELRADEXCrypto.Symmetric.TranslateTo("mailuser", 1), MELRADEXCrypto.Symmetric.TranslateTo("mailpass", 2), Server.Port, "", NumSent), ErrorMessage)
             Assert.Equal(2, NumSent)
             Dim Text = Decoded(Server.Lines)
@@ -94,6 +94,7 @@ Public Class RalriViaTests
             Assert.Contains("mailpass", Text)
             Assert.Contains("report.txt", Text)
             Assert.Contains("attached text", Text)
+            Assert.Contains("body text ""quoted""", Text)
         End Using
     End Sub
 
