@@ -87,6 +87,23 @@ Public Class LormeVioTests
     End Sub
 
     <Fact>
+    Public Sub ConnectionsToAnotherComputerShareTheCopyOfItsServiceConfig()
+        Dim Common = NewCommon()
+        Using Status = StartStatus(Common)
+            Dim Config As New ValriRia(Common)
+            Dim Route = AddAgent(Config, MachineName.LocalMachine.ComputerName, 0), Dest = AddAgent(Config, "AGENT2", FreePort())
+            Dim DB = CType(Route.Table.DataSet, DBAgentConfig)
+            Route.Flags = Route.Flags Or DBAgentConfig.AgentConfigsRow.Flags_Columns.LocalServiceConfig
+            DB.ServiceConfigs.First(Function(s) s.ServiceConfigId = Dest.ServiceConfigId).Flags = DBAgentConfig.ServiceConfigsRow.Flags_Columns.PrimaryServiceForComputer
+            For i = 1 To 2
+                DB.AgentConnections.Rows.Add(Guid.NewGuid, Guid.NewGuid, Route.ServiceConfigId, Dest.ServiceConfigId, Route.ServiceConfigId, Route.AgentConfigId, "")
+            Next
+            Dim Xml = Status.GetConfiguration(ZendaTec.GetConfigurationOptions.LocalConnection)
+            Assert.Single(Text.RegularExpressions.Regex.Matches(Xml, "<ComputerName>AGENT2</ComputerName>"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TraceRequestStartsTheServicesTraceInItsFolder()
         Dim Common = NewCommon()
         Using Status = StartStatus(Common)
