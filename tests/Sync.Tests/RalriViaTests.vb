@@ -99,6 +99,20 @@ Public Class RalriViaTests
     End Sub
 
     <Fact>
+    Public Sub SendEmailSendsTheHtmlTextAsAnAlternateViewOfItsOwnCharset()
+        Using Server As New SmtpReceiver, Mail As New RalriVia.SendEmail(NewCommon())
+            Mail.CopyToSender = False
+            Mail.HTMLText = "<p>caf" & ChrW(&HE9) & "</p>"
+            Dim ErrorMessage As String = "", NumSent As Integer
+            Assert.True(Mail.SendEmail(ErrorMessage, "body text", "one@example.test", Nothing, "Alert", "sender@example.test", Nothing, Nothing, "127.0.0.1", Nothing, Nothing, Server.Port, "", NumSent), ErrorMessage)
+            ' The view is sent quoted-printable: its characters as the bytes of the charset it names.
+            Dim Text = String.Join(vbLf, Server.Lines)
+            Assert.Contains("text/html; charset=utf-8", Text)
+            Assert.Contains("<p>caf=C3=A9</p>", Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SendEmailRefusesAMalformedAddressAndSendsTheRest()
         Using Server As New SmtpReceiver, Mail As New RalriVia.SendEmail(NewCommon())
             Mail.CopyToSender = False
