@@ -17,5 +17,13 @@ Public Class ZendaTecTests
         Assert.Equal(MFTFileStatusPkg.MFTFileStatusPkg_Flags.None, Pieces(1).Flags)
         Assert.Equal(MFTFileStatusPkg.MFTFileStatusPkg_Flags.EndOfReply, Pieces(2).Flags)
         Assert.Null(Pkg.FileItems)
+
+        ' A file whose record alone needs more than the budget left after the header goes alone in its piece.
+        Dim Wide As New MFTFileStatusPkg With {.FileItems = {New MFTFileStatus With {.FileName = New String("x"c, 100)}, New MFTFileStatus With {.FileName = "f.txt"}}.ToList()}
+        Pieces.Clear()
+        Do
+            Pieces.Add(Wide.MoveStatus(320))
+        Loop Until (Pieces.Last.Flags And MFTFileStatusPkg.MFTFileStatusPkg_Flags.EndOfReply) <> 0 OrElse Pieces.Count > 10
+        Assert.Equal({1, 1}, Pieces.Select(Function(p) p.FileItems.Count).ToArray())
     End Sub
 End Class
