@@ -9,8 +9,8 @@ Public Class JrnlJobClient
 
     ''' <summary>The next reply of type T within 20 seconds, or Nothing.</summary>
     Public Function NextReply(Of T As Class)(Optional Seconds As Integer = 20) As T
-        Dim Reply As Object = Nothing
-        Do While Replies.TryTake(Reply, Seconds * 1000)
+        Dim Reply As Object = Nothing, GiveUp As Date = Date.UtcNow.AddSeconds(Seconds)
+        Do While Replies.TryTake(Reply, CInt(Math.Max(0, (GiveUp - Date.UtcNow).TotalMilliseconds)))
             If TypeOf Reply Is T Then Return CType(Reply, T)
         Loop
         Return Nothing
@@ -126,6 +126,13 @@ Public Class ZennoRioTests
             RalveTec.MELRADEXJrnlBus.ptrExchangeLockLists(New LockList With {.JobKey = JobKey, .BlockNumber = 1, .Flags = LockList.LockList_Flags.ListTruncated})
             Assert.Null(Client.NextReply(Of LockList)(1))
             RalveTec.MELRADEXJrnlBus.ptrExchangeLockLists(New LockList With {.JobKey = JobKey, .BlockNumber = 0})
+            Assert.Equal(LockList.LockList_Flags.IsFullList, Client.NextReply(Of LockList).Flags)
+
+            ' Blocks 13 down to 3 arrive in reverse: the eleventh one waiting has them all taken, and block 14 is next.
+            For Block As Integer = 13 To 3 Step -1
+                RalveTec.MELRADEXJrnlBus.ptrExchangeLockLists(New LockList With {.JobKey = JobKey, .BlockNumber = Block})
+            Next
+            RalveTec.MELRADEXJrnlBus.ptrExchangeLockLists(New LockList With {.JobKey = JobKey, .BlockNumber = 14, .Flags = LockList.LockList_Flags.ListTruncated})
             Assert.Equal(LockList.LockList_Flags.IsFullList, Client.NextReply(Of LockList).Flags)
         End Using
     End Sub
