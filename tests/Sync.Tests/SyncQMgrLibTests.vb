@@ -72,21 +72,24 @@ Public Class SyncQMgrLibTests
                                          .Subfolder = "\docs\", .PrimaryFileName = "a.txt", .WhenToProcess = WhenToProcess, .ActionPaths = {Target}}
     End Function
 
-    ''' <summary>Queues a delete for FILESRV, whose file I/O service is the stand-in, and returns the request that comes back.</summary>
-    Private Shared Function RunDelete(ByRef Queue As TaskQueueManager, StandIn As FileIOServiceStandIn) As FileTaskRequest
+    ''' <summary>Queues Request (a delete for FILESRV when Nothing), the file I/O services of FILESRV and of this computer being the stand-in, and returns the request that comes back.</summary>
+    Private Shared Function RunRequest(ByRef Queue As TaskQueueManager, StandIn As FileIOServiceStandIn, Optional Request As FileTaskRequest = Nothing) As FileTaskRequest
         Dim Common = NewCommon()
-        Dim Port As Integer = FreePort()
-        AddAgent(NewConfig(Common), "FILESRV", Port)
-        ServiceConfig.WriteXMLDatabase()
+        Dim Config = NewConfig(Common)
         Dim Host As New ServiceHost(StandIn)
-        Host.AddServiceEndpoint(GetType(IFileIOService), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 65536, True, 0),
-                                $"net.tcp://localhost:{ServicePort(Port, 1)}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
+        For Each Computer In {"FILESRV", MachineName.LocalMachineName}
+            Dim Port As Integer = FreePort()
+            AddAgent(Config, Computer, Port)
+            Host.AddServiceEndpoint(GetType(IFileIOService), ServiceConfig.CreateBinding(Nothing, MFTEnums.BindingTypes.tcp, MFTEnums.EncryptionTypes.None, 65536, True, 0),
+                                    $"net.tcp://localhost:{ServicePort(Port, 1)}/{ServiceConfig.ServiceName_FileIOService}{CInt(MFTEnums.EncryptionTypes.None)}")
+        Next
+        ServiceConfig.WriteXMLDatabase()
         Host.Open()
         Try
             Dim ServiceSet As New MELRADEXComServiceSetLib.ComServiceSet(Common)
             ServiceSet.FindOrCreateServiceItem("FILESRV", "", MFTEnums.AgentConfig_Flags.SQM_Server)
             Queue = New TaskQueueManager(Common, ServiceSet)
-            Queue.QueueFileTaskRequest(NewDelete(Date.UtcNow))
+            Queue.QueueFileTaskRequest(If(Request, NewDelete(Date.UtcNow)))
             Dim Until As Date = Date.UtcNow.AddSeconds(30)
             Do
                 Dim Completed As FileTaskRequest = Queue.GetCompletedFileTskReq()
@@ -102,18 +105,30 @@ Public Class SyncQMgrLibTests
     Public Sub QueuedRequestIsDoneByItsComputersServiceAndComesBackCompleted()
         Dim Queue As TaskQueueManager = Nothing
         Dim StandIn As New FileIOServiceStandIn
-        Dim Completed = RunDelete(Queue, StandIn)
+        Dim Completed = RunRequest(Queue, StandIn)
         Queue.Dispose()
         Assert.NotNull(Completed)
         Assert.Equal(FileTaskRequest.ActionRequests.Delete, Assert.Single(StandIn.Requests).FileAction)
         Assert.Equal(ActionPath.ActionResults.Completed, Completed.ActionPaths(0).ActionResult)
+
+        ' A copy of a file of FILESRV is done by this computer's service, and comes back as the copy it was.
+        Dim Copy As FileTaskRequest = NewDelete(Date.UtcNow)
+        Copy.FileAction = FileTaskRequest.ActionRequests.Copy
+        Copy.SourcePathIdx = 0
+        Copy.ActionPaths = {New ActionPath With {.ComServerName = "FILESRV", .RootIndex = 1, .FileName = "a.txt", .ActionResult = ActionPath.ActionResults.Pending, .IsSourcePath = True},
+                            New ActionPath With {.ComServerName = "FILESRV", .RootIndex = 2, .FileName = "a.txt", .ActionResult = ActionPath.ActionResults.Pending}}
+        StandIn = New FileIOServiceStandIn
+        Completed = RunRequest(Queue, StandIn, Copy)
+        Queue.Dispose()
+        Assert.Equal(FileTaskRequest.ActionRequests.CopyLocal, Assert.Single(StandIn.Requests).FileAction)
+        Assert.Equal(FileTaskRequest.ActionRequests.Copy, Completed.FileAction)
     End Sub
 
     <Fact>
     Public Sub ChangeEventTheProgramCausedIsFilteredAndAnUnrelatedOneIsNot()
         Dim Queue As TaskQueueManager = Nothing
         Dim Before As Date = Date.UtcNow
-        RunDelete(Queue, New FileIOServiceStandIn)
+        RunRequest(Queue, New FileIOServiceStandIn)
         Try
             Assert.True(Queue.SearchEventFilter(2, 1, "\docs\a.txt", Before, MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_DELETE))
             Assert.False(Queue.SearchEventFilter(2, 1, "\other\b.txt", Before, MELRADEXEnums.USN_ReasonCodes.USN_REASON_FILE_DELETE))
