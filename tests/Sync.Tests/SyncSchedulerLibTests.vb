@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One run of the scheduler service, SyncScheduler.exe under mono-service, on a database of the SQL
 ''' Server stand-in with the status service of the tests on this computer's default port: its first
-''' scan over five schedules, then three JobStart commands handed to it, and a sync endpoint's request for
+''' scan over six schedules, then three JobStart commands handed to it, and a sync endpoint's request for
 ''' its job definitions before and after its Servers flags allow it. The engine is not beside the
 ''' program during the scan; for the commands, a script in its place keeps the arguments it is given.
 ''' The Servers flags of the endpoint's computer are written by a server set loaded before the start,
@@ -32,6 +32,9 @@ Public Class SchedulerRun
             StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", Schedule.Item1}, {"ScheduleName", Schedule.Item2},
                 {"Status", Schedule.Item3}, {"NextExecution", Now.AddMinutes(Schedule.Item4)}, {"SchedInterval", CByte(1)}, {"RunTime", 7200.0}, {"Terminate", #1/1/1900#}})
         Next
+        ' A daily schedule due two minutes ago whose start has failed three times.
+        StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", 13}, {"ScheduleName", "Retried"}, {"Status", "W"}, {"NextExecution", Now.AddMinutes(-2)},
+            {"SchedInterval", CByte(1)}, {"RunTime", 7200.0}, {"Terminate", #1/1/1900#}, {"Flags", 4}, {"LastNumFilesScanned", 3}})
         ' An enabled endpoint schedule whose job has a client path on this computer.
         StoreRow(Ado, "Schedules", New Dictionary(Of String, Object) From {{"ScheduleId", 11}, {"ScheduleName", "Endpoint"}, {"Status", "R"}, {"ScheduleType", CByte(1)}, {"Flags", 16777216}, {"Terminate", #1/1/1900#}})
         StoreRow(Ado, "DesktopFolders", New Dictionary(Of String, Object) From {{"DesktopFolderId", 0}})
@@ -134,6 +137,9 @@ Public Class SyncSchedulerLibTests
         Assert.Equal("W", CStr(Run.Read("SELECT Status FROM Schedules WHERE ScheduleId = 7")))
         Assert.Equal(4, CInt(Run.Read("SELECT Flags FROM Schedules WHERE ScheduleId = 7")))
         Assert.InRange(CDate(Run.Read("SELECT NextExecution FROM Schedules WHERE ScheduleId = 7")), Now.AddMinutes(8), Now.AddMinutes(10))
+        ' A start that fails again counts one more retry.
+        Assert.Equal(4, CInt(Run.Read("SELECT LastNumFilesScanned FROM Schedules WHERE ScheduleId = 13")))
+        Assert.InRange(CDate(Run.Read("SELECT NextExecution FROM Schedules WHERE ScheduleId = 13")), Now.AddMinutes(8), Now.AddMinutes(10))
     End Sub
 
     <Fact>
