@@ -313,7 +313,7 @@ Partial Friend Class FileTask : Implements IDisposable
                         Dim SeekFrom As IO.SeekOrigin = IO.SeekOrigin.Begin
                         If m_CopyDeltaSeed.DeltaClass.SeedFile.UsingBackupRead Then
                             ' Check current position in data stream.
-                            Dim FileStream1 As MELRADEXBackupStream = m_CopyDeltaSeed.DeltaClass.SeedFile.FileStream
+                            Dim SeedStream As MELRADEXBackupStream = m_CopyDeltaSeed.DeltaClass.SeedFile.FileStream
                             ' A backup-read stream can only seek relative to the current
                             ' stream. Going backwards rewinds to the stream start first. Going
                             ' forwards seeks by the distance, e.g. current 10000 and need
@@ -321,7 +321,7 @@ Partial Friend Class FileTask : Implements IDisposable
                             If StreamOffset < m_CopyDeltaSeed.DeltaClass.SeedFile.CurrentStreamPosition Then
                                 ' We are going backwards, reset to start of current stream so we can read the needed data.
                                 Try
-                                    FileStream1.RepositionToStream(FileStream1.StreamId, FileStream1.StreamName, True)
+                                    SeedStream.RepositionToStream(SeedStream.StreamId, SeedStream.StreamName, True)
                                 Catch ex As System.Exception
                                     Dim melradexEx As MELRADEXException = TryCast(ex, MELRADEXException)
                                     If melradexEx Is Nothing Then melradexEx = New MELRADEXException("Error repositioning to stream", ex)
