@@ -207,7 +207,7 @@ Partial Public Class FileIOService : Inherits AltaNix.MELRADEXServiceBase
           SyncLock FileCopyProgressLock                       ' lock m_FileTaskPool
             For Each FileTask In m_FileTaskPool.Values
               If FileTask.CurrentFileTaskRequest IsNot Nothing Then
-                If FileTask.CurrentFileTaskRequest.IsCopyAction OrElse FileTask.CurrentFileTaskRequest.FileAction = FileTaskRequest.ActionRequests.ListFile Then ' Tuning 3061
+                If FileTask.CurrentFileTaskRequest.IsCopyAction OrElse FileTask.CurrentFileTaskRequest.FileAction = FileTaskRequest.ActionRequests.ListFile Then
                   ' An empty JobId matches every task, then the check below narrows it to jobs
                   ' held in m_JobStates.
                   If FileTask.CurrentFileTaskRequest.JobId = CopyProgressRequest.JobId OrElse CopyProgressRequest.JobId = Guid.Empty Then
