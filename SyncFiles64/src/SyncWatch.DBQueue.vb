@@ -168,7 +168,6 @@ Partial Friend Class SyncWatch
 
       Dim lstRestoredRelations As New List(Of Integer)
 
-      'Fix for SPI-6706
       If RecoveredAPath = True Then
         cQueueMgr.ClearEventFilter()
 
@@ -186,19 +185,15 @@ Partial Friend Class SyncWatch
               cSyncCommon.LockTables.WaitOne()
               cSyncDBAccess.Tables.Queue.Clear()
 
-              'Fix for SPI-7917
               Dim SqlCmd As String = String.Format("UPDATE Queue SET QRunTime=OrigQRunTime WHERE QRunTime={0} AND RelationId={1} and OrigQRunTime is not Null ",
                       cAdoNet.SQLDateTime(#1/1/2100#, False), JobSet.Item(I).Id)
               cAdoNet.ExecuteCmd(SqlCmd, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
-              ' End Fix for SPI-7917
-              ' Fix for SPI-7973
               'Update Queue table
               SqlCmd = String.Format("UPDATE Queue SET QRunTime={2} WHERE QRunTime={0} AND RelationId={1} ",
                 cAdoNet.SQLDateTime(#1/1/2100#, False), JobSet.Item(I).Id, cAdoNet.SQLDateTime(DateTime.UtcNow, False))
               cAdoNet.ExecuteCmd(SqlCmd, CommandType.Text, 600, Nothing, Nothing, Nothing, False)
               ' An early low date makes the due-time check in WriteQueueTableItems pass.
               DBQueueLowDate = (#1/2/2010#)
-              'End Fix for SPI-7973
             Catch ex As Exception
               Throw
             Finally
@@ -382,7 +377,6 @@ Partial Friend Class SyncWatch
         End SyncLock
         If NextRec Is Nothing Then Exit Do
         ModName = NextRec.Subfolder & NextRec.PrimaryFileName
-        'Fix for SPI-7340
         If Len(ModName) > (cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength) Then
           cMELRADEX.cMELRADEXLog.InsertMsg("Event Sub-path is too long and triggering a re-scan. ", True, True)
           Dim TrimPos As Integer = InStrRev(Left(ModName, cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength - 1), "\")
@@ -495,7 +489,7 @@ Partial Friend Class SyncWatch
             .QItemSubPath3 = Mid(ModName, cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + 1, cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength)
             .QItemSubPath4 = Mid(ModName, cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + 1, cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength)
             .RelationId = JobSet.Item(NextRec.IdxRel).Id
-            'SPI-5895 Strategy to prevent invalid date from crashing sync
+            'Strategy to prevent invalid date from crashing sync
             If NextRec.WhenToProcess < #1/1/1900# Then
               cMELRADEX.cMELRADEXLog.InsertMsg("Invalid WhenToProcess date corrected. " & vbCrLf & NextRec.ToString, True, True)
               .QRunTime = #1/1/1900#
@@ -531,7 +525,7 @@ Partial Friend Class SyncWatch
           If newRow.RowState = DataRowState.Detached Then
             cSyncDBAccess.Tables.Queue.AddQueueRow(newRow)
           End If
-          'SPI-7482 Write lock retry record immediately to avoid losing
+          'Write lock retry record immediately to avoid losing
           'retry information by watchdog timer
           If NextRec.RetryReason = EventCategory.CopyLockedDB_10 Then
             'Before calling SaveLockRetryRecord, normally used to immeidately
@@ -550,7 +544,7 @@ Partial Friend Class SyncWatch
       ' Changes are written once, after the drain, and only if a row was added or had its time
       ' updated.
       If OnlyRequeueWork Then
-        'SPI-9104 Fix. Always write changes to the DB.
+        'Always write changes to the DB.
         cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Queue)
       End If
 

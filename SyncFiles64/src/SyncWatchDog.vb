@@ -638,7 +638,7 @@ Partial Friend Class SyncWatch
 
             If BetweenIntervals Then
                 If Globals.SyncObjType = MELRADEXEnums.SyncObjectTypes.FileCopy Then
-                    ' In Sync, "Running copy jobs (interval)" #483910 - "Cancel all active and queued copies at end of interval (For
+                    ' In Sync, "Running copy jobs (interval)" - "Cancel all active and queued copies at end of interval (For
                     ' configured Managed Seeds or for threads with Force Completong Copies set to False.)
                     ' Don't Cancel Mirrors as the default.  Add option to check and cancel mirrors.  VSS delays cause intervals to be exceeded, but we want to finish the copy.
                     If CancelCopiesAtIntervalEnd Then Globals.cQueueMgr.CancelJob(True, True)
