@@ -51,7 +51,7 @@ Friend Class RootPathSet : Implements IDisposable
       Dim UseMyServerItem As Boolean
       Dim ThisRootPaths() As DBTables.RootPathsRow
 
-      Dim Z As Integer
+      Dim NumRoots As Integer
       Dim LastRowCount As Integer
       Dim ValidRootCount As Integer
       Dim ValidRelationRulePaths() As DBTables.RelationRulePathsRow
@@ -89,9 +89,9 @@ Friend Class RootPathSet : Implements IDisposable
 
 #Disable Warning
          ' Remove rows not needed from this specific sync notification item
-         Z = 0
-         ' The first pass counts the roots that will be loaded (Z) so the array can be sized. It
-         ' deletes roots with no qualifying rule. Roots flagged FileSecurSet are neither counted
+         NumRoots = 0
+         ' The first pass counts the roots that will be loaded (NumRoots) so the array can be sized.
+         ' It deletes roots with no qualifying rule. Roots flagged FileSecurSet are neither counted
          ' nor deleted here, and the second pass skips them too.
          For Each ThisRootPath In ThisRootPaths
             If (ThisRootPath.Flags And CInt(RootPathFlags.FileSecurSet)) = 0 Then
@@ -124,7 +124,7 @@ Friend Class RootPathSet : Implements IDisposable
                If Not HasValidRule Then
                   ThisRootPath.Delete()
                Else
-                  Z += 1
+                  NumRoots += 1
                End If
             End If
          Next
@@ -159,9 +159,9 @@ Friend Class RootPathSet : Implements IDisposable
             Throw New ApplicationException(MELRADEX_Msg(5671))
          End If
 
-         ' Slot 0 is never filled; Z counted roots go in slots 1 to Z. With Z = 2 the array is
-         ' RootArray(0 To 2) and Count is 2.
-         ReDim RootArray(Z)
+         ' Slot 0 is never filled; the counted roots go in slots 1 to NumRoots. With NumRoots = 2
+         ' the array is RootArray(0 To 2) and Count is 2.
+         ReDim RootArray(NumRoots)
 
          If SyncObjType <> MELRADEXEnumLib.MELRADEXEnums.SyncObjectTypes.SQLDB Then
             ServerSet.ClearServerPrivileges()
@@ -171,7 +171,7 @@ Friend Class RootPathSet : Implements IDisposable
             If IsJobCanceling(SyncStsTypes.CancelioHard) Then Exit For
 
             ' This must stay the same test as in the first pass, or the number of loaded roots
-            ' would not match the size Z.
+            ' would not match the size NumRoots.
             If (ThisRootPath.Flags And CInt(RootPathFlags.FileSecurSet)) = 0 Then
                ValidRootCount += 1
                ' Set up the RootPath data
@@ -591,8 +591,8 @@ Friend Class RootPathSet : Implements IDisposable
    Public ReadOnly Property Count() As Integer
       Get
          If RootArray IsNot Nothing Then
-            ' UBound counts slots 1 to Z because slot 0 is unused. It includes slots left empty by
-            ' cancellation, and a relation with no loaded roots gives 0.
+            ' UBound counts the loaded slots from 1 because slot 0 is unused. It includes slots left
+            ' empty by cancellation, and a relation with no loaded roots gives 0.
             Return UBound(RootArray)
          Else
             Return 0
