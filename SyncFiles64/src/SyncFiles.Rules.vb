@@ -34,7 +34,7 @@ Partial Module SyncFiles
 	''' it was kept.
 	''' </summary>
 	Private Sub ProcessRule(ByRef NewFileName As String, ByVal TriggerRequest As FileTaskRequest)
-		Dim J As Integer
+		Dim NumContentDests As Integer
 		Dim CurDestRootId As Integer
 		Dim CurDestRoot As Integer
 		Dim NewNameExists As Boolean
@@ -492,9 +492,9 @@ CopyFile_RulesDone:
 					End If
 
 CopyFile_ArchRootsDone:
-					' J counts only destinations that receive content or a stamp. Deletes join
-					' Destinations but not J, so a file whose only work is deletes reaches the J =
-					' 0 branch below.
+					' NumContentDests counts only destinations that receive content or a stamp.
+					' Deletes join Destinations but not NumContentDests, so a file whose only work
+					' is deletes reaches the NumContentDests = 0 branch below.
 					Select Case Hist(CurDestRoot).FileAction
 						Case SyncActions.eSkip, SyncActions.eNoOp, SyncActions.eRemoveFromSrc, SyncActions.eIgnore, SyncActions.eInvalidSrc
 							'Files that are Moved to Destination or removed from source are not counted.
@@ -524,7 +524,7 @@ CopyFile_ArchRootsDone:
 											CurJobItem.Roots.Item(CurDestRoot).PathNum, CurJobItem.CurrentNodeItem(True, True),
 											"[" & CurJobItem.Roots.Item(CurDestRoot).ComServiceName & "]" & CurJobItem.Roots.Item(CurDestRoot).PathFromRoot(True, True, False, False, 0, 0), 0)
 								Else
-									J = J + 1
+									NumContentDests = NumContentDests + 1
 									NumDestinations = NumDestinations + 1
 									' Destinations is filled from index 1 and NumDestinations is
 									' reset to 0 at the start. It must hold at least the rule's
@@ -547,7 +547,7 @@ CopyFile_ArchRootsDone:
 								CanCopySecurity(iSrc, CurDestRoot, False, False)
 							End If
 
-							J = J + 1
+							NumContentDests = NumContentDests + 1
 							NumDestinations = NumDestinations + 1
 							Destinations(NumDestinations) = CurDestRoot
 							If DifferMask And FileDifferences.eMultChanges Then
@@ -574,7 +574,7 @@ CopyFile_ArchRootsDone:
 							Else
 								CanCopySecurity(iSrc, CurDestRoot, False, False)
 							End If
-							J = J + 1
+							NumContentDests = NumContentDests + 1
 							NumDestinations = NumDestinations + 1
 							Destinations(NumDestinations) = CurDestRoot
 					End Select
@@ -582,7 +582,7 @@ CopyFile_ArchRootsDone:
 			Next
 
 			If iSrc Then
-				If J = 0 Then
+				If NumContentDests = 0 Then
 					' With no destination work, a source marked for removal becomes a delete only
 					' when every job path is valid.
 					If (Hist(iSrc).FileAction = SyncActions.eRemoveFromSrc) AndAlso
