@@ -587,7 +587,7 @@ CopyFile_ArchRootsDone:
 					' when every job path is valid.
 					If (Hist(iSrc).FileAction = SyncActions.eRemoveFromSrc) AndAlso
 					   (CurJobItem.NumValidPaths = CurJobItem.Roots.Count) AndAlso
-					   (DifferMask And (16 Or 8 Or 4)) = 0 Then
+					   (DifferMask And (FileDifferences.eOlder Or FileDifferences.eNewer Or FileDifferences.eSize)) = 0 Then
 						Hist(iSrc).FileAction = SyncActions.eDeleteDest
 					ElseIf (Hist(iSrc).FileAction <> SyncActions.eDeleteDest) AndAlso (Hist(iSrc).FileAction <> SyncActions.eResume) Then
 						Hist(iSrc).FileAction = SyncActions.eSkip
