@@ -166,8 +166,8 @@ Friend Class AppInitializePreview
             Dim strParamScheduleName As String = ""
             Dim strParamRelationName As String = ""
             Dim strParamTraceFolder As String = ""
-            Dim strParamBinding As String = ""
-            Dim strParamEncryption As String = ""
+            Dim strParamRegister1 As String = ""
+            Dim strParamRegister2 As String = ""
             Dim paramLanguage As String = ""
             Dim paramTraceAgent As Boolean
 
@@ -486,16 +486,16 @@ Friend Class AppInitializePreview
                         ' A value starting with * is stored unchanged. Any other value goes
                         ' through TranslateTo, with 1 for /$ and 2 for /#.
                         If strCmndValue.StartsWith("*") Then
-                            strParamBinding = strCmndValue
+                            strParamRegister1 = strCmndValue
                         Else
-                            strParamBinding = MELRADEXCrypto.Symmetric.TranslateTo(strCmndValue, 1)
+                            strParamRegister1 = MELRADEXCrypto.Symmetric.TranslateTo(strCmndValue, 1)
                         End If
 
                     Case "/#"
                         If strCmndValue.StartsWith("*") Then
-                            strParamEncryption = strCmndValue
+                            strParamRegister2 = strCmndValue
                         Else
-                            strParamEncryption = MELRADEXCrypto.Symmetric.TranslateTo(strCmndValue, 2)
+                            strParamRegister2 = MELRADEXCrypto.Symmetric.TranslateTo(strCmndValue, 2)
                         End If
                     Case Else
                         strMsg.Append(String.Format(MELRADEX_Msg(2841), strOperand))
@@ -547,8 +547,8 @@ Friend Class AppInitializePreview
             cAdoNet = New MELRADEXAdoNet(cMELRADEX)
 
             With cAdoNet
-                .Register1 = strParamBinding
-                .Register2 = strParamEncryption
+                .Register1 = strParamRegister1
+                .Register2 = strParamRegister2
                 .SaveConnectionInfo("", strParamSQLFailoverServer, strParamJetDBPath, strParamSQLServer, strParamServerName)
             End With
 
