@@ -2540,8 +2540,7 @@ Partial Public Class SyncPreview
             ' Picking a path row in the detail grid clears the file grid selection and selects its
             ' parent file, so the override commands act on that one file.
             Dim grdView As RadGridView = CType(e.Source, RadGridView)
-            Dim s As GridViewRow = grdView.ParentRow
-            Dim gr As GridViewRowItem = CType(s, GridViewRowItem)
+            Dim gr As GridViewRowItem = grdView.ParentRow
             gr.GridViewDataControl.SelectedItems.Clear()
             gr.IsSelected = True
 
@@ -2561,8 +2560,8 @@ Partial Public Class SyncPreview
     Private Sub GridViewContextMenu_Opening(sender As Object, e As Telerik.Windows.RadRoutedEventArgs)
         Dim row As GridViewRow
         Try
-            Dim gr As RadContextMenu = CType(sender, RadContextMenu)
-            row = gr.GetClickedElement(Of GridViewRow)()
+            Dim OpeningMenu As RadContextMenu = CType(sender, RadContextMenu)
+            row = OpeningMenu.GetClickedElement(Of GridViewRow)()
             ' Right-clicking outside a row cancels the menu. A clicked row already selected keeps
             ' the rest of the selection; an unselected row is selected so CanExecute sees a
             ' selection.
@@ -2582,8 +2581,8 @@ Partial Public Class SyncPreview
     Private Sub TreeContextMenu_Opening(sender As Object, e As Telerik.Windows.RadRoutedEventArgs)
         Dim RadTvwItem As RadTreeViewItem = Nothing
         Try
-            Dim gr As RadContextMenu = CType(sender, RadContextMenu)
-            RadTvwItem = gr.GetClickedElement(Of RadTreeViewItem)()
+            Dim OpeningMenu As RadContextMenu = CType(sender, RadContextMenu)
+            RadTvwItem = OpeningMenu.GetClickedElement(Of RadTreeViewItem)()
             ' Right-clicking outside a node cancels the menu. Otherwise the clicked node is
             ' selected, so the commands act on it.
             If RadTvwItem Is Nothing Then
