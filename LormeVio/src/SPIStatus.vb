@@ -62,9 +62,6 @@ Partial Public Class MELRADEXStatus
             RequestersIdentityName = WinIdentity.Name
 
             Dim NetDomain As String = ""
-            Dim userId As System.Security.Principal.WindowsIdentity
-
-            userId = WinIdentity
             If RequestersIdentityName.Contains("\") Then
                 Dim parts() As String = RequestersIdentityName.Split("\"c)
                 NetDomain = parts(0)
@@ -74,7 +71,7 @@ Partial Public Class MELRADEXStatus
                 NetDomain = MachineName.LocalMachine.ComputerName
             End If
 
-            If userId.IsAnonymous OrElse userId.IsGuest OrElse userId.IsSystem OrElse Not userId.IsAuthenticated Then
+            If WinIdentity.IsAnonymous OrElse WinIdentity.IsGuest OrElse WinIdentity.IsSystem OrElse Not WinIdentity.IsAuthenticated Then
                 exceptResult = New MELRADEXExceptionData(0, "The Windows credential is not valid. ", EventSeverity.Error, EventCategory.Validation)
                 Exit Try
             End If
@@ -84,7 +81,7 @@ Partial Public Class MELRADEXStatus
             Dim sid As SecurityIdentifier
             Dim slash As Integer
 
-            For Each grp As IdentityReference In userId.Groups
+            For Each grp As IdentityReference In WinIdentity.Groups
                 Try
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
                         cMELRADEX.cMELRADEXLog.InsertMsg($"Attempting group lookup for {grp.Value}", True, True)
