@@ -419,11 +419,10 @@ Public Class StatusMon
                     End With
                     Dim exMELRADEX As MELRADEXException = Nothing
                     Try
-                        Dim csi As ComServiceItem = ff
                         Dim exConnect As MELRADEXException = Nothing
                         ' A connect that returns False sends nothing; its returned error leads to an
                         ' error entry, as an exception does.
-                        If csi.StatusConnectToService(exConnect) Then
+                        If ff.StatusConnectToService(exConnect) Then
                             ff.StatusSendCommand(cr)
                         Else
                             exMELRADEX = exConnect
