@@ -254,7 +254,7 @@ Partial Public Class Scheduler
             Dim AppName As String = AppPath
             ' The 64-bit executable is used only when all four conditions hold; otherwise
             ' SyncFiles.exe runs.
-            If cAdoNet.IsSqlServer AndAlso cMELRADEX.MELRADEX_IsVista AndAlso (ScheduleItem.Flags And 536870912) <> 0 AndAlso cMELRADEX.Is_x64 Then
+            If cAdoNet.IsSqlServer AndAlso cMELRADEX.MELRADEX_IsVista AndAlso (ScheduleItem.Flags And SyncDBLib.DBTables.SchedulesRow.FlagsDef.Is64BitJob) <> 0 AndAlso cMELRADEX.Is_x64 Then
                 ' The trailing space separates the executable from the arguments.
                 AppName &= "SyncFiles64.exe "
             Else
