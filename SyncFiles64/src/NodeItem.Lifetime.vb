@@ -507,7 +507,8 @@ Partial Friend Class NodeItem
   Private Sub CompleteReadFolderContents(ByVal AsyncResult As IAsyncResult)
     Dim ReadFolderReq As ReadFolderReq = CType(AsyncResult.AsyncState, ReadFolderReq)
     Try
-      ' The counter is decremented in the Finally block, after any exception is recorded, so a failed read still counts as finished.
+      ' The counter is decremented in the Finally block, after any exception is recorded, so a
+      ' failed read still counts as finished.
       ' Only the first exception per root is kept.
       ReadFolderReq.AsyncObj.EndInvoke(AsyncResult)
     Catch ex As Exception

@@ -218,230 +218,230 @@ Partial Public Class Scheduler
 
             'tbAlerts is the set of alerts that need a retry operation done.
             Try
-            For Each AlertRow As SyncDBLib.DBTables.AlertsRow In tbAlerts
-                'look at AlertRow, find the schedule that caused this failure by 
-                'doing a retry operation on the schedule
+                For Each AlertRow As SyncDBLib.DBTables.AlertsRow In tbAlerts
+                    'look at AlertRow, find the schedule that caused this failure by 
+                    'doing a retry operation on the schedule
 
-                With AlertRow
+                    With AlertRow
 
-                    ' The destination root is preferred and the source root is the fallback. If
-                    ' both are negative the alert is skipped and stays unresolved.
-                    Dim RootNumber As Integer = .DestRootId
-                    If .DestRootId < 0 Then
-                        If .SourceRootId < 0 Then
-                            Continue For
-                        Else
-                            RootNumber = .SourceRootId
-                        End If
-                    End If
-
-                    Dim ComService As ComServiceItem = Nothing
-
-                    If .RelationId > 0 AndAlso Len(.FileName) > 0 Then
-                        Dim Sched = (From s In tbSchedules Where s.ScheduleId = AlertRow.ScheduleId).FirstOrDefault
-                        If Sched IsNot Nothing AndAlso
-                            (Sched.Status = "B" OrElse Sched.Status = "M") Then
-                            ' BusyAgentId must read "ServerId|JobId". A bad number or GUID throws,
-                            ' and the Catch then ends the run for all remaining alerts.
-                            Dim StrSplit As String() = Sched.BusyAgentId.Split("|"c)
-                            Dim ServerId As Integer = CInt(StrSplit(0))
-                            Dim JobId As Guid = New Guid(StrSplit(1))
-
-                            ComService = ServerSet(ServerId).ComService
-
-                            ' CmdRequest is one object shared by every alert, so the fields set
-                            ' here stay set for later alerts. ComService is reset for each alert,
-                            ' so a send only happens when this block ran for the current one.
-                            With CmdRequest
-                                .CommandType = CommandRequest.CommandTypes.SendMessage
-                                .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
-                                .FolderId = Sched.DesktopFolderId
-                                .JobId = JobId
-                                .PermissionsGranted = PermissionGrantedFlags.None
-                                .ProgramType = cMELRADEX.MELRADEXProgramId
-                                .RelationId = AlertRow.RelationId
-                                .RequestorGroups = Command.RequestorGroups
-                                .RequestorMachine = Command.RequestorMachine
-                                .RequestorUserId = Command.RequestorUserId
-                                .ScheduleId = AlertRow.ScheduleId
-                            End With
-
-                        End If
-                    End If
-
-                    ' An empty DisplayPath becomes "\". It skips the root lookup, so the node is
-                    ' deactivated below instead of the path being requeued.
-                    If Len(AlertRow.DisplayPath) = 0 Then
-                        CmdRequest.CommandText = "\"
-                    Else
-                        If AlertRow.DisplayPath.StartsWith("[") Then
-                            ' If there is no "]", IndexOf gives -1, so the start is 0 and the
-                            ' whole path is kept.
-                            Dim PathStartIdx As Integer = AlertRow.DisplayPath.IndexOf("]"c) + 1
-                            CmdRequest.CommandText = AlertRow.DisplayPath.Substring(PathStartIdx)
-                        Else
-                            CmdRequest.CommandText = AlertRow.DisplayPath
-                        End If
-
-                        If cAdoNet.IsJet Then
-                            cAdoNet.FillDataTable("Select * from RootPaths Where RelationId=? and RootNumber=? ",
-                                                  Nothing, CommandType.Text, 600,
-                                                  {AlertRow.RelationId, RootNumber},
-                                                  {"@RelationId", "@RootNumber"}, False,
-                                                  tbRootPaths, 0, Nothing, Nothing, False)
-                        Else
-                            cAdoNet.FillDataTable("Select * from RootPaths Where RelationId=@RelationId and RootNumber=@RootNumber ",
-                                                  Nothing, CommandType.Text, 600,
-                                                  {AlertRow.RelationId, RootNumber},
-                                                 {"@RelationId", "@RootNumber"}, False,
-                                                  tbRootPaths, 0, Nothing, Nothing, False)
-                        End If
-
-                        Dim RootPathText As String
-                        RootPathText = (From rp In tbRootPaths
-                                        Where rp.RelationId = AlertRow.RelationId AndAlso
-                                              rp.RootNumber = RootNumber).Select(Function(rp) rp.RootPath).FirstOrDefault
-
-                        ' With no root path the alert is reported and skipped, and left
-                        ' unresolved.
-                        If Len(RootPathText) = 0 Then
-                            Dim Msg As String = $"Failed to find root path for RelationId={AlertRow.RelationId}, DestRootId={AlertRow.DestRootId}, SourceRootId={AlertRow.SourceRootId}"
-                            If Len(Retval) > 0 Then Retval &= vbCrLf
-                            Retval &= Msg
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg(Msg, True, True)
+                        ' The destination root is preferred and the source root is the fallback. If
+                        ' both are negative the alert is skipped and stays unresolved.
+                        Dim RootNumber As Integer = .DestRootId
+                        If .DestRootId < 0 Then
+                            If .SourceRootId < 0 Then
+                                Continue For
+                            Else
+                                RootNumber = .SourceRootId
                             End If
-                            Continue For
                         End If
 
-                        ' The root prefix is compared without regard to case and removed, so
-                        ' CommandText becomes relative to the root. With root "C:\Data",
-                        ' "c:\data\x.txt" becomes "\x.txt" and "C:\Data\" becomes "\".
-                        If CmdRequest.CommandText.ToUpperInvariant.StartsWith(RootPathText.ToUpperInvariant) Then
-                            CmdRequest.CommandText = CmdRequest.CommandText.Substring(Len(RootPathText))
+                        Dim ComService As ComServiceItem = Nothing
+
+                        If .RelationId > 0 AndAlso Len(.FileName) > 0 Then
+                            Dim Sched = (From s In tbSchedules Where s.ScheduleId = AlertRow.ScheduleId).FirstOrDefault
+                            If Sched IsNot Nothing AndAlso
+                                (Sched.Status = "B" OrElse Sched.Status = "M") Then
+                                ' BusyAgentId must read "ServerId|JobId". A bad number or GUID throws,
+                                ' and the Catch then ends the run for all remaining alerts.
+                                Dim StrSplit As String() = Sched.BusyAgentId.Split("|"c)
+                                Dim ServerId As Integer = CInt(StrSplit(0))
+                                Dim JobId As Guid = New Guid(StrSplit(1))
+
+                                ComService = ServerSet(ServerId).ComService
+
+                                ' CmdRequest is one object shared by every alert, so the fields set
+                                ' here stay set for later alerts. ComService is reset for each alert,
+                                ' so a send only happens when this block ran for the current one.
+                                With CmdRequest
+                                    .CommandType = CommandRequest.CommandTypes.SendMessage
+                                    .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
+                                    .FolderId = Sched.DesktopFolderId
+                                    .JobId = JobId
+                                    .PermissionsGranted = PermissionGrantedFlags.None
+                                    .ProgramType = cMELRADEX.MELRADEXProgramId
+                                    .RelationId = AlertRow.RelationId
+                                    .RequestorGroups = Command.RequestorGroups
+                                    .RequestorMachine = Command.RequestorMachine
+                                    .RequestorUserId = Command.RequestorUserId
+                                    .ScheduleId = AlertRow.ScheduleId
+                                End With
+
+                            End If
+                        End If
+
+                        ' An empty DisplayPath becomes "\". It skips the root lookup, so the node is
+                        ' deactivated below instead of the path being requeued.
+                        If Len(AlertRow.DisplayPath) = 0 Then
+                            CmdRequest.CommandText = "\"
                         Else
-                            ' A path outside its root is reported and skipped, and left
+                            If AlertRow.DisplayPath.StartsWith("[") Then
+                                ' If there is no "]", IndexOf gives -1, so the start is 0 and the
+                                ' whole path is kept.
+                                Dim PathStartIdx As Integer = AlertRow.DisplayPath.IndexOf("]"c) + 1
+                                CmdRequest.CommandText = AlertRow.DisplayPath.Substring(PathStartIdx)
+                            Else
+                                CmdRequest.CommandText = AlertRow.DisplayPath
+                            End If
+
+                            If cAdoNet.IsJet Then
+                                cAdoNet.FillDataTable("Select * from RootPaths Where RelationId=? and RootNumber=? ",
+                                                      Nothing, CommandType.Text, 600,
+                                                      {AlertRow.RelationId, RootNumber},
+                                                      {"@RelationId", "@RootNumber"}, False,
+                                                      tbRootPaths, 0, Nothing, Nothing, False)
+                            Else
+                                cAdoNet.FillDataTable("Select * from RootPaths Where RelationId=@RelationId and RootNumber=@RootNumber ",
+                                                      Nothing, CommandType.Text, 600,
+                                                      {AlertRow.RelationId, RootNumber},
+                                                     {"@RelationId", "@RootNumber"}, False,
+                                                      tbRootPaths, 0, Nothing, Nothing, False)
+                            End If
+
+                            Dim RootPathText As String
+                            RootPathText = (From rp In tbRootPaths
+                                            Where rp.RelationId = AlertRow.RelationId AndAlso
+                                                  rp.RootNumber = RootNumber).Select(Function(rp) rp.RootPath).FirstOrDefault
+
+                            ' With no root path the alert is reported and skipped, and left
                             ' unresolved.
-                            Dim Msg As String
-                            Msg = $"Path did not start with the root path for RelationId={AlertRow.RelationId}, DestRootId={AlertRow.DestRootId}, SourceRootId={AlertRow.SourceRootId}"
-
-                            If Len(Retval) > 0 Then Retval &= vbCrLf
-                            Retval &= Msg
-
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg(Msg, True, True)
-                            End If
-                            Continue For
-                        End If
-                    End If
-
-
-                    ' The length guard keeps Length-4 and Length-5 from going negative in the
-                    ' suffix check below.
-                    If Len(CmdRequest.CommandText) > 10 Then
-                        With CmdRequest.CommandText
-                            ' Strips a trailing ".~~" marker and the "~" part before it. For
-                            ' "\docs\a.txt~3.~~0" (17 chars) the check reads indexes 13-15, finds
-                            ' "~" at 11 and keeps "\docs\a.txt". The last char is not checked, and
-                            ' a "~" at index 0 is never cut.
-                            If .Substring(.Length - 4, 3) = ".~~" Then
-                                Dim Idx As Integer = .LastIndexOf("~"c, .Length - 5)
-                                If Idx > 0 Then
-                                    CmdRequest.CommandText = .Substring(0, Idx)
+                            If Len(RootPathText) = 0 Then
+                                Dim Msg As String = $"Failed to find root path for RelationId={AlertRow.RelationId}, DestRootId={AlertRow.DestRootId}, SourceRootId={AlertRow.SourceRootId}"
+                                If Len(Retval) > 0 Then Retval &= vbCrLf
+                                Retval &= Msg
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(Msg, True, True)
                                 End If
+                                Continue For
                             End If
-                        End With
-                    End If
 
-                    'Send the command to the node associated with the Alert item.
-                    If ComService IsNot Nothing Then
-                        CmdRequest.NodeId = AlertRow.NodeId
-                        ComService.StatusSendCommand(CmdRequest)
-                        ' When ExData is Nothing after the send, the alert is marked resolved and
-                        ' nothing is requeued. Otherwise it goes on to deactivate or requeue.
-                        If CmdRequest.ExData Is Nothing Then
-                            AlertsNotResolved.Add(AlertRow)
-                            Continue For
+                            ' The root prefix is compared without regard to case and removed, so
+                            ' CommandText becomes relative to the root. With root "C:\Data",
+                            ' "c:\data\x.txt" becomes "\x.txt" and "C:\Data\" becomes "\".
+                            If CmdRequest.CommandText.ToUpperInvariant.StartsWith(RootPathText.ToUpperInvariant) Then
+                                CmdRequest.CommandText = CmdRequest.CommandText.Substring(Len(RootPathText))
+                            Else
+                                ' A path outside its root is reported and skipped, and left
+                                ' unresolved.
+                                Dim Msg As String
+                                Msg = $"Path did not start with the root path for RelationId={AlertRow.RelationId}, DestRootId={AlertRow.DestRootId}, SourceRootId={AlertRow.SourceRootId}"
+
+                                If Len(Retval) > 0 Then Retval &= vbCrLf
+                                Retval &= Msg
+
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(Msg, True, True)
+                                End If
+                                Continue For
+                            End If
                         End If
-                    End If
 
-                    'if the path resolved to the root of the relation then deactivate the node.
-                    If CmdRequest.CommandText.EndsWith("\") Then
-                        If cAdoNet.IsJet Then
-                            Dim tbNodes As New SyncDBLib.DBTables.NodesDataTable
-                            cAdoNet.FillDataTable("Select * from Nodes Where RelationId=? and NodeId=? ", Nothing, CommandType.Text, 600,
-                                                        {AlertRow.RelationId, AlertRow.NodeId}, {"@RelationId", "@NodeId"}, False,
-                                                        tbNodes, 0, Nothing, Nothing, False)
-                            ' Jet reads the current Flags and ORs in Deactivated before writing
-                            ' them back. If no node row is found the value is just Deactivated and
-                            ' the update matches no rows.
-                            Dim NewFlags As Integer = (From node In tbNodes Select node.Flags).FirstOrDefault Or SyncCommon.Nodes_Flags.Deactivated
 
-                            ' Rows changed by the deactivation also count toward the reported
-                            ' retry total.
-                            NumRetries += cAdoNet.ExecuteCmd("Update Nodes Set Flags=? Where RelationId=? and NodeId=? ", CommandType.Text, 600,
-                                                       {NewFlags, AlertRow.RelationId, AlertRow.NodeId},
-                                                       {"@NewFlags", "@RelationId", "@NodeId"}, Nothing, False)
+                        ' The length guard keeps Length-4 and Length-5 from going negative in the
+                        ' suffix check below.
+                        If Len(CmdRequest.CommandText) > 10 Then
+                            With CmdRequest.CommandText
+                                ' Strips a trailing ".~~" marker and the "~" part before it. For
+                                ' "\docs\a.txt~3.~~0" (17 chars) the check reads indexes 13-15, finds
+                                ' "~" at 11 and keeps "\docs\a.txt". The last char is not checked, and
+                                ' a "~" at index 0 is never cut.
+                                If .Substring(.Length - 4, 3) = ".~~" Then
+                                    Dim Idx As Integer = .LastIndexOf("~"c, .Length - 5)
+                                    If Idx > 0 Then
+                                        CmdRequest.CommandText = .Substring(0, Idx)
+                                    End If
+                                End If
+                            End With
+                        End If
+
+                        'Send the command to the node associated with the Alert item.
+                        If ComService IsNot Nothing Then
+                            CmdRequest.NodeId = AlertRow.NodeId
+                            ComService.StatusSendCommand(CmdRequest)
+                            ' When ExData is Nothing after the send, the alert is marked resolved and
+                            ' nothing is requeued. Otherwise it goes on to deactivate or requeue.
+                            If CmdRequest.ExData Is Nothing Then
+                                AlertsNotResolved.Add(AlertRow)
+                                Continue For
+                            End If
+                        End If
+
+                        'if the path resolved to the root of the relation then deactivate the node.
+                        If CmdRequest.CommandText.EndsWith("\") Then
+                            If cAdoNet.IsJet Then
+                                Dim tbNodes As New SyncDBLib.DBTables.NodesDataTable
+                                cAdoNet.FillDataTable("Select * from Nodes Where RelationId=? and NodeId=? ", Nothing, CommandType.Text, 600,
+                                                            {AlertRow.RelationId, AlertRow.NodeId}, {"@RelationId", "@NodeId"}, False,
+                                                            tbNodes, 0, Nothing, Nothing, False)
+                                ' Jet reads the current Flags and ORs in Deactivated before writing
+                                ' them back. If no node row is found the value is just Deactivated and
+                                ' the update matches no rows.
+                                Dim NewFlags As Integer = (From node In tbNodes Select node.Flags).FirstOrDefault Or SyncCommon.Nodes_Flags.Deactivated
+
+                                ' Rows changed by the deactivation also count toward the reported
+                                ' retry total.
+                                NumRetries += cAdoNet.ExecuteCmd("Update Nodes Set Flags=? Where RelationId=? and NodeId=? ", CommandType.Text, 600,
+                                                           {NewFlags, AlertRow.RelationId, AlertRow.NodeId},
+                                                           {"@NewFlags", "@RelationId", "@NodeId"}, Nothing, False)
+
+                            Else
+                                NumRetries += cAdoNet.ExecuteCmd("Update Nodes Set Flags=(Flags | @NewFlag) Where RelationId=@RelationId and NodeId=@NodeId ", CommandType.Text, 600,
+                                                           {SyncCommon.Nodes_Flags.Deactivated, AlertRow.RelationId, AlertRow.NodeId},
+                                                           {"@NewFlag", "@RelationId", "@NodeId"}, Nothing, False)
+                            End If
+
+
+                            AlertsNotResolved.Add(AlertRow)
 
                         Else
-                            NumRetries += cAdoNet.ExecuteCmd("Update Nodes Set Flags=(Flags | @NewFlag) Where RelationId=@RelationId and NodeId=@NodeId ", CommandType.Text, 600,
-                                                       {SyncCommon.Nodes_Flags.Deactivated, AlertRow.RelationId, AlertRow.NodeId},
-                                                       {"@NewFlag", "@RelationId", "@NodeId"}, Nothing, False)
+
+                            'requeue a copy of this item.
+                            If AlertRow.RelationId = 0 OrElse RootNumber <= 0 Then
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"No RelationId or DestRootId available for AlertId={AlertRow.AlertId}", True, True)
+                                Continue For
+                            End If
+                            Dim NewQRow As SyncDBLib.DBTables.QueueRow
+                            NewQRow = cSyncDBAccess.Tables.Queue.NewQueueRow
+                            With NewQRow
+                                .EventType = CShort(MELRADEXCommon.EventCategory.Processing_Retry)
+                                .FileRetries = 0
+                                .Flags = 0
+                                .OpenRetries = 0
+                                .OrigQRunTime = Date.UtcNow
+                                .QID = Guid.NewGuid.ToString
+                                ' The path is split over four columns by their MaxLength. If each held
+                                ' 100 chars, they would get chars 1-100, 101-200, 201-300 and 301-400.
+                                ' Mid returns "" past the end, and any text beyond the four lengths is
+                                ' dropped.
+                                .QItemSubPath = Left(CmdRequest.CommandText, cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength)
+                                .QItemSubPath2 = Mid(CmdRequest.CommandText,
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + 1,
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength)
+                                .QItemSubPath3 = Mid(CmdRequest.CommandText,
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength +
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + 1,
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength)
+                                .QItemSubPath4 = Mid(CmdRequest.CommandText,
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength +
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength +
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + 1,
+                                                     cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength)
+                                .QRunTime = .OrigQRunTime
+                                .RelationId = AlertRow.RelationId
+                                ' Root numbers here start at 1, but RootIdx starts at 0.
+                                .RootIdx = CShort(RootNumber - 1)
+                            End With
+                            cSyncDBAccess.Tables.Queue.AddQueueRow(NewQRow)
+                            ' The result of DataAdapterUpdate is added to the retry count that is
+                            ' reported.
+                            NumRetries += cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Queue)
+
+                            AlertsNotResolved.Add(AlertRow)
+
                         End If
 
+                    End With
 
-                        AlertsNotResolved.Add(AlertRow)
-
-                    Else
-
-                        'requeue a copy of this item.
-                        If AlertRow.RelationId = 0 OrElse RootNumber <= 0 Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"No RelationId or DestRootId available for AlertId={AlertRow.AlertId}", True, True)
-                            Continue For
-                        End If
-                        Dim NewQRow As SyncDBLib.DBTables.QueueRow
-                        NewQRow = cSyncDBAccess.Tables.Queue.NewQueueRow
-                        With NewQRow
-                            .EventType = CShort(MELRADEXCommon.EventCategory.Processing_Retry)
-                            .FileRetries = 0
-                            .Flags = 0
-                            .OpenRetries = 0
-                            .OrigQRunTime = Date.UtcNow
-                            .QID = Guid.NewGuid.ToString
-                            ' The path is split over four columns by their MaxLength. If each held
-                            ' 100 chars, they would get chars 1-100, 101-200, 201-300 and 301-400.
-                            ' Mid returns "" past the end, and any text beyond the four lengths is
-                            ' dropped.
-                            .QItemSubPath = Left(CmdRequest.CommandText, cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength)
-                            .QItemSubPath2 = Mid(CmdRequest.CommandText,
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength + 1,
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength)
-                            .QItemSubPath3 = Mid(CmdRequest.CommandText,
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength +
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength + 1,
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength)
-                            .QItemSubPath4 = Mid(CmdRequest.CommandText,
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength +
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPath2Column.MaxLength +
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPath3Column.MaxLength + 1,
-                                                 cSyncDBAccess.Tables.Queue.QItemSubPath4Column.MaxLength)
-                            .QRunTime = .OrigQRunTime
-                            .RelationId = AlertRow.RelationId
-                            ' Root numbers here start at 1, but RootIdx starts at 0.
-                            .RootIdx = CShort(RootNumber - 1)
-                        End With
-                        cSyncDBAccess.Tables.Queue.AddQueueRow(NewQRow)
-                        ' The result of DataAdapterUpdate is added to the retry count that is
-                        ' reported.
-                        NumRetries += cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.Queue)
-
-                        AlertsNotResolved.Add(AlertRow)
-
-                    End If
-
-                End With
-
-            Next
+                Next
             Catch ex As Exception
                 ' Alerts already handled before the error are still marked resolved below.
                 MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex, "", "")
