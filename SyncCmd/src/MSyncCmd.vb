@@ -281,10 +281,9 @@ Module MSyncCmd
     Catch ex As Exception
       MELRADEX_AssertNotify(ex, "Unable to stop all jobs. ", "", MsgBoxStyle.Critical)
     Finally
-      ' This clears the shared cAdoNet, so later steps in the same run find it Nothing.
+      ' The shared cAdoNet is closed but kept for the later steps in the same run.
       If cAdoNet IsNot Nothing Then
         cAdoNet.CloseDB()
-        cAdoNet = Nothing
       End If
 
       cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} jobs stopped. ", nStopped), True)
@@ -402,10 +401,9 @@ Module MSyncCmd
     Catch ex As Exception
       MELRADEX_AssertNotify(ex, "Unable to start all Real-Time Monitors. ", "", MsgBoxStyle.Critical)
     Finally
-      ' This clears the shared cAdoNet, so later steps in the same run find it Nothing.
+      ' The shared cAdoNet is closed but kept for the later steps in the same run.
       If cAdoNet IsNot Nothing Then
         cAdoNet.CloseDB()
-        cAdoNet = Nothing
       End If
 
       cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0} jobs started. ", nLaunched), True)

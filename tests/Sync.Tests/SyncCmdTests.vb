@@ -140,6 +140,9 @@ Public Class SyncCmdTests
     Public Sub StopOfAJobThatIsNotRunningIsRefused()
         Dim Output = Run(DBSwitches & " /XStop /SNightly")
         Assert.Contains("Warning event 0: Message 5036Message 3364", Output)
+        ' A stop of all jobs leaves the database to the rescan after it.
+        Output = Run(DBSwitches & " /XStopAll /XRescan /SNightly")
+        Assert.Contains("Schedule Nightly  was already marked to be re-scanned", Output)
     End Sub
 
     <Fact>
