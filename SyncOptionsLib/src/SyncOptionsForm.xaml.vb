@@ -490,7 +490,7 @@ Public Class SyncOptionsForm
           End If
         Next
       End If
-      cADONet.CommitTransaction()
+      cADONet.RollbackTransaction()
       cADONet.CloseDB()
       MELRADEX_AssertNotify(ex, ErrorString.ToString,,msgboxstyle:= MsgBoxStyle.Critical)
     End Try
