@@ -124,7 +124,6 @@ Module SchedMgrGlobals
                 g_WPFThemes.DisplayAlert(MELRADEX_Msg(5097))
             End If
 
-            SchedulerStart = True
         Catch ex As Exception
             g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
