@@ -675,7 +675,7 @@ Friend Class JobItem : Implements IDisposable
                 End If
 
                 'Finish libizing the Relation
-                m_Initialized = (m_Roots.Count > 0 AndAlso Rules.Count > 0)
+                m_Initialized = (m_Roots.Count > 0 AndAlso Rules IsNot Nothing AndAlso Rules.Count > 0)
                 Return m_Initialized
             End If
         Catch ex As Exception
