@@ -673,12 +673,16 @@ Friend Class MigratePro
 
                     ' Translate the security descriptor from the source server so we can compare it to the destination server.
                     Dim ModifiedSD As CommonSecurityDescriptor = Nothing
+                    Dim SourceSDBytes(GetSDLength(ShareInfo.shi502_security_descriptor) - 1) As Byte
+                    Marshal.Copy(ShareInfo.shi502_security_descriptor, SourceSDBytes, 0, SourceSDBytes.Length)
+                    Dim DestSDBytes(GetSDLength(DestShareInfo.shi502_security_descriptor) - 1) As Byte
+                    Marshal.Copy(DestShareInfo.shi502_security_descriptor, DestSDBytes, 0, DestSDBytes.Length)
                     Dim SourceSD As New CommonSecurityDescriptor(
                                 True, True,
-                                CType(Marshal.PtrToStructure(ShareInfo.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+                                SourceSDBytes, 0)
                     Dim DestSD As New CommonSecurityDescriptor(
                                 True, True,
-                                CType(Marshal.PtrToStructure(DestShareInfo.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+                                DestSDBytes, 0)
                     Dim NewLenOfSD As Integer
                     ' Local users and groups are translated and BUILTIN groups are kept.
                     ' TranslateSecurity may change Flags on return.
@@ -963,8 +967,6 @@ SkipDestShare:
                     End If
 
                     ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)), MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)
-                    NetApiBufferFree(BufPtr)
-                    BufPtr = IntPtr.Zero
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
                         cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetShareInfo from Server={0}, Share={1}", SourceServer.ServerName, SourceShare.Netname) & vbCrLf &
                                     ShareInfo.ToString(), True, True)
@@ -972,9 +974,11 @@ SkipDestShare:
 
                     If ShareInfo.shi502_security_descriptor <> IntPtr.Zero Then
                         Dim ModifiedSD As CommonSecurityDescriptor = Nothing
+                        Dim SourceSDBytes(GetSDLength(ShareInfo.shi502_security_descriptor) - 1) As Byte
+                        Marshal.Copy(ShareInfo.shi502_security_descriptor, SourceSDBytes, 0, SourceSDBytes.Length)
                         Dim SourceSD As New CommonSecurityDescriptor(
                                     True, True,
-                                    CType(Marshal.PtrToStructure(ShareInfo.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+                                    SourceSDBytes, 0)
                         Dim NewLenOfSD As Integer
                         Flags = MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
                                 MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
@@ -1010,6 +1014,9 @@ SkipDestShare:
                         pinnedArray = GCHandle.Alloc(sd, GCHandleType.Pinned)
                         ShareInfo.shi502_security_descriptor = pinnedArray.AddrOfPinnedObject
                     End If
+                    ' The source's descriptor lay in this buffer, so it is freed only once that has been read.
+                    NetApiBufferFree(BufPtr)
+                    BufPtr = IntPtr.Zero
                     ShareInfo.shi502_netname = ShareName
                     ' For a UNC destination, the share's level-2 info supplies its local path on
                     ' the destination server. A share path "E:\Shares\" plus "\Sub" gives
@@ -1063,8 +1070,6 @@ SkipDestShare:
                         End If
 
                         ShareInfo = CType(Marshal.PtrToStructure(BufPtr, GetType(MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)), MELRADEXEnumLib.WinAPIs.SHARE_INFO_502)
-                        NetApiBufferFree(BufPtr)
-                        BufPtr = IntPtr.Zero
                         ' Level 1501 carries only the security descriptor. Setting it changes the
                         ' share's permissions without touching its path or remark.
                         Dim Info1501 As New MELRADEXEnumLib.WinAPIs.SHARE_INFO_1501
@@ -1072,9 +1077,11 @@ SkipDestShare:
                         Dim TransBufPtr As IntPtr
                         If ShareInfo.shi502_security_descriptor <> IntPtr.Zero Then
                             Dim ModifiedSD As CommonSecurityDescriptor = Nothing
+                            Dim SourceSDBytes(GetSDLength(ShareInfo.shi502_security_descriptor) - 1) As Byte
+                            Marshal.Copy(ShareInfo.shi502_security_descriptor, SourceSDBytes, 0, SourceSDBytes.Length)
                             Dim SourceSD As New CommonSecurityDescriptor(
                                         True, True,
-                                        CType(Marshal.PtrToStructure(ShareInfo.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+                                        SourceSDBytes, 0)
                             Dim NewLenOfSD As Integer
                             Flags = MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalUsers Or
                                     MELRADEXEnumLib.MELRADEXEnums.SIDTransform_Flags.SIDTransFlag_TransLocalGroups Or
@@ -1108,6 +1115,9 @@ SkipDestShare:
                                 cMELRADEX.cMELRADEXLog.InsertMsg(ShareInfo.ToString(), True, True)
                             End If
                         End If
+                        ' The source's descriptor lay in this buffer, so it is freed only once that has been read.
+                        NetApiBufferFree(BufPtr)
+                        BufPtr = IntPtr.Zero
                         ' The structure is copied into native memory for the call. That memory is
                         ' released on both outcomes right after the call.
                         TransBufPtr = cMELRADEX.MELRADEX_MemoryAllocate(Marshal.SizeOf(Info1501))
