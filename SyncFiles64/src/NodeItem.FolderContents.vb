@@ -526,13 +526,14 @@ NextCache:
                                                             Dim WFD As ZendaTec.MELRADEXFindDataMember = Nothing
                                                             Dim iRtn As Integer = m_Relation.Roots(iRoot).GetFindData(sFile, WFD, False)
                                                             ' A non-zero return from GetFindData is an error;
-                                                            ' the job is cancelled and the relation marked
-                                                            ' aborted.
+                                                            ' the job is cancelled, the relation marked
+                                                            ' aborted and False returned.
                                                             If iRtn Then
                                                                 cMELRADEX.MELRADEX_ErrAttach(0, , , , iRtn)
                                                                 Globals.cSyncCommon.LogEvent(EventSeverity.Exception, EventCategory.Archived, "Error in GetFindData for new Archive record. ", #1/1/1900#, sFile, , , , , , m_Relation.Id, , , -1, .PathNum, Me(True, True), "[" & .ComService.DisplayName(False) & "]" & sFile)
                                                                 Globals.cSyncWatch.CancelJob(SyncStsTypes.Intact)
                                                                 Globals.JobSet.RelationAborted = True
+                                                                Exit Function
                                                             End If
                                                             Dim NewCE As New CacheEntry
                                                             With NewCE
