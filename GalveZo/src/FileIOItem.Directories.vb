@@ -140,10 +140,10 @@ Partial Friend Class FileIOItem
 
 				End If
 			Else
+				' Is this a read operation
+				Me.m_TotalReadBytes = Me.m_TotalReadBytes + NumBytesRead
 				' Is MELRADEXLog active?
 				If (m_FilePathInfo IsNot Nothing AndAlso cMELRADEX.cMELRADEXLog.LogIsActive) Then
-					' Is this a read operation
-					Me.m_TotalReadBytes = Me.m_TotalReadBytes + NumBytesRead
 					Dim msg1 As String
 					msg1 = String.Concat(String.Format _
 						("Read  File Offset={0:n0}, Stream Offset={1:n0}, " & _
@@ -154,13 +154,13 @@ Partial Friend Class FileIOItem
 						Environment.NewLine, "Path=", m_FilePathInfo.FullPath)
 
 					cMELRADEX.cMELRADEXLog.InsertMsg(msg1, True, True)
+				End If
 
-					If (EOF = False) AndAlso Not (m_UseBackupRead) AndAlso (CurrentStreamPosition > 0) Then
-						If IsEFS Then
-							EOF = CType(m_FileStream, MELRADEXEFSStream).EOF
-						Else
-							EOF = CurrentFilePosition >= CurrentFileSize
-						End If
+				If (EOF = False) AndAlso Not (m_UseBackupRead) AndAlso (CurrentStreamPosition > 0) Then
+					If IsEFS Then
+						EOF = CType(m_FileStream, MELRADEXEFSStream).EOF
+					Else
+						EOF = CurrentFilePosition >= CurrentFileSize
 					End If
 				End If
 			End If
