@@ -335,23 +335,23 @@ Partial Public Class TaskQueueManager
                         String.Format("SentToService={0:n0}, DelayedRequestQueue={1:n0}, RequestQueue={2:n0}, CompletedRequestQueue={3:n0}",
                             m_SentToServiceCount, m_DelayedRequestQueue.Count, m_RequestQueue.Count, m_CompletedRequestQueue.Count),
                         True, True)
-                    ' Index entries left while every request queue, the busy list and the
-                    ' sent-to-service count are all zero are logged one per line as unexpected.
-                    If (m_BusyRequests.Count = 0) AndAlso (m_SentToServiceCount = 0) AndAlso
-                            (m_RequestQueue.Count = 0) AndAlso (m_DelayedRequestQueue.Count = 0) AndAlso (m_CompletedRequestQueue.Count = 0) Then
-                        Dim sbQueueIndexes As New Text.StringBuilder(1024)
-                        With sbQueueIndexes
-                            For Each kvp As KeyValuePair(Of String, Integer) In m_QueueIndexes
-                                .Append("Unexpected QueueIndex Key=")
-                                .Append(kvp.Key)
-                                .Append(", Value=")
-                                .Append(kvp.Value)
-                                .Append(vbCrLf)
-                            Next
-                            If sbQueueIndexes.Length > 0 Then cMELRADEX.cMELRADEXLog.InsertMsg(sbQueueIndexes.ToString(), True, True)
-                        End With
-                        AllTaskRequestsComplete = True
-                    End If
+                End If
+                ' Index entries left while every request queue, the busy list and the
+                ' sent-to-service count are all zero are logged one per line as unexpected.
+                If (m_BusyRequests.Count = 0) AndAlso (m_SentToServiceCount = 0) AndAlso
+                        (m_RequestQueue.Count = 0) AndAlso (m_DelayedRequestQueue.Count = 0) AndAlso (m_CompletedRequestQueue.Count = 0) Then
+                    Dim sbQueueIndexes As New Text.StringBuilder(1024)
+                    With sbQueueIndexes
+                        For Each kvp As KeyValuePair(Of String, Integer) In m_QueueIndexes
+                            .Append("Unexpected QueueIndex Key=")
+                            .Append(kvp.Key)
+                            .Append(", Value=")
+                            .Append(kvp.Value)
+                            .Append(vbCrLf)
+                        Next
+                        If sbQueueIndexes.Length > 0 Then cMELRADEX.cMELRADEXLog.InsertMsg(sbQueueIndexes.ToString(), True, True)
+                    End With
+                    AllTaskRequestsComplete = True
                 End If
                 Exit Try
             End If

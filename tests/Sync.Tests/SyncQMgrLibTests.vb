@@ -106,6 +106,9 @@ Public Class SyncQMgrLibTests
         Dim Queue As TaskQueueManager = Nothing
         Dim StandIn As New FileIOServiceStandIn
         Dim Completed = RunRequest(Queue, StandIn)
+        ' Once every queue is empty, an index entry left behind still lets the work count as complete.
+        CType(GetType(TaskQueueManager).GetField("m_QueueIndexes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Queue), Dictionary(Of String, Integer)).Add("2|\DOCS\", 1)
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Queue.AllTaskRequestsComplete, 5000))
         Queue.Dispose()
         Assert.NotNull(Completed)
         Assert.Equal(FileTaskRequest.ActionRequests.Delete, Assert.Single(StandIn.Requests).FileAction)
