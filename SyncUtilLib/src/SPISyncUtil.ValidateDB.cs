@@ -446,6 +446,8 @@ namespace SyncUtilLib
 								if (!InitializeNewDB(ref createTables))
 								{
 									result = 1003;
+									ProjectData.ClearProjectError();
+									return result;
 								}
 								else
 								{
