@@ -434,7 +434,7 @@ Partial Module SyncFiles
 
                         If RenameToUpdDBOnly Then
 
-                            FileName = cMELRADEX.MELRADEX_GetFileFromPath(FileName)
+                            FileName = cMELRADEX.MELRADEX_GetFileFromPath(ActionPath.NewFileName)
 
                         End If
                     End If
