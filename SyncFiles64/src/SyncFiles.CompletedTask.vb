@@ -902,17 +902,20 @@ SkipLog:
                         Dim n As NodeItem
                         If ap.ParentFolderId <= 0 Then
                             n = NodeItem.FindNodeByNodeItemId(ftRequest.NodeItemId)
-                            ap.ParentFolderId = n.NodeId(True)
+                            If Not n Is Nothing Then ap.ParentFolderId = n.NodeId(True)
                         Else
                             n = NodeItem.FindNodeByNodeId(CurJob.Id, CType(ap.ParentFolderId, Integer))
                         End If
                         ' A retention of 0 pushes thinning to a fixed far date. Otherwise
-                        ' thinning moves earlier only, never later.
-                        If CurJob.Roots(ap.RootIndex).BackupRetention = 0 Then
-                            n.SetNextBackupThin(#12/31/2099#, False, False)
-                        Else
-                            Dim isoBackupTime As Date = Date.UtcNow.AddDays(CurJob.Roots(ap.RootIndex).BackupRetention)
-                            If isoBackupTime < n.NextBackupThin Then n.SetNextBackupThin(isoBackupTime, False, False)
+                        ' thinning moves earlier only, never later. A folder whose node is gone
+                        ' gets no thinning date.
+                        If Not n Is Nothing Then
+                            If CurJob.Roots(ap.RootIndex).BackupRetention = 0 Then
+                                n.SetNextBackupThin(#12/31/2099#, False, False)
+                            Else
+                                Dim isoBackupTime As Date = Date.UtcNow.AddDays(CurJob.Roots(ap.RootIndex).BackupRetention)
+                                If isoBackupTime < n.NextBackupThin Then n.SetNextBackupThin(isoBackupTime, False, False)
+                            End If
                         End If
                     End If
                     ' Retry, failure and warning results are left out here because the retry
