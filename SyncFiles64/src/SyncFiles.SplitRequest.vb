@@ -46,11 +46,9 @@ Partial Module SyncFiles
                         setAttr = False
                     Else
                         'This is also the default for every other conditional sync so no action should be taken here
-                        setAttr = True
+                        setAttr = False
                     End If
 
-                    ' When no encrypt or decrypt flag and no volume-setting flag is set, newAttr
-                    ' stays 0, so the destination's attributes are reset to 0.
                     If setAttr Then
                         If Not CurJobItem.Roots.Item(x).SetFileAttributes(CurJobItem.Roots.Item(x).PathFromRoot(, True), newAttr, Nothing) Then
                             cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.Service, MELRADEX_Msg(4506), , CurJobItem.Roots.Item(x).PathFromRoot(, True), , CurJobItem.Roots.Item(x).ComService.DisplayName, , , , CurJobItem.Id, , True, , CurJobItem.Roots.Item(x).PathNum, CurJobItem.CurrentNodeItem(True), "[" & CurJobItem.Roots.Item(x).ComService.DisplayName & "]" & CurJobItem.Roots.Item(x).PathFromRoot(, True), AlertFilter_FilterTypes.HandledExceptions)
