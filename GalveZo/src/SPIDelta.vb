@@ -554,6 +554,10 @@ ExitRoutine:
             Dim SeedSigReader As IRdcFileReader = New RDCFileReader(SeedFileSignatures)
             Dim RdcComparator As IRdcComparator = Nothing
             RdcResult = m_IRDCLibrary.CreateComparator(SeedSigReader, m_InputBufferSize, RdcComparator)
+            If RdcResult <> 0 Then
+                m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, Nothing, -RdcResult, $"Failed to create the RdcComparator. Error={RdcResult}")
+                Exit Function 'Get out with an error
+            End If
 
             'Get our buffer we are going to use to get data into our buffered
             Buffer = BufferManager.GetBuffer(m_InputBufferSize)
