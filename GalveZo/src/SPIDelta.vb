@@ -1186,15 +1186,15 @@ ExitRoutine:
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         ' The background task checks m_CancelDeltas before each read, so it stops at its next
-        ' read. The wait is capped at 5 seconds, and it comes before the signature items are
-        ' disposed because the task writes to the seed items.
+        ' read. The wait lasts until it has stopped, and it comes before the seed file, the
+        ' signature items and the event are disposed because the task uses them.
         If Not Me.disposedValue Then
             If disposing Then
                 'Set our cancel flag so we can stop our background task
                 m_CancelDeltas = True
                 If m_SigTask IsNot Nothing Then
-                    'Wait for up to 5 seconds
-                    m_SigTask.Wait(5000)
+                    'Wait for it to stop
+                    m_SigTask.Wait()
                     m_SigTask.Dispose()
                     m_SigTask = Nothing
                 End If
