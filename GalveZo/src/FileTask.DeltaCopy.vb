@@ -108,7 +108,7 @@ Partial Friend Class FileTask
                                 If m_CopyDeltaSeed Is Nothing Then
                                     m_CopyDeltaSeed = lfio
                                 End If
-                            ElseIf Not m_CopyDeltaSeed Is Nothing Then
+                            ElseIf m_CopyDeltaSeed Is Nothing Then
                                 'Don't override a local drive with a url path.
                                 m_CopyDeltaSeed = lfio
                             End If
