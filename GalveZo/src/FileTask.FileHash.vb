@@ -599,8 +599,8 @@ Partial Friend Class FileTask
             RoutineRetVal = ArchiveBuildName(SourcePath, NewVersionNum, ArchiveType)
             ' see if the file name exists
             Dim tgtFileIOItem As FileIOItem = Nothing
-            ' If an exception is raised here, it is logged and the item is disposed. Neither
-            ' Exit Do nor Continue Do runs, so the loop moves on to the next version number.
+            ' If an exception is raised here, it is logged, the item is disposed and the
+            ' exception goes on to the caller, so no unchecked name is returned.
             Try
                 tgtFileIOItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize, Nothing)
                 If tgtFileIOItem.FileExists(New MELRADEXPathInfo(RoutineRetVal)) Then
@@ -610,6 +610,7 @@ Partial Friend Class FileTask
                 Exit Do
             Catch ex As Exception
                 MELRADEX_AssertErrAttach(ex, "", "")
+                Throw
             Finally
                 FileIOItem.DisposeFileIOClass(tgtFileIOItem)
             End Try

@@ -136,4 +136,17 @@ Public Class GalveZoTests
         Assert.Contains("DeleteFile", Deleted.ActionPaths(0).ResultExData.Message)
         Assert.True(IO.File.Exists(Folder & "a.txt"))
     End Sub
+
+    <Fact>
+    Public Sub ArchiveNameIsNotReturnedWhenItsCheckFails()
+        NewCommon()
+        Const Inner As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance
+        Dim Asm = GetType(FileIOService).Assembly
+        Dim JobState = Activator.CreateInstance(Asm.GetType("GalveZo.JobStateItem"), Inner, Nothing, {Guid.NewGuid}, Nothing)
+        Dim Task = Activator.CreateInstance(Asm.GetType("GalveZo.FileTask"), Inner, Nothing, {JobState}, Nothing)
+        ' The check of each name reaches kernel32, which fails under Mono as unreachable storage does.
+        Dim Failed = Assert.Throws(Of Reflection.TargetInvocationException)(
+            Sub() Task.GetType.GetMethod("ArchiveBuildUniqueName", Inner).Invoke(Task, {New ActionPath With {.ArchiveVersion = 5}, NewFolder() & "a.txt", MELRADEXEnums.ArchInternalTypes.Deleted, 5}))
+        Assert.IsAssignableFrom(Of TypeLoadException)(Failed.InnerException)
+    End Sub
 End Class
