@@ -662,37 +662,36 @@ NextCache:
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Returning next file={0}, DirFound={1}, AddDirPaths={2}, NodeId={3}, ActnFlags={4}, ListToProcess.Count={5}",
                     Globals.ActnFileName, Globals.DirFound, Globals.AllDirPaths, m_NodeId, Globals.ActnFlags.ToString, ListToProcess.Count), True, True)
-                ' This logging block also fills a missing Hist history row from CacheEntryByRoot.
-                ' That fill-in therefore only happens when the log is active and a directory was
-                ' found.
-                If Globals.DirFound Then
-                    Dim F1, F2, F3, F4 As String
-                    For iRoot = 1 To Globals.CurJobItem.Roots.Count
-                        If CacheEntryByRoot(iRoot) Is Nothing Then
-                            F1 = "(Nothing)" : F2 = "(Nothing)" : F3 = "(Nothing)" : F4 = ""
+            End If
+            ' A directory's missing Hist history row is filled from CacheEntryByRoot whether or not
+            ' the log is active.
+            If Globals.DirFound Then
+                Dim F1, F2, F3, F4 As String
+                For iRoot = 1 To Globals.CurJobItem.Roots.Count
+                    If CacheEntryByRoot(iRoot) Is Nothing Then
+                        F1 = "(Nothing)" : F2 = "(Nothing)" : F3 = "(Nothing)" : F4 = ""
+                    Else
+                        F1 = "Present"
+                        If CacheEntryByRoot(iRoot).FileActionsRow Is Nothing Then
+                            F2 = "(Nothing)"
+                            F4 = ""
                         Else
-                            F1 = "Present"
-                            If CacheEntryByRoot(iRoot).FileActionsRow Is Nothing Then
-                                F2 = "(Nothing)"
-                                F4 = ""
-                            Else
-                                F2 = "Present"
-                                F4 = CacheEntryByRoot(iRoot).FileActionsRow.FileId
-                            End If
-                            If CacheEntryByRoot(iRoot).FileHistoryRow Is Nothing Then
-                                F3 = "(Nothing)"
-                            Else
-                                F3 = "Present" : F4 = F4 & "(" & CacheEntryByRoot(iRoot).FileHistoryRow.FileId & ")"
-                                If Hist(iRoot).FileHistoryRow Is Nothing Then
-                                    Hist(iRoot).FileHistoryRow = CacheEntryByRoot(iRoot).FileHistoryRow
-                                    F3 &= "-Forced into Hist array"
-                                End If
-                            End If
-
+                            F2 = "Present"
+                            F4 = CacheEntryByRoot(iRoot).FileActionsRow.FileId
                         End If
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Root Idx={0}, CacheEntryByRoot={1}, FileActionsRow={2}, FileHistoryRow={3}, FileId={4}", iRoot, F1, F2, F3, F4), True, True)
-                    Next
-                End If
+                        If CacheEntryByRoot(iRoot).FileHistoryRow Is Nothing Then
+                            F3 = "(Nothing)"
+                        Else
+                            F3 = "Present" : F4 = F4 & "(" & CacheEntryByRoot(iRoot).FileHistoryRow.FileId & ")"
+                            If Hist(iRoot).FileHistoryRow Is Nothing Then
+                                Hist(iRoot).FileHistoryRow = CacheEntryByRoot(iRoot).FileHistoryRow
+                                F3 &= "-Forced into Hist array"
+                            End If
+                        End If
+
+                    End If
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Root Idx={0}, CacheEntryByRoot={1}, FileActionsRow={2}, FileHistoryRow={3}, FileId={4}", iRoot, F1, F2, F3, F4), True, True)
+                Next
             End If
 
             Return True
