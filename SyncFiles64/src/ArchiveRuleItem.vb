@@ -270,24 +270,23 @@ Public Class ArchiveRuleItem
             PushCount = cMELRADEX.MELRADEX_RoutinePush("ArchiveRuleItem.WriteArchiveRule", -2)
 
             cSyncCommon.LockTables.WaitOne()
+            WriteArchiveRule = True
 
             ' Intervals are written before the rule row itself.
             For I = NumIntervals - 1 To 0 Step -1
-                WriteArchiveRule = m_Intervals(I).WriteArchiveRulesInterval()
+                If m_Intervals(I).WriteArchiveRulesInterval() = False Then WriteArchiveRule = False
             Next
 
             Call VerifyRowChanged(cMELRADEX, cSyncDBAccess.Tables.ArchiveRules, m_ArchiveRuleRow)
-            If m_ArchiveRuleRow.RowState <> DataRowState.Unchanged Then
+            ' when deleting the last interval for a rule, the record will have already been deleted from the master
+            ' table by the SyncQManager. A row taken out of its table keeps none of its values, so a Detached row
+            ' has nothing left to write and is not added back.
+            If m_ArchiveRuleRow.RowState <> DataRowState.Unchanged AndAlso m_ArchiveRuleRow.RowState <> DataRowState.Detached Then
                 ' Values of a Deleted row cannot be set, so only rows that still exist are
                 ' stamped.
                 If m_ArchiveRuleRow.RowState <> DataRowState.Deleted Then
                     m_ArchiveRuleRow.AlterDate = Date.UtcNow
                     m_ArchiveRuleRow.AlterUser = String.Concat(Environment.UserDomainName, "\", Environment.UserName)
-                End If
-                If m_ArchiveRuleRow.RowState = DataRowState.Detached Then
-                    ' when deleting the last interval for a rule, the record will have already been deleted from the master
-                    ' table by the SyncQManager, so we add it back here, then delete it.
-                    cSyncDBAccess.Tables.ArchiveRules.AddArchiveRulesRow(m_ArchiveRuleRow)
                 End If
                 cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.ArchiveRules)
             End If
@@ -296,9 +295,9 @@ Public Class ArchiveRuleItem
             OnPropertyChanged("ClassChanged")
 
         Catch ex As Exception
+            WriteArchiveRule = False
             cSyncCommon.DebugNotify(ex, MELRADEX_Msg(2315, ArchiveRuleName, I.ToString), MsgBoxStyle.Exclamation)
         Finally
-            WriteArchiveRule = True
             cMELRADEX.MELRADEX_RoutinePop(PushCount)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
