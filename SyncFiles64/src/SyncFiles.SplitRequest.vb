@@ -29,13 +29,13 @@ Partial Module SyncFiles
 
                     Dim newAttr As FileAttributes = 0
                     Dim setAttr As Boolean = False
-                    Dim srcEncrypted As Boolean = (Hist(iSrc).Attr And FileAttributes.FILE_ATTRIBUTE_COMPRESSED) <> 0
-                    Dim destEncrypted As Boolean = (Hist(x).Attr And FileAttributes.FILE_ATTRIBUTE_COMPRESSED) <> 0
+                    Dim srcEncrypted As Boolean = (Hist(iSrc).Attr And FileAttributes.FILE_ATTRIBUTE_ENCRYPTED) <> 0
+                    Dim destEncrypted As Boolean = (Hist(x).Attr And FileAttributes.FILE_ATTRIBUTE_ENCRYPTED) <> 0
 
                     'Get encrypted setting for the destination
                     If (CurJobItem.Rules(ActnRuleNum).Flags2 And DefinedRuleFlags2.EncryptDestFlag) <> 0 Then
                         If Not srcEncrypted Then
-                            newAttr = FileAttributes.FILE_ATTRIBUTE_COMPRESSED
+                            newAttr = FileAttributes.FILE_ATTRIBUTE_ENCRYPTED
                             setAttr = True
                         End If
                     ElseIf (CurJobItem.Rules(ActnRuleNum).Flags2 And DefinedRuleFlags2.DecryptDestFlag) <> 0 Then
