@@ -399,7 +399,7 @@ Partial Module SyncFiles
             For Each pathItem As ZendaTec.ActionPath In Request.ActionPaths
                 With pathItem
                     'START: There is a valid write destination path that imliedly allows backup semantics
-                    If .ActionResult = ActionResults.actActionComplete AndAlso pathItem IsNot SrcActionPath AndAlso .Flags And ActionPathFlags.ActionPathSyncWriteSecBefore Then
+                    If .ActionResult = ActionResults.actActionComplete AndAlso pathItem IsNot SrcActionPath AndAlso (.Flags And ActionPathFlags.ActionPathSyncWriteSecBefore) <> 0 Then
                         If (.Flags And ActionPathFlags.ActionPathSyncWriteSecAfter) = 0 OrElse CurJobItem.Roots(SrcActionPath.RootIndex).IsArchiveRoot Then
                             Return True
                         End If
