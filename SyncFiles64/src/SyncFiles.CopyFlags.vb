@@ -233,10 +233,10 @@ Partial Module SyncFiles
                     ' we always need to create a new file to deltas are necessary.
                     .OpenFlags = .OpenFlags Or MELRADEX_File_Request_Flags.MELRADEX_File_Request_Force_ReCreate
                 End If
-                If CurJobItem.Roots(.RootIndex).Volume.Streams AndAlso SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics Then
+                If CurJobItem.Roots(.RootIndex).Volume.Streams AndAlso (SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics) <> 0 Then
                     .OpenFlags = .OpenFlags Or MELRADEX_File_Request_OpenDestSecurityReadWrite ' open seperate stream reads.
                 End If
-                If CurJobItem.Roots(.RootIndex).Volume.Streams = False AndAlso SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics Then ' make sure we read the ACL's for the root path.
+                If CurJobItem.Roots(.RootIndex).Volume.Streams = False AndAlso (SrcActionPath.OpenFlags And MELRADEX_File_Request_Flags.MELRADEX_File_Request_BackupSemantics) <> 0 Then ' make sure we read the ACL's for the root path.
                     If ((CurJobItem.Flags And JobFlags.ReplicateACLs) <> 0) OrElse CurJobItem.Roots(.RootIndex).IsFtp Then
                         .Flags = .Flags Or ActionPathFlags.ActionPathSyncReadSec
                     End If
