@@ -139,9 +139,9 @@ Friend Class MELRADEXTimer
         ' During shutdown, or without cProgress, the timer stays stopped.
         If cMELRADEX.MELRADEX_TerminateProgram OrElse cProgress Is Nothing Then Return
         If Interval > 0 Then
-            ' Bounded to 15 ms through 22,896,000,000 ms (265 days).
+            ' Bounded to 15 ms through Integer.MaxValue ms (about 24.8 days), a timer's longest.
             If Interval < 15 Then Interval = 15 'cannot go lower than 15 milliseconds
-            If Interval > 22896000000.0R Then Interval = 22896000000.0R
+            If Interval > Integer.MaxValue Then Interval = Integer.MaxValue
             m_Timer.AutoReset = True
             m_Timer.Interval = Interval
             m_Timer.AutoReset = False
@@ -154,9 +154,10 @@ Friend Class MELRADEXTimer
     End Sub
 
     Public Sub StopTimer()
+        ' Also while TimerFired runs, the timer already stopped, so that it does not start again.
+        m_CancelTimer = True
         If Not m_Timer Is Nothing AndAlso m_Timer.Enabled Then
             If Not m_Timer Is Nothing Then m_Timer.Stop()
-            m_CancelTimer = True
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & String.Format(" Timer Stopped for EventType={0}, AlarmType={1}", m_EventType.ToString, m_AlarmType.ToString), True, True)
         End If
     End Sub
