@@ -537,7 +537,7 @@ namespace SyncUtilLib
 				{
 					ProjectData.SetProjectError(ex);
 					MELRADEXMsgManager4.MELRADEX_AssertErrAttach(ex);
-					ErrorMsg = string.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(1871) + Conversions.ToString(MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Number) + ", " + MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description + "  Connection=" + Globals.cAdoNet.DBConnString;
+					ErrorMsg = string.Format(MELRADEXMsgManager4.MELRADEX_Msg(2827), MELRADEXMsgManager4.cMELRADEX.ProductName) + MELRADEXMsgManager4.MELRADEX_Msg(1871) + Conversions.ToString(MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Number) + ", " + MELRADEXMsgManager4.cMELRADEX.MELRADEXErr_Description + "  Connection=" + Globals.cAdoNet?.DBConnString;
 					ProjectData.ClearProjectError();
 				}
 				finally
@@ -578,8 +578,8 @@ namespace SyncUtilLib
 							}
 						}
 						// Runs before the connection is disposed, because the adapters belong to
-						// it.
-						Globals.cSyncDBAccess.DataAdapterFreeAll();
+						// it; there is none to free when the call failed before it was made.
+						Globals.cSyncDBAccess?.DataAdapterFreeAll();
 						if (Globals.cAdoNet != null)
 						{
 							Globals.cAdoNet.CloseDB();

@@ -13,6 +13,27 @@ Public Class SyncUtilLibTests
         Assert.Contains("missing.mdb", ErrorMsg)
     End Sub
 
+    ''' <summary>A file holds the name of the shared data folder, so the folder can't be made: the
+    ''' failure comes back as its code and message, though no connection was made yet.</summary>
+    <Fact>
+    Public Sub ValidateDB_SharedDataFolderCannotBeMade_ReturnsFailure()
+        ' A product of its own, so that its data folder is this test's alone.
+        Dim Common As New MELRADEXCommon("SyncTest" & Guid.NewGuid.ToString("N"), MELRADEXCommon.ProductIds.Undefined, "1.0.0", "1.0.0.0", False, MELRADEXCommon.MELRADEXProgramIds.SyncCmd)
+        MELRADEXMsgManager4.cMELRADEX = Common
+        Dim Blocker As String = Common.SharedDataFolderForProductVersion.TrimEnd("\"c)
+        IO.File.WriteAllText(Blocker, "")
+        Try
+            Dim Util As New MELRADEXSyncUtil(Common)
+            Dim ErrorMsg As String = ""
+            Dim Status As Integer = Util.ValidateDB(ErrorMsg, "", "127.0.0.1,1", "", "SyncDB", "", "", "", 0, MELRADEXSyncUtil.PromptOptions.None)
+            Util.Dispose()
+            Assert.Equal(1010, Status)
+            Assert.StartsWith("Message 2827Message 1871", ErrorMsg)
+        Finally
+            IO.File.Delete(Blocker)
+        End Try
+    End Sub
+
     ''' <summary>A 7.3 database keeps its control values in the old table Control (ItemCode, the
     ''' version as a decimal); ValidateDB moves them into MELRADEX_Control as version 74.</summary>
     <Fact>
