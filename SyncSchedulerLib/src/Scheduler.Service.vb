@@ -346,6 +346,10 @@ Partial Public Class Scheduler
           End If
         End If
         m_threadService.Join(30000)
+      ElseIf m_threadService IsNot Nothing Then
+        ' A service thread not yet initialised may still be opening the database; it is waited
+        ' for too, so that cMELRADEX is not disposed in Finally under it.
+        m_threadService.Join(30000)
       End If
     Catch ex As Exception
       If IsMELRADEXCommonInitialized Then 'Only true if the common program support ( cSPI ) class is Initialized.
