@@ -335,6 +335,8 @@ Friend Class LockManager
             Dim Entry As JobLocks = GetJobLocks(Job.JobKey)
             Entry.Job = Job
             If Job.SendFullLockList Then
+                ' Cleared as the list is taken, so that a full list asked for while this one goes out is sent after it.
+                Job.SendFullLockList = False
                 List.Flags = LockList.LockList_Flags.IsFullList
                 For Each Lock As LockStatus In Entry.Locks.Values
                     List.Locks.Add(CloneLock(Lock))
@@ -358,7 +360,6 @@ Friend Class LockManager
             End If
             Flags = Flags And Not LockList.LockList_Flags.IsFullList
         Loop While List.Locks.Count > 0
-        Job.SendFullLockList = False
         Job.RequestFullLockListFromJob = False
         Return List
     End Function
