@@ -425,6 +425,7 @@ ExitRoutine:
                     ' until it is read back here.
                     OutputPointerObj(Idx) = DirectCast(Marshal.PtrToStructure(OutPointer(Idx), GetType(RdcBufferPointer)), RdcBufferPointer)
                     cMELRADEX.MELRADEX_MemoryFree(OutPointer(Idx))
+                    OutPointer(Idx) = IntPtr.Zero
                 Next Idx
 
                 'Do we have any signature data at this level?
