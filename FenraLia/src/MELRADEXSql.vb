@@ -397,8 +397,7 @@ Public Class MELRADEXSql
             Next
 
             ' The instance name and auth type are stored only after the list was read.
-            ' CreateServer compares the next instance against this name to decide whether to
-            ' reuse the connection.
+            ' CreateServer reuses the connection only while the next instance is this one.
             SQLServerInstanceName = ServerInstanceName
             DBAuthType = AuthType
 
@@ -1432,11 +1431,11 @@ Public Class MELRADEXSql
         Try
             ri = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSql.CreateServer", -2)
 
-            ' The cached connection is kept when its instance matches SQLServerInstanceName,
-            ' compared case-insensitively; otherwise it and m_SQLServer are rebuilt. A kept
-            ' connection keeps the login it was built with, so AuthType and credentials passed
-            ' on later calls do not change it.
-            If Not m_SrvConnection Is Nothing AndAlso 0 <> String.Compare(m_SrvConnection.ServerInstance, SQLServerInstanceName, True) Then
+            ' The cached connection is kept when its instance matches both SQLServerInstanceName
+            ' and InstanceName, compared case-insensitively; otherwise it and m_SQLServer are
+            ' rebuilt. A kept connection keeps the login it was built with, so AuthType and
+            ' credentials passed on later calls do not change it.
+            If Not m_SrvConnection Is Nothing AndAlso (0 <> String.Compare(m_SrvConnection.ServerInstance, SQLServerInstanceName, True) OrElse 0 <> String.Compare(m_SrvConnection.ServerInstance, InstanceName, True)) Then
                 m_SrvConnection = Nothing
                 m_SQLServer = Nothing
             End If

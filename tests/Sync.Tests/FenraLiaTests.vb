@@ -39,6 +39,40 @@ Public Class FenraLiaTests
     End Sub
 
     <Fact>
+    Public Sub AnOperationOnAnotherInstanceThanTheListedOneConnectsToThatInstance()
+        Dim Common = NewCommon()
+        ' Two instances on this machine that take each connection and close it at once.
+        Dim Listeners = {New TcpListener(IPAddress.Loopback, 0), New TcpListener(IPAddress.Loopback, 0)}
+        Dim Reached(1) As Boolean
+        For i = 0 To 1
+            Dim n = i
+            Listeners(n).Start()
+            Task.Run(Sub()
+                         Try
+                             Do
+                                 Dim Client = Listeners(n).AcceptTcpClient()
+                                 Reached(n) = True
+                                 Client.Close()
+                             Loop
+                         Catch ex As SocketException
+                         Catch ex As ObjectDisposedException
+                         End Try
+                     End Sub)
+        Next
+        Dim Instances = Listeners.Select(Function(l) "127.0.0.1," & CType(l.LocalEndpoint, IPEndPoint).Port).ToArray
+        Dim Sql As New MELRADEXSql(Common, Nothing)
+        Dim Failure As MELRADEXException = Nothing
+        ' The first instance's connection, and its name as a read of its database list leaves it.
+        Sql.RecoverDatabase("Sales", Instances(0), MELRADEXSql.DBAuthenticationCodes.WindowsAuth, Failure)
+        Sql.SQLServerInstanceName = Instances(0)
+        Reached(0) = False
+        Sql.RecoverDatabase("Sales", Instances(1), MELRADEXSql.DBAuthenticationCodes.WindowsAuth, Failure)
+        Array.ForEach(Listeners, Sub(l) l.Stop())
+        Assert.True(Reached(1))
+        Assert.False(Reached(0))
+    End Sub
+
+    <Fact>
     Public Sub InstancesOfThisMachineComeBackInBlocksUntilTheLastRange()
         Dim Common = NewCommon()
         ' This machine's SQL Server Browser, answering with three instances.
