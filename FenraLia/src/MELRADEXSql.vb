@@ -1125,7 +1125,7 @@ Public Class MELRADEXSql
             CreateServer(ServerInstanceName, AuthType, AgentReg1, AgentReg2)
 
             '--- Bring the database into single-user mode to cause all other connections to close
-            Dim bIsSingleUser As Boolean = m_SQLServer.IsSingleUser
+            Dim bIsSingleUser As Boolean = IsDatabaseSingleUser(DBName)
             ' The database is forced to single-user only when asked. A failure there returns
             ' before any restore starts.
             If CloseExistingConnections AndAlso Not bIsSingleUser Then
@@ -1352,14 +1352,14 @@ Public Class MELRADEXSql
             ri = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSql.SetUserMode", -2)
 
             '--- If the given condition already exists, don't bother with a reset
-            If m_SQLServer.IsSingleUser Then
-                ' The statement is skipped when the wanted mode already holds, as judged by
-                ' m_SQLServer.IsSingleUser.
+            If IsDatabaseSingleUser(DBName) Then
+                ' The statement is skipped when the wanted mode already holds for the
+                ' database, as judged by IsDatabaseSingleUser.
                 If ForceToSingleUser Then
                     Exit Sub
                 End If
             End If
-            If Not m_SQLServer.IsSingleUser AndAlso Not ForceToSingleUser Then
+            If Not IsDatabaseSingleUser(DBName) AndAlso Not ForceToSingleUser Then
                 Exit Sub
             End If
             ' ROLLBACK IMMEDIATE rolls back other sessions' open transactions and disconnects
@@ -1378,6 +1378,18 @@ Public Class MELRADEXSql
             cMELRADEX.MELRADEX_RoutinePop(ri)
         End Try
     End Sub
+
+    ''' <summary>True when the database, not the server, is set to single-user access.</summary>
+    Private Function IsDatabaseSingleUser(ByVal DBName As String) As Boolean
+        Dim sqlCmd As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE name = @DBName AND user_access = 1", m_SQLServer.ConnectionContext.SqlConnectionObject)
+        sqlCmd.Parameters.AddWithValue("@DBName", If(DBName, ""))
+        m_SQLServer.ConnectionContext.SqlConnectionObject.Open()
+        Try
+            Return CInt(sqlCmd.ExecuteScalar()) > 0
+        Finally
+            m_SQLServer.ConnectionContext.SqlConnectionObject.Close()
+        End Try
+    End Function
 
     ''' <summary>
     ''' Creates DBName_Snapshot as a snapshot with one sparse file per data file under SnapPath.
