@@ -216,13 +216,30 @@ Public Class WCFRouting
                                             configEndps.Add(newCfgEndpointName, newCfgEndpoint)
                                         End If
                                         Dim lFilterAddy As String = cfgEndpointUri & "/" & routingRow.DestinationConfigId.ToString()
-                                        Dim lItem As FilterItem = Nothing
-                                        If Not listOfFills.TryGetValue(lFilterAddy, lItem) Then
-                                            lItem = New FilterItem()
-                                            lItem.Filter = New Dispatcher.PrefixEndpointAddressMessageFilter(New EndpointAddress(lFilterAddy))
-                                            listOfFills.Add(lFilterAddy, lItem)
+                                        ' Where this destination also has a direct row, its messages
+                                        ' match that row's service filters, so the relay joins their
+                                        ' endpoint lists in row order rather than adding a filter
+                                        ' that would match the same messages as well.
+                                        Dim lDestId As Guid = routingRow.DestinationConfigId
+                                        Dim lFilterAddys As String() = {lFilterAddy}
+                                        If Array.Exists(arcConn.AgentRoutingsRows, Function(r) CType(r, DBAgentConfig.AgentRoutingsRow).DestinationConfigId = lDestId AndAlso CType(r, DBAgentConfig.AgentRoutingsRow).TargetConfigId = lDestId) Then
+                                            lFilterAddys = {lFilterAddy & "/MELRADEXStatus", lFilterAddy & "/MELRADEXFileJrnl", lFilterAddy & "/FileIOService"}
                                         End If
-                                        lItem.FilterEndpoints.Add(newCfgEndpoint)
+                                        For Each lFilterAddy In lFilterAddys
+                                            Dim lItem As FilterItem = Nothing
+                                            If Not listOfFills.TryGetValue(lFilterAddy, lItem) Then
+                                                lItem = New FilterItem()
+                                                lItem.Filter = New Dispatcher.PrefixEndpointAddressMessageFilter(New EndpointAddress(lFilterAddy))
+                                                listOfFills.Add(lFilterAddy, lItem)
+                                            End If
+                                            ' Under Mono the routing behavior adds its SOAP processing
+                                            ' to an endpoint once for each list that holds it, and
+                                            ' fails on the second, so each further list gets a copy.
+                                            If lFilterAddy <> lFilterAddys(0) Then
+                                                newCfgEndpoint = New ServiceEndpoint(requestReplContract, newCfgEndpoint.Binding, newCfgEndpoint.Address) With {.Name = newCfgEndpoint.Name}
+                                            End If
+                                            lItem.FilterEndpoints.Add(newCfgEndpoint)
+                                        Next
                                     End If
 
                                 End With

@@ -65,6 +65,30 @@ Public Class VelbeViaTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ADestinationWithADirectPrimaryAndARelayedBackupPathHasOneRouteTryingThemInThatOrder()
+        Dim Common = NewCommon()
+        Dim Config = NewConfig(Common)
+        Dim Source = AddAgent(Config, MachineName.LocalMachine.ComputerName, FreePort())
+        Dim Two = AddAgent(Config, "AgentTwo", FreePort()), Three = AddAgent(Config, "AgentThree", FreePort())
+        Two.ListenAccessName = "hosttwo" : Three.ListenAccessName = "hostthree"
+        Dim Routings = CType(Source.Table.DataSet, DBAgentConfig).AgentRoutings
+        Routings.Rows.Add(Source.AgentConfigId, Two.AgentConfigId, Two.AgentConfigId, True)
+        Routings.Rows.Add(Source.AgentConfigId, Two.AgentConfigId, Three.AgentConfigId, False)
+        ServiceConfig.WriteXMLDatabase()
+        Dim Direct = String.Format("net.tcp://hosttwo:{0}/MELRADEXStatus", Two.PortNumber), Relay = String.Format("net.tcp://hostthree:{0}/Router/{1}", Three.PortNumber, Two.AgentConfigId)
+        Dim TwoId = Two.AgentConfigId
+
+        Dim Router As New Router(NewCommon())
+        Try
+            Dim Matched = Router.Matches("/" & TwoId.ToString & "/MELRADEXStatus")
+            Assert.Equal({Direct, Relay},
+                         Assert.Single(Matched).Select(Function(e) e.Address.Uri.ToString))
+        Finally
+            Router.Abort()
+        End Try
+    End Sub
+
     ''' <summary>Stops the router without Dispose, which would leave the program (and the other tests) without cMELRADEX.</summary>
     Private Class Router
         Inherits VelbeVia.WCFRouting
@@ -77,10 +101,22 @@ Public Class VelbeViaTests
 
         ''' <summary>The address of the first endpoint of each filter of the routing table given to the host, by the filter's address after "/Router".</summary>
         Public Function Routes() As Dictionary(Of String, Uri)
+            Return Table().ToDictionary(Function(e) CType(e.Key, Dispatcher.PrefixEndpointAddressMessageFilter).Address.Uri.AbsolutePath.Replace("/Router", ""), Function(e) e.Value.First.Address.Uri)
+        End Function
+
+        ''' <summary>The endpoint lists of the filters that a message to the router's address followed by the path matches.</summary>
+        Public Function Matches(Path As String) As List(Of IEnumerable(Of Description.ServiceEndpoint))
+            Dim Found As New List(Of IEnumerable(Of Description.ServiceEndpoint))
+            Dim Request = Channels.Message.CreateMessage(Channels.MessageVersion.Default, "Echo")
+            Request.Headers.To = New Uri(m_ServiceHost.Description.Endpoints(0).Address.Uri.ToString & Path)
+            Table().GetMatchingValues(Request, Found)
+            Return Found
+        End Function
+
+        Private Function Table() As Dispatcher.MessageFilterTable(Of IEnumerable(Of Description.ServiceEndpoint))
             Dim Behavior As Object = m_ServiceHost.Description.Behaviors.First(Function(b) b.GetType.Name = "RoutingBehavior")
             Dim Config As Object = Behavior.GetType.GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).First(Function(f) f.FieldType.Name = "RoutingConfiguration").GetValue(Behavior)
-            Dim Table As Dispatcher.MessageFilterTable(Of IEnumerable(Of Description.ServiceEndpoint)) = Config.FilterTable
-            Return Table.ToDictionary(Function(e) CType(e.Key, Dispatcher.PrefixEndpointAddressMessageFilter).Address.Uri.AbsolutePath.Replace("/Router", ""), Function(e) e.Value.First.Address.Uri)
+            Return Config.FilterTable
         End Function
     End Class
 End Class
