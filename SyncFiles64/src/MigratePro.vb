@@ -702,13 +702,13 @@ Friend Class MigratePro
                         ModifiedSD = Nothing
                         Exit Try
                     End If
-                    ' Compare the source security descriptor with that of the destination share.
+                    ' Compare the translated source security descriptor with that of the destination share.
                     Dim opts As WinAPIs.SECURITY_INFORMATION = SECURITY_INFORMATION.DACL_SECURITY_INFORMATION Or
                                                 SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION Or
                                                 SECURITY_INFORMATION.SACL_SECURITY_INFORMATION
                     ' Owner, DACL and SACL all take part in the comparison. Any difference ends
                     ' the loop with False.
-                    Result = CompareSecurityDescriptors(SourceSD, DestSD, opts)
+                    Result = CompareSecurityDescriptors(ModifiedSD, DestSD, opts)
                     If Result = False Then
                         Exit Try
                     End If
