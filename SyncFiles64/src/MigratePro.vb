@@ -919,6 +919,7 @@ Friend Class MigratePro
                                     End If
                                     ErrorCount += 1
                                     Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(MELRADEX_Msg(4342) & MELRADEX_Msg(4343), ShareName, DestShare.Path, LocalPath, IIf(DestShare.MProCreated, MELRADEX_Msg(4344), MELRADEX_Msg(4345))), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ,)
+                                    GoTo DestShareDone
                                 End If
                             Else
                                 ' We will create the renamed new MPRO share
@@ -934,7 +935,7 @@ Friend Class MigratePro
                             Else
                                 ErrorCount += 1
                                 Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(MELRADEX_Msg(4342) & MELRADEX_Msg(4343), ShareName, DestShare.Path, LocalPath, IIf(DestShare.MProCreated, MELRADEX_Msg(4344), MELRADEX_Msg(4345))), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, ,)
-                                GoTo SkipDestShare
+                                GoTo DestShareDone
                             End If
                         End If
                     End If
@@ -1139,6 +1140,9 @@ SkipDestShare:
                         ' We are told not to touch existing shares.
                     End If
                 End If
+' A same-named share on another path is logged above and left as it is, as when the rule
+' keeps existing shares unchanged.
+DestShareDone:
                 If BufPtr <> IntPtr.Zero Then
                     NetApiBufferFree(BufPtr)
                     BufPtr = IntPtr.Zero
