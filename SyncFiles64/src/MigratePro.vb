@@ -1605,7 +1605,7 @@ DestShareDone:
                     ' Level 0 with a count of 1 adds this single SID to the group.
                     Retval = NetLocalGroupAddMembers("\\" & DestServerName, UserInfo0.lgrui0_name, 0, MemberInfo3, 1)
                     If Retval <> 0 Then
-                        Dim ErrText As String = String.Format("CheckUserGroups failure adding user {0} on {1} to group {3}, error={4} ({5})",
+                        Dim ErrText As String = String.Format("CheckUserGroups failure adding user {0} on {1} to group {2}, error={3} ({4})",
                             DestUserName, DestServerName, UserInfo0.lgrui0_name, NetAPIErrorToString(Retval), Retval.ToString)
                         cMELRADEX.MELRADEX_LogEvent(ErrText, EventLogEntryType.Error, 0)
                         Call cSyncCommon.LogEvent(MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.File, String.Format(ErrText), #1/1/1900#, "",, "",, 0, 0, g_CurRelationId, , , , , 0, "",)
