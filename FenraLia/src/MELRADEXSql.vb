@@ -1352,14 +1352,15 @@ Public Class MELRADEXSql
             ri = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSql.SetUserMode", -2)
 
             '--- If the given condition already exists, don't bother with a reset
-            If IsDatabaseSingleUser(DBName) Then
+            Dim bIsSingleUser As Boolean = IsDatabaseSingleUser(DBName)
+            If bIsSingleUser Then
                 ' The statement is skipped when the wanted mode already holds for the
-                ' database, as judged by IsDatabaseSingleUser.
+                ' database, as judged by IsDatabaseSingleUser once.
                 If ForceToSingleUser Then
                     Exit Sub
                 End If
             End If
-            If Not IsDatabaseSingleUser(DBName) AndAlso Not ForceToSingleUser Then
+            If Not bIsSingleUser AndAlso Not ForceToSingleUser Then
                 Exit Sub
             End If
             ' ROLLBACK IMMEDIATE rolls back other sessions' open transactions and disconnects
